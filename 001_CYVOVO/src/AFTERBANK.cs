@@ -284,9 +284,9 @@ namespace CYVOVO
                     t_oJsonFile.NbofEntries = U;
 
                     JsonSerializerSettings t_oJSonSerializerSettings = new JsonSerializerSettings();
-                    // "hh" is the hour on a 12-hour clock with no AM/PM marker. This pattern
-                    // applies to every DateTime in the file, including CreationDateTime.
-                    t_oJSonSerializerSettings.DateFormatString = "yyyy-MM-dd hh:mm:ss";
+                    // "HH" is the hour on a 24-hour clock. This pattern applies to every
+                    // DateTime in the file, including CreationDateTime.
+                    t_oJSonSerializerSettings.DateFormatString = "yyyy-MM-dd HH:mm:ss";
                     string t_strData = JsonConvert.SerializeObject(t_oJsonFile, t_oJSonSerializerSettings);
                     File.WriteAllText(p_strSPath, t_strData);
 

@@ -74,15 +74,15 @@ namespace SELLATOR
         /// </summary>
         private static void m_FillIdentityAccounts(IdentityAccount p_oIdentityAccount, Recordset p_oRs)
         {
-            p_oIdentityAccount.BENEF_BANK_BIC = p_oRs["BENEF_BANK_BIC"] == DBNull.Value ? null : p_oRs["BENEF_BANK_BIC"];
+            p_oIdentityAccount.BENEF_BANK_BIC = DBNull.Value.Equals(p_oRs["BENEF_BANK_BIC"]) ? null : p_oRs["BENEF_BANK_BIC"];
             // Country and IBAN fields are trimmed, since fixed-width columns may pad them; the
             // BIC, name and RIB keep their padding.
-            p_oIdentityAccount.BENEF_BANK_COUNTRY = p_oRs["BENEF_BANK_COUNTRY"] != DBNull.Value ? p_oRs["BENEF_BANK_COUNTRY"].Trim() : null;
-            p_oIdentityAccount.BENEF_BANK_RAISOC = p_oRs["BENEF_BANK_RAISOC"] == DBNull.Value ? null : p_oRs["BENEF_BANK_RAISOC"];
-            p_oIdentityAccount.BENEF_RIB_TYPE = p_oRs["BENEF_RIB_TYPE"] != DBNull.Value ? Convert.ToInt16(p_oRs["BENEF_RIB_TYPE"]) : 0;
-            p_oIdentityAccount.BENEF_IBAN_COUNTRY = p_oRs["BENEF_IBAN_COUNTRY"] != DBNull.Value ? p_oRs["BENEF_IBAN_COUNTRY"].Trim() : null;
-            p_oIdentityAccount.BENEF_IBAN_KEY = p_oRs["BENEF_IBAN_KEY"] != DBNull.Value ? p_oRs["BENEF_IBAN_KEY"].Trim() : null;
-            p_oIdentityAccount.BENEF_RIB = p_oRs["BENEF_RIB"] == DBNull.Value ? null : p_oRs["BENEF_RIB"];
+            p_oIdentityAccount.BENEF_BANK_COUNTRY = !DBNull.Value.Equals(p_oRs["BENEF_BANK_COUNTRY"]) ? p_oRs["BENEF_BANK_COUNTRY"].Trim() : null;
+            p_oIdentityAccount.BENEF_BANK_RAISOC = DBNull.Value.Equals(p_oRs["BENEF_BANK_RAISOC"]) ? null : p_oRs["BENEF_BANK_RAISOC"];
+            p_oIdentityAccount.BENEF_RIB_TYPE = !DBNull.Value.Equals(p_oRs["BENEF_RIB_TYPE"]) ? Convert.ToInt16(p_oRs["BENEF_RIB_TYPE"]) : 0;
+            p_oIdentityAccount.BENEF_IBAN_COUNTRY = !DBNull.Value.Equals(p_oRs["BENEF_IBAN_COUNTRY"]) ? p_oRs["BENEF_IBAN_COUNTRY"].Trim() : null;
+            p_oIdentityAccount.BENEF_IBAN_KEY = !DBNull.Value.Equals(p_oRs["BENEF_IBAN_KEY"]) ? p_oRs["BENEF_IBAN_KEY"].Trim() : null;
+            p_oIdentityAccount.BENEF_RIB = DBNull.Value.Equals(p_oRs["BENEF_RIB"]) ? null : p_oRs["BENEF_RIB"];
         }
 
         /// <summary>

@@ -542,7 +542,7 @@ namespace CYVOVO
                 // The database assigns CONFIGELMNTID, so the pair (RECDATE, RANDOM) is what the
                 // following inserts use to find the new row. Both values must stay identical
                 // across all of them.
-                t_iRandom = t_oRandom.Next(t_oRandom.GetHashCode());
+                t_iRandom = t_oRandom.Next(t_oRandom.GetHashCode() & int.MaxValue);
 
                 t_oCommand.CommandText = "INSERT INTO CYVOVOCONFIGELMNT (RECDATE,RANDOM,PROVIDER,ELTPOS) VALUES (?,?,'AFTERBANKS',1)";
                 t_oCommand.Parameters.Append(t_oCommand.CreateParameter("RECDATE", ADODB.DataTypeEnum.adDBTimeStamp, ADODB.ParameterDirectionEnum.adParamInput, 50, t_dtDate));
@@ -948,7 +948,7 @@ namespace CYVOVO
                 // the (RECDATE, RANDOM) pair.
                 if (t_lConfigElmntId == 0)
                 {
-                    t_iRandom = t_oRandom.Next(t_oRandom.GetHashCode());
+                    t_iRandom = t_oRandom.Next(t_oRandom.GetHashCode() & int.MaxValue);
 
                     t_oCommand.CommandText = "INSERT INTO CYVOVOCONFIGELMNT (RECDATE,RANDOM,PROVIDER,ELTPOS) VALUES (?,?,'AFTERBANKS',2)";
                     t_oCommand.Parameters.Append(t_oCommand.CreateParameter("RECDATE", ADODB.DataTypeEnum.adDBTimeStamp, ADODB.ParameterDirectionEnum.adParamInput, 50, t_dtDate));

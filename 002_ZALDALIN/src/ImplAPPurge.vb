@@ -1257,7 +1257,7 @@ Public Class ImplAPPURGE
             l_dtDateCurrent = Nothing
 
             'Get Random in order to add AP
-            l_intRandom = l_rndRandom.Next(l_rndRandom.GetHashCode())
+            l_intRandom = l_rndRandom.Next(l_rndRandom.GetHashCode() And Integer.MaxValue)
             ' Next(n) returns a value from 0 to n - 1, with the object's hash code as n.
             ' Together with RECDATE this value is the key used to read back the new row.
             l_strRandom = l_intRandom.ToString
@@ -1456,7 +1456,7 @@ Public Class ImplAPPURGE
             l_dtDateCurrent = Nothing
 
             'Recuperer un random pour pouvoir récupérer la tâche insérée 
-            l_intRandom = l_rndRandom.Next(l_rndRandom.GetHashCode())
+            l_intRandom = l_rndRandom.Next(l_rndRandom.GetHashCode() And Integer.MaxValue)
             l_strRandom = l_intRandom.ToString
 
             l_rndRandom = Nothing
@@ -1569,7 +1569,7 @@ Public Class ImplAPPURGE
 
             'Recuperer un random pour pouvoir récupérer le calendrier inseré 
 
-            l_strRandom = l_rndRandom.Next(l_rndRandom.GetHashCode()).ToString
+            l_strRandom = l_rndRandom.Next(l_rndRandom.GetHashCode() And Integer.MaxValue).ToString
 
             l_rndRandom = Nothing
 

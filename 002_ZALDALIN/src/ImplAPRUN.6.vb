@@ -452,7 +452,7 @@ Public Class ImplAPRUN
             l_str_EntityName = l_dt.ToString("{\t\s \'yyyy-MM-dd HH:mm:ss\'}", System.Globalization.DateTimeFormatInfo.InvariantInfo)
             'Conversion par chaîne de caractere pour la concaténation et l'affectation du Custom Paramètre
             'Nombre random
-            l_strRamdom = l_objRandom.Next(l_objRandom.GetHashCode()).ToString
+            l_strRamdom = l_objRandom.Next(l_objRandom.GetHashCode() And Integer.MaxValue).ToString
 
             'CREATION DU BATCH______________________________________________________________________________________________
 

@@ -26,7 +26,7 @@ Partial Public Class ImplAPRUN
             ' not be rebuilt in between.
             strDtNow = dtNow.ToString("{\t\s \'yyyy-MM-dd HH:mm:ss\'}", System.Globalization.DateTimeFormatInfo.InvariantInfo)
 
-            Dim intRandom As Integer = oRandom.Next(oRandom.GetHashCode())
+            Dim intRandom As Integer = oRandom.Next(oRandom.GetHashCode() And Integer.MaxValue)
             strRandom = intRandom.ToString
             oSQL.Append("INSERT INTO PAYBATCH (FILENAME,APP_ORI,APP_DESC,STATUS,RANDOM,REC_DATE,DATE_TIME_CREAT,VUNAME,IMPLEVEL,IMPSOURCE,IMPTYPE,IDFILE) VALUES ('$GENIDBATCHFORSYNC$','XBE','INTEGRATED SYSTEM',0,")
             oSQL.Append(strRandom)

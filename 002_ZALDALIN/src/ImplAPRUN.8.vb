@@ -389,7 +389,7 @@ Partial Public Class ImplAPRUN
             strBuff.Remove(0, strBuff.Length)
             ' adExecuteNoRecords is added to adCmdText because the script returns no rows to
             ' read.
-            p_oCmd.Execute(, , CommandTypeEnum.adCmdText + CommandTypeEnum.adExecuteNoRecords)
+            p_oCmd.Execute(, , CommandTypeEnum.adCmdText + ExecuteOptionEnum.adExecuteNoRecords)
 
         Catch ex As Exception
             If Me.WriteStackTrace = False Then
@@ -445,7 +445,7 @@ Partial Public Class ImplAPRUN
 
             p_oCmd.CommandText = strBuff.ToString
             strBuff.Remove(0, strBuff.Length)
-            p_oCmd.Execute(, , CommandTypeEnum.adCmdText + CommandTypeEnum.adExecuteNoRecords)
+            p_oCmd.Execute(, , CommandTypeEnum.adCmdText + ExecuteOptionEnum.adExecuteNoRecords)
 
         Catch ex As Exception
             If Me.WriteStackTrace = False Then

@@ -103,11 +103,11 @@ Public Class ImplAPRUN
             l_objCurDate = Nothing
             l_rndRandom = Nothing
 
-            If Not ZALDALIN.BASE.WriteStackTrace Then
-                ZALDALIN.BASE.WriteStackTrace = True
-                ZALDALIN.BASE.RaiseComException("[12009]" & ex.Message & "<!--" & ex.StackTrace & "-->")
+            If Not Me.WriteStackTrace Then
+                Me.WriteStackTrace = True
+                Me.RaiseComException("[12009]" & ex.Message & "<!--" & ex.StackTrace & "-->")
             Else
-                ZALDALIN.BASE.RaiseComException("[12009]" & ex.Message)
+                Me.RaiseComException("[12009]" & ex.Message)
             End If
         End Try
     End Function
@@ -126,7 +126,7 @@ Public Class ImplAPRUN
         Try
 
             l_objQuery.Append("SELECT IS_CP FROM DTSPAYPARTIES WHERE VPNAME = '")
-            l_objQuery.Append(If(ZALDALIN.BASE.Entity_Name, "").Replace("'", "''"))
+            l_objQuery.Append(If(Me.Entity_Name, "").Replace("'", "''"))
             l_objQuery.Append("'")
 
             p_oCmd.CommandText = l_objQuery.ToString
@@ -142,11 +142,11 @@ Public Class ImplAPRUN
 
             l_objQuery = Nothing
 
-            If Not ZALDALIN.BASE.WriteStackTrace Then
-                ZALDALIN.BASE.WriteStackTrace = True
-                ZALDALIN.BASE.RaiseComException("[12010]" & ex.Message & "<!--" & ex.StackTrace & "-->")
+            If Not Me.WriteStackTrace Then
+                Me.WriteStackTrace = True
+                Me.RaiseComException("[12010]" & ex.Message & "<!--" & ex.StackTrace & "-->")
             Else
-                ZALDALIN.BASE.RaiseComException("[12010]" & ex.Message)
+                Me.RaiseComException("[12010]" & ex.Message)
             End If
         End Try
     End Function
@@ -161,7 +161,7 @@ Public Class ImplAPRUN
             l_objQuery.Append("SELECT count(*) As NUM FROM ENTITE WHERE VPNAME = '")
             l_objQuery.Append(If(p_strEntity, "").Replace("'", "''"))
             l_objQuery.Append("' AND NAME_CP = '")
-            l_objQuery.Append(If(ZALDALIN.BASE.Entity_Name, "").Replace("'", "''"))
+            l_objQuery.Append(If(Me.Entity_Name, "").Replace("'", "''"))
             l_objQuery.Append("'")
 
             p_oCmd.CommandText = l_objQuery.ToString
@@ -179,11 +179,11 @@ Public Class ImplAPRUN
 
             l_objQuery = Nothing
 
-            If Not ZALDALIN.BASE.WriteStackTrace Then
-                ZALDALIN.BASE.WriteStackTrace = True
-                ZALDALIN.BASE.RaiseComException("[12011]" & ex.Message & "<!--" & ex.StackTrace & "-->")
+            If Not Me.WriteStackTrace Then
+                Me.WriteStackTrace = True
+                Me.RaiseComException("[12011]" & ex.Message & "<!--" & ex.StackTrace & "-->")
             Else
-                ZALDALIN.BASE.RaiseComException("[12011]" & ex.Message)
+                Me.RaiseComException("[12011]" & ex.Message)
             End If
         End Try
     End Function
@@ -586,11 +586,11 @@ Public Class ImplAPRUN
             Dim l_objRs As Recordset = Nothing
             FreeDbContext(l_objRs, l_objCmd, l_objConn, l_lngTransState)
 
-            If Not ZALDALIN.BASE.WriteStackTrace Then
-                ZALDALIN.BASE.WriteStackTrace = True
-                ZALDALIN.BASE.RaiseComException("[12001]" & ex.Message & "<!--" & ex.StackTrace & "-->")
+            If Not Me.WriteStackTrace Then
+                Me.WriteStackTrace = True
+                Me.RaiseComException("[12001]" & ex.Message & "<!--" & ex.StackTrace & "-->")
             Else
-                ZALDALIN.BASE.RaiseComException("[12001]" & ex.Message)
+                Me.RaiseComException("[12001]" & ex.Message)
             End If
 
         Finally

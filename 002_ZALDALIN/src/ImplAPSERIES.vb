@@ -214,11 +214,11 @@ Public Class ImplAPSERIES
             ' text is only tested for being non-empty. The query actually run is rebuilt by
             ' m_SqlAllSeries, whose text matches the one that was encoded.
             If p_arrValues.Item("NB_REF_RQ") IsNot Nothing Then
-                If Not String.IsNullOrEmpty(base.Base64ToTxt(p_arrValues.Item("NB_REF_RQ").ToString())) Then
+                If Not String.IsNullOrEmpty(Me.Base64ToTxt(p_arrValues.Item("NB_REF_RQ").ToString())) Then
                     strLstAPRq = m_SqlAllSeries()
                 End If
             End If
-            Call base.goAsyncMode(strAllAP, strLstAPRq, strLstAPRem, strLstAP, IdAPs, strSplit, oCmd, "AP", "AP.IDAP", "", False) 'MCR000567
+            Call Me.goAsyncMode(strAllAP, strLstAPRq, strLstAPRem, strLstAP, IdAPs, strSplit, oCmd, "AP", "AP.IDAP", "", False) 'MCR000567
 
             oCnx.BeginTrans()
             ' String.Compare is case-sensitive here. Only exactly "ALL" takes the whole-selection
@@ -351,11 +351,11 @@ Public Class ImplAPSERIES
             End If
 
             If p_arrValues.Item("NB_REF_RQ") IsNot Nothing Then
-                If Not String.IsNullOrEmpty(base.Base64ToTxt(p_arrValues.Item("NB_REF_RQ").ToString())) Then
+                If Not String.IsNullOrEmpty(Me.Base64ToTxt(p_arrValues.Item("NB_REF_RQ").ToString())) Then
                     strLstAPRq = m_SqlAllSeries()
                 End If
             End If
-            Call base.goAsyncMode(strAllAP, strLstAPRq, strLstAPRem, strLstAP, IdAPs, strSplit, oCmd, "AP", "AP.IDAP", "", False) 'MCR000567
+            Call Me.goAsyncMode(strAllAP, strLstAPRq, strLstAPRem, strLstAP, IdAPs, strSplit, oCmd, "AP", "AP.IDAP", "", False) 'MCR000567
 
             oCnx.BeginTrans()
             If String.Compare(strAllAP, "ALL") = 0 Then                ''' VB Project Work Item: 12502
@@ -503,13 +503,13 @@ Public Class ImplAPSERIES
             strSqlAllAp.Append("SELECT AP.IDAP AS NUMELMNT FROM AP WHERE AP.APTYPE = 0 AND VPNAME = '")
             strSqlAllAp.Append(Entity_Name)
             strSqlAllAp.Append("'")
-            strSqlQuery.Append(base.TxtToBase64(strSqlAllAp.ToString))
+            strSqlQuery.Append(Me.TxtToBase64(strSqlAllAp.ToString))
             strSqlQuery.Append("]]></nb_ref_rq>")
 
             strSqlQuery.Append("</values>")
             ' The pagination block goes after </values> and before the row list. When there are no
             ' rows, no <lstap> element follows.
-            strSqlQuery.Append(base.GetPagination(p_strCurrentPage, p_strPageSize, strSqlQueryCpt.ToString(), oCmd, ""))
+            strSqlQuery.Append(Me.GetPagination(p_strCurrentPage, p_strPageSize, strSqlQueryCpt.ToString(), oCmd, ""))
 
             oCmd.CommandText = strSqlTaskQuery.ToString()
             strSqlTaskQuery.Remove(0, strSqlTaskQuery.Length)
@@ -569,7 +569,7 @@ Public Class ImplAPSERIES
                         ' uses the helper clause with CP type 1. Any other series is held to the
                         ' entity's own categories with RESCP = 0.
                         If (CInt(values.GetValue(6, i)) = 1) Then
-                            strSqlTaskQuery.Append(base.GetCatTransPayClauseForOp(values.GetValue(2, i).ToString(), "CAT_TRANS_PAY", 1, CP_Name, Entity_Name))
+                            strSqlTaskQuery.Append(Me.GetCatTransPayClauseForOp(values.GetValue(2, i).ToString(), "CAT_TRANS_PAY", 1, CP_Name, Entity_Name))
                         Else
                             strSqlTaskQuery.Append("CAT_TRANS_PAY.VPNAME='")
                             strSqlTaskQuery.Append(Entity_Name)
@@ -580,7 +580,7 @@ Public Class ImplAPSERIES
 
                         ' Other data types, or a session CP_Type other than 1, use the helper
                         ' clause with the session's CP type.
-                        strSqlTaskQuery.Append(base.GetCatTransPayClauseForOp(values.GetValue(2, i).ToString(), "CAT_TRANS_PAY", CP_Type, CP_Name, Entity_Name))
+                        strSqlTaskQuery.Append(Me.GetCatTransPayClauseForOp(values.GetValue(2, i).ToString(), "CAT_TRANS_PAY", CP_Type, CP_Name, Entity_Name))
 
                     End If
 
@@ -755,7 +755,7 @@ Public Class ImplAPSERIES
 
             oCmd.ActiveConnection = oCnx
 
-            Call base.GetLstNotif(oCmd, strSqlQuery, Entity_Name) 'MCR00030
+            Call Me.GetLstNotif(oCmd, strSqlQuery, Entity_Name) 'MCR00030
 
             strSqlQuery.Append("<cmd>")
             strSqlQuery.Append(p_strCmd)
@@ -824,7 +824,7 @@ Public Class ImplAPSERIES
             ' Random.Next(max) returns a value from 0 to max - 1, and here the bound is the
             ' instance's own hash code. The number only matters paired with RECDATE for finding
             ' the row again.
-            intC = objRaw.Next(objRaw.GetHashCode())
+            intC = objRaw.Next(objRaw.GetHashCode() And Integer.MaxValue)
             strRdmNb = intC.ToString
             objRaw = Nothing
 
@@ -1003,7 +1003,7 @@ Public Class ImplAPSERIES
             strSqlTaskQuery.Append(Entity_Name)
             strSqlTaskQuery.Append("' ORDER BY PAYBATCH.IDBATCH DESC")
 
-            strSqlQuery.Append(base.GetPagination(p_strCurrentPage, p_strPageSize, strSqlQueryCpt.ToString(), oCmd, ""))
+            strSqlQuery.Append(Me.GetPagination(p_strCurrentPage, p_strPageSize, strSqlQueryCpt.ToString(), oCmd, ""))
 
             oCmd.CommandText = strSqlTaskQuery.ToString()
             strSqlTaskQuery.Remove(0, strSqlTaskQuery.Length)
@@ -1058,14 +1058,14 @@ Public Class ImplAPSERIES
                         ' Same CP rule as in ImplLstSeries, with DATATYPE read from index 1 and CP
                         ' from index 7.
                         If (CInt(values.GetValue(7, i)) = 1) Then
-                            strSqlTaskQuery.Append(base.GetCatTransPayClauseForOp(values.GetValue(1, i).ToString(), "CAT_TRANS_PAY", 1, CP_Name, Entity_Name))
+                            strSqlTaskQuery.Append(Me.GetCatTransPayClauseForOp(values.GetValue(1, i).ToString(), "CAT_TRANS_PAY", 1, CP_Name, Entity_Name))
                         Else
                             strSqlTaskQuery.Append("CAT_TRANS_PAY.VPNAME='")
                             strSqlTaskQuery.Append(Entity_Name)
                             strSqlTaskQuery.Append("' AND CAT_TRANS_PAY.RESCP = 0")
                         End If
                     Else
-                        strSqlTaskQuery.Append(base.GetCatTransPayClauseForOp(values.GetValue(1, i).ToString(), "CAT_TRANS_PAY", CP_Type, CP_Name, Entity_Name))
+                        strSqlTaskQuery.Append(Me.GetCatTransPayClauseForOp(values.GetValue(1, i).ToString(), "CAT_TRANS_PAY", CP_Type, CP_Name, Entity_Name))
                     End If
 
                     oCmd.CommandText = strSqlTaskQuery.ToString()
@@ -1166,7 +1166,7 @@ Public Class ImplAPSERIES
             ' Started tasks follow in order of their start time.
             strSqlTaskQuery.Append(" ORDER BY POS ASC,DATE_BEGIN ASC")
 
-            strSqlQuery.Append(base.GetPagination(p_strCurrentPage, p_strPageSize, strSqlQueryCpt.ToString(), oCmd, ""))
+            strSqlQuery.Append(Me.GetPagination(p_strCurrentPage, p_strPageSize, strSqlQueryCpt.ToString(), oCmd, ""))
             oCmd.CommandText = strSqlTaskQuery.ToString()
             strSqlTaskQuery.Remove(0, strSqlTaskQuery.Length)
             oRs = oCmd.Execute()

@@ -506,7 +506,7 @@ Public Class ImplAPTASK
             strSQL = Nothing
 
         Catch objException As Exception
-            FreeDbContext(rcSet)
+            FreeDbContext(rcSet, Nothing, Nothing)
             strSQL = Nothing
 
             If WriteStackTrace = False Then
@@ -1784,7 +1784,7 @@ Public Class ImplAPTASK
             strDate = dtNow.ToString("{\t\s \'yyyy-MM-dd HH:mm:ss\'}", System.Globalization.DateTimeFormatInfo.InvariantInfo)
             dtNow = Nothing
 
-            strRandom = rndVar.Next(rndVar.GetHashCode()).ToString()
+            strRandom = rndVar.Next(rndVar.GetHashCode() And Integer.MaxValue).ToString()
             rndVar = Nothing
 
 
@@ -2538,7 +2538,7 @@ Public Class ImplAPTASK
             strDate = dtNow.ToString("{\t\s \'yyyy-MM-dd HH:mm:ss\'}", System.Globalization.DateTimeFormatInfo.InvariantInfo)
             dtNow = Nothing
 
-            strRandom = rndVar.Next(rndVar.GetHashCode()).ToString()
+            strRandom = rndVar.Next(rndVar.GetHashCode() And Integer.MaxValue).ToString()
             rndVar = Nothing
 
             strSQL.Append("INSERT INTO AP_TASK (IDAP,RECDATE,RANDOM,TASKPOS,LABEL,TASKTYPE,RUNTASK) VALUES (")

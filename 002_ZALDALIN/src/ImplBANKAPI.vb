@@ -125,7 +125,7 @@ Public Class ImplBANKAPI
                 ' certificate only when there are no policy errors.
                 ServicePointManager.ServerCertificateValidationCallback = New RemoteCertificateValidationCallback(
                                             Function(ByVal se As Object, ByVal cert As X509Certificate, ByVal chain As X509Chain, ByVal sslerror As SslPolicyErrors) As Boolean
-                                                If (ZALDALIN.BASE.Debug = True) Then
+                                                If (Me.Debug = True) Then
                                                     Console.WriteLine("Policy Errors " & sslerror.ToString())
                                                 End If
                                                 Return sslerror = SslPolicyErrors.None
@@ -145,7 +145,7 @@ Public Class ImplBANKAPI
                     If (m_certNatixisAuth Is Nothing) Then
                         m_certNatixisAuth = m_GetCert(strAuthCertSerialNumber, "LocalMachine")
                     End If
-                    If ((m_certNatixisAuth Is Nothing) AndAlso (ZALDALIN.BASE.Debug = True)) Then
+                    If ((m_certNatixisAuth Is Nothing) AndAlso (Me.Debug = True)) Then
                         Console.WriteLine("Certificate with serial number [{0}] not found.", strAuthCertSerialNumber)
                     End If
                 End If
@@ -202,7 +202,7 @@ Public Class ImplBANKAPI
                 If resp.StatusCode = HttpStatusCode.BadRequest Then
                     Dim str As Stream = resp.GetResponseStream()
                     Dim sr As String = New StreamReader(str).ReadToEnd()
-                    If (ZALDALIN.BASE.Debug = True) Then
+                    If (Me.Debug = True) Then
                         Console.WriteLine("Response Error [{0}]", sr)
                     End If
 
@@ -268,7 +268,7 @@ Public Class ImplBANKAPI
                 ' case-sensitive.
                 clnt.QueryString.Add("redirect_uri", strAccessToken_RedirectUri & If(String.Compare(p_strRedirectUrlAddOn, "YES") = 0, "?redirecturladdon=YES", ""))
 
-                If (ZALDALIN.BASE.Debug = True) Then
+                If (Me.Debug = True) Then
                     Console.WriteLine("URL [{0}], METHOD [{1}]", strAccessToken_Endpoint & strAccessToken_Resource, strAccessToken_Method)
                 End If
 
@@ -277,7 +277,7 @@ Public Class ImplBANKAPI
                 Dim rspns As Byte() = clnt.UploadValues(strAccessToken_Endpoint & strAccessToken_Resource, strAccessToken_Method, clnt.QueryString)
                 Dim strTmpResp As String = Encoding.UTF8.GetString(rspns)
 
-                If (ZALDALIN.BASE.Debug = True) Then
+                If (Me.Debug = True) Then
                     Console.WriteLine("Response [{0} characters]", strTmpResp.Length)
                 End If
 
@@ -303,7 +303,7 @@ Public Class ImplBANKAPI
 
                     Dim strTrnData As String = m_ConvertFcsTrnToBankTrn(p_strBank, p_strTrnData)
 
-                    If (ZALDALIN.BASE.Debug = True) Then
+                    If (Me.Debug = True) Then
                         Console.WriteLine("URL [{0}], METHOD [{1}], DATA [{2}]", strAccessToken_Endpoint & strAccessToken_Resource, strAccessToken_Method, strTrnData)
                     End If
 
@@ -321,7 +321,7 @@ Public Class ImplBANKAPI
                                 Dim str = _resp.GetResponseStream()
                                 strTmpResp = New StreamReader(str).ReadToEnd()
 
-                                If (ZALDALIN.BASE.Debug = True) Then
+                                If (Me.Debug = True) Then
                                     Console.WriteLine("Response [{0}]", strTmpResp)
                                 End If
 
@@ -343,7 +343,7 @@ Public Class ImplBANKAPI
                     If (m_certNatixisAuth Is Nothing) Then
                         m_certNatixisAuth = m_GetCert(strAuthCertSerialNumber, "LocalMachine")
                     End If
-                    If ((m_certNatixisAuth Is Nothing) AndAlso (ZALDALIN.BASE.Debug = True)) Then
+                    If ((m_certNatixisAuth Is Nothing) AndAlso (Me.Debug = True)) Then
                         Console.WriteLine("Certificate with serial number [{0}] not found.", strAuthCertSerialNumber)
                     End If
                 End If
@@ -352,7 +352,7 @@ Public Class ImplBANKAPI
                     If (m_certNatixisSign Is Nothing) Then
                         m_certNatixisSign = m_GetCert(strSignCertSerialNumber, "LocalMachine")
                     End If
-                    If ((m_certNatixisSign Is Nothing) AndAlso (ZALDALIN.BASE.Debug = True)) Then
+                    If ((m_certNatixisSign Is Nothing) AndAlso (Me.Debug = True)) Then
                         Console.WriteLine("Certificate with serial number [{0}] not found.", strSignCertSerialNumber)
                     End If
                     ' The private key is exported only when the signing certificate is first
@@ -380,7 +380,7 @@ Public Class ImplBANKAPI
 
                 ServicePointManager.ServerCertificateValidationCallback = New RemoteCertificateValidationCallback(
                                             Function(ByVal se As Object, ByVal cert As X509Certificate, ByVal chain As X509Chain, ByVal sslerror As SslPolicyErrors) As Boolean
-                                                If (ZALDALIN.BASE.Debug = True) Then
+                                                If (Me.Debug = True) Then
                                                     Console.WriteLine("Policy Errors " & sslerror.ToString())
                                                 End If
                                                 Return sslerror = SslPolicyErrors.None
@@ -486,7 +486,7 @@ Public Class ImplBANKAPI
                 If resp.StatusCode = HttpStatusCode.BadRequest Then
                     Dim str As Stream = resp.GetResponseStream()
                     Dim sr As String = New StreamReader(str).ReadToEnd()
-                    If (ZALDALIN.BASE.Debug = True) Then
+                    If (Me.Debug = True) Then
                         Console.WriteLine("Response Error [{0}]", sr)
                     End If
 
@@ -592,7 +592,7 @@ Public Class ImplBANKAPI
 
                     Dim strTrnData As String = m_ConvertFcsTrnToBankTrn(p_strBank, p_strTrnData)
 
-                    If (ZALDALIN.BASE.Debug = True) Then
+                    If (Me.Debug = True) Then
                         Console.WriteLine("URL [{0}], METHOD [{1}], DATA [{2}]", strInstantPayment_Endpoint & strInstantPayment_Resource, strInstantPayment_Method, strTrnData)
                     End If
 
@@ -613,7 +613,7 @@ Public Class ImplBANKAPI
                             If resp.StatusCode <> HttpStatusCode.Created Then
                                 Dim str As Stream = resp.GetResponseStream()
                                 Dim sr As String = New StreamReader(str).ReadToEnd()
-                                If (ZALDALIN.BASE.Debug = True) Then
+                                If (Me.Debug = True) Then
                                     Console.WriteLine("Response [{0}]", sr)
                                 End If
 
@@ -631,7 +631,7 @@ Public Class ImplBANKAPI
             ElseIf (String.Compare(p_strBank, "NATIXIS") = 0) Then
                 ServicePointManager.ServerCertificateValidationCallback = New RemoteCertificateValidationCallback(
                                             Function(ByVal se As Object, ByVal cert As X509Certificate, ByVal chain As X509Chain, ByVal sslerror As SslPolicyErrors) As Boolean
-                                                If (ZALDALIN.BASE.Debug = True) Then
+                                                If (Me.Debug = True) Then
                                                     Console.WriteLine("Policy Errors " & sslerror.ToString())
                                                 End If
                                                 Return sslerror = SslPolicyErrors.None
@@ -648,7 +648,7 @@ Public Class ImplBANKAPI
                     If (m_certNatixisAuth Is Nothing) Then
                         m_certNatixisAuth = m_GetCert(strAuthCertSerialNumber, "LocalMachine")
                     End If
-                    If ((m_certNatixisAuth Is Nothing) AndAlso (ZALDALIN.BASE.Debug = True)) Then
+                    If ((m_certNatixisAuth Is Nothing) AndAlso (Me.Debug = True)) Then
                         Console.WriteLine("Certificate with serial number [{0}] not found.", strAuthCertSerialNumber)
                     End If
                 End If
@@ -657,7 +657,7 @@ Public Class ImplBANKAPI
                     If (m_certNatixisSign Is Nothing) Then
                         m_certNatixisSign = m_GetCert(strSignCertSerialNumber, "LocalMachine")
                     End If
-                    If ((m_certNatixisSign Is Nothing) AndAlso (ZALDALIN.BASE.Debug = True)) Then
+                    If ((m_certNatixisSign Is Nothing) AndAlso (Me.Debug = True)) Then
                         Console.WriteLine("Certificate with serial number [{0}] not found.", strSignCertSerialNumber)
                     End If
                     m_strNatixisPKSign = m_certNatixisSign.PrivateKey.ToXmlString(True)
@@ -744,7 +744,7 @@ Public Class ImplBANKAPI
                     _xmldoc.XmlResolver = Nothing
                     Dim _returnstring As String = _streamReader.ReadToEnd()
 
-                    If (ZALDALIN.BASE.Debug = True) Then
+                    If (Me.Debug = True) Then
                         Console.WriteLine("Natixis Xml Response : [" & _returnstring & "]")
                     End If
 

@@ -1032,7 +1032,7 @@ Public Class ImplCHANGE
                                     l_oCmd.CommandText = l_strTempSQL
                                     l_oCmd.Execute(, , 128)
                                 End If
-                                l_strRndNumber = r.Next(r.GetHashCode()).ToString
+                                l_strRndNumber = r.Next(r.GetHashCode() And Integer.MaxValue).ToString
                                 l_strSQL.Append("insert into ")
                                 l_strSQL.Append(VT_TEMP())
                                 l_strSQL.Append(" (IDTRSVIR, IDBATCH) SELECT VIR.IDTRSVIR," & l_strRndNumber & " FROM VIR WHERE ")

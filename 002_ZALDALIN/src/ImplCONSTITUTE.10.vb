@@ -65,7 +65,7 @@ Partial Public Class ImplCONSTITUTE
                 While Not m_ObjRs.EOF
                     'random generation to group transfer by the same identifier before 
                     'the generation of the intermediate file.
-                    m_strRnd = m_RndGen.Next(m_RndGen.GetHashCode()).ToString()
+                    m_strRnd = m_RndGen.Next(m_RndGen.GetHashCode() And Integer.MaxValue).ToString()
                     'retrieve bank account from vendor to debit, vendor remittance ref, vendor remittance profil ref.
                     strProfilId = m_ObjRs.Fields("IDPROFIL").Value.ToString()
                     strProfilName = m_ObjRs.Fields("PROFORMNAME").Value.ToString().Trim()
@@ -174,7 +174,7 @@ Partial Public Class ImplCONSTITUTE
                         While Not m_ObjRsById.EOF
                             ' Each remittance gets its own random value, so its transfers can be
                             ' regrouped apart from the rest of the group.
-                            strRndById = m_RndGen.Next(m_RndGen.GetHashCode()).ToString()
+                            strRndById = m_RndGen.Next(m_RndGen.GetHashCode() And Integer.MaxValue).ToString()
                             strIdRemiseById = m_ObjRsById.Fields("IDREMISE").Value.ToString()
                             m_SetStatusById(p_objConn, strVpName, strIdRemiseById, strBankEmet, strRndById, strProfilName)
                             ' The remittance id goes in the argument that stays blank in the

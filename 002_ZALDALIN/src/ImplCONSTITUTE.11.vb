@@ -67,7 +67,7 @@ Partial Public Class ImplCONSTITUTE
                     ' Draws a tag from 0 up to, but not including, this object's hash code.
                     ' m_SetStatus stamps this group's rows with it, and later statements select
                     ' those rows by it.
-                    strRandom = objRandom.Next(objRandom.GetHashCode()).ToString
+                    strRandom = objRandom.Next(objRandom.GetHashCode() And Integer.MaxValue).ToString
 
                     strProfilId = objRecordset.Fields("IDPROFIL").Value.ToString
                     strProformeName = objRecordset.Fields("PROFORMNAME").Value.ToString.Trim
@@ -193,7 +193,7 @@ Partial Public Class ImplCONSTITUTE
 
                             ' Each remittance gets its own tag, so m_SetStatusById and the
                             ' generation below work on that remittance's rows only.
-                            strTmpRandom = objRandom.Next(objRandom.GetHashCode()).ToString
+                            strTmpRandom = objRandom.Next(objRandom.GetHashCode() And Integer.MaxValue).ToString
                             strTmpRemiseBatch = objTmpRecordset.Fields("IDREMISE").Value.ToString
 
                             'Set the file as in progress
@@ -261,7 +261,7 @@ Partial Public Class ImplCONSTITUTE
                                 ' execute.
                                 objCommand.Parameters(2).NumericScale = 0
                                 objCommand.Parameters(2).Precision = 16
-                                objCommand.Execute(Options:=CommandExecuteOptionsEnum.adExecuteNoRecords)
+                                objCommand.Execute(Options:=ExecuteOptionEnum.adExecuteNoRecords)
                                 objCommand.Parameters.Delete("FILEREFEXT")
                                 objCommand.Parameters.Delete("IDJOB")
                                 objCommand.Parameters.Delete("IDFIC")
@@ -279,7 +279,7 @@ Partial Public Class ImplCONSTITUTE
                             objCommand.Parameters.Append(objCommand.CreateParameter("IDFIC", DataTypeEnum.adNumeric, ParameterDirectionEnum.adParamInput, 0, Long.Parse(objFinalFilePostGeneration.CorrFileID)))
                             objCommand.Parameters(2).NumericScale = 0
                             objCommand.Parameters(2).Precision = 16
-                            objCommand.Execute(Options:=CommandExecuteOptionsEnum.adExecuteNoRecords)
+                            objCommand.Execute(Options:=ExecuteOptionEnum.adExecuteNoRecords)
                             objCommand.Parameters.Delete("FILEERROR")
                             objCommand.Parameters.Delete("IDJOB")
                             objCommand.Parameters.Delete("IDFIC")
@@ -321,7 +321,7 @@ Partial Public Class ImplCONSTITUTE
                     objCommand.Parameters.Append(objCommand.CreateParameter("FILEDATA", DataTypeEnum.adLongVarBinary, ParameterDirectionEnum.adParamInput, Integer.MaxValue, "NO DATA"))
                     objCommand.Parameters.Append(objCommand.CreateParameter("FILEERROR", DataTypeEnum.adLongVarChar, ParameterDirectionEnum.adParamInput, Integer.MaxValue, "No international transfer pending process found in the database."))
                     objCommand.Parameters.Append(objCommand.CreateParameter("IDJOB", DataTypeEnum.adChar, ParameterDirectionEnum.adParamInput, 50, p_strIdJob))
-                    objCommand.Execute(Options:=CommandExecuteOptionsEnum.adExecuteNoRecords)
+                    objCommand.Execute(Options:=ExecuteOptionEnum.adExecuteNoRecords)
                     objCommand.Parameters.Delete("FILEDATA")
                     objCommand.Parameters.Delete("FILEERROR")
                     objCommand.Parameters.Delete("IDJOB")

@@ -526,7 +526,7 @@ Partial Public Class ImplCONSTITUTE
                                 p_oCmd.CommandText = l_sbSQL.ToString
                                 l_sbSQL.Remove(0, l_sbSQL.Length)
 
-                                p_oCmd.Execute(, , adExecuteNoRecords)
+                                p_oCmd.Execute(, , ExecuteOptionEnum.adExecuteNoRecords)
 
                                 'Update the operation date with current date + deadline
                                 If DSN_FITYPE = 2 Then
@@ -555,7 +555,7 @@ Partial Public Class ImplCONSTITUTE
                                 p_oCmd.CommandText = l_sbSQL.ToString
                                 l_sbSQL.Remove(0, l_sbSQL.Length)
 
-                                p_oCmd.Execute(, , adExecuteNoRecords)
+                                p_oCmd.Execute(, , ExecuteOptionEnum.adExecuteNoRecords)
 
                             ElseIf String.Compare(p_objOption.Item("CORRECT_DATE_OF_REM").ToString, "0") = 0 Then
                                 'Set the transfer to error status
@@ -570,7 +570,7 @@ Partial Public Class ImplCONSTITUTE
                                 p_oCmd.CommandText = l_sbSQL.ToString
                                 l_sbSQL.Remove(0, l_sbSQL.Length)
 
-                                p_oCmd.Execute(, , adExecuteNoRecords)
+                                p_oCmd.Execute(, , ExecuteOptionEnum.adExecuteNoRecords)
 
                                 l_sbSQL.Append("insert into DTSPAYSTATUS_VIR (IDTRSVIR,STATUS,STATUS_DATE,STATUS_VUNAME,STATUS_FULLVUNAME,IDCAUSE) ")
                                 l_sbSQL.Append(" values ( ")
@@ -585,7 +585,7 @@ Partial Public Class ImplCONSTITUTE
                                 p_oCmd.CommandText = l_sbSQL.ToString
                                 l_sbSQL.Remove(0, l_sbSQL.Length)
 
-                                p_oCmd.Execute(, , adExecuteNoRecords)
+                                p_oCmd.Execute(, , ExecuteOptionEnum.adExecuteNoRecords)
 
                             ElseIf String.Compare(p_objOption.Item("CORRECT_DATE_OF_REM").ToString, "2") = 0 Then
 
@@ -598,7 +598,7 @@ Partial Public Class ImplCONSTITUTE
                                 p_oCmd.CommandText = l_sbSQL.ToString
                                 l_sbSQL.Remove(0, l_sbSQL.Length)
 
-                                p_oCmd.Execute(, , adExecuteNoRecords)
+                                p_oCmd.Execute(, , ExecuteOptionEnum.adExecuteNoRecords)
 
                                 l_sbSQL.Append("insert into DTSPAYSTATUS_VIR (IDTRSVIR,STATUS,STATUS_DATE,STATUS_VUNAME,STATUS_FULLVUNAME,IDCAUSE) ")
                                 l_sbSQL.Append(" values ( ")
@@ -613,7 +613,7 @@ Partial Public Class ImplCONSTITUTE
                                 p_oCmd.CommandText = l_sbSQL.ToString
                                 l_sbSQL.Remove(0, l_sbSQL.Length)
 
-                                p_oCmd.Execute(, , adExecuteNoRecords)
+                                p_oCmd.Execute(, , ExecuteOptionEnum.adExecuteNoRecords)
 
                             End If
 
@@ -728,7 +728,7 @@ Partial Public Class ImplCONSTITUTE
                 p_oCmd.CommandText = l_sbSQL.ToString
                 l_sbSQL.Remove(0, l_sbSQL.Length)
 
-                p_oCmd.Execute(, , adExecuteNoRecords)
+                p_oCmd.Execute(, , ExecuteOptionEnum.adExecuteNoRecords)
 
                 l_sbSQL.Append("INSERT INTO DTSPAYSTATUS_REMISE (IDREMISE,STATUS,STATUS_DATE,STATUS_VUNAME,STATUS_FULLVUNAME) VALUES (")
                 l_sbSQL.Append(l_rs.Fields("IDREMISE").Value.ToString)
@@ -743,7 +743,7 @@ Partial Public Class ImplCONSTITUTE
                 p_oCmd.CommandText = l_sbSQL.ToString
                 l_sbSQL.Remove(0, l_sbSQL.Length)
 
-                p_oCmd.Execute(, , adExecuteNoRecords)
+                p_oCmd.Execute(, , ExecuteOptionEnum.adExecuteNoRecords)
                 l_rs.MoveNext()
             End While
             l_rs.Close()

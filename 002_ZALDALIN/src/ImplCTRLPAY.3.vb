@@ -205,7 +205,7 @@ Partial Public Class ImplCTRLPAY
                         Dim bytes As Byte() = New UTF8Encoding(False).GetBytes(l_strResponses_JSON)
                         request.ContentLength = bytes.Length
 
-                        Using requestStream As Stream = request.GetRequestStream()
+                        Using requestStream As IO.Stream = request.GetRequestStream()
                             '' Send it.
                             requestStream.Write(bytes, 0, bytes.Length)
                         End Using
@@ -371,7 +371,7 @@ Partial Public Class ImplCTRLPAY
                 ' For 400, 401, 403 and 422 the response body is passed on as the error text.
                 ' Other statuses report only the code and description.
                 If resp.StatusCode = HttpStatusCode.BadRequest OrElse resp.StatusCode = HttpStatusCode.Unauthorized OrElse resp.StatusCode = HttpStatusCode.Forbidden OrElse resp.StatusCode = CType(422, System.Net.HttpStatusCode) Then
-                    Dim stream As Stream = resp.GetResponseStream()
+                    Dim stream As IO.Stream = resp.GetResponseStream()
                     Dim sr As New StreamReader(stream)
                     Dim res = sr.ReadToEnd()
                     If Debug Then

@@ -259,7 +259,7 @@ Partial Public Class ImplCTRLPAY
             If objEx1.Status = WebExceptionStatus.ProtocolError AndAlso Not objEx1.Response Is Nothing Then
                 Dim objHttpResp As HttpWebResponse = CType(objEx1.Response, HttpWebResponse)
                 If objHttpResp.StatusCode = HttpStatusCode.BadRequest OrElse objHttpResp.StatusCode = HttpStatusCode.Unauthorized OrElse objHttpResp.StatusCode = HttpStatusCode.Forbidden Then
-                    Dim objReceiveStream As Stream = objHttpResp.GetResponseStream()
+                    Dim objReceiveStream As IO.Stream = objHttpResp.GetResponseStream()
                     Dim strReader As New StreamReader(objReceiveStream)
                     Dim strTmp As String = strReader.ReadToEnd
                     If Debug Then Console.WriteLine("Trustpair Response Error [{0}]", strTmp)
@@ -419,7 +419,7 @@ Partial Public Class ImplCTRLPAY
             If objEx1.Status = WebExceptionStatus.ProtocolError AndAlso Not objEx1.Response Is Nothing Then
                 Dim objHttpResp As HttpWebResponse = CType(objEx1.Response, HttpWebResponse)
                 If objHttpResp.StatusCode = HttpStatusCode.BadRequest OrElse objHttpResp.StatusCode = HttpStatusCode.Unauthorized OrElse objHttpResp.StatusCode = HttpStatusCode.Forbidden Then
-                    Dim objReceiveStream As Stream = objHttpResp.GetResponseStream()
+                    Dim objReceiveStream As IO.Stream = objHttpResp.GetResponseStream()
                     Dim objReader As New StreamReader(objReceiveStream)
                     Dim strTmp As String = objReader.ReadToEnd
                     If Debug Then Console.WriteLine("Response Error [{0}]", strTmp)

@@ -571,7 +571,7 @@ Partial Public Class ImplIMP
                 If Not l_objRecordsAffected Is Nothing AndAlso CLng(l_objRecordsAffected) > 0 Then
                     Dim oAp As New APRUN()
                     oAp.DsnFi = Dsn_Fi
-                    oAp.AssoBatchWithAp()
+                    oAp.AssoBatchWithAp(0)
                 End If
 
             Catch ex As Exception

@@ -2865,21 +2865,6 @@ Partial Public Class ImplIMP
 
     End Sub
 
-    ''' <summary>
-    ''' Retourne la valeur sous forme de litteral numerique SQL, ou NULL si elle n'est pas numerique
-    ''' </summary>
-    Private Shared Function m_SqlNumericLiteral(ByVal p_objValue As Object) As String
-        Dim l_decValue As Decimal
-        ' NumberStyles.Float accepts surrounding blanks, a sign, a decimal point and an exponent,
-        ' but no thousands separator. Examples: " 42 " gives 42, "12.50" gives 12.50, "1e3" gives
-        ' 1000, and "1,5" or "abc" give NULL. The output holds only digits, a sign and a point, so
-        ' callers place it unquoted in the SQL text.
-        If p_objValue IsNot Nothing AndAlso Decimal.TryParse(p_objValue.ToString, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, l_decValue) Then
-            Return l_decValue.ToString(Globalization.CultureInfo.InvariantCulture)
-        End If
-        ' Callers write the result after "=", so NULL there matches no row.
-        Return "NULL"
-    End Function
 
 
 End Class

@@ -636,7 +636,7 @@ Partial Public Class ImplIMP
 
         ' The random part has no fixed width, so the total length of the reference varies from one
         ' call to the next.
-        Dim rmSequence As String = rdRnd.Next(rdRnd.GetHashCode()).ToString()
+        Dim rmSequence As String = rdRnd.Next(rdRnd.GetHashCode() And Integer.MaxValue).ToString()
 
         newRmRef.Append(rmSequence)
         m_GetRmRef = newRmRef.ToString()

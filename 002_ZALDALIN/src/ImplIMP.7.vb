@@ -741,7 +741,7 @@ Partial Public Class ImplIMP
                 ' In this case, we generate a random value in Navigator with the variable that we want to insert, and continue the process.
                 If String.IsNullOrEmpty(p_strNumCpte) Then
                     Dim l_random_number As New Random()
-                    p_strNumCpte = " " & l_random_number.Next(l_random_number.GetHashCode()).ToString
+                    p_strNumCpte = " " & l_random_number.Next(l_random_number.GetHashCode() And Integer.MaxValue).ToString
                     l_random_number = Nothing
                 End If
             End If

@@ -421,7 +421,7 @@ Public Class ImplMANAGEFILE
             ' GetRequestStream opens the stream.
             requestFRPCOMSIGN.ContentLength = bytesFRPCOMSIGN.Length
 
-            Dim requestStream As Stream = requestFRPCOMSIGN.GetRequestStream()
+            Dim requestStream As IO.Stream = requestFRPCOMSIGN.GetRequestStream()
             requestStream.Write(bytesFRPCOMSIGN, 0, bytesFRPCOMSIGN.Length)
             requestStream.Close()
 
@@ -479,7 +479,7 @@ Public Class ImplMANAGEFILE
             If e2.Status = WebExceptionStatus.ProtocolError AndAlso e2.Response IsNot Nothing Then
                 Dim errorResponse As HttpWebResponse = CType(e2.Response, HttpWebResponse)
                 If errorResponse.StatusCode = HttpStatusCode.BadRequest Then
-                    Dim eResponseStream As Stream = errorResponse.GetResponseStream()
+                    Dim eResponseStream As IO.Stream = errorResponse.GetResponseStream()
                     Dim str As String = New StreamReader(eResponseStream).ReadToEnd()
 
                     If Debug Then

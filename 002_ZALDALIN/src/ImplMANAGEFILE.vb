@@ -17,10 +17,10 @@ Public Class ImplMANAGEFILE
     Private Shared m_objNavFcsClientConfig As XPathNavigator = Nothing
     Private Shared m_objNavPrepaMapping As XPathNavigator = Nothing
     Private m_strAcctOwner As String = ""
-    Private HashSendFileCmd As Hashtable = New Hashtable(2)
-    Private TransportWorkgroup As String = ""
+    Public HashSendFileCmd As Hashtable = New Hashtable(2)
+    Public TransportWorkgroup As String = ""
     Private TransportToken As String = ""
-    Private TransportUser As String = ""
+    Public TransportUser As String = ""
 
     Public Sub New()
         If m_objNavFcsClientConfig Is Nothing Then

@@ -49,7 +49,7 @@ Public Class ImplORDERPAY
 
                 If String.Compare(l_strImplPK, "0") = 0 AndAlso String.Compare(l_strImplDB, "REC_DATE") <> 0 AndAlso String.Compare(l_strImplDB, "DATE_TIME_CREAT") <> 0 AndAlso String.Compare(l_strImplDB, "RANDOM") <> 0 Then
                     If String.Compare(l_strImplV, "0") = 0 Then
-                        m_SetHiddenValue(l_strFieldValue, l_strImplDB)
+                        m_SetHiddenValue(l_strFieldValue, l_strImplDB, "")
                     Else
                         If p_objValues.Item(l_strImplInput) Is Nothing Then
                             p_objValues.Item(l_strImplInput) = ""

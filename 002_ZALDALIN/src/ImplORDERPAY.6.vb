@@ -18,7 +18,7 @@ Partial Public Class ImplORDERPAY
             l_date = Date.Now
             l_strSqlDateTime = l_date.ToString("{\t\s \'yyyy-MM-dd HH:mm:ss\'}", System.Globalization.DateTimeFormatInfo.InvariantInfo)
 
-            l_rndNbr = l_rndId.Next(l_rndId.GetHashCode())
+            l_rndNbr = l_rndId.Next(l_rndId.GetHashCode() And Integer.MaxValue)
             l_strRandom = l_rndNbr.ToString()
 
             'Get type, labelcat before create batch

@@ -453,7 +453,7 @@ Partial Public Class ImplORDERPAY
             l_strNow_Time = l_dtNow_Time.ToString("{\t\s \'yyyy-MM-dd HH:mm:ss\'}", System.Globalization.DateTimeFormatInfo.InvariantInfo)
             ' The upper bound is the generator's own hash code. The result is always below it, and
             ' 0 when it is 0.
-            l_strRandom = l_oRndGen.Next(l_oRndGen.GetHashCode()).ToString()
+            l_strRandom = l_oRndGen.Next(l_oRndGen.GetHashCode() And Integer.MaxValue).ToString()
 
             ' REC_DATE takes the database clock, while DATE_TIME_CREAT takes this machine's clock.
             ' New batches start at STATUS 0.

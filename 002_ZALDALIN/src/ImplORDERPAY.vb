@@ -505,7 +505,7 @@ Public Class ImplORDERPAY
             ElseIf String.Compare(p_strDbField, "RANDOM") = 0 Then
 
                 l_obj_Random = New Random()
-                p_strRandomed = l_obj_Random.Next(l_obj_Random.GetHashCode()).ToString()
+                p_strRandomed = l_obj_Random.Next(l_obj_Random.GetHashCode() And Integer.MaxValue).ToString()
                 p_strValue = String.Copy(p_strRandomed)
                 l_obj_Random = Nothing
 

@@ -25,7 +25,7 @@ ClassInterface(ClassInterfaceType.None), ProgId("ZALDALIN.REQUESTDATA")> _
     End Sub
 
     'properties
-    Public Property Item(ByVal p_Key As Object) As Object
+    Default Public Property Item(ByVal p_Key As Object) As Object
         Get
             ' A missing key returns Nothing rather than raising.
             item = m_hashTable.Item(p_Key)

@@ -112,7 +112,7 @@ Public Class RTRANSACTIONS
         Return ImplRunTypageInc()
     End Function
 
-    ' Purpose   : Retraiter ( / corrige : pas encore programme )
+    ' Purpose   : Retraiter ( / corrige )
     Public Sub RetraitInc(ByRef p_oValues As Object) Implements _RTRANSACTIONS.RetraitInc
         ImplRetraitInc(CType(p_oValues, ZALDALIN.REQUESTDATA))
     End Sub

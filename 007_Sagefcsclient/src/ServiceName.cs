@@ -36,6 +36,10 @@ namespace Sage.fcs.client
 
         XRTSIGNADM = 14,
 
-        XRTSIGNCLI = 15
+        XRTSIGNCLI = 15,
+
+        Secure = 16,
+
+        SAGEFCSSERVICE = 17
     }
 }

@@ -521,7 +521,8 @@ namespace Sage.SCASServer
 
             if (! l_bResult)
             {
-                string l_strMsg = string.Format("Model Current Version:{0}, Expected Version:{1}", Auth.m_CsProductVersion[p_strWkGrp], l_oProdCs.ExpectedModelVersion);
+                string l_strMsg = string.Format("Model Current Version:{0}, Expected Version:{1}", Auth.m_CsProductVersion.ContainsKey(p_strWkGrp) ? Auth.m_CsProductVersion[p_strWkGrp] : "", l_oProdCs.ExpectedModelVersion);
+                Auth.m_CsProductVersion.Remove(p_strWkGrp);
                 if (Debug) { Console.WriteLine(l_strMsg); }
                 Trace.TraceInformation(l_strMsg);
 

@@ -21,10 +21,12 @@ using remoteclient;
 using UMAPILib;
 using SwaggerWcf.Attributes;
 using ADODB;
+using Stream = System.IO.Stream;
 
 namespace Sage.SCPSServer
 {
     #region Home Service
+    [ServiceBehavior(InstanceContextMode = InstanceContextMode.PerCall)]
     [SwaggerWcf("/SCPSHome")]
     public class Home : IHome
     {
@@ -161,6 +163,7 @@ namespace Sage.SCPSServer
 
     #region Security Service
     [DevTrends.WCFDataAnnotations.ValidateDataAnnotationsBehavior]
+    [ServiceBehavior(InstanceContextMode = InstanceContextMode.PerCall)]
     [SwaggerWcf("/Security")]
     public class Security : ISecurity
     {
@@ -347,7 +350,9 @@ namespace Sage.SCPSServer
                     "SRVC_BFL",
                     "SRVC_XRTCOMADM",
                     "SRVC_XRTSIGNADM",
-                    "SRVC_XRTSIGNCLI"
+                    "SRVC_XRTSIGNCLI",
+                    "SRVC_Secure",
+                    "SRVC_SAGEFCSSERVICE"
             };
         
         #region SyncProfile

@@ -20,6 +20,7 @@ using System.Web.Script.Serialization;
 namespace Sage.SCPSServer
 {
     [ValidateDataAnnotationsBehavior]
+    [ServiceBehavior(InstanceContextMode = InstanceContextMode.PerCall)]
     [SwaggerWcf("/Transco")]
     public class Transco : ITransco
     {

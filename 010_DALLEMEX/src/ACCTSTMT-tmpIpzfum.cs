@@ -101,19 +101,5 @@ namespace DALLEMEX
 			result = string.Format("{1} {0}", p_sSortedOrder, p_sSortedColumn);
 			return result;
 		}
-		private static string m_GetSafeSortDirection(string p_sSortedOrder)
-		{
-			// A null direction counts as empty, and case and surrounding spaces are ignored.
-			string l_sOrder = (p_sSortedOrder ?? "").Trim().ToUpper();
-			if (l_sOrder == "DESC")
-			{
-				return "DESC";
-			}
-			if (l_sOrder == "ASC")
-			{
-				return "ASC";
-			}
-			return "";
-		}
 	}
 }

@@ -4,21 +4,15 @@ using System.Collections.Generic;
 using System.Globalization;
 using ADODB;
 using DTSCOMMONPAY.SERVEROBRLib;
-using DTSCOMMONPAY.COMSPOOLERLib;
 using System.Data.SqlClient;
 using System.Data.Common;
 using System.Data.Odbc;
-using DALLEMEX.Internals;
-using Line = DALLEMEX.Internals.Line;
-using Segment = DALLEMEX.Internals.Segment;
-using OtherInfo = DALLEMEX.Internals.OtherInfo;
 using System.Linq;
 using Newtonsoft.Json;
 using System.Transactions;
 using System.Web;
 using System.Net.NetworkInformation;
 using System.Runtime.InteropServices;
-using RALMEDEX.Common.Utils;
 using Newtonsoft.Json.Linq;
 
 namespace DALLEMEX

@@ -108,7 +108,7 @@ namespace DALLEMEX
             p_oAccountConsolidatedBalanceHisto.nbaccounts = (int)p_oRs["NBACCOUNTS"];
             if (!!(p_oRs["ACCOUNTCURRENCY"] != null && !p_oRs["ACCOUNTCURRENCY"].Equals(System.DBNull.Value)))
             {
-                short l_iCurDec = m_GetCurrencynbDec(typeof(ACCTSTMT), l_lstCcy, (string)p_oRs["ACCOUNTCURRENCY"]);
+                short l_iCurDec = m_GetCurrencynbDec(l_lstCcy, (string)p_oRs["ACCOUNTCURRENCY"]);
                 p_oAccountConsolidatedBalanceHisto.balance = ((decimal)p_oRs["BALANCE"]).ToString(string.Format("N{0}", l_iCurDec), culture);
                 p_oAccountConsolidatedBalanceHisto.typebalance = (int)p_oRs["TYPE_BALANCE"];
                 p_oAccountConsolidatedBalanceHisto.variation = ((decimal)p_oRs["VARIATION"]).ToString(string.Format("N{0}", l_iCurDec), culture);

@@ -211,7 +211,7 @@ namespace DALLEMEX
 				{
 					AccountBalanceHisto ab = new AccountBalanceHisto();
 
-					this.m_FillAccountBalanceHisto(ab, rs, p_oLoggedUser.GetUserLanguageCulture(), ccys);
+					m_FillAccountBalanceHisto(ab, rs, p_oLoggedUser.GetUserLanguageCulture(), ccys);
 					rc.Add(ab);
 
 					rs.MoveNext();

@@ -453,22 +453,12 @@ namespace DALLEMEX
     }
 
     /// <summary>
-    /// Doubles every single quote so the value stays inside the N'...' literal it is placed in.
-    /// Example: O'Neil becomes O''Neil. Convert.ToString turns null into an empty string, so a null
-    /// code or option gives ''.
-    /// </summary>
-    private static string m_SqlText(object value)
-    {
-      return Convert.ToString(value).Replace("'", "''");
-    }
-
-    /// <summary>
     /// Lets only an integer into the IN list. The text is parsed and written back in invariant
     /// form. NumberStyles.Integer allows surrounding spaces and a leading sign, so " 42" becomes 42
     /// and "-3" becomes -3. Anything else ("1.5", "abc", null, or a value beyond long) becomes the
     /// SQL keyword NULL. That entry then matches no row, but the statement stays valid.
     /// </summary>
-    private static string m_SqlNumber(string value)
+    private static string m_SqlInteger(string value)
     {
       long id;
       if (long.TryParse(value, System.Globalization.NumberStyles.Integer, System.Globalization.CultureInfo.InvariantCulture, out id))
@@ -626,9 +616,9 @@ namespace DALLEMEX
         for (int i = 0; i < p_listElmnt.Length; i++)
         {
           if (i == 0)
-            strRequest = strRequest + m_SqlNumber(p_listElmnt[i]);
+            strRequest = strRequest + m_SqlInteger(p_listElmnt[i]);
           else
-            strRequest += "," + m_SqlNumber(p_listElmnt[i]);
+            strRequest += "," + m_SqlInteger(p_listElmnt[i]);
         }
         strRequest += ")";
 
@@ -643,9 +633,9 @@ namespace DALLEMEX
           for (int i = 0; i < p_listElmnt.Length; i++)
           {
             if (i == 0)
-              strRequest = strRequest + m_SqlNumber(p_listElmnt[i]);
+              strRequest = strRequest + m_SqlInteger(p_listElmnt[i]);
             else
-              strRequest += "," + m_SqlNumber(p_listElmnt[i]);
+              strRequest += "," + m_SqlInteger(p_listElmnt[i]);
           }
           strRequest += ")";
 

@@ -13,7 +13,7 @@ using DTSCOMMONPAY.SERVEROBRLib;
 
 namespace DALLEMEX
 {
-	public class ACCTSTMT
+	public partial class ACCTSTMT
 	{
 		public string DsnFi;
 

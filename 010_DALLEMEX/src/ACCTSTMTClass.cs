@@ -8,7 +8,6 @@ using ADODB;
 using System.Xml.XPath;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
-using NERR = DTSCOMMONPAY.DTSERRORS.ERRNUMS;
 
 namespace DALLEMEX
 {

@@ -1,10 +1,7 @@
 using System;
 using ADODB;
-using UMapi;
 using DTSCOMMONPAY;
 using Microsoft.CSharp.RuntimeBinder;
-using DnxSettings = UMapi.DnxSettings;
-using DocnxMessage = UMapi.DocnxMessage;
 
 namespace DALLEMEX
 {

@@ -223,7 +223,7 @@ namespace DALLEMEX
                     GrpList r_GrpListData = new GrpList();
                     r_GrpListData.grpname = l_SqlRcd["GRPNAME"].ToString();
                     r_GrpListData.grptype = l_SqlRcd["GRPSUBTYPE"].ToString();
-                    r_GrpListData.grpdesc = l_SqlRcd["GRPDESC"] == DBNull.Value ? "" : ((string)l_SqlRcd["GRPDESC"]).Trim();      
+                    r_GrpListData.grpdesc = DBNull.Value.Equals(l_SqlRcd["GRPDESC"]) ? "" : ((string)l_SqlRcd["GRPDESC"]).Trim();      
                     r_GrpListData.grppub = l_SqlRcd["GRPPUBLIC"].ToString();
                     r_GrpListData.grpowner = l_SqlRcd["GRPOWNER"].ToString();
                     r_GrpListData.grpnbrelmnt = l_SqlRcd["GRPELMNTCOUNT"].ToString() ;
@@ -345,22 +345,22 @@ namespace DALLEMEX
                     if (p_iTypeData == 0)
                     {
                         r_GrpListTypeData.company_key = l_SqlRcd["KEY"].ToString().Trim();
-                        r_GrpListTypeData.company_name = l_SqlRcd["NAME"] == DBNull.Value ? "" : ((string)l_SqlRcd["NAME"]).Trim();
+                        r_GrpListTypeData.company_name = DBNull.Value.Equals(l_SqlRcd["NAME"]) ? "" : ((string)l_SqlRcd["NAME"]).Trim();
                         // Rows with an empty key are dropped from the result.
                         if (!string.IsNullOrEmpty(r_GrpListTypeData.company_key)) _oRet.Add(r_GrpListTypeData);
                     }
                     else if (p_iTypeData == 1)
                     {
-                        r_GrpListTypeData.bank_key = l_SqlRcd["BIC"] == DBNull.Value ? "" : ((string)l_SqlRcd["BIC"]).Trim();
+                        r_GrpListTypeData.bank_key = DBNull.Value.Equals(l_SqlRcd["BIC"]) ? "" : ((string)l_SqlRcd["BIC"]).Trim();
                         if (!string.IsNullOrEmpty(r_GrpListTypeData.bank_key)) _oRet.Add(r_GrpListTypeData);
                     }
                     else if (p_iTypeData == 2)
                     {
                         r_GrpListTypeData.cpte_key = l_SqlRcd["KEY"].ToString().Trim();
-                        r_GrpListTypeData.cpte_bic = l_SqlRcd["BIC"] == DBNull.Value ? "" : ((string)l_SqlRcd["BIC"]).Trim();
-                        r_GrpListTypeData.cpte_company = l_SqlRcd["COMPANY"] == DBNull.Value ? "" : ((string)l_SqlRcd["COMPANY"]).Trim();
-                        r_GrpListTypeData.cpte_bank = l_SqlRcd["BANK"] == DBNull.Value ? "" : ((string)l_SqlRcd["BANK"]).Trim();
-                        r_GrpListTypeData.cpte_currency = l_SqlRcd["DEVISE"] == DBNull.Value ? "" : ((string)l_SqlRcd["DEVISE"]).Trim();
+                        r_GrpListTypeData.cpte_bic = DBNull.Value.Equals(l_SqlRcd["BIC"]) ? "" : ((string)l_SqlRcd["BIC"]).Trim();
+                        r_GrpListTypeData.cpte_company = DBNull.Value.Equals(l_SqlRcd["COMPANY"]) ? "" : ((string)l_SqlRcd["COMPANY"]).Trim();
+                        r_GrpListTypeData.cpte_bank = DBNull.Value.Equals(l_SqlRcd["BANK"]) ? "" : ((string)l_SqlRcd["BANK"]).Trim();
+                        r_GrpListTypeData.cpte_currency = DBNull.Value.Equals(l_SqlRcd["DEVISE"]) ? "" : ((string)l_SqlRcd["DEVISE"]).Trim();
                         if (!string.IsNullOrEmpty(r_GrpListTypeData.cpte_key)) _oRet.Add(r_GrpListTypeData);
 
                     }
@@ -391,7 +391,7 @@ namespace DALLEMEX
                         
                         GrpListTypeDataFilterElmnt r_FilterData = new GrpListTypeDataFilterElmnt();
                         r_FilterData.key = l_SqlRcd["KEY"].ToString().Trim();
-                        r_FilterData.val = l_SqlRcd["NAME"] == DBNull.Value ? "" : ((string)l_SqlRcd["NAME"]).Trim();
+                        r_FilterData.val = DBNull.Value.Equals(l_SqlRcd["NAME"]) ? "" : ((string)l_SqlRcd["NAME"]).Trim();
 
                         p_oDataFilter.filtercompany.Add(r_FilterData);
                         l_SqlRcd.MoveNext();
@@ -436,7 +436,7 @@ namespace DALLEMEX
 
                         GrpListTypeDataFilterElmnt r_FilterData = new GrpListTypeDataFilterElmnt();
                         r_FilterData.key = l_SqlRcd["KEY"].ToString().Trim();
-                        r_FilterData.val = l_SqlRcd["NAME"] == DBNull.Value ? "" : ((string)l_SqlRcd["NAME"]).Trim();
+                        r_FilterData.val = DBNull.Value.Equals(l_SqlRcd["NAME"]) ? "" : ((string)l_SqlRcd["NAME"]).Trim();
 
                         p_oDataFilter.filterbank.Add(r_FilterData);
                         l_SqlRcd.MoveNext();
@@ -665,7 +665,7 @@ namespace DALLEMEX
                 if (!l_SqlRcd.EOF)
                 {
                     p_oGroup.grpsubtype = (int)l_SqlRcd["GRPSUBTYPE"];
-                    p_oGroup.grpdesc = l_SqlRcd["GRPDESC"] == DBNull.Value ? "" : ((string)l_SqlRcd["GRPDESC"]).Trim();
+                    p_oGroup.grpdesc = DBNull.Value.Equals(l_SqlRcd["GRPDESC"]) ? "" : ((string)l_SqlRcd["GRPDESC"]).Trim();
                     p_oGroup.grppublic = (int)l_SqlRcd["GRPPUBLIC"];
                 }
                 else
@@ -705,17 +705,17 @@ namespace DALLEMEX
 
                     if (p_oGroup.grpsubtype == 0 && !string.IsNullOrWhiteSpace(m_strCompanyData))
                     {
-                        ooGroupData.valdata = l_SqlRcd["KEY"] == DBNull.Value ? "" : ((string)l_SqlRcd["KEY"]).Trim();
-                        ooGroupData.descdata = l_SqlRcd["NAME"] == DBNull.Value ? "" : ((string)l_SqlRcd["NAME"]).Trim();
+                        ooGroupData.valdata = DBNull.Value.Equals(l_SqlRcd["KEY"]) ? "" : ((string)l_SqlRcd["KEY"]).Trim();
+                        ooGroupData.descdata = DBNull.Value.Equals(l_SqlRcd["NAME"]) ? "" : ((string)l_SqlRcd["NAME"]).Trim();
                     }
                     else if (p_oGroup.grpsubtype == 2 && !string.IsNullOrWhiteSpace(m_strCpteData))
                     {
-                        ooGroupData.valdata = l_SqlRcd["KEY"] == DBNull.Value ? "" : ((string)l_SqlRcd["KEY"]).Trim();
-                        ooGroupData.descdata = l_SqlRcd["BIC"] == DBNull.Value ? "" : ((string)l_SqlRcd["BIC"]).Trim();
+                        ooGroupData.valdata = DBNull.Value.Equals(l_SqlRcd["KEY"]) ? "" : ((string)l_SqlRcd["KEY"]).Trim();
+                        ooGroupData.descdata = DBNull.Value.Equals(l_SqlRcd["BIC"]) ? "" : ((string)l_SqlRcd["BIC"]).Trim();
                     }
                     else
                     {
-                        ooGroupData.valdata = l_SqlRcd["TVARCHAR"] == DBNull.Value ? "" : ((string)l_SqlRcd["TVARCHAR"]).Trim();
+                        ooGroupData.valdata = DBNull.Value.Equals(l_SqlRcd["TVARCHAR"]) ? "" : ((string)l_SqlRcd["TVARCHAR"]).Trim();
                     }
                     
                     p_oGroup.listgroupdata.Add(ooGroupData);

@@ -5,13 +5,6 @@ using System.Reflection;
 using System.Security;
 using System.Text;
 using System.Web;
-using CommonInterface;
-using TestReaderInterface;
-using Thomson.Banking.Interface;
-using Thomson.Banking.Interface.DAO;
-using Thomson.Banking.Interface.DAO.Client;
-using Thomson.Banking.Interface.DAO.Us;
-using UNIX_TR4WIN;
 
 namespace DALLEMEX
 {

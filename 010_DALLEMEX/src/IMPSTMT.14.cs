@@ -5,7 +5,6 @@ using System.Text;
 using System.Reflection;
 using ADODB;
 
-using DALLEMEX.Utility;
 using System.Globalization;
 
 
@@ -433,7 +432,7 @@ namespace DALLEMEX
             rs = p_oCmd.Execute(out rc);
             strCmd.Clear();
             if (!rs.EOF)
-                p_strBkBic = (rs["BIC"] != DBNull.Value) ? ((string)rs["BIC"]).Trim() : "";
+                p_strBkBic = (!DBNull.Value.Equals(rs["BIC"])) ? ((string)rs["BIC"]).Trim() : "";
 
             rs.Close();
             rs = null;
@@ -449,7 +448,7 @@ namespace DALLEMEX
             strCmd.Clear();
 
             if (!rs.EOF)
-                p_strAcctOwner = (rs["KEY"] != DBNull.Value)? ((string)rs["KEY"]).Trim() : "";
+                p_strAcctOwner = (!DBNull.Value.Equals(rs["KEY"]))? ((string)rs["KEY"]).Trim() : "";
 
             rs.Close();
             rs = null;
@@ -474,7 +473,7 @@ namespace DALLEMEX
 
             if (!rs.EOF)
             {
-                String strValue = (rs["OUTPUT"] != DBNull.Value) ? ((string)rs["OUTPUT"]).Trim() : "";
+                String strValue = (!DBNull.Value.Equals(rs["OUTPUT"])) ? ((string)rs["OUTPUT"]).Trim() : "";
 
                 // Unlike the lookup above, a missing or empty mapping is not an error here: both
                 // values are returned as "".

@@ -1,6 +1,8 @@
 using System;
 using System.Collections.Generic;
 using UMAPILib;
+using RptData = DALLEMEX.REPORTSTMT.ReportData;
+using DelData = DALLEMEX.DELETESTMT.DeleteData;
 
 namespace DALLEMEX
 {

@@ -5,6 +5,7 @@ using ADODB;
 using Newtonsoft.Json;
 using System.Web;
 using Newtonsoft.Json.Linq;
+using ExportData = DALLEMEX.EXPORTSTMT.ExportData;
 
 namespace DALLEMEX
 {

@@ -6,6 +6,9 @@ using System.IO;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
 using System.Collections;
+using RptData = DALLEMEX.REPORTSTMT.ReportData;
+using DelData = DALLEMEX.DELETESTMT.DeleteData;
+using ExportData = DALLEMEX.EXPORTSTMT.ExportData;
 
 namespace DALLEMEX
 {

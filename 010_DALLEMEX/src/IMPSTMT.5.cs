@@ -20,10 +20,8 @@ namespace DALLEMEX
         /// </summary>
         public void DematImpReportStmt(string p_strRespFile, string p_strIdJob, string p_strWourkGroup, int p_iStmtIntegrity, int p_iStmtConyinuity)
         {
-            // The ADO connection and command are created through their COM class IDs instead of
-            // with new.
-            Connection t_Cnnx = (Connection)(Activator.CreateInstance(Marshal.GetTypeFromCLSID(new Guid("00000514-0000-0010-8000-00AA006D2EA4"))));
-            Command t_Cmd = (Command)(Activator.CreateInstance(Marshal.GetTypeFromCLSID(new Guid("00000507-0000-0010-8000-00AA006D2EA4"))));
+            Connection t_Cnnx = new Connection();
+            Command t_Cmd = new Command();
 
             ImpStatement t_stmt = new ImpStatement();
             ImpReport t_report = new ImpReport();

@@ -1,10 +1,5 @@
 using System;
 //
-using MGDPGApi;
-using MGDPGApi.Statements;
-using MGDPGSKELETON;
-using DBHandler;
-using MGLOGLIB;
 //
 using ADODB;
 using System.Collections;

@@ -5,18 +5,14 @@ using System.Text;
 using ADODB;
 using Newtonsoft.Json;
 using System.Collections.Generic;
-using DTSCOMMONPAY.Payload;
 using Newtonsoft.Json.Linq;
 using System.Reflection;
 using System.Globalization;
 
 namespace DALLEMEX
 {
-    public class IMPSTMT
+    public partial class IMPSTMT
     {
-        public string DsnFi { get; set; }
-        public short DsnFiType { get; set; }
-        public bool Debug;
         private void m_RunJsonToDatabaseSts(Hashtable p_hashParams, string p_strReportFile)
         {
             Connection objConnection = new Connection();

@@ -8,7 +8,6 @@ using ADODB;
 
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
-using DTSTOOLKIT;
 
 namespace DALLEMEX
 {

@@ -1,7 +1,5 @@
 using System.Collections.Generic;
 using DTSCOMMONPAY;
-using UMapi;
-using UMapi.API;
 
 namespace DALLEMEX
 {

@@ -5,9 +5,7 @@ using System.Runtime.Serialization.Json;
 using System.Dynamic;   
 using Newtonsoft;
 using Newtonsoft.Json;
-using UMAPICOMMON;
 using System.Web.Script.Serialization;
-using RALMEDEX.Common.Logging;
 namespace DALLEMEX
 {
     public partial class INTRASTMT

@@ -14,15 +14,15 @@ namespace DALLEMEX
             p_oIntradayTransaction.account = Convert.ToString(p_oRs["LOCALACCOUNTID"]).Trim();
             // A missing account currency falls back to EUR. CLOSINGDATE, IDENTRY, NBDETAILS and
             // AMOUNT get no such guard, and Convert throws on DBNull.
-            p_oIntradayTransaction.accountcurr = (p_oRs["ACCOUNTCURRENCY"] == System.DBNull.Value) ? "EUR" : p_oRs["ACCOUNTCURRENCY"];
+            p_oIntradayTransaction.accountcurr = System.DBNull.Value.Equals(p_oRs["ACCOUNTCURRENCY"]) ? "EUR" : p_oRs["ACCOUNTCURRENCY"];
             p_oIntradayTransaction.origin = p_oRs["ORIGIN"];
             p_oIntradayTransaction.entity = p_oRs["ENTITY"];
             p_oIntradayTransaction.bank = p_oRs["LIBBANK"];
             p_oIntradayTransaction.closingdate = Convert.ToDateTime(p_oRs["CLOSINGDATE"]).ToString("d", culture);
             p_oIntradayTransaction.identry = Convert.ToInt32(p_oRs["IDENTRY"]);
-            p_oIntradayTransaction.type = (p_oRs["TYPE"] == System.DBNull.Value) ? null : p_oRs["TYPE"];
-            p_oIntradayTransaction.reference = (p_oRs["REFERENCE"] == System.DBNull.Value) ? null : p_oRs["REFERENCE"];
-            p_oIntradayTransaction.description = (p_oRs["DESCRIPTION"] == System.DBNull.Value) ? null : p_oRs["DESCRIPTION"];
+            p_oIntradayTransaction.type = System.DBNull.Value.Equals(p_oRs["TYPE"]) ? null : p_oRs["TYPE"];
+            p_oIntradayTransaction.reference = System.DBNull.Value.Equals(p_oRs["REFERENCE"]) ? null : p_oRs["REFERENCE"];
+            p_oIntradayTransaction.description = System.DBNull.Value.Equals(p_oRs["DESCRIPTION"]) ? null : p_oRs["DESCRIPTION"];
             p_oIntradayTransaction.currency = p_oRs["CURRENCY"];
 
             ///Mantis 10104 --Gestion de l'affichage du nombre de decimal selon la devise remontée par l'API ou la DB

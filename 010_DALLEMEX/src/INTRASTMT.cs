@@ -11,7 +11,7 @@ using Newtonsoft.Json;
 using DTSCOMMONPAY.SERVEROBRLib;
 namespace DALLEMEX
 {
-    public class INTRASTMT
+    public partial class INTRASTMT
     {
         public string DsnFi;
         public bool Debug = false;

@@ -6,7 +6,6 @@ using UMAPILib;
 using DTSCOMMONPAY.SERVEROBRLib;
 using ADODB;
 using Newtonsoft.Json;
-using DTSCOMMONPAY.COMMONPAYLib;
 
 namespace DALLEMEX
 {

@@ -23,11 +23,11 @@ namespace DALLEMEX
             p_oOperationNotificationHisto.creationdate = Convert.ToDateTime(p_oRs["CREATIONDATE"]).ToString("d", culture);
             p_oOperationNotificationHisto.accountcurr = Convert.ToString(p_oRs["ACCOUNTCURRENCY"]);
             short nbdec = m_GetCurrencynbDec(l_lstCcy, p_oOperationNotificationHisto.accountcurr) ;
-            p_oOperationNotificationHisto.nbtype = p_oRs["NBTYPE"] == DBNull.Value ? 0 : Convert.ToInt32(p_oRs["NBTYPE"]);
-            p_oOperationNotificationHisto.totdebit = Convert.ToDecimal(p_oRs["TOTDEB"] == System.DBNull.Value ? 0 : p_oRs["TOTDEB"]).ToString(string.Format("N{0}", nbdec), culture);
-            p_oOperationNotificationHisto.totcredit = Convert.ToDecimal(p_oRs["TOTCRED"] == System.DBNull.Value ? 0 : p_oRs["TOTCRED"]).ToString(string.Format("N{0}", nbdec), culture);
-            p_oOperationNotificationHisto.nbope = p_oRs["NBOPE"] == DBNull.Value ? 0 : Convert.ToInt32(p_oRs["NBOPE"]);
-            p_oOperationNotificationHisto.corrdom = p_oRs["CORRDOM"] == DBNull.Value ? 0 : Convert.ToInt32(p_oRs["CORRDOM"]);
+            p_oOperationNotificationHisto.nbtype = DBNull.Value.Equals(p_oRs["NBTYPE"]) ? 0 : Convert.ToInt32(p_oRs["NBTYPE"]);
+            p_oOperationNotificationHisto.totdebit = Convert.ToDecimal(System.DBNull.Value.Equals(p_oRs["TOTDEB"]) ? 0 : p_oRs["TOTDEB"]).ToString(string.Format("N{0}", nbdec), culture);
+            p_oOperationNotificationHisto.totcredit = Convert.ToDecimal(System.DBNull.Value.Equals(p_oRs["TOTCRED"]) ? 0 : p_oRs["TOTCRED"]).ToString(string.Format("N{0}", nbdec), culture);
+            p_oOperationNotificationHisto.nbope = DBNull.Value.Equals(p_oRs["NBOPE"]) ? 0 : Convert.ToInt32(p_oRs["NBOPE"]);
+            p_oOperationNotificationHisto.corrdom = DBNull.Value.Equals(p_oRs["CORRDOM"]) ? 0 : Convert.ToInt32(p_oRs["CORRDOM"]);
         }
 
         /// <summary>
@@ -67,7 +67,7 @@ namespace DALLEMEX
 
                 var bIs12C = p_oLoggedUser.IsOracleConnection();
                 string sqlfilter = string.Format("({0}) T WHERE ORIGIN = N'{1}' AND LOCALACCOUNTID = N'{2}' AND ACCOUNTCURRENCY = N'{3}'"
-                                    , OPESTMT.m_GetHistoSQL(false, p_oParams.filter.withpendingstatus, p_oParams.filter.withinfostatus, bIs12C)
+                                    , m_GetHistoSQL(false, p_oParams.filter.withpendingstatus, p_oParams.filter.withinfostatus, bIs12C)
                                     , m_SqlEscape(p_oParams.filter.origin)
                                     , m_SqlEscape(p_oParams.filter.account)
                                     , m_SqlEscape(p_oParams.filter.accountcurr));

@@ -12,9 +12,9 @@ namespace DALLEMEX
         public void OperationGetDataToCtrl(UMAPIUser p_oLoggedUser, string p_strFilePath, string p_strLastrun, string p_strType)
         {
 
-            ADODB.Connection Conn = (ADODB.Connection)Activator.CreateInstance(Type.GetTypeFromProgID("ADODB.Connection"));
-            ADODB.Command Cmd = (ADODB.Command)Activator.CreateInstance(Type.GetTypeFromProgID("ADODB.Command"));
-            ADODB.Recordset rsscr = (ADODB.Recordset)Activator.CreateInstance(Type.GetTypeFromProgID("ADODB.Recordset"));
+            ADODB.Connection Conn = new ADODB.Connection();
+            ADODB.Command Cmd = new ADODB.Command();
+            ADODB.Recordset rsscr = new ADODB.Recordset();
             object oMissing = Type.Missing;
             // Single quotes are doubled because the value is placed inside the {ts '...'} literal
             // of both queries. A null last-run value becomes an empty string.

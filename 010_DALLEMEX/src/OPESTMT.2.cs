@@ -7,13 +7,7 @@ using System.Text.RegularExpressions;
 using ADODB;
 using Newtonsoft.Json;
 using DTSCOMMONPAY.SERVEROBRLib;
-using DTSCOMMONPAY.SERVEROBRLib.Utils;
-using DTSCOMMONPAY.SERVEROBRLib.Xml;
 using UMAPILib;
-using Interop.DTSACTION;
-using Interop.NOTIFDB;
-using Interop.DTSXML;
-using DTSSEQUENCES;
 
 namespace DALLEMEX
 {

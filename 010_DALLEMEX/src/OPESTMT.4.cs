@@ -6,8 +6,6 @@ namespace DALLEMEX
     using ADODB;
     using DTSCOMMONPAY.SERVEROBRLib;
     using Newtonsoft.Json;
-    using RALMEDEX.UMAPI;
-    using oCOMMON = DTSCOMMONPAY.Common;
 
     public partial class OPESTMT
     {
@@ -21,7 +19,7 @@ namespace DALLEMEX
             // record already held.
             if (!System.DBNull.Value.Equals(p_oRs["ACCOUNTCURRENCY"]))
             {
-                short nbDec = m_GetCurrencynbDec(typeof(OPESTMT), l_lstCcy, p_oRs["ACCOUNTCURRENCY"]);
+                short nbDec = m_GetCurrencynbDec(l_lstCcy, p_oRs["ACCOUNTCURRENCY"]);
                 // The currency's decimals set the format: with 2, "N2" shows 1234.5 as "1,234.50"
                 // under en-US. A null total prints as zero.
                 p_oOperationConsolidatedNotificationHisto.totdebit = (!System.DBNull.Value.Equals(p_oRs["TOTDEB"]) ? (decimal)p_oRs["TOTDEB"] : 0).ToString("N" + nbDec, culture);

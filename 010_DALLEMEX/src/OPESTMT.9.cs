@@ -13,10 +13,10 @@ namespace DALLEMEX
         {
             // Currency must be set before the decimals lookup below, which uses it; a NULL
             // currency falls back to EUR.
-            p_oOperationNotification.accountcurr = Convert.ToString(p_oRs["ACCOUNTCURRENCY"] == DBNull.Value ? "EUR" : p_oRs["ACCOUNTCURRENCY"]);
+            p_oOperationNotification.accountcurr = Convert.ToString(DBNull.Value.Equals(p_oRs["ACCOUNTCURRENCY"]) ? "EUR" : p_oRs["ACCOUNTCURRENCY"]);
             p_oOperationNotification.accountcurrnbdec = m_GetCurrencynbDec(l_lstCcy, p_oOperationNotification.accountcurr);
             p_oOperationNotification.account = Convert.ToString(p_oRs["LOCALACCOUNTID"].Trim());
-            p_oOperationNotification.description = Convert.ToString(p_oRs["ACCOUNTDESC"] == DBNull.Value ? "" : p_oRs["ACCOUNTDESC"].Trim());
+            p_oOperationNotification.description = Convert.ToString(DBNull.Value.Equals(p_oRs["ACCOUNTDESC"]) ? "" : p_oRs["ACCOUNTDESC"].Trim());
             p_oOperationNotification.origin = Convert.ToString(p_oRs["ORIGIN"].Trim());
             p_oOperationNotification.entity = Convert.ToString(p_oRs["ENTITY"].Trim());
             p_oOperationNotification.bank = Convert.ToString(p_oRs["LIBBANK"]);
@@ -24,15 +24,15 @@ namespace DALLEMEX
             p_oOperationNotification.creationdate = Convert.ToDateTime(p_oRs["CREATIONDATE"]).ToString("d", culture);
 
             // NULL counts become 0.
-            p_oOperationNotification.nbtype = Convert.ToInt32(p_oRs["NBTYPE"] == DBNull.Value ? 0 : p_oRs["NBTYPE"]);
+            p_oOperationNotification.nbtype = Convert.ToInt32(DBNull.Value.Equals(p_oRs["NBTYPE"]) ? 0 : p_oRs["NBTYPE"]);
             
             // Totals use the "N" format with the currency's decimals, so grouping and decimal mark
             // follow the culture: 1234.5 with 2 decimals in en-US gives "1,234.50". NULL sums show
             // as zero.
-            p_oOperationNotification.totdebit = Convert.ToDecimal(p_oRs["SUMOFDEBITENTRIES"] == DBNull.Value ? 0 : p_oRs["SUMOFDEBITENTRIES"]).ToString(string.Format("N{0}", p_oOperationNotification.accountcurrnbdec), culture);
-            p_oOperationNotification.totcredit = Convert.ToDecimal(p_oRs["SUMOFCREDITENTRIES"] == DBNull.Value ? 0 : p_oRs["SUMOFCREDITENTRIES"]).ToString(string.Format("N{0}", p_oOperationNotification.accountcurrnbdec), culture);
-            p_oOperationNotification.nbope = Convert.ToInt32(p_oRs["NBOPE"] == DBNull.Value ? 0 : p_oRs["NBOPE"]);
-            p_oOperationNotification.corrdom = Convert.ToInt32(p_oRs["CORRDOM"] == DBNull.Value ? 0 : p_oRs["CORRDOM"]);
+            p_oOperationNotification.totdebit = Convert.ToDecimal(DBNull.Value.Equals(p_oRs["SUMOFDEBITENTRIES"]) ? 0 : p_oRs["SUMOFDEBITENTRIES"]).ToString(string.Format("N{0}", p_oOperationNotification.accountcurrnbdec), culture);
+            p_oOperationNotification.totcredit = Convert.ToDecimal(DBNull.Value.Equals(p_oRs["SUMOFCREDITENTRIES"]) ? 0 : p_oRs["SUMOFCREDITENTRIES"]).ToString(string.Format("N{0}", p_oOperationNotification.accountcurrnbdec), culture);
+            p_oOperationNotification.nbope = Convert.ToInt32(DBNull.Value.Equals(p_oRs["NBOPE"]) ? 0 : p_oRs["NBOPE"]);
+            p_oOperationNotification.corrdom = Convert.ToInt32(DBNull.Value.Equals(p_oRs["CORRDOM"]) ? 0 : p_oRs["CORRDOM"]);
         }
     }
 }

@@ -171,7 +171,7 @@ namespace DALLEMEX
                 {
                     // Null values are skipped, and trailing padding is removed before the value is
                     // added.
-                    if (rs[0] != DBNull.Value) l_oLst.Add(rs[0].Trim());
+                    if (!DBNull.Value.Equals(rs[0])) l_oLst.Add(rs[0].Trim());
                     rs.MoveNext();
                 }
 

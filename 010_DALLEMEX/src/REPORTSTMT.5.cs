@@ -361,7 +361,7 @@ namespace DALLEMEX
                 rs = cmd.Execute(out lngRecsAffected, ref oParams, (int)ADODB.ExecuteOptionEnum.adOptionUnspecified);
                 for (int i = cmd.Parameters.Count - 1; i >= 0; i--) cmd.Parameters.Delete(i);
                 // Only the first row is read; a NULL RESPONSE and no matching row both give "".
-                if (!rs.EOF) result = (rs["RESPONSE"] == DBNull.Value) ? "" : rs["RESPONSE"];
+                if (!rs.EOF) result = (DBNull.Value.Equals(rs["RESPONSE"])) ? "" : rs["RESPONSE"];
                 rs.Close();
                 rs = null;
                 cmd = null;

@@ -11,7 +11,7 @@ namespace DALLEMEX
     /// Holds the SQL fragments that limit which banks and originating centers the BKSTATUS widget
     /// shows, built from the user's profiles or from a configured widget model.
     /// </summary>
-    public class STATUSSTMT
+    public partial class STATUSSTMT
     {
         /// <summary>
         /// Debug mode
@@ -179,7 +179,7 @@ namespace DALLEMEX
                 while (!l_oRst.EOF)
                 {
                     // Null and DBNull values are skipped, and kept values are trimmed of padding.
-                    if (l_oRst[0] != DBNull.Value && l_oRst[0] != null)
+                    if (!DBNull.Value.Equals(l_oRst[0]) && l_oRst[0] != null)
                     {
                         l_lstResult.Add(l_oRst[0].ToString().Trim());
                     }

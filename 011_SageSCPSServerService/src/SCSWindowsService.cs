@@ -44,7 +44,15 @@ namespace Sage.SCPSServer.Service
 
         private static bool IsService(string p_strServiceName)
         {
-            return ServiceController.GetServices().Any(serviceController => serviceController.ServiceName.Equals(p_strServiceName));
+            try
+            {
+                return ServiceController.GetServices().Any(serviceController => serviceController.ServiceName.Equals(p_strServiceName));
+            }
+            catch (NotImplementedException)
+            {
+                // No service list on this platform (Mono): no companion service to drive.
+                return false;
+            }
         }
 
         /// <summary>
@@ -121,11 +129,9 @@ namespace Sage.SCPSServer.Service
 
         protected override void OnStart(string[] args)
         {
-            // The COM server is created from its CLSID before anything else; if the class is not
-            // registered, GetTypeFromCLSID still returns a type and CreateInstance throws, so
-            // OnStart fails.
-            Type oComServerType = Type.GetTypeFromCLSID(new Guid("FDE5ACC8-946D-4550-B2C9-D472383567AF"));
-            m_oComServer = ((XDLO_COM_SERVER.CXDLOCOMSERVER)(Activator.CreateInstance(oComServerType)));
+            // The COM server is created before anything else, with new: creating it from its
+            // CLSID aborts the runtime under Mono.
+            m_oComServer = new XDLO_COM_SERVER.CXDLOCOMSERVER();
 
             try
             {

@@ -6,6 +6,7 @@ using System.ServiceModel;
 using System.ServiceModel.Channels;
 using System.ServiceModel.Description;
 using System.ServiceModel.Dispatcher;
+using System.ServiceModel.Web;
 
 namespace CorsEnabledService
 {
@@ -187,6 +188,19 @@ namespace CorsEnabledService
 
         public void ProvideFault(Exception p_oError, MessageVersion p_oVersion, ref Message p_oFault)
         {
+            // An operation that set an error status (403 and its HResult header) before throwing
+            // answers with that status and those headers.
+            WebOperationContext l_oContext = WebOperationContext.Current;
+            if (l_oContext != null && l_oContext.OutgoingResponse.StatusCode != HttpStatusCode.OK)
+            {
+                HttpResponseMessageProperty l_oResponse = new HttpResponseMessageProperty { StatusCode = l_oContext.OutgoingResponse.StatusCode };
+                foreach (string l_strHeader in l_oContext.OutgoingResponse.Headers.AllKeys)
+                {
+                    l_oResponse.Headers[l_strHeader] = l_oContext.OutgoingResponse.Headers[l_strHeader];
+                }
+                p_oFault = Message.CreateMessage(p_oVersion, (string)null);
+                p_oFault.Properties[HttpResponseMessageProperty.Name] = l_oResponse;
+            }
             CorsMessageInspector.m_AddHeaders(p_oFault);
         }
     }

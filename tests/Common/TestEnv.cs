@@ -82,9 +82,11 @@ public static class TestEnv
     {
         int l_iPort = FreePort();
         var l_oProcess = Process.Start(new ProcessStartInfo("mono", "\"" + Path.Combine(Root, "stubs/servers/bin/Debug/servers.exe") + "\" " + l_iPort + " \"" + p_strDataDir + "\"")
-        { UseShellExecute = false, RedirectStandardOutput = true });
+        { UseShellExecute = false, RedirectStandardOutput = true, RedirectStandardError = true });
         l_oProcess.StandardOutput.ReadLine();
-        AppDomain.CurrentDomain.ProcessExit += (s, e) => { try { l_oProcess.Kill(); } catch { } };
+        EventHandler l_oStop = (s, e) => { try { l_oProcess.Kill(); } catch { } };
+        AppDomain.CurrentDomain.ProcessExit += l_oStop;
+        AppDomain.CurrentDomain.DomainUnload += l_oStop;
         return "http://127.0.0.1:" + l_iPort;
     }
 }

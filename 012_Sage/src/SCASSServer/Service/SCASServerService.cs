@@ -29,13 +29,29 @@ namespace Sage.SCASSServer.Service
 		private static bool IsService(string p_strServiceName)
 		{
 			// Name match is exact and case-sensitive.
-			return ServiceController.GetServices().Any(serviceController => serviceController.ServiceName.Equals(p_strServiceName));
+			try
+			{
+				return ServiceController.GetServices().Any(serviceController => serviceController.ServiceName.Equals(p_strServiceName));
+			}
+			catch (NotImplementedException)
+			{
+				// No service list on this platform (Mono): no companion service to drive.
+				return false;
+			}
 		}
 
 		// Return array of services name starting with PrefixService
 		private static string[] ContainService(string p_strServiceName)
 		{
-			ServiceController[] services = ServiceController.GetServices();
+			ServiceController[] services;
+			try
+			{
+				services = ServiceController.GetServices();
+			}
+			catch (NotImplementedException)
+			{
+				services = new ServiceController[0];
+			}
 			List<string> list = new List<string>();
 			for (int i = 0; i < services.Length; i++)
 			{
@@ -152,8 +168,6 @@ namespace Sage.SCASSServer.Service
 					{
 						phost = tabWHD[i].Substring(0, indexDP);
 						pdefaulthost = tabWHD[i].Substring(indexDP + 1, tabWHD[i].Length - indexDP - 1);
-						// The duplicate check uses the upper-cased host but the key is added as
-						// written, so the check only matches keys stored in upper case.
 						if (!Auth.HashWebsitehostdefault.ContainsKey(phost.ToUpper()))
 						{
 							Auth.HashWebsitehostdefault.Add(phost, pdefaulthost);

@@ -1,0 +1,29 @@
+// Business layer entities shared by the SCAS and SCPS services (also compiled into Sage.SCPSServer).
+namespace BLEs
+{
+    /// <summary>
+    /// Environment of the business layer.
+    /// </summary>
+    internal static class Environment
+    {
+    }
+}
+
+namespace BLEs.Database
+{
+    /// <summary>
+    /// A product's database model: the prefix of its XL_CONFIGURATION applications and the model
+    /// version the services expect.
+    /// </summary>
+    internal abstract class Product
+    {
+        public abstract string ModelPrefix { get; }
+        public abstract string ExpectedModelVersion { get; }
+    }
+
+    internal class ProductCS : Product
+    {
+        public override string ModelPrefix { get { return "CS"; } }
+        public override string ExpectedModelVersion { get { return "12.0"; } }
+    }
+}

@@ -1,0 +1,201 @@
+using System;
+using System.Collections.Generic;
+using System.Globalization;
+using DTSCOMMONPAY.SERVEROBRLib;
+
+namespace DALLEMEX
+{
+    public partial class INTRASTMT
+    {
+        /// <summary>
+        /// Fills the other infos of an entry (p_bIsEntry) or of one detail from the current row.
+        /// Entry rows carry the values of their first detail under the same names as the detail
+        /// rows; only the entry adds its own description, reversal and fees columns. Amounts get
+        /// the decimals of their currency, dates the short date of the culture. CHRGS and INTEREST
+        /// hold the charges and interests as items joined by 'µ', fields joined by '~', with
+        /// _NULL_ for a missing field.
+        /// </summary>
+        private static void m_FillAccountOtherInfos(ref OtherInfos p_oOtherInfos, ADODB.Recordset p_oRs, CultureInfo culture, List<Ccy> l_lstCcy, bool p_bIsEntry)
+        {
+            if (p_oOtherInfos == null)
+                p_oOtherInfos = new OtherInfos();
+
+            if (p_bIsEntry)
+            {
+                p_oOtherInfos.otherdesc = m_OtherInfoText(p_oRs["ADDITIONALTRANSACTIONINFORMAT"], culture);
+                p_oOtherInfos.revindic = m_OtherInfoText(p_oRs["RESERVALINDICATOR"], culture);
+                p_oOtherInfos.subtofee = m_OtherInfoText(p_oRs["SUBJECTTOFEES"], culture);
+            }
+            p_oOtherInfos.msgident = m_OtherInfoText(p_oRs["MESSAGEIDENTIFICATION"], culture);
+            p_oOtherInfos.etoeid = m_OtherInfoText(p_oRs["ENDTOENDID"], culture);
+            p_oOtherInfos.instrid = m_OtherInfoText(p_oRs["INSTRUCTIONID"], culture);
+            p_oOtherInfos.trnid = m_OtherInfoText(p_oRs["TRANSACTIONID"], culture);
+            p_oOtherInfos.chknum = m_OtherInfoText(p_oRs["CHECKNUMBER"], culture);
+            p_oOtherInfos.mdtid = m_OtherInfoText(p_oRs["MANDATEID"], culture);
+            p_oOtherInfos.btcode = m_OtherInfoText(p_oRs["BANKTRANSACTIONCODE"], culture);
+            p_oOtherInfos.btfamcod = m_OtherInfoText(p_oRs["BANKTRANSACTIONFAMILYCODE"], culture);
+            p_oOtherInfos.btsubfamcod = m_OtherInfoText(p_oRs["BANKTRANSACTIONSUBFAMILYCODE"], culture);
+            p_oOtherInfos.btloccod = m_OtherInfoText(p_oRs["BANKTRANSACTIONLOCALCODE"], culture);
+            p_oOtherInfos.btloccodiss = m_OtherInfoText(p_oRs["BANKTRANSACTIONLOCALCODEISSUER"], culture);
+            p_oOtherInfos.payinfoid = m_OtherInfoText(p_oRs["PAYMENTINFORMATIONID"], culture);
+            p_oOtherInfos.accsrvref = m_OtherInfoText(p_oRs["ACCOUNTSERVICERREFERENCE"], culture);
+            p_oOtherInfos.instramount = m_OtherInfoAmount(p_oRs["INSTRUCTEDAMOUNT"], p_oRs["INSTRUCTEDAMOUNTCURRENCY"], culture, l_lstCcy);
+            p_oOtherInfos.instramountcurr = m_OtherInfoText(p_oRs["INSTRUCTEDAMOUNTCURRENCY"], culture);
+            p_oOtherInfos.instramountsrccurr = m_OtherInfoText(p_oRs["INSTRUCTEDAMOUNTSOURCECURRENCY"], culture);
+            p_oOtherInfos.instramounttgtcurr = m_OtherInfoText(p_oRs["INSTRUCTEDAMOUNTTARGETCURRENCY"], culture);
+            p_oOtherInfos.instramountunicurr = m_OtherInfoText(p_oRs["INSTRUCTEDAMOUNTUNITCURRENCY"], culture);
+            p_oOtherInfos.instramountexchrate = m_OtherInfoText(p_oRs["INSTRUCTEDAMOUNTEXCHANGERATE"], culture);
+            p_oOtherInfos.instramountexchcont = m_OtherInfoText(p_oRs["INSTRUCTEDAMOUNTEXCHANGECONTRA"], culture);
+            p_oOtherInfos.instramountquotdate = m_OtherInfoDate(p_oRs["INSTRUCTEDAMOUNTQUOTATIONDATE"], culture);
+            p_oOtherInfos.trnamount = m_OtherInfoAmount(p_oRs["TRANSACTIONAMOUNT"], p_oRs["TRANSACTIONAMOUNTCURRENCY"], culture, l_lstCcy);
+            p_oOtherInfos.trnamountcurr = m_OtherInfoText(p_oRs["TRANSACTIONAMOUNTCURRENCY"], culture);
+            p_oOtherInfos.trnamountsrccurr = m_OtherInfoText(p_oRs["TRANSACTIONAMOUNTSOURCECURRENC"], culture);
+            p_oOtherInfos.trnamounttgtcurr = m_OtherInfoText(p_oRs["TRANSACTIONAMOUNTTARGETCURRENC"], culture);
+            p_oOtherInfos.trnamountunicurr = m_OtherInfoText(p_oRs["TRANSACTIONAMOUNTUNITCURRENCY"], culture);
+            p_oOtherInfos.trnamountexchrate = m_OtherInfoText(p_oRs["TRANSACTIONAMOUNTEXCHANGERATE"], culture);
+            p_oOtherInfos.trnamountexchcont = m_OtherInfoText(p_oRs["TRANSACTIONAMOUNTEXCHANGECONT"], culture);
+            p_oOtherInfos.trnamountquotdate = m_OtherInfoDate(p_oRs["TRANSACTIONAMOUNTQUOTATIONDATE"], culture);
+            p_oOtherInfos.contamount = m_OtherInfoAmount(p_oRs["COUNTERVALUEAMOUNT"], p_oRs["COUNTERVALUEAMOUNTCURRENCY"], culture, l_lstCcy);
+            p_oOtherInfos.contamountcurr = m_OtherInfoText(p_oRs["COUNTERVALUEAMOUNTCURRENCY"], culture);
+            p_oOtherInfos.contamountsrccurr = m_OtherInfoText(p_oRs["COUNTERVALUEAMOUNTSOURCECURREN"], culture);
+            p_oOtherInfos.contamounttgtcurr = m_OtherInfoText(p_oRs["COUNTERVALUEAMOUNTTARGETCURREN"], culture);
+            p_oOtherInfos.contamountunicurr = m_OtherInfoText(p_oRs["COUNTERVALUEAMOUNTUNITCURRENC"], culture);
+            p_oOtherInfos.contamountexchrate = m_OtherInfoText(p_oRs["COUNTERVALUEAMOUNTEXCHANGERATE"], culture);
+            p_oOtherInfos.contamountexchcont = m_OtherInfoText(p_oRs["COUNTERVALUEAMOUNTEXCHANGECON"], culture);
+            p_oOtherInfos.contamountquotdate = m_OtherInfoDate(p_oRs["COUNTERVALUEAMOUNTQUOTATIONDAT"], culture);
+            p_oOtherInfos.netofch = m_OtherInfoText(p_oRs["NETOFCHARGES"], culture);
+            p_oOtherInfos.availdate = m_OtherInfoDate(p_oRs["AVAILABILITYDATE"], culture);
+            p_oOtherInfos.availnbdays = m_OtherInfoText(p_oRs["AVAILABILITYNBOFDAYS"], culture);
+            p_oOtherInfos.debname = m_OtherInfoText(p_oRs["DEBTORNAME"], culture);
+            p_oOtherInfos.debaddr = m_OtherInfoText(p_oRs["DEBTORADDRESS"], culture);
+            p_oOtherInfos.debid = m_OtherInfoText(p_oRs["DEBTORID"], culture);
+            p_oOtherInfos.debcode = m_OtherInfoText(p_oRs["DEBTORCODE"], culture);
+            p_oOtherInfos.debacc = m_OtherInfoText(p_oRs["DEBTORACCOUNT"], culture);
+            p_oOtherInfos.debaccid = m_OtherInfoText(p_oRs["DEBTORACCOUNTID"], culture);
+            p_oOtherInfos.ultdebname = m_OtherInfoText(p_oRs["ULTIMATEDEBTORNAME"], culture);
+            p_oOtherInfos.ultdebaddr = m_OtherInfoText(p_oRs["ULTIMATEDEBTORADDRESS"], culture);
+            p_oOtherInfos.ultdebid = m_OtherInfoText(p_oRs["ULTIMATEDEBTORID"], culture);
+            p_oOtherInfos.ultdebcode = m_OtherInfoText(p_oRs["ULTIMATEDEBTORCODE"], culture);
+            p_oOtherInfos.credname = m_OtherInfoText(p_oRs["CREDITORNAME"], culture);
+            p_oOtherInfos.credaddr = m_OtherInfoText(p_oRs["CREDITORADDRESS"], culture);
+            p_oOtherInfos.credid = m_OtherInfoText(p_oRs["CREDITORID"], culture);
+            p_oOtherInfos.credcode = m_OtherInfoText(p_oRs["CREDITORCODE"], culture);
+            p_oOtherInfos.credacc = m_OtherInfoText(p_oRs["CREDITORACCOUNT"], culture);
+            p_oOtherInfos.credaccid = m_OtherInfoText(p_oRs["CREDITORACCOUNTID"], culture);
+            p_oOtherInfos.ultcredname = m_OtherInfoText(p_oRs["ULTIMATECREDITORNAME"], culture);
+            p_oOtherInfos.ultcredaddr = m_OtherInfoText(p_oRs["ULTIMATECREDITORADDRESS"], culture);
+            p_oOtherInfos.ultcredbic = m_OtherInfoText(p_oRs["ULTIMATECREDITORANYBIC"], culture);
+            p_oOtherInfos.ultcredid = m_OtherInfoText(p_oRs["ULTIMATECREDITORID"], culture);
+            p_oOtherInfos.ultcredcode = m_OtherInfoText(p_oRs["ULTIMATECREDITORCODE"], culture);
+            p_oOtherInfos.purpcode = m_OtherInfoText(p_oRs["PURPOSECODE"], culture);
+            p_oOtherInfos.reminfo = m_OtherInfoText(p_oRs["REMITTANCEINFORMATION"], culture);
+            p_oOtherInfos.reminforef = m_OtherInfoText(p_oRs["REMITTANCEINFORMATIONREF"], culture);
+            p_oOtherInfos.remid = m_OtherInfoText(p_oRs["REMITTANCEID"], culture);
+            p_oOtherInfos.intbksettdate = m_OtherInfoDate(p_oRs["INTERBANKSETTLEMENTDATE"], culture);
+            p_oOtherInfos.xbamount = m_OtherInfoAmount(p_oRs["TAXBASEAMOUNT"], p_oRs["TAXBASECURRENCY"], culture, l_lstCcy);
+            p_oOtherInfos.xbamountcurr = m_OtherInfoText(p_oRs["TAXBASECURRENCY"], culture);
+            p_oOtherInfos.xtamount = m_OtherInfoAmount(p_oRs["TAXTOTALAMOUNT"], p_oRs["TAXTOTALCURRENCY"], culture, l_lstCcy);
+            p_oOtherInfos.xtamountcurr = m_OtherInfoText(p_oRs["TAXTOTALCURRENCY"], culture);
+            p_oOtherInfos.rinfocode = m_OtherInfoText(p_oRs["RETURNINFORMATIONCODE"], culture);
+            p_oOtherInfos.rinfobic = m_OtherInfoText(p_oRs["RETURNINFORMATIONANYBIC"], culture);
+            p_oOtherInfos.rinforcode = m_OtherInfoText(p_oRs["RETURNINFORMATIONREASONCODE"], culture);
+            p_oOtherInfos.nature = m_OtherInfoText(p_oRs["NATUREOFTHEPAYMENT"], culture);
+            p_oOtherInfos.decimxchgrate = m_OtherInfoText(p_oRs["DECIMALEXCHANGERATE"], culture);
+            p_oOtherInfos.xchgrate = m_OtherInfoText(p_oRs["EXCHANGERATE"], culture);
+            p_oOtherInfos.seqrep = m_OtherInfoText(p_oRs["SEQUENCEOFPRESENTATION"], culture);
+
+            string l_strCharges = m_OtherInfoText(p_oRs["CHRGS"], culture);
+            if (!String.IsNullOrEmpty(l_strCharges))
+            {
+                p_oOtherInfos.charges = new List<Charge>();
+                foreach (string l_strItem in l_strCharges.Split('µ'))
+                {
+                    string[] l_astrField = m_OtherInfoFields(l_strItem, 11);
+                    Charge l_oCharge = new Charge();
+                    l_oCharge.chgtype = l_astrField[0];
+                    l_oCharge.chgamnt = m_OtherInfoAmountText(l_astrField[1], l_astrField[2], culture, l_lstCcy);
+                    l_oCharge.chgcurr = l_astrField[2];
+                    l_oCharge.chgtrat = m_OtherInfoRateText(l_astrField[3], culture);
+                    l_oCharge.chgtamnt = m_OtherInfoAmountText(l_astrField[4], l_astrField[5], culture, l_lstCcy);
+                    l_oCharge.chgtcurr = l_astrField[5];
+                    l_oCharge.chgtotchamnt = m_OtherInfoAmountText(l_astrField[6], l_astrField[7], culture, l_lstCcy);
+                    l_oCharge.chgtotchcurr = l_astrField[7];
+                    l_oCharge.chgrat = m_OtherInfoRateText(l_astrField[8], culture);
+                    l_oCharge.chgbear = l_astrField[9];
+                    l_oCharge.chgtid = l_astrField[10];
+                    p_oOtherInfos.charges.Add(l_oCharge);
+                }
+            }
+
+            string l_strInterests = m_OtherInfoText(p_oRs["INTEREST"], culture);
+            if (!String.IsNullOrEmpty(l_strInterests))
+            {
+                p_oOtherInfos.inters = new List<Interest>();
+                foreach (string l_strItem in l_strInterests.Split('µ'))
+                {
+                    string[] l_astrField = m_OtherInfoFields(l_strItem, 3);
+                    Interest l_oInterest = new Interest();
+                    l_oInterest.inttype = l_astrField[0];
+                    l_oInterest.intamnt = m_OtherInfoAmountText(l_astrField[1], l_astrField[2], culture, l_lstCcy);
+                    l_oInterest.intcurr = l_astrField[2];
+                    p_oOtherInfos.inters.Add(l_oInterest);
+                }
+            }
+        }
+
+        // A NULL column gives null; any other value its text in the culture.
+        private static string m_OtherInfoText(object p_oValue, CultureInfo culture)
+        {
+            if (p_oValue == null || System.DBNull.Value.Equals(p_oValue))
+                return null;
+            if (p_oValue is DateTime)
+                return ((DateTime)p_oValue).ToString("d", culture);
+            return Convert.ToString(p_oValue, culture);
+        }
+
+        private static string m_OtherInfoDate(object p_oValue, CultureInfo culture)
+        {
+            if (p_oValue == null || System.DBNull.Value.Equals(p_oValue))
+                return null;
+            return Convert.ToDateTime(p_oValue, CultureInfo.InvariantCulture).ToString("d", culture);
+        }
+
+        // The amount takes the decimals of its currency (2 when the currency is missing or unknown).
+        private static string m_OtherInfoAmount(object p_oValue, object p_oCurrency, CultureInfo culture, List<Ccy> l_lstCcy)
+        {
+            if (p_oValue == null || System.DBNull.Value.Equals(p_oValue))
+                return null;
+            string l_strCurrency = (p_oCurrency == null || System.DBNull.Value.Equals(p_oCurrency)) ? null : Convert.ToString(p_oCurrency);
+            short l_nbDec = l_strCurrency == null ? (short)2 : m_GetCurrencynbDec(l_lstCcy, l_strCurrency);
+            return Convert.ToDecimal(p_oValue, CultureInfo.InvariantCulture).ToString("N" + l_nbDec, culture);
+        }
+
+        // Amounts inside CHRGS / INTEREST are written by the database with a '.' decimal point.
+        private static string m_OtherInfoAmountText(string p_strValue, string p_strCurrency, CultureInfo culture, List<Ccy> l_lstCcy)
+        {
+            decimal l_dValue;
+            if (p_strValue == null || !decimal.TryParse(p_strValue, NumberStyles.Float, CultureInfo.InvariantCulture, out l_dValue))
+                return p_strValue;
+            short l_nbDec = p_strCurrency == null ? (short)2 : m_GetCurrencynbDec(l_lstCcy, p_strCurrency);
+            return l_dValue.ToString("N" + l_nbDec, culture);
+        }
+
+        private static string m_OtherInfoRateText(string p_strValue, CultureInfo culture)
+        {
+            decimal l_dValue;
+            if (p_strValue == null || !decimal.TryParse(p_strValue, NumberStyles.Float, CultureInfo.InvariantCulture, out l_dValue))
+                return p_strValue;
+            return l_dValue.ToString(culture);
+        }
+
+        // Splits one item on '~'; _NULL_ and missing trailing fields become null.
+        private static string[] m_OtherInfoFields(string p_strItem, int p_iNbFields)
+        {
+            string[] l_astrRes = new string[p_iNbFields];
+            string[] l_astrField = p_strItem.Split('~');
+            for (int i = 0; i < p_iNbFields && i < l_astrField.Length; i++)
+                l_astrRes[i] = (l_astrField[i] == _NULL_) ? null : l_astrField[i];
+            return l_astrRes;
+        }
+    }
+}

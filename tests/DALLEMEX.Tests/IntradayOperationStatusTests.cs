@@ -1,0 +1,119 @@
+using System;
+using System.Collections.Generic;
+using System.IO;
+using DALLEMEX;
+using Xunit;
+
+/// <summary>BKINTRADAY, BKOPERATION and BKSTATUS jobs (004 BKSTMT.cs, BKSTMT.2.cs) on imported files.</summary>
+public class IntradayOperationStatusTests : StmtTestBase
+{
+    [Fact]
+    public void IntradayBalancesTransactionsAndDetailsAreListed()
+    {
+        Import("statement.json", 1, "JSON");
+        Import("intraday.json", 2, "JSON");
+        INTRASTMT l_oIntraday = new INTRASTMT(Widgets(), "SELFWORKING", "", User()) { DsnFi = User().ActiveConnection };
+        int l_iCount = 0;
+        var l_oBalances = l_oIntraday.IntradayBalancesList(User(), new INTRASTMT.sqlparamsbal { sortedColumn = "ACCOUNT", sortOrder = "ASC", pageSize = 10, currentPage = 1, bGetCount = true, filter = new INTRASTMT.sqlfilterbal() }, ref l_iCount);
+        Assert.Single(l_oBalances);
+
+        l_iCount = 0;
+        var l_oTransactions = l_oIntraday.IntradayTransactionList(User(), new INTRASTMT.sqlparamstrn { sortedColumn = "ACCOUNT", sortOrder = "ASC", pageSize = 10, currentPage = 1, bGetCount = true,
+            filter = new INTRASTMT.sqlfiltertrn { searchdebname = "JANE" } }, ref l_iCount);
+        Assert.Equal(1, l_iCount);
+        Assert.Equal("E2E-INTRA-1", l_oTransactions[0].reference);
+        Assert.Equal("Order 7", l_oTransactions[0].otherinfos.reminfo);
+
+        l_iCount = 0;
+        var l_oDetails = l_oIntraday.IntradayDetailList(User(), new INTRASTMT.sqlparamsdet { sortedColumn = "", sortOrder = "ASC", pageSize = 10, currentPage = 1, bGetCount = true,
+            filter = new INTRASTMT.sqlfilterdet { identry = l_oTransactions[0].identry.ToString() } }, ref l_iCount);
+        Assert.Equal("JANE ROE", l_oDetails[0].otherinfos.debname);
+    }
+
+    [Fact]
+    public void NotificationsAreListedWithTransactionsAndDetails()
+    {
+        Import("notification.json", 3, "JSON");
+        OPESTMT l_oOperation = new OPESTMT(Widgets(), "SELFWORKING", "", User()) { DsnFi = User().ActiveConnection };
+        int l_iCount = 0;
+        var l_oTransactions = l_oOperation.OperationTransactionList(User(), new OPESTMT.sqlparamstrn { sortedColumn = "ACCOUNT", sortOrder = "ASC", pageSize = 10, currentPage = 1, bGetCount = true, filter = new OPESTMT.sqlfiltertrn() }, ref l_iCount);
+        Assert.Equal("MDT-9", l_oTransactions[0].otherinfos.mdtid);
+
+        l_iCount = 0;
+        var l_oDetails = l_oOperation.OperationDetailList(User(), new OPESTMT.sqlparamsdet { sortedColumn = "", sortOrder = "ASC", pageSize = 10, currentPage = 1, bGetCount = true,
+            filter = new OPESTMT.sqlfilterdet { identry = l_oTransactions[0].identry.ToString() } }, ref l_iCount);
+        Assert.Equal("ENERGY CO", l_oDetails[0].otherinfos.credname);
+
+        l_iCount = 0;
+        Assert.Single(l_oOperation.OperationNotificationsList(User(), new OPESTMT.sqlparamsnotif { sortedColumn = "ACCOUNT", sortOrder = "ASC", pageSize = 10, currentPage = 1, bGetCount = true, filter = new OPESTMT.sqlfilternotif() }, ref l_iCount));
+    }
+
+    [Fact]
+    public void DirectDebitDataIsWrittenForControl()
+    {
+        Import("notification.json", 3, "JSON");
+        string l_strFile = Path.Combine(Path.GetTempPath(), Guid.NewGuid() + "_prelev.json");
+        new OPESTMT(Widgets(), "SELFWORKING", "", User()).OperationGetDataToCtrl(User(), l_strFile, "2000-01-01 00:00:00", "PRELEV");
+        Assert.StartsWith("{\"datalist\":", File.ReadAllText(l_strFile));
+    }
+
+    [Fact]
+    public void StatusFilesRemittancesAndTransactionsAreListed()
+    {
+        Import("status.json", 5, "JSON");
+        STATUSSTMT l_oStatus = new STATUSSTMT(Widgets(), "SELFWORKING", "", User());
+        int l_iCount = 0;
+        var l_oFiles = l_oStatus.StatusFilesList(User(), new STATUSSTMT.sqlparamsfile { sortedColumn = "BANK", sortOrder = "ASC", pageSize = 10, currentPage = 1, bGetCount = true, filter = new STATUSSTMT.sqlfilterfile() }, ref l_iCount);
+        Assert.Equal("PART", l_oFiles[0].status);
+        Assert.Equal(2, l_oFiles[0].nbtrn);
+
+        l_iCount = 0;
+        var l_oRemittances = l_oStatus.StatusRemittancesList(User(), new STATUSSTMT.sqlparamsremittance { sortedColumn = "BANK", sortOrder = "ASC", pageSize = 10, currentPage = 1, bGetCount = true,
+            filter = new STATUSSTMT.sqlfilterremittance { remid = "REM-001", amount1type = ">=", amount1 = "299.99" } }, ref l_iCount);
+        Assert.Equal(1, l_iCount);
+        Assert.Equal(2, l_oRemittances[0].idstatus.Count);
+
+        l_iCount = 0;
+        var l_oTransactions = l_oStatus.StatusTransactionsList(User(), new STATUSSTMT.sqlparamstransaction { sortedColumn = "TRNID", sortOrder = "ASC", pageSize = 10, currentPage = 1, bGetCount = true,
+            filter = new STATUSSTMT.sqlfiltertransaction { status = "RJCT" } }, ref l_iCount);
+        Assert.Equal("AC04", l_oTransactions[0].statusreasoncode);
+        Assert.Equal("SUPPLIER B", l_oTransactions[0].otherinfos.credname);
+    }
+
+    [Fact]
+    public void OptionsOfIntradayOperationAndStatusAreSaved()
+    {
+        new INTRASTMT(Widgets(), "SELFWORKING", "", User()).IntradayOptionsSave(User(), new List<INTRASTMT.IntradayOption> { new INTRASTMT.IntradayOption { name = "cols", value = "a,b" } });
+        var l_oIntra = new List<INTRASTMT.IntradayOption>();
+        new INTRASTMT(Widgets(), "SELFWORKING", "", User()).IntradayOptionsGet(User(), ref l_oIntra);
+        Assert.Equal("a,b", l_oIntra[0].value);
+
+        new OPESTMT(Widgets(), "SELFWORKING", "", User()).OperationOptionsSave(User(), new List<OPESTMT.OperationOption> { new OPESTMT.OperationOption { name = "cols", value = "c" } });
+        var l_oOpe = new List<OPESTMT.OperationOption>();
+        new OPESTMT(Widgets(), "SELFWORKING", "", User()).OperationOptionsGet(User(), ref l_oOpe);
+        Assert.Equal("c", l_oOpe[0].value);
+
+        new STATUSSTMT(Widgets(), "SELFWORKING", "", User()).StatusOptionsSave(User(), new List<STATUSSTMT.StatusOption> { new STATUSSTMT.StatusOption { name = "cols", value = "d" } });
+        var l_oSts = new List<STATUSSTMT.StatusOption>();
+        new STATUSSTMT(Widgets(), "SELFWORKING", "", User()).StatusOptionsGet(User(), ref l_oSts);
+        Assert.Equal("d", l_oSts[0].value);
+    }
+
+    [Fact]
+    public void StatementsMovementsAndOperationsArePrintedToPdf()
+    {
+        Import("statement.json", 1, "JSON");
+        Import("intraday.json", 2, "JSON");
+        Import("notification.json", 3, "JSON");
+        string l_strDsn = User().ActiveConnection;
+        string l_strStmt = Path.Combine(Path.GetTempPath(), Guid.NewGuid() + "_publishing.pdf");
+        new ACCTSTMT(Widgets(), "SELFWORKING", "", User()) { DsnFi = l_strDsn }.PublishingPdf("STMTACCOUNT", new[] { TestEnv.Scalar("SELECT IDSTMT FROM DTSACCTSTMT_STATEMENT").ToString() }, l_strStmt);
+        Assert.StartsWith("%PDF", File.ReadAllText(l_strStmt));
+        string l_strIntra = Path.Combine(Path.GetTempPath(), Guid.NewGuid() + "_publishing.pdf");
+        new INTRASTMT(Widgets(), "SELFWORKING", "", User()) { DsnFi = l_strDsn }.PublishingPdf("TRNINTRADAY", new[] { TestEnv.Scalar("SELECT MIN(IDENTRY) FROM DTSACCTRPT_ENTRY").ToString() }, l_strIntra);
+        Assert.StartsWith("%PDF", File.ReadAllText(l_strIntra));
+        string l_strOpe = Path.Combine(Path.GetTempPath(), Guid.NewGuid() + "_publishing.pdf");
+        new OPESTMT(Widgets(), "SELFWORKING", "", User()) { DsnFi = l_strDsn }.PublishingPdf("TRNOPE", new[] { TestEnv.Scalar("SELECT MIN(IDENTRY) FROM DTSACCTNTF_ENTRY").ToString() }, l_strOpe);
+        Assert.StartsWith("%PDF", File.ReadAllText(l_strOpe));
+    }
+}

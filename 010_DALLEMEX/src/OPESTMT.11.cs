@@ -96,7 +96,7 @@ namespace DALLEMEX
                     oRSCommand.ActiveConnection = oRSConn;
                     oRSCommand.CommandText = string.Format("SELECT COUNT(*) FROM {0}", sqlfilter);
                     oRSHisto = oRSCommand.Execute();
-                    if (!oRSHisto.EOF) p_iCount = oRSHisto.Fields[0].Value;
+                    if (!oRSHisto.EOF) p_iCount = (int)oRSHisto.Fields[0].Value;
                 }
 
                 oRSConn.Close();

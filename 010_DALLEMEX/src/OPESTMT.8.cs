@@ -61,7 +61,7 @@ namespace DALLEMEX
                     DBCmd.ActiveConnection = DBConn;
                     DBCmd.CommandText = string.Format("SELECT COUNT(*) FROM {0}", sGroupHisto);
                     DBRst = DBCmd.Execute();
-                    if (!DBRst.EOF) p_iCount = DBRst.Fields[0].Value;
+                    if (!DBRst.EOF) p_iCount = (int)DBRst.Fields[0].Value;
                 }
                 DBConn.Close();
                 DBConn = null;                

@@ -1,6 +1,6 @@
 // Stand-in for Microsoft ADO (COM, ADODB): Command, run through System.Data.Odbc. The command text goes through
-// SqlRewriter first (the Oracle constructs MariaDB in sql_mode=ORACLE cannot run); the `?` markers take the
-// parameters by position.
+// SqlRewriter first (the Oracle constructs MariaDB in sql_mode=ORACLE cannot run; a session setting with nothing
+// to do there is not sent); the `?` markers take the parameters by position.
 using System;
 using System.Linq;
 using System.Data;
@@ -107,6 +107,11 @@ namespace ADODB
         {
             int l_iReturning;
             string l_strSql = SqlRewriter.Rewrite(CommandText, out l_iReturning);
+            if (l_strSql == null)
+            {
+                RecordsAffected = 0;
+                return new Recordset();
+            }
             if (CommandType == CommandTypeEnum.adCmdStoredProc)
                 l_strSql = "{call " + l_strSql + "(" + string.Join(",", new string[m_oParameters.Count].Select(s => "?")) + ")}";
 

@@ -7,6 +7,15 @@
 //   TO_NCHAR(x, 'TM')                            ->  TO_NCHAR(x)
 //   TO_CHAR(x)  (one argument: a number)         ->  TO_NCHAR(x)
 //   CAST(x AS NVARCHAR2(n))                      ->  CAST(x AS VARCHAR2(n))
+//   ALTER SESSION SET NLS_NUMERIC_CHARACTERS = '.…' ->  nothing to run (MariaDB's decimal separator is '.')
+//   ALTER SESSION SET "_optimizer_push_pred_cost_based" = FALSE  ->  nothing to run (an Oracle optimizer setting)
+// and the scalar subqueries over a derived table whose selects refer to the outer query (Oracle resolves them,
+// MariaDB answers "Unknown column"):
+//   (SELECT COUNT(*) FROM (SELECT c FROM … WHERE … GROUP BY c) t)
+//                          ->  (SELECT COUNT(DISTINCT c) + COUNT(DISTINCT CASE WHEN c IS NULL THEN 1 END) FROM … WHERE …)
+//   (SELECT MIN(f(c)) FROM (SELECT e1 AS c FROM … UNION ALL SELECT e2 FROM …) t)
+//                          ->  LEAST(COALESCE(v1, v2), COALESCE(v2, v1)), vi = (SELECT MIN(f(ei)) FROM …)
+//                              (vi = (SELECT f(ei) FROM …) where ei is itself an aggregate; MAX: GREATEST)
 using System;
 using System.Collections.Generic;
 using System.Text;
@@ -21,15 +30,24 @@ namespace ADODB
         private static readonly Regex m_rxWithinGroup = new Regex(@"\G\s*WITHIN\s+GROUP\s*\(", RegexOptions.IgnoreCase);
         private static readonly Regex m_rxReturning = new Regex(@"\bRETURNING\s+([\w.]+)\s+INTO\s+(\?|\w+)", RegexOptions.IgnoreCase);
         private static readonly Regex m_rxNVarchar2 = new Regex(@"\bAS\s+NVARCHAR2\s*\(", RegexOptions.IgnoreCase);
+        private static readonly Regex m_rxAlterSession = new Regex(@"^\s*ALTER\s+SESSION\s+SET\s+(NLS_NUMERIC_CHARACTERS\s*=\s*'\.[^']?'|""_optimizer_push_pred_cost_based""\s*=\s*FALSE)\s*;?\s*$", RegexOptions.IgnoreCase);
+        private static readonly Regex m_rxScalarAggregate = new Regex(@"\(\s*SELECT\s+(COUNT|MIN|MAX)\s*\(", RegexOptions.IgnoreCase);
+        private static readonly Regex m_rxFromDerived = new Regex(@"\G\s*FROM\s*\(", RegexOptions.IgnoreCase);
+        private static readonly Regex m_rxAliasClose = new Regex(@"\G\s*(?:AS\s+)?\w+\s*\)", RegexOptions.IgnoreCase);
+        private static readonly Regex m_rxKeyword = new Regex(@"\b(SELECT|FROM|UNION\s+ALL|UNION|GROUP\s+BY|HAVING|ORDER\s+BY)\b", RegexOptions.IgnoreCase);
+        private static readonly Regex m_rxAggregateCall = new Regex(@"^\s*(MIN|MAX|SUM|COUNT|AVG)\s*\(", RegexOptions.IgnoreCase);
         #endregion
 
         #region Rewrite
         // p_iReturning: position (0-based, among the `?` markers) of the marker of RETURNING … INTO ?, else -1.
+        // Returns null for a statement that has nothing to do on MariaDB.
         internal static string Rewrite(string p_strSql, out int p_iReturning)
         {
             p_iReturning = -1;
             if (string.IsNullOrEmpty(p_strSql))
                 return p_strSql;
+            if (m_rxAlterSession.IsMatch(p_strSql))
+                return null;
 
             string l_strSql = p_strSql;
             int l_iStart = 0;
@@ -88,6 +106,25 @@ namespace ADODB
             // CAST(x AS NVARCHAR2(n))
             l_strSql = m_ReplaceInCode(l_strSql, m_rxNVarchar2, m => "AS VARCHAR2(");
 
+            // Scalar subqueries over correlated derived tables
+            l_iStart = 0;
+            while (true)
+            {
+                string l_strMask = m_Mask(l_strSql);
+                Match l_oMatch = m_rxScalarAggregate.Match(l_strMask, l_iStart);
+                if (!l_oMatch.Success)
+                    break;
+                int l_iEnd;
+                string l_strNew = m_RewriteScalarAggregate(l_strSql, l_strMask, l_oMatch, out l_iEnd);
+                if (l_strNew == null)
+                {
+                    l_iStart = l_oMatch.Index + 1;
+                    continue;
+                }
+                l_strSql = l_strSql.Substring(0, l_oMatch.Index) + l_strNew + l_strSql.Substring(l_iEnd);
+                l_iStart = l_oMatch.Index + 1;
+            }
+
             // RETURNING col INTO ? / var
             while (true)
             {
@@ -111,6 +148,178 @@ namespace ADODB
                     break;
             }
             return l_strSql;
+        }
+        #endregion
+
+        #region Correlated derived tables
+        // p_oMatch: "(SELECT COUNT(" / "(SELECT MIN(" / "(SELECT MAX(" at the start of a scalar subquery. Returns its
+        // MariaDB form and the end of the subquery (after its closing parenthesis), or null where the subquery has
+        // another shape.
+        private static string m_RewriteScalarAggregate(string p_strSql, string p_strMask, Match p_oMatch, out int p_iEnd)
+        {
+            p_iEnd = -1;
+            string l_strAggregate = p_oMatch.Groups[1].Value.ToUpperInvariant();
+            int l_iArgOpen = p_oMatch.Index + p_oMatch.Length - 1;
+            int l_iArgClose = m_FindClose(p_strMask, l_iArgOpen);
+            if (l_iArgClose < 0)
+                return null;
+            string l_strArg = p_strSql.Substring(l_iArgOpen + 1, l_iArgClose - l_iArgOpen - 1);
+            Match l_oFrom = m_rxFromDerived.Match(p_strMask, l_iArgClose + 1);
+            if (!l_oFrom.Success)
+                return null;
+            int l_iDerivedOpen = l_oFrom.Index + l_oFrom.Length - 1;
+            int l_iDerivedClose = m_FindClose(p_strMask, l_iDerivedOpen);
+            if (l_iDerivedClose < 0)
+                return null;
+            Match l_oAlias = m_rxAliasClose.Match(p_strMask, l_iDerivedClose + 1);
+            if (!l_oAlias.Success)
+                return null;
+            p_iEnd = l_oAlias.Index + l_oAlias.Length;
+
+            List<string> l_lstBranches = m_SplitUnionAll(p_strSql, p_strMask, l_iDerivedOpen + 1, l_iDerivedClose);
+            if (l_lstBranches == null)
+                return null;
+
+            if (l_strAggregate == "COUNT")
+            {
+                // COUNT(*) of the groups of one column: the distinct values, and one more for the NULL group.
+                if (l_strArg.Trim() != "*" || l_lstBranches.Count != 1)
+                    return null;
+                string l_strItem, l_strFrom, l_strGroupBy;
+                if (!m_SplitSelect(l_lstBranches[0], out l_strItem, out l_strFrom, out l_strGroupBy) || l_strGroupBy == null)
+                    return null;
+                string l_strColumn = l_strItem.Trim();
+                if (!string.Equals(l_strColumn, l_strGroupBy.Trim(), StringComparison.OrdinalIgnoreCase) || !Regex.IsMatch(l_strColumn, @"^[\w.]+$"))
+                    return null;
+                return "(SELECT COUNT(DISTINCT " + l_strColumn + ") + COUNT(DISTINCT CASE WHEN " + l_strColumn + " IS NULL THEN 1 END) FROM " + l_strFrom + ")";
+            }
+
+            // MIN / MAX over a UNION ALL: one scalar subquery per branch, the least / greatest of those not NULL.
+            if (l_lstBranches.Count < 2 || m_Mask(l_strArg).IndexOf('?') >= 0)
+                return null;
+            string l_strColumnName = null;
+            List<string> l_lstValues = new List<string>();
+            foreach (string l_strBranch in l_lstBranches)
+            {
+                string l_strItem, l_strFrom, l_strGroupBy;
+                if (m_Mask(l_strBranch).IndexOf('?') >= 0 || !m_SplitSelect(l_strBranch, out l_strItem, out l_strFrom, out l_strGroupBy) || l_strGroupBy != null)
+                    return null;
+                string l_strAs;
+                string l_strExpr = m_SplitAlias(l_strItem, out l_strAs);
+                if (l_strColumnName == null)
+                {
+                    l_strColumnName = l_strAs;
+                    if (l_strColumnName == null)
+                        return null;
+                }
+                string l_strValue = Regex.Replace(l_strArg, @"(?<![\w.])(?:\w+\.)?" + Regex.Escape(l_strColumnName) + @"(?!\w)", m => "(" + l_strExpr + ")", RegexOptions.IgnoreCase);
+                if (m_IsAggregateCall(l_strExpr))
+                    l_lstValues.Add("(SELECT " + l_strValue + " FROM " + l_strFrom + ")");
+                else
+                    l_lstValues.Add("(SELECT " + l_strAggregate + "(" + l_strValue + ") FROM " + l_strFrom + ")");
+            }
+            List<string> l_lstChoices = new List<string>();
+            for (int l_iFirst = 0; l_iFirst < l_lstValues.Count; l_iFirst++)
+            {
+                List<string> l_lstOrder = new List<string>();
+                for (int l_iValue = 0; l_iValue < l_lstValues.Count; l_iValue++)
+                    l_lstOrder.Add(l_lstValues[(l_iFirst + l_iValue) % l_lstValues.Count]);
+                l_lstChoices.Add("COALESCE(" + string.Join(", ", l_lstOrder) + ")");
+            }
+            return (l_strAggregate == "MIN" ? "LEAST(" : "GREATEST(") + string.Join(", ", l_lstChoices) + ")";
+        }
+
+        // The SELECTs of a UNION ALL between p_iStart and p_iEnd (one where there is no UNION); null where a plain UNION
+        // stands there.
+        private static List<string> m_SplitUnionAll(string p_strSql, string p_strMask, int p_iStart, int p_iEnd)
+        {
+            List<string> l_lstBranches = new List<string>();
+            int l_iBranch = p_iStart;
+            foreach (Match l_oKeyword in m_KeywordsAtTop(p_strMask, p_iStart, p_iEnd))
+            {
+                string l_strKeyword = Regex.Replace(l_oKeyword.Value.ToUpperInvariant(), @"\s+", " ");
+                if (l_strKeyword == "UNION")
+                    return null;
+                if (l_strKeyword == "UNION ALL")
+                {
+                    l_lstBranches.Add(p_strSql.Substring(l_iBranch, l_oKeyword.Index - l_iBranch));
+                    l_iBranch = l_oKeyword.Index + l_oKeyword.Length;
+                }
+            }
+            l_lstBranches.Add(p_strSql.Substring(l_iBranch, p_iEnd - l_iBranch));
+            return l_lstBranches;
+        }
+
+        // SELECT item FROM … [GROUP BY column]: false where the select has another shape (several items, DISTINCT,
+        // HAVING, ORDER BY, several GROUP BY columns).
+        private static bool m_SplitSelect(string p_strSelect, out string p_strItem, out string p_strFrom, out string p_strGroupBy)
+        {
+            p_strItem = p_strFrom = p_strGroupBy = null;
+            string l_strMask = m_Mask(p_strSelect);
+            List<Match> l_lstKeywords = m_KeywordsAtTop(l_strMask, 0, l_strMask.Length);
+            if (l_lstKeywords.Count < 2 || l_lstKeywords.Count > 3 || p_strSelect.Substring(0, l_lstKeywords[0].Index).Trim() != "")
+                return false;
+            if (!l_lstKeywords[0].Value.Equals("SELECT", StringComparison.OrdinalIgnoreCase) || !l_lstKeywords[1].Value.Equals("FROM", StringComparison.OrdinalIgnoreCase))
+                return false;
+            int l_iItem = l_lstKeywords[0].Index + l_lstKeywords[0].Length;
+            p_strItem = p_strSelect.Substring(l_iItem, l_lstKeywords[1].Index - l_iItem);
+            if (m_SplitArgs(p_strItem, m_Mask(p_strItem), 0, p_strItem.Length).Count != 1 || Regex.IsMatch(p_strItem, @"^\s*(DISTINCT|ALL)\b", RegexOptions.IgnoreCase))
+                return false;
+            int l_iFrom = l_lstKeywords[1].Index + l_lstKeywords[1].Length;
+            if (l_lstKeywords.Count == 2)
+            {
+                p_strFrom = p_strSelect.Substring(l_iFrom);
+                return true;
+            }
+            if (!Regex.IsMatch(l_lstKeywords[2].Value, @"^GROUP\s+BY$", RegexOptions.IgnoreCase))
+                return false;
+            p_strFrom = p_strSelect.Substring(l_iFrom, l_lstKeywords[2].Index - l_iFrom);
+            p_strGroupBy = p_strSelect.Substring(l_lstKeywords[2].Index + l_lstKeywords[2].Length);
+            return p_strGroupBy.IndexOf(',') < 0;
+        }
+
+        // expr [AS] name -> expr, name; a plain [table.]column -> itself, column; an expression without a name -> itself, null.
+        private static string m_SplitAlias(string p_strItem, out string p_strName)
+        {
+            string l_strItem = p_strItem.Trim();
+            Match l_oAlias = Regex.Match(l_strItem, @"^(.*?[)\w'])\s+(?:AS\s+)?(\w+)$", RegexOptions.IgnoreCase | RegexOptions.Singleline);
+            if (l_oAlias.Success && !l_oAlias.Groups[2].Value.Equals("END", StringComparison.OrdinalIgnoreCase) && m_FindClose("(" + m_Mask(l_oAlias.Groups[1].Value) + ")", 0) == l_oAlias.Groups[1].Value.Length + 1)
+            {
+                p_strName = l_oAlias.Groups[2].Value;
+                return l_oAlias.Groups[1].Value;
+            }
+            Match l_oColumn = Regex.Match(l_strItem, @"^(?:\w+\.)?(\w+)$");
+            p_strName = l_oColumn.Success ? l_oColumn.Groups[1].Value : null;
+            return l_strItem;
+        }
+
+        // MIN(…), MAX(…), SUM(…), COUNT(…), AVG(…) as the whole expression.
+        private static bool m_IsAggregateCall(string p_strExpr)
+        {
+            string l_strMask = m_Mask(p_strExpr);
+            Match l_oCall = m_rxAggregateCall.Match(l_strMask);
+            return l_oCall.Success && m_FindClose(l_strMask, l_oCall.Index + l_oCall.Length - 1) == l_strMask.TrimEnd().Length - 1;
+        }
+
+        // The keywords of m_rxKeyword outside parentheses between p_iStart and p_iEnd.
+        private static List<Match> m_KeywordsAtTop(string p_strMask, int p_iStart, int p_iEnd)
+        {
+            List<Match> l_lstKeywords = new List<Match>();
+            int l_iDepth = 0;
+            int l_iPos = p_iStart;
+            foreach (Match l_oKeyword in m_rxKeyword.Matches(p_strMask.Substring(0, p_iEnd), p_iStart))
+            {
+                for (; l_iPos < l_oKeyword.Index; l_iPos++)
+                {
+                    if (p_strMask[l_iPos] == '(')
+                        l_iDepth++;
+                    else if (p_strMask[l_iPos] == ')')
+                        l_iDepth--;
+                }
+                if (l_iDepth == 0)
+                    l_lstKeywords.Add(l_oKeyword);
+            }
+            return l_lstKeywords;
         }
         #endregion
 

@@ -10,7 +10,8 @@
 //   - connection strings are not echoed; the other arguments are the data of a work that has neither.
 // An input with no output named gives "<input>.out" and the error file "<input>.ERR". Each output receives the
 // first input as it is, a PDF of its text, or the text of the selected rows / arguments. The work
-// RALMEDEX/DTSPAY/JSONPYSXA_TO_XMLPYDTS converts for real (JsonPaymentToXml).
+// RALMEDEX/DTSPAY/JSONPYSXA_TO_XMLPYDTS converts for real (JsonPaymentToXml), as do the works
+// CAMT053/CAMT054/PAIN002_2_NEXTBKMVT, which write "<output>.0", "<output>.1", … (IsoXmlToJson).
 using System;
 using System.Collections.Generic;
 using System.Globalization;
@@ -194,6 +195,12 @@ namespace CFFMTMODLib
                 m_AddTrace("Input [" + m_lstInputs[0] + "].");
                 int l_iCount = JsonPaymentToXml.Convert(m_lstInputs[0], m_lstOutputs[0]);
                 m_AddTrace(l_iCount + " payment(s) written to [" + m_lstOutputs[0] + "].");
+            }
+            else if (IsoXmlToJson.Handles(m_strWork) && m_lstInputs.Count > 0 && m_lstOutputs.Count > 0)
+            {
+                m_AddTrace("Input [" + m_lstInputs[0] + "].");
+                int l_iCount = IsoXmlToJson.Convert(m_strWork, m_lstInputs[0], m_lstOutputs[0]);
+                m_AddTrace(l_iCount + " output(s) written to [" + m_lstOutputs[0] + ".0" + (l_iCount > 1 ? " .. ." + (l_iCount - 1) : "") + "].");
             }
             else
             {

@@ -9,7 +9,7 @@ public class AccountTests : StmtTestBase
 {
     public AccountTests()
     {
-        Import("statement.json", 1, "JSON");
+        Import("statement.xml", 1, "CAMT053");
     }
 
     private static ACCTSTMT Account()
@@ -37,6 +37,7 @@ public class AccountTests : StmtTestBase
             var l_oBalances = Account().AccountBalancesList(User(), Balances("ACCOUNT"), ref l_iCount, l_bOpeDate, false);
             Assert.Equal(1, l_iCount);
             Assert.Equal(_ACCOUNT_, l_oBalances[0].account);
+            Assert.Equal("1,137.50", l_oBalances[0].calcclosingamount);
 
             l_iCount = 0;
             Assert.Single(Account().AccountBankBalancesList(User(), Balances("BANK"), ref l_iCount, l_bOpeDate, false));

@@ -29,7 +29,7 @@ public class ImportTests : StmtTestBase
     [Fact]
     public void NotificationIsImported()
     {
-        string l_strReport = Import("notification.json", 3, "JSON");
+        string l_strReport = Import("notification.xml", 3, "CAMT054");
         Assert.Contains("\"status\":\"created\"", l_strReport.Replace(" ", ""));
         Assert.Equal(1L, Convert.ToInt64(TestEnv.Scalar("SELECT COUNT(*) FROM DTSACCTNTF_ENTRY")));
         Assert.Equal(1L, Convert.ToInt64(TestEnv.Scalar("SELECT COUNT(*) FROM DTSACCTNTF_ENTRYDETAILS WHERE CREDITORNAME = 'ENERGY CO'")));
@@ -38,7 +38,7 @@ public class ImportTests : StmtTestBase
     [Fact]
     public void StatusFileIsImported()
     {
-        string l_strReport = Import("status.json", 5, "JSON");
+        string l_strReport = Import("status.xml", 5, "PAIN002");
         Assert.Contains("\"status\":\"created\"", l_strReport.Replace(" ", ""));
         Assert.Equal(1L, Convert.ToInt64(TestEnv.Scalar("SELECT COUNT(*) FROM DTSACCTSTATUS_REMITTANCE")));
         Assert.Equal(2L, Convert.ToInt64(TestEnv.Scalar("SELECT COUNT(*) FROM DTSACCTSTATUS_TRANSACTIONS")));

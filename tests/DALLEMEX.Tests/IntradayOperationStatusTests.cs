@@ -33,7 +33,7 @@ public class IntradayOperationStatusTests : StmtTestBase
     [Fact]
     public void NotificationsAreListedWithTransactionsAndDetails()
     {
-        Import("notification.json", 3, "JSON");
+        Import("notification.xml", 3, "CAMT054");
         OPESTMT l_oOperation = new OPESTMT(Widgets(), "SELFWORKING", "", User()) { DsnFi = User().ActiveConnection };
         int l_iCount = 0;
         var l_oTransactions = l_oOperation.OperationTransactionList(User(), new OPESTMT.sqlparamstrn { sortedColumn = "ACCOUNT", sortOrder = "ASC", pageSize = 10, currentPage = 1, bGetCount = true, filter = new OPESTMT.sqlfiltertrn() }, ref l_iCount);
@@ -45,13 +45,31 @@ public class IntradayOperationStatusTests : StmtTestBase
         Assert.Equal("ENERGY CO", l_oDetails[0].otherinfos.credname);
 
         l_iCount = 0;
-        Assert.Single(l_oOperation.OperationNotificationsList(User(), new OPESTMT.sqlparamsnotif { sortedColumn = "ACCOUNT", sortOrder = "ASC", pageSize = 10, currentPage = 1, bGetCount = true, filter = new OPESTMT.sqlfilternotif() }, ref l_iCount));
+        Assert.Single(l_oOperation.OperationNotificationsList(User(), Notifications("ACCOUNT", new OPESTMT.sqlfilternotif()), ref l_iCount));
+        l_iCount = 0;
+        Assert.Equal(1, l_oOperation.OperationConsolidatedNotificationsList(User(), Notifications("GROUP", new OPESTMT.sqlfilternotif()), ref l_iCount)[0].nbtype);
+        l_iCount = 0;
+        var l_oBank = l_oOperation.OperationBankNotificationsList(User(), Notifications("BANK", new OPESTMT.sqlfilternotif()), ref l_iCount)[0];
+        Assert.Equal(1, l_oBank.nbtype);
+
+        var l_oHisto = new OPESTMT.sqlfilternotif { origin = _ORIGIN_, group = "GRP-MAIN", bank = l_oBank.bank, account = _ACCOUNT_, accountcurr = "EUR" };
+        l_iCount = 0;
+        Assert.Equal(1, l_oOperation.OperationNotificationsHisto(User(), Notifications("", l_oHisto), ref l_iCount)[0].nbtype);
+        l_iCount = 0;
+        Assert.NotEmpty(l_oOperation.OperationBankNotificationsHisto(User(), Notifications("", l_oHisto), ref l_iCount));
+        l_iCount = 0;
+        Assert.Equal(1, l_oOperation.OperationConsolidatedNotificationsHisto(User(), Notifications("", l_oHisto), ref l_iCount)[0].nbtype);
+    }
+
+    private static OPESTMT.sqlparamsnotif Notifications(string p_strSortedColumn, OPESTMT.sqlfilternotif p_oFilter)
+    {
+        return new OPESTMT.sqlparamsnotif { sortedColumn = p_strSortedColumn, sortOrder = "ASC", pageSize = 10, currentPage = 1, bGetCount = true, filter = p_oFilter };
     }
 
     [Fact]
     public void DirectDebitDataIsWrittenForControl()
     {
-        Import("notification.json", 3, "JSON");
+        Import("notification.xml", 3, "CAMT054");
         string l_strFile = Path.Combine(Path.GetTempPath(), Guid.NewGuid() + "_prelev.json");
         new OPESTMT(Widgets(), "SELFWORKING", "", User()).OperationGetDataToCtrl(User(), l_strFile, "2000-01-01 00:00:00", "PRELEV");
         Assert.StartsWith("{\"datalist\":", File.ReadAllText(l_strFile));
@@ -60,7 +78,7 @@ public class IntradayOperationStatusTests : StmtTestBase
     [Fact]
     public void StatusFilesRemittancesAndTransactionsAreListed()
     {
-        Import("status.json", 5, "JSON");
+        Import("status.xml", 5, "PAIN002");
         STATUSSTMT l_oStatus = new STATUSSTMT(Widgets(), "SELFWORKING", "", User());
         int l_iCount = 0;
         var l_oFiles = l_oStatus.StatusFilesList(User(), new STATUSSTMT.sqlparamsfile { sortedColumn = "BANK", sortOrder = "ASC", pageSize = 10, currentPage = 1, bGetCount = true, filter = new STATUSSTMT.sqlfilterfile() }, ref l_iCount);
@@ -104,7 +122,7 @@ public class IntradayOperationStatusTests : StmtTestBase
     {
         Import("statement.json", 1, "JSON");
         Import("intraday.json", 2, "JSON");
-        Import("notification.json", 3, "JSON");
+        Import("notification.xml", 3, "CAMT054");
         string l_strDsn = User().ActiveConnection;
         string l_strStmt = Path.Combine(Path.GetTempPath(), Guid.NewGuid() + "_publishing.pdf");
         new ACCTSTMT(Widgets(), "SELFWORKING", "", User()) { DsnFi = l_strDsn }.PublishingPdf("STMTACCOUNT", new[] { TestEnv.Scalar("SELECT IDSTMT FROM DTSACCTSTMT_STATEMENT").ToString() }, l_strStmt);

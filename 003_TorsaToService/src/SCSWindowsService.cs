@@ -829,16 +829,27 @@ namespace TorsaTo.Service
                 NameValueCollection appSettings =
                    (NameValueCollection)System.Configuration.ConfigurationManager.GetSection("ApplicationSettings");
 
+                // Mono's registry loses a key's values when another thread closes the same key at
+                // that moment: the install path the payment and statement workers read once is read
+                // here, before their threads start together.
+                new PayTasks();
+                new StmtTasks();
+
                 // Pay tasks are created before AF tasks. Line 764 hands AfTasks the Pay Task3
                 // events, which CreatePayTasks has populated by then.
                 CreatePayTasks(appSettings);
 
                 CreateApifmtTasks(appSettings);
 
+                // The statement workers pick their workgroups with the widget model, so it is set
+                // before they are created.
+                if (!string.IsNullOrWhiteSpace(appSettings["defaultwidgetmodel"].ToString()))
+                    StmtTasks.DefaultWidgetModel = "{\"defaultwidgetmodel\":" + appSettings["defaultwidgetmodel"].ToString() + "}";
+
                 CreateStmtTasks(appSettings);
 
-                CreateAfTasks(appSettings);
                 AfTasks.ShutdownPayEventTask3 = shutdownPayEventTask3;
+                CreateAfTasks(appSettings);
 
                 // The transport user defaults to "XRT" like the worker users, but only when the
                 // key is present and blank.
@@ -1404,7 +1415,7 @@ namespace TorsaTo.Service
                 // On the first pass the execution worker is not woken, because Task2 already runs
                 // its own first pass without waiting.
                 if (!l_bAssembly)
-                    shutdownPayEventTask2[p_strWorkGroup].Set();
+                    { if (shutdownPayEventTask2.ContainsKey(p_strWorkGroup)) shutdownPayEventTask2[p_strWorkGroup].Set(); }
                 else
                     l_bAssembly = false;
                 if (l_bMoreWork)
@@ -1478,7 +1489,7 @@ namespace TorsaTo.Service
                     shutdownStmtEventTask1[p_strWorkGroup].WaitOne();
                 l_oPayTasks.ImportStmt(p_strWorkGroup, ref l_bMoreWork);
                 if (!l_bImport)
-                    shutdownStmtEventTask4[p_strWorkGroup].Set();
+                    { if (shutdownStmtEventTask4.ContainsKey(p_strWorkGroup)) shutdownStmtEventTask4[p_strWorkGroup].Set(); }
                 else
                     l_bImport = false;
 
@@ -1525,7 +1536,7 @@ namespace TorsaTo.Service
                 shutdownStmtEventTask3[p_strWorkGroup].WaitOne(waitStmtForJobTaskIII);
                 l_oPayTasks.CreateRptJobStmt(p_strWorkGroup, ref l_bJobStmt);
                 if (l_bJobStmt)
-                    shutdownStmtEventTask2[p_strWorkGroup].Set();
+                    if (shutdownStmtEventTask2.ContainsKey(p_strWorkGroup)) shutdownStmtEventTask2[p_strWorkGroup].Set();
             }
         }
         /// <summary>

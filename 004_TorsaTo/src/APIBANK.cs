@@ -24,6 +24,7 @@ namespace TorsaTo
     /// <summary>
     /// This class implements the interface IAPIBANK defined in the WCF service - CYVOVO
     /// </summary>
+    [ServiceBehavior(InstanceContextMode = InstanceContextMode.PerCall)]
     [ValidateDataAnnotationsBehavior]
     [SwaggerWcf("/CYVOVO")]
     public class APIBANK : IAPIBANK
@@ -387,7 +388,7 @@ namespace TorsaTo
 
                 int totalRecords = 0;
 
-                oResp.srvclist = oAB.SrvcList(oSrvcParams, out totalRecords).srvcs;
+                oResp.srvclist = oAB.SrvcList(oSrvcParams, ref totalRecords).srvcs;
                 oResp.totalRecords = totalRecords;
             }
             catch (Exception oErr)

@@ -8,15 +8,7 @@ using System.ServiceModel;
 using System.ServiceModel.Web;
 using System.Runtime.Serialization;
 
-using COMMONCRYPT;
 using UMAPILib;
-using BANKSTATEMENT;
-using TRANSPORT;
-using APIBANK;
-using VALIDATIONBANKSTATEMENT;
-using LOGINAUTH;
-using XRTLOGIN;
-using DTS;
 using SwaggerWcf.Attributes;
 using DevTrends.WCFDataAnnotations;
 using System.ComponentModel.DataAnnotations;

@@ -1,15 +1,12 @@
 using DevTrends.WCFDataAnnotations;
-using DTS;
 using SELLATOR;
 using CYVOVO;
 using DALLEMEX;
-using DALLEMEX.DELETESTMT;
-using DALLEMEX.GRPSTMT;
-using DALLEMEX.REPORTSTMT;
+using static DALLEMEX.DELETESTMT;
+using static DALLEMEX.GRPSTMT;
+using static DALLEMEX.REPORTSTMT;
 using DTSCOMMONPAY;
 using ZALDALIN;
-using DTSTRANSPORT;
-using Sage.X3.Encoder;
 using SwaggerWcf.Attributes;
 using System;
 using System.Collections.Generic;

@@ -1,4 +1,4 @@
-using DALLEMEX.DELETESTMT;
+using static DALLEMEX.DELETESTMT;
 using SwaggerWcf.Attributes;
 using System;
 using System.Collections.Generic;

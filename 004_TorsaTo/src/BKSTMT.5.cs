@@ -7,7 +7,6 @@ using System.Data ;
 using System.Data.Odbc ;
 using System.ServiceModel;
 using System.ServiceModel.Web;
-using DTSTRANSPORT;
 using DALLEMEX;
 using DTSCOMMONPAY;
 using UMAPILib;

@@ -1,5 +1,5 @@
-using DALLEMEX.ACCTSTMT;
-using DALLEMEX.INTRASTMT;
+using static DALLEMEX.ACCTSTMT;
+using static DALLEMEX.INTRASTMT;
 using System;
 using System.Collections.Generic;
 using System.ComponentModel.DataAnnotations;
@@ -50,13 +50,8 @@ namespace TorsaTo
         // *********************** API AccountDetailsListGet ************************
 
         // Input parameters
-        public class AccountDetailsListFilter
+        public partial class AccountDetailsListFilter
         {
-            /// <summary>
-            /// This field has no DataMember or validation attributes, unlike the search fields
-            /// below it.
-            /// </summary>
-            public string type { get; set; }
 
             // Le type des autres champs filtres sera forcement un texte, et ce meme en cas de type numerique
             [DataMember(IsRequired = false)]

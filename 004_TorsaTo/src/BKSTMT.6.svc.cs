@@ -10,20 +10,14 @@ using System.ServiceModel.Channels;
 using System.ServiceModel.Web;
 using System.Security.Cryptography;
 using DevTrends.WCFDataAnnotations;
-using Sage.DTSBanking.Commun;
-using static Sage.DTSBanking.Commun.DBBank;
-using static Sage.DTSBanking.AntiFraude;
-using Spr.UMAPILib;
 using System.ServiceModel;
 using DALLEMEX;
-using DALLEMEX.OPESTMT;
+using static DALLEMEX.OPESTMT;
 using SwaggerWcf.Attributes;
 
 
 namespace TorsaTo
 {
-    [ValidateDataAnnotationsBehavior]
-    [SwaggerWcfAttribute(BasePath = "/DTSBKSTMT")]
     public partial class BKSTMT : IBKSTMT
     {
         public class OperationNotificationsTypesReq

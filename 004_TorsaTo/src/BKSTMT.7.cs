@@ -4,7 +4,6 @@ using CYVOVO;
 using DALLEMEX;
 using DTSCOMMONPAY.SERVEROBRLib;
 using ZALDALIN;
-using DTSTRANSPORT;
 using System;
 using System.Collections.Generic;
 using System.ComponentModel.DataAnnotations;

@@ -10,17 +10,10 @@ using SwaggerWcf.Attributes;
 
 namespace TorsaTo
 {
-    [ValidateDataAnnotationsBehavior]
-    [SwaggerWcfAttribute("/DTSBKSTMT")]
     public partial class BKSTMT : IBKSTMT
     {
         public partial class OperationTransactionsListFilter
         {
-            /// <summary>
-            /// Unlike the other filter members, this property carries no validation or Swagger
-            /// attributes.
-            /// </summary>
-            public string type { get; set; }
 
             [DataMember]
             [SwaggerWcfProperty(Example = ">", Required = false, Description = "Transaction Amount 1 type")]

@@ -13,7 +13,6 @@ using System.Linq.Expressions;
 using System.Configuration;
 using DTSCOMMONPAY;
 using ZALDALIN;
-using UMAPI5_XRT;
 using System.Security.Cryptography.X509Certificates;
 using System.Runtime.CompilerServices;
 using System.Runtime.Serialization;
@@ -25,7 +24,6 @@ using System.ComponentModel.DataAnnotations;
 using DALLEMEX;
 using System.Web.Configuration;
 using System.Net.NetworkInformation;
-using XRT.Login;
 using ConfigurationManager = System.Configuration.ConfigurationManager;
 
 namespace TorsaTo
@@ -36,7 +34,6 @@ namespace TorsaTo
 
         public partial class IntradayDetailsListFilter
         {
-            public string type { get; set; } // type filter 
 
             #region Amount2
 

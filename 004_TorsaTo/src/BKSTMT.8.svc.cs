@@ -6,7 +6,7 @@ using System.Runtime.Serialization;
 using System.ServiceModel;
 using System.ServiceModel.Web;
 using DALLEMEX;
-using DALLEMEX.STATUSSTMT;
+using static DALLEMEX.STATUSSTMT;
 using DevTrends.WCFDataAnnotations;
 using SwaggerWcf.Attributes;
 
@@ -465,7 +465,7 @@ namespace TorsaTo
         public class StatusOptionsGetRep
         {
             public Erreur error;
-            public List<StatusOption> options;
+            public List<DALLEMEX.STATUSSTMT.StatusOption> options;
             public bool copyrights = true;
             public List<String> originlist;
             public List<String> banklist;

@@ -8,18 +8,12 @@ using System.ServiceModel.Web;
 using System.ServiceModel;
 using System.ComponentModel.DataAnnotations;
 using System.IO.Compression;
-using Ionic.Zlib;
-using DTS;
-using WCFMessageInspector;
-using WCFParameterInspector;
 using DALLEMEX;
 using SwaggerWcf.Attributes;
 using DevTrends.WCFDataAnnotations;
 
 namespace TorsaTo
 {
-	[ValidateDataAnnotationsBehavior]
-	[SwaggerWcf("/DTSBKSTMT")]
 	public partial class BKSTMT : IBKSTMT
 	{
 		public partial class ExportingExportUpdateReq

@@ -8,7 +8,7 @@ using System.ComponentModel.DataAnnotations;
 // SWAGGER
 using SwaggerWcf.Attributes;
 using UMAPILib;
-using UMAPILib.UmapiEnums;
+using static UMAPILib.UmapiEnums;
 using System.Xml.XPath;
 using DALLEMEX;
 

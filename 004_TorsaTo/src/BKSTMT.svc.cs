@@ -28,6 +28,7 @@ using static UMAPILib.UmapiEnums;
 
 namespace TorsaTo
 {
+    [ServiceBehavior(InstanceContextMode = InstanceContextMode.PerCall)]
     [ValidateDataAnnotationsBehavior]
     [SwaggerWcf("/DTSBKSTMT")]
     public partial class BKSTMT : IBKSTMT
@@ -455,7 +456,7 @@ namespace TorsaTo
                 // bGetCount asks for totalRecords to be filled along with the page of rows.
                 param.bGetCount = p_oReq.bGetCount;
 
-                rep.accountbalancelist = oAccount.AccountConsolidatedBalancesList(m_oLoggedUser, param, out rep.totalRecords, p_oReq.filter.balancetype == "0", p_oReq.filter.useintradays);
+                rep.accountbalancelist = oAccount.AccountConsolidatedBalancesList(m_oLoggedUser, param, ref rep.totalRecords, p_oReq.filter.balancetype == "0", p_oReq.filter.useintradays);
 
                 XPathNavigator nav = m_objNavXmlWidget.SelectSingleNode("/widgets/widget[@n = 'BKACCOUNT']/model[@m = '" + profile + "']");
 
@@ -534,7 +535,7 @@ namespace TorsaTo
                 }
                 param.bGetCount = p_oReq.bGetCount;
 
-                rep.accountbalancelist = oAccount.AccountConsolidatedBalancesHisto(m_oLoggedUser, param, out rep.totalRecords, p_oReq.filter.balancetype == "0", p_oReq.filter.useintradays);
+                rep.accountbalancelist = oAccount.AccountConsolidatedBalancesHisto(m_oLoggedUser, param, ref rep.totalRecords, p_oReq.filter.balancetype == "0", p_oReq.filter.useintradays);
 
                 XPathNavigator nav = m_objNavXmlWidget.SelectSingleNode("/widgets/widget[@n = 'BKACCOUNT']/model[@m = '" + profile + "']");
             }
@@ -592,7 +593,7 @@ namespace TorsaTo
                 }
                 param.bGetCount = p_oReq.bGetCount;
 
-                rep.accountbalancelist = oAccount.AccountBankBalancesList(m_oLoggedUser, param, out rep.totalRecords, p_oReq.filter.balancetype == "0", p_oReq.filter.useintradays);
+                rep.accountbalancelist = oAccount.AccountBankBalancesList(m_oLoggedUser, param, ref rep.totalRecords, p_oReq.filter.balancetype == "0", p_oReq.filter.useintradays);
 
                 XPathNavigator nav = m_objNavXmlWidget.SelectSingleNode("/widgets/widget[@n = 'BKACCOUNT']/model[@m = '" + profile + "']");
 
@@ -663,7 +664,7 @@ namespace TorsaTo
                 }
                 param.bGetCount = p_oReq.bGetCount;
 
-                rep.accountbalancelist = oAccount.AccountBankBalancesHisto(m_oLoggedUser, param, out rep.totalRecords, p_oReq.filter.balancetype == "0", p_oReq.filter.useintradays);
+                rep.accountbalancelist = oAccount.AccountBankBalancesHisto(m_oLoggedUser, param, ref rep.totalRecords, p_oReq.filter.balancetype == "0", p_oReq.filter.useintradays);
 
                 XPathNavigator nav = m_objNavXmlWidget.SelectSingleNode("/widgets/widget[@n = 'BKACCOUNT']/model[@m = '" + profile + "']");
             }

@@ -10,8 +10,6 @@ using SwaggerWcf.Attributes;
 namespace TorsaTo
 {
 
-    [ValidateDataAnnotationsBehavior]
-    [SwaggerWcfAttribute("/DTSBKSTMT")]
     public partial class BKSTMT : IBKSTMT
     {
 

@@ -9,10 +9,9 @@ using System.Runtime.InteropServices;
 using System.ServiceModel;
 using System.Timers;
 using System.Web.Script.Serialization;
-using DTS;
 using SwaggerWcf.Attributes;
 using UMAPILib;
-using UMAPILib.UmapiEnums;
+using static UMAPILib.UmapiEnums;
 
 
 namespace TorsaTo
@@ -748,7 +747,7 @@ namespace TorsaTo
                     oADODBConnection = null;
 
                     // Wake up APIFMT work2
-                    ShutdownApiFmtEventWork2[m_oLoggedUser.Workgroup].Set();
+                    if (ShutdownApiFmtEventWork2.ContainsKey(m_oLoggedUser.Workgroup)) ShutdownApiFmtEventWork2[m_oLoggedUser.Workgroup].Set();
                 }
             }
             catch (System.Exception err)

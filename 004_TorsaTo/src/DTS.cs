@@ -1,6 +1,5 @@
 using ADODB;
 using CFFMTMODLib;
-using DTSTRANSPORT;
 using Microsoft.Win32;
 using Microsoft.Win32.SafeHandles;
 using System;

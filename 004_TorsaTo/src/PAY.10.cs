@@ -11,15 +11,11 @@ using SwaggerWcf.Attributes;
 using DevTrends.WCFDataAnnotations;
 using DTSCOMMONPAY;
 using XRTLogin;
-using sage.xrt;
-using static TorsaTo.SCD;
 using System.IO.Compression;
 using ZALDALIN;
 
 namespace TorsaTo
 {
-    [ValidateDataAnnotationsBehavior]
-    [SwaggerWcf("/DTSPAY")]
     public partial class PAY : IPAY
     {
 

@@ -424,6 +424,11 @@ namespace TorsaTo
             [System.ComponentModel.DataAnnotations.RegularExpression("[A-Za-z0-9\\-]{1,50}", ErrorMessage = "Value is not allowed for attribute '{0}'.")]
             [SwaggerWcfProperty(Example = "37166A42-B400-4672-9F4B-54065E3825DC", Required = true, Description = "It is an guid")]
             public string fileid { get; set; }
+
+            [DataMember]
+            [System.ComponentModel.DataAnnotations.StringLength(256, ErrorMessage = "The attribute '{0}' must be at max {1} characters long.")]
+            [SwaggerWcfProperty(Example = "Duplicate file", Required = false, Description = "Cause of the drop out")]
+            public string cause { get; set; }
         }
         public class PayManageFileDropOutRep
         {

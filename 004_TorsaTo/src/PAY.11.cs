@@ -31,7 +31,7 @@ namespace TorsaTo
         /// Initializes a new instance of the <see cref="EnsureElementInListAttribute"/> class.
         /// </summary>
         /// <param name="list">List of strings.</param>
-        public EnsureElementInListAttribute(string[] list)
+        public EnsureElementInListAttribute(params string[] list)
         {
             _list = list;
         }

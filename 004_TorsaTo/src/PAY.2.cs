@@ -9,7 +9,7 @@ using System.ServiceModel.Web;
 using System.Web;
 using System.Web.Script.Serialization;
 
-using UMAPILib.UmapiEnums;
+using static UMAPILib.UmapiEnums;
 using UMAPILib;
 
 using System.Net;

@@ -176,7 +176,7 @@ namespace TorsaTo
                 oConnection = null;
 
                 // On envoi le signal du nouveau job au WS
-                ShutdownPayEventTask3[m_oLoggedUser.Workgroup].Set();
+                if (ShutdownPayEventTask3.ContainsKey(m_oLoggedUser.Workgroup)) ShutdownPayEventTask3[m_oLoggedUser.Workgroup].Set();
             }
             catch (Exception ex)
             {

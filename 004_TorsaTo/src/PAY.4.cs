@@ -40,7 +40,7 @@ namespace TorsaTo
                 }
                 // A missing workgroup or "PAYWORKFLOW" entry throws here and ends up as error 32
                 // below.
-                pPWorkflowListRep.widgetprofile = this.m_dicWidgetInfo[this.m_strWebWorkgroup].DicoWidgetInfos["PAYWORKFLOW"].Profile;
+                pPWorkflowListRep.widgetprofile = m_dicWidgetInfo[this.m_strWebWorkgroup].DicoWidgetInfos["PAYWORKFLOW"].Profile;
                 string strProfileRights = this.m_OriginRights(pPWorkflowListRep.widgetprofile);
                 objConnection.Open(this.m_oLoggedUser.ActiveConnection, "", "", -1);
                 objCommand.ActiveConnection = objConnection;

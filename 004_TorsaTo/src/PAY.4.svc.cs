@@ -12,6 +12,7 @@ using SELLATOR;
 using remoteclient;
 using SwaggerWcf.Attributes;
 using UMAPILib;
+using ZALDALIN;
 
 namespace TorsaTo
 {

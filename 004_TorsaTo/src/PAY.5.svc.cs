@@ -13,20 +13,14 @@ using ADODB;
 using UMAPILib;
 using SELLATOR;
 using CYVOVO;
-using ZaldaLin;
-using ZALDALIN_BANK;
 using DALLEMEX;
-using DTSCOMMON;
 using DTSCOMMONPAY;
 using DevTrends.WCFDataAnnotations;
 using SwaggerWcf.Attributes;
-using DTSTRANSPORT;
 using XRTLogin;
 
 namespace TorsaTo
 {
-    [ValidateDataAnnotationsBehavior]
-    [SwaggerWcf("/DTSPAY")]
     public partial class PAY : IPAY
     {
         #region API method
@@ -251,7 +245,7 @@ namespace TorsaTo
                             {
                                 // The caller's workgroup event is signalled whenever the job still
                                 // has no data rows.
-                                ShutdownPayEventTask3[m_oLoggedUser.Workgroup].Set();
+                                if (ShutdownPayEventTask3.ContainsKey(m_oLoggedUser.Workgroup)) ShutdownPayEventTask3[m_oLoggedUser.Workgroup].Set();
                             }
                         }
                         else
@@ -261,7 +255,7 @@ namespace TorsaTo
                             if (_nJobStatus == 0 || _nJobStatus == 1)
                             {
                                 _oXML.message = "IN PROGRESS";
-                                ShutdownPayEventTask3[m_oLoggedUser.Workgroup].Set();
+                                if (ShutdownPayEventTask3.ContainsKey(m_oLoggedUser.Workgroup)) ShutdownPayEventTask3[m_oLoggedUser.Workgroup].Set();
                             }
                             else
                             {

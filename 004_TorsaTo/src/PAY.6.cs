@@ -11,14 +11,11 @@ using UMAPILib;
 using ADODB;
 using System.Web;
 using System.ServiceModel.Web;
-using DTSTRANSPORT;
 using ZALDALIN;
 using DTSCOMMONPAY;
 using DALLEMEX;
 using CYVOVO;
 using AntiFraude = SELLATOR;
-using MemConfigSoldeFamillePerim = CYVOVO.DataMemoire.ConfigSoldeFamillePerim;
-using MemConfigEdessoTypeOp = CYVOVO.DataMemoire.ConfigEdessoTypeOp;
 
 namespace TorsaTo
 {

@@ -10,7 +10,6 @@ using System.Web.Configuration;
 using System.Web;
 using System.IO;
 using System.Linq;
-using Sage.DTSLib.Json.Outbound.PayRequest;
 using ZALDALIN;
 
 using ADODB;
@@ -66,7 +65,7 @@ namespace TorsaTo
                 oParams.sortorder = p_oDataReq.sortOrder;
                 oParams.pagesize = p_oDataReq.pageSize;
                 oParams.currentpage = p_oDataReq.currentPage;
-                oParams.filter = new PaySecJobListFilter();
+                oParams.filter = new ZALDALIN.PaySecJobListFilter();
                 // A null filter leaves an empty PaySecJobListFilter rather than null, so a filter
                 // object is always passed on.
                 if (p_oDataReq.filter != null)

@@ -14,7 +14,6 @@ using System.Web.Services;
 
 using System.Xml.Schema;
 using System.Xml.XPath;
-using Sage.BS100;
 using DevTrends.WCFDataAnnotations;
 using SwaggerWcf.Attributes;
 using Sage.SCDTSServer;
@@ -393,7 +392,7 @@ namespace TorsaTo
                 MFILE.DsnFi = m_oLoggedUser.ActiveConnection;
 
                 // Drop Out
-                MFILE.DropOut(p_oReq.fileid);
+                MFILE.DropOut(p_oReq.fileid, p_oReq.cause);
             }
             catch (Exception e)
             {

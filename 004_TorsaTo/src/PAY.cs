@@ -25,6 +25,7 @@ using System.Diagnostics;
 
 namespace TorsaTo
 {
+	[ServiceBehavior(InstanceContextMode = InstanceContextMode.PerCall)]
 	[ValidateDataAnnotationsBehavior]
 	[SwaggerWcf.Attributes.SwaggerWcfAttribute("/DTSPAY")]
 	public partial class PAY : IPAY
@@ -633,7 +634,7 @@ namespace TorsaTo
 				oConn = null;
 
 				// Reveil process ShutdownEvent
-				ShutdownPayEventTask1[m_oLoggedUser.Workgroup].Set();
+				if (ShutdownPayEventTask1.ContainsKey(m_oLoggedUser.Workgroup)) ShutdownPayEventTask1[m_oLoggedUser.Workgroup].Set();
 
 			}
 			catch (Exception hEx)

@@ -4,7 +4,6 @@ using CYVOVO;
 using DALLEMEX;
 using DTSCOMMONPAY;
 using ZALDALIN;
-using DTSTRANSPORT;
 using Microsoft.CSharp;
 using Sage.SCDTSServer;
 using SwaggerWcf.Attributes;

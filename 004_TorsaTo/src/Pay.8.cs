@@ -6,7 +6,7 @@ using System.Data.SqlClient;
 using System.Linq;
 using System.ServiceModel.Web;
 using System.ComponentModel.DataAnnotations;
-using UMAPILib.UmapiEnums;
+using static UMAPILib.UmapiEnums;
 using System.ServiceModel;
 
 namespace TorsaTo
@@ -46,7 +46,7 @@ namespace TorsaTo
                 // Check origin
                 m_CheckOrigin(m_dicWidgetInfo[m_strWebWorkgroup].DicoWidgetInfos["PAYCTRLPROC"].Profile, conn, p_oReq.product);
 
-                string vRandom = ransfunc.Next(ransfunc.GetHashCode()).ToString();
+                string vRandom = ransfunc.Next(ransfunc.GetHashCode() & int.MaxValue).ToString();
                 DateTime dt = DateTime.Now;
 
                 // Create ctrl proc
@@ -160,7 +160,7 @@ namespace TorsaTo
                 // Recreate tasks
                 if (p_oReq.ctrlpoints != null)
                 {
-                    string vRandom = ransfunc.Next(ransfunc.GetHashCode()).ToString();
+                    string vRandom = ransfunc.Next(ransfunc.GetHashCode() & int.MaxValue).ToString();
                     DateTime dt = DateTime.Now;
 
                     for (int i = 0; i < p_oReq.ctrlpoints.Count; i++)

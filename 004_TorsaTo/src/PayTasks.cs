@@ -14,7 +14,7 @@ using System.ServiceModel;
 using System.ServiceModel.Web;
 using System.ServiceModel.Activation;
 using System.IO.Compression;
-using RALDEVIOSolutionServicesEventLogger;
+using static TorsaTo.XRTSolutionServicesEventLogger;
 
 namespace TorsaTo
 {
@@ -94,7 +94,7 @@ namespace TorsaTo
       if (m_strInstallPath == null)
       {
         string strInstallPath = "";
-        Microsoft.Win32.RegistryKey registryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\\RALDEVIO\\Common");
+        Microsoft.Win32.RegistryKey registryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\\XRT\\Common");
         if (registryKey != null)
         {
           strInstallPath = (string)registryKey.GetValue("INSTALLPATH");
@@ -113,7 +113,7 @@ namespace TorsaTo
       if (m_strTransportWorkgroup == null)
       {
         // Get the workgroup transport
-        string subKeyPath = @"SOFTWARE\RALDEVIO\BCP\Setting";
+        string subKeyPath = @"SOFTWARE\XRT\BCP\Setting";
         string workgroupTransport = "";
         Microsoft.Win32.RegistryKey key;
         key = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(subKeyPath, false);

@@ -11,7 +11,7 @@ using DevTrends.WCFDataAnnotations;
 using DALLEMEX;
 using ZALDALIN;
 using UMAPILib;
-using UMAPILib.UmapiEnums;
+using static UMAPILib.UmapiEnums;
 using SwaggerWcf.Attributes;
 
 namespace TorsaTo

@@ -1402,8 +1402,8 @@ namespace TorsaTo
                             l_objStmtCommand.Parameters.Delete("RPTFORMAT");
                             l_objStmtCommand.Parameters.Delete("RPTLCID");
 
-                            string l_strAudit = String.Format(UMAPILib.UMAPIException.resourceManager.GetString("Audit.Bkstmt.Stmtimp.EndTrtJob", l_objUMAPIUser.GetAuditLanguageCulture()), l_strJobId + " - RptId(" + l_iRptId.ToString() + ")");
-                            l_objUMAPIUser.StmtImpAudit.AddStmtimpInfoLog(l_strAudit);
+                            string l_strAuditEnd = String.Format(UMAPILib.UMAPIException.resourceManager.GetString("Audit.Bkstmt.Stmtimp.EndTrtJob", l_objUMAPIUser.GetAuditLanguageCulture()), l_strJobId + " - RptId(" + l_iRptId.ToString() + ")");
+                            l_objUMAPIUser.StmtImpAudit.AddStmtimpInfoLog(l_strAuditEnd);
                             //- BUG 41153 WorkOflow
                         }
                         else

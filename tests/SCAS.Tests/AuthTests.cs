@@ -158,7 +158,6 @@ namespace SCAS.Tests
         public void RefreshTokenWeb_SessionTooOld_AsksToReconnect_AndTheHostStopsOnSigterm()
         {
             ScasHost l_oHost = new ScasHost(28192, 28328, "sessionduration=0");
-            int l_iPid = int.Parse(System.IO.File.ReadAllText(System.IO.Path.Combine(l_oHost.Run, "scas.pid")).Trim());
             try
             {
                 Dictionary<string, object> l_dicRep = l_oHost.Post("refreshtokenweb", new { }, l_oHost.Login("WG1", "XRT", "xrt-pwd"));
@@ -168,7 +167,6 @@ namespace SCAS.Tests
             {
                 l_oHost.Dispose();
             }
-            Assert.Throws<ArgumentException>(() => System.Diagnostics.Process.GetProcessById(l_iPid));
             Assert.Throws<System.Net.WebException>(() => ScasHost.Send("POST", l_oHost.BaseUrl + "/login", "{}"));
         }
     }

@@ -1,0 +1,141 @@
+using System;
+using System.Collections;
+using System.Collections.Generic;
+using System.Diagnostics;
+using System.IO;
+using System.Linq;
+using Xunit;
+
+namespace DTS.Tests
+{
+    /// <summary>
+    /// The jobs of the DTS server (issue 13) against one started server, signed in as XRT (administrator of WG1).
+    /// </summary>
+    public class DtsTests : IClassFixture<DtsHost>
+    {
+        private readonly DtsHost m_oHost;
+        private readonly string[] m_aXrt;
+
+        public DtsTests(DtsHost p_oHost)
+        {
+            m_oHost = p_oHost;
+            m_aXrt = m_oHost.Login("XRT", "xrt-pwd");
+        }
+
+        [Fact]
+        public void Start_OpensTheServicesAndStartsTheWorkersOfWG1()
+        {
+            string l_strLog = File.ReadAllText(Path.Combine(m_oHost.Run, "dts.log"));
+            foreach (string l_strService in new[] { "/DTS", "/DTSPAY", "/DTSAF", "/DTSBKSTMT", "/DTSTRANSPORT", "/CYVOVO", "/DTSHome" })
+            {
+                Assert.Contains("SCDTS End Point :" + m_oHost.Url + l_strService + Environment.NewLine, l_strLog);
+            }
+            Assert.DoesNotContain("OnStart error", l_strLog);
+        }
+
+        [Fact]
+        public void HomeAreyouready_AnswersOk()
+        {
+            Assert.Equal("Ok", DtsHost.Send("POST", m_oHost.Url + "/DTSHome/areyouready", "{}", "application/json").Body);
+        }
+
+        [Fact]
+        public void AfThdpartTransportAreyouready_AnswerOk()
+        {
+            foreach (string l_strService in new[] { "DTSAF", "DTSTHDPART", "DTSTRANSPORT" })
+            {
+                Assert.Equal("Ok", DtsHost.Send("POST", m_oHost.Url + "/" + l_strService + "/areyouready", "{}", "application/json").Body);
+            }
+        }
+
+        [Fact]
+        public void HomePage_RedirectsToTheWidgetWithTheSageHeaders()
+        {
+            DtsHost.Reply l_oRep = DtsHost.Send("POST", m_oHost.Url + "/DTSHome/homepage/payment", "redirectusr=XRT&redirectwkgrp=WG1&redirectauth=" + m_aXrt[5], "application/x-www-form-urlencoded");
+            Assert.Equal(302, l_oRep.Status);
+            Assert.Equal("XRT", l_oRep.Headers["SageUser"]);
+            Assert.Equal("WG1", l_oRep.Headers["SageWkGrp"]);
+            Assert.Equal(m_aXrt[5], l_oRep.Headers["SageAuth"]);
+            Assert.Equal(m_oHost.Url + "/SCDTS/index.html#payment", l_oRep.Headers["Location"]);
+        }
+
+        [Fact]
+        public void DtsApifmtProductList_SignedIn_ListsTheProductsButTheAdminOne()
+        {
+            Dictionary<string, object> l_dicRep = m_oHost.Post("DTS/apifmtproductlist", new { }, m_aXrt);
+            Assert.Equal(0, DtsHost.Error(l_dicRep));
+            Dictionary<string, object> l_dicProduct = DtsHost.List(l_dicRep, "products").Single();
+            Assert.Equal("BCP", l_dicProduct["code"]);
+            Assert.Equal(1, l_dicProduct["nbrproject"]);
+        }
+
+        [Fact]
+        public void PayCopyrightsGet_SignedIn_GivesTheOriginsOfTheSelfWorkingModel()
+        {
+            Dictionary<string, object> l_dicRep = m_oHost.Post("DTSPAY/paycopyrightsget", new { widget = "PAYBULK" }, m_aXrt);
+            Assert.Equal(0, DtsHost.Error(l_dicRep));
+            Assert.Equal("SELFWORKING", l_dicRep["widgetprofile"]);
+            Assert.Equal(new object[] { "ORIGIN1" }, ((ArrayList)l_dicRep["products"]).ToArray());
+        }
+
+        [Fact]
+        public void BkstmtWidgetImportParam_SignedIn_GivesTheWidgetProfile()
+        {
+            Dictionary<string, object> l_dicRep = m_oHost.Post("DTSBKSTMT/widgetimportparam", new { }, m_aXrt);
+            Assert.Equal(0, DtsHost.Error(l_dicRep));
+            Assert.Equal("SELFWORKING", l_dicRep["widgetprofile"]);
+        }
+
+        [Fact]
+        public void ApibankCopyrightsGet_SignedIn_AnswersWithoutError()
+        {
+            Dictionary<string, object> l_dicRep = m_oHost.Post("CYVOVO/apibkcopyrightsget", new { widget = "APIBKAFTERBANK" }, m_aXrt);
+            Assert.Equal(0, DtsHost.Error(l_dicRep));
+            Assert.Equal(true, l_dicRep["copyrights"]);
+        }
+
+        [Fact]
+        public void WithoutOrWithAWrongSession_Answers403()
+        {
+            foreach (string l_strOperation in new[] { "DTS/apifmtproductlist", "DTSPAY/paycopyrightsget", "DTSBKSTMT/widgetimportparam", "CYVOVO/apibkcopyrightsget" })
+            {
+                Assert.Equal(403, DtsHost.Send("POST", m_oHost.Url + "/" + l_strOperation, "{}", "application/json").Status);
+                DtsHost.Reply l_oWrong = DtsHost.Send("POST", m_oHost.Url + "/" + l_strOperation, "{}", "application/json", "SageUser", "XRT", "SageWkGrp", "WG1", "SageAuth", "0000");
+                Assert.Equal(403, l_oWrong.Status);
+                Assert.NotNull(l_oWrong.Headers["HResult"]);
+            }
+        }
+
+        [Fact]
+        public void ApiDocs_ListsTheHostedOperations()
+        {
+            DtsHost.Reply l_oRep = DtsHost.Send("GET", m_oHost.Url + "/api-docs", null, null);
+            Assert.Equal(200, l_oRep.Status);
+            Assert.Contains("/DTS/apifmtproductlist", l_oRep.Body);
+            Assert.Contains("/DTSPAY/paycopyrightsget", l_oRep.Body);
+        }
+    }
+
+    /// <summary>
+    /// A server of its own, stopped by the test.
+    /// </summary>
+    public class DtsStopTests
+    {
+        [Fact]
+        public void Stop_SigTerm_EndsTheServerCleanly()
+        {
+            DtsHost l_oHost = new DtsHost();
+            try
+            {
+                int l_iPid = l_oHost.Pid;
+                DtsHost.Script(l_oHost.DbPort, "stop", l_oHost.Run);
+                Assert.Throws<ArgumentException>(() => Process.GetProcessById(l_iPid));
+                Assert.DoesNotContain("Unhandled Exception", File.ReadAllText(Path.Combine(l_oHost.Run, "dts.log")));
+            }
+            finally
+            {
+                l_oHost.Dispose();
+            }
+        }
+    }
+}

@@ -6,7 +6,7 @@ using System.Text;
 namespace DTSCOMMONPAY
 {
     /// <summary>
-    /// Helpers shared by the payment parts: country codes, Base64 text, the paging block of the
+    /// Helpers shared by the payment parts: country codes and names, Base64 text, the paging block of the
     /// list views and the reading of a mass selection (NB_REF / NB_REF_RMV / NB_REF_ALL /
     /// NB_REF_RQ) of the list screens.
     /// </summary>
@@ -31,7 +31,7 @@ namespace DTSCOMMONPAY
 
         #region Members
         private static readonly object m_oLock = new object();
-        private static HashSet<string> m_hsCountries;
+        private static Dictionary<string, string> m_dicCountries;
         #endregion
 
         #region Banking
@@ -45,7 +45,21 @@ namespace DTSCOMMONPAY
             {
                 return false;
             }
-            return m_GetCountries().Contains(p_strCode);
+            return m_GetCountries().ContainsKey(p_strCode);
+        }
+
+        /// <summary>
+        /// The English short name of an ISO 3166-1 alpha-2 country code (blanks and case not counted, as
+        /// read from a column), "" for a code that is not one.
+        /// </summary>
+        public string GetCountryNameFromCountryCode(string p_strCode)
+        {
+            string l_strName;
+            if (string.IsNullOrEmpty(p_strCode) || !m_GetCountries().TryGetValue(p_strCode.Trim().ToUpperInvariant(), out l_strName))
+            {
+                return "";
+            }
+            return l_strName;
         }
         #endregion
 
@@ -212,7 +226,7 @@ namespace DTSCOMMONPAY
         /// <summary>
         /// The text as an SQL number literal (invariant culture), NULL when it is not a number.
         /// </summary>
-        private static string m_SqlNumber(string p_strValue)
+        protected static string m_SqlNumber(string p_strValue)
         {
             decimal l_decValue;
             if (decimal.TryParse((p_strValue ?? "").Trim(), NumberStyles.Number, CultureInfo.InvariantCulture, out l_decValue))
@@ -222,20 +236,20 @@ namespace DTSCOMMONPAY
             return "NULL";
         }
 
-        private static HashSet<string> m_GetCountries()
+        private static Dictionary<string, string> m_GetCountries()
         {
             lock (m_oLock)
             {
-                if (m_hsCountries == null)
+                if (m_dicCountries == null)
                 {
-                    HashSet<string> l_hsCodes = new HashSet<string>(StringComparer.Ordinal);
-                    foreach (string[] l_astrRow in DataFile.Read(m_strCountriesResource, 1))
+                    Dictionary<string, string> l_dicCodes = new Dictionary<string, string>(StringComparer.Ordinal);
+                    foreach (string[] l_astrRow in DataFile.Read(m_strCountriesResource, 2))
                     {
-                        l_hsCodes.Add(l_astrRow[0]);
+                        l_dicCodes[l_astrRow[0]] = l_astrRow[1];
                     }
-                    m_hsCountries = l_hsCodes;
+                    m_dicCountries = l_dicCodes;
                 }
-                return m_hsCountries;
+                return m_dicCountries;
             }
         }
         #endregion

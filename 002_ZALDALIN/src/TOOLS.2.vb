@@ -213,49 +213,6 @@ Partial Public Class TOOLS
 #Region "Pagination"
 
     ''' <summary>
-    ''' Pagination block of a list: runs the count query (its first column, NUMELMNT, or the column
-    ''' p_strCountField) and gives
-    ''' &lt;pagination&gt;&lt;pagesize/&gt;&lt;numelmt/&gt;&lt;maxpages/&gt;&lt;currentpage/&gt;&lt;/pagination&gt;.
-    ''' An empty page size counts as 20, an empty or out-of-range page as 1.
-    ''' </summary>
-    Public Function GetPagination(ByVal p_strCurrentPage As String, ByVal p_strPageSize As String, ByVal p_strSqlCount As String, ByRef p_oCmd As ADODB.Command, Optional ByVal p_strCountField As String = "") As String
-        Dim l_oRs As ADODB.Recordset
-        Dim l_lngNumElmt As Long = 0
-        Dim l_lngPageSize As Long = 20
-        Dim l_lngCurrentPage As Long = 1
-        Dim l_lngMaxPages As Long
-        Dim l_sbXml As New StringBuilder("", 256)
-
-        If Not String.IsNullOrEmpty(p_strPageSize) Then Long.TryParse(p_strPageSize, l_lngPageSize)
-        If l_lngPageSize <= 0 Then l_lngPageSize = 20
-        If Not String.IsNullOrEmpty(p_strCurrentPage) Then Long.TryParse(p_strCurrentPage, l_lngCurrentPage)
-
-        Dim l_oCmdP As ADODB.Command = m_NewCommand(p_oCmd)
-        l_oCmdP.CommandText = p_strSqlCount
-        l_oRs = l_oCmdP.Execute()
-        If Not l_oRs.EOF Then
-            Dim l_objVal As Object = If(String.IsNullOrEmpty(p_strCountField), l_oRs.Fields(0).Value, l_oRs.Fields(p_strCountField).Value)
-            If Not IsDBNull(l_objVal) Then l_lngNumElmt = CLng(l_objVal)
-        End If
-        l_oRs.Close()
-
-        l_lngMaxPages = Math.Max(1, CLng(Math.Ceiling(l_lngNumElmt / CDbl(l_lngPageSize))))
-        If l_lngCurrentPage < 1 OrElse l_lngCurrentPage > l_lngMaxPages Then l_lngCurrentPage = 1
-
-        l_sbXml.Append("<pagination><pagesize>")
-        l_sbXml.Append(l_lngPageSize)
-        l_sbXml.Append("</pagesize><numelmt>")
-        l_sbXml.Append(l_lngNumElmt)
-        l_sbXml.Append("</numelmt><maxpages>")
-        l_sbXml.Append(l_lngMaxPages)
-        l_sbXml.Append("</maxpages><currentpage>")
-        l_sbXml.Append(l_lngCurrentPage)
-        l_sbXml.Append("</currentpage></pagination>")
-
-        Return l_sbXml.ToString()
-    End Function
-
-    ''' <summary>
     ''' One page of a query that has no ORDER BY yet: ordered by p_strOrderBy, then limited by the
     ''' dialect of p_iDsnType (1 SQL Server and 2 Oracle: OFFSET ... ROWS FETCH NEXT ... ROWS ONLY;
     ''' 3 MySQL: LIMIT ... OFFSET ...). Without a page size the whole ordered query is returned.
@@ -417,13 +374,6 @@ Partial Public Class TOOLS
 #Region "Listes (parametrage)"
 
     ''' <summary>
-    ''' &lt;lstnotif&gt; of the notifications of the entity (NOTIFICATION: IDNOTIF, LABEL, VPNAME).
-    ''' </summary>
-    Public Sub GetLstNotif(ByRef p_oCmd As ADODB.Command, ByRef p_sbXml As StringBuilder, ByVal p_strEntity As String)
-        m_AppendList(p_oCmd, p_sbXml, "lstnotif", "SELECT IDNOTIF, LABEL FROM NOTIFICATION WHERE VPNAME = ? ORDER BY LABEL", New Object() {p_strEntity})
-    End Sub
-
-    ''' <summary>
     ''' &lt;lstschema&gt; of the distribution schemas of the entity for the data type.
     ''' </summary>
     Public Sub GetLstSchemaRp(ByRef p_oCmd As ADODB.Command, ByRef p_sbXml As StringBuilder, ByVal p_strEntity As String, ByVal p_strDataType As String)
@@ -538,45 +488,6 @@ Partial Public Class TOOLS
         p_sbXml.Append("</") : p_sbXml.Append(p_strTag) : p_sbXml.Append(">")
     End Sub
 
-    Private Shared Function m_SqlNumber(ByVal p_strVal As String) As String
-        Dim l_decVal As Decimal
-        If Decimal.TryParse(If(p_strVal, "").Trim(), Globalization.NumberStyles.Number, Globalization.CultureInfo.InvariantCulture, l_decVal) Then
-            Return l_decVal.ToString(Globalization.CultureInfo.InvariantCulture)
-        End If
-        Return "NULL"
-    End Function
-#End Region
-
-#Region "Selections de masse"
-
-    ''' <summary>
-    ''' Reads a mass selection as the pages send it: p_strAll "ALL" for the whole query result
-    ''' (p_strRq), p_strRef the ids ticked and p_strRmv the ids unticked, each as "&amp;ref=id"
-    ''' items. p_arrIds receives the items of p_strRef split on "&amp;" (item 0 before the first
-    ''' one); p_sbIds receives, in ALL mode, the unticked ids to leave out, quoted with p_strQuote.
-    ''' Returns True when the selection has to be run asynchronously: never here, the jobs run in
-    ''' the caller's process.
-    ''' </summary>
-    Public Function goAsyncMode(ByVal p_strAll As String, ByRef p_strRq As String, ByVal p_strRmv As String, ByVal p_strRef As String, ByRef p_sbIds As StringBuilder, ByRef p_arrIds As String(), ByRef p_oCmd As ADODB.Command, ByVal p_strTable As String, ByVal p_strKey As String, Optional ByVal p_strQuote As String = "", Optional ByVal p_blnQuoted As Boolean = False) As Boolean
-        Dim l_strRef As String = If(p_strRef, "")
-
-        p_arrIds = l_strRef.Split("&"c)
-
-        If String.Compare(p_strAll, "ALL") = 0 AndAlso Not String.IsNullOrEmpty(p_strRmv) Then
-            For Each l_strItem As String In p_strRmv.Split("&"c)
-                If String.IsNullOrEmpty(l_strItem) Then Continue For
-                Dim l_strId As String = l_strItem.Substring(l_strItem.IndexOf("="c) + 1)
-                If p_sbIds.Length > 0 Then p_sbIds.Append(",")
-                If p_blnQuoted OrElse Not String.IsNullOrEmpty(p_strQuote) Then
-                    p_sbIds.Append(p_strQuote) : p_sbIds.Append(l_strId.Replace("'", "''")) : p_sbIds.Append(p_strQuote)
-                Else
-                    p_sbIds.Append(m_SqlNumber(l_strId))
-                End If
-            Next
-        End If
-
-        Return False
-    End Function
 #End Region
 
 #Region "Statuts"

@@ -135,13 +135,8 @@ Partial Public Class TOOLS
 #Region "Base64"
 
     ''' <summary>
-    ''' TxtToBase64 and Base64ToTxt make a pair: UTF-8 text as base64.
+    ''' Base64ToTxt reads back what TxtToBase64 (DTSCOMMONPAY.TOOLS) writes: UTF-8 text as base64.
     ''' </summary>
-    Public Function TxtToBase64(ByVal p_strTxt As String) As String
-        If p_strTxt Is Nothing Then Return ""
-        Return Convert.ToBase64String(Encoding.UTF8.GetBytes(p_strTxt))
-    End Function
-
     Public Function Base64ToTxt(ByVal p_strTxt As String) As String
         If String.IsNullOrEmpty(p_strTxt) Then Return ""
         Return Encoding.UTF8.GetString(Convert.FromBase64String(p_strTxt))

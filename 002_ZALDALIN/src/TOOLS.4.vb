@@ -12,21 +12,6 @@ Imports ADODB
 Partial Public Class TOOLS
 
 #Region "Referentiels"
-    ' Pays ISO 3166-1 (code, nom):
-    Private Shared ReadOnly m_strCountries As String =
-        "AD:Andorra;AE:United Arab Emirates;AF:Afghanistan;AG:Antigua and Barbuda;AI:Anguilla;AL:Albania;AM:Armenia;AO:Angola;AQ:Antarctica;AR:Argentina;AS:American Samoa;AT:Austria;AU:Australia;AW:Aruba;AX:Aland Islands;AZ:Azerbaijan;" &
-        "BA:Bosnia and Herzegovina;BB:Barbados;BD:Bangladesh;BE:Belgium;BF:Burkina Faso;BG:Bulgaria;BH:Bahrain;BI:Burundi;BJ:Benin;BL:Saint Barthelemy;BM:Bermuda;BN:Brunei Darussalam;BO:Bolivia;BQ:Bonaire, Sint Eustatius and Saba;BR:Brazil;BS:Bahamas;BT:Bhutan;BV:Bouvet Island;BW:Botswana;BY:Belarus;BZ:Belize;" &
-        "CA:Canada;CC:Cocos (Keeling) Islands;CD:Congo, Democratic Republic;CF:Central African Republic;CG:Congo;CH:Switzerland;CI:Cote d'Ivoire;CK:Cook Islands;CL:Chile;CM:Cameroon;CN:China;CO:Colombia;CR:Costa Rica;CU:Cuba;CV:Cabo Verde;CW:Curacao;CX:Christmas Island;CY:Cyprus;CZ:Czechia;" &
-        "DE:Germany;DJ:Djibouti;DK:Denmark;DM:Dominica;DO:Dominican Republic;DZ:Algeria;EC:Ecuador;EE:Estonia;EG:Egypt;EH:Western Sahara;ER:Eritrea;ES:Spain;ET:Ethiopia;FI:Finland;FJ:Fiji;FK:Falkland Islands;FM:Micronesia;FO:Faroe Islands;FR:France;" &
-        "GA:Gabon;GB:United Kingdom;GD:Grenada;GE:Georgia;GF:French Guiana;GG:Guernsey;GH:Ghana;GI:Gibraltar;GL:Greenland;GM:Gambia;GN:Guinea;GP:Guadeloupe;GQ:Equatorial Guinea;GR:Greece;GS:South Georgia;GT:Guatemala;GU:Guam;GW:Guinea-Bissau;GY:Guyana;" &
-        "HK:Hong Kong;HM:Heard Island and McDonald Islands;HN:Honduras;HR:Croatia;HT:Haiti;HU:Hungary;ID:Indonesia;IE:Ireland;IL:Israel;IM:Isle of Man;IN:India;IO:British Indian Ocean Territory;IQ:Iraq;IR:Iran;IS:Iceland;IT:Italy;JE:Jersey;JM:Jamaica;JO:Jordan;JP:Japan;" &
-        "KE:Kenya;KG:Kyrgyzstan;KH:Cambodia;KI:Kiribati;KM:Comoros;KN:Saint Kitts and Nevis;KP:Korea, Democratic People's Republic;KR:Korea, Republic;KW:Kuwait;KY:Cayman Islands;KZ:Kazakhstan;LA:Lao People's Democratic Republic;LB:Lebanon;LC:Saint Lucia;LI:Liechtenstein;LK:Sri Lanka;LR:Liberia;LS:Lesotho;LT:Lithuania;LU:Luxembourg;LV:Latvia;LY:Libya;" &
-        "MA:Morocco;MC:Monaco;MD:Moldova;ME:Montenegro;MF:Saint Martin;MG:Madagascar;MH:Marshall Islands;MK:North Macedonia;ML:Mali;MM:Myanmar;MN:Mongolia;MO:Macao;MP:Northern Mariana Islands;MQ:Martinique;MR:Mauritania;MS:Montserrat;MT:Malta;MU:Mauritius;MV:Maldives;MW:Malawi;MX:Mexico;MY:Malaysia;MZ:Mozambique;" &
-        "NA:Namibia;NC:New Caledonia;NE:Niger;NF:Norfolk Island;NG:Nigeria;NI:Nicaragua;NL:Netherlands;NO:Norway;NP:Nepal;NR:Nauru;NU:Niue;NZ:New Zealand;OM:Oman;PA:Panama;PE:Peru;PF:French Polynesia;PG:Papua New Guinea;PH:Philippines;PK:Pakistan;PL:Poland;PM:Saint Pierre and Miquelon;PN:Pitcairn;PR:Puerto Rico;PS:Palestine;PT:Portugal;PW:Palau;PY:Paraguay;" &
-        "QA:Qatar;RE:Reunion;RO:Romania;RS:Serbia;RU:Russian Federation;RW:Rwanda;SA:Saudi Arabia;SB:Solomon Islands;SC:Seychelles;SD:Sudan;SE:Sweden;SG:Singapore;SH:Saint Helena;SI:Slovenia;SJ:Svalbard and Jan Mayen;SK:Slovakia;SL:Sierra Leone;SM:San Marino;SN:Senegal;SO:Somalia;SR:Suriname;SS:South Sudan;ST:Sao Tome and Principe;SV:El Salvador;SX:Sint Maarten;SY:Syrian Arab Republic;SZ:Eswatini;" &
-        "TC:Turks and Caicos Islands;TD:Chad;TF:French Southern Territories;TG:Togo;TH:Thailand;TJ:Tajikistan;TK:Tokelau;TL:Timor-Leste;TM:Turkmenistan;TN:Tunisia;TO:Tonga;TR:Turkey;TT:Trinidad and Tobago;TV:Tuvalu;TW:Taiwan;TZ:Tanzania;" &
-        "UA:Ukraine;UG:Uganda;UM:United States Minor Outlying Islands;US:United States;UY:Uruguay;UZ:Uzbekistan;VA:Holy See;VC:Saint Vincent and the Grenadines;VE:Venezuela;VG:Virgin Islands (British);VI:Virgin Islands (U.S.);VN:Viet Nam;VU:Vanuatu;WF:Wallis and Futuna;WS:Samoa;XK:Kosovo;YE:Yemen;YT:Mayotte;ZA:South Africa;ZM:Zambia;ZW:Zimbabwe"
-
     ' Devise nationale par pays (pays hors liste : pas de devise connue):
     Private Shared ReadOnly m_strCountryCurrency As String =
         "AD:EUR;AT:EUR;BE:EUR;CY:EUR;DE:EUR;EE:EUR;ES:EUR;FI:EUR;FR:EUR;GF:EUR;GP:EUR;GR:EUR;HR:EUR;IE:EUR;IT:EUR;LT:EUR;LU:EUR;LV:EUR;MC:EUR;ME:EUR;MQ:EUR;MT:EUR;NL:EUR;PM:EUR;PT:EUR;RE:EUR;SI:EUR;SK:EUR;SM:EUR;VA:EUR;XK:EUR;YT:EUR;BL:EUR;MF:EUR;AX:EUR;" &
@@ -219,13 +204,6 @@ Partial Public Class TOOLS
 #Region "Pays / devises"
 
     ''' <summary>
-    ''' ISO 3166 country code, in capitals (shared list of DTSCOMMONPAY).
-    ''' </summary>
-    Public Function IsCountryCode(ByVal p_strCode As String) As Boolean
-        Return New DTSCOMMONPAY.TOOLS().IsCountryCode(p_strCode)
-    End Function
-
-    ''' <summary>
     ''' ISO 4217 currency code, in capitals (shared list of DTSCOMMONPAY).
     ''' </summary>
     Public Function IsCurrencyCode(ByVal p_strCode As String) As Boolean
@@ -236,13 +214,6 @@ Partial Public Class TOOLS
     Public Function IsCountryInSEPAZone(ByVal p_strCode As String) As Boolean
         If String.IsNullOrEmpty(p_strCode) Then Return False
         Return Array.IndexOf(m_arrSEPAZone, p_strCode.Trim().ToUpperInvariant()) >= 0
-    End Function
-
-    ''' <summary>
-    ''' Name of a country (English), "" for an unknown code.
-    ''' </summary>
-    Public Function GetCountryNameFromCountryCode(ByVal p_strCode As String) As String
-        Return m_GetMapValue(m_strCountries, p_strCode)
     End Function
 
     ''' <summary>
@@ -335,7 +306,6 @@ Partial Public Class TOOLS
     Public Function IsValidIBANAccount(ByVal p_strAccount As String, ByVal p_strCountry As String, ByVal p_strBic As String, ByVal p_strKey As String) As Boolean
         Dim l_strCountry As String = If(p_strCountry, "").Trim().ToUpperInvariant()
         Dim l_strIban As String
-        Dim l_strLen As String
 
         If l_strCountry = "" AndAlso Not String.IsNullOrEmpty(p_strBic) AndAlso p_strBic.Length >= 6 Then
             l_strCountry = p_strBic.Substring(4, 2).ToUpperInvariant()

@@ -10,12 +10,15 @@ Imports ADODB
 ''' Base of BASE (and so of every Impl class): the helpers the Impl classes share, and the COM
 ''' members of _TOOLS. Every setting a COM member needs is passed as an argument; the helpers
 ''' called from the Impl classes read the connection settings of the BASE they belong to.
+''' The helpers the payment parts share (IsCountryCode, TxtToBase64, GetPagination, goAsyncMode,
+''' GetLstNotif) come from DTSCOMMONPAY.TOOLS, its base.
 ''' </summary>
 <Guid("6C0B7E5A-3F1D-4C2B-9A57-0D4E8B1F2A63")> _
 <ClassInterface(ClassInterfaceType.None)> _
 <ProgId("ZALDALIN.TOOLS")> _
 <ComVisible(True)> _
 Partial Public Class TOOLS
+    Inherits DTSCOMMONPAY.TOOLS
     Implements _TOOLS
 
 #Region "Variables membres"
@@ -49,9 +52,9 @@ Partial Public Class TOOLS
     End Function
 
     ''' <summary>
-    ''' Type and name of the central entity (CP) of p_strEntityName, read from ENTITE: IS_CP gives
-    ''' the type (1 = the entity is the CP itself), NAME_CP the name. An entity without a row
-    ''' leaves type 0 and an empty name.
+    ''' Type and name of the central entity (CP) of p_strEntityName, read from the partners table
+    ''' DTSPAYPARTIES (as APRUN reads IS_CP there): IS_CP gives the type (1 = the entity is the CP
+    ''' itself), NAME_CP the name. An entity without a row leaves type 0 and an empty name.
     ''' </summary>
     Public Sub GetCpTypeAndCpName(ByRef p_iCpType As Short, ByRef p_strCpName As String, ByVal p_strDsn As String, ByVal p_strEntityName As String) Implements _TOOLS.GetCpTypeAndCpName
         Dim l_oConn As New ADODB.Connection
@@ -65,7 +68,7 @@ Partial Public Class TOOLS
             l_oConn.CursorLocation = CursorLocationEnum.adUseClient
             l_oConn.Open(p_strDsn)
             l_oCmd.ActiveConnection = l_oConn
-            l_oCmd.CommandText = "SELECT IS_CP, NAME_CP FROM ENTITE WHERE VPNAME = ?"
+            l_oCmd.CommandText = "SELECT IS_CP, NAME_CP FROM DTSPAYPARTIES WHERE VPNAME = ?"
             l_oCmd.Parameters.Append(l_oCmd.CreateParameter("VPNAME", DataTypeEnum.adVarWChar, ParameterDirectionEnum.adParamInput, 128, If(p_strEntityName, "")))
             l_oRs = l_oCmd.Execute()
             If Not l_oRs.EOF Then

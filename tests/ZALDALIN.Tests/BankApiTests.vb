@@ -1,6 +1,5 @@
 Imports System.IO
 Imports System.Text
-Imports Microsoft.Win32
 Imports Xunit
 
 ''' <summary>
@@ -9,22 +8,15 @@ Imports Xunit
 Public Class BankApiTests
 
     ''' <summary>
-    ''' INSTALLPATH (Mono file registry of the test) holding a dtspay_profilsapi.xml for BBVAES.
+    ''' INSTALLPATH of the test holding a dtspay_profilsapi.xml for BBVAES.
     ''' </summary>
     Private Shared Function m_InstallPath() As String
-        Dim l_strDir As String = Path.Combine(Path.GetTempPath(), "zaldalin-tests-" & Process.GetCurrentProcess().Id.ToString())
-        Directory.CreateDirectory(l_strDir)
-        If Environment.GetEnvironmentVariable("MONO_REGISTRY_PATH") Is Nothing Then
-            Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", Path.Combine(l_strDir, "registry"))
-        End If
+        Dim l_strDir As String = TestEnv.InstallPath()
         File.WriteAllText(Path.Combine(l_strDir, "dtspay_profilsapi.xml"),
             "<bank_list><bank><id><code>BBVAES</code><desc>BBVA</desc></id><pay><secu><test><opt>" &
             "<method>GET</method><endpoint>http://127.0.0.1:9/</endpoint><resource>otp</resource>" &
             "<parameters><param><name>back_url</name><val>http://127.0.0.1/back</val></param></parameters>" &
             "</opt></test></secu></pay></bank></bank_list>")
-        Using l_oKey As RegistryKey = Registry.LocalMachine.CreateSubKey("SOFTWARE\RALDEVIO\Common")
-            l_oKey.SetValue("INSTALLPATH", l_strDir)
-        End Using
         Return l_strDir
     End Function
 

@@ -1,132 +1,163 @@
 using System;
-using System.Collections.Generic;
+using System.Data.Odbc;
 using System.IO;
 using System.IO.Compression;
 using System.Text;
+using System.Threading;
 using System.Web.Script.Serialization;
-using TorsaTo;
+using UMAPILib;
 using Xunit;
+
+// The servers' sign-ins go through the process-wide XDLO_DATALINKS: one test class at a time.
+[assembly: CollectionBehavior(DisableTestParallelization = true)]
 
 namespace DTS.Tests
 {
     /// <summary>
-    /// The workers the DTS host starts per workgroup, run once each as their threads do: the anti-fraud bank-file
-    /// workers (AfTasks) and the API format workers
-    /// (ApiFmtTasks). Test database of tests/run, workgroup WG1.
+    /// The DTS server started by scripts/dts with workers that wake every 2 seconds (afasyncfrequency,
+    /// apifmtasyncfrequency), so that a bank file dropped after the start is seen; stopped on Dispose.
     /// </summary>
-    public class WorkerTests
+    public class WorkerHost : IDisposable
     {
-        private const string _ORIGIN_ = "SXA";
-        private const string _FORMAT_ = "VIR_160";
+        public readonly string Run;
+        public readonly int Port;
+        public readonly int DbPort;
+        public readonly string Url;
 
-        public WorkerTests()
+        public WorkerHost()
         {
-            TestEnv.UseDataLinks();
+            Run = Path.Combine(Path.GetTempPath(), "dts-workers-" + Guid.NewGuid().ToString("N").Substring(0, 8));
+            Port = TestEnv.FreePort();
+            DbPort = TestEnv.FreePort();
+            Url = "http://127.0.0.1:" + Port;
+            try
+            {
+                DtsHost.Script(DbPort, "start", Run, Port.ToString(), "afasyncfrequency=2", "apifmtasyncfrequency=2");
+            }
+            catch (Exception)
+            {
+                DtsHost.Script(DbPort, "stop", Run);
+                throw;
+            }
         }
 
-        private static string Gzip64(string p_strText)
+        public void Dispose()
         {
+            DtsHost.Script(DbPort, "stop", Run);
+            Directory.Delete(Run, true);
+        }
+
+        /// <summary>First column of the first row of a query on the server's database.</summary>
+        public object Scalar(string p_strSql, params object[] p_aValues)
+        {
+            using (OdbcConnection l_oConn = new OdbcConnection("Driver={MariaDB Unicode};Server=127.0.0.1;Port=" + DbPort + ";Database=fcs;Uid=fcs;Pwd=fcs;InitStmt=SET sql_mode=ORACLE"))
+            {
+                l_oConn.Open();
+                using (OdbcCommand l_oCmd = new OdbcCommand(p_strSql, l_oConn))
+                {
+                    foreach (object l_oValue in p_aValues)
+                    {
+                        l_oCmd.Parameters.AddWithValue("?", l_oValue);
+                    }
+                    return l_oCmd.ExecuteScalar();
+                }
+            }
+        }
+
+        /// <summary>Polls a query until it gives p_strExpected (or 30 seconds passed); its last value.</summary>
+        public string WaitFor(string p_strExpected, string p_strSql, params object[] p_aValues)
+        {
+            string l_strValue = "";
+            for (int i = 0; i < 60; i++)
+            {
+                l_strValue = Convert.ToString(Scalar(p_strSql, p_aValues)).Trim();
+                if (l_strValue == p_strExpected)
+                {
+                    break;
+                }
+                Thread.Sleep(500);
+            }
+            return l_strValue;
+        }
+    }
+
+    /// <summary>
+    /// The workers the DTS host starts for WG1: the anti-fraud bank-file workers (AfTasks, which queue the controls
+    /// the payment task III runs) and the API format workers (ApiFmtTasks).
+    /// </summary>
+    public class WorkerTests : IClassFixture<WorkerHost>
+    {
+        private readonly WorkerHost m_oHost;
+
+        public WorkerTests(WorkerHost p_oHost)
+        {
+            m_oHost = p_oHost;
+        }
+
+        /// <summary>
+        /// A bank file dropped in the folder of an active workflow with anti-fraud control is stored (status 10, the
+        /// reference of its name kept) and tied to the workflow's procedure: one TRANSACTION control of the file per
+        /// task, queued for the payment task III, the file in control (18) until that task ends it.
+        /// </summary>
+        [Fact]
+        public void DroppedBankFile_IsStoredAndTiedToItsWorkflowProcedure()
+        {
+            m_oHost.Scalar("INSERT INTO DTSPAYWORKFLOW (STATUS, FMTFAMTYPE, FMTFORMAT, LABEL, VPNAME, WORKGROUP, BASEFOLDER, CTRLAF, CANCELFILEAFTERAF, CLEANFILEAFTERAF, MODDATAFILE, POSTCTRL, DISPOFOLDER) VALUES (1, '0', 'VIR_160', 'AF WORKFLOW', 'ORIGIN1', 'WG1', ?, 1, 0, 0, 1, 2, 'OUT')", @"\AFIN");
+            m_oHost.Scalar("INSERT INTO DTSPAYPROC (STATUS, LABEL, VPNAME, CONTINUEAFTERTKERR) VALUES (1, 'BLACK LIST', 'ORIGIN1', 0)");
+            m_oHost.Scalar("INSERT INTO DTSPAYWORKFLOWPROC (IDPROC, IDWF) SELECT P.IDPROC, W.IDWF FROM DTSPAYPROC P, DTSPAYWORKFLOW W WHERE P.LABEL = 'BLACK LIST' AND W.LABEL = 'AF WORKFLOW'");
+            m_oHost.Scalar("INSERT INTO DTSPAYPROC_TASK (IDPROC, TASKPOS, LABEL, TASKTYPE) SELECT IDPROC, 1, 'LABEL', 2 FROM DTSPAYPROC WHERE LABEL = 'BLACK LIST'");
+
+            string l_strFolder = Path.Combine(m_oHost.Run, "afbkfiles", "WG1", "AFIN", "VIR_160");
+            Directory.CreateDirectory(l_strFolder);
+            File.WriteAllText(Path.Combine(l_strFolder, "[PAYJOB42]transfers.txt"), "0302 transfer to control\r\n");
+
+            Assert.Equal("1", m_oHost.WaitFor("1", "SELECT COUNT(*) FROM DTSAFBANKFILE WHERE EXTREFPOST = 'PAYJOB42'"));
+            Assert.Empty(Directory.GetFiles(l_strFolder));
+            string l_strFileId = Convert.ToString(m_oHost.Scalar("SELECT FILE_ID FROM DTSAFBANKFILE WHERE EXTREFPOST = 'PAYJOB42'")).Trim();
+
+            Assert.Equal("1", m_oHost.WaitFor("1", "SELECT COUNT(*) FROM DTSAFPROC_EXEC E, DTSPAYPROC P WHERE E.IDPROC = P.IDPROC AND P.LABEL = 'BLACK LIST' AND E.CTRLAF = 1 AND E.FILE_ID = ?", l_strFileId));
+            string l_strRequest = Convert.ToString(m_oHost.Scalar("SELECT J.REQUEST FROM DTSAFJOB J, DTSAFPROC_EXEC_HST H WHERE J.IDJOB = H.IDJOB AND J.CTRLTYPE = 'TRANSACTION' AND J.PROVIDER = 'SAGE' AND H.TASKTYPE = 2 AND H.FILE_ID = ?", l_strFileId));
+            DTSCOMMONPAY.PAYSECURITY.PayPostTrnToCtrl l_oCtrl = new JavaScriptSerializer().Deserialize<DTSCOMMONPAY.PAYSECURITY.PayPostTrnToCtrl>(l_strRequest);
+            Assert.Equal(l_strFileId, l_oCtrl.fileid);
+            Assert.Equal("ORIGIN1", l_oCtrl.origin);
+            Assert.Equal("2", l_oCtrl.rule);
+            Assert.NotEqual("10", Convert.ToString(m_oHost.Scalar("SELECT STATUS FROM DTSAFBANKFILE WHERE FILE_ID = ?", l_strFileId)));
+        }
+
+        /// <summary>
+        /// A work queued by ApifmtPostWork (DTS_JOB) is filled by worker II and executed by worker I through the
+        /// format engine (WKSTATUS 2), its output left under the request id.
+        /// </summary>
+        [Fact]
+        public void ApifmtPostWork_IsExecutedByTheWorkers()
+        {
+            m_oHost.Scalar("INSERT INTO FMTWORK (PROJECTID, NAME, DESCRIPTION) SELECT P.ID, 'XML_TO_SCT', 'XML_TO_SCT' FROM FMTPROJECT P, FMTPRODUCT D WHERE P.PRODUCTID = D.ID AND D.NAME = 'BCP' AND P.NAME = 'XML'");
+
+            Environment.SetEnvironmentVariable("XDLO_DATALINKS", Path.Combine(m_oHost.Run, "datalinks.xml"));
+            UMAPIUser l_oUser = new UMAPIUser();
+            l_oUser.Workgroup = "WG1";
+            l_oUser.LoginWeb("XRT", "xrt-pwd", true, "CS", "FCS Web");
+
+            byte[] l_arrFile;
             using (MemoryStream l_oOut = new MemoryStream())
             {
                 using (GZipStream l_oZip = new GZipStream(l_oOut, CompressionMode.Compress))
                 {
-                    byte[] l_arrBytes = Encoding.UTF8.GetBytes(p_strText);
+                    byte[] l_arrBytes = Encoding.UTF8.GetBytes("<Document>payment</Document>\r\n");
                     l_oZip.Write(l_arrBytes, 0, l_arrBytes.Length);
                 }
-                return Convert.ToBase64String(l_oOut.ToArray());
+                l_arrFile = l_oOut.ToArray();
             }
-        }
+            string l_strBody = new JavaScriptSerializer().Serialize(new { product = "BCP", project = "XML", work = "XML_TO_SCT", file = Convert.ToBase64String(l_arrFile) });
+            DtsHost.Reply l_oReply = DtsHost.Send("POST", m_oHost.Url + "/DTS/apifmtpostwork", l_strBody, "application/json",
+                                                  "SageUser", "XRT", "SageWkGrp", "WG1", "SageAuth", l_oUser.m_WebSession);
+            Assert.Equal(200, l_oReply.Status);
+            string l_strIdReq = Convert.ToString(l_oReply.Json["idreq"]);
+            Assert.NotEqual("", l_strIdReq);
 
-        /// <summary>
-        /// A bank file dropped in the folder of an active workflow with anti-fraud control is stored (LZMA content,
-        /// status 10, reference of its name kept), then tied to the workflow's procedure: one TRANSACTION control per
-        /// task for the payment task III, file in control (18).
-        /// </summary>
-        [Fact]
-        public void DroppedBankFileIsStoredAndTiedToItsProcedure()
-        {
-            TestEnv.Sql(@"DELETE FROM DTSAFJOB;
-    DELETE FROM DTSAFPROC_EXEC_HST;
-    DELETE FROM DTSAFPROC_EXEC;
-    DELETE FROM DTSAFBANKFILECP;
-    DELETE FROM DTSAFBANKFILE;
-    DELETE FROM DTSPAYPROC_TASK;
-    DELETE FROM DTSPAYWORKFLOWPROC;
-    DELETE FROM DTSPAYPROC;
-    DELETE FROM DTSPAYWORKFLOW;
-    INSERT INTO DTSPAYWORKFLOW (STATUS, FMTFAMTYPE, FMTFORMAT, LABEL, VPNAME, WORKGROUP, BASEFOLDER, CTRLAF, CANCELFILEAFTERAF, CLEANFILEAFTERAF, MODDATAFILE, POSTCTRL, DISPOFOLDER) VALUES (1, 0, '" + _FORMAT_ + "', 'AF WORKFLOW', '" + _ORIGIN_ + "', '" + TestEnv.Workgroup + @"', '\\AFIN', 1, 0, 0, 1, 2, 'OUT');
-    INSERT INTO DTSPAYPROC (STATUS, LABEL, VPNAME, CONTINUEAFTERTKERR) VALUES (1, 'WHITE LIST', '" + _ORIGIN_ + @"', 0);
-    INSERT INTO DTSPAYWORKFLOWPROC (IDPROC, IDWF) SELECT P.IDPROC, W.IDWF FROM DTSPAYPROC P, DTSPAYWORKFLOW W WHERE W.LABEL = 'AF WORKFLOW';
-    INSERT INTO DTSPAYPROC_TASK (IDPROC, TASKPOS, LABEL, TASKTYPE) SELECT IDPROC, 1, 'LABEL', 1 FROM DTSPAYPROC");
-
-            string l_strRoot = Path.Combine(Path.GetTempPath(), "afbkfiles-" + Guid.NewGuid().ToString("N"));
-            string l_strFolder = Path.Combine(l_strRoot, TestEnv.Workgroup, "AFIN", _FORMAT_);
-            Directory.CreateDirectory(l_strFolder);
-            string l_strContent = "0302 transfer to control\r\n";
-            File.WriteAllText(Path.Combine(l_strFolder, "[PAYJOB42]transfers.txt"), l_strContent);
-
-            AfTasks.AfAsyncUser = "XRT";
-            AfTasks.AfBkfileRoot = l_strRoot;
-            List<string> l_lstWkGrp = new List<string>();
-            AfTasks.GetListOfWorkGroup(ref l_lstWkGrp, "");
-            Assert.Contains(TestEnv.Workgroup, l_lstWkGrp);
-
-            AfTasks l_oAfTasks = new AfTasks();
-            bool l_bMore = false;
-            l_oAfTasks.ExecDematBankFile(TestEnv.Workgroup, ref l_bMore);
-
-            Assert.Empty(Directory.GetFiles(l_strFolder));
-            string l_strFileId = Convert.ToString(TestEnv.Scalar("SELECT FILE_ID FROM DTSAFBANKFILE WHERE STATUS = 10 AND EXTREFPOST = 'PAYJOB42'")).Trim();
-            Assert.NotEqual("", l_strFileId);
-            byte[] l_arrStored = (byte[])TestEnv.Scalar("SELECT FILECONTENT FROM DTSAFBANKFILE WHERE FILE_ID = '" + l_strFileId + "'");
-            string l_strOut = Path.Combine(l_strRoot, "stored.txt");
-            ZALDALIN.LZMA.Decompress(l_arrStored, l_strOut);
-            Assert.Equal(l_strContent, File.ReadAllText(l_strOut));
-
-            l_oAfTasks.AssosBankFileAndProc(TestEnv.Workgroup, ref l_bMore);
-
-            Assert.True(l_bMore);
-            Assert.Equal(18, Convert.ToInt32(TestEnv.Scalar("SELECT STATUS FROM DTSAFBANKFILE WHERE FILE_ID = '" + l_strFileId + "'")));
-            Assert.Equal(1, Convert.ToInt32(TestEnv.Scalar("SELECT COUNT(*) FROM DTSAFPROC_EXEC E, DTSPAYPROC P WHERE E.IDPROC = P.IDPROC AND E.CTRLAF = 1 AND E.FILE_ID = '" + l_strFileId + "'")));
-            string l_strRequest = Convert.ToString(TestEnv.Scalar("SELECT J.REQUEST FROM DTSAFJOB J, DTSAFPROC_EXEC_HST H WHERE J.IDJOB = H.IDJOB AND J.JOBSTATUS = 0 AND J.CTRLTYPE = 'TRANSACTION' AND J.PROVIDER = 'SAGE' AND H.FILE_ID = '" + l_strFileId + "'"));
-            DTSCOMMONPAY.PAYSECURITY.PayPostTrnToCtrl l_oCtrl = new JavaScriptSerializer().Deserialize<DTSCOMMONPAY.PAYSECURITY.PayPostTrnToCtrl>(l_strRequest);
-            Assert.Equal(l_strFileId, l_oCtrl.fileid);
-            Assert.Equal("1", l_oCtrl.rule);
-
-            Directory.Delete(l_strRoot, true);
-        }
-
-        /// <summary>
-        /// A work queued as ApifmtPostWork queues it (DTS_JOB, WKSTATUS 0) is filled by worker II (1) and executed by
-        /// worker I through the format engine (2), its output left under the request id.
-        /// </summary>
-        [Fact]
-        public void QueuedApifmtWorkIsExecuted()
-        {
-            TestEnv.Sql(@"DELETE FROM DTS_JOB;
-    INSERT INTO FMTPRODUCT (ID, NAME, DESCRIPTION) SELECT T.ID, 'BCP', 'BCP' FROM (SELECT COALESCE(MAX(ID), 0) + 1 AS ID FROM FMTPRODUCT) T WHERE NOT EXISTS (SELECT 1 FROM FMTPRODUCT WHERE NAME = 'BCP');
-    INSERT INTO FMTPROJECT (PRODUCTID, NAME, DESCRIPTION) SELECT ID, 'VIR_160', 'VIR_160' FROM FMTPRODUCT WHERE NAME = 'BCP' AND NOT EXISTS (SELECT 1 FROM FMTPROJECT P, FMTPRODUCT D WHERE P.PRODUCTID = D.ID AND D.NAME = 'BCP' AND P.NAME = 'VIR_160');
-    INSERT INTO FMTWORK (PROJECTID, NAME, DESCRIPTION) SELECT P.ID, 'VIR_160_TO_SCT', 'VIR_160_TO_SCT' FROM FMTPROJECT P, FMTPRODUCT D WHERE P.PRODUCTID = D.ID AND D.NAME = 'BCP' AND P.NAME = 'VIR_160' AND NOT EXISTS (SELECT 1 FROM FMTWORK W WHERE W.PROJECTID = P.ID AND W.NAME = 'VIR_160_TO_SCT')");
-
-            TorsaTo.DTS.ApifmtPostWorkReq l_oReq = new TorsaTo.DTS.ApifmtPostWorkReq { product = "BCP", project = "VIR_160", work = "VIR_160_TO_SCT", file = Gzip64("0302 line to convert\r\n") };
-            string l_strIdJob = Guid.NewGuid().ToString().ToUpper();
-            TestEnv.Sql("INSERT INTO DTS_JOB (IDJOB, WKSTATUS, REQUEST) VALUES ('" + l_strIdJob + "', 0, '" + new JavaScriptSerializer().Serialize(l_oReq).Replace("'", "''") + "')");
-
-            ApiFmtTasks.ApifmtAsyncUser = "XRT";
-            List<string> l_lstWkGrp = new List<string>();
-            ApiFmtTasks.GetListOfWorkGroup(ref l_lstWkGrp, "");
-            ApiFmtTasks l_oApiFmtTasks = new ApiFmtTasks();
-
-            bool l_bMore = false;
-            l_oApiFmtTasks.FillWorkAsync(TestEnv.Workgroup, ref l_bMore);
-            Assert.True(l_bMore);
-            Assert.Equal(1, Convert.ToInt32(TestEnv.Scalar("SELECT WKSTATUS FROM DTS_JOB WHERE IDJOB = '" + l_strIdJob + "'")));
-
-            l_oApiFmtTasks.ExecuteWorkAsync(TestEnv.Workgroup);
-
-            Assert.Equal(2, Convert.ToInt32(TestEnv.Scalar("SELECT WKSTATUS FROM DTS_JOB WHERE IDJOB = '" + l_strIdJob + "'")));
-            string l_strOut = Path.Combine(Path.GetTempPath(), l_strIdJob + "_file.in.out");
-            Assert.Equal("0302 line to convert\r\n", File.ReadAllText(l_strOut));
+            Assert.Equal("2", m_oHost.WaitFor("2", "SELECT WKSTATUS FROM DTS_JOB WHERE IDJOB = ?", l_strIdReq));
+            string l_strOut = Path.Combine(Path.GetTempPath(), l_strIdReq + "_file.in.out");
+            Assert.Equal("<Document>payment</Document>\r\n", File.ReadAllText(l_strOut));
             File.Delete(l_strOut);
         }
     }

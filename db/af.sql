@@ -1,0 +1,11 @@
+-- Anti-fraud bank files (004 AfTasks, 002 ImplMANAGEFILE): the transactions of a bank file taken into the link file
+-- made without them (GenLinkFile), read by the manage-file lists and purged with their file (AfTasks.DeleteBankFile).
+-- (DTSAFBANKFILE and the other DTSAF* tables are in dts.sql.)
+CREATE TABLE DTSAFBANKFILEREJ (
+  FILE_ID VARCHAR(37) NOT NULL,
+  REJ_FILE_ID VARCHAR(37),
+  HPNUM INT,
+  POSITION INT,
+  NO_ERR VARCHAR(64),
+  MESS VARCHAR(2000)
+);

@@ -392,24 +392,11 @@ namespace Sage.SCPSServer
             public string description = "";
         }
 
-        /* Check an element value is in a list */
-        public class EnsureElementInListAttribute : ValidationAttribute
+        /* Check an element value is in a list: the check of Transco, under the name Rights.cs uses */
+        public class EnsureElementInListAttribute : Transco.EnsureElementInListAttribute
         {
-            private readonly string[] _list;
-            private readonly bool _bRequired;
-
-            public EnsureElementInListAttribute(string[] list, bool bRequired = true)
+            public EnsureElementInListAttribute(string[] list, bool bRequired = true) : base(list, bRequired)
             {
-                _bRequired = bRequired;
-                _list = list;
-            }
-
-            public override bool IsValid(object value)
-            {
-                if (value == null)
-                    return !_bRequired;
-
-                return Array.Exists(_list, s => s.Equals(value.ToString().ToUpper()));
             }
         }
 

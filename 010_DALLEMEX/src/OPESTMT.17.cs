@@ -4,6 +4,7 @@ using System.Globalization;
 using System.Text.RegularExpressions;
 using ADODB;
 using DTSCOMMONPAY.SERVEROBRLib;
+using static DALLEMEX.STMTOTHERINFO;
 
 namespace DALLEMEX
 {
@@ -182,7 +183,7 @@ namespace DALLEMEX
                 p_oOtherInfos.charges = new List<Charge>();
                 foreach (string l_strItem in l_strCharges.Split('µ'))
                 {
-                    string[] l_astrField = m_OtherInfoFields(l_strItem, 11);
+                    string[] l_astrField = m_OtherInfoFields(l_strItem, 11, _NULL_);
                     Charge l_oCharge = new Charge();
                     l_oCharge.chgtype = l_astrField[0];
                     l_oCharge.chgamnt = m_OtherInfoAmountText(l_astrField[1], l_astrField[2], culture, l_lstCcy);
@@ -205,7 +206,7 @@ namespace DALLEMEX
                 p_oOtherInfos.inters = new List<Interest>();
                 foreach (string l_strItem in l_strInterests.Split('µ'))
                 {
-                    string[] l_astrField = m_OtherInfoFields(l_strItem, 3);
+                    string[] l_astrField = m_OtherInfoFields(l_strItem, 3, _NULL_);
                     Interest l_oInterest = new Interest();
                     l_oInterest.inttype = l_astrField[0];
                     l_oInterest.intamnt = m_OtherInfoAmountText(l_astrField[1], l_astrField[2], culture, l_lstCcy);
@@ -213,62 +214,6 @@ namespace DALLEMEX
                     p_oOtherInfos.inters.Add(l_oInterest);
                 }
             }
-        }
-
-
-        // A NULL column gives null; any other value its text in the culture.
-        private static string m_OtherInfoText(object p_oValue, CultureInfo culture)
-        {
-            if (p_oValue == null || System.DBNull.Value.Equals(p_oValue))
-                return null;
-            if (p_oValue is DateTime)
-                return ((DateTime)p_oValue).ToString("d", culture);
-            return Convert.ToString(p_oValue, culture);
-        }
-
-        private static string m_OtherInfoDate(object p_oValue, CultureInfo culture)
-        {
-            if (p_oValue == null || System.DBNull.Value.Equals(p_oValue))
-                return null;
-            return Convert.ToDateTime(p_oValue, CultureInfo.InvariantCulture).ToString("d", culture);
-        }
-
-        // The amount takes the decimals of its currency (2 when the currency is missing or unknown).
-        private static string m_OtherInfoAmount(object p_oValue, object p_oCurrency, CultureInfo culture, List<Ccy> l_lstCcy)
-        {
-            if (p_oValue == null || System.DBNull.Value.Equals(p_oValue))
-                return null;
-            string l_strCurrency = (p_oCurrency == null || System.DBNull.Value.Equals(p_oCurrency)) ? null : Convert.ToString(p_oCurrency);
-            short l_nbDec = l_strCurrency == null ? (short)2 : m_GetCurrencynbDec(l_lstCcy, l_strCurrency);
-            return Convert.ToDecimal(p_oValue, CultureInfo.InvariantCulture).ToString("N" + l_nbDec, culture);
-        }
-
-        // Amounts inside CHRGS / INTEREST are written by the database with a '.' decimal point.
-        private static string m_OtherInfoAmountText(string p_strValue, string p_strCurrency, CultureInfo culture, List<Ccy> l_lstCcy)
-        {
-            decimal l_dValue;
-            if (p_strValue == null || !decimal.TryParse(p_strValue, NumberStyles.Float, CultureInfo.InvariantCulture, out l_dValue))
-                return p_strValue;
-            short l_nbDec = p_strCurrency == null ? (short)2 : m_GetCurrencynbDec(l_lstCcy, p_strCurrency);
-            return l_dValue.ToString("N" + l_nbDec, culture);
-        }
-
-        private static string m_OtherInfoRateText(string p_strValue, CultureInfo culture)
-        {
-            decimal l_dValue;
-            if (p_strValue == null || !decimal.TryParse(p_strValue, NumberStyles.Float, CultureInfo.InvariantCulture, out l_dValue))
-                return p_strValue;
-            return l_dValue.ToString(culture);
-        }
-
-        // Splits one item on '~'; _NULL_ and missing trailing fields become null.
-        private static string[] m_OtherInfoFields(string p_strItem, int p_iNbFields)
-        {
-            string[] l_astrRes = new string[p_iNbFields];
-            string[] l_astrField = p_strItem.Split('~');
-            for (int i = 0; i < p_iNbFields && i < l_astrField.Length; i++)
-                l_astrRes[i] = (l_astrField[i] == _NULL_) ? null : l_astrField[i];
-            return l_astrRes;
         }
     }
 }

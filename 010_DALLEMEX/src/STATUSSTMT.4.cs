@@ -5,6 +5,7 @@ using System.Collections.Generic;
 using System.Globalization;
 using System.Linq;
 using System.Reflection;
+using static DALLEMEX.STMTOTHERINFO;
 
 namespace DALLEMEX
 {
@@ -13,21 +14,6 @@ namespace DALLEMEX
         private static string m_StatusText(object p_oValue)
         {
             return (p_oValue == null || DBNull.Value.Equals(p_oValue)) ? null : Convert.ToString(p_oValue, CultureInfo.InvariantCulture);
-        }
-
-        private static string m_StatusDate(object p_oValue, CultureInfo culture)
-        {
-            return (p_oValue == null || DBNull.Value.Equals(p_oValue)) ? null : Convert.ToDateTime(p_oValue, CultureInfo.InvariantCulture).ToString("d", culture);
-        }
-
-        // The amount takes the decimals of its currency (2 when the currency is missing or unknown).
-        private static string m_StatusAmount(object p_oValue, object p_oCurrency, CultureInfo culture, List<Ccy> l_lstCcy)
-        {
-            if (p_oValue == null || DBNull.Value.Equals(p_oValue))
-                return null;
-            string l_strCurrency = m_StatusText(p_oCurrency);
-            short l_nbDec = l_strCurrency == null ? (short)2 : m_GetCurrencynbDec(l_lstCcy, l_strCurrency);
-            return Convert.ToDecimal(p_oValue, CultureInfo.InvariantCulture).ToString("N" + l_nbDec, culture);
         }
 
         private static int m_StatusInt(object p_oValue)
@@ -47,7 +33,7 @@ namespace DALLEMEX
             p_oStatusFile.msgid = m_StatusText(p_oRs["MESSAGEIDENTIFICATION"]);
             p_oStatusFile.status = m_StatusText(p_oRs["GROUPSTATUS"]);
             p_oStatusFile.reference = m_StatusText(p_oRs["ORIGINALMESSAGEIDENTIFICATION"]);
-            p_oStatusFile.statusdate = m_StatusDate(p_oRs["CREATIONDATETIME"], culture);
+            p_oStatusFile.statusdate = m_OtherInfoDate(p_oRs["CREATIONDATETIME"], culture);
             p_oStatusFile.reffile = m_StatusText(p_oRs["ORIGINALMESSAGENAMEIDENTIFICAT"]);
             p_oStatusFile.refnbtrn = m_StatusInt(p_oRs["ORIGINALNUMBEROFTRANSACTIONS"]);
             p_oStatusFile.statusreasoncode = m_StatusText(p_oRs["REASONCODE"]);
@@ -72,9 +58,9 @@ namespace DALLEMEX
             p_oStatusTransaction.account = m_StatusText(p_oRs["ACCOUNT"]);
             p_oStatusTransaction.accountowner = m_StatusText(p_oRs["ACCOUNTOWNER"]);
             p_oStatusTransaction.status = m_StatusText(p_oRs["TRANSACTIONSTATUS"]);
-            p_oStatusTransaction.statusdate = m_StatusDate(p_oRs["CREATIONDATETIME"], culture);
-            p_oStatusTransaction.execdate = m_StatusDate(p_oRs["EXECDATE"], culture);
-            p_oStatusTransaction.amount = m_StatusAmount(p_oRs["ORIGINALTRNINSTRUCTEDAMOUNT"], p_oRs["ORIGINALTRNINSTRUCTEDAMOUNTCUR"], culture, l_lstCcy);
+            p_oStatusTransaction.statusdate = m_OtherInfoDate(p_oRs["CREATIONDATETIME"], culture);
+            p_oStatusTransaction.execdate = m_OtherInfoDate(p_oRs["EXECDATE"], culture);
+            p_oStatusTransaction.amount = m_OtherInfoAmount(p_oRs["ORIGINALTRNINSTRUCTEDAMOUNT"], p_oRs["ORIGINALTRNINSTRUCTEDAMOUNTCUR"], culture, l_lstCcy);
             p_oStatusTransaction.idendid = m_StatusText(p_oRs["ORIGINALENDTOENDID"]);
             p_oStatusTransaction.idinstrid = m_StatusText(p_oRs["ORIGINALINSTRUCTIONID"]);
             p_oStatusTransaction.iduetr = m_StatusText(p_oRs["ORIGINALUETR"]);
@@ -82,7 +68,7 @@ namespace DALLEMEX
             p_oStatusTransaction.statusorigin = m_StatusText(DBNull.Value.Equals(p_oRs["ORIGINATORNAME"]) ? p_oRs["ORIGINATORID"] : p_oRs["ORIGINATORNAME"]);
             p_oStatusTransaction.statusinfos = m_StatusText(p_oRs["ADDITIONALINFORMATION"]);
             p_oStatusTransaction.statusid = m_StatusText(p_oRs["STATUSIDENTIFICATION"]);
-            p_oStatusTransaction.amountequiv = m_StatusAmount(p_oRs["ORIGINALTRNEQUIVALENTAMOUNT"], p_oRs["ORIGINALTRNEQUIVALENTAMOUNTCUR"], culture, l_lstCcy);
+            p_oStatusTransaction.amountequiv = m_OtherInfoAmount(p_oRs["ORIGINALTRNEQUIVALENTAMOUNT"], p_oRs["ORIGINALTRNEQUIVALENTAMOUNTCUR"], culture, l_lstCcy);
             p_oStatusTransaction.amountcurrtrn = m_StatusText(p_oRs["ORIGINALTRNCURRENCYOFTRANSFER"]);
 
             if (p_oStatusTransaction.otherinfos == null)
@@ -95,9 +81,9 @@ namespace DALLEMEX
             l_oInfos.catpurp = m_StatusText(p_oRs["CATEGORYPURPOSE"]);
             l_oInfos.paymeth = m_StatusText(p_oRs["PAYMENTMETHOD"]);
             l_oInfos.mdteid = m_StatusText(p_oRs["MANDATEIDENTIFICATION"]);
-            l_oInfos.mdtedatsign = m_StatusDate(p_oRs["MANDATEDATEOFSIGNATURE"], culture);
-            l_oInfos.mdtefircolldat = m_StatusDate(p_oRs["MANDATEFIRSTCOLLECTIONDATE"], culture);
-            l_oInfos.mdtefincolldat = m_StatusDate(p_oRs["MANDATEFINALCOLLECTIONDATE"], culture);
+            l_oInfos.mdtedatsign = m_OtherInfoDate(p_oRs["MANDATEDATEOFSIGNATURE"], culture);
+            l_oInfos.mdtefircolldat = m_OtherInfoDate(p_oRs["MANDATEFIRSTCOLLECTIONDATE"], culture);
+            l_oInfos.mdtefincolldat = m_OtherInfoDate(p_oRs["MANDATEFINALCOLLECTIONDATE"], culture);
             l_oInfos.mdtefreq = m_StatusText(p_oRs["MANDATEFREQUENCY"]);
             l_oInfos.mdteamendind = m_StatusText(p_oRs["MANDATEAMENDMENTINDICATOR"]);
             l_oInfos.origmdteid = m_StatusText(p_oRs["ORIGINALMANDATEIDENTIFICATION"]);
@@ -106,7 +92,7 @@ namespace DALLEMEX
             l_oInfos.origdebname = m_StatusText(p_oRs["ORIGINALDEBTORNAME"]);
             l_oInfos.origdebiban = m_StatusText(p_oRs["ORIGINALDEBTORIBAN"]);
             l_oInfos.origdebagid = m_StatusText(p_oRs["ORIGINALDEBTORAGENTBIC"]);
-            l_oInfos.origfincolldat = m_StatusDate(p_oRs["ORIGINALFINALCOLLECTIONDATE"], culture);
+            l_oInfos.origfincolldat = m_OtherInfoDate(p_oRs["ORIGINALFINALCOLLECTIONDATE"], culture);
             l_oInfos.origfreq = m_StatusText(p_oRs["ORIGINALFREQUENCY"]);
             l_oInfos.ultdebname = m_StatusText(p_oRs["ULTIMATEDEBTORNAME"]);
             l_oInfos.debname = m_StatusText(p_oRs["DEBTORNAME"]);
@@ -178,9 +164,9 @@ namespace DALLEMEX
             p_oStatusRemittance.account = m_StatusText(p_oRs["ACCOUNT"]);
             p_oStatusRemittance.accountowner = m_StatusText(p_oRs["ACCOUNTOWNER"]);
             p_oStatusRemittance.status = m_StatusText(p_oRs["PAYMENTINFORMATIONSTATUS"]);
-            p_oStatusRemittance.statusdate = m_StatusDate(p_oRs["CREATIONDATETIME"], culture);
-            p_oStatusRemittance.execdate = m_StatusDate(p_oRs["EXECUTIONDATE"], culture);
-            p_oStatusRemittance.amount = m_StatusAmount(p_oRs["ORIGINALCONTROLSUM"], DBNull.Value.Equals(p_oRs["PAYMENTCURRENCY"]) ? p_oRs["ACCOUNTCURRENCY"] : p_oRs["PAYMENTCURRENCY"], culture, l_lstCcy);
+            p_oStatusRemittance.statusdate = m_OtherInfoDate(p_oRs["CREATIONDATETIME"], culture);
+            p_oStatusRemittance.execdate = m_OtherInfoDate(p_oRs["EXECUTIONDATE"], culture);
+            p_oStatusRemittance.amount = m_OtherInfoAmount(p_oRs["ORIGINALCONTROLSUM"], DBNull.Value.Equals(p_oRs["PAYMENTCURRENCY"]) ? p_oRs["ACCOUNTCURRENCY"] : p_oRs["PAYMENTCURRENCY"], culture, l_lstCcy);
             p_oStatusRemittance.idnbtrn = m_StatusInt(p_oRs["ORIGINALNUMBEROFTRANSACTIONS"]);
             p_oStatusRemittance.idultimate = m_StatusText(p_oRs["ULTIMATE"]);
             p_oStatusRemittance.statusreasoncode = m_StatusText(p_oRs["REASONCODE"]);
@@ -262,7 +248,7 @@ namespace DALLEMEX
                         RemStatus remStatus = new RemStatus();
                         remStatus.status = m_StatusText(rst["DETAILEDSTATUS"]);
                         remStatus.nbtrn = m_StatusText(rst["DETAILEDNUMBEROFTRANSACTIONS"]);
-                        remStatus.amount = m_StatusAmount(rst["DETAILEDCONTROLSUM"], null, p_oLoggedUser.GetUserLanguageCulture(), currencies);
+                        remStatus.amount = m_OtherInfoAmount(rst["DETAILEDCONTROLSUM"], null, p_oLoggedUser.GetUserLanguageCulture(), currencies);
                         cls.idstatus.Add(remStatus);
                         rst.MoveNext();
                     }

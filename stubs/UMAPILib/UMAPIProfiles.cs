@@ -3,29 +3,13 @@
 using System;
 using System.Collections.Generic;
 using System.Data;
-using static UMAPILib.UmapiEnums;
 
 namespace UMAPILib
 {
     #region UMAPIProfiles
-    public class UMAPIProfiles : IWorkgroupInfos
+    public class UMAPIProfiles : UMAPIList<UMAPIProfile>
     {
         private const string _PROFILE_COLUMNS_ = "P.PROFILE_CODE, P.PROFILE_TYPE, P.FEDERATION_TENANT, P.FEDERATION_SYNC_PROFILE";
-
-        private WorkgroupInfos m_oWkg = null;
-        private readonly List<UMAPIProfile> m_lstProfiles = new List<UMAPIProfile>();
-
-        #region Workgroup
-        public void CopyWorkgroupInfos(object p_oSource)
-        {
-            m_oWkg = UMDatabase.InfosOf(p_oSource);
-        }
-
-        WorkgroupInfos IWorkgroupInfos.WorkgroupInfos
-        {
-            get { return m_oWkg ?? (m_oWkg = new WorkgroupInfos(null)); }
-        }
-        #endregion
 
         #region Open
         /// <summary>
@@ -51,25 +35,11 @@ namespace UMAPILib
 
         private void m_Fill(string p_strSql, params object[] p_aValues)
         {
-            m_lstProfiles.Clear();
-            foreach (DataRow l_oRow in UMDatabase.Query(m_oWkg, p_strSql, p_aValues).Rows)
-            {
-                m_lstProfiles.Add(new UMAPIProfile(m_oWkg, l_oRow));
-            }
+            m_Fill(r => new UMAPIProfile(m_oWkg, r), p_strSql, p_aValues);
         }
         #endregion
 
         #region List
-        public int Count
-        {
-            get { return m_lstProfiles.Count; }
-        }
-
-        public UMAPIProfile this[int p_iIndex]
-        {
-            get { return m_lstProfiles[p_iIndex]; }
-        }
-
         /// <summary>
         /// Deletes the profile: its memberships, rights and perimeters, then itself.
         /// </summary>
@@ -79,53 +49,26 @@ namespace UMAPILib
             {
                 UMDatabase.Execute(m_oWkg, "DELETE FROM " + l_strTable + " WHERE PROFILE_CODE = ?", p_strCode);
             }
-            m_lstProfiles.RemoveAll(p => String.Compare(p.Code, p_strCode, true) == 0);
+            m_lstItems.RemoveAll(p => String.Compare(p.Code, p_strCode, true) == 0);
         }
         #endregion
     }
     #endregion
 
     #region UMAPIProfile
-    public class UMAPIProfile : IWorkgroupInfos
+    public class UMAPIProfile : UMAPIUserGroup
     {
-        private WorkgroupInfos m_oWkg;
-        private UMAPIUsers m_oUsers = null;
-
         internal UMAPIProfile(WorkgroupInfos p_oWkg, DataRow p_oRow)
+            : base(p_oWkg, "UM_USER_PROFILES", "PROFILE_CODE", UMDatabase.Str(p_oRow, "PROFILE_CODE"), UMDatabase.Int(p_oRow, "PROFILE_TYPE"))
         {
-            m_oWkg = p_oWkg;
-            Code = UMDatabase.Str(p_oRow, "PROFILE_CODE");
-            ProfileType = (UmapiUserProfileTypeEnum)UMDatabase.Int(p_oRow, "PROFILE_TYPE");
             FederationTenant = UMDatabase.Str(p_oRow, "FEDERATION_TENANT");
             FederationSyncProfile = UMDatabase.Str(p_oRow, "FEDERATION_SYNC_PROFILE");
         }
 
         #region Attributes
-        public string Code { get; private set; }
-        public UmapiUserProfileTypeEnum ProfileType { get; private set; }
         // federated profile: the tenant workgroup and the profile of the tenant it mirrors
         public string FederationTenant { get; private set; }
         public string FederationSyncProfile { get; private set; }
-
-        /// <summary>
-        /// Members of the profile.
-        /// </summary>
-        public UMAPIUsers Users
-        {
-            get { return m_oUsers ?? (m_oUsers = new UMAPIUsers(m_oWkg, "UM_USER_PROFILES", "PROFILE_CODE", Code)); }
-        }
-        #endregion
-
-        #region Workgroup
-        public void CopyWorkgroupInfos(object p_oSource)
-        {
-            m_oWkg = UMDatabase.InfosOf(p_oSource);
-        }
-
-        WorkgroupInfos IWorkgroupInfos.WorkgroupInfos
-        {
-            get { return m_oWkg; }
-        }
         #endregion
 
         #region Rights

@@ -6,11 +6,9 @@ using System.Data;
 
 namespace UMAPILib
 {
-    public class UMAPIUsers : IWorkgroupInfos
+    public class UMAPIUsers : UMAPIList<UMAPIUser>
     {
         #region Fields
-        private WorkgroupInfos m_oWkg = null;
-        private readonly List<UMAPIUser> m_lstUsers = new List<UMAPIUser>();
         // membership list: table, column and code of the profile or site, null for users of the workgroup
         private readonly string m_strMemberTable = null;
         private readonly string m_strMemberColumn = null;
@@ -31,20 +29,8 @@ namespace UMAPILib
             m_strMemberTable = p_strMemberTable;
             m_strMemberColumn = p_strMemberColumn;
             m_strMemberOf = p_strMemberOf;
-            m_Fill(m_oWkg, "SELECT " + UMAPIUser._USER_COLUMNS_ + " FROM UM_USERS U, " + m_strMemberTable + " M " +
+            m_Fill(r => UMAPIUser.FromRow(r, m_oWkg), "SELECT " + UMAPIUser._USER_COLUMNS_ + " FROM UM_USERS U, " + m_strMemberTable + " M " +
                 "WHERE M.USER_CODE = U.USER_CODE AND M." + m_strMemberColumn + " = ? ORDER BY U.USER_CODE", m_strMemberOf);
-        }
-        #endregion
-
-        #region Workgroup
-        public void CopyWorkgroupInfos(object p_oSource)
-        {
-            m_oWkg = UMDatabase.InfosOf(p_oSource);
-        }
-
-        WorkgroupInfos IWorkgroupInfos.WorkgroupInfos
-        {
-            get { return m_oWkg ?? (m_oWkg = new WorkgroupInfos(null)); }
         }
         #endregion
 
@@ -55,7 +41,7 @@ namespace UMAPILib
         public void OpenSingleUser(object p_oDatabase, UMAPIUser p_oUser, string p_strCode)
         {
             m_oWkg = UMDatabase.InfosOf(p_oDatabase);
-            m_Fill(m_oWkg, "SELECT " + UMAPIUser._USER_COLUMNS_ + " FROM UM_USERS U WHERE U.USER_CODE = ?", p_strCode ?? "");
+            m_Fill(r => UMAPIUser.FromRow(r, m_oWkg), "SELECT " + UMAPIUser._USER_COLUMNS_ + " FROM UM_USERS U WHERE U.USER_CODE = ?", p_strCode ?? "");
         }
 
         /// <summary>
@@ -64,30 +50,11 @@ namespace UMAPILib
         public void Open(object p_oDatabase, UMAPIUser p_oUser)
         {
             m_oWkg = UMDatabase.InfosOf(p_oDatabase);
-            m_Fill(m_oWkg, "SELECT " + UMAPIUser._USER_COLUMNS_ + " FROM UM_USERS U ORDER BY U.USER_CODE");
-        }
-
-        private void m_Fill(WorkgroupInfos p_oWkg, string p_strSql, params object[] p_aValues)
-        {
-            m_lstUsers.Clear();
-            foreach (DataRow l_oRow in UMDatabase.Query(p_oWkg, p_strSql, p_aValues).Rows)
-            {
-                m_lstUsers.Add(UMAPIUser.FromRow(l_oRow, p_oWkg));
-            }
+            m_Fill(r => UMAPIUser.FromRow(r, m_oWkg), "SELECT " + UMAPIUser._USER_COLUMNS_ + " FROM UM_USERS U ORDER BY U.USER_CODE");
         }
         #endregion
 
         #region List
-        public int Count
-        {
-            get { return m_lstUsers.Count; }
-        }
-
-        public UMAPIUser this[int p_iIndex]
-        {
-            get { return m_lstUsers[p_iIndex]; }
-        }
-
         /// <summary>
         /// Users of the workgroup: creates the user (with his password when he has one).
         /// Members: creates the user when he does not exist yet, then makes him a member.
@@ -112,7 +79,7 @@ namespace UMAPILib
                     UMDatabase.Execute(l_oWkg, "INSERT INTO " + m_strMemberTable + " (USER_CODE, " + m_strMemberColumn + ") VALUES (?, ?)", l_oUser.Code, m_strMemberOf);
                 }
             }
-            m_lstUsers.Add(l_oUser);
+            m_lstItems.Add(l_oUser);
         }
 
         /// <summary>
@@ -121,7 +88,7 @@ namespace UMAPILib
         /// </summary>
         public void Remove(int p_iIndex)
         {
-            UMAPIUser l_oUser = m_lstUsers[p_iIndex];
+            UMAPIUser l_oUser = m_lstItems[p_iIndex];
             WorkgroupInfos l_oWkg = m_oWkg ?? l_oUser.WorkgroupInfos;
             if (m_strMemberTable == null)
             {
@@ -134,7 +101,7 @@ namespace UMAPILib
             {
                 UMDatabase.Execute(l_oWkg, "DELETE FROM " + m_strMemberTable + " WHERE USER_CODE = ? AND " + m_strMemberColumn + " = ?", l_oUser.Code, m_strMemberOf);
             }
-            m_lstUsers.RemoveAt(p_iIndex);
+            m_lstItems.RemoveAt(p_iIndex);
         }
         #endregion
     }

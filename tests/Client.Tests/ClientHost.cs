@@ -86,7 +86,7 @@ namespace Client.Tests
         /// <summary>The SQL client on the run's database (root through its socket).</summary>
         public string Sql(string p_strSql)
         {
-            return m_Exec("mariadb", "--no-defaults --socket=\"" + Path.Combine(Run, "db", "mysqld.sock") + "\" -uroot -N -B fcs -e \"" + p_strSql.Replace("\"", "\\\"") + "\"", null);
+            return TestEnv.Exec("mariadb", "--no-defaults --socket=\"" + Path.Combine(Run, "db", "mysqld.sock") + "\" -uroot -N -B fcs -e \"" + p_strSql.Replace("\"", "\\\"") + "\"");
         }
 
         #region UI
@@ -144,31 +144,7 @@ namespace Client.Tests
         #region Internals
         private void Script(string p_strScript, params string[] p_aArgs)
         {
-            m_Exec("bash", "\"" + Path.Combine(TestEnv.Root, "scripts", p_strScript) + "\" \"" + string.Join("\" \"", p_aArgs) + "\"", m_iDbPort);
-        }
-
-        private string m_Exec(string p_strFile, string p_strArgs, int? p_iDbPort)
-        {
-            ProcessStartInfo l_oInfo = new ProcessStartInfo(p_strFile, p_strArgs);
-            l_oInfo.UseShellExecute = false;
-            l_oInfo.RedirectStandardOutput = true;
-            l_oInfo.RedirectStandardError = true;
-            if (p_iDbPort != null)
-            {
-                l_oInfo.EnvironmentVariables["FCS_DB_PORT"] = p_iDbPort.ToString();
-                l_oInfo.EnvironmentVariables["SCAS_EXTRA_DATA"] = Path.Combine(TestEnv.Root, "tests", "Client.Tests", "data", "client.sql");
-            }
-            using (Process l_oProcess = Process.Start(l_oInfo))
-            {
-                var l_oErr = l_oProcess.StandardError.ReadToEndAsync();
-                string l_strOut = l_oProcess.StandardOutput.ReadToEnd();
-                l_oProcess.WaitForExit();
-                if (l_oProcess.ExitCode != 0)
-                {
-                    throw new Exception(p_strFile + " " + p_strArgs + " failed: " + l_strOut + l_oErr.Result);
-                }
-                return l_strOut;
-            }
+            TestEnv.Script(p_strScript, new[] { "FCS_DB_PORT", m_iDbPort.ToString(), "SCAS_EXTRA_DATA", Path.Combine(TestEnv.Root, "tests", "Client.Tests", "data", "client.sql") }, p_aArgs);
         }
 
         private static string m_SetKey(string p_strConfig, string p_strKey, string p_strValue)

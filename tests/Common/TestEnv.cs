@@ -1,5 +1,5 @@
 // Shared by the C# test projects: the repository root, the test database that tests/run starts
-// (FCS_ODBC), seed scripts, and the loopback stand-in servers.
+// (FCS_ODBC), seed scripts, the start scripts of scripts/, and the loopback stand-in servers.
 using System;
 using System.Data.Odbc;
 using System.Diagnostics;
@@ -66,6 +66,39 @@ public static class TestEnv
         File.WriteAllText(l_strFile, l_oXml.Append("</workgroup></datalinks>").ToString());
         Environment.SetEnvironmentVariable("XDLO_DATALINKS", l_strFile);
         return l_strFile;
+    }
+
+    /// <summary>
+    /// Runs a program with the environment variables p_aEnv (name, value pairs); its output, or a failure with its
+    /// output and errors when it ends with an error.
+    /// </summary>
+    public static string Exec(string p_strFile, string p_strArgs, params string[] p_aEnv)
+    {
+        ProcessStartInfo l_oInfo = new ProcessStartInfo(p_strFile, p_strArgs);
+        l_oInfo.UseShellExecute = false;
+        l_oInfo.RedirectStandardOutput = true;
+        l_oInfo.RedirectStandardError = true;
+        for (int i = 0; i + 1 < p_aEnv.Length; i += 2)
+        {
+            l_oInfo.EnvironmentVariables[p_aEnv[i]] = p_aEnv[i + 1];
+        }
+        using (Process l_oProcess = Process.Start(l_oInfo))
+        {
+            var l_oErr = l_oProcess.StandardError.ReadToEndAsync();
+            string l_strOut = l_oProcess.StandardOutput.ReadToEnd();
+            l_oProcess.WaitForExit();
+            if (l_oProcess.ExitCode != 0)
+            {
+                throw new Exception(p_strFile + " " + p_strArgs + " failed: " + l_strOut + l_oErr.Result);
+            }
+            return l_strOut;
+        }
+    }
+
+    /// <summary>Runs scripts/p_strScript with its arguments and the environment variables p_aEnv (name, value pairs).</summary>
+    public static string Script(string p_strScript, string[] p_aEnv, params string[] p_aArgs)
+    {
+        return Exec("bash", "\"" + Path.Combine(Root, "scripts", p_strScript) + "\" \"" + string.Join("\" \"", p_aArgs) + "\"", p_aEnv);
     }
 
     public static int FreePort()

@@ -41,7 +41,7 @@ namespace SCAS.Tests
         {
             string[] l_aXrt = m_oHost.Login("WG1", "XRT", "xrt-pwd");
             ScasHost.Ok(m_oHost.Post("checkuser", new { user = "alice", ctrlpwd = true, password = ScasHost.B64("alice-pwd"), pwdcryptype = "B64" }, l_aXrt));
-            Assert.NotEqual(0, ScasHost.Error(m_oHost.Post("checkuser", new { user = "alice", ctrlpwd = true, password = ScasHost.B64("wrong"), pwdcryptype = "B64" }, l_aXrt)));
+            Assert.NotEqual(0, TestHttp.Error(m_oHost.Post("checkuser", new { user = "alice", ctrlpwd = true, password = ScasHost.B64("wrong"), pwdcryptype = "B64" }, l_aXrt)));
         }
 
         [Fact]
@@ -51,7 +51,7 @@ namespace SCAS.Tests
             RSACryptoServiceProvider l_oKey = (RSACryptoServiceProvider)m_oHost.Certificate("pwd").PublicKey.Key;
             Func<string, string> l_oCrypt = p_strPwd => ScasHost.B64(string.Concat(l_oKey.Encrypt(Encoding.UTF8.GetBytes(p_strPwd), false).Select(b => b.ToString("x2"))));
             ScasHost.Ok(m_oHost.Post("checkuser", new { user = "alice", ctrlpwd = true, password = l_oCrypt("alice-pwd"), pwdcryptype = "RSA" }, l_aXrt));
-            Assert.NotEqual(0, ScasHost.Error(m_oHost.Post("checkuser", new { user = "alice", ctrlpwd = true, password = l_oCrypt("wrong"), pwdcryptype = "RSA" }, l_aXrt)));
+            Assert.NotEqual(0, TestHttp.Error(m_oHost.Post("checkuser", new { user = "alice", ctrlpwd = true, password = l_oCrypt("wrong"), pwdcryptype = "RSA" }, l_aXrt)));
         }
 
         [Fact]
@@ -84,7 +84,7 @@ namespace SCAS.Tests
             ScasHost.Ok(l_dicRep);
             string l_strToken = m_oHost.Decrypt((string)l_dicRep["cryptednewtoken"]);
             // the token is a session of ALICE: her password change is refused on the old password only
-            Assert.Equal(1, ScasHost.Error(m_oHost.Post("chgpwdbyaction", new { old_password = ScasHost.B64("x"), new_password = ScasHost.B64("y") }, "SageUser", "ALICE", "SageWkGrp", "WG1", "SageAuth", l_strToken)));
+            Assert.Equal(1, TestHttp.Error(m_oHost.Post("chgpwdbyaction", new { old_password = ScasHost.B64("x"), new_password = ScasHost.B64("y") }, "SageUser", "ALICE", "SageWkGrp", "WG1", "SageAuth", l_strToken)));
         }
 
         [Fact]
@@ -120,8 +120,8 @@ namespace SCAS.Tests
         [Fact]
         public void WithoutOrWithAWrongSession_Answers403WithHResult()
         {
-            ScasHost.Reply l_oNone = ScasHost.Send("POST", m_oHost.BaseUrl + "/refreshtokenweb", "{}");
-            ScasHost.Reply l_oWrong = ScasHost.Send("POST", m_oHost.BaseUrl + "/checkuser", "{\"user\":\"alice\"}", "application/json", "SageUser", "XRT", "SageWkGrp", "WG1", "SageAuth", "0000");
+            TestHttp.Reply l_oNone = TestHttp.Send("POST", m_oHost.BaseUrl + "/refreshtokenweb", "{}", "application/json");
+            TestHttp.Reply l_oWrong = TestHttp.Send("POST", m_oHost.BaseUrl + "/checkuser", "{\"user\":\"alice\"}", "application/json", "SageUser", "XRT", "SageWkGrp", "WG1", "SageAuth", "0000");
             Assert.Equal(403, l_oNone.Status);
             Assert.NotNull(l_oNone.Headers["HResult"]);
             Assert.Equal(403, l_oWrong.Status);
@@ -131,7 +131,7 @@ namespace SCAS.Tests
         [Fact]
         public void Options_Preflight_AnswersWithCorsHeaders()
         {
-            ScasHost.Reply l_oRep = ScasHost.Send("OPTIONS", m_oHost.BaseUrl + "/login", null, null, "Origin", "http://127.0.0.1:9999", "Access-Control-Request-Method", "POST");
+            TestHttp.Reply l_oRep = TestHttp.Send("OPTIONS", m_oHost.BaseUrl + "/login", null, null, "Origin", "http://127.0.0.1:9999", "Access-Control-Request-Method", "POST");
             Assert.Equal(200, l_oRep.Status);
             Assert.NotNull(l_oRep.Headers["Access-Control-Allow-Origin"]);
             Assert.Contains("POST", l_oRep.Headers["Access-Control-Allow-Methods"]);
@@ -140,7 +140,7 @@ namespace SCAS.Tests
         [Fact]
         public void ApiDocs_ListsAuthOperations()
         {
-            ScasHost.Reply l_oRep = ScasHost.Send("GET", m_oHost.SwaggerUrl + "/api-docs", null);
+            TestHttp.Reply l_oRep = TestHttp.Send("GET", m_oHost.SwaggerUrl + "/api-docs", null, null);
             Assert.Equal(200, l_oRep.Status);
             foreach (string l_strOp in new[] { "login", "checkuser", "chgpwdexporbyrule", "loginsrvc", "generatetoken", "refreshtoken", "refreshtokenweb" })
             {
@@ -161,13 +161,13 @@ namespace SCAS.Tests
             try
             {
                 Dictionary<string, object> l_dicRep = l_oHost.Post("refreshtokenweb", new { }, l_oHost.Login("WG1", "XRT", "xrt-pwd"));
-                Assert.Equal(11, ScasHost.Error(l_dicRep));
+                Assert.Equal(11, TestHttp.Error(l_dicRep));
             }
             finally
             {
                 l_oHost.Dispose();
             }
-            Assert.Throws<System.Net.WebException>(() => ScasHost.Send("POST", l_oHost.BaseUrl + "/login", "{}"));
+            Assert.Throws<System.Net.WebException>(() => TestHttp.Send("POST", l_oHost.BaseUrl + "/login", "{}", "application/json"));
         }
     }
 }

@@ -1,12 +1,9 @@
 using System;
 using System.Collections.Generic;
-using System.Diagnostics;
 using System.IO;
-using System.Net;
 using System.Security.Cryptography;
 using System.Security.Cryptography.X509Certificates;
 using System.Text;
-using System.Web.Script.Serialization;
 
 namespace SCAS.Tests
 {
@@ -16,8 +13,6 @@ namespace SCAS.Tests
     /// </summary>
     public class ScasHost : IDisposable
     {
-        public static readonly string Root = Path.GetFullPath(Path.Combine(Path.GetDirectoryName(typeof(ScasHost).Assembly.Location), "../../../.."));
-
         public readonly string Run;
         public readonly string BaseUrl;
         public readonly string SwaggerUrl;
@@ -46,86 +41,15 @@ namespace SCAS.Tests
             Directory.Delete(Run, true);
         }
 
-        public static string Script(string p_strScript, int p_iDbPort, params string[] p_aArgs)
+        private static void Script(string p_strScript, int p_iDbPort, params string[] p_aArgs)
         {
-            ProcessStartInfo l_oInfo = new ProcessStartInfo("bash");
-            l_oInfo.Arguments = "\"" + Path.Combine(Root, "scripts", p_strScript) + "\" \"" + string.Join("\" \"", p_aArgs) + "\"";
-            l_oInfo.UseShellExecute = false;
-            l_oInfo.RedirectStandardOutput = true;
-            l_oInfo.RedirectStandardError = true;
-            if (p_iDbPort != 0)
-            {
-                l_oInfo.EnvironmentVariables["FCS_DB_PORT"] = p_iDbPort.ToString();
-            }
-            using (Process l_oProcess = Process.Start(l_oInfo))
-            {
-                string l_strErr = l_oProcess.StandardError.ReadToEndAsync().Result;
-                string l_strOut = l_oProcess.StandardOutput.ReadToEnd();
-                l_oProcess.WaitForExit();
-                if (l_oProcess.ExitCode != 0)
-                {
-                    throw new Exception(p_strScript + " " + p_aArgs[0] + " failed: " + l_strOut + l_strErr);
-                }
-                return l_strOut;
-            }
+            TestEnv.Script(p_strScript, p_iDbPort == 0 ? new string[0] : new[] { "FCS_DB_PORT", p_iDbPort.ToString() }, p_aArgs);
         }
 
         #region HTTP
-        public class Reply
-        {
-            public int Status;
-            public WebHeaderCollection Headers;
-            public string Body;
-            public Dictionary<string, object> Json { get { return new JavaScriptSerializer().Deserialize<Dictionary<string, object>>(Body); } }
-        }
-
-        public static Reply Send(string p_strMethod, string p_strUrl, string p_strBody, string p_strContentType = "application/json", params string[] p_aHeaders)
-        {
-            HttpWebRequest l_oRequest = (HttpWebRequest)WebRequest.Create(p_strUrl);
-            l_oRequest.Method = p_strMethod;
-            for (int i = 0; i + 1 < p_aHeaders.Length; i += 2)
-            {
-                l_oRequest.Headers.Add(p_aHeaders[i], p_aHeaders[i + 1]);
-            }
-            if (p_strBody != null)
-            {
-                byte[] l_aBody = Encoding.UTF8.GetBytes(p_strBody);
-                l_oRequest.ContentType = p_strContentType;
-                l_oRequest.ContentLength = l_aBody.Length;
-                using (Stream l_oStream = l_oRequest.GetRequestStream())
-                {
-                    l_oStream.Write(l_aBody, 0, l_aBody.Length);
-                }
-            }
-            HttpWebResponse l_oResponse;
-            try
-            {
-                l_oResponse = (HttpWebResponse)l_oRequest.GetResponse();
-            }
-            catch (WebException l_oEx) when (l_oEx.Response != null)
-            {
-                l_oResponse = (HttpWebResponse)l_oEx.Response;
-            }
-            using (l_oResponse)
-            using (StreamReader l_oReader = new StreamReader(l_oResponse.GetResponseStream()))
-            {
-                return new Reply { Status = (int)l_oResponse.StatusCode, Headers = l_oResponse.Headers, Body = l_oReader.ReadToEnd() };
-            }
-        }
-
         public Dictionary<string, object> Post(string p_strOperation, object p_oBody, params string[] p_aHeaders)
         {
-            Reply l_oReply = Send("POST", BaseUrl + "/" + p_strOperation, new JavaScriptSerializer().Serialize(p_oBody), "application/json", p_aHeaders);
-            if (l_oReply.Status != 200)
-            {
-                throw new Exception(p_strOperation + ": HTTP " + l_oReply.Status + " " + l_oReply.Body);
-            }
-            return l_oReply.Json;
-        }
-
-        public static int Error(Dictionary<string, object> p_dicReply)
-        {
-            return (int)((Dictionary<string, object>)p_dicReply["error"])["number"];
+            return TestHttp.Post(BaseUrl + "/" + p_strOperation, p_oBody, p_aHeaders);
         }
 
         /// <summary>
@@ -133,7 +57,7 @@ namespace SCAS.Tests
         /// </summary>
         public static void Ok(Dictionary<string, object> p_dicReply)
         {
-            Xunit.Assert.True(Error(p_dicReply) == 0, "error " + Error(p_dicReply) + ": " + ((Dictionary<string, object>)p_dicReply["error"])["description"]);
+            Xunit.Assert.True(TestHttp.Error(p_dicReply) == 0, "error " + TestHttp.Error(p_dicReply) + ": " + ((Dictionary<string, object>)p_dicReply["error"])["description"]);
         }
 
         public static string B64(string p_strText)
@@ -146,12 +70,7 @@ namespace SCAS.Tests
         /// </summary>
         public string[] Login(string p_strWorkgroup, string p_strUser, string p_strPassword)
         {
-            Dictionary<string, object> l_dicReply = Post("login", new { workgroup = p_strWorkgroup, user = p_strUser, password = B64(p_strPassword), pwdcryptype = "B64" });
-            if (Error(l_dicReply) != 0)
-            {
-                throw new Exception("login " + p_strUser + ": " + ((Dictionary<string, object>)l_dicReply["error"])["description"]);
-            }
-            return new[] { "SageUser", Uri.EscapeDataString((string)l_dicReply["username"]), "SageWkGrp", p_strWorkgroup, "SageAuth", (string)l_dicReply["authorization"] };
+            return TestHttp.Login(BaseUrl, p_strWorkgroup, p_strUser, p_strPassword);
         }
         #endregion
 

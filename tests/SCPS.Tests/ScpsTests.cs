@@ -29,14 +29,14 @@ namespace SCPS.Tests
         {
             foreach (string l_strService in new[] { "SCPSHome", "Traces", "XDLO" })
             {
-                Assert.Equal("Ok", ScpsHost.Send(m_oHost.ScpsUrl + "/" + l_strService + "/areyouready", "{}", "application/json").Body);
+                Assert.Equal("Ok", TestHttp.Send("POST", m_oHost.ScpsUrl + "/" + l_strService + "/areyouready", "{}", "application/json").Body);
             }
         }
 
         [Fact]
         public void HomePage_RedirectsWithTheSageHeaders()
         {
-            ScpsHost.Reply l_oRep = ScpsHost.Send(m_oHost.ScpsUrl + "/SCPSHome/homepage", "redirectusr=XRT&redirectwkgrp=WG1&redirectauth=" + m_aXrt[5], "application/x-www-form-urlencoded");
+            TestHttp.Reply l_oRep = TestHttp.Send("POST", m_oHost.ScpsUrl + "/SCPSHome/homepage", "redirectusr=XRT&redirectwkgrp=WG1&redirectauth=" + m_aXrt[5], "application/x-www-form-urlencoded");
             Assert.Equal(302, l_oRep.Status);
             Assert.Equal("XRT", l_oRep.Headers["SageUser"]);
             Assert.Equal("WG1", l_oRep.Headers["SageWkGrp"]);
@@ -47,7 +47,7 @@ namespace SCPS.Tests
         [Fact]
         public void ProductVersions_GivesTheServicesVersion()
         {
-            Dictionary<string, object> l_dicRep = ScpsHost.Send(m_oHost.ScpsUrl + "/SCPSHome/productversions", "{}", "application/json").Json;
+            Dictionary<string, object> l_dicRep = TestHttp.Send("POST", m_oHost.ScpsUrl + "/SCPSHome/productversions", "{}", "application/json").Json;
             Assert.False(string.IsNullOrEmpty((string)l_dicRep["xcs"]));
         }
 
@@ -59,7 +59,7 @@ namespace SCPS.Tests
                 foreach (string l_strType in new[] { "DBA", "DBO", "USR" })
                 {
                     Dictionary<string, object> l_dicRep = m_oHost.Post("Security/getconnectionstring", new { product = "CS", type = l_strType, pubkey = l_oKey.ToXmlString(false) }, m_aXrt);
-                    Assert.Equal(0, ScpsHost.Error(l_dicRep));
+                    Assert.Equal(0, TestHttp.Error(l_dicRep));
                     string l_strConn = Encoding.UTF8.GetString(l_oKey.Decrypt(Convert.FromBase64String((string)l_dicRep["sConnectionString"]), false));
                     Assert.Contains("Database=fcs", l_strConn);
                 }
@@ -70,14 +70,14 @@ namespace SCPS.Tests
         public void TranscoTables_CreateUpdateColumnsListDelete_WithFourEyes()
         {
             string[] l_aAlice = m_oHost.Login("ALICE", "alice-pwd");
-            Assert.Equal(0, ScpsHost.Error(m_oHost.Post("Transco/tablecreate", new { name = "T1", description = "Table 1", columnstoadd = new[] { new { name = "IN1", inout = 1 }, new { name = "OUT1", inout = 0 } } }, m_aXrt)));
+            Assert.Equal(0, TestHttp.Error(m_oHost.Post("Transco/tablecreate", new { name = "T1", description = "Table 1", columnstoadd = new[] { new { name = "IN1", inout = 1 }, new { name = "OUT1", inout = 0 } } }, m_aXrt)));
             object l_oUpdate = new { previousname = "T1", name = "T1B", description = "Table 1b", columnstoadd = new object[0], columnstoupd = new object[0], columnstodel = new object[0] };
-            Assert.Equal(100, ScpsHost.Error(m_oHost.Post("Transco/tableupdate", l_oUpdate, m_aXrt)));
-            Assert.Equal(0, ScpsHost.Error(m_oHost.Post("Transco/tableupdate", l_oUpdate, l_aAlice)));
+            Assert.Equal(100, TestHttp.Error(m_oHost.Post("Transco/tableupdate", l_oUpdate, m_aXrt)));
+            Assert.Equal(0, TestHttp.Error(m_oHost.Post("Transco/tableupdate", l_oUpdate, l_aAlice)));
             Assert.Contains("OUT1", (string)m_oHost.Post("Transco/tablecolumns", new { tablename = "T1B" }, m_aXrt)["columns"]);
             Assert.Contains("T1B", ScpsHost.List(m_oHost.Post("Transco/tablelist", new { }, m_aXrt), "tables").Select(t => (string)t["name"]));
-            Assert.Equal(100, ScpsHost.Error(m_oHost.Post("Transco/tabledelete", new { tableslist = new[] { "T1B" } }, l_aAlice)));
-            Assert.Equal(0, ScpsHost.Error(m_oHost.Post("Transco/tabledelete", new { tableslist = new[] { "T1B" } }, m_aXrt)));
+            Assert.Equal(100, TestHttp.Error(m_oHost.Post("Transco/tabledelete", new { tableslist = new[] { "T1B" } }, l_aAlice)));
+            Assert.Equal(0, TestHttp.Error(m_oHost.Post("Transco/tabledelete", new { tableslist = new[] { "T1B" } }, m_aXrt)));
             Assert.DoesNotContain("T1B", ScpsHost.List(m_oHost.Post("Transco/tablelist", new { }, m_aXrt), "tables").Select(t => (string)t["name"]));
         }
 
@@ -86,15 +86,15 @@ namespace SCPS.Tests
         {
             string[] l_aAlice = m_oHost.Login("ALICE", "alice-pwd");
             m_oHost.Post("Transco/tablecreate", new { name = "T2", description = "Table 2", columnstoadd = new[] { new { name = "BANK", inout = 1 }, new { name = "BRANCH", inout = 1 }, new { name = "BIC", inout = 0 } } }, m_aXrt);
-            Assert.Equal(0, ScpsHost.Error(m_oHost.Post("Transco/correspondancecreate", new { tablename = "T2", input = "BK1|AG1", output = "BICA" }, m_aXrt)));
+            Assert.Equal(0, TestHttp.Error(m_oHost.Post("Transco/correspondancecreate", new { tablename = "T2", input = "BK1|AG1", output = "BICA" }, m_aXrt)));
             object l_oUpdate = new { tablename = "T2", oldinput = "BK1|AG1", input = "BK1|AG2", output = "BICB" };
-            Assert.Equal(100, ScpsHost.Error(m_oHost.Post("Transco/correspondanceupdate", l_oUpdate, m_aXrt)));
-            Assert.Equal(0, ScpsHost.Error(m_oHost.Post("Transco/correspondanceupdate", l_oUpdate, l_aAlice)));
-            Assert.Equal(0, ScpsHost.Error(m_oHost.Post("Transco/correspondanceduplicate", new { tablename = "T2", selectedinput = new[] { "BK1|AG2" }, output = "BICC" }, m_aXrt)));
+            Assert.Equal(100, TestHttp.Error(m_oHost.Post("Transco/correspondanceupdate", l_oUpdate, m_aXrt)));
+            Assert.Equal(0, TestHttp.Error(m_oHost.Post("Transco/correspondanceupdate", l_oUpdate, l_aAlice)));
+            Assert.Equal(0, TestHttp.Error(m_oHost.Post("Transco/correspondanceduplicate", new { tablename = "T2", selectedinput = new[] { "BK1|AG2" }, output = "BICC" }, m_aXrt)));
             Assert.Contains("BK1|AG2", (string)m_oHost.Post("Transco/correspondancelist", new { tablename = "T2" }, m_aXrt)["correspondances"]);
             Assert.Equal("BICC", m_oHost.Post("Transco/correspondancetranslate", new { tablename = "T2", invalue = "BK1|AG2" }, m_aXrt)["outvalue"]);
-            Assert.Equal(100, ScpsHost.Error(m_oHost.Post("Transco/correspondancedelete", new { tablename = "T2", correspondanceslist = new[] { "BK1|AG2" } }, m_aXrt)));
-            Assert.Equal(0, ScpsHost.Error(m_oHost.Post("Transco/correspondancedelete", new { tablename = "T2", correspondanceslist = new[] { "BK1|AG2" } }, l_aAlice)));
+            Assert.Equal(100, TestHttp.Error(m_oHost.Post("Transco/correspondancedelete", new { tablename = "T2", correspondanceslist = new[] { "BK1|AG2" } }, m_aXrt)));
+            Assert.Equal(0, TestHttp.Error(m_oHost.Post("Transco/correspondancedelete", new { tablename = "T2", correspondanceslist = new[] { "BK1|AG2" } }, l_aAlice)));
             Assert.DoesNotContain("BK1|AG2", (string)m_oHost.Post("Transco/correspondancelist", new { tablename = "T2" }, m_aXrt)["correspondances"]);
         }
 
@@ -105,10 +105,10 @@ namespace SCPS.Tests
                 + "<column number=\"1\" name=\"CODE\" INOUT=\"1\" /><column number=\"2\" name=\"LABEL\" INOUT=\"0\" /></columns>"
                 + "<values><value in=\"A\" out=\"Alpha\" /><value in=\"B\" out=\"Beta\" /></values></table></tables>";
             Dictionary<string, object> l_dicRep = m_oHost.Post("Transco/fileimport", new { sFileContent = Convert.ToBase64String(Encoding.UTF8.GetBytes(l_strXml)) }, m_aXrt);
-            Assert.Equal(0, ScpsHost.Error(l_dicRep));
+            Assert.Equal(0, TestHttp.Error(l_dicRep));
             Assert.Equal(1, l_dicRep["iNewTables"]);
             Assert.Equal(2, l_dicRep["iNewCorrespondances"]);
-            string l_strExport = ScpsHost.Send(m_oHost.ScpsUrl + "/Transco/fileexport", "{\"tableslist\":[\"T3\"]}", "application/json", m_aXrt).Body;
+            string l_strExport = TestHttp.Send("POST", m_oHost.ScpsUrl + "/Transco/fileexport", "{\"tableslist\":[\"T3\"]}", "application/json", m_aXrt).Body;
             Assert.Contains("name=\"T3\"", l_strExport);
             Assert.Contains("out=\"Beta\"", l_strExport);
         }
@@ -117,7 +117,7 @@ namespace SCPS.Tests
         public void CheckObjectsLDAP_AgainstTheDirectory_CountsUsersAndGroups()
         {
             Dictionary<string, object> l_dicRep = m_oHost.Post("Rights/checkobjectsldap", new { sLDAPServerHost = "127.0.0.1", iLDAPServerPort = ScpsHost.LdapPort, iLDAPServerCredentialsType = 3, sLDAPServerBaseDN = "dc=fcs,dc=test", sLDAPServerUser = "cn=admin,dc=fcs,dc=test", sLDAPServerPassword = "secret" }, m_aXrt);
-            Assert.Equal(0, ScpsHost.Error(l_dicRep));
+            Assert.Equal(0, TestHttp.Error(l_dicRep));
             Assert.Equal(3, l_dicRep["iNbUsers"]);
             Assert.Equal(1, l_dicRep["iNbGroups"]);
             Assert.Equal(true, l_dicRep["bGroupMemberOk"]);
@@ -151,7 +151,7 @@ namespace SCPS.Tests
         public void PwdInfos_GiveThePolicy()
         {
             Dictionary<string, object> l_dicRep = m_oHost.Post("Rights/pwdinfos", new { }, m_aXrt);
-            Assert.Equal(0, ScpsHost.Error(l_dicRep));
+            Assert.Equal(0, TestHttp.Error(l_dicRep));
             Assert.Equal(true, l_dicRep["foureyesconception"]);
         }
 
@@ -159,7 +159,7 @@ namespace SCPS.Tests
         public void Licenses_CreateListDetails_AsGiven()
         {
             Dictionary<string, object> l_dicRep = m_oHost.Post("Environment/licensecreate", new { product = "FORMATS", client = "ACME", licence = "FMT-1234" }, m_aXrt);
-            Assert.Equal(0, ScpsHost.Error(l_dicRep));
+            Assert.Equal(0, TestHttp.Error(l_dicRep));
             Assert.Contains("SXSS", ScpsHost.List(m_oHost.Post("Environment/licenselist", new { }, m_aXrt), "licenses").Select(l => (string)l["product"]));
             Dictionary<string, object> l_dicLicense = (Dictionary<string, object>)m_oHost.Post("Environment/licensedetails", new { product = "FORMATS" }, m_aXrt)["license"];
             Assert.Equal("ACME", l_dicLicense["client"]);
@@ -190,7 +190,7 @@ namespace SCPS.Tests
         [Fact]
         public void XdloWorker_ClosesUnusedClientSessions()
         {
-            Assert.Equal("Ok", ScpsHost.Send(m_oHost.ScpsUrl + "/XDLO/areyouready", "{}", "application/json").Body);
+            Assert.Equal("Ok", TestHttp.Send("POST", m_oHost.ScpsUrl + "/XDLO/areyouready", "{}", "application/json").Body);
             string l_strLog = "";
             for (int i = 0; i < 40 && !l_strLog.Contains("XDLO client session expired"); i++)
             {

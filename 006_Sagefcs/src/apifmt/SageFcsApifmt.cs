@@ -4,6 +4,7 @@ using System.Net;
 using System.Text;
 using System.Web.Script.Serialization;
 using System.Xml.XPath;
+using Sage.fcs.client.Public;
 
 namespace Sage.fcs.apifmt
 {
@@ -233,26 +234,13 @@ namespace Sage.fcs.apifmt
         #endregion
 
         #region Server messages
-        private class Erreur
-        {
-            public int number = 0;
-            public string description = "";
-        }
-
+        // the replies' Erreur and LoginRep are those of the client library (Sage.fcs.client.Public)
         private class LoginReq
         {
             public string workgroup = null;
             public string user = null;
             public string password = null;
             public string pwdcryptype = null;
-        }
-
-        private class LoginRep
-        {
-            public Erreur error = null;
-            public string username = null;
-            public string workgroup = null;
-            public string authorization = null;
         }
 
         private class ApifmtPostWorkSyncReq

@@ -43,7 +43,7 @@ Public Class ImplAPRUN
             l_objCurDate = DateTime.Now
 
             l_strDateTimeCreat = l_objCurDate.ToString("{\t\s \'yyyy-MM-dd HH:mm:ss\'}", System.Globalization.DateTimeFormatInfo.InvariantInfo)
-            l_strRandom = (l_rndRandom.Next(l_rndRandom.GetHashCode)).ToString
+            l_strRandom = (l_rndRandom.Next(l_rndRandom.GetHashCode And Integer.MaxValue)).ToString
 
             ' find the file
             l_objFi = New FileInfo(p_strXmlFile)

@@ -55,7 +55,7 @@ Partial Public Class ImplCONSTITUTE
                     ' This token tags the records of the current group. It is passed to
                     ' m_SetStatus and m_UpdatePayment, and the per-remittance query below filters
                     ' on RANDOM equal to it.
-                    Dim rnd As Integer = objRandom.Next(objRandom.GetHashCode)
+                    Dim rnd As Integer = objRandom.Next(objRandom.GetHashCode And Integer.MaxValue)
                     strRandom = rnd.ToString
                     strIdProfil = objRs.Fields("IDPROFIL").Value.ToString()
                     strProfName = objRs.Fields("PROFORMNAME").Value.ToString().Trim()
@@ -161,7 +161,7 @@ Partial Public Class ImplCONSTITUTE
                         While Not objRsLC.EOF
                             ' Each remittance gets its own token, passed to m_SetStatusById and
                             ' m_UpdatePayment, so every file is tied to one remittance's rows.
-                            rnd = objRandom.Next(objRandom.GetHashCode)
+                            rnd = objRandom.Next(objRandom.GetHashCode And Integer.MaxValue)
                             strLocalRandom = rnd.ToString
                             strIdRemise = objRsLC.Fields("IDREMISE").Value.ToString()
                             m_SetStatusById(p_objConn, strVPName, strIdRemise, strBanqueEmet, strLocalRandom, strProfName)

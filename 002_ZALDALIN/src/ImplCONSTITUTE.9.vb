@@ -258,7 +258,7 @@ Partial Public Class ImplCONSTITUTE
                     ' This tag marks the rows of this group. It is passed to m_SetStatus and
                     ' then used as the RANDOM filter of the IDREMISE query and in
                     ' m_UpdatePayment, so one value must follow the group through every step.
-                    Dim l_rand As Integer = l_rnd.[Next](l_rnd.GetHashCode())
+                    Dim l_rand As Integer = l_rnd.[Next](l_rnd.GetHashCode() And Integer.MaxValue)
 
                     l_strRandom = l_rand.ToString()
 
@@ -399,7 +399,7 @@ Partial Public Class ImplCONSTITUTE
 
                         While Not l_rstVirPerReference.EOF
 
-                            l_rand = l_rnd.[Next](l_rnd.GetHashCode())
+                            l_rand = l_rnd.[Next](l_rnd.GetHashCode() And Integer.MaxValue)
 
                             l_strRandomPerReference = l_rand.ToString()
                             l_strIdRemise = l_rstVirPerReference.Fields("IDREMISE").Value.ToString()

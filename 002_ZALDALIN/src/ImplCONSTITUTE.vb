@@ -207,7 +207,7 @@ Public Class ImplCONSTITUTE
             ' The random value is below this Random object's hash code. Together with the
             ' timestamp it identifies the row inserted below. Two remises created in the same
             ' second by the same user can only be told apart by this number.
-            oRndNumber = oRandom.Next(oRandom.GetHashCode)
+            oRndNumber = oRandom.Next(oRandom.GetHashCode And Integer.MaxValue)
             strRandom = oRndNumber.ToString()
             oRandom = Nothing
 

@@ -70,7 +70,7 @@ Partial Public Class ImplIMP
             l_strDateCreat = l_datDateCreat.ToString("{'ts '\'yyyy-MM-dd HH:mm:ss\'}", System.Globalization.DateTimeFormatInfo.InvariantInfo)
             l_datDateCreat = Nothing
             'on code le random
-            l_strRandom = l_oRandom.Next(l_oRandom.GetHashCode).ToString
+            l_strRandom = l_oRandom.Next(l_oRandom.GetHashCode And Integer.MaxValue).ToString
             l_oRandom = Nothing
             l_sql.Append("INSERT INTO REMISE (REC_DATE,DATE_TIME_CREAT,RANDOM,VIR_TYPE,VPNAME,VUNAME,FULLVUNAME,LIB_REMISE,STATUS) VALUES ({fn now()},")
             l_sql.Append(l_strDateCreat)

@@ -207,6 +207,18 @@ Public Class ImplMANAGEFILE
             If Not sModif Then
                 RaiseComException("YOUR WORKFLOW DOES NOT ALLOW YOU TO MODIFY DATA.")
             End If
+            ' The values of the transaction before the change are kept: its earliest row holds the
+            ' values of the bank file, which ReinitData puts back.
+            cmd.CommandText = "INSERT INTO DTSAFBANKFILECP_MODIF (FILE_ID,POSITION,HPNUM,MODIFDATE,CTL_URGENT,CTL_EXEC_DATE,MOTIF_ECO,FEES_IMPUTATION) " &
+                "SELECT FILE_ID,POSITION,HPNUM,{fn now()},CTL_URGENT,CTL_EXEC_DATE,MOTIF_ECO,FEES_IMPUTATION FROM DTSAFBANKFILECP WHERE FILE_ID = ? AND POSITION = ? AND HPNUM = ? " &
+                "AND FILE_ID IN (SELECT FILE_ID FROM DTSAFBANKFILE WHERE DTSAFBANKFILE.FILE_ID = DTSAFBANKFILECP.FILE_ID AND DTSAFBANKFILE.STATUS in (11,12,20))"
+            cmd.Parameters.Append(cmd.CreateParameter("FILE_ID", DataTypeEnum.adChar, ParameterDirectionEnum.adParamInput, 37, p_strFileId))
+            cmd.Parameters.Append(cmd.CreateParameter("POSITION", DataTypeEnum.adNumeric, ParameterDirectionEnum.adParamInput, 0, CType(p_strPos, Long)))
+            cmd.Parameters.Append(cmd.CreateParameter("HPNUM", DataTypeEnum.adVarChar, ParameterDirectionEnum.adParamInput, 16, p_strHpnum))
+            cmd.Execute(, , ExecuteOptionEnum.adExecuteNoRecords)
+            cmd.Parameters.Delete("FILE_ID")
+            cmd.Parameters.Delete("POSITION")
+            cmd.Parameters.Delete("HPNUM")
             ' The optional SET parts and the parameters appended below must keep the same order,
             ' since ADO binds the ? markers by position: urgency, execution date, economic reason,
             ' fees, then FILE_ID, POSITION, HPNUM.

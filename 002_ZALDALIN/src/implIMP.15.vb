@@ -177,7 +177,7 @@ Partial Public Class ImplIMP
                 Dim l_objRandomNumber As New Random
                 ' Next(n) returns a value from 0 to n-1, where the bound is this Random
                 ' object's hash code. The number is also returned in p_strRandomed.
-                p_strRandomed = l_objRandomNumber.Next(l_objRandomNumber.GetHashCode).ToString
+                p_strRandomed = l_objRandomNumber.Next(l_objRandomNumber.GetHashCode And Integer.MaxValue).ToString
                 p_strValue = String.Copy(p_strRandomed)
                 l_objRandomNumber = Nothing
 
@@ -751,7 +751,7 @@ Partial Public Class ImplIMP
             ' This one literal is used in the batch insert, in the lookup select and in the
             ' status row. The lookup only works while all three use identical text.
             l_strDateTime = l_objDate.ToString("{\t\s \'yyyy-MM-dd HH:mm:ss\'}", DateTimeFormatInfo.InvariantInfo)
-            l_strRandomed = l_objRandomNumber.Next(l_objRandomNumber.GetHashCode).ToString
+            l_strRandomed = l_objRandomNumber.Next(l_objRandomNumber.GetHashCode And Integer.MaxValue).ToString
             ' Each attribute is cut out of the raw attribute text. The code finds the first
             ' occurrence of the name, then the next double quote opens the value and the
             ' following one closes it. For example, origin_application="ERP" at index 0 puts

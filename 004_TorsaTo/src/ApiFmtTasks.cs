@@ -316,7 +316,8 @@ namespace TorsaTo
         /// of the request.
         /// The files of the request (base64 of gzip) are written as "&lt;idreq&gt;_file.&lt;ext&gt;" (ext : in, rej,
         /// zip, h00, c00, c01, b00, tot, b01); the other values of the request are handed to the work under the
-        /// switches of the apifmt client (/NOW: /CLV: /RPV: /UFP: ...), the SQL and the free arguments as they are.
+        /// switches of the apifmt client (/NOW: /CLV: /RPV: /UFP: ...), the SQL as it is and the free arguments with their
+        /// $INPUTFILE$ / $OUTPUTFILE$ replaced.
         /// p_strTypeWork tells the caller which outputs to collect :
         /// - IsAPrepa : the prepared file FileLocation&lt;idreq&gt; with its .BP, .CP (.CP2) and .ERR parts,
         /// - IsAConversion : FileLocation&lt;idreq&gt;_file.in.out and its .ERR (p_blnConverted once written),
@@ -417,7 +418,8 @@ namespace TorsaTo
                 }
                 if (!String.IsNullOrWhiteSpace(p_oReq.arg))
                 {
-                    l_strCmd += " " + p_oReq.arg;
+                    // $INPUTFILE$ and $OUTPUTFILE$ of the client's /ARG: stand for the input and output files of the request
+                    l_strCmd += " " + p_oReq.arg.Replace("$INPUTFILE$", "\"" + l_strFileIn + "\"").Replace("$OUTPUTFILE$", "\"" + p_strFileOut + "\"");
                 }
                 l_strCmd += " -transcoconnection:\"" + p_strConn + "\"";
 

@@ -50,7 +50,7 @@ namespace TorsaTo
 
                 if (!oRs.EOF)
                 {
-                    byte[] buffer = (oRs["FILECONTENT"]) == System.DBNull.Value ? null : (byte[])oRs["FILECONTENT"];
+                    byte[] buffer = (object)(oRs["FILECONTENT"]) == System.DBNull.Value ? null : (byte[])oRs["FILECONTENT"];
                     string strTmpPath = String.Concat(Path.GetTempPath(), p_oDataReq.fileid, "_bankfile.in");
 
                     LZMA.Decompress(buffer, strTmpPath);

@@ -16,6 +16,13 @@
 //   (SELECT MIN(f(c)) FROM (SELECT e1 AS c FROM … UNION ALL SELECT e2 FROM …) t)
 //                          ->  LEAST(COALESCE(v1, v2), COALESCE(v2, v1)), vi = (SELECT MIN(f(ei)) FROM …)
 //                              (vi = (SELECT f(ei) FROM …) where ei is itself an aggregate; MAX: GREATEST)
+//   UPDATE t SET (c1, c2) = (SELECT e1, e2 FROM …)  ->  UPDATE t SET c1 = (SELECT e1 FROM …), c2 = (SELECT e2 FROM …)
+//   other scalar subqueries over one derived table: the equalities of its WHERE between one of its tables and the
+//   outer query leave the derived table for the WHERE of the subquery (the inner column joins the select list and the
+//   GROUP BY), e.g.
+//   (SELECT LISTAGG(t.c, s) FROM (SELECT x.c FROM x WHERE x.id = o.id GROUP BY x.c) t)
+//                          ->  (SELECT GROUP_CONCAT(t.c SEPARATOR s) FROM (SELECT x.c, x.id AS CORR__1 FROM x
+//                               GROUP BY x.c, x.id) t WHERE t.CORR__1 = o.id)
 using System;
 using System.Collections.Generic;
 using System.Text;
@@ -36,6 +43,15 @@ namespace ADODB
         private static readonly Regex m_rxAliasClose = new Regex(@"\G\s*(?:AS\s+)?\w+\s*\)", RegexOptions.IgnoreCase);
         private static readonly Regex m_rxKeyword = new Regex(@"\b(SELECT|FROM|UNION\s+ALL|UNION|GROUP\s+BY|HAVING|ORDER\s+BY)\b", RegexOptions.IgnoreCase);
         private static readonly Regex m_rxAggregateCall = new Regex(@"^\s*(MIN|MAX|SUM|COUNT|AVG)\s*\(", RegexOptions.IgnoreCase);
+        private static readonly Regex m_rxRowSet = new Regex(@"^\s*UPDATE\s+\w+\s+SET\s*\(", RegexOptions.IgnoreCase);
+        private static readonly Regex m_rxEqualsSelect = new Regex(@"\G\s*=\s*\(\s*SELECT\b", RegexOptions.IgnoreCase);
+        private static readonly Regex m_rxScalarSelect = new Regex(@"\(\s*SELECT\b", RegexOptions.IgnoreCase);
+        private static readonly Regex m_rxDerivedAlias = new Regex(@"\G\s*(?:AS\s+)?(\w+)\s*(?:\bWHERE\b(.*))?$", RegexOptions.IgnoreCase | RegexOptions.Singleline);
+        private static readonly Regex m_rxWhereGroupBy = new Regex(@"\b(WHERE|GROUP\s+BY|HAVING|ORDER\s+BY|UNION|CONNECT\s+BY|START\s+WITH)\b", RegexOptions.IgnoreCase);
+        private static readonly Regex m_rxTopOr = new Regex(@"\bOR\b", RegexOptions.IgnoreCase);
+        private static readonly Regex m_rxAnd = new Regex(@"\bAND\b", RegexOptions.IgnoreCase);
+        private static readonly Regex m_rxColumnEquality = new Regex(@"^\s*(\w+)\.(\w+)\s*=\s*(\w+)\.(\w+)\s*$");
+        private static readonly Regex m_rxTableEntry = new Regex(@"^\s*(\w+)(?:\s+(?:AS\s+)?(\w+))?\s*$", RegexOptions.IgnoreCase);
         #endregion
 
         #region Rewrite
@@ -122,6 +138,30 @@ namespace ADODB
                     continue;
                 }
                 l_strSql = l_strSql.Substring(0, l_oMatch.Index) + l_strNew + l_strSql.Substring(l_iEnd);
+                l_iStart = l_oMatch.Index + 1;
+            }
+
+            // UPDATE … SET (columns) = (SELECT values FROM …)
+            Match l_oRowSet = m_rxRowSet.Match(m_Mask(l_strSql));
+            if (l_oRowSet.Success)
+            {
+                string l_strNew = m_SplitRowSet(l_strSql, l_oRowSet.Index + l_oRowSet.Length - 1);
+                if (l_strNew != null)
+                    l_strSql = l_strNew;
+            }
+
+            // Other scalar subqueries over one correlated derived table
+            l_iStart = 0;
+            while (true)
+            {
+                string l_strMask = m_Mask(l_strSql);
+                Match l_oMatch = m_rxScalarSelect.Match(l_strMask, l_iStart);
+                if (!l_oMatch.Success)
+                    break;
+                int l_iClose = m_FindClose(l_strMask, l_oMatch.Index);
+                string l_strNew = l_iClose < 0 ? null : m_LiftCorrelation(l_strSql.Substring(l_oMatch.Index, l_iClose + 1 - l_oMatch.Index));
+                if (l_strNew != null)
+                    l_strSql = l_strSql.Substring(0, l_oMatch.Index) + l_strNew + l_strSql.Substring(l_iClose + 1);
                 l_iStart = l_oMatch.Index + 1;
             }
 
@@ -227,6 +267,172 @@ namespace ADODB
                 l_lstChoices.Add("COALESCE(" + string.Join(", ", l_lstOrder) + ")");
             }
             return (l_strAggregate == "MIN" ? "LEAST(" : "GREATEST(") + string.Join(", ", l_lstChoices) + ")";
+        }
+
+        // p_iOpen: the parenthesis of "SET (c1, c2, …) = (SELECT e1, e2, … FROM …)". Returns the statement with one
+        // assignment per column, or null where the subquery holds markers or the lists do not match.
+        private static string m_SplitRowSet(string p_strSql, int p_iOpen)
+        {
+            string l_strMask = m_Mask(p_strSql);
+            int l_iClose = m_FindClose(l_strMask, p_iOpen);
+            if (l_iClose < 0)
+                return null;
+            Match l_oSelect = m_rxEqualsSelect.Match(l_strMask, l_iClose + 1);
+            if (!l_oSelect.Success)
+                return null;
+            int l_iSubOpen = l_strMask.IndexOf('(', l_oSelect.Index);
+            int l_iSubClose = m_FindClose(l_strMask, l_iSubOpen);
+            if (l_iSubClose < 0 || l_strMask.IndexOf('?', l_iSubOpen, l_iSubClose - l_iSubOpen) >= 0)
+                return null;
+            List<Match> l_lstKeywords = m_KeywordsAtTop(l_strMask, l_iSubOpen + 1, l_iSubClose);
+            if (l_lstKeywords.Count < 2 || !l_lstKeywords[1].Value.Equals("FROM", StringComparison.OrdinalIgnoreCase))
+                return null;
+            int l_iItems = l_lstKeywords[0].Index + l_lstKeywords[0].Length;
+            List<string> l_lstColumns = m_SplitArgs(p_strSql, l_strMask, p_iOpen + 1, l_iClose);
+            List<string> l_lstValues = m_SplitArgs(p_strSql, l_strMask, l_iItems, l_lstKeywords[1].Index);
+            if (l_lstColumns.Count != l_lstValues.Count)
+                return null;
+            string l_strFrom = p_strSql.Substring(l_lstKeywords[1].Index, l_iSubClose - l_lstKeywords[1].Index);
+            List<string> l_lstAssignments = new List<string>();
+            for (int i = 0; i < l_lstColumns.Count; i++)
+                l_lstAssignments.Add(l_lstColumns[i].Trim() + " = (SELECT " + l_lstValues[i].Trim() + " " + l_strFrom.Trim() + ")");
+            return p_strSql.Substring(0, p_iOpen) + string.Join(", ", l_lstAssignments) + p_strSql.Substring(l_iSubClose + 1);
+        }
+
+        // p_strSubquery: "(SELECT … FROM (SELECT items FROM tables [WHERE w] [GROUP BY g]) alias [WHERE v])". Returns it with the
+        // equalities of w between a column of tables and a column of the outer query moved out of the derived table,
+        // or null where it has another shape, holds markers or no such equality.
+        private static string m_LiftCorrelation(string p_strSubquery)
+        {
+            string l_strMask = m_Mask(p_strSubquery);
+            if (l_strMask.IndexOf('?') >= 0)
+                return null;
+            List<Match> l_lstKeywords = m_KeywordsAtTop(l_strMask, 1, l_strMask.Length - 1);
+            if (l_lstKeywords.Count != 2 || !l_lstKeywords[1].Value.Equals("FROM", StringComparison.OrdinalIgnoreCase))
+                return null;
+            Match l_oFrom = m_rxFromDerived.Match(l_strMask, l_lstKeywords[1].Index);
+            if (!l_oFrom.Success)
+                return null;
+            int l_iDerivedOpen = l_oFrom.Index + l_oFrom.Length - 1;
+            int l_iDerivedClose = m_FindClose(l_strMask, l_iDerivedOpen);
+            if (l_iDerivedClose < 0)
+                return null;
+            Match l_oAlias = m_rxDerivedAlias.Match(l_strMask.Substring(0, l_strMask.Length - 1), l_iDerivedClose + 1);
+            if (!l_oAlias.Success)
+                return null;
+            string l_strAlias = l_oAlias.Groups[1].Value;
+            string l_strOuterWhere = l_oAlias.Groups[2].Success ? p_strSubquery.Substring(l_oAlias.Groups[2].Index, l_oAlias.Groups[2].Length).Trim() : "";
+
+            // The derived select: SELECT items FROM tables [WHERE w] [GROUP BY g]
+            string l_strDerived = p_strSubquery.Substring(l_iDerivedOpen + 1, l_iDerivedClose - l_iDerivedOpen - 1);
+            string l_strDerivedMask = m_Mask(l_strDerived);
+            List<Match> l_lstDerivedKeywords = m_KeywordsAtTop(l_strDerivedMask, 0, l_strDerivedMask.Length);
+            if (l_lstDerivedKeywords.Count < 2 || !l_lstDerivedKeywords[0].Value.Equals("SELECT", StringComparison.OrdinalIgnoreCase) ||
+                !l_lstDerivedKeywords[1].Value.Equals("FROM", StringComparison.OrdinalIgnoreCase) || l_strDerived.Substring(0, l_lstDerivedKeywords[0].Index).Trim() != "")
+                return null;
+            int l_iItems = l_lstDerivedKeywords[0].Index + l_lstDerivedKeywords[0].Length;
+            string l_strItems = l_strDerived.Substring(l_iItems, l_lstDerivedKeywords[1].Index - l_iItems);
+            int l_iTables = l_lstDerivedKeywords[1].Index + l_lstDerivedKeywords[1].Length;
+            string l_strTables = null, l_strWhere = null, l_strGroupBy = null;
+            int l_iPart = l_iTables;
+            string l_strPart = "FROM";
+            foreach (Match l_oKeyword in m_TopMatches(m_rxWhereGroupBy, l_strDerivedMask, l_iTables, l_strDerivedMask.Length))
+            {
+                string l_strText = l_strDerived.Substring(l_iPart, l_oKeyword.Index - l_iPart);
+                if (l_strPart == "FROM")
+                    l_strTables = l_strText;
+                else if (l_strPart == "WHERE" && l_strGroupBy == null)
+                    l_strWhere = l_strText;
+                else
+                    return null;
+                l_strPart = Regex.Replace(l_oKeyword.Value.ToUpperInvariant(), @"\s+", " ");
+                if (l_strPart != "WHERE" && l_strPart != "GROUP BY")
+                    return null;
+                l_iPart = l_oKeyword.Index + l_oKeyword.Length;
+            }
+            string l_strLast = l_strDerived.Substring(l_iPart);
+            if (l_strPart == "FROM")
+                l_strTables = l_strLast;
+            else if (l_strPart == "WHERE")
+                l_strWhere = l_strLast;
+            else
+                l_strGroupBy = l_strLast;
+            if (l_strWhere == null || l_strTables == null)
+                return null;
+
+            // The tables of the derived select (plain names, with or without alias)
+            HashSet<string> l_setInner = new HashSet<string>(StringComparer.OrdinalIgnoreCase);
+            foreach (string l_strEntry in m_SplitArgs(l_strTables, m_Mask(l_strTables), 0, l_strTables.Length))
+            {
+                Match l_oEntry = m_rxTableEntry.Match(l_strEntry);
+                if (!l_oEntry.Success)
+                    return null;
+                l_setInner.Add(l_oEntry.Groups[2].Success ? l_oEntry.Groups[2].Value : l_oEntry.Groups[1].Value);
+            }
+
+            // The conjuncts of w: the equalities inner column = outer column leave the derived table
+            string l_strWhereMask = m_Mask(l_strWhere);
+            if (m_TopMatches(m_rxTopOr, l_strWhereMask, 0, l_strWhereMask.Length).Count > 0)
+                return null;
+            List<string> l_lstConjuncts = new List<string>();
+            int l_iConjunct = 0;
+            foreach (Match l_oAnd in m_TopMatches(m_rxAnd, l_strWhereMask, 0, l_strWhereMask.Length))
+            {
+                l_lstConjuncts.Add(l_strWhere.Substring(l_iConjunct, l_oAnd.Index - l_iConjunct));
+                l_iConjunct = l_oAnd.Index + l_oAnd.Length;
+            }
+            l_lstConjuncts.Add(l_strWhere.Substring(l_iConjunct));
+
+            List<string> l_lstKept = new List<string>();
+            List<string> l_lstColumns = new List<string>();
+            List<string> l_lstLifted = new List<string>();
+            foreach (string l_strConjunct in l_lstConjuncts)
+            {
+                Match l_oEquality = m_rxColumnEquality.Match(l_strConjunct);
+                bool l_bLeftInner = l_oEquality.Success && l_setInner.Contains(l_oEquality.Groups[1].Value);
+                bool l_bRightInner = l_oEquality.Success && l_setInner.Contains(l_oEquality.Groups[3].Value);
+                if (l_bLeftInner == l_bRightInner)
+                {
+                    l_lstKept.Add(l_strConjunct.Trim());
+                    continue;
+                }
+                string l_strInner = l_bLeftInner ? l_oEquality.Groups[1].Value + "." + l_oEquality.Groups[2].Value : l_oEquality.Groups[3].Value + "." + l_oEquality.Groups[4].Value;
+                string l_strOuter = l_bLeftInner ? l_oEquality.Groups[3].Value + "." + l_oEquality.Groups[4].Value : l_oEquality.Groups[1].Value + "." + l_oEquality.Groups[2].Value;
+                string l_strName = "CORR__" + (l_lstColumns.Count + 1).ToString();
+                l_lstColumns.Add(l_strInner + " AS " + l_strName);
+                l_lstLifted.Add(l_strAlias + "." + l_strName + " = " + l_strOuter);
+                if (l_strGroupBy != null)
+                    l_strGroupBy = l_strGroupBy.TrimEnd() + ", " + l_strInner;
+            }
+            if (l_lstLifted.Count == 0)
+                return null;
+
+            return p_strSubquery.Substring(0, l_iDerivedOpen + 1) +
+                   "SELECT " + l_strItems.Trim() + ", " + string.Join(", ", l_lstColumns) + " FROM " + l_strTables.Trim() +
+                   (l_lstKept.Count > 0 ? " WHERE " + string.Join(" AND ", l_lstKept) : "") +
+                   (l_strGroupBy != null ? " GROUP BY " + l_strGroupBy.Trim() : "") +
+                   ") " + l_strAlias + " WHERE " + (l_strOuterWhere != "" ? "(" + l_strOuterWhere + ") AND " : "") + string.Join(" AND ", l_lstLifted) + ")";
+        }
+
+        // The matches of p_rx outside parentheses between p_iStart and p_iEnd.
+        private static List<Match> m_TopMatches(Regex p_rx, string p_strMask, int p_iStart, int p_iEnd)
+        {
+            List<Match> l_lstMatches = new List<Match>();
+            int l_iDepth = 0;
+            int l_iPos = p_iStart;
+            foreach (Match l_oMatch in p_rx.Matches(p_strMask.Substring(0, p_iEnd), p_iStart))
+            {
+                for (; l_iPos < l_oMatch.Index; l_iPos++)
+                {
+                    if (p_strMask[l_iPos] == '(')
+                        l_iDepth++;
+                    else if (p_strMask[l_iPos] == ')')
+                        l_iDepth--;
+                }
+                if (l_iDepth == 0)
+                    l_lstMatches.Add(l_oMatch);
+            }
+            return l_lstMatches;
         }
 
         // The SELECTs of a UNION ALL between p_iStart and p_iEnd (one where there is no UNION); null where a plain UNION

@@ -302,9 +302,6 @@ Partial Public Class ImplIMP
                 RaiseComException("[2021]" & ex.Message)
             End If
         Finally
-            ' p_oCmd is ByRef, so this also sets the caller's Command variable to Nothing; the
-            ' caller cannot reuse it after this call.
-            p_oCmd = Nothing
             FreeDbContext(oRs, Nothing, Nothing, 0)
         End Try
     End Sub

@@ -1,7 +1,7 @@
 // Stand-in for the format conversion / printing engine (COM library CFFMTMODLib): the work
 // RALMEDEX/DTSPAY/JSONPYSXA_TO_XMLPYDTS, which turns the JSON payment request stored by 004's PayPostTrn
 // ({"Transaction":[{TransactionType, IssuingAgentBIC, DebtorAgentBIC, InitiatingParty*, Debtor*, Beneficiary*,
-// Creditor*, TransactionAmount, TransactionAmountDecimalNb, TransactionTransfertCurrency, TransactionReference,
+// Creditor* (CreditorCode: the payee's code), TransactionAmount, TransactionAmountDecimalNb, TransactionTransfertCurrency, TransactionReference,
 // TransactionExecutionDate (ddMMyyyy), TransactionReason, TransactionIntraCompanyIndicator,
 // TransactionUrgentIndicator}]}) into the payment_list XML that 002's APRUN.SplitXmlFile and IMP.RecordFromXmlFile
 // read (//payment_list/payment/general/type, general/transaction_category, parties/..., transfer/...,
@@ -77,29 +77,31 @@ namespace CFFMTMODLib
             p_oXml.WriteEndElement();
 
             p_oXml.WriteStartElement("parties");
-            m_Element(p_oXml, "orderingcustomer_name", m_Value(p_oTrn, "DebtorName1"));
-            m_Group(p_oXml, "orderingcustomer_infos", "orderingcustomer_country", m_Value(p_oTrn, "DebtorCountryCode"));
-            m_Element(p_oXml, "presentation_name", m_Value(p_oTrn, "InitiatingPartyName"));
-            m_Group(p_oXml, "presentation_infos",
-                "presentation_nationalId", m_Value(p_oTrn, "InitiatingPartyNationalId"),
-                "presentation_countrycode", m_Value(p_oTrn, "InitiatingPartyCountryCode"));
+            m_Element(p_oXml, "payor_name", m_Value(p_oTrn, "DebtorName1"));
+            m_Group(p_oXml, "payor_infos", "payor_countrycode", m_Value(p_oTrn, "DebtorCountryCode"));
+            m_Element(p_oXml, "orderingcustomer_name", m_Value(p_oTrn, "InitiatingPartyName"));
+            m_Group(p_oXml, "orderingcustomer_infos",
+                "orderingcustomer_nationalId", m_Value(p_oTrn, "InitiatingPartyNationalId"),
+                "orderingcustomer_country", m_Value(p_oTrn, "InitiatingPartyCountryCode"));
             m_Element(p_oXml, "issuingbank_name", m_Value(p_oTrn, "IssuingAgentBIC"));
             m_Group(p_oXml, "issuingbank_infos", "issuingbank_BIC", m_Value(p_oTrn, "IssuingAgentBIC"));
             m_Element(p_oXml, "debited_account", m_Value(p_oTrn, "DebtorAcctId"));
-            m_Group(p_oXml, "debited_account_infos", "debited_account_accttype", m_Value(p_oTrn, "DebtorAcctType"));
+            m_Group(p_oXml, "debited_account_infos", "debited_account_accttype", m_AcctType(m_Value(p_oTrn, "DebtorAcctType")));
             m_Group(p_oXml, "payor_bank",
                 "payor_bank_bic", m_Value(p_oTrn, "DebtorAgentBIC"),
                 "payor_bank_countrycode", m_Value(p_oTrn, "DebtorAcctCountryCode"));
             m_Element(p_oXml, "beneficiary_name", m_Value(p_oTrn, "BeneficiaryName"));
+            m_Element(p_oXml, "beneficiary_identification_code", m_Value(p_oTrn, "CreditorCode"));
             m_Group(p_oXml, "beneficiary_infos", "beneficiary_countrycode", m_Value(p_oTrn, "BeneficiaryCountryCode"));
 
             p_oXml.WriteStartElement("payee");
             m_Group(p_oXml, "identification",
+                "identification_code", m_Value(p_oTrn, "CreditorCode"),
                 "payee_name", m_Value(p_oTrn, "CreditorName"),
                 "country_code", m_Value(p_oTrn, "CreditorCountryCode"));
             m_Group(p_oXml, "payee_account",
                 "local_account_identifier", m_Value(p_oTrn, "CreditorAcctId"),
-                "identifier_type", m_Value(p_oTrn, "CreditorAcctType"));
+                "identifier_type", m_AcctType(m_Value(p_oTrn, "CreditorAcctType")));
             m_Group(p_oXml, "payee_bank",
                 "BIC_code", m_Value(p_oTrn, "CreditorAgtBIC"),
                 "country_code", m_Value(p_oTrn, "CreditorAgtCountryCode"));
@@ -140,6 +142,18 @@ namespace CFFMTMODLib
             if (p_strAcctId.Length >= 2 && char.IsLetter(p_strAcctId[0]) && char.IsLetter(p_strAcctId[1]))
                 return p_strAcctId.Substring(0, 2);
             return "";
+        }
+
+        /// <summary>Account type code of the JSON (0, 1, 2) as the account format of the XML (Local, IBAN, BBAN).</summary>
+        private static string m_AcctType(string p_strType)
+        {
+            if (p_strType == "0")
+                return "Local";
+            if (p_strType == "1")
+                return "IBAN";
+            if (p_strType == "2")
+                return "BBAN";
+            return p_strType;
         }
 
         /// <summary>ddMMyyyy as yyyy-MM-dd; any other text is kept as it is.</summary>

@@ -51,6 +51,8 @@ namespace DTS.Tests
             Sql("INSERT INTO FMTWORK (PROJECTID, NAME, DESCRIPTION) SELECT ID, 'EDITION', 'Edition' FROM FMTPROJECT WHERE NAME = 'VIR_160' AND PRODUCTID = 4");
             Sql("INSERT INTO FMTWORK (PROJECTID, NAME, DESCRIPTION) SELECT ID, 'DelRejet', 'Link file' FROM FMTPROJECT WHERE NAME = 'VIR_160' AND PRODUCTID = 3");
             Sql("INSERT INTO DTSPAYCPTE (COMPTE, VPNAME) VALUES ('ACC1', 'ORIGIN1')");
+            Sql("INSERT INTO DTSPAYCAT_TRANS_PAY (TYPETRANS, VPNAME, LIBELLE) VALUES (2, 'ORIGIN1', 'SUPP')");
+            Sql("INSERT INTO DTSPAYPROFIL_PAY (PROFORMNAME, CATEGORIE, TYPETRANS, VPNAME, CODEAGENCE) SELECT 'VIR_160', IDCAT, 2, 'ORIGIN1', '*' FROM DTSPAYCAT_TRANS_PAY");
 
             Environment.SetEnvironmentVariable("XDLO_DATALINKS", Path.Combine(Run, "datalinks.xml"));
             UMAPIUser l_oUser = new UMAPIUser();
@@ -182,20 +184,26 @@ namespace DTS.Tests
         /// <summary>
         /// A bulk payment job posted by PayPostTrn is queued (DTSPAYJOB) and taken by the payment task I, which
         /// converts its JSON flow through the format engine (RALMEDEX/DTSPAY/JSONPYSXA_TO_XMLPYDTS) and splits it per
-        /// payment type (the original file of the job, DTSPAYORIFILE); PayJsonFlowOri gives the flow back and
-        /// PayJobList lists the job.
+        /// payment type (the original file of the job, DTSPAYORIFILE), imports the transactions (DTSPAYVIR_TMP) and
+        /// their payees and hands the job on to the task II; PayJsonFlowOri gives the flow back and PayJobList lists
+        /// the job.
         /// </summary>
         [Fact]
         public void PayPostTrn_QueuesTheJobForTheTaskI()
         {
-            string l_strJson = "{\"Transaction\":[{\"TransactionType\":\"SUPP\",\"IssuingAgentBIC\":\"BNPAFRPPXXX\",\"DebtorAgentBIC\":\"BNPAFRPPXXX\"," +
+            string l_strJson = "{\"Transaction\":[{\"TransactionType\":\"SUPP\",\"IssuingAgentBIC\":\"BNPAFRPPXXX\",\"DebtorAgentBIC\":\"BNPAFRPPXXX\",\"InitiatingPartyName\":\"Debtor SA\",\"BeneficiaryName\":\"Supplier SARL\"," +
                                "\"DebtorName1\":\"Debtor SA\",\"DebtorAcctId\":\"FR7630004000031234567890143\",\"DebtorAcctType\":\"0\",\"DebtorAcctCountryCode\":\"FR\"," +
-                               "\"CreditorName\":\"Supplier SARL\",\"CreditorAcctId\":\"FR7630006000011234567890189\",\"CreditorAcctType\":\"0\",\"CreditorAgtCountryCode\":\"FR\"," +
+                               "\"CreditorCode\":\"SUPP1\",\"CreditorName\":\"Supplier SARL\",\"CreditorAcctId\":\"FR7630006000011234567890189\",\"CreditorAcctType\":\"0\",\"CreditorAgtBIC\":\"CRLYFRPPXXX\",\"CreditorAgtCountryCode\":\"FR\"," +
                                "\"TransactionAmount\":\"1250.50\",\"TransactionAmountDecimalNb\":\"2\",\"TransactionTransfertCurrency\":\"EUR\"," +
                                "\"TransactionReference\":\"PAYREF1\",\"TransactionExecutionDate\":\"15122026\"}]}";
             string l_strJob = (string)m_oHost.Pay("payposttrn", new { file = PayJobHost.GZipBase64(l_strJson), origin = "ORIGIN1", nbroftrn = "1", mode = "APPLICANT", enrichment = "0" })["idjob"];
             Assert.Equal("ORIGIN1|1", Convert.ToString(m_oHost.Sql("SELECT CONCAT(VPNAME, '|', NBRTRN) FROM DTSPAYJOB WHERE IDJOB = ?", l_strJob)));
             Assert.Equal("1", m_oHost.WaitFor("1", "SELECT COUNT(*) FROM DTSPAYORIFILE WHERE IDJOB = ?", l_strJob));
+            // Task I imported the transaction and its payee (impfield.xml) and handed the job on to task II
+            Assert.Equal("1", m_oHost.WaitFor("1", "SELECT COUNT(*) FROM DTSPAYJOB WHERE JOBSTATUS >= 10 AND IDJOB = ?", l_strJob));
+            Assert.Equal("2|PAYREF1|1250.500000|EUR|2026-12-15|Debtor SA|BNPAFRPPXXX|Supplier SARL",
+                         Convert.ToString(m_oHost.Sql("SELECT CONCAT(V.VIR_TYPE, '|', V.REFERENCE, '|', V.AMOUNT, '|', V.CURRENCY_AMOUNT, '|', TO_CHAR(V.OP_DATE, 'YYYY-MM-DD'), '|', V.DONORDRE, '|', V.BANKEMET, '|', B.BENEF_LABEL) " +
+                                                      "FROM DTSPAYVIR_TMP V, DTSPAYBENEF_TMP B, DTSPAYBATCH T, DTSPAYORIFILE F WHERE B.IDTRSVIR = V.IDTRSVIR AND T.IDBATCH = V.IDBATCH AND F.IDFILE = T.IDFILE AND F.IDJOB = ?", l_strJob)));
 
             Dictionary<string, object> l_dicFlow = m_oHost.Pay("payjsonflowori", new { payidjob = l_strJob });
             Assert.Equal(l_strJson, PayJobHost.GUnzipBase64((string)l_dicFlow["jsonori"]));

@@ -127,12 +127,12 @@ namespace DTS.Tests
 
         private void m_AddProject(string p_strCode)
         {
-            Assert.Equal(0, DtsHost.Error(m_Post("apifmtprojectadd", new { product = "BCP", project = new { code = p_strCode, name = p_strCode + " project", type = 5, familyid = 7, formatid = 8 } })));
+            Assert.Equal(0, TestHttp.Error(m_Post("apifmtprojectadd", new { product = "BCP", project = new { code = p_strCode, name = p_strCode + " project", type = 5, familyid = 7, formatid = 8 } })));
         }
 
         private void m_AddWork(string p_strProject, string p_strWork, params string[] p_aParams)
         {
-            Assert.Equal(0, DtsHost.Error(m_Post("apifmtworkadd", new { product = "BCP", project = p_strProject, work = new { code = p_strWork, name = p_strWork + " work", version = "2", worktype = 3, tasks = p_aParams.Select(p => new { param = p }) } })));
+            Assert.Equal(0, TestHttp.Error(m_Post("apifmtworkadd", new { product = "BCP", project = p_strProject, work = new { code = p_strWork, name = p_strWork + " work", version = "2", worktype = 3, tasks = p_aParams.Select(p => new { param = p }) } })));
         }
 
         [Fact]
@@ -157,7 +157,7 @@ namespace DTS.Tests
             Assert.Equal(0, l_dicProject["nbrwork"]);
             Assert.Equal(1, m_oHost.Audits("XRT", "INFO", "Project PADD added to product BCP"));
 
-            Assert.NotEqual(0, DtsHost.Error(m_Post("apifmtprojectadd", new { product = "BCP", project = new { code = "PADD" } })));
+            Assert.NotEqual(0, TestHttp.Error(m_Post("apifmtprojectadd", new { product = "BCP", project = new { code = "PADD" } })));
             Assert.Equal(1, m_oHost.Audits("XRT", "ERROR", "Project PADD added to product BCP : Project [PADD] already exists in product [BCP]."));
         }
 
@@ -166,7 +166,7 @@ namespace DTS.Tests
         {
             m_AddProject("PUPD");
 
-            Assert.Equal(0, DtsHost.Error(m_Post("apifmtprojectupdate", new { product = "BCP", project = new { code = "PUPD", name = "Renamed", type = 2 } })));
+            Assert.Equal(0, TestHttp.Error(m_Post("apifmtprojectupdate", new { product = "BCP", project = new { code = "PUPD", name = "Renamed", type = 2 } })));
 
             Dictionary<string, object> l_dicProject = m_Project("PUPD");
             Assert.Equal("Renamed", l_dicProject["name"]);
@@ -214,7 +214,7 @@ namespace DTS.Tests
             m_AddProject("WUPD");
             m_AddWork("WUPD", "WUPD_CONV", "-a", "-b");
 
-            Assert.Equal(0, DtsHost.Error(m_Post("apifmtworkupdate", new { product = "BCP", project = "WUPD", work = new { code = "WUPD_CONV", name = "Renamed", tasks = new[] { new { param = "-c" } } } })));
+            Assert.Equal(0, TestHttp.Error(m_Post("apifmtworkupdate", new { product = "BCP", project = "WUPD", work = new { code = "WUPD_CONV", name = "Renamed", tasks = new[] { new { param = "-c" } } } })));
 
             Dictionary<string, object> l_dicWork = (Dictionary<string, object>)m_Post("apifmtworkdata", new { product = "BCP", project = "WUPD", work = "WUPD_CONV" })["work"];
             Assert.Equal(new object[] { "Renamed", "2", 3 }, new[] { l_dicWork["name"], l_dicWork["version"], l_dicWork["worktype"] });
@@ -245,7 +245,7 @@ namespace DTS.Tests
 
             Dictionary<string, object> l_dicRep = m_Post("apifmtpostworksync", new { product = "BCP", project = "RUN", work = "XML_TO_SCT", file = ApifmtJobHost.GZipBase64("<Document>payment</Document>\r\n") });
 
-            Assert.Equal(0, DtsHost.Error(l_dicRep));
+            Assert.Equal(0, TestHttp.Error(l_dicRep));
             Assert.Contains("Work [BCP/RUN/XML_TO_SCT] ended.", (string)l_dicRep["trace"]);
             Dictionary<string, string> l_dicFiles = ApifmtJobHost.Unzip((string)l_dicRep["file"]);
             Assert.Equal("<Document>payment</Document>\r\n", l_dicFiles["_file.in.out"]);
@@ -259,7 +259,7 @@ namespace DTS.Tests
             m_AddWork("PREPA", "Prepa");
 
             Dictionary<string, object> l_dicRep = m_Post("apifmtpostworksync", new { product = "BCP", project = "PREPA", work = "Prepa", file = ApifmtJobHost.GZipBase64("0302 remittance\r\n") });
-            Assert.Equal(0, DtsHost.Error(l_dicRep));
+            Assert.Equal(0, TestHttp.Error(l_dicRep));
             Assert.Equal(new[] { "", ".BP", ".CP", ".ERR" }, ApifmtJobHost.Unzip((string)l_dicRep["file"]).Keys.OrderBy(k => k));
 
             l_dicRep = m_Post("apifmtpostworksync", new { product = "BCP", project = "PREPA", work = "NOWORK", file = ApifmtJobHost.GZipBase64("x") });
@@ -290,7 +290,7 @@ namespace DTS.Tests
             })
             {
                 Dictionary<string, object> l_dicRep = m_oHost.Post("DTS/" + l_oCase.Item1, l_oCase.Item2, m_oHost.Alice);
-                Assert.Equal(l_oCase.Item3, DtsHost.Error(l_dicRep));
+                Assert.Equal(l_oCase.Item3, TestHttp.Error(l_dicRep));
                 Assert.Equal("Permission error", ((Dictionary<string, object>)l_dicRep["error"])["description"]);
             }
             Assert.Equal(0, Convert.ToInt32(m_oHost.Scalar("SELECT COUNT(*) FROM DTS_JOB")));
@@ -300,11 +300,11 @@ namespace DTS.Tests
         [Fact]
         public void MissingOrTooLongFields_Answer400WithTheMessage()
         {
-            DtsHost.Reply l_oRep = DtsHost.Send("POST", m_oHost.Url + "/DTS/apifmtprojectlist", "{}", "application/json", m_oHost.Xrt);
+            TestHttp.Reply l_oRep = TestHttp.Send("POST", m_oHost.Url + "/DTS/apifmtprojectlist", "{}", "application/json", m_oHost.Xrt);
             Assert.Equal(400, l_oRep.Status);
             Assert.Equal("\"The product field is required.\"", l_oRep.Body);
 
-            l_oRep = DtsHost.Send("POST", m_oHost.Url + "/DTS/apifmtworklist", "{\"product\":\"BCP\",\"project\":\"" + new string('X', 65) + "\"}", "application/json", m_oHost.Xrt);
+            l_oRep = TestHttp.Send("POST", m_oHost.Url + "/DTS/apifmtworklist", "{\"product\":\"BCP\",\"project\":\"" + new string('X', 65) + "\"}", "application/json", m_oHost.Xrt);
             Assert.Equal(400, l_oRep.Status);
             Assert.Equal("\"The attribute 'project' must be at max 64 characters long.\"", l_oRep.Body);
         }
@@ -335,7 +335,7 @@ namespace DTS.Tests
 
         private void m_SetConfig()
         {
-            Assert.Equal(0, DtsHost.Error(m_Post("afterbanksetconfig", new { servicekey = "SKDTS12345", baseurl = m_BaseUrl, origin = "ORIGIN1", listid = new[] { new { srvc = "bbva_emp", usr = "acme", pwd = Convert.ToBase64String(Encoding.UTF8.GetBytes("s3cret")) } } })));
+            Assert.Equal(0, TestHttp.Error(m_Post("afterbanksetconfig", new { servicekey = "SKDTS12345", baseurl = m_BaseUrl, origin = "ORIGIN1", listid = new[] { new { srvc = "bbva_emp", usr = "acme", pwd = Convert.ToBase64String(Encoding.UTF8.GetBytes("s3cret")) } } })));
         }
 
         [Fact]
@@ -378,8 +378,8 @@ namespace DTS.Tests
         [Fact]
         public void ManageSrvcInfo_IsListedByPage_ThenDeleted()
         {
-            Assert.Equal(0, DtsHost.Error(m_Post("afterbankmanagesrvcinfo", new { srvcname = "caixa", productslist = new[] { new { product = "C1", iban = "ES00C1" } } })));
-            Assert.Equal(0, DtsHost.Error(m_Post("afterbankmanagesrvcinfo", new { srvcname = "deutsche", productslist = new[] { new { product = "D1", iban = "ES00D1" }, new { product = "D2", iban = "ES00D2" } } })));
+            Assert.Equal(0, TestHttp.Error(m_Post("afterbankmanagesrvcinfo", new { srvcname = "caixa", productslist = new[] { new { product = "C1", iban = "ES00C1" } } })));
+            Assert.Equal(0, TestHttp.Error(m_Post("afterbankmanagesrvcinfo", new { srvcname = "deutsche", productslist = new[] { new { product = "D1", iban = "ES00D1" }, new { product = "D2", iban = "ES00D2" } } })));
 
             Dictionary<string, object> l_dicRep = m_Post("afterbanksrvclist", new { sortOrder = "asc", pageSize = 1, currentPage = 2 });
             Assert.Equal(2, l_dicRep["totalRecords"]);
@@ -387,7 +387,7 @@ namespace DTS.Tests
             Assert.Equal("deutsche", l_dicSrvc["srvcname"]);
             Assert.Equal(new object[] { "D1", "D2" }, ((ArrayList)l_dicSrvc["products"]).ToArray());
 
-            Assert.Equal(0, DtsHost.Error(m_Post("afterbanksrvcdelete", new { srvclist = new[] { "caixa", "deutsche" } })));
+            Assert.Equal(0, TestHttp.Error(m_Post("afterbanksrvcdelete", new { srvclist = new[] { "caixa", "deutsche" } })));
             Assert.Equal(0, m_Post("afterbanksrvclist", new { })["totalRecords"]);
         }
 
@@ -406,18 +406,18 @@ namespace DTS.Tests
                 Tuple.Create("afterbanksetconfig", (object)new { servicekey = "SKDTS12345", baseurl = m_BaseUrl, origin = "ORIGIN1" })
             })
             {
-                Assert.Equal(6701, DtsHost.Error(m_oHost.Post("CYVOVO/" + l_oCase.Item1, l_oCase.Item2, m_oHost.Alice)));
+                Assert.Equal(6701, TestHttp.Error(m_oHost.Post("CYVOVO/" + l_oCase.Item1, l_oCase.Item2, m_oHost.Alice)));
             }
         }
 
         [Fact]
         public void WrongValues_Answer400WithTheMessage()
         {
-            DtsHost.Reply l_oRep = DtsHost.Send("POST", m_oHost.Url + "/CYVOVO/afterbanksrvcdelete", "{\"srvclist\":[\"BAD NAME\"]}", "application/json", m_oHost.Xrt);
+            TestHttp.Reply l_oRep = TestHttp.Send("POST", m_oHost.Url + "/CYVOVO/afterbanksrvcdelete", "{\"srvclist\":[\"BAD NAME\"]}", "application/json", m_oHost.Xrt);
             Assert.Equal(400, l_oRep.Status);
             Assert.Equal("\"Value is not allowed or number of items greater than the maximum size for attribute 'srvclist'.\"", l_oRep.Body);
 
-            l_oRep = DtsHost.Send("POST", m_oHost.Url + "/CYVOVO/afterbanksrvclist", "{\"sortOrder\":\"up\"}", "application/json", m_oHost.Xrt);
+            l_oRep = TestHttp.Send("POST", m_oHost.Url + "/CYVOVO/afterbanksrvclist", "{\"sortOrder\":\"up\"}", "application/json", m_oHost.Xrt);
             Assert.Equal(400, l_oRep.Status);
             Assert.Equal("\"Value for sortOrder is incorrect.\"", l_oRep.Body);
         }

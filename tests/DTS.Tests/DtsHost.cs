@@ -84,65 +84,12 @@ namespace DTS.Tests
         }
 
         #region HTTP
-        public class Reply
-        {
-            public int Status;
-            public WebHeaderCollection Headers;
-            public string Body;
-            public Dictionary<string, object> Json { get { return new JavaScriptSerializer().Deserialize<Dictionary<string, object>>(Body); } }
-        }
-
-        public static Reply Send(string p_strMethod, string p_strUrl, string p_strBody, string p_strContentType, params string[] p_aHeaders)
-        {
-            HttpWebRequest l_oRequest = (HttpWebRequest)WebRequest.Create(p_strUrl);
-            l_oRequest.Method = p_strMethod;
-            l_oRequest.AllowAutoRedirect = false;
-            for (int i = 0; i + 1 < p_aHeaders.Length; i += 2)
-            {
-                l_oRequest.Headers.Add(p_aHeaders[i], p_aHeaders[i + 1]);
-            }
-            if (p_strBody != null)
-            {
-                byte[] l_aBody = Encoding.UTF8.GetBytes(p_strBody);
-                l_oRequest.ContentType = p_strContentType;
-                l_oRequest.ContentLength = l_aBody.Length;
-                using (Stream l_oStream = l_oRequest.GetRequestStream())
-                {
-                    l_oStream.Write(l_aBody, 0, l_aBody.Length);
-                }
-            }
-            HttpWebResponse l_oResponse;
-            try
-            {
-                l_oResponse = (HttpWebResponse)l_oRequest.GetResponse();
-            }
-            catch (WebException l_oEx) when (l_oEx.Response != null)
-            {
-                l_oResponse = (HttpWebResponse)l_oEx.Response;
-            }
-            using (l_oResponse)
-            using (StreamReader l_oReader = new StreamReader(l_oResponse.GetResponseStream()))
-            {
-                return new Reply { Status = (int)l_oResponse.StatusCode, Headers = l_oResponse.Headers, Body = l_oReader.ReadToEnd() };
-            }
-        }
-
         /// <summary>
         /// POST of a JSON body to an operation ("DTS/apifmtproductlist") with the session headers; the JSON reply.
         /// </summary>
         public Dictionary<string, object> Post(string p_strOperation, object p_oBody, string[] p_aSession)
         {
-            Reply l_oReply = Send("POST", Url + "/" + p_strOperation, new JavaScriptSerializer().Serialize(p_oBody), "application/json", p_aSession);
-            if (l_oReply.Status != 200)
-            {
-                throw new Exception(p_strOperation + ": HTTP " + l_oReply.Status + " " + l_oReply.Body);
-            }
-            return l_oReply.Json;
-        }
-
-        public static int Error(Dictionary<string, object> p_dicReply)
-        {
-            return (int)((Dictionary<string, object>)p_dicReply["error"])["number"];
+            return TestHttp.Post(Url + "/" + p_strOperation, p_oBody, p_aSession);
         }
 
         public static IEnumerable<Dictionary<string, object>> List(Dictionary<string, object> p_dicReply, string p_strName)

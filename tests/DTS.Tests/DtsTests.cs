@@ -36,7 +36,7 @@ namespace DTS.Tests
         [Fact]
         public void HomeAreyouready_AnswersOk()
         {
-            Assert.Equal("Ok", DtsHost.Send("POST", m_oHost.Url + "/DTSHome/areyouready", "{}", "application/json").Body);
+            Assert.Equal("Ok", TestHttp.Send("POST", m_oHost.Url + "/DTSHome/areyouready", "{}", "application/json").Body);
         }
 
         [Fact]
@@ -44,14 +44,14 @@ namespace DTS.Tests
         {
             foreach (string l_strService in new[] { "DTSAF", "DTSTHDPART", "DTSTRANSPORT" })
             {
-                Assert.Equal("Ok", DtsHost.Send("POST", m_oHost.Url + "/" + l_strService + "/areyouready", "{}", "application/json").Body);
+                Assert.Equal("Ok", TestHttp.Send("POST", m_oHost.Url + "/" + l_strService + "/areyouready", "{}", "application/json").Body);
             }
         }
 
         [Fact]
         public void HomePage_RedirectsToTheWidgetWithTheSageHeaders()
         {
-            DtsHost.Reply l_oRep = DtsHost.Send("POST", m_oHost.Url + "/DTSHome/homepage/payment", "redirectusr=XRT&redirectwkgrp=WG1&redirectauth=" + m_aXrt[5], "application/x-www-form-urlencoded");
+            TestHttp.Reply l_oRep = TestHttp.Send("POST", m_oHost.Url + "/DTSHome/homepage/payment", "redirectusr=XRT&redirectwkgrp=WG1&redirectauth=" + m_aXrt[5], "application/x-www-form-urlencoded");
             Assert.Equal(302, l_oRep.Status);
             Assert.Equal("XRT", l_oRep.Headers["SageUser"]);
             Assert.Equal("WG1", l_oRep.Headers["SageWkGrp"]);
@@ -63,7 +63,7 @@ namespace DTS.Tests
         public void DtsApifmtProductList_SignedIn_ListsTheProductsButTheAdminOne()
         {
             Dictionary<string, object> l_dicRep = m_oHost.Post("DTS/apifmtproductlist", new { }, m_aXrt);
-            Assert.Equal(0, DtsHost.Error(l_dicRep));
+            Assert.Equal(0, TestHttp.Error(l_dicRep));
             Dictionary<string, object> l_dicProduct = DtsHost.List(l_dicRep, "products").Single();
             Assert.Equal("BCP", l_dicProduct["code"]);
             Assert.Equal(1, l_dicProduct["nbrproject"]);
@@ -73,7 +73,7 @@ namespace DTS.Tests
         public void PayCopyrightsGet_SignedIn_GivesTheOriginsOfTheSelfWorkingModel()
         {
             Dictionary<string, object> l_dicRep = m_oHost.Post("DTSPAY/paycopyrightsget", new { widget = "PAYBULK" }, m_aXrt);
-            Assert.Equal(0, DtsHost.Error(l_dicRep));
+            Assert.Equal(0, TestHttp.Error(l_dicRep));
             Assert.Equal("SELFWORKING", l_dicRep["widgetprofile"]);
             Assert.Equal(new object[] { "ORIGIN1" }, ((ArrayList)l_dicRep["products"]).ToArray());
         }
@@ -82,7 +82,7 @@ namespace DTS.Tests
         public void BkstmtWidgetImportParam_SignedIn_GivesTheWidgetProfile()
         {
             Dictionary<string, object> l_dicRep = m_oHost.Post("DTSBKSTMT/widgetimportparam", new { }, m_aXrt);
-            Assert.Equal(0, DtsHost.Error(l_dicRep));
+            Assert.Equal(0, TestHttp.Error(l_dicRep));
             Assert.Equal("SELFWORKING", l_dicRep["widgetprofile"]);
         }
 
@@ -90,7 +90,7 @@ namespace DTS.Tests
         public void ApibankCopyrightsGet_SignedIn_AnswersWithoutError()
         {
             Dictionary<string, object> l_dicRep = m_oHost.Post("CYVOVO/apibkcopyrightsget", new { widget = "APIBKAFTERBANK" }, m_aXrt);
-            Assert.Equal(0, DtsHost.Error(l_dicRep));
+            Assert.Equal(0, TestHttp.Error(l_dicRep));
             Assert.Equal(true, l_dicRep["copyrights"]);
         }
 
@@ -99,8 +99,8 @@ namespace DTS.Tests
         {
             foreach (string l_strOperation in new[] { "DTS/apifmtproductlist", "DTSPAY/paycopyrightsget", "DTSBKSTMT/widgetimportparam", "CYVOVO/apibkcopyrightsget" })
             {
-                Assert.Equal(403, DtsHost.Send("POST", m_oHost.Url + "/" + l_strOperation, "{}", "application/json").Status);
-                DtsHost.Reply l_oWrong = DtsHost.Send("POST", m_oHost.Url + "/" + l_strOperation, "{}", "application/json", "SageUser", "XRT", "SageWkGrp", "WG1", "SageAuth", "0000");
+                Assert.Equal(403, TestHttp.Send("POST", m_oHost.Url + "/" + l_strOperation, "{}", "application/json").Status);
+                TestHttp.Reply l_oWrong = TestHttp.Send("POST", m_oHost.Url + "/" + l_strOperation, "{}", "application/json", "SageUser", "XRT", "SageWkGrp", "WG1", "SageAuth", "0000");
                 Assert.Equal(403, l_oWrong.Status);
                 Assert.NotNull(l_oWrong.Headers["HResult"]);
             }
@@ -109,7 +109,7 @@ namespace DTS.Tests
         [Fact]
         public void ApiDocs_ListsTheHostedOperations()
         {
-            DtsHost.Reply l_oRep = DtsHost.Send("GET", m_oHost.Url + "/api-docs", null, null);
+            TestHttp.Reply l_oRep = TestHttp.Send("GET", m_oHost.Url + "/api-docs", null, null);
             Assert.Equal(200, l_oRep.Status);
             Assert.Contains("/DTS/apifmtproductlist", l_oRep.Body);
             Assert.Contains("/DTSPAY/paycopyrightsget", l_oRep.Body);

@@ -103,13 +103,13 @@ namespace DTS.Tests
         /// <summary>POST of a JSON body to an operation of the payment service ("workflowlist"); the JSON reply.</summary>
         public Dictionary<string, object> Pay(string p_strOperation, object p_oBody)
         {
-            DtsHost.Reply l_oReply = DtsHost.Send("POST", Url + "/DTSPAY/" + p_strOperation, new JavaScriptSerializer().Serialize(p_oBody), "application/json", Session);
+            TestHttp.Reply l_oReply = TestHttp.Send("POST", Url + "/DTSPAY/" + p_strOperation, new JavaScriptSerializer().Serialize(p_oBody), "application/json", Session);
             if (l_oReply.Status != 200)
             {
                 throw new Exception(p_strOperation + ": HTTP " + l_oReply.Status + " " + l_oReply.Body);
             }
             Dictionary<string, object> l_dicReply = l_oReply.Json;
-            Assert.True(DtsHost.Error(l_dicReply) == 0, p_strOperation + ": " + l_oReply.Body);
+            Assert.True(TestHttp.Error(l_dicReply) == 0, p_strOperation + ": " + l_oReply.Body);
             return l_dicReply;
         }
 
@@ -227,7 +227,7 @@ namespace DTS.Tests
             Assert.Equal(@"\WFCRUD", l_dicWorkflow["folder"]);
             Assert.Equal(true, l_dicWorkflow["active"]);
 
-            DtsHost.Reply l_oReply = DtsHost.Send("POST", m_oHost.Url + "/DTSPAY/workflowdeactivate", "{\"workflowslist\":[\"" + l_strId + "\"]}", "application/json", m_oHost.Session);
+            TestHttp.Reply l_oReply = TestHttp.Send("POST", m_oHost.Url + "/DTSPAY/workflowdeactivate", "{\"workflowslist\":[\"" + l_strId + "\"]}", "application/json", m_oHost.Session);
             Assert.Equal("Activation is disabled", ((Dictionary<string, object>)l_oReply.Json["error"])["description"]);
 
             Dictionary<string, object> l_dicDeleted = m_oHost.Pay("workflowdelete", new { workflowslist = new[] { l_strId } });

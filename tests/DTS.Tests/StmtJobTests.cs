@@ -132,10 +132,10 @@ namespace DTS.Tests
         /// <summary>POST of a JSON body to a BKSTMT operation as XRT; the JSON reply, its error number checked.</summary>
         public Dictionary<string, object> Post(string p_strOperation, object p_oBody)
         {
-            DtsHost.Reply l_oReply = DtsHost.Send("POST", Url + "/" + p_strOperation, new JavaScriptSerializer().Serialize(p_oBody), "application/json", Session);
+            TestHttp.Reply l_oReply = TestHttp.Send("POST", Url + "/" + p_strOperation, new JavaScriptSerializer().Serialize(p_oBody), "application/json", Session);
             Assert.True(l_oReply.Status == 200, p_strOperation + ": HTTP " + l_oReply.Status + " " + l_oReply.Body);
             Dictionary<string, object> l_dicReply = l_oReply.Json;
-            Assert.True(DtsHost.Error(l_dicReply) == 0, p_strOperation + ": " + l_oReply.Body);
+            Assert.True(TestHttp.Error(l_dicReply) == 0, p_strOperation + ": " + l_oReply.Body);
             return l_dicReply;
         }
 

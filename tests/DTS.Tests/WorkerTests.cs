@@ -149,7 +149,7 @@ namespace DTS.Tests
                 l_arrFile = l_oOut.ToArray();
             }
             string l_strBody = new JavaScriptSerializer().Serialize(new { product = "BCP", project = "XML", work = "XML_TO_SCT", file = Convert.ToBase64String(l_arrFile) });
-            DtsHost.Reply l_oReply = DtsHost.Send("POST", m_oHost.Url + "/DTS/apifmtpostwork", l_strBody, "application/json",
+            TestHttp.Reply l_oReply = TestHttp.Send("POST", m_oHost.Url + "/DTS/apifmtpostwork", l_strBody, "application/json",
                                                   "SageUser", "XRT", "SageWkGrp", "WG1", "SageAuth", l_oUser.m_WebSession);
             Assert.Equal(200, l_oReply.Status);
             string l_strIdReq = Convert.ToString(l_oReply.Json["idreq"]);

@@ -1,4 +1,4 @@
--- Payments library (002_ZALDALIN): the tables of its "bare" family (ENTITE, BENEF, VIR ...) that its list, recurrence
+-- Payments library (002_ZALDALIN): the tables of its "bare" family (ENTITE, MANDAT, VIR_RECCUR ...) that its list, recurrence
 -- and settings jobs read and write, and the settings tables its helpers (TOOLS) read: profile variables, list
 -- options, entity modules, notifications, base URLs, the BIC directory, filters, export models and distribution
 -- schemas. The DTSPAY* / DTSAF* tables of the DTS server are in dts.sql, DTSPAYPARTIES / DTSPAYCPTE in dallemex.sql,
@@ -96,22 +96,6 @@ CREATE TABLE RP_SCHEMA (
   VIR_TYPE INT
 );
 
--- beneficiaries of an entity (with the columns the payment lists show in their tooltip)
-CREATE TABLE BENEF (
-  BENEF_NAME VARCHAR(128) NOT NULL,
-  VPNAME VARCHAR(128) NOT NULL,
-  BENEF_LABEL VARCHAR(255),
-  BENEF_RIB VARCHAR(64),
-  BENEF_RIB_TYPE VARCHAR(10),
-  BENEF_COUNTRY CHAR(2),
-  BENEF_TOWN VARCHAR(255),
-  BENEF_BIC_CODE VARCHAR(11),
-  BENEF_BANK_NAME VARCHAR(255),
-  BENEF_BANK_COUNTRY CHAR(2),
-  BENEF_BANK_TOWN VARCHAR(255),
-  PRIMARY KEY (BENEF_NAME, VPNAME)
-);
-
 -- direct-debit mandates
 CREATE TABLE MANDAT (
   IDMANDAT BIGINT NOT NULL AUTO_INCREMENT PRIMARY KEY,
@@ -120,17 +104,6 @@ CREATE TABLE MANDAT (
   IDCREAN VARCHAR(35),
   PAYE VARCHAR(128),
   PAYEUR VARCHAR(128)
-);
-
--- transactions
-CREATE TABLE VIR (
-  IDTRSVIR BIGINT NOT NULL AUTO_INCREMENT PRIMARY KEY,
-  VPNAME VARCHAR(128),
-  VIR_TYPE INT,
-  AMOUNT DECIMAL(18,3),
-  CURRENCY_AMOUNT CHAR(3),
-  OP_DATE DATETIME,
-  STATUS INT
 );
 
 -- recurrent transactions and their due dates
@@ -160,3 +133,8 @@ CREATE TABLE ECHEANCE (
   STATUS INT,
   VPNAME VARCHAR(128)
 );
+
+-- The library reads the DTS tables under their bare names too (VIR for DTSPAYVIR, BENEF for DTSPAYBENEF, ...):
+-- each bare name is a view of its DTS table, so both show the same rows.
+CREATE VIEW VIR AS SELECT * FROM DTSPAYVIR;
+CREATE VIEW BENEF AS SELECT * FROM DTSPAYBENEF;

@@ -51,3 +51,9 @@ CREATE TABLE FMTTASK (
   OPTIONS     VARCHAR(255),
   PRIMARY KEY (WORKID, TASKNUM)
 );
+
+-- Product U2 of the apifmt console (/PRD:U2) with its file generation work; fixed ids clear of those the start and
+-- test data give.
+INSERT INTO FMTPRODUCT (ID, NAME, DESCRIPTION) VALUES (100, 'U2', 'U2');
+INSERT INTO FMTPROJECT (ID, PRODUCTID, NAME, DESCRIPTION) VALUES (100, 100, 'FILES', 'U2 files');
+INSERT INTO FMTWORK (ID, PROJECTID, NAME, DESCRIPTION) VALUES (100, 100, 'FILE_GENERATION', 'File generation for U2');

@@ -35,7 +35,7 @@ namespace TorsaTo
         /// <summary>
         /// Works whose outputs are one file (the others of the client's list are editions or conversions)
         /// </summary>
-        private static string[] m_arrOneFileWorks = new string[] { "DelRejet", "DelSigne", "BCP_GEN_CERG", "CONV_FMT_CERG", "UPDATEFILE" };
+        private static string[] m_arrOneFileWorks = new string[] { "DelRejet", "DelSigne", "BCP_GEN_CERG", "CONV_FMT_CERG", "UPDATEFILE", "BFI_MQ" };
         #endregion
 
         #region Members
@@ -361,7 +361,8 @@ namespace TorsaTo
                 {
                     p_strTypeWork = "IsAView";
                 }
-                else if (Array.Exists(m_arrOneFileWorks, w => String.Compare(w, l_strWork, true) == 0) || l_strFileRej != "")
+                else if (Array.Exists(m_arrOneFileWorks, w => String.Compare(w, l_strWork, true) == 0) || l_strFileRej != ""
+                         || String.Compare(p_oReq.product, "U2", true) == 0 || !String.IsNullOrWhiteSpace(p_oReq.arg))
                 {
                     p_strTypeWork = "IsAFile";
                 }

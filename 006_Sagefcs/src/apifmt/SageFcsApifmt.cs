@@ -19,7 +19,7 @@ namespace Sage.fcs.apifmt
         private const string _SCAS_SERVER_ = "SCASServer";
         private const string _DTS_SERVER_ = "DTSServer";
         // works that give back one output file (as the server tells them apart)
-        private static readonly string[] m_astrOneFileWorks = new string[] { "DelRejet", "DelSigne", "BCP_GEN_CERG", "CONV_FMT_CERG", "UPDATEFILE" };
+        private static readonly string[] m_astrOneFileWorks = new string[] { "DelRejet", "DelSigne", "BCP_GEN_CERG", "CONV_FMT_CERG", "UPDATEFILE", "BFI_MQ" };
         #endregion
 
         #region Global variables declaration
@@ -123,7 +123,8 @@ namespace Sage.fcs.apifmt
             else if (l_sWork.IndexOf("VISU", StringComparison.OrdinalIgnoreCase) != -1
                      || String.Compare(l_sWork, "REMITTANCESLIP", true) == 0 || String.Compare(l_sWork, "BORDEREAU", true) == 0
                      || String.IsNullOrEmpty(p_sFIL)
-                     || Array.Exists(m_astrOneFileWorks, w => String.Compare(w, l_sWork, true) == 0) || !String.IsNullOrEmpty(p_sREJ))
+                     || Array.Exists(m_astrOneFileWorks, w => String.Compare(w, l_sWork, true) == 0) || !String.IsNullOrEmpty(p_sREJ)
+                     || String.Compare(p_sPRD, "U2", true) == 0 || !String.IsNullOrWhiteSpace(p_sARG))
             {
                 l_abyFile.UnzipInFile(p_sOUT);
             }

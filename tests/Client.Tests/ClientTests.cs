@@ -1,6 +1,9 @@
 using System;
+using System.IO;
+using System.IO.Compression;
 using System.Linq;
 using System.Reflection;
+using System.Text;
 using System.Windows.Forms;
 using Sage.fcs.client;
 using Xunit;
@@ -9,7 +12,7 @@ namespace Client.Tests
 {
     /// <summary>
     /// One test per job of the tester (Form1) and of the library's caller ZALDALIN, driving SageFcsClient as they do:
-    /// the fixed sign-in UNICODE / RALDEVIO / RALDEVIO, then the call and its reply.
+    /// the fixed sign-in UNICODE / RALDEVIO / RALDEVIO, then the call and its reply; and the apifmt console's class.
     /// </summary>
     public class ClientTests : IClassFixture<ClientHost>
     {
@@ -235,9 +238,8 @@ namespace Client.Tests
         {
             Assert.True(m_oHost.HasDts, "the DTS server (scripts/dts, 003 build) is missing");
             var l_oRep = (Sage.fcs.client.Public.ApifmtProductListRep)m_SignedIn().ProductList();
-            var l_oProduct = l_oRep.products.Single();
-            Assert.Equal("DTS", l_oProduct.code);
-            Assert.Equal(1, l_oProduct.nbrproject);
+            Assert.Equal(new[] { "DTS", "U2" }, l_oRep.products.Select(p => p.code));
+            Assert.Equal(2, l_oRep.products.First().nbrproject);
         }
 
         [Fact]
@@ -263,8 +265,8 @@ namespace Client.Tests
             ProjectListReq l_oReq = new ProjectListReq();
             l_oReq.product = "DTS";
             var l_oRep = (Sage.fcs.client.Public.ProjectListRep)m_SignedIn().ProjectList(l_oReq);
-            var l_oProject = l_oRep.projects.Single();
-            Assert.Equal("SCTDOM", l_oProject.code);
+            Assert.Equal(new[] { "BANK", "SCTDOM" }, l_oRep.projects.Select(p => p.code));
+            var l_oProject = l_oRep.projects[1];
             Assert.Equal("SCT", l_oProject.family.code);
             Assert.Equal(1, l_oProject.nbrwork);
         }
@@ -280,6 +282,34 @@ namespace Client.Tests
             var l_oWork = l_oRep.works.Single();
             Assert.Equal("SCT_VISU", l_oWork.code);
             Assert.Equal("-view", l_oWork.tasks.Single().param);
+        }
+
+        [Fact]
+        public void ApifmtConsole_BehindItsCheck_WritesEachModesOutputs()
+        {
+            Assert.True(m_oHost.HasDts, "the DTS server (scripts/dts, 003 build) is missing");
+            string l_strDir = Directory.CreateDirectory(Path.Combine(m_oHost.Run, "apifmt")).FullName + "/";
+            File.WriteAllText(l_strDir + "in.txt", "0001 ACME 1200.00 EUR\r\n");
+
+            // Program.Main once its signature check has passed, with its defaults (/NOW:N, /LAN:1036)
+            Sage.fcs.apifmt.SageFcsApifmt l_oApifmt = new Sage.fcs.apifmt.SageFcsApifmt();
+            l_oApifmt.DoLogin("WG1", "XRT", Convert.ToBase64String(Encoding.UTF8.GetBytes("xrt-pwd")), "B64");
+            Action<string, string, string, string, string> l_oRun = (p_strProject, p_strWork, p_strQue, p_strBnk, p_strOut) => l_oApifmt.Execute(
+                "DTS", p_strProject, p_strWork, "N", "", "", l_strDir + "in.txt", "", "", "", "", "", p_strQue, p_strBnk, "", "", "1036",
+                "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", l_strDir + p_strOut);
+
+            l_oRun("SCTDOM", "SCT_VISU", "", "", "view.pdf");
+            Assert.StartsWith("%PDF-", File.ReadAllText(l_strDir + "view.pdf"));
+            l_oRun("BANK", "XML_TO_SCT", "", "", "conv.xml");
+            Assert.Equal("0001 ACME 1200.00 EUR\r\n", File.ReadAllText(l_strDir + "conv.in.out"));
+            Assert.True(File.Exists(l_strDir + "conv.xml.ERR"));
+            l_oRun("BANK", "Prepa", "", "", "prepa.zip");
+            using (ZipArchive l_oZip = new ZipArchive(File.OpenRead(l_strDir + "prepa.zip")))
+            {
+                Assert.Equal(new[] { "", ".BP", ".CP", ".ERR" }, l_oZip.Entries.Select(e => e.Name.Substring(36)).OrderBy(n => n));
+            }
+            l_oRun("BANK", "BFI_MQ", "QUEUE1", "BANK1", "bfi.txt");
+            Assert.Equal("0001 ACME 1200.00 EUR\r\n", File.ReadAllText(l_strDir + "bfi.txt"));
         }
         #endregion
 

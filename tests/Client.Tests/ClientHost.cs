@@ -9,7 +9,7 @@ namespace Client.Tests
 {
     /// <summary>
     /// The servers the client calls, started once for the tests in a run folder of their own (own database port and
-    /// HTTP ports): SCAS and SCPS with the SCAS test data plus data/client.sql, DTS when scripts/dts and its build
+    /// HTTP ports): SCAS and SCPS with the start data of scripts/data/scas plus scripts/data/client.sql, DTS when scripts/dts and its build
     /// ($DTS_BIN or 003's bin/Debug) are there. The
     /// data links get the workgroup UNICODE of the tester (scripts/tester does the same); the client's
     /// Sage.fcs.client.dll.config beside the test assembly is pointed at these servers; an Xvfb display is started
@@ -144,7 +144,7 @@ namespace Client.Tests
         #region Internals
         private void Script(string p_strScript, params string[] p_aArgs)
         {
-            TestEnv.Script(p_strScript, new[] { "FCS_DB_PORT", m_iDbPort.ToString(), "SCAS_EXTRA_DATA", Path.Combine(TestEnv.Root, "tests", "Client.Tests", "data", "client.sql") }, p_aArgs);
+            TestEnv.Script(p_strScript, new[] { "FCS_DB_PORT", m_iDbPort.ToString(), "SCAS_EXTRA_DATA", Path.Combine(TestEnv.Root, "scripts", "data", "client.sql") }, p_aArgs);
         }
 
         private static string m_SetKey(string p_strConfig, string p_strKey, string p_strValue)

@@ -235,9 +235,8 @@ namespace Client.Tests
         {
             Assert.True(m_oHost.HasDts, "the DTS server (scripts/dts, 003 build) is missing");
             var l_oRep = (Sage.fcs.client.Public.ApifmtProductListRep)m_SignedIn().ProductList();
-            var l_oProduct = l_oRep.products.Single();
-            Assert.Equal("DTS", l_oProduct.code);
-            Assert.Equal(1, l_oProduct.nbrproject);
+            var l_oProduct = l_oRep.products.Single(p => p.code == "DTS");
+            Assert.Equal(m_oHost.Sql("SELECT COUNT(*) FROM FMTPROJECT P, FMTPRODUCT D WHERE P.PRODUCTID = D.ID AND D.NAME = 'DTS'").Trim(), l_oProduct.nbrproject.ToString());
         }
 
         [Fact]
@@ -263,8 +262,7 @@ namespace Client.Tests
             ProjectListReq l_oReq = new ProjectListReq();
             l_oReq.product = "DTS";
             var l_oRep = (Sage.fcs.client.Public.ProjectListRep)m_SignedIn().ProjectList(l_oReq);
-            var l_oProject = l_oRep.projects.Single();
-            Assert.Equal("SCTDOM", l_oProject.code);
+            var l_oProject = l_oRep.projects.Single(p => p.code == "SCTDOM");
             Assert.Equal("SCT", l_oProject.family.code);
             Assert.Equal(1, l_oProject.nbrwork);
         }

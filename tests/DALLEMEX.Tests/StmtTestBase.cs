@@ -19,7 +19,6 @@ public abstract class StmtTestBase
         TestEnv.UseDataLinks();
         TestEnv.Sql(File.ReadAllText(DataFile("clean.sql")));
         TestEnv.Sql(File.ReadAllText(DataFile("referential.sql")));
-        TestEnv.Sql(File.ReadAllText(DataFile("fmt.sql")));
     }
 
     protected static string DataFile(string p_strName)

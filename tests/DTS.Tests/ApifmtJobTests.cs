@@ -29,7 +29,6 @@ namespace DTS.Tests
                 Scalar("INSERT INTO FMTFORMAT (ID, NAME, DESCRIPTION) VALUES (?, ?, ?)", 8, "VIR_160", "CFONB 160 transfers");
 
                 // Afterbanks as the outside-API stand-in (port + 1, started in the background by scripts/dts) answers it
-                File.Copy(Path.Combine(TestEnv.Root, "tests", "DTS.Tests", "data", "apibank", "afterbanks.json"), Path.Combine(Run, "servers", "afterbanks.json"), true);
                 string l_strLog = "";
                 for (int i = 0; i < 40 && !l_strLog.Contains("servers listening"); i++)
                 {
@@ -312,7 +311,7 @@ namespace DTS.Tests
 
     /// <summary>
     /// The Afterbanks jobs of the APIBANK service (/CYVOVO) against the outside-API stand-in that scripts/dts starts
-    /// on the server's port + 1 (with data/apibank/afterbanks.json).
+    /// on the server's port + 1 (with stubs/servers/data/afterbanks.json).
     /// </summary>
     public class ApibankJobTests : IClassFixture<ApifmtJobHost>
     {

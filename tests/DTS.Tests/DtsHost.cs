@@ -11,8 +11,8 @@ using UMAPILib;
 namespace DTS.Tests
 {
     /// <summary>
-    /// The DTS server started by scripts/dts in its own run folder (own database and HTTP port, test data of
-    /// data/wg1.sql, workgroup WG1); stopped on Dispose.
+    /// The DTS server started by scripts/dts in its own run folder (own database and HTTP port, start data of
+    /// scripts/data/dts-wg1.sql, workgroup WG1); stopped on Dispose.
     /// </summary>
     public class DtsHost : IDisposable
     {

@@ -64,9 +64,9 @@ namespace DTS.Tests
         {
             Dictionary<string, object> l_dicRep = m_oHost.Post("DTS/apifmtproductlist", new { }, m_aXrt);
             Assert.Equal(0, TestHttp.Error(l_dicRep));
-            Dictionary<string, object> l_dicProduct = DtsHost.List(l_dicRep, "products").Single();
-            Assert.Equal("BCP", l_dicProduct["code"]);
-            Assert.Equal(1, l_dicProduct["nbrproject"]);
+            List<Dictionary<string, object>> l_lstProducts = DtsHost.List(l_dicRep, "products").ToList();
+            Assert.DoesNotContain(l_lstProducts, p => (string)p["code"] == "ADMIN");
+            Assert.Equal(1, l_lstProducts.Single(p => (string)p["code"] == "BCP")["nbrproject"]);
         }
 
         [Fact]

@@ -16,8 +16,8 @@ namespace DTS.Tests
     /// <summary>
     /// The DTS server started by scripts/dts for the payment and anti-fraud jobs: workers that wake every 2 seconds
     /// (payasyncfrequency, afasyncfrequency), the post-generation command of ORIGIN1, the Trustpair mode and token of
-    /// ORIGIN1; the rights of the payment service (62xx) given to ADMIN, the format works the jobs run and an account
-    /// of ORIGIN1; XRT signed in. Stopped on Dispose.
+    /// ORIGIN1; the format works of the payment profile VIR_160 and an account of ORIGIN1; XRT signed in. Stopped on
+    /// Dispose.
     /// </summary>
     public class PayJobHost : IDisposable
     {
@@ -43,12 +43,9 @@ namespace DTS.Tests
                 DtsHost.Script(DbPort, "stop", Run);
                 throw;
             }
-            Sql("INSERT INTO UM_PROFILES_FUNCTIONS (PROFILE_CODE, FUNCTION_ID) SELECT 'ADMIN', seq FROM seq_6201_to_6272");
             Sql("UPDATE DTSPAYPARTIES SET IS_CP = 0");
-            Sql("INSERT INTO FMTPRODUCT (ID, NAME, DESCRIPTION) VALUES (3, 'RALMEDEX', 'Payments'), (4, 'DTS', 'Bank files')");
-            Sql("INSERT INTO FMTPROJECT (PRODUCTID, NAME, DESCRIPTION) VALUES (3, 'DTSPAY', 'Payments'), (3, 'VIR_160', 'Transfers'), (4, 'VIR_160', 'Transfers')");
-            Sql("INSERT INTO FMTWORK (PROJECTID, NAME, DESCRIPTION) SELECT ID, 'JSONPYSXA_TO_XMLPYDTS', 'JSON to XML' FROM FMTPROJECT WHERE NAME = 'DTSPAY'");
-            Sql("INSERT INTO FMTWORK (PROJECTID, NAME, DESCRIPTION) SELECT ID, 'EDITION', 'Edition' FROM FMTPROJECT WHERE NAME = 'VIR_160' AND PRODUCTID = 4");
+            Sql("INSERT INTO FMTPROJECT (PRODUCTID, NAME, DESCRIPTION) VALUES (3, 'VIR_160', 'Transfers'), (2, 'VIR_160', 'Transfers')");
+            Sql("INSERT INTO FMTWORK (PROJECTID, NAME, DESCRIPTION) SELECT ID, 'EDITION', 'Edition' FROM FMTPROJECT WHERE NAME = 'VIR_160' AND PRODUCTID = 2");
             Sql("INSERT INTO FMTWORK (PROJECTID, NAME, DESCRIPTION) SELECT ID, 'DelRejet', 'Link file' FROM FMTPROJECT WHERE NAME = 'VIR_160' AND PRODUCTID = 3");
             Sql("INSERT INTO DTSPAYCPTE (COMPTE, VPNAME) VALUES ('ACC1', 'ORIGIN1')");
             Sql("INSERT INTO DTSPAYCAT_TRANS_PAY (TYPETRANS, VPNAME, LIBELLE) VALUES (2, 'ORIGIN1', 'SUPP')");

@@ -16,8 +16,8 @@ namespace DTS.Tests
 {
     /// <summary>
     /// The DTS server started by scripts/dts with statement workers that wake every 2 seconds (stmtasyncfrequency) and
-    /// the given settings; its database gets the seed data of the DALLEMEX tests (referential, format works) and the
-    /// administrator XRT the bank statement rights; XRT is signed in. Stopped on Dispose.
+    /// the given settings; its database gets the referential of the DALLEMEX tests; XRT is signed in. Stopped on
+    /// Dispose.
     /// </summary>
     public class StmtHost : IDisposable
     {
@@ -42,11 +42,7 @@ namespace DTS.Tests
             try
             {
                 DtsHost.Script(DbPort, m_aSettings);
-                Sql("INSERT INTO UM_PROFILES_FUNCTIONS (PROFILE_CODE, FUNCTION_ID) SELECT 'ADMIN', seq FROM seq_6400_to_6560 WHERE seq NOT IN (SELECT FUNCTION_ID FROM UM_PROFILES_FUNCTIONS WHERE PROFILE_CODE = 'ADMIN');");
-                foreach (string l_strFile in new[] { "referential.sql", "fmt.sql" })
-                {
-                    Sql(File.ReadAllText(DataFile(l_strFile)));
-                }
+                Sql(File.ReadAllText(DataFile("referential.sql")));
                 Environment.SetEnvironmentVariable("XDLO_DATALINKS", Path.Combine(Run, "datalinks.xml"));
                 UMAPIUser l_oUser = new UMAPIUser();
                 l_oUser.Workgroup = "WG1";

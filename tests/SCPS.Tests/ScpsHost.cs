@@ -7,7 +7,7 @@ namespace SCPS.Tests
 {
     /// <summary>
     /// The SCAS and SCPS servers started by scripts/scas-server and scripts/scps-server in one run folder (own
-    /// database and HTTP ports, test data of tests/SCAS.Tests/data and tests/SCPS.Tests/data/sync.sql, profile sync
+    /// database and HTTP ports, start data of scripts/data/scas and tests/SCPS.Tests/data/sync.sql, profile sync
     /// every 3 s, XDLO sessions kept 2 s, /verbose), with a directory from scripts/scps-ldap; all stopped on Dispose.
     /// </summary>
     public class ScpsHost : IDisposable

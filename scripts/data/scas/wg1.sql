@@ -1,4 +1,4 @@
--- Test data of workgroup WG1 (database fcs), the federator: users, profiles, rights, policy, model version.
+-- Start data of workgroup WG1 (database fcs), the federator: users, profiles, rights, policy, model version.
 -- Passwords (salted PBKDF2 as UMAPILib keeps them): XRT xrt-pwd, ALICE alice-pwd, EXPIRED old-pwd (must be changed),
 -- SRVC_XRTCOM the service password of XRTCOM.
 INSERT INTO XL_CONFIGURATION (APPLICATION, PROPERTIES) VALUES ('CS_MODEL', '12.0');
@@ -31,6 +31,10 @@ INSERT INTO UM_USER_SITES (USER_CODE, SITE_CODE) VALUES ('ALICE', 'PARIS');
 
 -- ADMIN: refresh token (6701), transcoding conception and correspondences, 601; USERS: the same but the refresh
 INSERT INTO UM_PROFILES_FUNCTIONS (PROFILE_CODE, FUNCTION_ID) VALUES ('ADMIN', 6701);
+-- ADMIN: the DTS operations, payments (6201-6272), bank statements (6400-6560), API formats (6601-6612)
+INSERT INTO UM_PROFILES_FUNCTIONS (PROFILE_CODE, FUNCTION_ID)
+SELECT 'ADMIN', seq FROM seq_6201_to_6272 UNION SELECT 'ADMIN', seq FROM seq_6400_to_6560
+UNION SELECT 'ADMIN', seq FROM seq_6601_to_6612;
 INSERT INTO UM_PROFILES_FUNCTIONS (PROFILE_CODE, FUNCTION_ID)
 SELECT P.PROFILE_CODE, F.FUNCTION_ID FROM UM_PROFILES P,
  (SELECT 601 AS FUNCTION_ID FROM DUAL UNION SELECT 607 FROM DUAL UNION SELECT 608 FROM DUAL UNION SELECT 609 FROM DUAL

@@ -1,4 +1,4 @@
--- Test data of workgroup WG2 (database fcs2), a tenant of WG1: BOB's password lives here (bob-old, must be
+-- Start data of workgroup WG2 (database fcs2), a tenant of WG1: BOB's password lives here (bob-old, must be
 -- changed); CAROL carol-pwd. Profile PAYERS is mirrored into WG1 by the federated profile FEDER1.
 INSERT INTO XL_CONFIGURATION (APPLICATION, PROPERTIES) VALUES ('CS_MODEL', '12.0');
 

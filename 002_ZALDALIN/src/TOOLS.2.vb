@@ -430,9 +430,9 @@ Partial Public Class TOOLS
 
     ''' <summary>
     ''' Deletes the selected base URLs (selection protocol of goAsyncMode) inside a transaction of
-    ''' p_oConn; p_iRowsDel receives the number of rows deleted. Returns "OK".
+    ''' p_oConn; p_iRowsDel receives the number of rows deleted. Returns True.
     ''' </summary>
-    Public Function DeleteBaseUrl(ByRef p_oCmd As ADODB.Command, ByRef p_oConn As ADODB.Connection, ByRef p_iRowsDel As Integer, ByVal p_strRef As String, ByVal p_strRefRmv As String, ByVal p_strRefAll As String, ByVal p_strRefRq As String, ByVal p_strSvc As String, ByVal p_strEntity As String) As String
+    Public Function DeleteBaseUrl(ByRef p_oCmd As ADODB.Command, ByRef p_oConn As ADODB.Connection, ByRef p_iRowsDel As Integer, ByVal p_strRef As String, ByVal p_strRefRmv As String, ByVal p_strRefAll As String, ByVal p_strRefRq As String, ByVal p_strSvc As String, ByVal p_strEntity As String) As Boolean
         Dim l_sbIds As New StringBuilder("", 1024)
         Dim l_arrIds As String() = Nothing
         Dim l_objCnt As Object = Nothing
@@ -453,7 +453,7 @@ Partial Public Class TOOLS
             Next
             If l_sbIn.Length = 0 Then
                 p_iRowsDel = 0
-                Return "OK"
+                Return True
             End If
             l_sbSql.Append(" AND IDURL IN (") : l_sbSql.Append(l_sbIn.ToString()) : l_sbSql.Append(")")
         End If
@@ -464,7 +464,7 @@ Partial Public Class TOOLS
         p_oConn.CommitTrans()
         p_iRowsDel = CInt(l_objCnt)
 
-        Return "OK"
+        Return True
     End Function
 
     Private Sub m_AppendList(ByRef p_oCmd As ADODB.Command, ByRef p_sbXml As StringBuilder, ByVal p_strTag As String, ByVal p_strSql As String, ByVal p_arrParams As Object())

@@ -169,9 +169,17 @@ CREATE TABLE AP_EXEC (
   ISLOCKBY INT
 );
 
+-- exchange rates of an entity: units of a currency for one unit of its reference currency
+CREATE TABLE COURS_DEVISE_WEB (
+  DEVISE CHAR(3) NOT NULL,
+  VPNAME VARCHAR(128) NOT NULL,
+  COURS DECIMAL(24,8)
+);
+
 -- The library reads the DTS tables under their bare names too (VIR for DTSPAYVIR, BENEF for DTSPAYBENEF, ...):
 -- each bare name is a view of its DTS table, so both show the same rows.
 CREATE VIEW VIR AS SELECT * FROM DTSPAYVIR;
 CREATE VIEW BENEF AS SELECT * FROM DTSPAYBENEF;
 CREATE VIEW PAYBATCH AS SELECT * FROM DTSPAYBATCH;
 CREATE VIEW STATUS_PAYBATCH AS SELECT * FROM DTSPAYSTATUS_PAYBATCH;
+CREATE VIEW CAT_TRANS_PAY AS SELECT * FROM DTSPAYCAT_TRANS_PAY;

@@ -103,7 +103,8 @@ CREATE TABLE MANDAT (
   REFERENCE VARCHAR(35),
   IDCREAN VARCHAR(35),
   PAYE VARCHAR(128),
-  PAYEUR VARCHAR(128)
+  PAYEUR VARCHAR(128),
+  STATUS INT
 );
 
 -- recurrent transactions and their due dates
@@ -122,7 +123,12 @@ CREATE TABLE VIR_RECCUR (
   REC_INTERVAL INT,
   REC_START_DATE DATETIME,
   REC_END_DATE DATETIME,
-  STOPVIR INT
+  STOPVIR INT,
+  VUNAME VARCHAR(128),
+  DESTINATAIRE VARCHAR(128),
+  OP_DATE DATETIME,
+  DATE_TIME_CREAT DATETIME,
+  RANDOM BIGINT
 );
 
 CREATE TABLE ECHEANCE (
@@ -176,6 +182,35 @@ CREATE TABLE COURS_DEVISE_WEB (
   COURS DECIMAL(24,8)
 );
 
+-- due dates of a recurrence (REC_TYPE 2 monthly, 3 weekly, 4 daily, every REC_INTERVAL): the first one on or after
+-- the start date, counted from the date of the transaction when it has one; the last one on or before the end date
+-- (NULL when there is none)
+DELIMITER //
+CREATE FUNCTION GetFirstEcheance(p_start DATE, p_interval INT, p_opdate DATE, p_type INT) RETURN DATE DETERMINISTIC AS
+  l_date DATE := TRUNC(NVL(p_opdate, p_start));
+BEGIN
+  WHILE l_date < TRUNC(p_start) AND p_interval > 0 AND p_type IN (2, 3, 4) LOOP
+    l_date := CASE p_type WHEN 2 THEN ADD_MONTHS(l_date, p_interval) WHEN 3 THEN l_date + INTERVAL (7 * p_interval) DAY
+              ELSE l_date + INTERVAL p_interval DAY END;
+  END LOOP;
+  RETURN l_date;
+END;
+//
+CREATE FUNCTION GetLastEcheance(p_first DATE, p_interval INT, p_end DATE, p_type INT) RETURN DATE DETERMINISTIC AS
+  l_date DATE := p_first;
+  l_last DATE := NULL;
+BEGIN
+  WHILE l_date <= p_end LOOP
+    l_last := l_date;
+    EXIT WHEN p_interval <= 0 OR p_type NOT IN (2, 3, 4);
+    l_date := CASE p_type WHEN 2 THEN ADD_MONTHS(l_date, p_interval) WHEN 3 THEN l_date + INTERVAL (7 * p_interval) DAY
+              ELSE l_date + INTERVAL p_interval DAY END;
+  END LOOP;
+  RETURN l_last;
+END;
+//
+DELIMITER ;
+
 -- The library reads the DTS tables under their bare names too (VIR for DTSPAYVIR, BENEF for DTSPAYBENEF, ...):
 -- each bare name is a view of its DTS table, so both show the same rows.
 CREATE VIEW VIR AS SELECT * FROM DTSPAYVIR;
@@ -187,3 +222,4 @@ CREATE VIEW REMISE AS SELECT * FROM DTSPAYREMISE;
 CREATE VIEW STATUS_REMISE AS SELECT * FROM DTSPAYSTATUS_REMISE;
 CREATE VIEW STATUS_VIR AS SELECT * FROM DTSPAYSTATUS_VIR;
 CREATE VIEW PAYCORRID AS SELECT * FROM DTSPAYCORRID;
+CREATE VIEW GESTION_REGLE AS SELECT * FROM DTSPAYGESTION_REGLE;

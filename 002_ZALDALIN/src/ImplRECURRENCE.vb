@@ -489,7 +489,7 @@ Public Class ImplRECURRENCE
                         If l_strTmpFieldName = "RANDOM" Then
                             ' A value from Random.Next below the object's hash code. Together with
                             ' DATE_TIME_CREAT it distinguishes rows created in the same second.
-                            l_strTmpRandom = l_oRandObject.Next(l_oRandObject.GetHashCode).ToString()
+                            l_strTmpRandom = l_oRandObject.Next(l_oRandObject.GetHashCode And Integer.MaxValue).ToString()
                             l_strField.Append(",")
                             l_strField.Append(l_strTmpFieldName)
                             l_strValues.Append(",")

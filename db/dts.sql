@@ -522,6 +522,13 @@ CREATE TABLE DTSPAYBENEFCPTE (
   BENEF_BANK_BIC VARCHAR(11)
 );
 
+-- Groups of beneficiaries of an entity.
+CREATE TABLE DTSPAYGRP_BENEF (
+  IDGRP BIGINT NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  LIBELLE VARCHAR(255),
+  VPNAME VARCHAR(128)
+);
+
 -- Payment profiles of the transaction categories (IMP / CONSTITUTE: the profile a category's transactions are
 -- generated with).
 CREATE TABLE DTSPAYPROFIL_PAY (

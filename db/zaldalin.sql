@@ -257,6 +257,34 @@ CREATE TABLE AUTOACCBENE (
   IDGRP BIGINT NOT NULL
 );
 
+-- functions of the web pages (FNTRSW, by group GRPFN of a product) and the profiles that grant them to the users of an
+-- entity (PRF, PRF_FN, PRU)
+CREATE TABLE GRPFN (
+  IDGRPFN BIGINT NOT NULL PRIMARY KEY,
+  VXNAMEWEB VARCHAR(32)
+);
+
+CREATE TABLE FNTRSW (
+  FNNAME VARCHAR(128) NOT NULL,
+  IDGRPFN BIGINT NOT NULL
+);
+
+CREATE TABLE PRF (
+  IDPRF BIGINT NOT NULL PRIMARY KEY,
+  VPNAME VARCHAR(128) NOT NULL
+);
+
+CREATE TABLE PRF_FN (
+  IDPRF BIGINT NOT NULL,
+  FNNAME VARCHAR(128) NOT NULL,
+  VXNAME VARCHAR(32)
+);
+
+CREATE TABLE PRU (
+  IDPRF BIGINT NOT NULL,
+  VUNAME VARCHAR(128) NOT NULL
+);
+
 -- due dates of a recurrence (REC_TYPE 2 monthly, 3 weekly, 4 daily, every REC_INTERVAL): the first one on or after
 -- the start date, counted from the date of the transaction when it has one; the last one on or before the end date
 -- (NULL when there is none)

@@ -471,7 +471,7 @@ ImplRunPool_ERR:
 
         Try
             'on prepare les dates
-            l_iRandomNumber = l_Random.Next(l_Random.GetHashCode)
+            l_iRandomNumber = l_Random.Next(l_Random.GetHashCode And Integer.MaxValue)
             ' RANDOM together with the exact DATE_JOB string lets the select below find the IDJOB
             ' the insert just produced. The value is below this Random instance's hash code.
             l_SQLRandom = l_iRandomNumber.ToString
@@ -884,7 +884,7 @@ CalculatePool_ERR:
             l_iMaxJob = 0
 
             'on prepare les dates
-            l_iRandomNumber = l_Random.Next(l_Random.GetHashCode)
+            l_iRandomNumber = l_Random.Next(l_Random.GetHashCode And Integer.MaxValue)
             l_SQLRandom = l_iRandomNumber.ToString
             l_datJob = Date.Now
             l_strDateJob = l_datJob.ToString("{\t\s \'yyyy-MM-dd HH:mm:ss\'}", DateTimeFormatInfo.InvariantInfo)
@@ -1572,7 +1572,7 @@ ImplRunQuota_ERR:
 
         Try
             'on prepare les dates
-            l_iRandomNumber = l_Random.Next(l_Random.GetHashCode)
+            l_iRandomNumber = l_Random.Next(l_Random.GetHashCode And Integer.MaxValue)
             l_SQLRandom = l_iRandomNumber.ToString
             l_datJob = Date.Now
             l_strDateJob = l_datJob.ToString("{\t\s \'yyyy-MM-dd HH:mm:ss\'}", DateTimeFormatInfo.InvariantInfo)
@@ -1956,7 +1956,7 @@ CalculateQuota_ERR:
             l_iMaxJob = 0
 
             'on prepare les dates
-            l_iRandomNumber = l_Random.Next(l_Random.GetHashCode)
+            l_iRandomNumber = l_Random.Next(l_Random.GetHashCode And Integer.MaxValue)
             l_SQLRandom = l_iRandomNumber.ToString
             l_datJob = Date.Now
             l_strDateJob = l_datJob.ToString("{\t\s \'yyyy-MM-dd HH:mm:ss\'}", DateTimeFormatInfo.InvariantInfo)

@@ -30,9 +30,25 @@ namespace ADODB
     }
     #endregion
 
+    #region RecordsetCollect
+    // ADO's Collect: the value of a field of the current row, rs["NAME"] in C#. It sits in a base class so that the
+    // default member of a Recordset stays Fields, as in ADO: rs("NAME") in VB is the Field, rs("NAME").Value its value.
+    public abstract class RecordsetCollect
+    {
+        public dynamic this[object Index]
+        {
+            get { return m_GetCollect(Index); }
+            set { m_SetCollect(Index, value); }
+        }
+
+        internal abstract object m_GetCollect(object Index);
+        internal abstract void m_SetCollect(object Index, object Value);
+    }
+    #endregion
+
     #region Recordset
-    [ProgId("ADODB.Recordset")]
-    public class Recordset : _Recordset
+    [ProgId("ADODB.Recordset"), System.Reflection.DefaultMember("Fields")]
+    public class Recordset : RecordsetCollect, _Recordset
     {
         #region Members
         private readonly Fields m_oFields;
@@ -52,10 +68,14 @@ namespace ADODB
             get { return m_oFields; }
         }
 
-        public dynamic this[object Index]
+        internal override object m_GetCollect(object Index)
         {
-            get { return GetValue(m_oFields.IndexOf(Index)); }
-            set { SetValue(m_oFields.IndexOf(Index), value); }
+            return GetValue(m_oFields.IndexOf(Index));
+        }
+
+        internal override void m_SetCollect(object Index, object Value)
+        {
+            SetValue(m_oFields.IndexOf(Index), Value);
         }
 
         public bool EOF

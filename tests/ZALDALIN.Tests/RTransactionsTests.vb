@@ -49,6 +49,7 @@ Public Class RTransactionsTests
         Dim l_arrIds As String() = TestEnv.Scalar("SELECT GROUP_CONCAT(IDTRSVIR ORDER BY IDTRSVIR) FROM VIR WHERE VPNAME = 'ZTINC'").ToString().Split(","c)
         TestEnv.Sql("INSERT INTO TYPAGEINC (IDTRSVIR, VPNAME, PROFORMNAME, TYPEINC) VALUES (?, 'ZTINC', 'ZTPRFSDD', 20003), (?, 'ZTINC', 'ZTPRFSDD', 20004)", CLng(l_arrIds(0)), CLng(l_arrIds(1)))
         TestEnv.Sql("INSERT INTO PROFIL_PAY_VAR (PROFORMNAME, VARNAME, VARVALUE) VALUES ('ZTPRFSDD', 'prformatregime', '790')")
+        TestEnv.Sql("INSERT INTO GESTION_REGLE (VPNAME, SIGNALINC) VALUES ('ZTINC', 1)")
         Dim l_oRtrn As Object = Facades2.Facade("ZALDALIN.RTRANSACTIONS", "ZTINC")
 
         Dim l_strList As String = l_oRtrn.LstIncTrs("1006", " WHERE CAT_TRANS_PAY.IDCAT = VIR.IDCAT AND CPTE.COMPTE = VIR.ACCT_FROM", "1", "10")

@@ -365,11 +365,116 @@ Partial Public Class ImplAPRUN
 
     End Sub
 
+    ''' <summary>
+    ''' Keeps the unified tables in step with the system tables of the product: the UP_ key columns (as for
+    ''' the migration), then the triggers UP_&lt;alias&gt;_INSERT, _UPDATE and _DELETE of every system
+    ''' table of the product (those RunCleanSync drops), written from the mapping of the catalogue into a
+    ''' script of p_strFilePath and run batch by batch ("GO" lines). The script is kept in Debug mode.
+    ''' </summary>
     Public Sub ImplRunSyncData(ByVal p_strProductName As String,
                                ByVal p_strSysSchema As String,
                                ByVal p_strUniSchema As String,
                                ByVal p_strHolding As String,
                                ByVal p_strFilePath As String)
+
+        Dim oConnection As New ADODB.Connection
+        Dim oCommand As New ADODB.Command
+        Dim lngTrans As Integer = 0
+        Dim oSQL As New System.Text.StringBuilder("", 512)
+        Dim rsTemp As ADODB.Recordset = Nothing
+        Dim oWriter As DTSSYNCDATA.ProcWriter
+        Dim rtWriter As System.IO.StreamWriter = Nothing
+        Dim strRunFileName As String = ""
+        Dim strLine As String
+        Dim arrTables As Array
+
+        Try
+            InitCommand(oCommand, True)
+            oConnection.CursorLocation = ADODB.CursorLocationEnum.adUseClient
+            oConnection.Open(Dsn_Fi)
+            InitConnection(oConnection)
+            oCommand.ActiveConnection = oConnection
+
+            lngTrans = oConnection.BeginTrans
+            m_UpdateUnipayModel(oCommand, p_strSysSchema, p_strUniSchema)
+            oConnection.CommitTrans()
+            lngTrans = 0
+
+            ' Dsn_FiType 2 selects Oracle, every other value SQL Server (as RunMigrData)
+            If Dsn_FiType = 2 Then
+                oWriter = New DTSSYNCDATA.Oracle
+            Else
+                oWriter = New DTSSYNCDATA.SqlServer
+            End If
+            strRunFileName = Get_TempFileName(p_strFilePath, "syncdata", "sql")
+            rtWriter = New System.IO.StreamWriter(strRunFileName, False)
+            If Dsn_FiType <> 2 Then
+                rtWriter.WriteLine("USE " + p_strSysSchema.Substring(0, p_strSysSchema.IndexOf(".")))
+                rtWriter.WriteLine("GO")
+            End If
+
+            oCommand.CommandText = "SELECT IDSTAB,NAME,ALIAS FROM UP_TCO_SYS_TAB WHERE IDNAT IN (SELECT IDNAT FROM UP_TCO_NAT WHERE IDPARAM IN (SELECT IDPARAM FROM UP_TCO_PARAM WHERE NAME = ?)) ORDER BY IDSTAB"
+            oCommand.Parameters.Append(oCommand.CreateParameter("NAME", ADODB.DataTypeEnum.adVarWChar, ADODB.ParameterDirectionEnum.adParamInput, 128, p_strProductName))
+            rsTemp = oCommand.Execute
+            oCommand.Parameters.Delete("NAME")
+            If Not rsTemp.EOF Then
+                arrTables = rsTemp.GetRows
+                rsTemp.Close()
+                rsTemp = Nothing
+                For i As Integer = 0 To arrTables.GetLength(1) - 1
+                    ' The mapped elements of the system table, then the other elements of the same unified tables
+                    oCommand.CommandText = "SELECT UP_TCO_UNI_TAB.NAME,UP_TCO_SYS_ELM.NAME,UP_TCO_UNI_ELM.NAME AS ELM,UP_TCO_UNI_ELM.USETOPK,UP_TCO_UNI_ELM.CANINSERT,UP_TCO_UNI_ELM.FORMULE FROM UP_TCO_SYS_ELM,UP_TCO_MAP,UP_TCO_UNI_ELM,UP_TCO_UNI_TAB " &
+                        "WHERE UP_TCO_SYS_ELM.IDSTAB = ? AND UP_TCO_MAP.IDSELM = UP_TCO_SYS_ELM.IDSELM AND UP_TCO_UNI_ELM.IDUELM = UP_TCO_MAP.IDUELM AND UP_TCO_UNI_TAB.IDUTAB = UP_TCO_UNI_ELM.IDUTAB " &
+                        "UNION SELECT UP_TCO_UNI_TAB.NAME,NULL,UP_TCO_UNI_ELM.NAME,UP_TCO_UNI_ELM.USETOPK,UP_TCO_UNI_ELM.CANINSERT,UP_TCO_UNI_ELM.FORMULE FROM UP_TCO_UNI_ELM,UP_TCO_UNI_TAB WHERE UP_TCO_UNI_TAB.IDUTAB = UP_TCO_UNI_ELM.IDUTAB " &
+                        "AND UP_TCO_UNI_TAB.IDUTAB IN (SELECT E.IDUTAB FROM UP_TCO_SYS_ELM S,UP_TCO_MAP M,UP_TCO_UNI_ELM E WHERE S.IDSTAB = ? AND M.IDSELM = S.IDSELM AND E.IDUELM = M.IDUELM) " &
+                        "AND UP_TCO_UNI_ELM.IDUELM NOT IN (SELECT M.IDUELM FROM UP_TCO_SYS_ELM S,UP_TCO_MAP M WHERE S.IDSTAB = ? AND M.IDSELM = S.IDSELM) ORDER BY 1,3"
+                    For Each strLine In New String() {"IDSTAB1", "IDSTAB2", "IDSTAB3"}
+                        oCommand.Parameters.Append(oCommand.CreateParameter(strLine, ADODB.DataTypeEnum.adInteger, ADODB.ParameterDirectionEnum.adParamInput, 4, arrTables.GetValue(0, i)))
+                    Next
+                    rsTemp = oCommand.Execute
+                    For Each strLine In New String() {"IDSTAB1", "IDSTAB2", "IDSTAB3"}
+                        oCommand.Parameters.Delete(strLine)
+                    Next
+                    If Not rsTemp.EOF Then
+                        oWriter.SyncTriggers(arrTables.GetValue(1, i).ToString, arrTables.GetValue(2, i).ToString, rsTemp.GetRows, rtWriter, p_strSysSchema, p_strUniSchema, p_strHolding)
+                    End If
+                    rsTemp.Close()
+                    rsTemp = Nothing
+                Next
+            End If
+            rtWriter.Close()
+            rtWriter = Nothing
+
+            ' One batch per "GO" line, as RunMigrData runs its script
+            For Each strLine In System.IO.File.ReadAllLines(strRunFileName)
+                If String.Compare(strLine.TrimEnd(), "GO", True) = 0 Then
+                    oCommand.CommandText = oSQL.ToString
+                    oSQL.Remove(0, oSQL.Length)
+                    oCommand.Execute(, , ADODB.CommandTypeEnum.adCmdText)
+                Else
+                    oSQL.Append(strLine.TrimEnd())
+                    oSQL.Append(Environment.NewLine)
+                End If
+            Next
+            If Debug = False Then System.IO.File.Delete(strRunFileName)
+
+            oCommand = Nothing
+            oConnection.Close()
+            oConnection = Nothing
+
+        Catch ex As Exception
+            If rtWriter IsNot Nothing Then rtWriter.Dispose()
+            FreeDbContext(rsTemp, oCommand, oConnection, lngTrans)
+            If Not WriteStackTrace Then
+                WriteStackTrace = True
+                RaiseComException("[12016]" & ex.Message & "<!--" & ex.StackTrace & "-->")
+            Else
+                RaiseComException("[12016]" & ex.Message)
+            End If
+        Finally
+            oSQL = Nothing
+        End Try
+
     End Sub
 
 End Class

@@ -31,9 +31,10 @@ namespace ADODB
     #endregion
 
     #region RecordsetCollect
-    // ADO's Collect: the value of a field of the current row, rs["NAME"] in C#. It sits in a base class so that the
-    // default member of a Recordset stays Fields, as in ADO: rs("NAME") in VB is the Field, rs("NAME").Value its value.
-    public abstract class RecordsetCollect
+    // ADO's Collect: the value of a field of the current row, rs["NAME"] in C# (a dynamic recordset too). It sits in a
+    // base class so that the default member of a Recordset stays Fields, as in ADO: rs("NAME") in VB is the Field,
+    // rs("NAME").Value its value.
+    public abstract class RecordsetCollect : System.Dynamic.DynamicObject
     {
         public dynamic this[object Index]
         {
@@ -43,6 +44,18 @@ namespace ADODB
 
         internal abstract object m_GetCollect(object Index);
         internal abstract void m_SetCollect(object Index, object Value);
+
+        public override bool TryGetIndex(System.Dynamic.GetIndexBinder binder, object[] indexes, out object result)
+        {
+            result = m_GetCollect(indexes[0]);
+            return true;
+        }
+
+        public override bool TrySetIndex(System.Dynamic.SetIndexBinder binder, object[] indexes, object value)
+        {
+            m_SetCollect(indexes[0], value);
+            return true;
+        }
     }
     #endregion
 

@@ -7,7 +7,7 @@
 //   TO_NCHAR(x, 'TM')                            ->  TO_NCHAR(x)
 //   TO_CHAR(x)  (one argument: a number)         ->  TO_NCHAR(x)
 //   CAST(x AS NVARCHAR2(n))                      ->  CAST(x AS VARCHAR2(n))
-//   SYSDATE + n / SYSDATE - n  (n days)          ->  SYSDATE + INTERVAL n DAY / SYSDATE - INTERVAL n DAY
+//   d + n / d - n  (a date d: SYSDATE, CURRENT_DATE or a ...DATE... column; n days)  ->  d + INTERVAL n DAY / d - INTERVAL n DAY
 //   ALTER SESSION SET NLS_NUMERIC_CHARACTERS = '.…' ->  nothing to run (MariaDB's decimal separator is '.')
 //   ALTER SESSION SET "_optimizer_push_pred_cost_based" = FALSE  ->  nothing to run (an Oracle optimizer setting)
 // and the scalar subqueries over a derived table whose selects refer to the outer query (Oracle resolves them,
@@ -38,7 +38,7 @@ namespace ADODB
         private static readonly Regex m_rxWithinGroup = new Regex(@"\G\s*WITHIN\s+GROUP\s*\(", RegexOptions.IgnoreCase);
         private static readonly Regex m_rxReturning = new Regex(@"\bRETURNING\s+([\w.]+)\s+INTO\s+(\?|\w+)", RegexOptions.IgnoreCase);
         private static readonly Regex m_rxNVarchar2 = new Regex(@"\bAS\s+NVARCHAR2\s*\(", RegexOptions.IgnoreCase);
-        private static readonly Regex m_rxSysdateDays = new Regex(@"\bSYSDATE\s*([+-])\s*(\d+)\b(?!\s*\.)", RegexOptions.IgnoreCase);
+        private static readonly Regex m_rxDateDays = new Regex(@"\b((?:\w+\.)?\w*DATE\w*)\s*([+-])\s*(\d+)\b(?!\s*\.)", RegexOptions.IgnoreCase);
         private static readonly Regex m_rxAlterSession = new Regex(@"^\s*ALTER\s+SESSION\s+SET\s+(NLS_NUMERIC_CHARACTERS\s*=\s*'\.[^']?'|""_optimizer_push_pred_cost_based""\s*=\s*FALSE)\s*;?\s*$", RegexOptions.IgnoreCase);
         private static readonly Regex m_rxScalarAggregate = new Regex(@"\(\s*SELECT\s+(COUNT|MIN|MAX)\s*\(", RegexOptions.IgnoreCase);
         private static readonly Regex m_rxFromDerived = new Regex(@"\G\s*FROM\s*\(", RegexOptions.IgnoreCase);
@@ -124,8 +124,8 @@ namespace ADODB
             // CAST(x AS NVARCHAR2(n))
             l_strSql = m_ReplaceInCode(l_strSql, m_rxNVarchar2, m => "AS VARCHAR2(");
 
-            // SYSDATE ± a number of days
-            l_strSql = m_ReplaceInCode(l_strSql, m_rxSysdateDays, m => "SYSDATE " + m.Groups[1].Value + " INTERVAL " + m.Groups[2].Value + " DAY");
+            // a date ± a number of days
+            l_strSql = m_ReplaceInCode(l_strSql, m_rxDateDays, m => m.Groups[1].Value + " " + m.Groups[2].Value + " INTERVAL " + m.Groups[3].Value + " DAY");
 
             // Scalar subqueries over correlated derived tables
             l_iStart = 0;

@@ -1,0 +1,129 @@
+Imports System.IO
+Imports Xunit
+
+''' <summary>
+''' APRUN as the scheduler calls it (a COM client): batches associated with their series and the tasks due queued,
+''' purges, mandates closed, payment-order operations of a central entity, and the triggers that keep the unified
+''' tables in step with the system tables of a product.
+''' </summary>
+Public Class ApRunTests
+
+    <Fact>
+    Public Sub AssoBatchWithAp_RunApSeries()
+        TestEnv.Sql("INSERT INTO CAT_TRANS_PAY (TYPETRANS, VPNAME, LIBELLE) VALUES (1, 'ZTAPRUN', 'Suppliers')")
+        TestEnv.Sql("INSERT INTO AP (APTYPE, STATUS, VPNAME, LABEL, DATATYPE, APLEVEL) VALUES (0, 1, 'ZTAPRUN', 'series', 1, 0)")
+        TestEnv.Sql("INSERT INTO AP_CAT (IDCAT, IDAP) SELECT C.IDCAT, A.IDAP FROM CAT_TRANS_PAY C, AP A WHERE C.VPNAME = 'ZTAPRUN' AND A.VPNAME = 'ZTAPRUN'")
+        TestEnv.Sql("INSERT INTO AP_TASK (IDAP, TASKPOS, LABEL, TASKTYPE, RUNTASK) SELECT IDAP, 1, 'Enrich', 1, 1 FROM AP WHERE VPNAME = 'ZTAPRUN' UNION ALL SELECT IDAP, 2, 'Control', 2, 1 FROM AP WHERE VPNAME = 'ZTAPRUN'")
+        ' an imported batch, and two transactions typed in without a batch yet
+        TestEnv.Sql("INSERT INTO PAYBATCH (APP_ORI, APP_DESC, STATUS, IMPLEVEL, VUNAME) VALUES ('ZTAPRUN', 'imported', 0, 0, 'ZTAPUSER')")
+        Dim l_lngImported As Long = CLng(TestEnv.Scalar("SELECT MAX(IDBATCH) FROM PAYBATCH WHERE APP_ORI = 'ZTAPRUN'"))
+        For Each l_objBatch As Object In New Object() {l_lngImported, DBNull.Value, DBNull.Value}
+            TestEnv.Sql("INSERT INTO VIR_TMP (IDBATCH, VPNAME, IDCAT, VIR_TYPE, VUNAME) SELECT ?, 'ZTAPRUN', IDCAT, 1, 'ZTAPUSER' FROM CAT_TRANS_PAY WHERE VPNAME = 'ZTAPRUN'", l_objBatch)
+        Next
+        Dim l_oRun As Object = Facades2.Facade("ZALDALIN.APRUN", "ZTAPRUN")
+        Dim l_iAsso As Integer = 0, l_strWarning As String = ""
+
+        Assert.False(l_oRun.AssoBatchWithAp(l_iAsso))
+        Assert.False(l_oRun.RunApSeries("https://pay.example.test:8443/", l_strWarning))
+
+        Dim l_lngTyped As Long = CLng(TestEnv.Scalar("SELECT IDBATCH FROM PAYBATCH WHERE VUNAME = 'ZTAPUSER' AND FILENAME = '$GENIDBATCHFORSYNC$'"))
+        Assert.Equal(2, l_iAsso)
+        Assert.Equal("", l_strWarning)
+        Assert.Equal(2L, CLng(TestEnv.Scalar("SELECT COUNT(*) FROM VIR_TMP WHERE VPNAME = 'ZTAPRUN' AND IDBATCH = ?", l_lngTyped)))
+        Assert.Equal("Enrich,Control,Enrich,Control", TestEnv.Scalar("SELECT GROUP_CONCAT(H.LABEL ORDER BY H.IDBATCH, H.IDTASK) FROM AP_EXEC_HST H, AP A WHERE H.IDAP = A.IDAP AND A.VPNAME = 'ZTAPRUN' AND H.STATUS = 0"))
+        ' the first task of the series is due on each batch; the second waits for it
+        Assert.Equal(":/APTFRFRS?IDBATCH=" & l_lngImported & "&TASKTYPE=1&IDTASK=%&TRANSPORT_PROTOCOL=https&SERVER_PORT=8443&SERVER_NAME=pay.example.test|" &
+                     ":/APTFRFRS?IDBATCH=" & l_lngTyped & "&TASKTYPE=1&IDTASK=%&TRANSPORT_PROTOCOL=https&SERVER_PORT=8443&SERVER_NAME=pay.example.test",
+                     System.Text.RegularExpressions.Regex.Replace(TestEnv.Scalar("SELECT GROUP_CONCAT(HTTPREQUEST ORDER BY IDBATCH SEPARATOR '|') FROM JOBASYNC WHERE VPNAME = 'ZTAPRUN' AND VUNAME = 'ZTAPUSER' AND FNNAME = 'APTFR' AND STATUS = 0").ToString(), "IDTASK=\d+", "IDTASK=%"))
+    End Sub
+
+    <Fact>
+    Public Sub RunApPurges_VirMandatBenef()
+        TestEnv.Sql("INSERT INTO AP (APTYPE, STATUS, VPNAME, LABEL, DATATYPE) VALUES (1, 1, 'ZTPRG', 'old transfers', 1), (1, 1, 'ZTPRG', 'old mandates', 20), (1, 1, 'ZTPRG', 'old payees', 0)")
+        TestEnv.Sql("INSERT INTO AP_TASK (IDAP, TASKPOS, LABEL, TASKTYPE, RUNTASK) SELECT IDAP, 1, LABEL, 10, 0 FROM AP WHERE VPNAME = 'ZTPRG'")
+        TestEnv.Sql("INSERT INTO AP_TASK_CAL (IDTASK, STARTDAYHOUR, CALTYPE) SELECT T.IDTASK, {ts '2024-01-01 01:00:00'}, 0 FROM AP_TASK T, AP A WHERE T.IDAP = A.IDAP AND A.VPNAME = 'ZTPRG'")
+        ' transfers created 30 days ago or more, mandates closed 2 months ago or more, payees of the source 2
+        For Each l_arrData As Object() In New Object()() {New Object() {1, "trncreanum", 30}, New Object() {1, "trncreasel", 0}, New Object() {20, "mandatinactnum", 2}, New Object() {20, "mandatinactsel", 1}, New Object() {0, "benefsrc", 2}}
+            TestEnv.Sql("INSERT INTO AP_TASK_DATA (DATANAME, IDTASK, TSHORT) SELECT ?, T.IDTASK, ? FROM AP_TASK T, AP A WHERE T.IDAP = A.IDAP AND A.VPNAME = 'ZTPRG' AND A.DATATYPE = ?", l_arrData(1), l_arrData(2), l_arrData(0))
+        Next
+        TestEnv.Sql("INSERT INTO REMISE (IDREMISE, LIB_REMISE, STATUS, VPNAME) VALUES ('94001', 'old remittance', 8, 'ZTPRG')")
+        TestEnv.Sql("INSERT INTO VIR (VPNAME, VIR_TYPE, REFERENCE, IDREMISE, REC_DATE, STATUS, BENEF_NAME) VALUES ('ZTPRG', 1, 'OLD-ALONE', NULL, SYSDATE - INTERVAL 60 DAY, 8, 'PAYEE1'), " &
+                    "('ZTPRG', 1, 'OLD-IN-REMITTANCE', '94001', SYSDATE - INTERVAL 45 DAY, 8, 'PAYEE1'), ('ZTPRG', 1, 'RECENT', NULL, SYSDATE - INTERVAL 5 DAY, 1, 'PAYEE1')")
+        TestEnv.Sql("INSERT INTO MANDAT (VPNAME, REFERENCE, STATUS) VALUES ('ZTPRG', 'MDT-CLOSED-LONG-AGO', 5), ('ZTPRG', 'MDT-CLOSED-LATELY', 5), ('ZTPRG', 'MDT-ACTIVE', 1)")
+        TestEnv.Sql("INSERT INTO MANDATHST (IDMANDAT, VPNAME, STATUS, DATE_TIME_CREA) SELECT IDMANDAT, 'ZTPRG', 5, CASE REFERENCE WHEN 'MDT-CLOSED-LATELY' THEN SYSDATE - INTERVAL 10 DAY ELSE SYSDATE - INTERVAL 90 DAY END FROM MANDAT WHERE VPNAME = 'ZTPRG' AND STATUS = 5")
+        TestEnv.Sql("INSERT INTO BENEF (BENEF_NAME, VPNAME, BENEF_LABEL, SOURCE) VALUES ('PAYEE1', 'ZTPRG', 'paid', '2'), ('PAYEE2', 'ZTPRG', 'unpaid', '2'), ('PAYEE3', 'ZTPRG', 'other source', '1')")
+        Dim l_oRun As Object = Facades2.Facade("ZALDALIN.APRUN", "ZTPRG")
+
+        Assert.False(l_oRun.RunApPurges("VIR"))
+        Assert.False(l_oRun.RunApPurges("MANDAT"))
+        Assert.False(l_oRun.RunApPurges("BENEF"))
+
+        Assert.Equal("RECENT/MDT-ACTIVE,MDT-CLOSED-LATELY/PAYEE1,PAYEE3/0", TestEnv.Scalar("SELECT CONCAT((SELECT GROUP_CONCAT(REFERENCE) FROM VIR WHERE VPNAME = 'ZTPRG'), '/', (SELECT GROUP_CONCAT(REFERENCE ORDER BY REFERENCE) FROM MANDAT WHERE VPNAME = 'ZTPRG'), '/', " &
+                                                                                        "(SELECT GROUP_CONCAT(BENEF_NAME ORDER BY BENEF_NAME) FROM BENEF WHERE VPNAME = 'ZTPRG'), '/', (SELECT COUNT(*) FROM REMISE WHERE VPNAME = 'ZTPRG'))"))
+    End Sub
+
+    <Fact>
+    Public Sub RunCloseMandat_ClosesTheMandatesUnusedForTheMonthsGivenAndNotifiesThoseAboutToBe()
+        TestEnv.Sql("INSERT INTO MANDAT (VPNAME, REFERENCE, STATUS, DATE_SIGN) VALUES ('ZTMDT', 'MDT-UNUSED-OLD', 1, SYSDATE - INTERVAL 40 MONTH), ('ZTMDT', 'MDT-USED-OLD', 1, SYSDATE - INTERVAL 50 MONTH), " &
+                    "('ZTMDT', 'MDT-USED-LATELY', 1, SYSDATE - INTERVAL 50 MONTH), ('ZTMDT2', 'MDT-SOON', 1, SYSDATE - INTERVAL 36 MONTH + INTERVAL 10 DAY)")
+        TestEnv.Sql("INSERT INTO MDTMASTER (IDMANDAT, STATUS) VALUES (9501, 1)")
+        TestEnv.Sql("UPDATE MANDAT SET IDMANDATORI = 9501 WHERE REFERENCE = 'MDT-USED-OLD'")
+        TestEnv.Sql("INSERT INTO VIR (VPNAME, VIR_TYPE, STATUS, IDMANDAT, OP_DATE) SELECT VPNAME, 6, 8, IDMANDAT, CASE REFERENCE WHEN 'MDT-USED-OLD' THEN SYSDATE - INTERVAL 37 MONTH ELSE SYSDATE - INTERVAL 2 MONTH END " &
+                    "FROM MANDAT WHERE REFERENCE IN ('MDT-USED-OLD', 'MDT-USED-LATELY')")
+        Dim l_oNotif As Object = New ZALDALIN.REQUESTDATA()
+
+        Facades2.Facade("ZALDALIN.APRUN", "ZTMDT").RunCloseMandat(36, 30, l_oNotif)
+
+        Assert.Equal("MDT-USED-OLD" & Environment.NewLine & "MDT-UNUSED-OLD" & Environment.NewLine, l_oNotif("ZTMDT"))
+        Assert.Equal("MDT-SOON" & Environment.NewLine, l_oNotif("ZTMDT2"))
+        Assert.Equal("MDT-SOON:1,MDT-UNUSED-OLD:5 7 $5$ $SYSTEM$,MDT-USED-LATELY:1,MDT-USED-OLD:1/5 7 $5$ $SYSTEM$",
+                     TestEnv.Scalar("SELECT CONCAT(GROUP_CONCAT(CONCAT(REFERENCE, ':', CONCAT_WS(' ', STATUS, ID_LAST_ACTION, MOTIF_LAST_MODIF, VUNAME_LAST_ACTION)) ORDER BY REFERENCE), '/', " &
+                                    "(SELECT CONCAT_WS(' ', STATUS, ID_LAST_ACTION, MOTIF_LAST_MODIF, VUNAME_LAST_ACTION) FROM MDTMASTER WHERE IDMANDAT = 9501)) FROM MANDAT WHERE VPNAME LIKE 'ZTMDT%'"))
+    End Sub
+
+    <Fact>
+    Public Sub GenIdBatch_GivesTheCentralEntityOneOperationPerSeriesOfItsMembersOrders()
+        TestEnv.Sql("INSERT INTO ENTITE (VPNAME, NOM, IS_CP) VALUES ('ZTCP', 'Central', 1)")
+        TestEnv.Sql("INSERT INTO ENTITE (VPNAME, NOM, IS_CP, NAME_CP) VALUES ('ZTFI1', 'Member 1', 0, 'ZTCP'), ('ZTFI2', 'Member 2', 0, 'ZTCP')")
+        TestEnv.Sql("INSERT INTO CAT_TRANS_PAY (TYPETRANS, VPNAME, LIBELLE) VALUES (7, 'ZTCP', 'Orders A'), (7, 'ZTCP', 'Orders B')")
+        TestEnv.Sql("INSERT INTO AP (APTYPE, STATUS, VPNAME, LABEL, DATATYPE, APLEVEL, CP) VALUES (0, 1, 'ZTCP', 'Orders A', 7, 0, 0), (0, 1, 'ZTCP', 'Orders B', 7, 0, 0)")
+        TestEnv.Sql("INSERT INTO AP_CAT (IDCAT, IDAP) SELECT C.IDCAT, A.IDAP FROM CAT_TRANS_PAY C, AP A WHERE C.VPNAME = 'ZTCP' AND A.VPNAME = 'ZTCP' AND A.LABEL = C.LIBELLE")
+        TestEnv.Sql("INSERT INTO AP_TASK (IDAP, TASKPOS, LABEL, TASKTYPE, RUNTASK) SELECT IDAP, 1, 'Group the orders', 10, 1 FROM AP WHERE VPNAME = 'ZTCP'")
+        TestEnv.Sql("INSERT INTO ORDERPAYDATA (IDCAT, VPNAME, VIR_TYPE, STATUS) SELECT IDCAT, 'ZTFI1', 7, 14 FROM CAT_TRANS_PAY WHERE VPNAME = 'ZTCP' " &
+                    "UNION ALL SELECT IDCAT, 'ZTFI2', 7, 14 FROM CAT_TRANS_PAY WHERE VPNAME = 'ZTCP' AND LIBELLE = 'Orders A'")
+        Dim l_oRun As Object = Facades2.Facade("ZALDALIN.APRUN", "ZTCP")
+        Dim l_strFirst As String = "", l_strSecond As String = "x"
+
+        l_oRun.GenIdBatch("ZTCP", "ZTCPUSER", l_strFirst)
+        ' the operations of the first call are still running: none again
+        l_oRun.GenIdBatch("ZTCP", "ZTCPUSER", l_strSecond)
+
+        Assert.Equal(TestEnv.Scalar("SELECT GROUP_CONCAT(IDBATCH ORDER BY IDBATCH) FROM PAYBATCH WHERE FILENAME = '$GENIDBATCH$' AND VUNAME = 'ZTCPUSER' AND IMPTYPE = 'op' AND STATUS = 0"), l_strFirst)
+        Assert.Equal("", l_strSecond)
+        Assert.Equal("Orders A,Orders B", TestEnv.Scalar("SELECT GROUP_CONCAT(A.LABEL ORDER BY E.IDBATCH) FROM AP_EXEC E, AP A WHERE E.IDAP = A.IDAP AND A.VPNAME = 'ZTCP' AND E.IDBATCH IN (" & l_strFirst & ")"))
+    End Sub
+
+    <Fact>
+    Public Sub RunSyncData_CarriesTheRowsOfTheSystemTablesIntoTheUnifiedTables()
+        TestEnv.Sql("CREATE TABLE ZT_SYS_CUST (CUST_ID INT NOT NULL PRIMARY KEY, CUST_NAME VARCHAR(64))")
+        TestEnv.Sql("CREATE TABLE ZT_UNI_PARTY (PARTY_ID INT, PARTY_NAME VARCHAR(64), HOLDING VARCHAR(32))")
+        TestEnv.Sql("INSERT INTO UP_TCO_PARAM (IDPARAM, NAME) VALUES (9601, 'ZTPROD')")
+        TestEnv.Sql("INSERT INTO UP_TCO_NAT (IDNAT, IDPARAM) VALUES (9611, 9601)")
+        TestEnv.Sql("INSERT INTO UP_TCO_SYS_TAB (IDSTAB, NAME, IDNAT, ALIAS) VALUES (9621, 'ZT_SYS_CUST', 9611, 'ZTCUST')")
+        TestEnv.Sql("INSERT INTO UP_TCO_SYS_ELM (IDSELM, IDSTAB, NAME) VALUES (9631, 9621, 'CUST_ID'), (9632, 9621, 'CUST_NAME')")
+        TestEnv.Sql("INSERT INTO UP_TCO_UNI_TAB (IDUTAB, NAME, IDNAT, ALIAS) VALUES (9641, 'ZT_UNI_PARTY', 9611, 'ZTPARTY')")
+        TestEnv.Sql("INSERT INTO UP_TCO_UNI_ELM (IDUELM, IDUTAB, NAME, USETOPK, CANINSERT, FORMULE) VALUES (9651, 9641, 'PARTY_ID', 1, 1, NULL), (9652, 9641, 'PARTY_NAME', 0, 1, NULL), (9653, 9641, 'HOLDING', 0, 1, '''$HOLDING$''')")
+        TestEnv.Sql("INSERT INTO UP_TCO_MAP (IDSELM, IDUELM) VALUES (9631, 9651), (9632, 9652)")
+        Dim l_strDir As String = Path.Combine(TestEnv.InstallPath(), "sync")
+        Directory.CreateDirectory(l_strDir)
+
+        Facades2.Facade("ZALDALIN.APRUN", "ZTSYNC").RunSyncData("ZTPROD", "fcs.dbo", "fcs.dbo", "HOLD1", l_strDir)
+        TestEnv.Sql("INSERT INTO ZT_SYS_CUST (CUST_ID, CUST_NAME) VALUES (1, 'Ann'), (2, 'Bob'), (3, 'Cid')")
+        TestEnv.Sql("UPDATE ZT_SYS_CUST SET CUST_NAME = 'Anna' WHERE CUST_ID = 1")
+        TestEnv.Sql("DELETE FROM ZT_SYS_CUST WHERE CUST_ID = 2")
+
+        Assert.Equal("1 Anna HOLD1,3 Cid HOLD1", TestEnv.Scalar("SELECT GROUP_CONCAT(CONCAT_WS(' ', PARTY_ID, PARTY_NAME, HOLDING) ORDER BY PARTY_ID) FROM ZT_UNI_PARTY"))
+        Assert.Empty(Directory.GetFiles(l_strDir))
+    End Sub
+
+End Class

@@ -57,20 +57,13 @@ namespace DALLEMEX
         {   
             if (Debug) Console.WriteLine("Widgets BKGROUP is working with " + p_strWidgetProfile + " profile.");
 
-            // With this profile every data query string stays empty and no delimiters are set.
-            // GroupGetData then falls back to reading the stored element values only.
-            if (p_strWidgetProfile == "SELFWORKING")
-            {
-                return;
-            }
-
             XPathNavigator objNavBkGroup = p_objNavXmlWidget.SelectSingleNode("/widgets/widget[@n = 'BKGROUP']/model[@m = '" + p_strWidgetProfile + "']");
             if (objNavBkGroup != null)
             {
-                // An initial catalog that starts with a double quote selects the "ora" query
-                // variants from the widget model. Any other catalog selects the "sql" variants,
-                // which also turn on bracket quoting of the KEY column.
-                if(p_strWidgetInitCatalog.StartsWith("\""))
+                // An initial catalog that starts with a double quote, or an Oracle connection,
+                // selects the "ora" query variants from the widget model. Otherwise the "sql"
+                // variants are read, which also turn on bracket quoting of the KEY column.
+                if(p_strWidgetInitCatalog.StartsWith("\"") || p_oLoggedUser.IsOracleConnection())
                 {
                     m_strCpteData = Encoding.UTF8.GetString(Convert.FromBase64String(objNavBkGroup.SelectSingleNode("data/account/ora").Value.ToString()));
                     m_strCpteData = m_strCpteData.Replace("$INITCATALOG$", p_strWidgetInitCatalog);

@@ -32,10 +32,10 @@ public abstract class StmtTestBase
         return new UMAPIUser { Code = p_strCode, Workgroup = TestEnv.Workgroup, Lang = "09" };
     }
 
-    /// <summary>Widget definitions as 004 loads them; the tests use the SELFWORKING profile, which reads no model.</summary>
+    /// <summary>Widget definitions as 004 loads them (003_TorsaToService/config); the tests use the SELFWORKING profile.</summary>
     protected static XPathNavigator Widgets()
     {
-        return new XPathDocument(new StringReader("<widgets/>")).CreateNavigator();
+        return new XPathDocument(Path.Combine(TestEnv.Root, "003_TorsaToService", "config", "dts_profilswidget.xml")).CreateNavigator();
     }
 
     /// <summary>

@@ -138,8 +138,8 @@ namespace DALLEMEX
 				while(rs.EOF==false){
 					AccountBalance oAccountBalance = new AccountBalance();
 
-					// DateTime.MinValue is passed as the date argument.
-					m_FillAccountBalance(oAccountBalance, rs, p_oLoggedUser.GetUserLanguageCulture(), oCcyList, DateTime.MinValue, p_bOpeDate);
+					// The search date is passed as the date argument.
+					m_FillAccountBalance(oAccountBalance, rs, p_oLoggedUser.GetUserLanguageCulture(), oCcyList, dDate, p_bOpeDate);
 					oAccountBalanceList.Add(oAccountBalance);
 
 					rs.MoveNext();

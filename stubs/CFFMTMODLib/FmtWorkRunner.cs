@@ -11,7 +11,8 @@
 // An input with no output named gives "<input>.out" and the error file "<input>.ERR". Each output receives the
 // first input as it is, a PDF of its text, or the text of the selected rows / arguments. The work
 // RALMEDEX/DTSPAY/JSONPYSXA_TO_XMLPYDTS converts for real (JsonPaymentToXml), as do the works
-// CAMT053/CAMT054/PAIN002_2_NEXTBKMVT, which write "<output>.0", "<output>.1", … (IsoXmlToJson).
+// CAMT053/CAMT054/PAIN002_2_NEXTBKMVT, which write "<output>.0", "<output>.1", … (IsoXmlToJson), and the work
+// DBDTSACCTSTMT_TO_MT940, which writes the selected statements and their entries as MT940 (DbStmtToMt940).
 using System;
 using System.Collections.Generic;
 using System.Globalization;
@@ -201,6 +202,11 @@ namespace CFFMTMODLib
                 m_AddTrace("Input [" + m_lstInputs[0] + "].");
                 int l_iCount = IsoXmlToJson.Convert(m_strWork, m_lstInputs[0], m_lstOutputs[0]);
                 m_AddTrace(l_iCount + " output(s) written to [" + m_lstOutputs[0] + ".0" + (l_iCount > 1 ? " .. ." + (l_iCount - 1) : "") + "].");
+            }
+            else if (DbStmtToMt940.Handles(m_strWork) && m_strWhere != null && m_lstOutputs.Count > 0)
+            {
+                int l_iCount = DbStmtToMt940.Convert(p_oDb, m_strWhere, m_lstOutputs[0]);
+                m_AddTrace(l_iCount + " statement(s) written to [" + m_lstOutputs[0] + "].");
             }
             else
             {

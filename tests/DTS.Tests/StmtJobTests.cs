@@ -2,6 +2,7 @@ using System;
 using System.Collections;
 using System.Collections.Generic;
 using System.Data.Odbc;
+using System.Globalization;
 using System.IO;
 using System.IO.Compression;
 using System.Linq;
@@ -47,11 +48,7 @@ namespace DTS.Tests
                 {
                     Sql(File.ReadAllText(DataFile(l_strFile)));
                 }
-                Environment.SetEnvironmentVariable("XDLO_DATALINKS", Path.Combine(Run, "datalinks.xml"));
-                UMAPIUser l_oUser = new UMAPIUser();
-                l_oUser.Workgroup = "WG1";
-                l_oUser.LoginWeb("XRT", "xrt-pwd", true, "CS", "FCS Web");
-                Session = new[] { "SageUser", "XRT", "SageWkGrp", "WG1", "SageAuth", l_oUser.m_WebSession };
+                Session = Login("XRT", "xrt-pwd");
             }
             catch (Exception)
             {
@@ -71,6 +68,16 @@ namespace DTS.Tests
         {
             DtsHost.Script(DbPort, "stop", Run);
             DtsHost.Script(DbPort, m_aSettings);
+        }
+
+        /// <summary>Signs a user of WG1 in (web session of UMAPILib); the session headers.</summary>
+        public string[] Login(string p_strUser, string p_strPassword)
+        {
+            Environment.SetEnvironmentVariable("XDLO_DATALINKS", Path.Combine(Run, "datalinks.xml"));
+            UMAPIUser l_oUser = new UMAPIUser();
+            l_oUser.Workgroup = "WG1";
+            l_oUser.LoginWeb(p_strUser, p_strPassword, true, "CS", "FCS Web");
+            return new[] { "SageUser", p_strUser, "SageWkGrp", "WG1", "SageAuth", l_oUser.m_WebSession };
         }
 
         /// <summary>A seed file of the DALLEMEX tests (tests/DALLEMEX.Tests/Data).</summary>
@@ -216,6 +223,7 @@ namespace DTS.Tests
 
             Dictionary<string, object> l_dicBalance = StmtHost.List(m_oHost.Post("DTSBKSTMT/accountbalanceslist", StmtHost.Page("ACCOUNT", new { })), "accountbalancelist").Single(b => (string)b["account"] == _ACCOUNT_);
             Assert.Equal("ACME", l_dicBalance["entity"]);
+            Assert.Equal(DateTime.Today.AddDays(-1).ToString("M/d/yyyy", CultureInfo.InvariantCulture), l_dicBalance["closingdate"]);
             Dictionary<string, object> l_dicGroup = StmtHost.List(m_oHost.Post("DTSBKSTMT/accountconsolidatedbalanceslist", StmtHost.Page("GROUP", new { balancetype = "0", searchdateto = DateTime.Today.ToString("yyyy-MM-dd") })), "accountbalancelist").Single();
             Assert.Equal("GRP-MAIN", l_dicGroup["group"]);
             Dictionary<string, object> l_dicEntry = StmtHost.List(m_oHost.Post("DTSBKSTMT/accounttransactionslist", StmtHost.Page("ACCOUNT", new { })), "accounttransactionlist").Single(t => (string)t["description"] == "Customer payment");
@@ -235,7 +243,10 @@ namespace DTS.Tests
             Dictionary<string, object> l_dicBalance = StmtHost.List(m_oHost.Post("DTSBKSTMT/intradaybalanceslist", StmtHost.Page("ACCOUNT", new { })), "accountbalancelist").Single(b => (string)b["account"] == _ACCOUNT_);
             Assert.Equal(1, l_dicBalance["nbcredit"]);
             Assert.Equal(1, l_dicBalance["nbdebit"]);
-            Assert.Contains(StmtHost.List(m_oHost.Post("DTSBKSTMT/intradaytransactionslist", StmtHost.Page("ACCOUNT", new { })), "accounttransactionlist"), t => (string)t["description"] == "Incoming transfer");
+            Dictionary<string, object> l_dicEntry = StmtHost.List(m_oHost.Post("DTSBKSTMT/intradaytransactionslist", StmtHost.Page("ACCOUNT", new { })), "accounttransactionlist").Single(t => (string)t["description"] == "Incoming transfer");
+            Assert.Equal("Order 7", StmtHost.List(m_oHost.Post("DTSBKSTMT/intradaydetailslist", StmtHost.Page("REFERENCE", new { identry = Convert.ToString(l_dicEntry["identry"]) })), "accountdetaillist").Single()["description"]);
+            m_oHost.Post("DTSBKSTMT/intradayoptionssave", new { options = new[] { new { name = "DIRECTACCOUNT", value = "1" } } });
+            Assert.Equal("1", StmtHost.List(m_oHost.Post("DTSBKSTMT/intradayoptionsget", new { }), "options").Single(o => (string)o["name"] == "DIRECTACCOUNT")["value"]);
         }
 
         [Fact]
@@ -346,7 +357,7 @@ namespace DTS.Tests
             Dictionary<string, object> l_dicCreate = m_oHost.Post("DTSBKSTMT/exportingexportcreate", new
             {
                 origin = "ORIG1", foruser = "XRT", language = "1033", type = "101", subtype = "1", name = "EXP", title = "Export", format = "21",
-                imppertyp = "0", curimpperval = "1", allaccounts = "1", allbanks = "1", onlynotexported = "0", fields = new string[0],
+                imppertyp = "1", fiximpdatefrom = "2024-03-01", fiximpdateto = "2024-03-31", allaccounts = "1", allbanks = "1", onlynotexported = "0", fields = new string[0],
                 execdatefrom = DateTime.Today.AddDays(-1).ToString("yyyy-MM-dd"), execdateto = "0", exectime = "00:00:00", periodtype = "1", periodday = "1"
             });
             int l_iRptId = (int)l_dicCreate["elmntid"];
@@ -354,7 +365,13 @@ namespace DTS.Tests
             Assert.Equal("2", m_oHost.WaitFor("2", "SELECT MAX(JOBSTATUS) FROM DTSSTMTRPTJOB WHERE RPTID = ?", l_iRptId));
             string l_strJob = Convert.ToString(m_oHost.Scalar("SELECT IDJOB FROM DTSSTMTRPTJOB WHERE RPTID = ?", l_iRptId));
             Assert.Contains(StmtHost.List(m_oHost.Post("DTSBKSTMT/expgenlist", StmtHost.Page("EXPLABEL", new { })), "expgenlist"), e => (string)e["expidjob"] == l_strJob);
-            Assert.NotEmpty((string)m_oHost.Post("DTSBKSTMT/expgengetfile", new { expjob = l_strJob })["expfile"]);
+            using (GZipStream l_oZip = new GZipStream(new MemoryStream(Convert.FromBase64String((string)m_oHost.Post("DTSBKSTMT/expgengetfile", new { expjob = l_strJob })["expfile"])), CompressionMode.Decompress))
+            using (StreamReader l_oReader = new StreamReader(l_oZip))
+            {
+                string l_strMt940 = l_oReader.ReadToEnd();
+                Assert.Contains(":25:FR7630001007941234567890185\r\n", l_strMt940);
+                Assert.Contains(":61:2403050305C150,00NTRFREF-001\r\n:86:Customer payment\r\n", l_strMt940);
+            }
             m_oHost.Post("DTSBKSTMT/expgendelete", new { listexpjob = new[] { l_strJob } });
             Assert.Equal("0", Convert.ToString(m_oHost.Scalar("SELECT COUNT(*) FROM DTSSTMTRPTJOB WHERE IDJOB = ?", l_strJob)));
         }
@@ -385,6 +402,17 @@ namespace DTS.Tests
 
             m_oHost.Post("DTSBKSTMT/groupdelete", new { listgrpname = new[] { "GRP-1" } });
             Assert.Equal("0", Convert.ToString(m_oHost.Scalar("SELECT COUNT(*) FROM DTSGROUP WHERE GRPNAME = 'GRP-1'")));
+        }
+
+        /// <summary>The data of the BKGROUP model by type: companies, banks, and the accounts not yet in a group.</summary>
+        [Fact]
+        public void GroupDataList_GivesTheCompaniesBanksAndAccountsLeftOutOfTheGroup()
+        {
+            Assert.Contains(StmtHost.List(m_oHost.Post("DTSBKSTMT/groupdatalist", new { grptype = "0" }), "grplisttypedata"), d => (string)d["company_key"] == "ACME");
+            Assert.Contains(StmtHost.List(m_oHost.Post("DTSBKSTMT/groupdatalist", new { grptype = "1" }), "grplisttypedata"), d => (string)d["bank_key"] == "BNPAFRPPXXX");
+            Dictionary<string, object> l_dicAccount = StmtHost.List(m_oHost.Post("DTSBKSTMT/groupdatalist", new { grptype = "2" }), "grplisttypedata").Single(d => (string)d["cpte_key"] == _ACCOUNT_);
+            Assert.Equal("BNPAFRPPXXX|ACME|EUR", l_dicAccount["cpte_bic"] + "|" + l_dicAccount["cpte_company"] + "|" + l_dicAccount["cpte_currency"]);
+            Assert.DoesNotContain(StmtHost.List(m_oHost.Post("DTSBKSTMT/groupdatalist", new { grpname = "GRP-MAIN", grptype = "2" }), "grplisttypedata"), d => (string)d["cpte_key"] == _ACCOUNT_);
         }
 
         [Fact]
@@ -433,6 +461,31 @@ namespace DTS.Tests
 
             Assert.Equal(new object[] { l_iRptId.ToString() }, ((ArrayList)m_oHost.Post("DTSBKSTMT/reportingreportactivate", new { reportslist = new[] { l_iRptId.ToString() } })["successlist"]).ToArray());
             Assert.Equal("2", m_oHost.WaitFor("2", "SELECT MAX(JOBSTATUS) FROM DTSSTMTRPTJOB WHERE RPTID = ?", l_iRptId));
+        }
+
+        /// <summary>
+        /// With four-eyes on bank reports, the user who last changed a definition can neither activate nor deactivate it;
+        /// a second user (ALICE, given the rights) can.
+        /// </summary>
+        [Fact]
+        public void ReportActivateAndDeactivate_WithFourEyes_NeedASecondUser()
+        {
+            m_oHost.Sql("UPDATE UM_PASSWORD_POLICY SET ACTIVATE_BANKREPORT = 1, FOUREYES_BANKREPORT = 1;\nINSERT INTO UM_PROFILES_FUNCTIONS (PROFILE_CODE, FUNCTION_ID) SELECT 'USERS', seq FROM seq_6400_to_6560;");
+            string l_strRptId = Convert.ToString(m_oHost.Post("DTSBKSTMT/reportingreportcreate", new
+            {
+                origin = "ORIG1", foruser = "XRT", language = "1033", type = "1", subtype = "5", name = "FOUREYES", title = "Four eyes", format = "1",
+                imppertyp = "0", curimpperval = "1", allaccounts = "1", group = "0", sort1 = "0",
+                execdatefrom = DateTime.Today.AddDays(7).ToString("yyyy-MM-dd"), execdateto = "0", periodtype = "1", periodday = "1"
+            })["elmntid"]);
+            string[] l_aAlice = m_oHost.Login("ALICE", "alice-pwd");
+            var l_oList = new { reportslist = new[] { l_strRptId } };
+
+            Assert.Equal(100, TestHttp.Error(TestHttp.Post(m_oHost.Url + "/DTSBKSTMT/reportingreportactivate", l_oList, m_oHost.Session)));
+            Assert.Equal(0, TestHttp.Error(TestHttp.Post(m_oHost.Url + "/DTSBKSTMT/reportingreportactivate", l_oList, l_aAlice)));
+            Assert.Equal("1", Convert.ToString(m_oHost.Scalar("SELECT RPTSTATUS FROM DTSREPORT WHERE RPTID = ?", l_strRptId)));
+            Assert.Equal(100, TestHttp.Error(TestHttp.Post(m_oHost.Url + "/DTSBKSTMT/reportingreportdeactivate", l_oList, l_aAlice)));
+            m_oHost.Post("DTSBKSTMT/reportingreportdeactivate", l_oList);
+            Assert.Equal("0", Convert.ToString(m_oHost.Scalar("SELECT RPTSTATUS FROM DTSREPORT WHERE RPTID = ?", l_strRptId)));
         }
 
         [Fact]
@@ -487,6 +540,7 @@ namespace DTS.Tests
             m_oHost.Post("CYVOVO/afterbanksetconfig", new { servicekey = "SKTEST1", baseurl = TestEnv.StartServers(l_strData), origin = "ORIG1",
                                                             listid = new[] { new { srvc = "bbva", usr = "acme", pwd = Convert.ToBase64String(Encoding.UTF8.GetBytes("s3cret")) } } });
             m_oHost.Post("CYVOVO/afterbankmanagesrvcinfo", new { srvcname = "bbva", productslist = new[] { new { product = "P1", iban = "ES9121000418450200051332" } } });
+            m_oHost.Sql("INSERT INTO XC_TABLES (NOM) VALUES ('RIB_BIC_OWNER_AVBAL');\nINSERT INTO XC_TRANSCO (ID_TABLE, INPUT, OUTPUT) SELECT ID_TABLE, '21000418450200051332|EUR', 'BBVAESMMXXX|ACME' FROM XC_TABLES WHERE NOM = 'RIB_BIC_OWNER_AVBAL';");
 
             string l_strFile = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), "XRT", "xrtintraday.xml");
             string l_strOld = File.Exists(l_strFile) ? File.ReadAllText(l_strFile) : null;
@@ -497,7 +551,8 @@ namespace DTS.Tests
                 m_oHost.Restart();
 
                 Assert.Equal("2", m_oHost.WaitFor("2", "SELECT MAX(JOBSTATUS) FROM DTSSTMTJOB WHERE STMTTYPE = 2 AND VPNAME = 'ORIG1' AND JOBCREATOR = 'XRT'"));
-                Assert.Equal("2", m_oHost.WaitFor("2", "SELECT MAX(NBRENTRY) FROM DTSSTMTIMPRPT WHERE IBANACCOUNTID = 'ES9121000418450200051332'"));
+                Assert.Equal("2", m_oHost.WaitFor("2", "SELECT MAX(NBRENTRY) FROM DTSSTMTIMPRPT WHERE IBANACCOUNTID = 'ES9121000418450200051332' AND STATUS = 1"));
+                Assert.Equal("2", Convert.ToString(m_oHost.Scalar("SELECT COUNT(*) FROM DTSACCTRPT_ENTRY E, DTSACCTRPT_REPORT R WHERE E.IDRPT = R.IDRPT AND R.IBANACCOUNTID = 'ES9121000418450200051332'")));
             }
             finally
             {

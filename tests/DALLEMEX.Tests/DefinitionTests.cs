@@ -68,7 +68,7 @@ public class DefinitionTests : StmtTestBase
         Import("statement.json", 1, "JSON");
         Policy(0, 0);
         var l_oExport = new EXPORTSTMT.Export { origin = _ORIGIN_, foruser = "ALICE", language = "1033", type = "101", subtype = "0", name = "EXP", title = "Export", format = "21" };
-        var l_oData = new EXPORTSTMT.ExportData { imppertyp = "0", curimpperval = "1", allaccounts = "1", allbanks = "1", onlynotexported = "0", periodtype = "0", periodday = "0", perioddaynb = "1" };
+        var l_oData = new EXPORTSTMT.ExportData { imppertyp = "1", fiximpdatefrom = "2024-03-01", fiximpdateto = "2024-03-31", allaccounts = "1", allbanks = "1", onlynotexported = "0", periodtype = "0", periodday = "0", perioddaynb = "1" };
         EXPORTSTMT l_oStmt = new EXPORTSTMT(Widgets(), "SELFWORKING", "", User());
         l_oStmt.ExportCreate(User(), ref l_oExport, l_oData);
         var l_oNew = new EXPORTSTMT.Export { elmntid = l_oExport.elmntid, origin = _ORIGIN_, language = "1033", type = "101", subtype = "0", name = "EXP", title = "Export 2", format = "21" };
@@ -76,7 +76,7 @@ public class DefinitionTests : StmtTestBase
         Assert.Equal("Export 2", TestEnv.Scalar("SELECT RPTTITLE FROM DTSREPORT WHERE RPTID = " + l_oExport.elmntid));
 
         int l_iNbrDel = 0;
-        Assert.True(new FileInfo(Run(l_oExport.elmntid, ref l_iNbrDel)).Length > 0);
+        Assert.Contains(":25:FR7630001007941234567890185", File.ReadAllText(Run(l_oExport.elmntid, ref l_iNbrDel)));
     }
 
     [Fact]

@@ -390,7 +390,7 @@ Partial Public Class ImplEXP : Inherits BASE
 
                 ' Random.Next with an upper bound gives a value from 0 up to, but not including,
                 ' that bound. It only helps tell apart rows created in the same second.
-                strRnd = CStr(p_oRandom.Next(p_oRandom.GetHashCode))
+                strRnd = CStr(p_oRandom.Next(p_oRandom.GetHashCode And Integer.MaxValue))
 
                 strSql.Append("insert into PATTERNEXP (VUNAME,LABEL,TYPETRANS,TYPEDATA,VPNAME,DATE_TIME_CREAT,RANDOM) VALUES ('")
                 strSql.Append(SqlLiteral(Me.USER_NAME))

@@ -1,0 +1,25 @@
+''' <summary>
+''' The facades made as a COM client makes them: CreateObject of the ProgId, then the settings of the client
+''' (the test database taken as Oracle, the user ALICE).
+''' </summary>
+Public Module ComClient
+
+    ''' <summary>The facade of ProgId p_strProgId with the client's settings for the entity p_strEntity.</summary>
+    Public Function Facade(ByVal p_strProgId As String, ByVal p_strEntity As String) As Object
+        Dim l_oFacade As Object = CreateObject(p_strProgId)
+        l_oFacade.EntityName = p_strEntity
+        l_oFacade.DsnFi = TestEnv.Odbc
+        l_oFacade.DsnFiType = 2
+        l_oFacade.UserName = "ALICE"
+        l_oFacade.FullUserName = "Alice Martin"
+        Return l_oFacade
+    End Function
+
+    ''' <summary>ZALDALIN.PAYMENT with the client's settings: its accessors hand them to the facades they make.</summary>
+    Public Function Payment(ByVal p_strEntity As String) As Object
+        Dim l_oPay As Object = Facade("ZALDALIN.PAYMENT", p_strEntity)
+        l_oPay.FullEntityName = p_strEntity & " entity"
+        Return l_oPay
+    End Function
+
+End Module

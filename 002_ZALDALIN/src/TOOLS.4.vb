@@ -117,8 +117,8 @@ Partial Public Class TOOLS
 #Region "Dates"
 
     ''' <summary>
-    ''' Date text in the order of the short dates of the locale p_iLocale (month first for 1033
-    ''' en-US and the invariant culture, day first for 1036 fr-FR ...), parts split by p_chrSep ("-" and "/" are taken too), an optional time after a
+    ''' Date text in the order the library writes the dates of the locale p_iLocale (month first for 1033
+    ''' en-US, day first for any other: 1036 fr-FR, the invariant culture ...), parts split by p_chrSep ("-" and "/" are taken too), an optional time after a
     ''' blank or a "T". A text in ISO order (year first) is read as such.
     ''' </summary>
     Public Function CStrToDate(ByVal p_strDate As String, ByVal p_iLocale As Integer, ByVal p_chrSep As Char) As Date
@@ -155,11 +155,7 @@ Partial Public Class TOOLS
     End Function
 
     Private Shared Function m_IsMonthFirst(ByVal p_iLocale As Integer) As Boolean
-        Try
-            Return CultureInfo.GetCultureInfo(p_iLocale).DateTimeFormat.ShortDatePattern.TrimStart().StartsWith("M")
-        Catch ex As Exception
-            Return True
-        End Try
+        Return p_iLocale = 1033
     End Function
 
     ''' <summary>

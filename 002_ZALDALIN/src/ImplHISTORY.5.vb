@@ -173,7 +173,7 @@ Public Class ImplHISTORY
                                             "DTSPAYJOB.DATE_RELANCE " & _
                                         "FROM DTSPAYJOB LEFT OUTER JOIN DTSPAYJOBHST ON DTSPAYJOB.IDJOB = DTSPAYJOBHST.IDJOB " & _
                                         "WHERE DTSPAYJOB.IDJOB = ? AND CASE WHEN DTSPAYJOBHST.RELANCE IS NULL THEN 1 ELSE DTSPAYJOBHST.RELANCE + 1 END > " & _
-                                        "(SELECT CASE WHEN" & ChrW(&HA0) & " MAX(DTSPAYJOBHST.RELANCE) IS NULL THEN 0 ELSE MAX(DTSPAYJOBHST.RELANCE) END " & _
+                                        "(SELECT CASE WHEN MAX(DTSPAYJOBHST.RELANCE) IS NULL THEN 0 ELSE MAX(DTSPAYJOBHST.RELANCE) END " & _
                                         "FROM DTSPAYJOBHST WHERE DTSPAYJOBHST.IDJOB = DTSPAYJOB.IDJOB) " & _
                                         "ORDER BY DTSPAYJOBHST.RELANCE DESC"
 

@@ -338,6 +338,20 @@ BEGIN
   RETURN l_value;
 END;
 //
+
+-- IsVuNameValVir(type, transaction, user): 1 when the user validated the transaction (a status 2 of its history,
+-- ORDERPAYSTATUS for the payment orders, type 7, STATUS_VIR otherwise), else 0
+CREATE OR REPLACE FUNCTION IsVuNameValVir(p_type NUMBER, p_idtrsvir NUMBER, p_vuname VARCHAR2) RETURN NUMBER AS
+  l_count NUMBER;
+BEGIN
+  IF p_type = 7 THEN
+    SELECT COUNT(*) INTO l_count FROM ORDERPAYSTATUS WHERE IDTRSVIR = p_idtrsvir AND STATUS = 2 AND STATUS_VUNAME = p_vuname;
+  ELSE
+    SELECT COUNT(*) INTO l_count FROM DTSPAYSTATUS_VIR WHERE IDTRSVIR = p_idtrsvir AND STATUS = 2 AND STATUS_VUNAME = p_vuname;
+  END IF;
+  RETURN CASE WHEN l_count > 0 THEN 1 ELSE 0 END;
+END;
+//
 DELIMITER ;
 
 -- The library reads the DTS tables under their bare names too (VIR for DTSPAYVIR, BENEF for DTSPAYBENEF, ...):

@@ -54,15 +54,8 @@ Public Class BeneficiaryTests
         Dim l_strList As String = l_oBenef.LstBenefAccess("ZTACCSITE", "1", "10")
         Assert.Contains("<n><![CDATA[ZTACCSITE]]></n>", l_strList)
         Dim l_strRq As String = System.Text.RegularExpressions.Regex.Match(l_strList, "<nb_ref_rq><!\[CDATA\[([^]]*)\]\]>").Groups(1).Value
-        Dim l_oValues As Object = New ZALDALIN.REQUESTDATA()
-        l_oValues.Add("NB_REF_ALL", "ALL")
-        l_oValues.Add("NB_REF_RQ", l_strRq)
-        l_oValues.Add("NB_REF_RMV", "id=SUPB")
-        l_oBenef.SetBenefAccess("ZTACCSITE", l_oValues)
-        l_oValues = New ZALDALIN.REQUESTDATA()
-        l_oValues.Add("ACTIF", "1")
-        l_oValues.Add("ACCESS", "2")
-        l_oBenef.SetCreaBenefOption("ZTACCSITE", l_oValues)
+        l_oBenef.SetBenefAccess("ZTACCSITE", ComClient.Values("NB_REF_ALL", "ALL", "NB_REF_RQ", l_strRq, "NB_REF_RMV", "id=SUPB"))
+        l_oBenef.SetCreaBenefOption("ZTACCSITE", ComClient.Values("ACTIF", "1", "ACCESS", "2"))
 
         l_strList = l_oBenef.LstBenefAccess("ZTACCSITE", "1", "10")
         Assert.Contains("<row a=""1""><id>53555041</id><desc><![CDATA[SUPA-Label SUPA]]>", l_strList)
@@ -70,11 +63,7 @@ Public Class BeneficiaryTests
         Assert.EndsWith("<opt><actif>1</actif><acccess>2</acccess></opt>", l_strList)
 
         l_strRq = System.Text.RegularExpressions.Regex.Match(l_oBenef.LstUsrCreaBenef("1", "10"), "<nb_ref_rq><!\[CDATA\[([^]]*)\]\]>").Groups(1).Value
-        l_oValues = New ZALDALIN.REQUESTDATA()
-        l_oValues.Add("NB_REF_ALL", "ALL")
-        l_oValues.Add("NB_REF_RQ", l_strRq)
-        l_oValues.Add("NB_REF_RMV", "id=BOB")
-        l_oBenef.SetBenefUsrAccess(l_oValues)
+        l_oBenef.SetBenefUsrAccess(ComClient.Values("NB_REF_ALL", "ALL", "NB_REF_RQ", l_strRq, "NB_REF_RMV", "id=BOB"))
         Assert.Contains("<row a=""0""><id>424F42</id><desc><![CDATA[BOB - Durand Bob]]></desc>", l_oBenef.LstUsrCreaBenef("1", "10"))
         Assert.Equal("ALICE", TestEnv.Scalar("SELECT VUNAME FROM BENEFUSRCREA WHERE VPNAME = 'ZTACC'"))
     End Sub

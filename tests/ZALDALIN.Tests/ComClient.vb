@@ -22,4 +22,13 @@ Public Module ComClient
         Return l_oPay
     End Function
 
+    ''' <summary>A ZALDALIN.REQUESTDATA holding the pairs key, value, key, value ...</summary>
+    Public Function Values(ByVal ParamArray p_arrPairs As String()) As Object
+        Dim l_oValues As Object = CreateObject("ZALDALIN.REQUESTDATA")
+        For l_iIdx As Integer = 0 To p_arrPairs.Length - 1 Step 2
+            l_oValues.Add(p_arrPairs(l_iIdx), p_arrPairs(l_iIdx + 1))
+        Next
+        Return l_oValues
+    End Function
+
 End Module

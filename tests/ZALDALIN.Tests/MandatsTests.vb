@@ -5,14 +5,6 @@ Imports Xunit
 ''' </summary>
 Public Class MandatsTests
 
-    Private Shared Function m_Values(ByVal ParamArray p_arrPairs As String()) As Object
-        Dim l_oValues As Object = New ZALDALIN.REQUESTDATA()
-        For l_iIdx As Integer = 0 To p_arrPairs.Length - 1 Step 2
-            l_oValues.Add(p_arrPairs(l_iIdx), p_arrPairs(l_iIdx + 1))
-        Next
-        Return l_oValues
-    End Function
-
     <Fact>
     Public Sub CreateListViewModifyStatusHistoryDelete_FollowTheMandatesOfTheEntity()
         TestEnv.Sql("INSERT INTO ENTITE (VPNAME, NOM) VALUES ('ZTMDT', 'Mandate entity')")
@@ -21,20 +13,20 @@ Public Class MandatsTests
         TestEnv.Sql("INSERT INTO BENEF (BENEF_NAME, VPNAME, BENEF_LABEL) VALUES ('DEBTOR1', 'ZTMDT', 'Debtor one'), ('DEBTOR2', 'ZTMDT', 'Debtor two')")
         Dim l_oMdt As Object = ComClient.Payment("ZTMDT").MANDAT()
 
-        l_oMdt.CreateMandat(m_Values("REF", "RUM-1", "PAYE", "ZTMDT", "COUNTRY", "FR", "KEY", "12", "CODE", "ZZZ", "ID", "123456", "PAYEUR", "DEBTOR1", "DATESIGN", "15/12/2026", "TYPERECUR", "0"))
-        l_oMdt.CreateMandat(m_Values("REF", "RUM-2", "PAYE", "ZTMDT", "COUNTRY", "FR", "KEY", "12", "CODE", "ZZZ", "ID", "123456", "PAYEUR", "DEBTOR2", "TYPERECUR", "1", "INCOMP", "OK"))
+        l_oMdt.CreateMandat(ComClient.Values("REF", "RUM-1", "PAYE", "ZTMDT", "COUNTRY", "FR", "KEY", "12", "CODE", "ZZZ", "ID", "123456", "PAYEUR", "DEBTOR1", "DATESIGN", "15/12/2026", "TYPERECUR", "0"))
+        l_oMdt.CreateMandat(ComClient.Values("REF", "RUM-2", "PAYE", "ZTMDT", "COUNTRY", "FR", "KEY", "12", "CODE", "ZZZ", "ID", "123456", "PAYEUR", "DEBTOR2", "TYPERECUR", "1", "INCOMP", "OK"))
         Dim l_strId1 As String = TestEnv.Scalar("SELECT IDMANDAT FROM MANDAT WHERE REFERENCE = 'RUM-1'").ToString()
         Dim l_strId2 As String = TestEnv.Scalar("SELECT IDMANDAT FROM MANDAT WHERE REFERENCE = 'RUM-2'").ToString()
 
         Dim l_strList As String = l_oMdt.LstMandats("1", "10")
         Assert.Contains("<ref><![CDATA[RUM-1]]></ref>", l_strList)
         Assert.Contains("<ref><![CDATA[RUM-2]]></ref>", l_strList)
-        Dim l_strView As String = l_oMdt.ViewMandat("MOD", l_strId1, m_Values("PAYE", "ZTMDT"))
+        Dim l_strView As String = l_oMdt.ViewMandat("MOD", l_strId1, ComClient.Values("PAYE", "ZTMDT"))
         Assert.Contains("<DATESIGN><![CDATA[15/12/2026]]></DATESIGN>", l_strView)
         Assert.Contains("<CountryPaye>FR</CountryPaye>", l_strView)
 
-        l_oMdt.ModMandat(m_Values("MDTID", l_strId1, "MODIFINI", "2", "REF", "RUM-1B", "PAYE", "ZTMDT", "COUNTRY", "FR", "KEY", "12", "CODE", "ZZZ", "ID", "123456", "PAYEUR", "DEBTOR1", "DATESIGN", "15/12/2026", "TYPERECUR", "0", "MOTIF", "new reference"))
-        l_oMdt.ChgStatusMandat(m_Values("NB_REF", "&id=" & l_strId1, "CAUSE", "paused"), 2)
+        l_oMdt.ModMandat(ComClient.Values("MDTID", l_strId1, "MODIFINI", "2", "REF", "RUM-1B", "PAYE", "ZTMDT", "COUNTRY", "FR", "KEY", "12", "CODE", "ZZZ", "ID", "123456", "PAYEUR", "DEBTOR1", "DATESIGN", "15/12/2026", "TYPERECUR", "0", "MOTIF", "new reference"))
+        l_oMdt.ChgStatusMandat(ComClient.Values("NB_REF", "&id=" & l_strId1, "CAUSE", "paused"), 2)
         Assert.Equal(2, CInt(TestEnv.Scalar("SELECT STATUS FROM MANDAT WHERE IDMANDAT = ?", CLng(l_strId1))))
         Dim l_strHst As String = l_oMdt.HstMandats(l_strId1, "1", "10")
         Assert.Contains("<ref><![CDATA[RUM-1B]]></ref>", l_strHst)

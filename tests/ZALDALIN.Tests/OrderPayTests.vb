@@ -27,15 +27,8 @@ Public Class OrderPayTests
         "</fields></tab></page>"
 
     Private Shared Function m_Order(ByVal p_strRef As String, ByVal p_strAmount As String, ByVal p_iCat As Integer) As Object
-        Dim l_oValues As Object = New ZALDALIN.REQUESTDATA()
-        For Each l_arrPair As String() In New String()() {
-                New String() {"REFERENCE", p_strRef}, New String() {"APPLICANT", "ZTOPSITE"}, New String() {"PAYOR", "ZTOP"},
-                New String() {"PAYEE", "SUPPLIER1"}, New String() {"OBX_ACCOUNT", "ZTOP-ACC1"}, New String() {"AMOUNT", p_strAmount},
-                New String() {"CURRENCY", "EUR"}, New String() {"OP_DATE", "15/12/2026"}, New String() {"IDCAT", p_iCat.ToString()},
-                New String() {"NBFACTURE", ""}}
-            l_oValues.Add(l_arrPair(0), l_arrPair(1))
-        Next
-        Return l_oValues
+        Return ComClient.Values("REFERENCE", p_strRef, "APPLICANT", "ZTOPSITE", "PAYOR", "ZTOP", "PAYEE", "SUPPLIER1", "OBX_ACCOUNT", "ZTOP-ACC1",
+                                "AMOUNT", p_strAmount, "CURRENCY", "EUR", "OP_DATE", "15/12/2026", "IDCAT", p_iCat.ToString(), "NBFACTURE", "")
     End Function
 
     <Fact>
@@ -57,11 +50,8 @@ Public Class OrderPayTests
         Assert.Contains("<n><![CDATA[ZTOPSITE2]]></n><desc><![CDATA[Site two]]></desc>", l_strApplicants)
         Assert.Contains("<desc><![CDATA[Supplier transfers]]></desc><t>2</t>", l_oOp.LstCat())
         Dim l_strAccess As String = l_oOp.LstCatAccess("ZTOPSITE", "1", "10")
-        Dim l_oValues As Object = New ZALDALIN.REQUESTDATA()
-        l_oValues.Add("NB_REF_ALL", "ALL")
-        l_oValues.Add("NB_REF_RQ", System.Text.RegularExpressions.Regex.Match(l_strAccess, "<nb_ref_rq><!\[CDATA\[([^]]*)\]\]>").Groups(1).Value)
-        l_oValues.Add("NB_REF_RMV", "id=" & l_iCatUrgent)
-        l_oOp.SetCatAccess("ZTOPSITE", l_oValues)
+        Dim l_strRq As String = System.Text.RegularExpressions.Regex.Match(l_strAccess, "<nb_ref_rq><!\[CDATA\[([^]]*)\]\]>").Groups(1).Value
+        l_oOp.SetCatAccess("ZTOPSITE", ComClient.Values("NB_REF_ALL", "ALL", "NB_REF_RQ", l_strRq, "NB_REF_RMV", "id=" & l_iCatUrgent))
         l_strAccess = l_oOp.LstCatAccess("ZTOPSITE", "1", "10")
         Assert.Contains("<row a=""1""><id>" & l_iCat & "</id>", l_strAccess)
         Assert.Contains("<row a=""0""><id>" & l_iCatUrgent & "</id>", l_strAccess)

@@ -1,0 +1,66 @@
+Imports Xunit
+
+''' <summary>
+''' Changes to the payments (ZALDALIN.CHANGE, PAYMENT.CHANGE): the payment orders (type 7) to modify, validate and
+''' authorize, their validation and cancellation, and the change of a value of a transfer.
+''' </summary>
+Public Class ChangeTests
+
+    Private Shared Function m_List(ByVal p_strWhere As String) As Object
+        Return ComClient.Values("WHERE", p_strWhere, "IDBATCH", "", "CURRENTPAGE", "1", "PAGESIZE", "10")
+    End Function
+
+    Private Shared Function m_Selection(ByVal ParamArray p_arrIds As String()) As Object
+        Return ComClient.Values("NB_REF", "&id=" & String.Join("&id=", p_arrIds), "NB_REF_RMV", "", "NB_REF_ALL", "", "NB_REF_RQ", "", "IDBATCH", "0", "ANNUL", "")
+    End Function
+
+    <Fact>
+    Public Sub OrdersToModifyValidateAuthorize_FollowTheirValidationAndCancellation()
+        TestEnv.Sql("INSERT INTO ENTITE (VPNAME, NOM) VALUES ('ZTCHG', 'Change entity')")
+        TestEnv.Sql("INSERT INTO CPTE (COMPTE, NOM_COMPTE, VPNAME, DEVISE) VALUES ('ZTCHG-ACC1', 'Main account', 'ZTCHG', 'EUR')")
+        TestEnv.Sql("INSERT INTO CAT_TRANS_PAY (TYPETRANS, VPNAME, LIBELLE) VALUES (7, 'ZTCHG', 'Orders')")
+        Dim l_iCat As Integer = CInt(TestEnv.Scalar("SELECT IDCAT FROM CAT_TRANS_PAY WHERE VPNAME = 'ZTCHG'"))
+        For Each l_strRef As String In New String() {"CHG-A", "CHG-B", "CHG-C"}
+            TestEnv.Sql("INSERT INTO ORDERPAYDATA (VIR_TYPE, IDCAT, STATUS, SOURCE, VPNAME, VUNAME, FULLVUNAME, PAYE, ACCT_FROM, REFERENCE, AMOUNT, CURRENCY_AMOUNT, OP_DATE, REC_DATE) " &
+                        "VALUES (7, ?, 1, 0, 'ZTCHG', 'BOB', 'Bob Durand', 'SUPPLIER1', 'ZTCHG-ACC1', ?, 100, 'EUR', {ts '2026-12-15 00:00:00'}, {fn now()})", l_iCat, l_strRef)
+        Next
+        Dim l_strA As String = TestEnv.Scalar("SELECT IDTRSVIR FROM ORDERPAYDATA WHERE REFERENCE = 'CHG-A'").ToString()
+        Dim l_strB As String = TestEnv.Scalar("SELECT IDTRSVIR FROM ORDERPAYDATA WHERE REFERENCE = 'CHG-B'").ToString()
+        Dim l_strC As String = TestEnv.Scalar("SELECT IDTRSVIR FROM ORDERPAYDATA WHERE REFERENCE = 'CHG-C'").ToString()
+        Dim l_oChange As Object = ComClient.Payment("ZTCHG").CHANGE()
+        Dim l_strOrders As String = "SELECT IDTRSVIR FROM ORDERPAYDATA WHERE IDCAT = " & l_iCat
+
+        Assert.Equal(3, Text.RegularExpressions.Regex.Matches(l_oChange.ListPayToBeMdf("7", m_List(" WHERE VIR.IDCAT = CAT_TRANS_PAY.IDCAT AND VIR.ACCT_FROM = CPTE.COMPTE")), "<row>").Count)
+        Assert.Contains("<reference><![CDATA[CHG-B]]></reference>", l_oChange.ListPayToBeVal("7", m_List(l_strOrders)))
+        Dim l_lngNb As Long
+        l_oChange.ValTrn(ComClient.Values("ACTION", "VALID", "NB_REF", "&id=" & l_strA & "&id=" & l_strB, "NB_REF_RMV", "", "NB_REF_ALL", "", "NB_REF_RQ", "", "IDBATCH", "0"), "7", False, l_lngNb, False)
+        Assert.Equal(2L, l_lngNb)
+
+        ' The orders a user validated are authorized by another one.
+        Assert.DoesNotContain("<row>", l_oChange.ListPayToBeAut("7", m_List(l_strOrders)))
+        Dim l_oOther As Object = ComClient.Facade("ZALDALIN.CHANGE", "ZTCHG")
+        l_oOther.UserName = "CAROL"
+        Dim l_strToAuthorize As String = l_oOther.ListPayToBeAut("7", m_List(l_strOrders))
+        Assert.Contains("<reference><![CDATA[CHG-A]]></reference>", l_strToAuthorize)
+        Assert.DoesNotContain("CHG-C", l_strToAuthorize)
+
+        l_oChange.AnnulTrn(m_Selection(l_strC), "7", False, l_lngNb, False)
+        Assert.Equal(13, CInt(TestEnv.Scalar("SELECT STATUS FROM ORDERPAYDATA WHERE IDTRSVIR = ?", CLng(l_strC))))
+        Assert.Equal(2L, CLng(TestEnv.Scalar("SELECT COUNT(*) FROM ORDERPAYSTATUS WHERE IDTRSVIR IN (?, ?) AND STATUS = 2 AND STATUS_VUNAME = 'ALICE'", CLng(l_strA), CLng(l_strB))))
+    End Sub
+
+    <Fact>
+    Public Sub MdfValTrn_ChangesAValueOfATransferAndKeepsItInItsHistory()
+        For Each l_strRef As String In New String() {"CHG-T1", "CHG-T2"}
+            TestEnv.Sql("INSERT INTO VIR (VIR_TYPE, STATUS, VPNAME, REFERENCE, ACCT_FROM, AMOUNT, CURRENCY_AMOUNT, OP_DATE, MOTIF) VALUES (1, 1, 'ZTCHGV', ?, 'ZTCHG-ACC1', 50, 'EUR', {ts '2026-12-15 00:00:00'}, 'old')", l_strRef)
+        Next
+        Dim l_lngId As Long = CLng(TestEnv.Scalar("SELECT IDTRSVIR FROM VIR WHERE REFERENCE = 'CHG-T2'"))
+
+        Assert.True(ComClient.Facade("ZALDALIN.CHANGE", "ZTCHGV").MdfValTrn(ComClient.Values("MOTIF (s)", "invoice 42"), l_lngId))
+
+        Assert.Equal("invoice 42", TestEnv.Scalar("SELECT MOTIF FROM VIR WHERE IDTRSVIR = ?", l_lngId))
+        Assert.Equal("old", TestEnv.Scalar("SELECT MOTIF FROM VIR WHERE REFERENCE = 'CHG-T1'"))
+        Assert.Equal(2, CInt(TestEnv.Scalar("SELECT IDCAUSE FROM STATUS_VIR WHERE IDTRSVIR = ?", l_lngId)))
+    End Sub
+
+End Class

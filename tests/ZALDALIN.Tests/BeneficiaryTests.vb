@@ -9,14 +9,14 @@ Public Class BeneficiaryTests
     Private Shared Function m_Xml(ByVal p_strCode As String, ByVal p_strLabel As String, ByVal p_strIban As String) As String
         Return "<beneficiary_list><beneficiary><identification><identification_code>" & p_strCode & "</identification_code>" &
             "<beneficiary_name>" & p_strLabel & "</beneficiary_name><country_code>FR</country_code></identification><type>CREDIT</type>" &
-            "<beneficiary_bank><BIC_code>BNPAFRPP</BIC_code><country_code>FR</country_code><bank_name>BNP</bank_name></beneficiary_bank>" &
+            "<beneficiary_bank><BIC_code>ZTBEFRPP</BIC_code><country_code>FR</country_code><bank_name>BNP</bank_name></beneficiary_bank>" &
             "<beneficiary_account><identifier_type>IBAN</identifier_type><IBAN_key>" & p_strIban.Substring(2, 2) & "</IBAN_key><local_account_identifier>" & p_strIban.Substring(4) & "</local_account_identifier></beneficiary_account>" &
             "</beneficiary></beneficiary_list>"
     End Function
 
     <Fact>
     Public Sub CreateUpdateListMoveDelete_KeepTheBeneficiariesOfTheEntityAndRefuseTheSameUserTwice()
-        TestEnv.Sql("INSERT INTO BIC (BIC, CODEPAYS, IDBANK) VALUES ('BNPAFRPP', 'FR', '30004')")
+        TestEnv.Sql("INSERT INTO BIC (BIC, CODEPAYS, IDBANK) VALUES ('ZTBEFRPP', 'FR', '30004')")
         Dim l_oBenef As Object = ComClient.Facade("ZALDALIN.BENEFICIARY", "ZTBEN")
         Dim l_iCrea, l_iMod, l_iRej As Integer
 
@@ -70,14 +70,14 @@ Public Class BeneficiaryTests
 
     <Fact>
     Public Sub ImpBenef_ImportsTheGoodBeneficiariesOfAFileAndReportsTheRejectedOne()
-        TestEnv.Sql("INSERT INTO BIC (BIC, CODEPAYS, IDBANK) VALUES ('CEPAFRPP', 'FR', '30006')")
+        TestEnv.Sql("INSERT INTO BIC (BIC, CODEPAYS, IDBANK) VALUES ('ZTIMFRPP', 'FR', '30006')")
         TestEnv.Sql("INSERT INTO OPT_IMPORT1 (VPNAME, MODREJBENEF) VALUES ('ZTIMP', 0)")
         Dim l_strDir As String = TestEnv.InstallPath()
         Dim l_strFile As String = IO.Path.Combine(l_strDir, "benef-import.xml")
         IO.File.WriteAllText(l_strFile, "<?xml version=""1.0"" encoding=""UTF-8""?><beneficiary_list>" &
-            m_Xml("IMP1", "Imported one", "FR7630006000011234567890189").Replace("<beneficiary_list>", "").Replace("</beneficiary_list>", "").Replace("BNPAFRPP", "CEPAFRPP") &
+            m_Xml("IMP1", "Imported one", "FR7630006000011234567890189").Replace("<beneficiary_list>", "").Replace("</beneficiary_list>", "").Replace("ZTBEFRPP", "ZTIMFRPP") &
             m_Xml("IMP2", "Imported two", "FR7630006000011234567890189").Replace("<beneficiary_list>", "").Replace("</beneficiary_list>", "").Replace("CREDIT", "WRONG") &
-            m_Xml("IMP3", "Imported three", "FR7630006000011234567890189").Replace("<beneficiary_list>", "").Replace("</beneficiary_list>", "").Replace("BNPAFRPP", "CEPAFRPP") &
+            m_Xml("IMP3", "Imported three", "FR7630006000011234567890189").Replace("<beneficiary_list>", "").Replace("</beneficiary_list>", "").Replace("ZTBEFRPP", "ZTIMFRPP") &
             "</beneficiary_list>")
         Dim l_oImp As Object = ComClient.Facade("ZALDALIN.IMP", "ZTIMP")
         Dim l_iCrea, l_iMod, l_iRej As Integer

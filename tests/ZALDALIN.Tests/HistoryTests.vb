@@ -14,7 +14,7 @@ Public Class HistoryTests
         TestEnv.Sql("INSERT INTO DTSPAYJOB (IDJOB, JOBSTATUS, DATECREA, VPNAME, NBRTRN) VALUES ('ZTHSTJOB1', 3, {fn timestampadd(SQL_TSI_DAY, -1, {fn now()})}, 'ZTHST', 3)")
         TestEnv.Sql("INSERT INTO DTSPAYORIFILE (FILENAME, IDJOB) VALUES ('pay.json', 'ZTHSTJOB1')")
         TestEnv.Sql("INSERT INTO DTSPAYBATCH (FILENAME, STATUS, IDFILE) SELECT 'pay.json', 1, IDFILE FROM DTSPAYORIFILE WHERE IDJOB = 'ZTHSTJOB1'")
-        Dim l_strBatch As String = TestEnv.Scalar("SELECT MAX(IDBATCH) FROM DTSPAYBATCH").ToString()
+        Dim l_strBatch As String = TestEnv.Scalar("SELECT IDBATCH FROM DTSPAYBATCH, DTSPAYORIFILE WHERE DTSPAYBATCH.IDFILE = DTSPAYORIFILE.IDFILE AND IDJOB = 'ZTHSTJOB1'").ToString()
         For Each l_strRm As String In New String() {"8801", "8802"}
             TestEnv.Sql("INSERT INTO REMISE (IDREMISE, LIB_REMISE, STATUS, VPNAME, REC_DATE, VUNAME, FULLVUNAME) VALUES (?, ?, 4, 'ZTHST', {ts '2026-12-14 10:00:00'}, 'ALICE', 'Alice Martin')", l_strRm, "Remittance " & l_strRm)
             TestEnv.Sql("INSERT INTO STATUS_REMISE (IDREMISE, STATUS, STATUS_DATE, STATUS_FULLVUNAME, CAUSE) VALUES (?, 4, {ts '2026-12-14 10:05:00'}, 'Alice Martin', 'sent')", l_strRm)

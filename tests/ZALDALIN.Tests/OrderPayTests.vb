@@ -34,7 +34,6 @@ Public Class OrderPayTests
     <Fact>
     Public Sub ApplicantsCategoriesAccessCreateDisplayModifyTransfer_KeepTheOrdersOfASiteUntilTheyAreTransfers()
         TestEnv.Sql("INSERT INTO ENTITE (VPNAME, NOM, NAME_CP) VALUES ('ZTOP', 'Central entity', NULL), ('ZTOPSITE', 'Site one', 'ZTOP'), ('ZTOPSITE2', 'Site two', 'ZTOP')")
-        TestEnv.Sql("INSERT INTO DEVISE (DEVISE, TYPE_DEVISE) VALUES ('EUR', 1)")
         TestEnv.Sql("INSERT INTO CPTE (COMPTE, LIBELLE, VPNAME, DEVISE) VALUES ('ZTOP-ACC1', 'Main account', 'ZTOP', 'EUR')")
         TestEnv.Sql("INSERT INTO CAT_TRANS_PAY (TYPETRANS, VPNAME, LIBELLE) VALUES (7, 'ZTOP', 'Orders of the sites'), (7, 'ZTOP', 'Urgent orders'), (2, 'ZTOP', 'Supplier transfers')")
         Dim l_iCat As Integer = CInt(TestEnv.Scalar("SELECT IDCAT FROM CAT_TRANS_PAY WHERE LIBELLE = 'Orders of the sites'"))
@@ -76,7 +75,7 @@ Public Class OrderPayTests
         Assert.Equal(2L, CLng(TestEnv.Scalar("SELECT COUNT(*) FROM VIR_TMP WHERE IDCAT = ? AND VIR_TYPE = 2 AND PAYE = 'SUPPLIER1'", l_iCatTransfer)))
         Assert.Equal(1300D, CDec(TestEnv.Scalar("SELECT AMOUNT FROM VIR_TMP WHERE IDTRSOP = ?", CLng(l_strId))))
         Assert.Equal("Supplier one", TestEnv.Scalar("SELECT BENEF_TMP.BENEF_LABEL FROM BENEF_TMP, VIR_TMP WHERE BENEF_TMP.IDTRSVIR = VIR_TMP.IDTRSVIR AND VIR_TMP.IDTRSOP = ?", CLng(l_strId)))
-        Assert.Equal(2L, CLng(TestEnv.Scalar("SELECT COUNT(*) FROM ORDERPAYDATA WHERE STATUS = 16 AND IDBATCHVIRCP IS NOT NULL")))
+        Assert.Equal(2L, CLng(TestEnv.Scalar("SELECT COUNT(*) FROM ORDERPAYDATA WHERE VPNAME = 'ZTOP' AND STATUS = 16 AND IDBATCHVIRCP IS NOT NULL")))
     End Sub
 
 End Class

@@ -65,9 +65,8 @@ namespace TorsaTo
 		public PAY()
 		{
 
-			// OPTIONS and GET skip the session check, so preflight and description requests work
-			// without Sage headers; those requests then reach the workgroup code below with an
-			// empty workgroup.
+			// OPTIONS and GET skip the session check, so preflight requests and the bank redirects
+			// work without Sage headers; without a workgroup they skip the workgroup code below.
 			if (String.Compare(WebOperationContext.Current.IncomingRequest.Method, "OPTIONS", true) != 0 &&
 				String.Compare(WebOperationContext.Current.IncomingRequest.Method, "GET", true) != 0)
 			{
@@ -166,7 +165,7 @@ namespace TorsaTo
 
 
 			// Widget information is built once per workgroup and cached.
-			if (!m_dicWidgetInfo.ContainsKey(m_strWebWorkgroup))
+			if (m_strWebWorkgroup != "" && !m_dicWidgetInfo.ContainsKey(m_strWebWorkgroup))
 			{
 				string strInitCatalog = "";
 				string strProfile = "SELFWORKING";
@@ -278,7 +277,7 @@ namespace TorsaTo
 			// from the caller's, a user named workgroup_user is opened in it. A failure is only
 			// traced and leaves m_oFederatedUser null, so later code must allow for no federated
 			// user.
-			if (m_dicWidgetInfo[m_strWebWorkgroup].TransportWorkgroup != "")
+			if (m_strWebWorkgroup != "" && m_dicWidgetInfo[m_strWebWorkgroup].TransportWorkgroup != "")
 			{
 				if (m_dicWidgetInfo[m_strWebWorkgroup].TransportWorkgroup != m_strWebWorkgroup)
 				{

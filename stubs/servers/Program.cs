@@ -1,7 +1,7 @@
-// Stand-in for the outside web APIs the suite calls (Afterbanks, ...): one small HTTP program on the
-// loopback that answers the calls the code makes from data files.
+// Stand-in for the outside web APIs the suite calls (Afterbanks, the bank APIs of BBVA ES and Natixis, ...): one small
+// HTTP program on the loopback that answers the calls the code makes from data files.
 //   mono servers.exe PORT DATADIR
-// DATADIR holds one data file per API (afterbanks.json, ...); a missing file leaves that API empty.
+// DATADIR holds one data file per API (afterbanks.json, bbvaes.json, natixis.json, ...); a missing file leaves that API empty.
 using System;
 using System.Collections.Generic;
 using System.IO;
@@ -16,7 +16,8 @@ namespace Servers
         {
             if (args.Length < 2) { Console.Error.WriteLine("usage: servers.exe PORT DATADIR"); return 2; }
             string l_strData = args[1];
-            var l_oApis = new List<IApi> { new Afterbanks(Path.Combine(l_strData, "afterbanks.json")) };
+            var l_oApis = new List<IApi> { new Afterbanks(Path.Combine(l_strData, "afterbanks.json")),
+                                           new Bbvaes(Path.Combine(l_strData, "bbvaes.json")), new Natixis(l_strData) };
             var l_oListener = new HttpListener();
             l_oListener.Prefixes.Add("http://127.0.0.1:" + args[0] + "/");
             l_oListener.Start();
@@ -45,6 +46,8 @@ namespace Servers
             byte[] l_arrBytes = Encoding.UTF8.GetBytes(p_oReply.Body ?? "");
             p_oCtx.Response.StatusCode = p_oReply.Status;
             p_oCtx.Response.ContentType = p_oReply.ContentType;
+            foreach (KeyValuePair<string, string> l_oHeader in p_oReply.Headers)
+                p_oCtx.Response.AddHeader(l_oHeader.Key, l_oHeader.Value);
             p_oCtx.Response.ContentLength64 = l_arrBytes.Length;
             p_oCtx.Response.OutputStream.Write(l_arrBytes, 0, l_arrBytes.Length);
             p_oCtx.Response.Close();
@@ -66,6 +69,7 @@ namespace Servers
     public class Reply
     {
         public int Status; public string ContentType; public string Body;
+        public Dictionary<string, string> Headers = new Dictionary<string, string>();
         public Reply(int p_iStatus, string p_strContentType, string p_strBody) { Status = p_iStatus; ContentType = p_strContentType; Body = p_strBody; }
     }
 

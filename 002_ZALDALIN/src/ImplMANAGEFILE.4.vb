@@ -386,7 +386,7 @@ Partial Public Class ImplMANAGEFILE
                         End Using
 
                         Using stmChildLocBase = File.OpenRead(ChildFileName)
-                            oByteArray = New Byte(CType(New System.IO.FileInfo(ChildFileName).Length, Integer)) {}
+                            oByteArray = New Byte(CType(New System.IO.FileInfo(ChildFileName).Length, Integer) - 1) {}
                             If stmChildLocBase.Read(oByteArray, 0, oByteArray.Length) > 0 Then
                                 oByteArray = LZMA.Compress(oByteArray)
                             End If
@@ -451,7 +451,7 @@ Partial Public Class ImplMANAGEFILE
 
                 'Read the Child
                 Using stmChild = File.OpenRead(ChildFileName)
-                    oByteArray = New Byte(CType(New System.IO.FileInfo(ChildFileName).Length, Integer)) {}
+                    oByteArray = New Byte(CType(New System.IO.FileInfo(ChildFileName).Length, Integer) - 1) {}
                     If stmChild.Read(oByteArray, 0, oByteArray.Length) > 0 Then
                         oByteArray = LZMA.Compress(oByteArray)
                     End If

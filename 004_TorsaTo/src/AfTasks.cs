@@ -10,7 +10,8 @@ namespace TorsaTo
     /// <summary>
     /// Anti-fraud workers of the bank files, per workgroup. A bank file dropped in the folder of an active workflow
     /// (afbkfileroot\&lt;workgroup&gt;&lt;BASEFOLDER&gt;\&lt;FMTFORMAT&gt;) goes through :
-    /// - Task1 ExecDematBankFile : stored in DTSAFBANKFILE (FILECONTENT in LZMA), status 10;
+    /// - Task1 ExecDematBankFile : stored in DTSAFBANKFILE (FILECONTENT in LZMA), status 10, its transactions read by
+    ///   the format engine into DTSAFBANKFILECP;
     /// - Task2 AssosBankFileAndProc : tied to its workflow's control procedure (DTSAFPROC_EXEC, DTSAFPROC_EXEC_HST)
     ///   with one DTSAFJOB control per task, run by PayTasks.ExecuteValidPay, status 18 (19/20/21 once controlled);
     ///   without anti-fraud control it is available at once, status 11;
@@ -88,6 +89,14 @@ namespace TorsaTo
         /// Task type of the control made by Trustpair, the other controls are made by the rules (SAGE)
         /// </summary>
         private const int _TASKTYPE_TRUSTPAIR_ = 1001;
+
+        /// <summary>
+        /// Columns of DTSAFBANKFILECP read from the transactions of a bank file
+        /// </summary>
+        private static readonly string[] m_arrCpColumns = { "POSITION", "HPNUM", "CTL_REF_TRANS", "CTL_CPTDEBIT", "CTL_DEVISE", "CTL_MONTANT", "CTL_EXEC_DATE", "CTL_URGENT",
+                                                            "DEBTOR_NAME", "DEBTOR_ACCOUNT", "DEBTOR_BANK_BIC", "DEBTOR_MOTIF", "CREDITOR_NAME", "CREDITOR_ACCOUNT", "CTL_CPTCREDIT",
+                                                            "CREDITOR_BANK_NAME", "CREDITOR_MOTIF", "CREDITOR_COUNTRY", "CREDITOR_BANK_BIC", "CREDITOR_BANK_COUNTRY",
+                                                            "FEES_IMPUTATION", "LOCALACCOUNTID", "MOTIF_ECO" };
 
         /// <summary>
         /// One entry of the DefaultWidgetModel JSON.
@@ -256,8 +265,9 @@ namespace TorsaTo
         #region Task1 : bank files storage
         /// <summary>
         /// Stores the bank files dropped in the folders of the workgroup's active workflows in DTSAFBANKFILE
-        /// (status 10) and removes them from the folder, then wakes the task 2. A file name starting with
-        /// "[&lt;reference&gt;]" (file sent by the payment service) keeps the reference in EXTREFPOST.
+        /// (status 10) with their transactions (DTSAFBANKFILECP) and removes them from the folder, then wakes the
+        /// task 2. A file name starting with "[&lt;reference&gt;]" (file sent by the payment service) keeps the
+        /// reference in EXTREFPOST.
         /// </summary>
         /// <param name="p_strWorkGroup">Work group</param>
         /// <param name="p_blnContinue">Always true : the folders are watched, the task runs again after its frequency</param>
@@ -368,6 +378,7 @@ namespace TorsaTo
                         l_oCmd.Parameters.Append(l_oCmd.CreateParameter("EXTREFPOST", ADODB.DataTypeEnum.adVarWChar, ADODB.ParameterDirectionEnum.adParamInput, 255, l_strExtRef));
                         l_oCmd.Execute(out l_oRows, null, (int)ADODB.ExecuteOptionEnum.adExecuteNoRecords);
                         m_ClearParameters(l_oCmd);
+                        m_DematTransactions(l_oConn, l_oCmd, l_strFileId, (string)l_arrWorkflow[3], l_arrContent);
 
                         // The file leaves the folder before the commit, so that it is never stored twice.
                         File.Delete(l_strPath);
@@ -414,6 +425,71 @@ namespace TorsaTo
             if (l_iNbStored > 0)
             {
                 m_SetEvent(ShutdownAfEventTask2, p_strWorkGroup);
+            }
+        }
+
+        /// <summary>
+        /// Reads the transactions of a bank file into DTSAFBANKFILECP : the work DEMAT of the project of its format
+        /// (product RALMEDEX) of the format engine turns the file into {"Transaction":[{...}]}, one object per
+        /// transaction whose properties are the columns of DTSAFBANKFILECP.
+        /// </summary>
+        private static void m_DematTransactions(ADODB.Connection p_oConn, ADODB.Command p_oCmd, string p_strFileId, string p_strFormat, byte[] p_arrContent)
+        {
+            string l_strFileIn = Path.GetTempPath() + p_strFileId + "_bankfile_demat.in";
+            string l_strFileOut = Path.GetTempPath() + p_strFileId + "_bankfile_demat.out";
+            string l_strFileErr = Path.GetTempPath() + p_strFileId + "_bankfile_demat.err";
+            object l_oRows = Type.Missing;
+            try
+            {
+                File.WriteAllBytes(l_strFileIn, p_arrContent);
+                CFFMTMODLib.CFFmtRun l_oFmtRun = new CFFMTMODLib.CFFmtRun();
+                l_oFmtRun.ActiveConnection = p_oConn;
+                int l_iFmtCon = l_oFmtRun.FMTConnect("RALMEDEX");
+                int l_iRetCode = l_oFmtRun.FMTWorkExecute("RALMEDEX", p_strFormat, "DEMAT", "\"" + l_strFileIn + "\" \"" + l_strFileOut + "\" \"" + l_strFileErr + "\"", "", false, 10, 0);
+                string l_strFmtError = "";
+                int l_iFmtError;
+                if (l_iRetCode != 0)
+                {
+                    l_oFmtRun.FMTGetErrorString(out l_strFmtError, out l_iFmtError);
+                }
+                string l_strTrace = l_oFmtRun.FMTReadTraceEx();
+                l_oFmtRun.FMTDisconnect(l_iFmtCon);
+                if (l_iRetCode != 0 || !File.Exists(l_strFileOut))
+                {
+                    throw new Exception("The transactions of the file cannot be read : Error [" + l_strFmtError + "] Trace [" + l_strTrace + "]");
+                }
+
+                JavaScriptSerializer l_oJs = new JavaScriptSerializer { MaxJsonLength = Int32.MaxValue };
+                foreach (Dictionary<string, object> l_dicTrn in (ArrayList)l_oJs.Deserialize<Dictionary<string, object>>(File.ReadAllText(l_strFileOut))["Transaction"])
+                {
+                    string l_strColumns = "FILE_ID";
+                    string l_strValues = "?";
+                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("FILE_ID", ADODB.DataTypeEnum.adChar, ADODB.ParameterDirectionEnum.adParamInput, 37, p_strFileId));
+                    foreach (string l_strColumn in m_arrCpColumns)
+                    {
+                        if (l_dicTrn.ContainsKey(l_strColumn))
+                        {
+                            l_strColumns += "," + l_strColumn;
+                            l_strValues += ",?";
+                            ADODB.DataTypeEnum l_eType = (l_strColumn == "CTL_EXEC_DATE") ? ADODB.DataTypeEnum.adDBTimeStamp : (l_dicTrn[l_strColumn] is string) ? ADODB.DataTypeEnum.adVarWChar : ADODB.DataTypeEnum.adNumeric;
+                            p_oCmd.Parameters.Append(p_oCmd.CreateParameter(l_strColumn, l_eType, ADODB.ParameterDirectionEnum.adParamInput, 2000, l_dicTrn[l_strColumn]));
+                        }
+                    }
+                    p_oCmd.CommandText = "INSERT INTO DTSAFBANKFILECP (" + l_strColumns + ") VALUES (" + l_strValues + ")";
+                    p_oCmd.Execute(out l_oRows, null, (int)ADODB.ExecuteOptionEnum.adExecuteNoRecords);
+                    m_ClearParameters(p_oCmd);
+                }
+            }
+            finally
+            {
+                m_ClearParameters(p_oCmd);
+                foreach (string l_strFile in new string[] { l_strFileIn, l_strFileOut, l_strFileErr })
+                {
+                    if (File.Exists(l_strFile))
+                    {
+                        File.Delete(l_strFile);
+                    }
+                }
             }
         }
         #endregion
@@ -896,8 +972,11 @@ namespace TorsaTo
 
                 l_bGotMutex = ((Mutex)m_mutexHndTaskVI[p_strWorkGroup]).WaitOne();
 
+                // STATUS_DATE is kept in whole seconds ({fn now()}) : so are the bounds of a pass, so that a status set
+                // in the second of a pass is taken by the next one.
                 DateTime l_dtFrom;
                 DateTime l_dtTo = DateTime.Now;
+                l_dtTo = l_dtTo.AddTicks(-(l_dtTo.Ticks % TimeSpan.TicksPerSecond));
                 lock (m_dicLastNotification)
                 {
                     if (!m_dicLastNotification.TryGetValue(p_strWorkGroup, out l_dtFrom))
@@ -905,6 +984,7 @@ namespace TorsaTo
                         l_dtFrom = l_dtTo;
                     }
                 }
+                l_dtFrom = l_dtFrom.AddTicks(-(l_dtFrom.Ticks % TimeSpan.TicksPerSecond));
 
                 l_oConn.Open(l_oUser.ActiveConnection, "", "", -1);
                 l_oCmd.ActiveConnection = l_oConn;

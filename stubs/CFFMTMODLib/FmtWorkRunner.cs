@@ -11,7 +11,8 @@
 // An input with no output named gives "<input>.out" and the error file "<input>.ERR". Each output receives the
 // first input as it is, a PDF of its text, or the text of the selected rows / arguments. The work
 // RALMEDEX/DTSPAY/JSONPYSXA_TO_XMLPYDTS converts for real (JsonPaymentToXml), as do the works
-// CAMT053/CAMT054/PAIN002_2_NEXTBKMVT, which write "<output>.0", "<output>.1", … (IsoXmlToJson).
+// CAMT053/CAMT054/PAIN002_2_NEXTBKMVT, which write "<output>.0", "<output>.1", … (IsoXmlToJson), and the works DEMAT and
+// DelRejet of the CFONB 160 transfer files (VIR_160), their transactions and link files (Cfonb160).
 using System;
 using System.Collections.Generic;
 using System.Globalization;
@@ -201,6 +202,10 @@ namespace CFFMTMODLib
                 m_AddTrace("Input [" + m_lstInputs[0] + "].");
                 int l_iCount = IsoXmlToJson.Convert(m_strWork, m_lstInputs[0], m_lstOutputs[0]);
                 m_AddTrace(l_iCount + " output(s) written to [" + m_lstOutputs[0] + ".0" + (l_iCount > 1 ? " .. ." + (l_iCount - 1) : "") + "].");
+            }
+            else if (Cfonb160.Handles(m_strProject, m_strWork) && m_lstInputs.Count > 0 && m_lstOutputs.Count > 0)
+            {
+                m_AddTrace(Cfonb160.Run(m_strWork, m_lstInputs[0], m_lstInputs.Count > 1 ? m_lstInputs[m_lstInputs.Count - 1] : null, m_lstOutputs[0]));
             }
             else
             {

@@ -6,6 +6,7 @@ using System.IO;
 using System.IO.Compression;
 using System.Linq;
 using System.Text;
+using System.Text.RegularExpressions;
 using System.Threading;
 using System.Web.Script.Serialization;
 using UMAPILib;
@@ -15,9 +16,10 @@ namespace DTS.Tests
 {
     /// <summary>
     /// The DTS server started by scripts/dts for the payment and anti-fraud jobs: workers that wake every 2 seconds
-    /// (payasyncfrequency, afasyncfrequency), the post-generation command of ORIGIN1, the Trustpair mode and token of
-    /// ORIGIN1; the rights of the payment service (62xx) given to ADMIN, the format works the jobs run and an account
-    /// of ORIGIN1; XRT signed in. Stopped on Dispose.
+    /// (payasyncfrequency, afasyncfrequency), the anti-fraud notifications on, the post-generation command of ORIGIN1,
+    /// the Trustpair mode and token of ORIGIN1; the rights of the payment service (62xx) given to ADMIN, the format
+    /// works the jobs run, the account of ORIGIN1 that its bank files debit, the payee of its black list and the data of
+    /// the bank stand-ins; XRT signed in. Stopped on Dispose.
     /// </summary>
     public class PayJobHost : IDisposable
     {
@@ -27,6 +29,9 @@ namespace DTS.Tests
         public readonly string Url;
         public readonly string[] Session;
 
+        /// <summary>The account of ORIGIN1 (bank, branch, account number) that its bank files debit.</summary>
+        public const string _ACCOUNT_ = "300040000312345678901";
+
         public PayJobHost()
         {
             Run = Path.Combine(Path.GetTempPath(), "dts-pay-" + Guid.NewGuid().ToString("N").Substring(0, 8));
@@ -35,7 +40,7 @@ namespace DTS.Tests
             Url = "http://127.0.0.1:" + Port;
             try
             {
-                DtsHost.Script(DbPort, "start", Run, Port.ToString(), "payasyncfrequency=2", "afasyncfrequency=2",
+                DtsHost.Script(DbPort, "start", Run, Port.ToString(), "payasyncfrequency=2", "afasyncfrequency=2", "afnotification=1",
                                "paysendfilepostgen=[ORIGIN1_DEFAULT:]", "trustpairmode=[ORIGIN1_DEFAULT:TEST]", "trustpairbearertoken=[ORIGIN1_DEFAULT:TOKEN]");
             }
             catch (Exception)
@@ -45,14 +50,18 @@ namespace DTS.Tests
             }
             Sql("INSERT INTO UM_PROFILES_FUNCTIONS (PROFILE_CODE, FUNCTION_ID) SELECT 'ADMIN', seq FROM seq_6201_to_6272");
             Sql("UPDATE DTSPAYPARTIES SET IS_CP = 0");
-            Sql("INSERT INTO FMTPRODUCT (ID, NAME, DESCRIPTION) VALUES (3, 'RALMEDEX', 'Payments'), (4, 'DTS', 'Bank files')");
-            Sql("INSERT INTO FMTPROJECT (PRODUCTID, NAME, DESCRIPTION) VALUES (3, 'DTSPAY', 'Payments'), (3, 'VIR_160', 'Transfers'), (4, 'VIR_160', 'Transfers')");
+            Sql("INSERT INTO FMTPRODUCT (ID, NAME, DESCRIPTION) VALUES (4, 'DTS', 'Bank files')");
+            Sql("INSERT INTO FMTPROJECT (PRODUCTID, NAME, DESCRIPTION) VALUES (3, 'DTSPAY', 'Payments'), (4, 'VIR_160', 'Transfers')");
             Sql("INSERT INTO FMTWORK (PROJECTID, NAME, DESCRIPTION) SELECT ID, 'JSONPYSXA_TO_XMLPYDTS', 'JSON to XML' FROM FMTPROJECT WHERE NAME = 'DTSPAY'");
             Sql("INSERT INTO FMTWORK (PROJECTID, NAME, DESCRIPTION) SELECT ID, 'EDITION', 'Edition' FROM FMTPROJECT WHERE NAME = 'VIR_160' AND PRODUCTID = 4");
-            Sql("INSERT INTO FMTWORK (PROJECTID, NAME, DESCRIPTION) SELECT ID, 'DelRejet', 'Link file' FROM FMTPROJECT WHERE NAME = 'VIR_160' AND PRODUCTID = 3");
-            Sql("INSERT INTO DTSPAYCPTE (COMPTE, VPNAME) VALUES ('ACC1', 'ORIGIN1')");
+            Sql("INSERT INTO DTSPAYCPTE (COMPTE, VPNAME) VALUES (?, 'ORIGIN1')", _ACCOUNT_);
+            Sql("INSERT INTO DTSPAYBENEF (BENEF_NAME, VPNAME, BENEF_LABEL, BENEF_RIB, BENEF_TYPELIST, BENEF_TYPELISTDATE) VALUES ('BAD1', 'ORIGIN1', 'Bad Guy Ltd', '300060000112345678901', 2, NOW())");
             Sql("INSERT INTO DTSPAYCAT_TRANS_PAY (TYPETRANS, VPNAME, LIBELLE) VALUES (2, 'ORIGIN1', 'SUPP')");
             Sql("INSERT INTO DTSPAYPROFIL_PAY (PROFORMNAME, CATEGORIE, TYPETRANS, VPNAME, CODEAGENCE) SELECT 'VIR_160', IDCAT, 2, 'ORIGIN1', '*' FROM DTSPAYCAT_TRANS_PAY");
+            foreach (string l_strFile in Directory.GetFiles(Path.Combine(TestEnv.Root, "stubs", "servers", "data")))
+            {
+                File.Copy(l_strFile, Path.Combine(Run, "servers", Path.GetFileName(l_strFile)), true);
+            }
 
             Environment.SetEnvironmentVariable("XDLO_DATALINKS", Path.Combine(Run, "datalinks.xml"));
             UMAPIUser l_oUser = new UMAPIUser();
@@ -139,6 +148,26 @@ namespace DTS.Tests
             return Convert.ToString(Sql("SELECT FILE_ID FROM DTSAFBANKFILE WHERE EXTREFPOST = ?", l_strRef)).Trim();
         }
 
+        /// <summary>
+        /// A CFONB 160 transfer file of one remittance of ORIGIN1's account, executed today: one transfer per
+        /// { reference, payee, payee's bank + branch + account (21 digits), amount in cents, balance-of-payments code }.
+        /// </summary>
+        public static string Cfonb160(params string[][] p_aTransfers)
+        {
+            string l_strDate = DateTime.Today.ToString("ddMM") + (DateTime.Today.Year % 10).ToString();
+            StringBuilder l_sbFile = new StringBuilder();
+            l_sbFile.Append("0302        123456       " + l_strDate + "DEBTOR SA".PadRight(24) + "R000001" + new string(' ', 19) + "E     " + _ACCOUNT_.Substring(5) + new string(' ', 47) + _ACCOUNT_.Substring(0, 5) + "      \r\n");
+            long l_lTotal = 0;
+            foreach (string[] l_aTrn in p_aTransfers)
+            {
+                l_sbFile.Append("0602        123456" + l_aTrn[0].PadRight(12) + l_aTrn[1].PadRight(24) + "BANK".PadRight(20) + l_aTrn[4].PadRight(6) + l_aTrn[2].Substring(5) +
+                                long.Parse(l_aTrn[3]).ToString("D16") + ("INVOICE " + l_aTrn[0]).PadRight(31) + l_aTrn[2].Substring(0, 5) + new string(' ', 12) + "\r\n");
+                l_lTotal += long.Parse(l_aTrn[3]);
+            }
+            l_sbFile.Append("0802        123456" + new string(' ', 84) + l_lTotal.ToString("D16") + new string(' ', 42) + "\r\n");
+            return l_sbFile.ToString();
+        }
+
         public static string GZipBase64(string p_strText)
         {
             using (MemoryStream l_oOut = new MemoryStream())
@@ -170,6 +199,13 @@ namespace DTS.Tests
     public class PayJobTests : IClassFixture<PayJobHost>
     {
         private readonly PayJobHost m_oHost;
+
+        /// <summary>Three transfers, the first to the payee of ORIGIN1's black list.</summary>
+        private static readonly string[][] m_arrTransfers =
+        {
+            new[] { "REF1", "Bad Guy Ltd", "300060000112345678901", "10050", "" }, new[] { "REF2", "Good Supplier", "111110000112345678901", "2000", "" },
+            new[] { "REF3", "Other Supplier", "300020055000001234567", "31225", "" }
+        };
 
         public PayJobTests(PayJobHost p_oHost)
         {
@@ -266,7 +302,8 @@ namespace DTS.Tests
         public void BankFileWithoutControl_IsAvailableAndTracked()
         {
             m_oHost.Workflow("WF FREE", "AFFREE", false, false);
-            string l_strFileId = m_oHost.DropBankFile("AFFREE", "[FREE1]free.txt", "0302 transfer without control\r\n");
+            string l_strContent = PayJobHost.Cfonb160(new[] { "FREF1", "Supplier", "111110000112345678901", "1500", "" });
+            string l_strFileId = m_oHost.DropBankFile("AFFREE", "[FREE1]free.txt", l_strContent);
 
             Assert.Equal("17", m_oHost.WaitFor("17", "SELECT STATUS FROM DTSAFBANKFILE WHERE FILE_ID = ?", l_strFileId));
             Assert.Equal("1", Convert.ToString(m_oHost.Sql("SELECT COUNT(*) FROM DTSAFPROC_EXEC WHERE IDPROC IS NULL AND CTRLAF = 0 AND FILE_ID = ?", l_strFileId)));
@@ -278,29 +315,66 @@ namespace DTS.Tests
             Assert.Contains("10", l_lstStatus);
 
             string l_strFile = (string)m_oHost.Pay("payfiledownload", new { fileid = l_strFileId, origin = "ORIGIN1" })["file"];
-            Assert.Equal("0302 transfer without control\r\n", PayJobHost.GUnzipBase64(l_strFile));
+            Assert.Equal(l_strContent, PayJobHost.GUnzipBase64(l_strFile));
         }
 
         /// <summary>
-        /// A bank file of a workflow with control runs its procedure (payment task III, 18 then 20); a rule control
-        /// asked by PayPostTrnToCtrl on the stored file flags the payee of the entity's black list: the job is
-        /// followed (FollowTrnCrtl, PaySecJobList, CtrlprocMonitoring), the anomaly shows in the file tracking and in
-        /// the transactions of the file (PayManageFileParentDataList), the file is printed (PayManageFileEdition)
-        /// and its workflow ended (PayManageFileEndWorkFlow: results available, 17).
+        /// A CFONB 160 bank file of three transfers, one to the payee of ORIGIN1's black list, dropped in the folder of
+        /// a workflow with control: its transactions are read, its procedure flags that payee (payment task III, 18
+        /// then 20, followed by CtrlprocMonitoring and the file tracking) and the file, awaiting the users, is notified
+        /// in the anti-fraud event log.
+        /// </summary>
+        [Fact]
+        public void ControlProcedure_FlagsTheBlackListedPayeeAndNotifies()
+        {
+            string l_strWorkflow = m_oHost.Workflow("WF PROC BL", "AFPROC", true, false);
+            m_oHost.Pay("ctrlproccreate", new { product = "ORIGIN1", description = "BLACK LIST", workflow = l_strWorkflow, continueafter = "0", ctrlpoints = new[] { new { type = "2", data = new object[0] } } });
+            string l_strFileId = m_oHost.DropBankFile("AFPROC", "[PROC1]transfers.txt", PayJobHost.Cfonb160(m_arrTransfers));
+
+            Assert.Equal("20", m_oHost.WaitFor("20", "SELECT STATUS FROM DTSAFBANKFILE WHERE FILE_ID = ?", l_strFileId));
+            Assert.Equal("REF1:1:201|REF2:0:|REF3:0:", Convert.ToString(m_oHost.Sql("SELECT GROUP_CONCAT(CONCAT(CTL_REF_TRANS, ':', AFANOID, ':', AFANODESC) ORDER BY POSITION SEPARATOR '|') FROM DTSAFBANKFILECP WHERE FILE_ID = ?", l_strFileId)));
+            Assert.Contains(m_List(m_oHost.Pay("ctrlprocmonitoring", new { sortedColumn = "IDFILE", filter = new { } }), "ctrlprocs"), p => (string)p["idfile"] == l_strFileId && (string)p["status"] == "2");
+            Dictionary<string, object> l_dicAno = m_List(m_oHost.Pay("payfiletracking", new { fileid = l_strFileId, origin = "ORIGIN1" }), "statuslist").Single(s => (string)s["status"] == "ANO2");
+            Assert.Equal("201", m_List(l_dicAno, "anolist").Single()["anomaly"]);
+            Assert.True(SpinWait.SpinUntil(() => Directory.GetFiles(Path.Combine(m_oHost.Run, "eventlog", "XRTSolutionServices"), "*.log")
+                                                              .Any(f => File.ReadAllText(f).Contains("bank file [" + l_strFileId + "] status [20] anomalies [1]")), 20000));
+        }
+
+        /// <summary>
+        /// The same bank file in a workflow that cleans the files after the control: the transfers without anomaly go
+        /// on in a link file (DelRejet of the format engine), written to the workflow's outbound folder, and the
+        /// transfer to the black-listed payee stays in the file (12).
+        /// </summary>
+        [Fact]
+        public void CleaningWorkflow_CarriesOnTheTransfersWithoutAnomaly()
+        {
+            string l_strWorkflow = (string)m_oHost.Pay("workflowcreate", new
+            {
+                product = "ORIGIN1", description = "WF CLEAN", sens = "0", format = "VIR_160", folder = @"\AFCLEAN", ctrlaf = "1", cancelfileafteraf = "0", cleanfileafteraf = "1",
+                donmod = "0", suite = "1", suitesession = "", suiteconnexion = "", suitefolder = "OUT"
+            })["elmntid"];
+            m_oHost.Pay("ctrlproccreate", new { product = "ORIGIN1", description = "BLACK LIST CLEAN", workflow = l_strWorkflow, continueafter = "0", ctrlpoints = new[] { new { type = "2", data = new object[0] } } });
+            string l_strFileId = m_oHost.DropBankFile("AFCLEAN", "[CLEAN1]transfers.txt", PayJobHost.Cfonb160(m_arrTransfers));
+
+            Assert.Equal("12", m_oHost.WaitFor("12", "SELECT STATUS FROM DTSAFBANKFILE WHERE FILE_ID = ?", l_strFileId));
+            string l_strLinkId = Convert.ToString(m_oHost.Sql("SELECT FILE_ID FROM DTSAFBANKFILE WHERE FILE_ID_CHILDOF = ?", l_strFileId)).Trim();
+            string[] l_arrLink = File.ReadAllLines(Path.Combine(m_oHost.Run, "afbkfiles", "WG1", "AFCLEAN", "VIR_160", "OUT", l_strLinkId + "_banklinkfile.out"));
+            Assert.Equal(new[] { "03", "06REF2", "06REF3", "08" }, l_arrLink.Select(l => l.Substring(0, 2) + (l.StartsWith("06") ? l.Substring(18, 12).Trim() : "")).ToArray());
+            Assert.EndsWith("0000000000033225" + new string(' ', 42), l_arrLink[3]);
+        }
+
+        /// <summary>
+        /// A rule control asked by PayPostTrnToCtrl on a bank file stored without control flags the payee of the
+        /// entity's black list among the transactions read from the file: the job is followed (FollowTrnCrtl,
+        /// PaySecJobList), the anomaly shows in the transactions of the file (PayManageFileParentDataList), the file is
+        /// printed (PayManageFileEdition) and its workflow ended (PayManageFileEndWorkFlow: results available, 17).
         /// </summary>
         [Fact]
         public void RuleControl_FlagsTheBlackListedPayee()
         {
-            string l_strWorkflow = m_oHost.Workflow("WF CTRL", "AFCTRL", true, true);
-            m_oHost.Pay("ctrlproccreate", new { product = "ORIGIN1", description = "BLACK LIST", workflow = l_strWorkflow, continueafter = "0", ctrlpoints = new[] { new { type = "2", data = new object[0] } } });
-            string l_strFileId = m_oHost.DropBankFile("AFCTRL", "[CTRL1]transfers.txt", "0302 transfers to control\r\n");
-            Assert.Equal("20", m_oHost.WaitFor("20", "SELECT STATUS FROM DTSAFBANKFILE WHERE FILE_ID = ?", l_strFileId));
-
-            // The transactions of the file (the prepared file of the bank file) and the black list of ORIGIN1
-            m_oHost.Sql("INSERT INTO DTSAFBANKFILECP (FILE_ID, POSITION, HPNUM, CTL_REF_TRANS, CTL_CPTDEBIT, CTL_DEVISE, CTL_MONTANT, CTL_EXEC_DATE, DEBTOR_NAME, CREDITOR_NAME, CREDITOR_ACCOUNT, CREDITOR_COUNTRY, LOCALACCOUNTID) " +
-                        "VALUES (?, 1, 1, 'REF1', 'FR7630004000031234567890143', 'EUR', 100.5, '2026-12-15', 'Debtor SA', 'Bad Guy Ltd', 'FR7630006000011234567890189', 'FR', 'ACC1'), " +
-                        "(?, 2, 1, 'REF2', 'FR7630004000031234567890143', 'EUR', 20, '2026-12-15', 'Debtor SA', 'Good Supplier', 'FR7611111000011234567890189', 'FR', 'ACC1')", l_strFileId, l_strFileId);
-            m_oHost.Sql("INSERT INTO DTSPAYBENEF (BENEF_NAME, VPNAME, BENEF_LABEL, BENEF_RIB, BENEF_TYPELIST, BENEF_TYPELISTDATE) VALUES ('BAD1', 'ORIGIN1', 'Bad Guy Ltd', 'FR7630006000011234567890189', 2, NOW())");
+            m_oHost.Workflow("WF CTRL", "AFCTRL", false, true);
+            string l_strFileId = m_oHost.DropBankFile("AFCTRL", "[CTRL1]transfers.txt", PayJobHost.Cfonb160(m_arrTransfers));
+            Assert.Equal("11", m_oHost.WaitFor("11", "SELECT STATUS FROM DTSAFBANKFILE WHERE FILE_ID = ?", l_strFileId));
 
             string l_strJob = (string)m_oHost.Pay("payposttrntoctrl", new { fileid = l_strFileId, origin = "ORIGIN1", mode = "0", format = "CFONB", rule = "2" })["idjob"];
             Assert.Equal("2", m_oHost.WaitFor("2", "SELECT JOBSTATUS FROM DTSAFJOB WHERE IDJOB = ?", l_strJob));
@@ -311,13 +385,9 @@ namespace DTS.Tests
             Dictionary<string, object> l_dicSecJob = m_List(m_oHost.Pay("paysecjoblist", new { }), "paysecjoblist").Single(j => (string)j["idjob"] == l_strJob);
             Assert.Equal(2, l_dicSecJob["status"]);
             Assert.Equal("SAGE", l_dicSecJob["provider"]);
-            Assert.Contains(m_List(m_oHost.Pay("ctrlprocmonitoring", new { sortedColumn = "IDFILE", filter = new { } }), "ctrlprocs"), p => (string)p["idfile"] == l_strFileId && (string)p["status"] == "2");
-
-            Dictionary<string, object> l_dicAno = m_List(m_oHost.Pay("payfiletracking", new { fileid = l_strFileId, origin = "ORIGIN1" }), "statuslist").Single(s => (string)s["status"] == "ANO2");
-            Assert.Equal("201", m_List(l_dicAno, "anolist").Single()["anomaly"]);
 
             List<Dictionary<string, object>> l_lstTrn = m_List(m_oHost.Pay("paymanagefileparentdatalist/" + l_strFileId, new { sortedColumn = "REF" }), "parentdatalist").ToList();
-            Assert.Equal(2, l_lstTrn.Count);
+            Assert.Equal(3, l_lstTrn.Count);
             Assert.Equal("201", l_lstTrn.Single(t => (string)t["ctlreftrans"] == "REF1")["afanodesc"]);
 
             Assert.False(string.IsNullOrEmpty((string)m_oHost.Pay("paymanagefileedition", new { fileid = l_strFileId })["filecontent"]));
@@ -336,17 +406,17 @@ namespace DTS.Tests
         public void ManageFile_ModifyReinitLinkAndDropOut()
         {
             m_oHost.Workflow("WF MODIF", "AFMOD", false, true);
-            string l_strFileId = m_oHost.DropBankFile("AFMOD", "[MOD1]transfers.txt", "0302 transfers to modify\r\n");
+            string l_strFileId = m_oHost.DropBankFile("AFMOD", "[MOD1]transfers.txt", PayJobHost.Cfonb160(new[] { "MREF1", "Supplier 1", "300060000112345678901", "1000", "E1" },
+                new[] { "MREF2", "Supplier 2", "111110000112345678901", "3000", "E1" }));
             Assert.Equal("11", m_oHost.WaitFor("11", "SELECT STATUS FROM DTSAFBANKFILE WHERE FILE_ID = ?", l_strFileId));
-            m_oHost.Sql("INSERT INTO DTSAFBANKFILECP (FILE_ID, POSITION, HPNUM, CTL_REF_TRANS, CTL_CPTDEBIT, CTL_DEVISE, CTL_MONTANT, CTL_EXEC_DATE, CTL_URGENT, FEES_IMPUTATION, MOTIF_ECO, DEBTOR_NAME, CREDITOR_NAME, CREDITOR_ACCOUNT, LOCALACCOUNTID) " +
-                        "VALUES (?, 1, 1, 'MREF1', 'FR7630004000031234567890143', 'EUR', 10, '2026-12-15', '0', 'SHARED', 'E1', 'Debtor SA', 'Supplier 1', 'FR7630006000011234567890189', 'ACC1'), " +
-                        "(?, 2, 1, 'MREF2', 'FR7630004000031234567890143', 'EUR', 30, '2026-12-15', '0', 'SHARED', 'E1', 'Debtor SA', 'Supplier 2', 'FR7611111000011234567890189', 'ACC1')", l_strFileId, l_strFileId);
             string l_strCp = "SELECT CONCAT(CTL_URGENT, '|', TO_CHAR(CTL_EXEC_DATE, 'YYYYMMDD'), '|', MOTIF_ECO, '|', FEES_IMPUTATION) FROM DTSAFBANKFILECP WHERE FILE_ID = ? AND POSITION = 1";
+            string l_strRead = "0|" + DateTime.Today.ToString("yyyyMMdd") + "|E1|";
+            Assert.Equal(l_strRead, Convert.ToString(m_oHost.Sql(l_strCp, l_strFileId)));
 
             m_oHost.Pay("paymanagefilemodifdata", new { fileid = l_strFileId, pos = "1", hpnum = "1", dataurgt = "1", datadateexec = "2026-12-20", dataecomotif = "E2", datafees = "PAYEE" });
             Assert.Equal("1|20261220|E2|PAYEE", Convert.ToString(m_oHost.Sql(l_strCp, l_strFileId)));
             m_oHost.Pay("paymanagefilereinitdata", new { fileid = l_strFileId, pos = "1", hpnum = "1" });
-            Assert.Equal("0|20261215|E1|SHARED", Convert.ToString(m_oHost.Sql(l_strCp, l_strFileId)));
+            Assert.Equal(l_strRead, Convert.ToString(m_oHost.Sql(l_strCp, l_strFileId)));
 
             string l_strLinkId = (string)m_oHost.Pay("paymanagegenlinkfile", new { trnlist = new[] { new { fileid = l_strFileId, pos = "2", hpnum = "1" } } })["linkfileid"];
             Dictionary<string, object> l_dicChild = m_List(m_oHost.Pay("paymanagefilechildlist/" + l_strFileId, new { sortedColumn = "id", sortOrder = "DESC", pageSize = 100, currentPage = 1, filter = new { } }), "childlist").Single();
@@ -362,6 +432,81 @@ namespace DTS.Tests
 
             m_oHost.Pay("paymanagefiledropout", new { fileid = l_strFileId, cause = "not wanted" });
             Assert.Equal("13|not wanted", Convert.ToString(m_oHost.Sql("SELECT CONCAT(STATUS, '|', STATUS_CAUSE) FROM DTSAFBANKFILE WHERE FILE_ID = ?", l_strFileId)));
+        }
+
+        /// <summary>The banks of the bank-API profile (BankApiList), with their security settings.</summary>
+        [Fact]
+        public void BankApiList_GivesTheBanksOfTheProfile()
+        {
+            List<Dictionary<string, object>> l_lstBanks = m_List(m_oHost.Pay("bankapilist", new { }), "bankapilist").ToList();
+            Assert.Equal(new[] { "BBVAES", "NATIXIS" }, l_lstBanks.Select(b => (string)b["code"]).ToArray());
+            Assert.Contains("\"resource\":\"/bbvaes/token\"", Encoding.UTF8.GetString(Convert.FromBase64String((string)l_lstBanks[0]["secu"])));
+        }
+
+        /// <summary>
+        /// An instant payment through the BBVA ES API: the bank's sign-in comes back through InitBankApiToken (302 to
+        /// the payment widget with its code); PayPostUnitInst gets the bank's OTP challenge; ManageBankApiOtp sends the
+        /// user to the bank's OTP page (302) and takes the bank's answer back to the widget (302); PayValidUnitInst
+        /// then creates the transfer.
+        /// </summary>
+        [Fact]
+        public void InstantPayment_Bbvaes()
+        {
+            TestHttp.Reply l_oReply = TestHttp.Send("GET", m_oHost.Url + "/DTSPAY/initbankapitoken/bbvaes?code=BBVAAUTH2", null, null);
+            Assert.Equal(302, l_oReply.Status);
+            Assert.Equal(m_oHost.Url + "/WIDGETS/PAYINSTANT/#/?code=BBVAAUTH2&bank=BBVAES", l_oReply.Headers["Location"]);
+
+            string l_strTrn = m_Trn("ES9121000418450200051332", "ES7620770024003102575766");
+            string l_strOtp = (string)m_oHost.Pay("paypostunitinst", new { bank = "BBVAES", code = "BBVAAUTH2", trn = l_strTrn, redirecturladdon = "NO" })["data"];
+            l_oReply = TestHttp.Send("GET", m_oHost.Url + "/DTSPAY/managebankapiotp/bbvaes?data=" + Uri.EscapeDataString(l_strOtp), null, null);
+            Assert.Equal(302, l_oReply.Status);
+            string l_strBank = "http://127.0.0.1:" + (m_oHost.Port + 1) + "/bbvaes/otp";
+            Assert.StartsWith(l_strBank + "?ticket=", l_oReply.Headers["Location"]);
+
+            // The user gives the OTP on the bank's page, which sends him back to the DTS server
+            string l_strTicket = Regex.Match(l_oReply.Headers["Location"], "ticket=(\\w+)").Groups[1].Value;
+            l_oReply = TestHttp.Send("POST", l_strBank, "ticket=" + l_strTicket + "&otp=123456&back_url=" + Uri.EscapeDataString(m_oHost.Url + "/DTSPAY/managebankapiotp/bbvaes"), "application/x-www-form-urlencoded");
+            l_oReply = TestHttp.Send("GET", l_oReply.Headers["Location"], null, null);
+            Assert.Equal(302, l_oReply.Status);
+            Assert.Equal(m_oHost.Url + "/WIDGETS/PAYINSTANT/#/?result=OK&ticket=" + l_strTicket + "&bank=BBVAES", l_oReply.Headers["Location"]);
+
+            Dictionary<string, object> l_dicResult = (Dictionary<string, object>)m_oHost.Pay("payvalidunitinst", new { bank = "BBVAES", auth = l_strOtp, trn = l_strTrn })["result"];
+            Assert.Equal(true, l_dicResult["created"]);
+            Assert.Equal("Transfer created", l_dicResult["desc"]);
+        }
+
+        /// <summary>
+        /// An instant payment through the Natixis API: InitBankApiToken takes a token of the bank and sends it to the
+        /// payment widget (302); PayPostUnitInst posts the signed pain.001 and PayValidUnitInst reads its status,
+        /// accepted.
+        /// </summary>
+        [Fact]
+        public void InstantPayment_Natixis()
+        {
+            TestHttp.Reply l_oReply = TestHttp.Send("GET", m_oHost.Url + "/DTSPAY/initbankapitoken/natixis", null, null);
+            Assert.Equal(302, l_oReply.Status);
+            Match l_oCode = Regex.Match(l_oReply.Headers["Location"], "^" + Regex.Escape(m_oHost.Url + "/WIDGETS/PAYINSTANT/#/") + ".*&code=([^&]+)&bank=NATIXIS$");
+            Assert.True(l_oCode.Success, l_oReply.Headers["Location"]);
+
+            string l_strTrn = m_Trn("FR7630007000111234567890144", "FR7630006000011234567890189");
+            string l_strInit = (string)m_oHost.Pay("paypostunitinst", new { bank = "NATIXIS", code = Uri.UnescapeDataString(l_oCode.Groups[1].Value), trn = l_strTrn, redirecturladdon = "NO" })["data"];
+            Dictionary<string, object> l_dicResult = (Dictionary<string, object>)m_oHost.Pay("payvalidunitinst", new { bank = "NATIXIS", auth = l_strInit, trn = l_strTrn })["result"];
+            Assert.Equal(true, l_dicResult["created"]);
+            Assert.NotEqual("", l_dicResult["opeid"]);
+        }
+
+        /// <summary>An instant transfer of 125.50 EUR between two accounts, as the payment widget sends it (base64 JSON).</summary>
+        private static string m_Trn(string p_strDebtorAcct, string p_strCreditorAcct)
+        {
+            return Convert.ToBase64String(Encoding.UTF8.GetBytes(new JavaScriptSerializer().Serialize(new
+            {
+                transaction = new
+                {
+                    DebtorName = "Debtor SA", DebtorAddressLine1 = "1 rue A", DebtorAddressLine2 = "Paris", DebtorCountryCode = "FR", DebtorAcctId = p_strDebtorAcct, DebtorAgentBIC = "BANKFRPPXXX",
+                    CreditorName = "Supplier SARL", CreditorAddressLine1 = "2 rue B", CreditorAddressLine2 = "Lyon", CreditorCountryCode = "FR", CreditorAcctId = p_strCreditorAcct,
+                    CreditorAgtBIC = "AGRIFRPPXXX", TransactionReference = "INST1", TransactionAmount = 125.50m, TransactionTransfertCurrency = "EUR", TransactionReason = "Invoice 1"
+                }
+            })));
         }
 
         /// <summary>

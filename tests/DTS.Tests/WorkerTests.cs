@@ -1,4 +1,5 @@
 using System;
+using System.Collections.Generic;
 using System.Data.Odbc;
 using System.IO;
 using System.IO.Compression;
@@ -95,9 +96,10 @@ namespace DTS.Tests
         }
 
         /// <summary>
-        /// A bank file dropped in the folder of an active workflow with anti-fraud control is stored (status 10, the
-        /// reference of its name kept) and tied to the workflow's procedure: one TRANSACTION control of the file per
-        /// task, queued for the payment task III, the file in control (18) until that task ends it.
+        /// A CFONB 160 bank file dropped in the folder of an active workflow with anti-fraud control is stored (status
+        /// 10, the reference of its name kept), its transactions read by the format engine (DTSAFBANKFILECP) and tied
+        /// to the workflow's procedure: one TRANSACTION control of the file per task, queued for the payment task III,
+        /// the file in control (18) until that task ends it.
         /// </summary>
         [Fact]
         public void DroppedBankFile_IsStoredAndTiedToItsWorkflowProcedure()
@@ -109,11 +111,14 @@ namespace DTS.Tests
 
             string l_strFolder = Path.Combine(m_oHost.Run, "afbkfiles", "WG1", "AFIN", "VIR_160");
             Directory.CreateDirectory(l_strFolder);
-            File.WriteAllText(Path.Combine(l_strFolder, "[PAYJOB42]transfers.txt"), "0302 transfer to control\r\n");
+            File.WriteAllText(Path.Combine(l_strFolder, "[PAYJOB42]transfers.txt"), PayJobHost.Cfonb160(new[] { "TRF1", "Supplier A", "300060000112345678901", "12550", "" },
+                new[] { "TRF2", "Supplier B", "111110000112345678901", "700", "" }));
 
             Assert.Equal("1", m_oHost.WaitFor("1", "SELECT COUNT(*) FROM DTSAFBANKFILE WHERE EXTREFPOST = 'PAYJOB42'"));
             Assert.Empty(Directory.GetFiles(l_strFolder));
             string l_strFileId = Convert.ToString(m_oHost.Scalar("SELECT FILE_ID FROM DTSAFBANKFILE WHERE EXTREFPOST = 'PAYJOB42'")).Trim();
+            Assert.Equal("1:1:TRF1:Supplier A:300060000112345678901:125.500000:EUR:" + PayJobHost._ACCOUNT_ + "|1:2:TRF2:Supplier B:111110000112345678901:7.000000:EUR:" + PayJobHost._ACCOUNT_,
+                         Convert.ToString(m_oHost.Scalar("SELECT GROUP_CONCAT(CONCAT_WS(':', HPNUM, POSITION, CTL_REF_TRANS, CREDITOR_NAME, CREDITOR_ACCOUNT, CTL_MONTANT, CTL_DEVISE, CTL_CPTDEBIT) ORDER BY POSITION SEPARATOR '|') FROM DTSAFBANKFILECP WHERE FILE_ID = ?", l_strFileId)));
 
             Assert.Equal("1", m_oHost.WaitFor("1", "SELECT COUNT(*) FROM DTSAFPROC_EXEC E, DTSPAYPROC P WHERE E.IDPROC = P.IDPROC AND P.LABEL = 'BLACK LIST' AND E.CTRLAF = 1 AND E.FILE_ID = ?", l_strFileId));
             string l_strRequest = Convert.ToString(m_oHost.Scalar("SELECT J.REQUEST FROM DTSAFJOB J, DTSAFPROC_EXEC_HST H WHERE J.IDJOB = H.IDJOB AND J.CTRLTYPE = 'TRANSACTION' AND J.PROVIDER = 'SAGE' AND H.TASKTYPE = 2 AND H.FILE_ID = ?", l_strFileId));
@@ -122,6 +127,35 @@ namespace DTS.Tests
             Assert.Equal("ORIGIN1", l_oCtrl.origin);
             Assert.Equal("2", l_oCtrl.rule);
             Assert.NotEqual("10", Convert.ToString(m_oHost.Scalar("SELECT STATUS FROM DTSAFBANKFILE WHERE FILE_ID = ?", l_strFileId)));
+        }
+
+        /// <summary>
+        /// The notification pass of the anti-fraud workers (AfTasks.ExecNotification) notifies a bank file that came to
+        /// a status awaiting the users (19, control in error) in the same second as the previous pass, after it.
+        /// </summary>
+        [Fact]
+        public void Notification_TakesAStatusSetInTheSecondOfThePreviousPass()
+        {
+            string l_strLog = Path.Combine(m_oHost.Run, "eventlog-ntf");
+            Environment.SetEnvironmentVariable("MONO_EVENTLOG_TYPE", "local:" + l_strLog);
+            Environment.SetEnvironmentVariable("XDLO_DATALINKS", Path.Combine(m_oHost.Run, "datalinks.xml"));
+            string l_strFileId = Guid.NewGuid().ToString().ToUpperInvariant();
+            m_oHost.Scalar("INSERT INTO DTSPAYWORKFLOW (STATUS, FMTFORMAT, LABEL, VPNAME, WORKGROUP, BASEFOLDER, CTRLAF) VALUES (0, 'VIR_160', 'NTF WORKFLOW', 'ORIGIN1', 'WG1', 'NTF', 1)");
+            m_oHost.Scalar("INSERT INTO DTSAFBANKFILE (FILE_ID, STATUS, STATUS_DATE, DATECREA, VPNAME, IDWF) SELECT ?, 18, NOW(), NOW(), 'ORIGIN1', IDWF FROM DTSPAYWORKFLOW WHERE LABEL = 'NTF WORKFLOW'", l_strFileId);
+            TorsaTo.AfTasks.AfAsyncUser = "XRT";
+            List<string> l_lstWorkGroups = new List<string>();
+            TorsaTo.AfTasks.GetListOfWorkGroup(ref l_lstWorkGroups, "");
+            TorsaTo.AfTasks l_oTasks = new TorsaTo.AfTasks();
+            l_oTasks.ExecNotification("WG1");
+
+            // A pass early in a second, the status set in that second, the next pass a second later
+            Thread.Sleep(1100 - DateTime.Now.Millisecond);
+            l_oTasks.ExecNotification("WG1");
+            m_oHost.Scalar("UPDATE DTSAFBANKFILE SET STATUS = 19, STATUS_DATE = NOW() WHERE FILE_ID = ?", l_strFileId);
+            Thread.Sleep(1000);
+            l_oTasks.ExecNotification("WG1");
+
+            Assert.Contains(Directory.GetFiles(l_strLog, "*.log", SearchOption.AllDirectories), f => File.ReadAllText(f).Contains("bank file [" + l_strFileId + "] status [19]"));
         }
 
         /// <summary>

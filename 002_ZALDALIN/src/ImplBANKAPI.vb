@@ -466,8 +466,8 @@ Public Class ImplBANKAPI
                 End If
 
 
-                ' The response body is not read; only the Location header is kept. The token
-                ' (p_strCode) and the GUID are echoed so ImplSendPayValidRequest can rebuild the
+                ' The response body is not read; only the Location header is kept, and the response
+                ' is closed to free its connection. The token (p_strCode) and the GUID are echoed so ImplSendPayValidRequest can rebuild the
                 ' status call. A missing Location header dereferences Nothing and surfaces as
                 ' [100001].
                 strRet = JsonToBase64("{" &
@@ -475,6 +475,7 @@ Public Class ImplBANKAPI
                                       """code"":""" & p_strCode & """," &
                                       """guid"":""" & _requestguid & """" &
                                       "}")
+                _res.Close()
             Else
                 RaiseComException("PROFIL BANK [" & p_strBank & "] NOT IMPLEMENTED.")
             End If

@@ -476,9 +476,9 @@ namespace DTS.Tests
         }
 
         /// <summary>
-        /// An instant payment through the Natixis API: InitBankApiToken takes a token of the bank and sends it to the
+        /// Instant payments through the Natixis API: InitBankApiToken takes a token of the bank and sends it to the
         /// payment widget (302); PayPostUnitInst posts the signed pain.001 and PayValidUnitInst reads its status,
-        /// accepted.
+        /// accepted; the next payments of the server, one from an account that is not the client's, are rejected.
         /// </summary>
         [Fact]
         public void InstantPayment_Natixis()
@@ -493,6 +493,15 @@ namespace DTS.Tests
             Dictionary<string, object> l_dicResult = (Dictionary<string, object>)m_oHost.Pay("payvalidunitinst", new { bank = "NATIXIS", auth = l_strInit, trn = l_strTrn })["result"];
             Assert.Equal(true, l_dicResult["created"]);
             Assert.NotEqual("", l_dicResult["opeid"]);
+
+            for (int i = 0; i < 2; i++)
+            {
+                l_strTrn = m_Trn("FR7610107001011234567890129", "FR7630006000011234567890189");
+                l_strInit = (string)m_oHost.Pay("paypostunitinst", new { bank = "NATIXIS", code = Uri.UnescapeDataString(l_oCode.Groups[1].Value), trn = l_strTrn, redirecturladdon = "NO" })["data"];
+                l_dicResult = (Dictionary<string, object>)m_oHost.Pay("payvalidunitinst", new { bank = "NATIXIS", auth = l_strInit, trn = l_strTrn })["result"];
+                Assert.Equal(false, l_dicResult["created"]);
+                Assert.Equal("AC01 - Debtor account unknown", l_dicResult["desc"]);
+            }
         }
 
         /// <summary>An instant transfer of 125.50 EUR between two accounts, as the payment widget sends it (base64 JSON).</summary>

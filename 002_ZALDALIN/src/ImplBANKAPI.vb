@@ -467,9 +467,9 @@ Public Class ImplBANKAPI
 
 
                 ' The response body is not read; only the Location header is kept, and the response
-                ' is closed to free its connection. The token (p_strCode) and the GUID are echoed so ImplSendPayValidRequest can rebuild the
-                ' status call. A missing Location header dereferences Nothing and surfaces as
-                ' [100001].
+                ' is closed to free its connection. The token (p_strCode) and the GUID are echoed so
+                ' ImplSendPayValidRequest can rebuild the status call. A missing Location header
+                ' dereferences Nothing and surfaces as [100001].
                 strRet = JsonToBase64("{" &
                                       """location"":""" & _res.Headers("Location").ToString & """," &
                                       """code"":""" & p_strCode & """," &

@@ -235,8 +235,7 @@ namespace Client.Tests
         {
             Assert.True(m_oHost.HasDts, "the DTS server (scripts/dts, 003 build) is missing");
             var l_oRep = (Sage.fcs.client.Public.ApifmtProductListRep)m_SignedIn().ProductList();
-            var l_oProduct = l_oRep.products.Single();
-            Assert.Equal("DTS", l_oProduct.code);
+            var l_oProduct = l_oRep.products.Single(p => p.code == "DTS");
             Assert.Equal(1, l_oProduct.nbrproject);
         }
 

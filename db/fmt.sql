@@ -74,3 +74,9 @@ INSERT INTO FMTWORK (PROJECTID, NAME, DESCRIPTION) VALUES (1, 'CAMT053_2_NEXTBKM
 INSERT INTO FMTPRODUCT (ID, NAME, DESCRIPTION) VALUES (100, 'U2', 'U2');
 INSERT INTO FMTPROJECT (ID, PRODUCTID, NAME, DESCRIPTION) VALUES (100, 100, 'FILES', 'U2 files');
 INSERT INTO FMTWORK (PROJECTID, NAME, DESCRIPTION) VALUES (100, 'FILE_GENERATION', 'File generation for U2');
+
+-- The anti-fraud bank files (product RALMEDEX, one project per format): the work DEMAT reads the transactions of a
+-- bank file of the format (AfTasks.ExecDematBankFile), DelRejet writes a link file of some of them (MANAGEFILE), here
+-- for the CFONB 160 transfers (VIR_160).
+INSERT INTO FMTPROJECT (ID, PRODUCTID, NAME, DESCRIPTION) VALUES (301, 3, 'VIR_160', 'VIR_160');
+INSERT INTO FMTWORK (ID, PROJECTID, NAME, DESCRIPTION) VALUES (301, 301, 'DEMAT', 'DEMAT'), (302, 301, 'DelRejet', 'DelRejet');

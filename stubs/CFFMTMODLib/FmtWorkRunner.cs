@@ -11,8 +11,9 @@
 // An input with no output named gives "<input>.out" and the error file "<input>.ERR". Each output receives the
 // first input as it is, a PDF of its text, or the text of the selected rows / arguments. The work
 // RALMEDEX/DTSPAY/JSONPYSXA_TO_XMLPYDTS converts for real (JsonPaymentToXml), as do the works
-// CAMT053/CAMT054/PAIN002_2_NEXTBKMVT, which write "<output>.0", "<output>.1", … (IsoXmlToJson), and the work
-// DBDTSACCTSTMT_TO_MT940, which writes the selected statements and their entries as MT940 (DbStmtToMt940).
+// CAMT053/CAMT054/PAIN002_2_NEXTBKMVT, which write "<output>.0", "<output>.1", … (IsoXmlToJson), the work
+// DBDTSACCTSTMT_TO_MT940, which writes the selected statements and their entries as MT940 (DbStmtToMt940), and the
+// works DEMAT and DelRejet of the CFONB 160 transfer files (VIR_160), their transactions and link files (Cfonb160).
 using System;
 using System.Collections.Generic;
 using System.Globalization;
@@ -207,6 +208,10 @@ namespace CFFMTMODLib
             {
                 int l_iCount = DbStmtToMt940.Convert(p_oDb, m_strWhere, m_lstOutputs[0]);
                 m_AddTrace(l_iCount + " statement(s) written to [" + m_lstOutputs[0] + "].");
+            }
+            else if (Cfonb160.Handles(m_strProject, m_strWork) && m_lstInputs.Count > 0 && m_lstOutputs.Count > 0)
+            {
+                m_AddTrace(Cfonb160.Run(m_strWork, m_lstInputs[0], m_lstInputs.Count > 1 ? m_lstInputs[m_lstInputs.Count - 1] : null, m_lstOutputs[0]));
             }
             else
             {

@@ -80,16 +80,22 @@ namespace CFFMTMODLib
             m_Element(p_oXml, "payor_name", m_Value(p_oTrn, "DebtorName1"));
             m_Group(p_oXml, "payor_infos", "payor_countrycode", m_Value(p_oTrn, "DebtorCountryCode"));
             m_Element(p_oXml, "orderingcustomer_name", m_Value(p_oTrn, "InitiatingPartyName"));
+            // The ordering customer is registered by the import from its infos element: written with its name.
             m_Group(p_oXml, "orderingcustomer_infos",
+                "", m_Value(p_oTrn, "InitiatingPartyName"),
                 "orderingcustomer_nationalId", m_Value(p_oTrn, "InitiatingPartyNationalId"),
                 "orderingcustomer_country", m_Value(p_oTrn, "InitiatingPartyCountryCode"));
             m_Element(p_oXml, "issuingbank_name", m_Value(p_oTrn, "IssuingAgentBIC"));
             m_Group(p_oXml, "issuingbank_infos", "issuingbank_BIC", m_Value(p_oTrn, "IssuingAgentBIC"));
-            m_Element(p_oXml, "debited_account", m_Value(p_oTrn, "DebtorAcctId"));
-            m_Group(p_oXml, "debited_account_infos", "debited_account_accttype", m_AcctType(m_Value(p_oTrn, "DebtorAcctType")));
+            // An IBAN is written in its parts: country (of the bank), check digits (IBAN key), account (BBAN).
+            string[] l_arrDebtor = m_IbanParts(m_Value(p_oTrn, "DebtorAcctId"), m_Value(p_oTrn, "DebtorAcctType"), m_Value(p_oTrn, "DebtorAcctCountryCode"));
+            m_Element(p_oXml, "debited_account", l_arrDebtor[2]);
+            m_Group(p_oXml, "debited_account_infos",
+                "debited_account_accttype", m_AcctType(m_Value(p_oTrn, "DebtorAcctType")),
+                "debited_account_IBANkey", l_arrDebtor[1]);
             m_Group(p_oXml, "payor_bank",
                 "payor_bank_bic", m_Value(p_oTrn, "DebtorAgentBIC"),
-                "payor_bank_countrycode", m_Value(p_oTrn, "DebtorAcctCountryCode"));
+                "payor_bank_countrycode", l_arrDebtor[0]);
             m_Element(p_oXml, "beneficiary_name", m_Value(p_oTrn, "BeneficiaryName"));
             m_Element(p_oXml, "beneficiary_identification_code", m_Value(p_oTrn, "CreditorCode"));
             m_Group(p_oXml, "beneficiary_infos", "beneficiary_countrycode", m_Value(p_oTrn, "BeneficiaryCountryCode"));
@@ -99,12 +105,14 @@ namespace CFFMTMODLib
                 "identification_code", m_Value(p_oTrn, "CreditorCode"),
                 "payee_name", m_Value(p_oTrn, "CreditorName"),
                 "country_code", m_Value(p_oTrn, "CreditorCountryCode"));
+            string[] l_arrCreditor = m_IbanParts(m_Value(p_oTrn, "CreditorAcctId"), m_Value(p_oTrn, "CreditorAcctType"), m_Value(p_oTrn, "CreditorAgtCountryCode"));
             m_Group(p_oXml, "payee_account",
-                "local_account_identifier", m_Value(p_oTrn, "CreditorAcctId"),
+                "local_account_identifier", l_arrCreditor[2],
+                "IBAN_key", l_arrCreditor[1],
                 "identifier_type", m_AcctType(m_Value(p_oTrn, "CreditorAcctType")));
             m_Group(p_oXml, "payee_bank",
                 "BIC_code", m_Value(p_oTrn, "CreditorAgtBIC"),
-                "country_code", m_Value(p_oTrn, "CreditorAgtCountryCode"));
+                "country_code", l_arrCreditor[0]);
             p_oXml.WriteEndElement();
             p_oXml.WriteEndElement();
 
@@ -156,6 +164,17 @@ namespace CFFMTMODLib
             return p_strType;
         }
 
+        /// <summary>
+        /// (bank country, IBAN key, account) of an account: for an IBAN (type 1) its country (when none is given),
+        /// check digits and BBAN; else (given country, "", account).
+        /// </summary>
+        private static string[] m_IbanParts(string p_strAcctId, string p_strType, string p_strCountry)
+        {
+            if (p_strType == "1" && p_strAcctId.Length > 4)
+                return new string[] { p_strCountry.Length > 0 ? p_strCountry : p_strAcctId.Substring(0, 2), p_strAcctId.Substring(2, 2), p_strAcctId.Substring(4) };
+            return new string[] { p_strCountry, "", p_strAcctId };
+        }
+
         /// <summary>ddMMyyyy as yyyy-MM-dd; any other text is kept as it is.</summary>
         private static string m_Date(string p_strDate)
         {
@@ -181,7 +200,10 @@ namespace CFFMTMODLib
                 p_oXml.WriteElementString(p_strName, p_strValue);
         }
 
-        /// <summary>Writes element p_strName holding the given (name, value) pairs, when one value is not empty.</summary>
+        /// <summary>
+        /// Writes element p_strName holding the given (name, value) pairs, when one value is not empty (a pair with
+        /// no name only counts for that).
+        /// </summary>
         private static void m_Group(XmlWriter p_oXml, string p_strName, params string[] p_arrNameValues)
         {
             bool l_bAny = false;
@@ -192,7 +214,8 @@ namespace CFFMTMODLib
 
             p_oXml.WriteStartElement(p_strName);
             for (int i = 0; i + 1 < p_arrNameValues.Length; i += 2)
-                m_Element(p_oXml, p_arrNameValues[i], p_arrNameValues[i + 1]);
+                if (p_arrNameValues[i].Length > 0)
+                    m_Element(p_oXml, p_arrNameValues[i], p_arrNameValues[i + 1]);
             p_oXml.WriteEndElement();
         }
     }

@@ -581,8 +581,8 @@ Partial Public Class TOOLS
 
     ''' <summary>
     ''' Copies the current row of p_oRs into p_htValues (column → value, DBNull as "", dates as
-    ''' MM/dd/yyyy HH:mm:ss) and the column types into p_htTypes (STRING, INTEGER, DATE), both keyed
-    ''' by the upper-case column name. p_iRow, the row number of the caller's loop, changes nothing.
+    ''' MM/dd/yyyy, with HH:mm:ss unless at midnight, as a date converts to text) and the column
+    ''' types into p_htTypes (STRING, INTEGER, DATE), both keyed by the upper-case column name. p_iRow, the row number of the caller's loop, changes nothing.
     ''' </summary>
     Public Sub SetDataToHash(ByRef p_htValues As Hashtable, ByRef p_htTypes As Hashtable, ByRef p_oRs As ADODB.Recordset, ByVal p_iRow As Integer)
         For l_iI As Integer = 0 To p_oRs.Fields.Count - 1
@@ -592,7 +592,7 @@ Partial Public Class TOOLS
             If l_objVal Is Nothing OrElse IsDBNull(l_objVal) Then
                 l_strVal = ""
             ElseIf TypeOf l_objVal Is Date Then
-                l_strVal = CDate(l_objVal).ToString("MM/dd/yyyy HH:mm:ss", Globalization.CultureInfo.InvariantCulture)
+                l_strVal = CDate(l_objVal).ToString(If(CDate(l_objVal).TimeOfDay = TimeSpan.Zero, "MM/dd/yyyy", "MM/dd/yyyy HH:mm:ss"), Globalization.CultureInfo.InvariantCulture)
             Else
                 l_strVal = l_objVal.ToString().Trim()
             End If

@@ -134,6 +134,19 @@ CREATE TABLE ECHEANCE (
   VPNAME VARCHAR(128)
 );
 
+-- DTSPAYSetTabEnv(type, where, rule, entity, ''): the text of the subquery of the transactions a remittance is made of
+-- (CONSTITUTE.CreateRemise splices it as "(<text>) TABENV ... VIR.IDTRSVIR = TABENV.IDTRSVIR"): the IDTRSVIR of the
+-- entity's transactions of that type (1 vts .. 6 prelev) left ready by the import check (status 1), filtered by the
+-- caller's where text on the aliases VIR (DTSPAYVIR) and CPTE (DTSPAYCPTE, the debited account).
+DELIMITER //
+CREATE FUNCTION DTSPAYSetTabEnv(p_type INT, p_where VARCHAR2, p_req INT, p_vpname VARCHAR2, p_other VARCHAR2) RETURN VARCHAR2 DETERMINISTIC AS
+BEGIN
+  RETURN 'SELECT VIR.IDTRSVIR FROM DTSPAYVIR VIR, DTSPAYCPTE CPTE ' || p_where || ' AND VIR.VPNAME = ''' ||
+    REPLACE(p_vpname, '''', '''''') || ''' AND VIR.VIR_TYPE = ' || p_type || ' AND VIR.STATUS = 1';
+END;
+//
+DELIMITER ;
+
 -- The library reads the DTS tables under their bare names too (VIR for DTSPAYVIR, BENEF for DTSPAYBENEF, ...):
 -- each bare name is a view of its DTS table, so both show the same rows.
 CREATE VIEW VIR AS SELECT * FROM DTSPAYVIR;

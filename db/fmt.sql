@@ -51,3 +51,17 @@ CREATE TABLE FMTTASK (
   OPTIONS     VARCHAR(255),
   PRIMARY KEY (WORKID, TASKNUM)
 );
+
+-- The works of the payment file generation (ZALDALIN CONSTITUTE.GeneratePayFile; stand-in: PayFileWork): per payment
+-- type the intermediate file of the transactions, DTS/DTSPAY/DB_TO_PAYFILE_<type> (DOM and INT: treasury, VDOM, VINT,
+-- PREL), and the payment file of an intermediate file, DTS/DTSPAY/PAYFILE, that a payment profile names (variables
+-- Vtformatproject / Vtformatwork, Vdformat..., Viformat..., Prformat...).
+INSERT INTO FMTPRODUCT (ID, NAME, DESCRIPTION) VALUES (4, 'DTS', 'Data transfer');
+INSERT INTO FMTPROJECT (ID, PRODUCTID, NAME, DESCRIPTION) VALUES (100, 4, 'DTSPAY', 'Payment files');
+INSERT INTO FMTWORK (ID, PROJECTID, NAME, DESCRIPTION) VALUES
+  (100, 100, 'DB_TO_PAYFILE_DOM', 'Domestic treasury transfers to generate'),
+  (101, 100, 'DB_TO_PAYFILE_INT', 'International treasury transfers to generate'),
+  (102, 100, 'DB_TO_PAYFILE_VDOM', 'Domestic transfers to generate'),
+  (103, 100, 'DB_TO_PAYFILE_VINT', 'International transfers to generate'),
+  (104, 100, 'DB_TO_PAYFILE_PREL', 'Direct debits to generate'),
+  (105, 100, 'PAYFILE', 'Payment file');

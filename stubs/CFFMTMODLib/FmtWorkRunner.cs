@@ -11,7 +11,8 @@
 // An input with no output named gives "<input>.out" and the error file "<input>.ERR". Each output receives the
 // first input as it is, a PDF of its text, or the text of the selected rows / arguments. The work
 // RALMEDEX/DTSPAY/JSONPYSXA_TO_XMLPYDTS converts for real (JsonPaymentToXml), as do the works
-// CAMT053/CAMT054/PAIN002_2_NEXTBKMVT, which write "<output>.0", "<output>.1", … (IsoXmlToJson).
+// CAMT053/CAMT054/PAIN002_2_NEXTBKMVT, which write "<output>.0", "<output>.1", … (IsoXmlToJson), and the payment file
+// works: DTS/DTSPAY/DB_TO_PAYFILE_<type> and a final work given their intermediate file (PayFileWork).
 using System;
 using System.Collections.Generic;
 using System.Globalization;
@@ -34,6 +35,7 @@ namespace CFFMTMODLib
         private List<string> m_lstOutputDirs = new List<string>();
         private List<string> m_lstLinkFiles = new List<string>();
         private List<string> m_lstArgs = new List<string>();
+        private List<string> m_lstTokens;
         private string m_strErrFile = null;
         private bool m_bPrint = false;
         private string m_strWhere = null;
@@ -58,7 +60,8 @@ namespace CFFMTMODLib
             m_strWork = p_strWork ?? "";
             m_AddTrace("Work [" + m_strProduct + "/" + m_strProject + "/" + m_strWork + "] started.");
 
-            foreach (string l_strToken in m_SplitArgs(p_strCmdLine ?? ""))
+            m_lstTokens = m_SplitArgs(p_strCmdLine ?? "");
+            foreach (string l_strToken in m_lstTokens)
                 m_Classify(l_strToken);
 
             if (m_lstInputs.Count > 0)
@@ -201,6 +204,14 @@ namespace CFFMTMODLib
                 m_AddTrace("Input [" + m_lstInputs[0] + "].");
                 int l_iCount = IsoXmlToJson.Convert(m_strWork, m_lstInputs[0], m_lstOutputs[0]);
                 m_AddTrace(l_iCount + " output(s) written to [" + m_lstOutputs[0] + ".0" + (l_iCount > 1 ? " .. ." + (l_iCount - 1) : "") + "].");
+            }
+            else if (PayFileWork.IsIntermediateWork(m_strProduct, m_strProject, m_strWork))
+            {
+                m_AddTrace(PayFileWork.Intermediate(p_oDb, m_strWork, m_lstTokens) + " transaction(s) written to [" + m_lstTokens[1] + "].");
+            }
+            else if (m_lstInputs.Count > 0 && m_lstOutputs.Count > 0 && m_lstLinkFiles.Count > 0 && PayFileWork.IsIntermediateFile(m_lstInputs[0]))
+            {
+                m_AddTrace("Payment file " + PayFileWork.Final(p_oDb, m_lstInputs[0], m_lstOutputs[0], m_lstLinkFiles[0]) + " written to [" + m_lstOutputs[0] + "], its link file to [" + m_lstLinkFiles[0] + "].");
             }
             else
             {

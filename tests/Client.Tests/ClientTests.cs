@@ -237,7 +237,7 @@ namespace Client.Tests
             var l_oRep = (Sage.fcs.client.Public.ApifmtProductListRep)m_SignedIn().ProductList();
             var l_oProduct = l_oRep.products.Single();
             Assert.Equal("DTS", l_oProduct.code);
-            Assert.Equal(1, l_oProduct.nbrproject);
+            Assert.Equal(2, l_oProduct.nbrproject);
         }
 
         [Fact]
@@ -263,8 +263,7 @@ namespace Client.Tests
             ProjectListReq l_oReq = new ProjectListReq();
             l_oReq.product = "DTS";
             var l_oRep = (Sage.fcs.client.Public.ProjectListRep)m_SignedIn().ProjectList(l_oReq);
-            var l_oProject = l_oRep.projects.Single();
-            Assert.Equal("SCTDOM", l_oProject.code);
+            var l_oProject = l_oRep.projects.Single(p => p.code == "SCTDOM");
             Assert.Equal("SCT", l_oProject.family.code);
             Assert.Equal(1, l_oProject.nbrwork);
         }

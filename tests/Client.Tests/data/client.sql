@@ -1,6 +1,6 @@
 -- Test data of the client library and its tester (loaded into database fcs after tests/SCAS.Tests/data/wg1.sql):
 -- the fixed sign-in of the tester, RALDEVIO / RALDEVIO (salted PBKDF2 as UMAPILib keeps it), of workgroup UNICODE
--- (same database as WG1), licences, a transcoding table and a format catalogue with product DTS, project SCTDOM.
+-- (same database as WG1), licences, a transcoding table and a format catalogue with project SCTDOM of product DTS.
 INSERT INTO UM_USERS (USER_CODE, DESCRIPTION, EMAIL, ACTIVE, VIRTUAL, SECURITY_LEVEL, AUTHENTICATION_TYPE, IS_DEFAULT_PASSWORD, PASSWORD_SALT, PASSWORD_HASH, PASSWORD_DATE)
 VALUES ('RALDEVIO', 'Tester', 'raldevio@fcs.test', '1', 0, 1, 0, 0, 'UkFMREVWSU8tc2FsdC0wMQ==', 'UnSqdXkwy6y+z6bu7vC1/xkRXAoGB2tSksiv3fbKKZg=', NOW());
 INSERT INTO UM_USER_PROFILES (USER_CODE, PROFILE_CODE) VALUES ('RALDEVIO', 'ADMIN');
@@ -17,11 +17,10 @@ INSERT INTO XC_COLUMNS (ID_TABLE, ID_COLUMN, NOM, SENS) VALUES (1, 1, 'CODE', 1)
 INSERT INTO XC_COLUMNS (ID_TABLE, ID_COLUMN, NOM, SENS) VALUES (1, 2, 'LABEL', 0);
 
 INSERT INTO FMTPRODUCT (ID, NAME, DESCRIPTION) VALUES (1, 'ADMIN', 'Administration');
-INSERT INTO FMTPRODUCT (ID, NAME, DESCRIPTION) VALUES (2, 'DTS', 'Data transfer');
 INSERT INTO FMTFAMTYPE (ID, NAME, DESCRIPTION) VALUES (1, 'SCT', 'SEPA credit transfer');
 INSERT INTO FMTFORMAT (ID, NAME, DESCRIPTION) VALUES (1, 'PAIN001', 'Credit transfer initiation');
 INSERT INTO FMTPROJECT (ID, PRODUCTID, NAME, DESCRIPTION, LICENCE, PRJTYPE, FAMILYID, FORMATID, ORIGINID)
-VALUES (1, 2, 'SCTDOM', 'Domestic credit transfers', '', 1, 1, 1, 0);
+VALUES (1, 4, 'SCTDOM', 'Domestic credit transfers', '', 1, 1, 1, 0);
 INSERT INTO FMTWORK (ID, PROJECTID, NAME, DESCRIPTION, EXENAME, ORIGINID, WORKTYPE, VERSION)
 VALUES (1, 1, 'SCT_VISU', 'Credit transfer view', 'clint.exe', 0, 1, '1.0');
 INSERT INTO FMTTASK (WORKID, TASKNUM, NAME, PARAM, OPTIONS) VALUES (1, 0, 'SCT_VISU', '-view', '');

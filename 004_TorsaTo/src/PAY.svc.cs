@@ -318,7 +318,7 @@ namespace TorsaTo
                                                             objRecordSet["RECDATE"],
                                                             "}",
                                                             strActionExit,
-                                                            (objRecordSet["FILEERROR"] != DBNull.Value) ? HttpUtility.JavaScriptStringEncode((string)objRecordSet["FILEERROR"]) : ""
+                                                            (!DBNull.Value.Equals(objRecordSet["FILEERROR"])) ? HttpUtility.JavaScriptStringEncode((string)objRecordSet["FILEERROR"]) : ""
                                                             );
 
                                         if (!bolRecordWrittem)
@@ -432,10 +432,10 @@ namespace TorsaTo
 						
 						        swFile.Write("{0}\"idfic\":\"{1}\",\"idrm\":\"{2}\",\"idtrn\":\"{3}\",\"reftrn\":\"{4}\",\"statustrn\":\"{5}\",\"status_datetrn\":\"{6}\"{7}",
 								(!bolTrnWrittem) ? "{" : ",{",
-								(bolRecordWrittem && objRecordSet["IDFIC"] != DBNull.Value) ? objRecordSet["IDFIC"] : "",
-								(objRecordSet["IDREMISE"] != DBNull.Value) ? objRecordSet["IDREMISE"] : "",
+								(bolRecordWrittem && !DBNull.Value.Equals(objRecordSet["IDFIC"])) ? objRecordSet["IDFIC"] : "",
+								(!DBNull.Value.Equals(objRecordSet["IDREMISE"])) ? objRecordSet["IDREMISE"] : "",
 								objRecordSet["IDTRSVIR"],
-								(objRecordSet["REFERENCE"] != DBNull.Value) ? HttpUtility.JavaScriptStringEncode(objRecordSet["REFERENCE"]) : "",
+								(!DBNull.Value.Equals(objRecordSet["REFERENCE"])) ? HttpUtility.JavaScriptStringEncode(objRecordSet["REFERENCE"]) : "",
 								strTrnStatus,
 								objRecordSet["STATUS_DATE"],
                                 "}");
@@ -466,11 +466,11 @@ namespace TorsaTo
                                     if (bolTrnWrittem) {
                                         while (!objRecordSet.EOF)
                                         {
-                                            strAppErrorLibelle = m_GetAppError((objRecordSet["VIRTMPERROR"] != DBNull.Value) ? objRecordSet["VIRTMPERROR"] : "");
+                                            strAppErrorLibelle = m_GetAppError((!DBNull.Value.Equals(objRecordSet["VIRTMPERROR"])) ? objRecordSet["VIRTMPERROR"] : "");
                                             swFile.Write("{0}\"idfic\":\"\",\"idrm\":\"\",\"idtrn\":\"tmpid[{1}]\",\"reftrn\":\"{2}\",\"statustrn\":\"TrnControlError\",\"status_datetrn\":\"{3}\",\"apperr\":\"{4}\"{5}",
                                                                                                             ",{",
                                                                                                             objRecordSet["IDTRSVIR"],
-                                                                                                            (objRecordSet["REFERENCE"] != DBNull.Value) ? HttpUtility.JavaScriptStringEncode(objRecordSet["REFERENCE"]) : "",
+                                                                                                            (!DBNull.Value.Equals(objRecordSet["REFERENCE"])) ? HttpUtility.JavaScriptStringEncode(objRecordSet["REFERENCE"]) : "",
                                                                                                             objRecordSet["STATUS_DATE"],
                                                                                                             HttpUtility.JavaScriptStringEncode(strAppErrorLibelle),
                                                                                                             "}");
@@ -490,11 +490,11 @@ namespace TorsaTo
 
                                         while (!objRecordSet.EOF)
                                         {
-                                            strAppErrorLibelle = m_GetAppError((objRecordSet["VIRTMPERROR"] != DBNull.Value) ? objRecordSet["VIRTMPERROR"] : "");
+                                            strAppErrorLibelle = m_GetAppError((!DBNull.Value.Equals(objRecordSet["VIRTMPERROR"])) ? objRecordSet["VIRTMPERROR"] : "");
                                             swFile.Write("{0}\"idfic\":\"\",\"idrm\":\"\",\"idtrn\":\"tmpid[{1}]\",\"reftrn\":\"{2}\",\"statustrn\":\"TrnControlError\",\"status_datetrn\":\"{3}\",\"apperr\":\"{4}\"{5}",
                                                                                                             (!bolTrnWrittem) ? "{" : ",{",
                                                                                                             objRecordSet["IDTRSVIR"],
-                                                                                                            (objRecordSet["REFERENCE"] != DBNull.Value) ? HttpUtility.JavaScriptStringEncode(objRecordSet["REFERENCE"]) : "",
+                                                                                                            (!DBNull.Value.Equals(objRecordSet["REFERENCE"])) ? HttpUtility.JavaScriptStringEncode(objRecordSet["REFERENCE"]) : "",
                                                                                                             objRecordSet["STATUS_DATE"],
                                                                                                             HttpUtility.JavaScriptStringEncode(strAppErrorLibelle),
                                                                                                             "}");

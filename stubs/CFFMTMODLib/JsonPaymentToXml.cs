@@ -5,7 +5,8 @@
 // TransactionExecutionDate (ddMMyyyy), TransactionReason, TransactionIntraCompanyIndicator,
 // TransactionUrgentIndicator}]}) into the payment_list XML that 002's APRUN.SplitXmlFile and IMP.RecordFromXmlFile
 // read (//payment_list/payment/general/type, general/transaction_category, parties/..., transfer/...,
-// instructions/...). One <payment> per transaction; an element is written only when its value is not empty.
+// instructions/...). One <payment> per transaction; an element is written only when its value is not empty; an IBAN
+// account (AcctType 1) is written in its parts (bank country, IBAN key, BBAN).
 using System;
 using System.Collections.Generic;
 using System.Globalization;

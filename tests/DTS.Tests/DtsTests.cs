@@ -64,8 +64,8 @@ namespace DTS.Tests
         {
             Dictionary<string, object> l_dicRep = m_oHost.Post("DTS/apifmtproductlist", new { }, m_aXrt);
             Assert.Equal(0, TestHttp.Error(l_dicRep));
-            Dictionary<string, object> l_dicProduct = DtsHost.List(l_dicRep, "products").Single();
-            Assert.Equal("BCP", l_dicProduct["code"]);
+            Assert.Equal(new[] { "BCP", "DTS" }, DtsHost.List(l_dicRep, "products").Select(p => (string)p["code"]).OrderBy(c => c).ToArray());
+            Dictionary<string, object> l_dicProduct = DtsHost.List(l_dicRep, "products").Single(p => (string)p["code"] == "BCP");
             Assert.Equal(1, l_dicProduct["nbrproject"]);
         }
 

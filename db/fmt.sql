@@ -80,3 +80,16 @@ INSERT INTO FMTWORK (PROJECTID, NAME, DESCRIPTION) VALUES (100, 'FILE_GENERATION
 -- for the CFONB 160 transfers (VIR_160).
 INSERT INTO FMTPROJECT (ID, PRODUCTID, NAME, DESCRIPTION) VALUES (301, 3, 'VIR_160', 'VIR_160');
 INSERT INTO FMTWORK (ID, PROJECTID, NAME, DESCRIPTION) VALUES (301, 301, 'DEMAT', 'DEMAT'), (302, 301, 'DelRejet', 'DelRejet');
+
+-- The works of the payment file generation (ZALDALIN CONSTITUTE.GeneratePayFile; stand-in: PayFileWork): per payment
+-- type the intermediate file of the transactions, DTS/DTSPAY/DB_TO_PAYFILE_<type> (DOM and INT: treasury, VDOM, VINT,
+-- PREL), and the payment file of an intermediate file, DTS/DTSPAY/PAYFILE, that a payment profile names (variables
+-- Vtformatproject / Vtformatwork, Vdformat..., Viformat..., Prformat...).
+INSERT INTO FMTPROJECT (ID, PRODUCTID, NAME, DESCRIPTION) VALUES (9, 2, 'DTSPAY', 'Payment files');
+INSERT INTO FMTWORK (PROJECTID, NAME, DESCRIPTION) VALUES
+  (9, 'DB_TO_PAYFILE_DOM', 'Domestic treasury transfers to generate'),
+  (9, 'DB_TO_PAYFILE_INT', 'International treasury transfers to generate'),
+  (9, 'DB_TO_PAYFILE_VDOM', 'Domestic transfers to generate'),
+  (9, 'DB_TO_PAYFILE_VINT', 'International transfers to generate'),
+  (9, 'DB_TO_PAYFILE_PREL', 'Direct debits to generate'),
+  (9, 'PAYFILE', 'Payment file');

@@ -7,6 +7,7 @@ using System.Collections.Generic;
 using System.Linq;
 using System.Runtime.CompilerServices;
 using System.ServiceModel;
+using System.ServiceModel.Channels;
 using System.ServiceModel.Description;
 using System.Xml;
 
@@ -59,7 +60,12 @@ namespace CorsEnabledService
                         l_oBinding.MaxBufferPoolSize = int.MaxValue;
                         l_oBinding.ReaderQuotas = XmlDictionaryReaderQuotas.Max;
 
-                        ServiceEndpoint l_oEndpoint = AddServiceEndpoint(l_oContract, l_oBinding, l_oBaseAddress);
+                        // its web encoding reads a JSON request without body as "{}" (EmptyBodyEncoding)
+                        CustomBinding l_oCustomBinding = new CustomBinding(l_oBinding);
+                        int l_iEncoding = l_oCustomBinding.Elements.IndexOf(l_oCustomBinding.Elements.Find<MessageEncodingBindingElement>());
+                        l_oCustomBinding.Elements[l_iEncoding] = new EmptyBodyEncodingBindingElement((MessageEncodingBindingElement)l_oCustomBinding.Elements[l_iEncoding]);
+
+                        ServiceEndpoint l_oEndpoint = AddServiceEndpoint(l_oContract, l_oCustomBinding, l_oBaseAddress);
                         l_oEndpoint.Behaviors.Add(new CorsWebHttpBehavior());
                     }
                 }

@@ -191,13 +191,20 @@ namespace CorsEnabledService
             // An operation that set an error status (403 and its HResult header) before throwing
             // answers with that status and those headers.
             WebOperationContext l_oContext = WebOperationContext.Current;
-            if (l_oContext != null && l_oContext.OutgoingResponse.StatusCode != HttpStatusCode.OK)
+            if (l_oContext != null && l_oContext.OutgoingResponse.StatusCode != HttpStatusCode.OK && l_oContext.OutgoingResponse.StatusCode != 0)
             {
                 HttpResponseMessageProperty l_oResponse = new HttpResponseMessageProperty { StatusCode = l_oContext.OutgoingResponse.StatusCode };
                 foreach (string l_strHeader in l_oContext.OutgoingResponse.Headers.AllKeys)
                 {
                     l_oResponse.Headers[l_strHeader] = l_oContext.OutgoingResponse.Headers[l_strHeader];
                 }
+                p_oFault = Message.CreateMessage(p_oVersion, (string)null);
+                p_oFault.Properties[HttpResponseMessageProperty.Name] = l_oResponse;
+            }
+            // A fault that no other handler answered (thrown by the service's constructor or operation) answers 500.
+            else if (p_oFault == null)
+            {
+                HttpResponseMessageProperty l_oResponse = new HttpResponseMessageProperty { StatusCode = HttpStatusCode.InternalServerError };
                 p_oFault = Message.CreateMessage(p_oVersion, (string)null);
                 p_oFault.Properties[HttpResponseMessageProperty.Name] = l_oResponse;
             }

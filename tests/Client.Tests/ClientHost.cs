@@ -19,6 +19,7 @@ namespace Client.Tests
     {
         public readonly string Run;
         public readonly bool HasDts;
+        public readonly string ScasUrl, ScpsUrl, DtsUrl;
         private readonly int m_iDbPort;
         private Process m_oXvfb = null;
 
@@ -31,6 +32,9 @@ namespace Client.Tests
             Run = Path.Combine(Path.GetTempPath(), "client-tests-" + Guid.NewGuid().ToString("N").Substring(0, 8));
             string l_strDtsBin = Environment.GetEnvironmentVariable("DTS_BIN") ?? Path.Combine(TestEnv.Root, "003_TorsaToService", "bin", "Debug");
             HasDts = File.Exists(Path.Combine(TestEnv.Root, "scripts", "dts")) && File.Exists(Path.Combine(l_strDtsBin, "Sage.SCDTSServer.Service.exe"));
+            ScasUrl = "http://127.0.0.1:" + l_iScas + "/SCAS";
+            ScpsUrl = "http://127.0.0.1:" + l_iScps + "/SCPS";
+            DtsUrl = "http://127.0.0.1:" + l_iDts;
 
             try
             {

@@ -281,6 +281,22 @@ namespace Client.Tests
         }
         #endregion
 
+        #region Servers of one run folder
+        /// <summary>
+        /// The three servers started in one run folder, as scripts/tester starts them, keep each other's data links
+        /// and registry: SCAS signs in to WG2, SCPS gives the version of its assembly under its INSTALLPATH, DTS
+        /// answers a payment call.
+        /// </summary>
+        [Fact]
+        public void ServersOfOneRunFolder_AnswerTogether()
+        {
+            Assert.True(m_oHost.HasDts, "the DTS server (scripts/dts, 003 build) is missing");
+            TestHttp.Login(m_oHost.ScasUrl + "/Auth", "WG2", "XRT", "xrt-pwd");
+            Assert.False(String.IsNullOrEmpty((string)TestHttp.Send("POST", m_oHost.ScpsUrl + "/SCPSHome/productversions", "{}", "application/json").Json["xcs"]));
+            Assert.Equal(0, TestHttp.Error(TestHttp.Post(m_oHost.DtsUrl + "/DTSPAY/payjoblist", new { }, TestHttp.Login(m_oHost.ScasUrl + "/Auth", "WG1", "XRT", "xrt-pwd"))));
+        }
+        #endregion
+
         #region Tester screen
         private static T m_Field<T>(Form1 p_oForm, string p_strName)
         {

@@ -69,6 +69,13 @@ namespace DTS.Tests
             Assert.Equal(1, l_lstProducts.Single(p => (string)p["code"] == "BCP")["nbrproject"]);
         }
 
+        /// <summary>A request that fails in the service (a value it cannot read) answers an error status.</summary>
+        [Fact]
+        public void UnreadableRequest_AnswersAnErrorStatus()
+        {
+            Assert.Equal(500, TestHttp.Send("POST", m_oHost.Url + "/DTSPAY/payjoblist", "{\"pageSize\":\"x\"}", "application/json", m_aXrt).Status);
+        }
+
         [Fact]
         public void PayCopyrightsGet_SignedIn_GivesTheOriginsOfTheSelfWorkingModel()
         {

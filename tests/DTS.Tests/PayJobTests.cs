@@ -179,6 +179,25 @@ namespace DTS.Tests
         }
 
         /// <summary>
+        /// IntFileToPayFile converts the internal file through clint4 (CLINT4_PATH) into the pay file and its link
+        /// file; the usage count (OleDb, which Mono lacks) fails closed with error 10, and the connection it leaves
+        /// behind does not end the server at the next collection (a large request makes one).
+        /// </summary>
+        [Fact]
+        public void IntFileToPayFile_CountFailsClosed_AndTheServerGoesOn()
+        {
+            string l_strReq = new JavaScriptSerializer().Serialize(new { sageid = "XRT", file = PayJobHost.GZipBase64("000042;ACC1;100.00;EUR\r\n"), encodage = "UTF8", linkfile = "link" });
+            for (int i = 0; i < 2; i++)
+            {
+                Dictionary<string, object> l_dicRep = TestHttp.Send("POST", m_oHost.Url + "/DTSPAY/intfiletopayfile", l_strReq, "application/json", m_oHost.Session).Json;
+                Assert.Equal(10, TestHttp.Error(l_dicRep));
+                Assert.Contains("000042;ACC1;100.00;EUR", PayJobHost.GUnzipBase64((string)l_dicRep["file"]));
+            }
+            TestHttp.Send("POST", m_oHost.Url + "/DTSPAY/payjoblist", "{\"filler\":\"" + new string('x', 20000000) + "\"}", "application/json", m_oHost.Session);
+            m_oHost.Pay("payjoblist", new { });
+        }
+
+        /// <summary>
         /// A bulk payment job posted by PayPostTrn is queued (DTSPAYJOB) and taken by the payment task I, which
         /// converts its JSON flow through the format engine (RALMEDEX/DTSPAY/JSONPYSXA_TO_XMLPYDTS) and splits it per
         /// payment type (the original file of the job, DTSPAYORIFILE), imports the transactions (DTSPAYVIR_TMP) and

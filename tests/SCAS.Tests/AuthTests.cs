@@ -36,6 +36,17 @@ namespace SCAS.Tests
             Assert.Equal(64, ((string)l_dicRep["authorization"]).Length);
         }
 
+        /// <summary>
+        /// A POST without body is answered as one of an empty object; the server goes on.
+        /// </summary>
+        [Fact]
+        public void EmptyPost_IsAnsweredAsAnEmptyObject_AndTheServerGoesOn()
+        {
+            Assert.Equal(TestHttp.Send("POST", m_oHost.BaseUrl + "/refreshtokenweb", "{}", "application/json").Status,
+                         TestHttp.Send("POST", m_oHost.BaseUrl + "/refreshtokenweb", "", "application/json").Status);
+            ScasHost.Ok(m_oHost.Post("login", new { workgroup = "WG1", user = "XRT", password = ScasHost.B64("xrt-pwd"), pwdcryptype = "B64" }));
+        }
+
         [Fact]
         public void CheckUser_Base64Password_GoodAndWrong()
         {

@@ -2,13 +2,15 @@ using System;
 using System.Collections;
 using System.Collections.Generic;
 using System.IO;
+using System.Linq;
 
 namespace SCPS.Tests
 {
     /// <summary>
     /// The SCAS and SCPS servers started by scripts/scas-server and scripts/scps-server in one run folder (own
     /// database and HTTP ports, start data of scripts/data/scas and tests/SCPS.Tests/data/sync.sql, profile sync
-    /// every 3 s, XDLO sessions kept 2 s, /verbose), with a directory from scripts/scps-ldap; all stopped on Dispose.
+    /// every 3 s, XDLO sessions kept 2 s, /debug /verbose: errors with their stack in RUN/scps.log), with a directory
+    /// from scripts/scps-ldap; all stopped on Dispose.
     /// </summary>
     public class ScpsHost : IDisposable
     {
@@ -26,7 +28,7 @@ namespace SCPS.Tests
             {
                 Script("scps-ldap", null, "start", Path.Combine(Run, "ldap"), LdapPort.ToString());
                 Script("scas-server", null, "start", Run, "httpsservicehost=" + ScasUrl, "swaggerhost=");
-                Script("scps-server", "/verbose", "start", Run, "httpsservicehost=" + ScpsUrl, "swaggerhost=", "syncprofilesitefrequency=3", "xdloclientsessiontimeout=2");
+                Script("scps-server", "/debug /verbose", "start", Run, "httpsservicehost=" + ScpsUrl, "swaggerhost=", "syncprofilesitefrequency=3", "xdloclientsessiontimeout=2");
             }
             catch (Exception)
             {
@@ -51,6 +53,15 @@ namespace SCPS.Tests
         private static void Script(string p_strScript, string p_strScpsArgs, params string[] p_aArgs)
         {
             TestEnv.Script(p_strScript, new[] { "FCS_DB_PORT", _DB_PORT_.ToString(), "SCAS_EXTRA_DATA", Path.Combine(TestEnv.Root, "tests", "SCPS.Tests", "data", "sync.sql"), "SCPS_ARGS", p_strScpsArgs ?? "" }, p_aArgs);
+        }
+
+        /// <summary>The lines of the server's log (RUN/scps.log) that start with p_strStart.</summary>
+        public string Log(string p_strStart)
+        {
+            using (StreamReader l_oReader = new StreamReader(new FileStream(Path.Combine(Run, "scps.log"), FileMode.Open, FileAccess.Read, FileShare.ReadWrite)))
+            {
+                return string.Join("\n", l_oReader.ReadToEnd().Split('\n').Where(l => l.StartsWith(p_strStart)));
+            }
         }
 
         #region HTTP

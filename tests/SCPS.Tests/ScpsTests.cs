@@ -117,7 +117,7 @@ namespace SCPS.Tests
         public void CheckObjectsLDAP_AgainstTheDirectory_CountsUsersAndGroups()
         {
             Dictionary<string, object> l_dicRep = m_oHost.Post("Rights/checkobjectsldap", new { sLDAPServerHost = "127.0.0.1", iLDAPServerPort = ScpsHost.LdapPort, iLDAPServerCredentialsType = 3, sLDAPServerBaseDN = "dc=fcs,dc=test", sLDAPServerUser = "cn=admin,dc=fcs,dc=test", sLDAPServerPassword = "secret" }, m_aXrt);
-            Assert.Equal(0, TestHttp.Error(l_dicRep));
+            Assert.True(TestHttp.Error(l_dicRep) == 0, m_oHost.Log("CheckObjectsLDAP error"));
             Assert.Equal(3, l_dicRep["iNbUsers"]);
             Assert.Equal(1, l_dicRep["iNbGroups"]);
             Assert.Equal(true, l_dicRep["bGroupMemberOk"]);

@@ -1,10 +1,10 @@
-// Business layer entities shared by the SCAS and SCPS services (also compiled into Sage.SCPSServer).
+// Business layer entities shared by the SCAS and SCPS services (Sage.SCPSServer references them here).
 namespace BLEs
 {
     /// <summary>
     /// Environment of the business layer.
     /// </summary>
-    internal static class Environment
+    public static class Environment
     {
     }
 }
@@ -15,13 +15,13 @@ namespace BLEs.Database
     /// A product's database model: the prefix of its XL_CONFIGURATION applications and the model
     /// version the services expect.
     /// </summary>
-    internal abstract class Product
+    public abstract class Product
     {
         public abstract string ModelPrefix { get; }
         public abstract string ExpectedModelVersion { get; }
     }
 
-    internal class ProductCS : Product
+    public class ProductCS : Product
     {
         public override string ModelPrefix { get { return "CS"; } }
         public override string ExpectedModelVersion { get { return "12.0"; } }

@@ -536,7 +536,7 @@ namespace DTS.Tests
             m_oHost.Post("CYVOVO/afterbanksetconfig", new { servicekey = "SKTEST1", baseurl = TestEnv.StartServers(l_strData), origin = "ORIG1",
                                                             listid = new[] { new { srvc = "bbva", usr = "acme", pwd = Convert.ToBase64String(Encoding.UTF8.GetBytes("s3cret")) } } });
             m_oHost.Post("CYVOVO/afterbankmanagesrvcinfo", new { srvcname = "bbva", productslist = new[] { new { product = "P1", iban = "ES9121000418450200051332" } } });
-            m_oHost.Sql("INSERT INTO XC_TABLES (NOM) VALUES ('RIB_BIC_OWNER_AVBAL');\nINSERT INTO XC_TRANSCO (ID_TABLE, INPUT, OUTPUT) SELECT ID_TABLE, '21000418450200051332|EUR', 'BBVAESMMXXX|ACME' FROM XC_TABLES WHERE NOM = 'RIB_BIC_OWNER_AVBAL';");
+            m_oHost.Sql("INSERT INTO XC_TRANSCO (ID_TABLE, INPUT, OUTPUT) SELECT ID_TABLE, '21000418450200051332|EUR', 'BBVAESMMXXX|ACME' FROM XC_TABLES WHERE NOM = 'RIB_BIC_OWNER_AVBAL';");
 
             string l_strFile = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), "XRT", "xrtintraday.xml");
             string l_strOld = File.Exists(l_strFile) ? File.ReadAllText(l_strFile) : null;

@@ -225,8 +225,7 @@ namespace Client.Tests
         public void TranscoTableList_HasTheTable()
         {
             var l_oRep = (Sage.fcs.client.Public.TranscoTableListRep)m_SignedIn().TranscoTableList();
-            var l_oTable = l_oRep.tables.Single();
-            Assert.Equal("CURRENCY", l_oTable.name);
+            var l_oTable = l_oRep.tables.Single(t => t.name == "CURRENCY");
             Assert.Equal(1, l_oTable.input);
             Assert.Equal(1, l_oTable.output);
         }

@@ -101,13 +101,35 @@ public static class TestEnv
         return Exec("bash", "\"" + Path.Combine(Root, "scripts", p_strScript) + "\" \"" + string.Join("\" \"", p_aArgs) + "\"", p_aEnv);
     }
 
+    private static readonly Random m_oRandom = new Random();
+
+    /// <summary>
+    /// A free port of the loopback below the ephemeral range (which outgoing connections take), whose next port is free
+    /// too: the DTS start puts its outside-API stand-in on the server's port + 1.
+    /// </summary>
     public static int FreePort()
     {
-        var l_oListener = new TcpListener(IPAddress.Loopback, 0);
-        l_oListener.Start();
-        int l_iPort = ((IPEndPoint)l_oListener.LocalEndpoint).Port;
-        l_oListener.Stop();
-        return l_iPort;
+        while (true)
+        {
+            int l_iPort;
+            lock (m_oRandom) l_iPort = m_oRandom.Next(10000, 20000);
+            if (m_IsFree(l_iPort) && m_IsFree(l_iPort + 1)) return l_iPort;
+        }
+    }
+
+    private static bool m_IsFree(int p_iPort)
+    {
+        try
+        {
+            var l_oListener = new TcpListener(IPAddress.Loopback, p_iPort);
+            l_oListener.Start();
+            l_oListener.Stop();
+            return true;
+        }
+        catch (SocketException)
+        {
+            return false;
+        }
     }
 
     /// <summary>Starts the outside-API stand-in on a free port with the data files of p_strDataDir; returns its base URL.</summary>

@@ -16,7 +16,7 @@ Public Class ApSeriesTests
                                                                         "BREAKNOTIF", "1", "GRP1", "treasury", "GRP2", "audit"))
         Dim l_iSecond As Integer = l_oSeries.CreateSerie(Facades2.Values("APLABEL", "Salaries only", "DATATYPE", "1", "APLEVEL", "1", "IDCATLST", l_strCats.Split(","c)(1)))
         TestEnv.Sql("INSERT INTO PAYBATCH (APP_ORI, APP_DESC, STATUS) VALUES ('ERP', 'batch one', 3)")
-        Dim l_lngBatch As Long = CLng(TestEnv.Scalar("SELECT MAX(IDBATCH) FROM PAYBATCH"))
+        Dim l_lngBatch As Long = CLng(TestEnv.Scalar("SELECT MAX(IDBATCH) FROM PAYBATCH WHERE APP_ORI = 'ERP'"))
         TestEnv.Sql("INSERT INTO AP_EXEC (IDAP, IDBATCH, STATUS, ISNOTIFSENT, ISLOCKBY) VALUES (?, ?, 5, 0, 0)", l_iFirst, l_lngBatch)
         TestEnv.Sql("INSERT INTO AP_EXEC_HST (IDAP, IDBATCH, IDTASK, TASKTYPE, STATUS, LABEL, DATE_BEGIN, DATE_END) VALUES (?, ?, 801, 1, 2, 'Enrich', {ts '2024-06-03 10:00:00'}, {ts '2024-06-03 10:01:00'}), " &
                     "(?, ?, 802, 2, 3, 'Control', {ts '2024-06-03 10:02:00'}, NULL)", l_iFirst, l_lngBatch, l_iFirst, l_lngBatch)

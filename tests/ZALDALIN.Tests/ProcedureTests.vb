@@ -5,7 +5,7 @@ Public Class ProcedureTests
 
     Private Shared Function m_Batch(ByVal p_strDesc As String, ByVal p_arrRemises As String()) As Long
         TestEnv.Sql("INSERT INTO PAYBATCH (APP_ORI, APP_DESC, STATUS, REC_DATE) VALUES ('ZTPROC', ?, 2, {ts '2024-05-06 08:00:00'})", p_strDesc)
-        Dim l_lngBatch As Long = CLng(TestEnv.Scalar("SELECT MAX(IDBATCH) FROM PAYBATCH"))
+        Dim l_lngBatch As Long = CLng(TestEnv.Scalar("SELECT MAX(IDBATCH) FROM PAYBATCH WHERE APP_ORI = 'ZTPROC'"))
         For Each l_strRemise As String In p_arrRemises
             If CLng(TestEnv.Scalar("SELECT COUNT(*) FROM REMISE WHERE IDREMISE = ?", l_strRemise)) = 0 Then
                 TestEnv.Sql("INSERT INTO REMISE (IDREMISE, LIB_REMISE, STATUS, VPNAME) VALUES (?, ?, 3, 'ZTPROC')", l_strRemise, "Remittance " & l_strRemise)

@@ -44,7 +44,7 @@ Public Class RTransactionsTests
         TestEnv.Sql("INSERT INTO REMISE (IDREMISE, LIB_REMISE, STATUS, VPNAME) VALUES ('93001', 'Debits of June', 8, 'ZTINC')")
         For Each l_strPayer As String In New String() {"PAYER1", "PAYER2", "PAYER3"}
             TestEnv.Sql("INSERT INTO VIR (VPNAME, VIR_TYPE, STATUS, IDREMISE, IDCAT, IDMANDAT, ACCT_FROM, REFERENCE, OP_DATE, AMOUNT, CURRENCY_AMOUNT, BENEF_NAME) " &
-                        "SELECT 'ZTINC', 6, 2002, '93001', IDCAT, 7, 'FR7630001007941234567890185', ?, {ts '2024-06-07 00:00:00'}, 80, 'EUR', ? FROM CAT_TRANS_PAY WHERE VPNAME = 'ZTINC'", "DD-" & l_strPayer, l_strPayer)
+                        "SELECT 'ZTINC', 6, 2002, '93001', IDCAT, 93007, 'FR7630001007941234567890185', ?, {ts '2024-06-07 00:00:00'}, 80, 'EUR', ? FROM CAT_TRANS_PAY WHERE VPNAME = 'ZTINC'", "DD-" & l_strPayer, l_strPayer)
         Next
         Dim l_arrIds As String() = TestEnv.Scalar("SELECT GROUP_CONCAT(IDTRSVIR ORDER BY IDTRSVIR) FROM VIR WHERE VPNAME = 'ZTINC'").ToString().Split(","c)
         TestEnv.Sql("INSERT INTO TYPAGEINC (IDTRSVIR, VPNAME, PROFORMNAME, TYPEINC) VALUES (?, 'ZTINC', 'ZTPRFSDD', 20003), (?, 'ZTINC', 'ZTPRFSDD', 20004)", CLng(l_arrIds(0)), CLng(l_arrIds(1)))

@@ -9,7 +9,7 @@ Public Class RecurrenceRunTests
     Private Shared Function m_Recurrence(ByVal p_strBenef As String, ByVal p_iRecType As Integer, ByVal p_iDueInDays As Integer, ByVal p_objEnd As Object) As Long
         TestEnv.Sql("INSERT INTO VIR_RECCUR (VPNAME, VIR_TYPE, PAYE, ACCT_FROM, BENEF_NAME, DESTINATAIRE, REFERENCE, AMOUNT, CURRENCY_AMOUNT, REC_TYPE, REC_INTERVAL, REC_START_DATE, REC_END_DATE, STOPVIR, VUNAME) " &
                     "VALUES ('ZTRECRUN', 1, 'ZTRECRUN', 'FR7630006000011234567890189', ?, ?, ?, 250, 'EUR', ?, 1, {ts '2024-01-01 00:00:00'}, ?, 0, 'ZTRECUSER')", p_strBenef, p_strBenef, "RREF-" & p_strBenef, p_iRecType, p_objEnd)
-        Dim l_lngRec As Long = CLng(TestEnv.Scalar("SELECT MAX(IDTRSVIRRECCUR) FROM VIR_RECCUR"))
+        Dim l_lngRec As Long = CLng(TestEnv.Scalar("SELECT MAX(IDTRSVIRRECCUR) FROM VIR_RECCUR WHERE VPNAME = 'ZTRECRUN'"))
         TestEnv.Sql("INSERT INTO ECHEANCE (IDTRSVIRRECCUR, RANK, DATE_ECHEANCE, STATUS, VPNAME) VALUES (?, 1, TRUNC(SYSDATE) + INTERVAL ? DAY, 0, 'ZTRECRUN')", l_lngRec, p_iDueInDays)
         Return l_lngRec
     End Function

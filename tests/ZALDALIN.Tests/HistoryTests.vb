@@ -2,7 +2,10 @@ Imports Xunit
 
 ''' <summary>
 ''' Histories of the payments (ZALDALIN.HISTORY, PAYMENT.HST): remittances, transfers, files and bulk payment jobs.
+''' RelaunchPayJob deletes through subqueries that MariaDB reads with share locks on every row of DTSPAYVIR and
+''' DTSPAYBATCH (Oracle takes none): the class runs after the parallel ones, so no other class deadlocks with it.
 ''' </summary>
+<Collection("RelaunchPayJob")>
 Public Class HistoryTests
 
     <Fact>
@@ -54,4 +57,8 @@ Public Class HistoryTests
         Assert.Equal(0L, CLng(TestEnv.Scalar("SELECT COUNT(*) FROM VIR WHERE VPNAME = 'ZTHST'")))
     End Sub
 
+End Class
+
+<CollectionDefinition("RelaunchPayJob", DisableParallelization:=True)>
+Public Class RelaunchPayJobCollection
 End Class

@@ -50,18 +50,7 @@ namespace DTS.Tests
         /// <summary>First column of the first row of a query on the server's database.</summary>
         public object Scalar(string p_strSql, params object[] p_aValues)
         {
-            using (OdbcConnection l_oConn = new OdbcConnection("Driver={MariaDB Unicode};Server=127.0.0.1;Port=" + DbPort + ";Database=fcs;Uid=fcs;Pwd=fcs;InitStmt=SET sql_mode=ORACLE"))
-            {
-                l_oConn.Open();
-                using (OdbcCommand l_oCmd = new OdbcCommand(p_strSql, l_oConn))
-                {
-                    foreach (object l_oValue in p_aValues)
-                    {
-                        l_oCmd.Parameters.AddWithValue("?", l_oValue);
-                    }
-                    return l_oCmd.ExecuteScalar();
-                }
-            }
+            return DtsHost.Scalar(DbPort, p_strSql, p_aValues);
         }
 
         /// <summary>Number of system audit lines of the user with the given severity and text.</summary>

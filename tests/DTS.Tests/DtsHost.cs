@@ -1,10 +1,12 @@
 using System;
 using System.Collections;
 using System.Collections.Generic;
+using System.Data.Odbc;
 using System.Diagnostics;
 using System.IO;
 using System.Net;
 using System.Text;
+using System.Threading;
 using System.Web.Script.Serialization;
 using UMAPILib;
 
@@ -68,6 +70,45 @@ namespace DTS.Tests
                     throw new Exception("dts " + p_aArgs[0] + " failed: " + l_strOut + l_strErr);
                 }
             }
+        }
+
+        /// <summary>The ODBC string of the database of a run (port p_iDbPort).</summary>
+        public static string Odbc(int p_iDbPort)
+        {
+            return "Driver={MariaDB Unicode};Server=127.0.0.1;Port=" + p_iDbPort + ";Database=fcs;Uid=fcs;Pwd=fcs;InitStmt=SET sql_mode=ORACLE";
+        }
+
+        /// <summary>Runs a statement on the database of a run; the first column of its first row.</summary>
+        public static object Scalar(int p_iDbPort, string p_strSql, params object[] p_aValues)
+        {
+            using (OdbcConnection l_oConn = new OdbcConnection(Odbc(p_iDbPort)))
+            {
+                l_oConn.Open();
+                using (OdbcCommand l_oCmd = new OdbcCommand(p_strSql, l_oConn))
+                {
+                    foreach (object l_oValue in p_aValues)
+                    {
+                        l_oCmd.Parameters.AddWithValue("?", l_oValue);
+                    }
+                    return l_oCmd.ExecuteScalar();
+                }
+            }
+        }
+
+        /// <summary>Polls a query on the database of a run until it gives p_strExpected (or 30 seconds passed); its last value.</summary>
+        public static string WaitFor(int p_iDbPort, string p_strExpected, string p_strSql, params object[] p_aValues)
+        {
+            string l_strValue = "";
+            for (int i = 0; i < 60; i++)
+            {
+                l_strValue = Convert.ToString(Scalar(p_iDbPort, p_strSql, p_aValues)).Trim();
+                if (l_strValue == p_strExpected)
+                {
+                    break;
+                }
+                Thread.Sleep(500);
+            }
+            return l_strValue;
         }
 
         /// <summary>

@@ -67,18 +67,7 @@ namespace DTS.Tests
         /// <summary>Runs a statement on the server's database; the first column of its first row.</summary>
         public object Sql(string p_strSql, params object[] p_aValues)
         {
-            using (OdbcConnection l_oConn = new OdbcConnection("Driver={MariaDB Unicode};Server=127.0.0.1;Port=" + DbPort + ";Database=fcs;Uid=fcs;Pwd=fcs;InitStmt=SET sql_mode=ORACLE"))
-            {
-                l_oConn.Open();
-                using (OdbcCommand l_oCmd = new OdbcCommand(p_strSql, l_oConn))
-                {
-                    foreach (object l_oValue in p_aValues)
-                    {
-                        l_oCmd.Parameters.AddWithValue("?", l_oValue);
-                    }
-                    return l_oCmd.ExecuteScalar();
-                }
-            }
+            return DtsHost.Scalar(DbPort, p_strSql, p_aValues);
         }
 
         /// <summary>
@@ -122,17 +111,7 @@ namespace DTS.Tests
         /// <summary>Polls a query until it gives p_strExpected (or 30 seconds passed); its last value.</summary>
         public string WaitFor(string p_strExpected, string p_strSql, params object[] p_aValues)
         {
-            string l_strValue = "";
-            for (int i = 0; i < 60; i++)
-            {
-                l_strValue = Convert.ToString(Sql(p_strSql, p_aValues)).Trim();
-                if (l_strValue == p_strExpected)
-                {
-                    break;
-                }
-                Thread.Sleep(500);
-            }
-            return l_strValue;
+            return DtsHost.WaitFor(DbPort, p_strExpected, p_strSql, p_aValues);
         }
 
         /// <summary>POST of a JSON body to an operation of the payment service ("workflowlist"); the JSON reply.</summary>

@@ -84,7 +84,7 @@ namespace DTS.Tests
 
         private OdbcConnection m_Open()
         {
-            OdbcConnection l_oConn = new OdbcConnection("Driver={MariaDB Unicode};Server=127.0.0.1;Port=" + DbPort + ";Database=fcs;Uid=fcs;Pwd=fcs;InitStmt=SET sql_mode=ORACLE");
+            OdbcConnection l_oConn = new OdbcConnection(DtsHost.Odbc(DbPort));
             l_oConn.Open();
             return l_oConn;
         }
@@ -105,31 +105,13 @@ namespace DTS.Tests
         /// <summary>First column of the first row of a query on the server's database.</summary>
         public object Scalar(string p_strSql, params object[] p_aValues)
         {
-            using (OdbcConnection l_oConn = m_Open())
-            using (OdbcCommand l_oCmd = new OdbcCommand(p_strSql, l_oConn))
-            {
-                foreach (object l_oValue in p_aValues)
-                {
-                    l_oCmd.Parameters.AddWithValue("?", l_oValue);
-                }
-                return l_oCmd.ExecuteScalar();
-            }
+            return DtsHost.Scalar(DbPort, p_strSql, p_aValues);
         }
 
         /// <summary>Polls a query until it gives p_strExpected (or 30 seconds passed); its last value.</summary>
         public string WaitFor(string p_strExpected, string p_strSql, params object[] p_aValues)
         {
-            string l_strValue = "";
-            for (int i = 0; i < 60; i++)
-            {
-                l_strValue = Convert.ToString(Scalar(p_strSql, p_aValues)).Trim();
-                if (l_strValue == p_strExpected)
-                {
-                    break;
-                }
-                Thread.Sleep(500);
-            }
-            return l_strValue;
+            return DtsHost.WaitFor(DbPort, p_strExpected, p_strSql, p_aValues);
         }
 
         /// <summary>POST of a JSON body to a BKSTMT operation as XRT; the JSON reply, its error number checked.</summary>

@@ -59,19 +59,6 @@ namespace DTS.Tests
             return Convert.ToInt32(Scalar("SELECT COUNT(*) FROM UM_AUDIT WHERE USER_CODE = ? AND CATEGORY = 'SYSTEM' AND SEVERITY = ? AND MESSAGE = ?", p_strUser, p_strSeverity, p_strMessage));
         }
 
-        public static string GZipBase64(string p_strText)
-        {
-            using (MemoryStream l_oOut = new MemoryStream())
-            {
-                using (GZipStream l_oZip = new GZipStream(l_oOut, CompressionMode.Compress))
-                {
-                    byte[] l_arrBytes = Encoding.UTF8.GetBytes(p_strText);
-                    l_oZip.Write(l_arrBytes, 0, l_arrBytes.Length);
-                }
-                return Convert.ToBase64String(l_oOut.ToArray());
-            }
-        }
-
         /// <summary>Entries of a base64 zip archive: name without the request id, text.</summary>
         public static Dictionary<string, string> Unzip(string p_strBase64)
         {
@@ -231,7 +218,7 @@ namespace DTS.Tests
             m_AddProject("RUN");
             m_AddWork("RUN", "XML_TO_SCT");
 
-            Dictionary<string, object> l_dicRep = m_Post("apifmtpostworksync", new { product = "BCP", project = "RUN", work = "XML_TO_SCT", file = ApifmtJobHost.GZipBase64("<Document>payment</Document>\r\n") });
+            Dictionary<string, object> l_dicRep = m_Post("apifmtpostworksync", new { product = "BCP", project = "RUN", work = "XML_TO_SCT", file = PayJobHost.GZipBase64("<Document>payment</Document>\r\n") });
 
             Assert.Equal(0, TestHttp.Error(l_dicRep));
             Assert.Contains("Work [BCP/RUN/XML_TO_SCT] ended.", (string)l_dicRep["trace"]);
@@ -246,11 +233,11 @@ namespace DTS.Tests
             m_AddProject("PREPA");
             m_AddWork("PREPA", "Prepa");
 
-            Dictionary<string, object> l_dicRep = m_Post("apifmtpostworksync", new { product = "BCP", project = "PREPA", work = "Prepa", file = ApifmtJobHost.GZipBase64("0302 remittance\r\n") });
+            Dictionary<string, object> l_dicRep = m_Post("apifmtpostworksync", new { product = "BCP", project = "PREPA", work = "Prepa", file = PayJobHost.GZipBase64("0302 remittance\r\n") });
             Assert.Equal(0, TestHttp.Error(l_dicRep));
             Assert.Equal(new[] { "", ".BP", ".CP", ".ERR" }, ApifmtJobHost.Unzip((string)l_dicRep["file"]).Keys.OrderBy(k => k));
 
-            l_dicRep = m_Post("apifmtpostworksync", new { product = "BCP", project = "PREPA", work = "NOWORK", file = ApifmtJobHost.GZipBase64("x") });
+            l_dicRep = m_Post("apifmtpostworksync", new { product = "BCP", project = "PREPA", work = "NOWORK", file = PayJobHost.GZipBase64("x") });
             Assert.Equal("Work [NOWORK] not found in project [PREPA].", ((Dictionary<string, object>)l_dicRep["error"])["description"]);
             Assert.Contains("ended in error", (string)l_dicRep["trace"]);
         }

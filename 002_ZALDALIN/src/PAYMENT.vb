@@ -275,12 +275,14 @@ Public Class PAYMENT
         REPORT = m_objPayRpt
     End Function
     Public Function THIRDPARTY() Implements _PAYMENT.THIRDPARTY
-        ' THIRDPARTY returns a BENEFICIARY and is given neither DsnFiType nor FullUserName.
+        ' THIRDPARTY returns a BENEFICIARY.
         If m_objBenef Is Nothing Then
             m_objBenef = New BENEFICIARY
             m_objBenef.EntityName = EntityName
             m_objBenef.UserName = UserName
+            m_objBenef.FullUserName = FullUserName
             m_objBenef.DsnFi = DsnFi
+            m_objBenef.DsnFiType = DsnFiType
             m_objBenef.DbTO = DbTO
             m_objBenef.DbSessionInstructions = DbSessionInstructions
         End If

@@ -17,7 +17,7 @@ Public Class BeneficiaryTests
     <Fact>
     Public Sub CreateUpdateListMoveDelete_KeepTheBeneficiariesOfTheEntityAndRefuseTheSameUserTwice()
         TestEnv.Sql("INSERT INTO BIC (BIC, CODEPAYS, IDBANK) VALUES ('ZTBEFRPP', 'FR', '30004')")
-        Dim l_oBenef As Object = ComClient.Facade("ZALDALIN.BENEFICIARY", "ZTBEN")
+        Dim l_oBenef As Object = ComClient.Payment("ZTBEN").THIRDPARTY()
         Dim l_iCrea, l_iMod, l_iRej As Integer
 
         l_oBenef.CreateBenef(m_Xml("SUP1", "Supplier one", "FR7630006000011234567890189"), l_iCrea, l_iMod, l_iRej, False)

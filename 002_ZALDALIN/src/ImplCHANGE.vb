@@ -1700,6 +1700,9 @@ Public Class ImplCHANGE
                 keySplit = l_oEnum.Current.ToString.Split(New Char() {" "c})
 
                 If String.Compare(keySplit(1), "(s)") = 0 Then
+                    If l_strSQL.Length > 15 Then
+                        l_strSQL.Append(",")
+                    End If
                     l_strSQL.Append(keySplit(0))
                     l_strSQL.Append("=N'")
                     If Not p_objValues.Item(l_oEnum.Current) Is Nothing Then
@@ -1713,6 +1716,9 @@ Public Class ImplCHANGE
                     End If
 
                 ElseIf String.Compare(keySplit(1), "(d)") = 0 Then
+                    If l_strSQL.Length > 15 Then
+                        l_strSQL.Append(",")
+                    End If
                     l_strSQL.Append(keySplit(0))
                     l_strSQL.Append("=")
 

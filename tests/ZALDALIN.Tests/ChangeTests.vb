@@ -50,17 +50,18 @@ Public Class ChangeTests
     End Sub
 
     <Fact>
-    Public Sub MdfValTrn_ChangesAValueOfATransferAndKeepsItInItsHistory()
+    Public Sub MdfValTrn_ChangesTwoValuesOfTwoTransfersAndKeepsThemInTheirHistory()
         For Each l_strRef As String In New String() {"CHG-T1", "CHG-T2"}
             TestEnv.Sql("INSERT INTO VIR (VIR_TYPE, STATUS, VPNAME, REFERENCE, ACCT_FROM, AMOUNT, CURRENCY_AMOUNT, OP_DATE, MOTIF) VALUES (1, 1, 'ZTCHGV', ?, 'ZTCHG-ACC1', 50, 'EUR', {ts '2026-12-15 00:00:00'}, 'old')", l_strRef)
         Next
-        Dim l_lngId As Long = CLng(TestEnv.Scalar("SELECT IDTRSVIR FROM VIR WHERE REFERENCE = 'CHG-T2'"))
+        Dim l_oChange As Object = ComClient.Facade("ZALDALIN.CHANGE", "ZTCHGV")
 
-        Assert.True(ComClient.Facade("ZALDALIN.CHANGE", "ZTCHGV").MdfValTrn(ComClient.Values("MOTIF (s)", "invoice 42"), l_lngId))
+        For Each l_strRef As String In New String() {"CHG-T1", "CHG-T2"}
+            Dim l_lngId As Long = CLng(TestEnv.Scalar("SELECT IDTRSVIR FROM VIR WHERE REFERENCE = ?", l_strRef))
+            Assert.True(l_oChange.MdfValTrn(ComClient.Values("MOTIF (s)", "invoice " & l_strRef, "REFERENCE (s)", l_strRef & "-NEW"), l_lngId))
+        Next
 
-        Assert.Equal("invoice 42", TestEnv.Scalar("SELECT MOTIF FROM VIR WHERE IDTRSVIR = ?", l_lngId))
-        Assert.Equal("old", TestEnv.Scalar("SELECT MOTIF FROM VIR WHERE REFERENCE = 'CHG-T1'"))
-        Assert.Equal(2, CInt(TestEnv.Scalar("SELECT IDCAUSE FROM STATUS_VIR WHERE IDTRSVIR = ?", l_lngId)))
+        Assert.Equal("CHG-T1-NEW invoice CHG-T1 2,CHG-T2-NEW invoice CHG-T2 2", TestEnv.Scalar("SELECT GROUP_CONCAT(CONCAT_WS(' ', V.REFERENCE, V.MOTIF, S.IDCAUSE) ORDER BY V.REFERENCE) FROM VIR V, STATUS_VIR S WHERE S.IDTRSVIR = V.IDTRSVIR AND V.VPNAME = 'ZTCHGV'"))
     End Sub
 
 End Class

@@ -131,14 +131,14 @@ Public Class ImplAPRUN
                         sbSql.AppendLine("CLOSE curData" & rows.GetValue(0, iElement).ToString)
                         sbSql.AppendLine("DEALLOCATE curData" & rows.GetValue(0, iElement).ToString)
                         sbSql.AppendLine("END")
-                    End If
 
-                    ' CREATE TRIGGER has to be the first statement of its batch in SQL Server, so
-                    ' the trigger is sent as a batch of its own, after the column and drop
-                    ' batches.
-                    p_oCmd.CommandText = sbSql.ToString
-                    sbSql.Remove(0, sbSql.Length)
-                    p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
+                        ' CREATE TRIGGER has to be the first statement of its batch in SQL Server, so
+                        ' the trigger is sent as a batch of its own, after the column and drop
+                        ' batches.
+                        p_oCmd.CommandText = sbSql.ToString
+                        sbSql.Remove(0, sbSql.Length)
+                        p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
+                    End If
                 Next
             End If
 
@@ -210,11 +210,11 @@ Public Class ImplAPRUN
                         sbSql.AppendLine("CLOSE curData" & rows.GetValue(0, iElement).ToString)
                         sbSql.AppendLine("DEALLOCATE curData" & rows.GetValue(0, iElement).ToString)
                         sbSql.AppendLine("END")
-                    End If
 
-                    p_oCmd.CommandText = sbSql.ToString
-                    sbSql.Remove(0, sbSql.Length)
-                    p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
+                        p_oCmd.CommandText = sbSql.ToString
+                        sbSql.Remove(0, sbSql.Length)
+                        p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
+                    End If
                 Next
             End If
 

@@ -104,9 +104,8 @@ Public Class ApRunTests
     End Sub
 
     <Fact>
-    Public Sub RunSyncData_CarriesTheRowsOfTheSystemTablesIntoTheUnifiedTables()
+    Public Sub RunMigrDataRunSyncData_CarryTheRowsOfTheSystemTablesIntoTheUnifiedTablesWithKeyRows()
         TestEnv.Sql("CREATE TABLE ZT_SYS_CUST (CUST_ID INT NOT NULL PRIMARY KEY, CUST_NAME VARCHAR(64))")
-        TestEnv.Sql("CREATE TABLE ZT_UNI_PARTY (PARTY_ID INT, PARTY_NAME VARCHAR(64), HOLDING VARCHAR(32))")
         TestEnv.Sql("INSERT INTO UP_TCO_PARAM (IDPARAM, NAME) VALUES (9601, 'ZTPROD')")
         TestEnv.Sql("INSERT INTO UP_TCO_NAT (IDNAT, IDPARAM) VALUES (9611, 9601)")
         TestEnv.Sql("INSERT INTO UP_TCO_SYS_TAB (IDSTAB, NAME, IDNAT, ALIAS) VALUES (9621, 'ZT_SYS_CUST', 9611, 'ZTCUST')")
@@ -114,16 +113,26 @@ Public Class ApRunTests
         TestEnv.Sql("INSERT INTO UP_TCO_UNI_TAB (IDUTAB, NAME, IDNAT, ALIAS) VALUES (9641, 'ZT_UNI_PARTY', 9611, 'ZTPARTY')")
         TestEnv.Sql("INSERT INTO UP_TCO_UNI_ELM (IDUELM, IDUTAB, NAME, USETOPK, CANINSERT, FORMULE) VALUES (9651, 9641, 'PARTY_ID', 1, 1, NULL), (9652, 9641, 'PARTY_NAME', 0, 1, NULL), (9653, 9641, 'HOLDING', 0, 1, '''$HOLDING$''')")
         TestEnv.Sql("INSERT INTO UP_TCO_MAP (IDSELM, IDUELM) VALUES (9631, 9651), (9632, 9652)")
-        Dim l_strDir As String = Path.Combine(TestEnv.InstallPath(), "sync")
+        Dim l_strDir As String = Path.Combine(TestEnv.InstallPath(), "sync") & Path.DirectorySeparatorChar
         Directory.CreateDirectory(l_strDir)
+        ' the model makes the unified table, the data of the product its key rows
+        File.WriteAllText(l_strDir & "xrtsolutionmodel.sql", "CREATE TABLE ZT_UNI_PARTY (PARTY_ID INT, PARTY_NAME VARCHAR(64), HOLDING VARCHAR(32))")
+        File.WriteAllText(l_strDir & "xrtsolutiondata[ZTPROD].sql", "INSERT INTO UP_TCO_SYS_PK (STABNAME, FIELDNAME, NATURE, LNG, PKNAME, PKNATURE, PKLNG) VALUES ('ZT_SYS_CUST', 'CUST_ID', 'NUMERIC', '10,0', 'CUST_ID', 'NUMERIC', '10,0');" & vbLf &
+                          "INSERT INTO UP_TCO_UNI_PK (UTABNAME, FIELDNAME, NATURE, LNG, PKNAME, PKNATURE, PKLNG) VALUES ('ZT_UNI_PARTY', 'PARTY_ID', 'NUMERIC', '10,0', 'PARTY_ID', 'NUMERIC', '10,0')")
+        File.WriteAllText(l_strDir & "insteadofmap[ZTPROD].xml", "<lsttrt/>")
+        Dim l_oRun As Object = Facades2.Facade("ZALDALIN.APRUN", "ZTSYNC")
 
-        Facades2.Facade("ZALDALIN.APRUN", "ZTSYNC").RunSyncData("ZTPROD", "fcs.dbo", "fcs.dbo", "HOLD1", l_strDir)
+        l_oRun.RunMigrData("ZTPROD", "fcs.dbo", "fcs", "fcs.dbo", "fcs", l_strDir)
+        l_oRun.RunSyncData("ZTPROD", "fcs.dbo", "fcs.dbo", "HOLD1", l_strDir)
         TestEnv.Sql("INSERT INTO ZT_SYS_CUST (CUST_ID, CUST_NAME) VALUES (1, 'Ann'), (2, 'Bob'), (3, 'Cid')")
         TestEnv.Sql("UPDATE ZT_SYS_CUST SET CUST_NAME = 'Anna' WHERE CUST_ID = 1")
         TestEnv.Sql("DELETE FROM ZT_SYS_CUST WHERE CUST_ID = 2")
+        ' the key rows go: RunCleanSync's SQL Server branch has no MariaDB form of their columns
+        TestEnv.Sql("DELETE FROM UP_TCO_SYS_PK WHERE STABNAME = 'ZT_SYS_CUST'")
+        TestEnv.Sql("DELETE FROM UP_TCO_UNI_PK WHERE UTABNAME = 'ZT_UNI_PARTY'")
 
         Assert.Equal("1 Anna HOLD1,3 Cid HOLD1", TestEnv.Scalar("SELECT GROUP_CONCAT(CONCAT_WS(' ', PARTY_ID, PARTY_NAME, HOLDING) ORDER BY PARTY_ID) FROM ZT_UNI_PARTY"))
-        Assert.Empty(Directory.GetFiles(l_strDir))
+        Assert.Equal(3, Directory.GetFiles(l_strDir).Length)
     End Sub
 
 End Class

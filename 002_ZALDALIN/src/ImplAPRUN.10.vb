@@ -291,10 +291,10 @@ Public Class ImplAPRUN
                         sbSql.Append(rows.GetValue(1, iElement).ToString) ' FIELDNAME
                         sbSql.Append(" END ")
 
+                        p_oCmd.CommandText = sbSql.ToString
+                        sbSql.Remove(0, sbSql.Length)
+                        p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                     End If
-                    p_oCmd.CommandText = sbSql.ToString
-                    sbSql.Remove(0, sbSql.Length)
-                    p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                 Next
             End If
 
@@ -338,10 +338,10 @@ Public Class ImplAPRUN
                         sbSql.Append(rows.GetValue(1, iElement).ToString) ' FIELDNAME
                         sbSql.Append(" END ")
 
+                        p_oCmd.CommandText = sbSql.ToString
+                        sbSql.Remove(0, sbSql.Length)
+                        p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                     End If
-                    p_oCmd.CommandText = sbSql.ToString
-                    sbSql.Remove(0, sbSql.Length)
-                    p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                 Next
             End If
 

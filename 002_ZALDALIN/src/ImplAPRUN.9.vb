@@ -55,11 +55,11 @@ Public Class ImplAPRUN
                     ' gives "USE PAYDB". A schema without "." makes Substring throw, and that
                     ' error is reported as 12020.
                     strCom.Append("USE " + p_strUniSchema.Substring(0, p_strUniSchema.IndexOf(".")))
-                End If
 
-                oCmd.CommandText = strCom.ToString()
-                strCom.Remove(0, strCom.Length)
-                oCmd.Execute()
+                    oCmd.CommandText = strCom.ToString()
+                    strCom.Remove(0, strCom.Length)
+                    oCmd.Execute()
+                End If
 
                 ' GetLength(1) is the row count, e.g. 3 aliases give rows 0 to 2. GetValue(0,
                 ' nIndex) is the ALIAS of that row.
@@ -114,11 +114,11 @@ Public Class ImplAPRUN
 
                 If Dsn_FiType <> 2 Then
                     strCom.Append("USE " + p_strSysSchema.Substring(0, p_strSysSchema.IndexOf(".")))
-                End If
 
-                oCmd.CommandText = strCom.ToString()
-                strCom.Remove(0, strCom.Length)
-                oCmd.Execute(, , 128)
+                    oCmd.CommandText = strCom.ToString()
+                    strCom.Remove(0, strCom.Length)
+                    oCmd.Execute(, , 128)
+                End If
 
                 For nIndex = 0 To strTables.GetLength(1) - 1
 

@@ -10,6 +10,9 @@
 //   d + n / d - n  (a date d: SYSDATE, CURRENT_DATE or a ...DATE... column; n days)  ->  d + INTERVAL n DAY / d - INTERVAL n DAY
 //   ALTER SESSION SET NLS_NUMERIC_CHARACTERS = '.…' ->  nothing to run (MariaDB's decimal separator is '.')
 //   ALTER SESSION SET "_optimizer_push_pred_cost_based" = FALSE  ->  nothing to run (an Oracle optimizer setting)
+// and, of the SQL Server forms (DsnFiType 1), the drop of a trigger where it exists:
+//   if exists (select 1 from sysobjects where id = object_id('X') and type = 'TR') BEGIN drop trigger X END
+//                                                ->  DROP TRIGGER IF EXISTS X
 // and the scalar subqueries over a derived table whose selects refer to the outer query (Oracle resolves them,
 // MariaDB answers "Unknown column"):
 //   (SELECT COUNT(*) FROM (SELECT c FROM … WHERE … GROUP BY c) t)
@@ -39,6 +42,7 @@ namespace ADODB
         private static readonly Regex m_rxReturning = new Regex(@"\bRETURNING\s+([\w.]+)\s+INTO\s+(\?|\w+)", RegexOptions.IgnoreCase);
         private static readonly Regex m_rxNVarchar2 = new Regex(@"\bAS\s+NVARCHAR2\s*\(", RegexOptions.IgnoreCase);
         private static readonly Regex m_rxDateDays = new Regex(@"\b((?:\w+\.)?\w*DATE\w*)\s*([+-])\s*(\d+)\b(?!\s*\.)", RegexOptions.IgnoreCase);
+        private static readonly Regex m_rxDropTrigger = new Regex(@"^\s*IF\s+EXISTS\s*\(\s*SELECT\s+1\s+FROM\s+sysobjects\s+WHERE\s+id\s*=\s*object_id\s*\(\s*'(\w+)'\s*\)\s+AND\s+type\s*=\s*'TR'\s*\)\s*BEGIN\s+DROP\s+TRIGGER\s+\1\s+END\s*$", RegexOptions.IgnoreCase);
         private static readonly Regex m_rxAlterSession = new Regex(@"^\s*ALTER\s+SESSION\s+SET\s+(NLS_NUMERIC_CHARACTERS\s*=\s*'\.[^']?'|""_optimizer_push_pred_cost_based""\s*=\s*FALSE)\s*;?\s*$", RegexOptions.IgnoreCase);
         private static readonly Regex m_rxScalarAggregate = new Regex(@"\(\s*SELECT\s+(COUNT|MIN|MAX)\s*\(", RegexOptions.IgnoreCase);
         private static readonly Regex m_rxFromDerived = new Regex(@"\G\s*FROM\s*\(", RegexOptions.IgnoreCase);
@@ -66,6 +70,9 @@ namespace ADODB
                 return p_strSql;
             if (m_rxAlterSession.IsMatch(p_strSql))
                 return null;
+            Match l_oDropTrigger = m_rxDropTrigger.Match(p_strSql);
+            if (l_oDropTrigger.Success)
+                return "DROP TRIGGER IF EXISTS " + l_oDropTrigger.Groups[1].Value;
 
             string l_strSql = p_strSql;
             int l_iStart = 0;

@@ -135,4 +135,32 @@ Public Class ApRunTests
         Assert.Equal(3, Directory.GetFiles(l_strDir).Length)
     End Sub
 
+    <Fact>
+    Public Sub RunCleanSync_DropsTheTriggersOfRunSyncDataInTheSqlServerAndOracleBranches()
+        TestEnv.Sql("CREATE TABLE ZT_SYS_ITEM (ITEM_ID INT NOT NULL PRIMARY KEY)")
+        TestEnv.Sql("CREATE TABLE ZT_SYS_SITE (SITE_ID INT NOT NULL PRIMARY KEY)")
+        TestEnv.Sql("CREATE TABLE ZT_UNI_REF (REF_ID INT)")
+        TestEnv.Sql("INSERT INTO UP_TCO_PARAM (IDPARAM, NAME) VALUES (9701, 'ZTCLEAN')")
+        TestEnv.Sql("INSERT INTO UP_TCO_NAT (IDNAT, IDPARAM) VALUES (9711, 9701)")
+        TestEnv.Sql("INSERT INTO UP_TCO_SYS_TAB (IDSTAB, NAME, IDNAT, ALIAS) VALUES (9721, 'ZT_SYS_ITEM', 9711, 'ZTITEM'), (9722, 'ZT_SYS_SITE', 9711, 'ZTSITE')")
+        TestEnv.Sql("INSERT INTO UP_TCO_SYS_ELM (IDSELM, IDSTAB, NAME) VALUES (9731, 9721, 'ITEM_ID'), (9732, 9722, 'SITE_ID')")
+        TestEnv.Sql("INSERT INTO UP_TCO_UNI_TAB (IDUTAB, NAME, IDNAT, ALIAS) VALUES (9741, 'ZT_UNI_REF', 9711, 'ZTREF')")
+        TestEnv.Sql("INSERT INTO UP_TCO_UNI_ELM (IDUELM, IDUTAB, NAME, USETOPK, CANINSERT) VALUES (9751, 9741, 'REF_ID', 1, 1)")
+        TestEnv.Sql("INSERT INTO UP_TCO_MAP (IDSELM, IDUELM) VALUES (9731, 9751), (9732, 9751)")
+        TestEnv.Sql("INSERT INTO UP_TCO_SYS_PK (STABNAME, FIELDNAME, NATURE, LNG, PKNAME, PKNATURE, PKLNG) VALUES ('ZT_SYS_ITEM', 'ITEM_ID', 'NUMERIC', '10,0', 'ITEM_ID', 'NUMERIC', '10,0')")
+        Dim l_strTriggers As String = "SELECT COUNT(*) FROM information_schema.TRIGGERS WHERE TRIGGER_NAME LIKE 'UP\_ZTITEM\_%' OR TRIGGER_NAME LIKE 'UP\_ZTSITE\_%'"
+        Dim l_oRun As Object = Facades2.Facade("ZALDALIN.APRUN", "ZTCLEAN")
+
+        For Each l_iType As Short In New Short() {2, 1}
+            l_oRun.DsnFiType = 2
+            l_oRun.RunSyncData("ZTCLEAN", "fcs.dbo", "fcs.dbo", "", Path.GetTempPath())
+            Assert.Equal(6L, CLng(TestEnv.Scalar(l_strTriggers)))
+            ' the Oracle branch with the key row, then the SQL Server one without it (its key-column forms have no MariaDB form)
+            l_oRun.DsnFiType = l_iType
+            l_oRun.RunCleanSync("ZTCLEAN", "fcs.dbo", "fcs.dbo")
+            TestEnv.Sql("DELETE FROM UP_TCO_SYS_PK WHERE STABNAME = 'ZT_SYS_ITEM'")
+            Assert.Equal(0L, CLng(TestEnv.Scalar(l_strTriggers)))
+        Next
+    End Sub
+
 End Class

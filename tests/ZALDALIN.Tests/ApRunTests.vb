@@ -104,9 +104,8 @@ Public Class ApRunTests
     End Sub
 
     <Fact>
-    Public Sub RunSyncData_CarriesTheRowsOfTheSystemTablesIntoTheUnifiedTables()
+    Public Sub RunMigrDataRunSyncData_CarryTheRowsOfTheSystemTablesIntoTheUnifiedTablesWithKeyRows()
         TestEnv.Sql("CREATE TABLE ZT_SYS_CUST (CUST_ID INT NOT NULL PRIMARY KEY, CUST_NAME VARCHAR(64))")
-        TestEnv.Sql("CREATE TABLE ZT_UNI_PARTY (PARTY_ID INT, PARTY_NAME VARCHAR(64), HOLDING VARCHAR(32))")
         TestEnv.Sql("INSERT INTO UP_TCO_PARAM (IDPARAM, NAME) VALUES (9601, 'ZTPROD')")
         TestEnv.Sql("INSERT INTO UP_TCO_NAT (IDNAT, IDPARAM) VALUES (9611, 9601)")
         TestEnv.Sql("INSERT INTO UP_TCO_SYS_TAB (IDSTAB, NAME, IDNAT, ALIAS) VALUES (9621, 'ZT_SYS_CUST', 9611, 'ZTCUST')")
@@ -114,16 +113,54 @@ Public Class ApRunTests
         TestEnv.Sql("INSERT INTO UP_TCO_UNI_TAB (IDUTAB, NAME, IDNAT, ALIAS) VALUES (9641, 'ZT_UNI_PARTY', 9611, 'ZTPARTY')")
         TestEnv.Sql("INSERT INTO UP_TCO_UNI_ELM (IDUELM, IDUTAB, NAME, USETOPK, CANINSERT, FORMULE) VALUES (9651, 9641, 'PARTY_ID', 1, 1, NULL), (9652, 9641, 'PARTY_NAME', 0, 1, NULL), (9653, 9641, 'HOLDING', 0, 1, '''$HOLDING$''')")
         TestEnv.Sql("INSERT INTO UP_TCO_MAP (IDSELM, IDUELM) VALUES (9631, 9651), (9632, 9652)")
-        Dim l_strDir As String = Path.Combine(TestEnv.InstallPath(), "sync")
+        Dim l_strDir As String = Path.Combine(TestEnv.InstallPath(), "sync") & Path.DirectorySeparatorChar
         Directory.CreateDirectory(l_strDir)
+        ' the model makes the unified table, the data of the product its key rows
+        File.WriteAllText(l_strDir & "xrtsolutionmodel.sql", "CREATE TABLE ZT_UNI_PARTY (PARTY_ID INT, PARTY_NAME VARCHAR(64), HOLDING VARCHAR(32))")
+        File.WriteAllText(l_strDir & "xrtsolutiondata[ZTPROD].sql", "INSERT INTO UP_TCO_SYS_PK (STABNAME, FIELDNAME, NATURE, LNG, PKNAME, PKNATURE, PKLNG) VALUES ('ZT_SYS_CUST', 'CUST_ID', 'NUMERIC', '10,0', 'CUST_ID', 'NUMERIC', '10,0');" & vbLf &
+                          "INSERT INTO UP_TCO_UNI_PK (UTABNAME, FIELDNAME, NATURE, LNG, PKNAME, PKNATURE, PKLNG) VALUES ('ZT_UNI_PARTY', 'PARTY_ID', 'NUMERIC', '10,0', 'PARTY_ID', 'NUMERIC', '10,0')")
+        File.WriteAllText(l_strDir & "insteadofmap[ZTPROD].xml", "<lsttrt/>")
+        Dim l_oRun As Object = Facades2.Facade("ZALDALIN.APRUN", "ZTSYNC")
 
-        Facades2.Facade("ZALDALIN.APRUN", "ZTSYNC").RunSyncData("ZTPROD", "fcs.dbo", "fcs.dbo", "HOLD1", l_strDir)
+        l_oRun.RunMigrData("ZTPROD", "fcs.dbo", "fcs", "fcs.dbo", "fcs", l_strDir)
+        l_oRun.RunSyncData("ZTPROD", "fcs.dbo", "fcs.dbo", "HOLD1", l_strDir)
         TestEnv.Sql("INSERT INTO ZT_SYS_CUST (CUST_ID, CUST_NAME) VALUES (1, 'Ann'), (2, 'Bob'), (3, 'Cid')")
         TestEnv.Sql("UPDATE ZT_SYS_CUST SET CUST_NAME = 'Anna' WHERE CUST_ID = 1")
         TestEnv.Sql("DELETE FROM ZT_SYS_CUST WHERE CUST_ID = 2")
+        ' the key rows go: RunCleanSync's SQL Server branch has no MariaDB form of their columns
+        TestEnv.Sql("DELETE FROM UP_TCO_SYS_PK WHERE STABNAME = 'ZT_SYS_CUST'")
+        TestEnv.Sql("DELETE FROM UP_TCO_UNI_PK WHERE UTABNAME = 'ZT_UNI_PARTY'")
 
         Assert.Equal("1 Anna HOLD1,3 Cid HOLD1", TestEnv.Scalar("SELECT GROUP_CONCAT(CONCAT_WS(' ', PARTY_ID, PARTY_NAME, HOLDING) ORDER BY PARTY_ID) FROM ZT_UNI_PARTY"))
-        Assert.Empty(Directory.GetFiles(l_strDir))
+        Assert.Equal(3, Directory.GetFiles(l_strDir).Length)
+    End Sub
+
+    <Fact>
+    Public Sub RunCleanSync_DropsTheTriggersOfRunSyncDataInTheSqlServerAndOracleBranches()
+        TestEnv.Sql("CREATE TABLE ZT_SYS_ITEM (ITEM_ID INT NOT NULL PRIMARY KEY)")
+        TestEnv.Sql("CREATE TABLE ZT_SYS_SITE (SITE_ID INT NOT NULL PRIMARY KEY)")
+        TestEnv.Sql("CREATE TABLE ZT_UNI_REF (REF_ID INT)")
+        TestEnv.Sql("INSERT INTO UP_TCO_PARAM (IDPARAM, NAME) VALUES (9701, 'ZTCLEAN')")
+        TestEnv.Sql("INSERT INTO UP_TCO_NAT (IDNAT, IDPARAM) VALUES (9711, 9701)")
+        TestEnv.Sql("INSERT INTO UP_TCO_SYS_TAB (IDSTAB, NAME, IDNAT, ALIAS) VALUES (9721, 'ZT_SYS_ITEM', 9711, 'ZTITEM'), (9722, 'ZT_SYS_SITE', 9711, 'ZTSITE')")
+        TestEnv.Sql("INSERT INTO UP_TCO_SYS_ELM (IDSELM, IDSTAB, NAME) VALUES (9731, 9721, 'ITEM_ID'), (9732, 9722, 'SITE_ID')")
+        TestEnv.Sql("INSERT INTO UP_TCO_UNI_TAB (IDUTAB, NAME, IDNAT, ALIAS) VALUES (9741, 'ZT_UNI_REF', 9711, 'ZTREF')")
+        TestEnv.Sql("INSERT INTO UP_TCO_UNI_ELM (IDUELM, IDUTAB, NAME, USETOPK, CANINSERT) VALUES (9751, 9741, 'REF_ID', 1, 1)")
+        TestEnv.Sql("INSERT INTO UP_TCO_MAP (IDSELM, IDUELM) VALUES (9731, 9751), (9732, 9751)")
+        TestEnv.Sql("INSERT INTO UP_TCO_SYS_PK (STABNAME, FIELDNAME, NATURE, LNG, PKNAME, PKNATURE, PKLNG) VALUES ('ZT_SYS_ITEM', 'ITEM_ID', 'NUMERIC', '10,0', 'ITEM_ID', 'NUMERIC', '10,0')")
+        Dim l_strTriggers As String = "SELECT COUNT(*) FROM information_schema.TRIGGERS WHERE TRIGGER_NAME LIKE 'UP\_ZTITEM\_%' OR TRIGGER_NAME LIKE 'UP\_ZTSITE\_%'"
+        Dim l_oRun As Object = Facades2.Facade("ZALDALIN.APRUN", "ZTCLEAN")
+
+        For Each l_iType As Short In New Short() {2, 1}
+            l_oRun.DsnFiType = 2
+            l_oRun.RunSyncData("ZTCLEAN", "fcs.dbo", "fcs.dbo", "", Path.GetTempPath())
+            Assert.Equal(6L, CLng(TestEnv.Scalar(l_strTriggers)))
+            ' the Oracle branch with the key row, then the SQL Server one without it (its key-column forms have no MariaDB form)
+            l_oRun.DsnFiType = l_iType
+            l_oRun.RunCleanSync("ZTCLEAN", "fcs.dbo", "fcs.dbo")
+            TestEnv.Sql("DELETE FROM UP_TCO_SYS_PK WHERE STABNAME = 'ZT_SYS_ITEM'")
+            Assert.Equal(0L, CLng(TestEnv.Scalar(l_strTriggers)))
+        Next
     End Sub
 
 End Class

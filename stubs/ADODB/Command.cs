@@ -1,12 +1,14 @@
 // Stand-in for Microsoft ADO (COM, ADODB): Command, run through System.Data.Odbc. The command text goes through
 // SqlRewriter first (the Oracle constructs MariaDB in sql_mode=ORACLE cannot run; a session setting with nothing
-// to do there is not sent); the `?` markers take the parameters by position.
+// to do there is not sent); the `?` markers take the parameters by position, their values converted to the
+// parameter's type as ADO converts them.
 using System;
 using System.Linq;
 using System.Data;
 using System.Data.Odbc;
 using System.Globalization;
 using System.Runtime.InteropServices;
+using System.Text;
 
 namespace ADODB
 {
@@ -227,6 +229,8 @@ namespace ADODB
                     break;
                 case DataTypeEnum.adLongVarBinary:
                     l_oOdbc.OdbcType = OdbcType.VarBinary;
+                    // a String given to a binary parameter: ADO coerces it as a Variant, to the bytes of the BSTR
+                    if (!l_bNull && p_oValue is string) p_oValue = Encoding.Unicode.GetBytes((string)p_oValue);
                     break;
                 case DataTypeEnum.adLongVarChar:
                     l_oOdbc.OdbcType = OdbcType.NText;

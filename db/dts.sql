@@ -219,9 +219,10 @@ CREATE TABLE DTSPAYIMPXML (
   VIRTMPERROR LONGTEXT
 );
 
--- Payees of the imported transactions (IMP.RecordFromXmlFile, payee mapping of impfield.xml).
+-- Payees of the imported transactions (IMP.RecordFromXmlFile, payee mapping of impfield.xml); once a transaction is
+-- stored its payee row leaves the staging ids (IDTRSVIR NULL) for the stored one (IDTRSVIRPROD).
 CREATE TABLE DTSPAYBENEF_TMP (
-  IDTRSVIR BIGINT NOT NULL PRIMARY KEY,
+  IDTRSVIR BIGINT UNIQUE,
   BENEF_LABEL VARCHAR(255),
   BENEF_RIB VARCHAR(50),
   VPNAME VARCHAR(128),

@@ -2182,6 +2182,8 @@ Partial Public Class ImplIMP
             ' Staging rows are deleted only once the transfer, its history and any invoices are
             ' stored. Every rejection above returns earlier and leaves them in place for the next
             ' run.
+            ' The staging payee row stays as the stored transfer's payee row.
+            m_KeepBenefTmp(p_oCmd, p_hashVal.Item("IDTRSVIR").ToString(), lngIdTrn, "IS_PAYE_TIERS_OCC")
             ostrInsert.Append("DELETE FROM DTSPAYBENEF_TMP WHERE IDTRSVIR = ")
             ostrInsert.Append(m_SqlNumericLiteral(p_hashVal.Item("IDTRSVIR")))
             p_oCmd.CommandText = ostrInsert.ToString()

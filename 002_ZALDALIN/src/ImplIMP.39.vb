@@ -2815,6 +2815,8 @@ Partial Public Class ImplIMP
 
             ' The temporary beneficiary row and then the temporary order row are removed only
             ' after the order, its status and any invoices have been written.
+            ' The staging payee row stays as the stored order's payee row.
+            m_KeepBenefTmp(p_oCmd, p_hashVal("IDTRSVIR").ToString, lngIdTrans, "IS_PAYE_TIERS_OCC")
             l_strSQL1.Append("DELETE FROM DTSPAYBENEF_TMP WHERE IDTRSVIR = ")
             l_strSQL1.Append(m_SqlNumericLiteral(p_hashVal("IDTRSVIR")))
             p_oCmd.CommandText = l_strSQL1.ToString

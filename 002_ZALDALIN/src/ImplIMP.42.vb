@@ -1419,6 +1419,8 @@ Partial Public Class ImplIMP
 
             ''''''''''''''''''''''''''''''''''''cancellation beneficiary changes'''''''''''''''''''''''''''
 
+            ' The staging payor row stays as the stored debit's payor row.
+            m_KeepBenefTmp(p_oCmd, p_hashVal("IDTRSVIR").ToString, l_lngId, "IS_BENEF_NAME_TIERS_OCC")
             l_sbSqlCmd.Append("DELETE FROM DTSPAYBENEF_TMP WHERE IDTRSVIR = ")
             l_sbSqlCmd.Append(p_hashVal("IDTRSVIR").ToString)
             p_oCmd.CommandText = l_sbSqlCmd.ToString

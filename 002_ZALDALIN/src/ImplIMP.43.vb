@@ -47,6 +47,27 @@ Partial Public Class ImplIMP
     End Function
 
     ''' <summary>
+    ''' Makes the staging payee row of a transfer (IDTRSVIR p_strIdTrsVirTmp) the payee row of the
+    ''' stored transfer p_lngIdTrsVir, where the histories, CheckTrnRef and getBenefData read it:
+    ''' IDTRSVIRPROD takes the stored id and IS_TIERS_OCC the stored transfer's flag of an
+    ''' occasional payee (its column p_strTiersOccCol). The row leaves the staging ids (IDTRSVIR
+    ''' NULL), so the delete of the staging rows that follows keeps it.
+    ''' </summary>
+    Private Sub m_KeepBenefTmp(ByRef p_oCmd As Command, ByVal p_strIdTrsVirTmp As String, ByVal p_lngIdTrsVir As Long, ByVal p_strTiersOccCol As String)
+        p_oCmd.CommandText = "UPDATE DTSPAYBENEF_TMP SET IDTRSVIR = NULL, IDTRSVIRPROD = ?, IS_TIERS_OCC = (SELECT " & p_strTiersOccCol & " FROM DTSPAYVIR WHERE IDTRSVIR = ?) WHERE IDTRSVIR = ?"
+        p_oCmd.Parameters.Append(p_oCmd.CreateParameter("IDTRSVIRPROD", DataTypeEnum.adNumeric, ParameterDirectionEnum.adParamInput, 19, CDec(p_lngIdTrsVir)))
+        p_oCmd.Parameters.Append(p_oCmd.CreateParameter("IDTRSVIR", DataTypeEnum.adNumeric, ParameterDirectionEnum.adParamInput, 19, CDec(p_lngIdTrsVir)))
+        p_oCmd.Parameters.Append(p_oCmd.CreateParameter("IDTRSVIRTMP", DataTypeEnum.adNumeric, ParameterDirectionEnum.adParamInput, 19, CDec(p_strIdTrsVirTmp)))
+        Try
+            p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
+        Finally
+            p_oCmd.Parameters.Delete("IDTRSVIRTMP")
+            p_oCmd.Parameters.Delete("IDTRSVIR")
+            p_oCmd.Parameters.Delete("IDTRSVIRPROD")
+        End Try
+    End Sub
+
+    ''' <summary>
     ''' Writes one rejected payment to the XML reject file as &lt;payment i="p_i"&gt;, then,
     ''' depending on the import option, the other payments rolled back with it inside &lt;all&gt;.
     ''' Option 0 writes only the payment. Option 1 adds the rest of its remise in the batch. Option

@@ -694,6 +694,31 @@ CREATE TABLE VPS_CLIENTUSER (
   USER_OR_PROFILE VARCHAR(128) NOT NULL
 );
 
+-- Payments of the communication product as its database keeps them (data link NEXT, PAY.SxaCodetrnIssuingagentbic):
+-- a payment (its general transaction number, the DTS transfer reference) in a bank batch of a service job (the DTS
+-- payment job), of a transaction type (its code) and a bank file setup (its issuing agent's BIC).
+CREATE TABLE CS_PAYTBASE (
+  GNRLTRNNUMBER VARCHAR(255),
+  BNKBATCH_ID BIGINT,
+  TRNTP_ID_GNRLTYPE BIGINT,
+  BLTF_SETUP_ID BIGINT
+);
+
+CREATE TABLE CS_BNKBATCH (
+  BNKBATCH_ID BIGINT NOT NULL PRIMARY KEY,
+  IDSERVICEJOB VARCHAR(50)
+);
+
+CREATE TABLE CS_TRNTP (
+  TRNTP_ID BIGINT NOT NULL PRIMARY KEY,
+  CODE VARCHAR(25)
+);
+
+CREATE TABLE CS_BLTF_SETUP (
+  BLTF_SETUP_ID BIGINT NOT NULL PRIMARY KEY,
+  ISSUINGAGENTBIC VARCHAR(11)
+);
+
 -- Beneficiaries of an origin (ZALDALIN IMP / BENEFICIARY, the white (1) and black (2) lists of the anti-fraud rule
 -- controls, BENEF_TYPELIST since BENEF_TYPELISTDATE) and their further accounts.
 CREATE TABLE DTSPAYBENEF (

@@ -10,6 +10,10 @@
 //   DelRejet (002 MANAGEFILE GenLinkFile) writes the link file: the transfers listed in the /AFMODIF file (a header
 //     line, then one row "HPNUM";"POSITION";"DATEOPE";… per transfer, DATEOPE ddMMyyyy when the date was changed) with
 //     the sender records (date changed) and totals of their remittances.
+//   The payment file of the profile VIR_160 (PayFileWork) is written in this format: a remittance per remittance id,
+//     debited account, execution date and currency of its transactions (the sender's name is the ordering party, the
+//     remittance reference its id), a transfer record per transaction (payee's name and bank name, balance-of-payments
+//     code, free text as label); accounts of bank code (5), branch code (5) and account number (11).
 using System;
 using System.Collections.Generic;
 using System.Globalization;
@@ -29,6 +33,66 @@ namespace CFFMTMODLib
         {
             return string.Equals(p_strProject, "VIR_160", StringComparison.OrdinalIgnoreCase)
                 && (string.Equals(p_strWork, "DEMAT", StringComparison.OrdinalIgnoreCase) || string.Equals(p_strWork, "DelRejet", StringComparison.OrdinalIgnoreCase));
+        }
+
+        /// <summary>Whether the payment profile p_strProfile names this format.</summary>
+        public static bool IsFormatOf(string p_strProfile)
+        {
+            return string.Equals(p_strProfile, "VIR_160", StringComparison.OrdinalIgnoreCase);
+        }
+
+        /// <summary>
+        /// The CFONB 160 transfer file of the transactions of a payment file (PayFileWork's fields); p_lstPositions gets
+        /// the line of each transfer record.
+        /// </summary>
+        public static string Write(List<string[]> p_lstTrn, List<int> p_lstPositions)
+        {
+            StringBuilder l_sbFile = new StringBuilder();
+            int l_iLine = 0;
+            string l_strOpen = null;
+            long l_lTotal = 0;
+            foreach (string[] l_arrTrn in p_lstTrn)
+            {
+                // IDTRSVIR;IDREMISE;REFERENCE;ACCT_FROM;PAYE;ACCT_TO;AMOUNT;CURRENCY_AMOUNT;OP_DATE;DONORDRE;name;bank;ECO_MOTIF;TEXTELIBRE
+                string l_strKey = string.Join(";", l_arrTrn[1], l_arrTrn[3], l_arrTrn[7], l_arrTrn[8]);
+                if (l_strKey != l_strOpen)
+                {
+                    if (l_strOpen != null)
+                    {
+                        m_Total(l_sbFile, l_lTotal);
+                        l_iLine++;
+                    }
+                    DateTime l_dtDate = DateTime.ParseExact(l_arrTrn[8], "yyyy-MM-dd", CultureInfo.InvariantCulture);
+                    string l_strDebtor = m_Pad(l_arrTrn[3], 21);
+                    l_sbFile.Append("0302" + new string(' ', 21) + l_dtDate.ToString("ddMM", CultureInfo.InvariantCulture) + (l_dtDate.Year % 10) + m_Pad(l_arrTrn[9], 24) + m_Pad(l_arrTrn[1], 7) +
+                                    new string(' ', 19) + (l_arrTrn[7] == "EUR" ? "E" : l_arrTrn[7].Substring(0, 1)) + new string(' ', 5) + l_strDebtor.Substring(5) + new string(' ', 47) +
+                                    l_strDebtor.Substring(0, 5) + new string(' ', 6) + "\r\n");
+                    l_iLine++;
+                    l_strOpen = l_strKey;
+                    l_lTotal = 0;
+                }
+                long l_lAmount = (long)Math.Round(decimal.Parse(l_arrTrn[6], CultureInfo.InvariantCulture) * 100);
+                string l_strCreditor = m_Pad(l_arrTrn[5], 21);
+                l_sbFile.Append("0602" + new string(' ', 14) + m_Pad(l_arrTrn[2], 12) + m_Pad(l_arrTrn[10], 24) + m_Pad(l_arrTrn[11], 20) + m_Pad(l_arrTrn[12], 6) + l_strCreditor.Substring(5) +
+                                l_lAmount.ToString("D16", CultureInfo.InvariantCulture) + m_Pad(l_arrTrn[13], 31) + l_strCreditor.Substring(0, 5) + new string(' ', 12) + "\r\n");
+                p_lstPositions.Add(++l_iLine);
+                l_lTotal += l_lAmount;
+            }
+            if (l_strOpen != null)
+                m_Total(l_sbFile, l_lTotal);
+            return l_sbFile.ToString();
+        }
+
+        /// <summary>Appends the total record of a remittance.</summary>
+        private static void m_Total(StringBuilder p_sbFile, long p_lTotal)
+        {
+            p_sbFile.Append("0802" + new string(' ', 98) + p_lTotal.ToString("D16", CultureInfo.InvariantCulture) + new string(' ', 42) + "\r\n");
+        }
+
+        /// <summary>p_strValue cut or padded with blanks to p_iWidth characters.</summary>
+        private static string m_Pad(string p_strValue, int p_iWidth)
+        {
+            return p_strValue.Length > p_iWidth ? p_strValue.Substring(0, p_iWidth) : p_strValue.PadRight(p_iWidth);
         }
 
         /// <summary>Runs the work p_strWork on the file p_strInput (and the list p_strList of DelRejet); a line of trace.</summary>

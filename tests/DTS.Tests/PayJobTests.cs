@@ -71,17 +71,17 @@ namespace DTS.Tests
         }
 
         /// <summary>
-        /// A JSON payment request of ORIGIN1 of two supplier transfers to the payees SUPP1 (IBAN) and SUPP2 (local
-        /// account) with the references p_strRef1 and p_strRef2 (amount p_strAmount1 for the first).
+        /// A JSON payment request of ORIGIN1 debiting its account of two supplier transfers to the payees SUPP1 (IBAN)
+        /// and SUPP2 (local account) with the references p_strRef1 and p_strRef2 (amounts p_strAmount1 and p_strAmount2).
         /// </summary>
-        public static string PaymentRequest(string p_strRef1, string p_strAmount1, string p_strRef2)
+        public static string PaymentRequest(string p_strRef1, string p_strAmount1, string p_strRef2, string p_strAmount2 = "300")
         {
             const string l_strTrn = "{{\"TransactionType\":\"SUPP\",\"IssuingAgentBIC\":\"BNPAFRPPXXX\",\"DebtorAgentBIC\":\"BNPAFRPPXXX\",\"InitiatingPartyName\":\"Debtor SA\",\"DebtorName1\":\"Debtor SA\"," +
-                                    "\"DebtorAcctId\":\"FR7630004000031234567890143\",\"DebtorAcctType\":\"1\",\"DebtorAcctCountryCode\":\"FR\",\"CreditorCode\":\"{0}\",\"CreditorName\":\"{1}\"," +
+                                    "\"DebtorAcctId\":\"" + _ACCOUNT_ + "\",\"DebtorAcctType\":\"0\",\"DebtorAcctCountryCode\":\"FR\",\"CreditorCode\":\"{0}\",\"CreditorName\":\"{1}\"," +
                                     "\"CreditorAcctId\":\"{2}\",\"CreditorAcctType\":\"{3}\",\"CreditorAgtBIC\":\"{4}\",\"CreditorAgtCountryCode\":\"FR\",\"TransactionAmount\":\"{5}\"," +
                                     "\"TransactionAmountDecimalNb\":\"2\",\"TransactionTransfertCurrency\":\"EUR\",\"TransactionReference\":\"{6}\",\"TransactionExecutionDate\":\"15122026\"}}";
             return "{\"Transaction\":[" + string.Format(l_strTrn, "SUPP1", "Supplier One SARL", "FR7630006000011234567890189", "1", "AGRIFRPPXXX", p_strAmount1, p_strRef1) + "," +
-                   string.Format(l_strTrn, "SUPP2", "Supplier Two SA", "30002005500000157845Z02", "0", "CRLYFRPPXXX", "300", p_strRef2) + "]}";
+                   string.Format(l_strTrn, "SUPP2", "Supplier Two SA", "30002005500000157845Z02", "0", "CRLYFRPPXXX", p_strAmount2, p_strRef2) + "]}";
         }
 
         /// <summary>PayPostTrn of a JSON request of p_iNbr transactions of ORIGIN1, with enrichment; the job.</summary>
@@ -242,7 +242,8 @@ namespace DTS.Tests
         }
 
         /// <summary>
-        /// A bulk payment job posted by PayPostTrn (two transfers, to an IBAN and to a local account) is taken by the
+        /// A bulk payment job posted by PayPostTrn (two transfers debiting ORIGIN1's account, to an IBAN and to a local
+        /// account) is taken by the
         /// payment task I, which converts its JSON flow through the format engine and imports the transactions and
         /// their payees, then by the task II: enrichment (the import template), check, remittance and generation of
         /// the payment file (DTSPAYGENFILE), the job at 20; PayJsonFlowOri gives the flow back, PayJobList lists the
@@ -253,8 +254,8 @@ namespace DTS.Tests
         {
             string l_strJob = m_oHost.GeneratedJob;
             Assert.Equal("20|2", Convert.ToString(m_oHost.Sql("SELECT CONCAT(JOBSTATUS, '|', NBRTRN) FROM DTSPAYJOB WHERE IDJOB = ?", l_strJob)));
-            Assert.Equal("PAYREF1|2|8|1250.500|EUR|2026-12-15|Debtor SA|BNPAFRPPXXX|30004000031234567890143|SUPP1|30006000011234567890189|Supplier payments;" +
-                         "PAYREF2|2|8|300.000|EUR|2026-12-15|Debtor SA|BNPAFRPPXXX|30004000031234567890143|SUPP2|30002005500000157845Z02|Supplier payments",
+            Assert.Equal("PAYREF1|2|8|1250.500|EUR|2026-12-15|Debtor SA|BNPAFRPPXXX|300040000312345678901|SUPP1|30006000011234567890189|Supplier payments;" +
+                         "PAYREF2|2|8|300.000|EUR|2026-12-15|Debtor SA|BNPAFRPPXXX|300040000312345678901|SUPP2|30002005500000157845Z02|Supplier payments",
                          Convert.ToString(m_oHost.Sql("SELECT GROUP_CONCAT(CONCAT_WS('|', V.REFERENCE, V.VIR_TYPE, V.STATUS, V.AMOUNT, V.CURRENCY_AMOUNT, TO_CHAR(V.OP_DATE, 'YYYY-MM-DD'), V.DONORDRE, V.BANKEMET, V.ACCT_FROM, V.PAYE, V.ACCT_TO, V.TEXTELIBRE) ORDER BY V.REFERENCE SEPARATOR ';') " +
                                                       "FROM DTSPAYVIR V, DTSPAYBATCH T, DTSPAYORIFILE F WHERE T.IDBATCH = V.IDBATCH AND F.IDFILE = T.IDFILE AND F.IDJOB = ?", l_strJob)));
 
@@ -264,15 +265,21 @@ namespace DTS.Tests
             Assert.Equal(Convert.ToInt32(m_oHost.Sql("SELECT IDFIC FROM DTSPAYGENFILE WHERE IDJOB = ?", l_strJob)), l_dicJob["idfic"]);
         }
 
-        /// <summary>PayFileGen gives the generated payment file of the job: its header and its two transfers.</summary>
+        /// <summary>
+        /// PayFileGen gives the generated payment file of the job in the CFONB 160 format of its profile VIR_160: the
+        /// sender record of its remittance (date, ordering party, remittance, debited account), its two transfers (payee,
+        /// credited account, amount, free text) and their total.
+        /// </summary>
         [Fact]
         public void PayFileGen_GivesTheGeneratedFile()
         {
             string l_strFile = Convert.ToString(m_oHost.Sql("SELECT IDFIC FROM DTSPAYGENFILE WHERE IDJOB = ?", m_oHost.GeneratedJob));
+            string l_strRm = Convert.ToString(m_oHost.Sql("SELECT IDREMISE FROM DTSPAYVIR WHERE REFERENCE = 'PAYREF1'"));
             Dictionary<string, object> l_dicFile = m_oHost.Pay("payfilegen", new { payidfile = l_strFile });
-            Assert.Equal("H;BNPAFRPPXXX;ORIGIN1;SCT;2;1550.50\r\n" +
-                         "T;PAYREF1;30004000031234567890143;SUPP1;30006000011234567890189;1250.50;EUR;2026-12-15\r\n" +
-                         "T;PAYREF2;30004000031234567890143;SUPP2;30002005500000157845Z02;300.00;EUR;2026-12-15\r\n", PayJobHost.GUnzipBase64((string)l_dicFile["paygenfile"]));
+            Assert.Equal("0302" + new string(' ', 21) + "15126Debtor SA" + new string(' ', 15) + l_strRm.PadRight(7) + new string(' ', 19) + "E     0000312345678901" + new string(' ', 47) + "30004      \r\n" +
+                         "0602" + new string(' ', 14) + "PAYREF1     Supplier One SARL" + new string(' ', 33) + "00001123456789010000000000125050Supplier payments" + new string(' ', 14) + "30006" + new string(' ', 12) + "\r\n" +
+                         "0602" + new string(' ', 14) + "PAYREF2     Supplier Two SA" + new string(' ', 35) + "005500000157845Z0000000000030000Supplier payments" + new string(' ', 14) + "30002" + new string(' ', 12) + "\r\n" +
+                         "0802" + new string(' ', 98) + "0000000000155050" + new string(' ', 42) + "\r\n", PayJobHost.GUnzipBase64((string)l_dicFile["paygenfile"]));
         }
 
         /// <summary>FollowBatch of the finished job: its generated file, its remittance and its transfers generated.</summary>
@@ -288,8 +295,9 @@ namespace DTS.Tests
         }
 
         /// <summary>
-        /// CheckTrnRef finds a generated transfer by its reference, with its job, debited IBAN (agency country, IBAN
-        /// key, account), amount and date, and reports an unknown reference as not found.
+        /// CheckTrnRef finds a generated transfer by its reference, with its job, debited and credited IBANs (agency
+        /// country, IBAN key, account; the payee's from the transfer's own payee row), amount and date, and reports an
+        /// unknown reference as not found.
         /// </summary>
         [Fact]
         public void CheckTrnRef_KnownAndUnknownReference()
@@ -298,7 +306,7 @@ namespace DTS.Tests
             List<Dictionary<string, object>> l_lstRefs = m_List(m_oHost.Pay("checktrnref", new { origin = "ORIGIN1", TransactionReferenceList = new[] { new { TransactionReference = "PAYREF1" }, new { TransactionReference = "NOSUCHREF" } } }), "TransactionReferenceList").ToList();
             Dictionary<string, object> l_dicTrn = m_List(l_lstRefs[0], "TransactionList").Single();
             Assert.Equal(true, l_lstRefs[0]["TransactionFound"]);
-            Assert.Equal(l_strJob + "|SUPP|FR7630004000031234567890143|1250.500|EUR|15122026", string.Join("|", l_dicTrn["IdJob"], l_dicTrn["TransactionType"], l_dicTrn["DebtorAcctId"],
+            Assert.Equal(l_strJob + "|SUPP|FR300040000312345678901|FR7630006000011234567890189|1250.500|EUR|15122026", string.Join("|", l_dicTrn["IdJob"], l_dicTrn["TransactionType"], l_dicTrn["DebtorAcctId"], l_dicTrn["CreditorAcctId"],
                          Convert.ToDecimal(l_dicTrn["TransactionAmount"]).ToString(System.Globalization.CultureInfo.InvariantCulture), l_dicTrn["TransactionTransfertCurrency"], l_dicTrn["TransactionExecutionDate"]));
             Assert.Equal("NOSUCHREF", l_lstRefs[1]["TransactionReference"]);
             Assert.Equal(false, l_lstRefs[1]["TransactionFound"]);
@@ -318,6 +326,67 @@ namespace DTS.Tests
             Dictionary<string, object> l_dicFollow = new JavaScriptSerializer().Deserialize<Dictionary<string, object>>(PayJobHost.GUnzipBase64((string)m_oHost.Pay("followbatch", new { idjob = l_strJob, origin = "ORIGIN1" })["file"]));
             Assert.Equal("TrnControlError", m_List(l_dicFollow, "trn_list").Single(t => (string)t["reftrn"] == "PAYREF3")["statustrn"]);
             Assert.Equal("{IDS_MONTANT_DE_}{}", Convert.ToString(m_oHost.Sql("SELECT X.VIRTMPERROR FROM DTSPAYIMPXML X, DTSPAYVIR_TMP V WHERE X.IDTRSVIR = V.IDTRSVIR AND V.REFERENCE = 'PAYREF3'")));
+        }
+
+        /// <summary>
+        /// A job of empty amounts only reaches no remittance: its "NO DATA" file row (50009, the binary data given as a
+        /// string) is written, FollowBatch shows its state and PayJobList the job with that row.
+        /// </summary>
+        [Fact]
+        public void EmptyAmountsJob_ShowsItsNoDataFileRow()
+        {
+            string l_strJob = m_oHost.PostPayments(PayJobHost.PaymentRequest("PAYREF5", "", "PAYREF6", ""), 2);
+            Assert.Equal("50009", m_oHost.WaitFor("50009", "SELECT MAX(FILESTATUS) FROM DTSPAYGENFILE WHERE IDJOB = ?", l_strJob));
+            Dictionary<string, object> l_dicFollow = new JavaScriptSerializer().Deserialize<Dictionary<string, object>>(PayJobHost.GUnzipBase64((string)m_oHost.Pay("followbatch", new { idjob = l_strJob, origin = "ORIGIN1" })["file"]));
+            Assert.Equal("No domestic transfer pending process found in the database.", m_List(l_dicFollow, "file_list").Single()["exiterr"]);
+            Dictionary<string, object> l_dicJob = m_List(m_oHost.Pay("payjoblist", new { filter = new { } }), "payjoblist").Single(j => (string)j["idjob"] == l_strJob);
+            Assert.Equal(50009, l_dicJob["status"]);
+            Assert.Equal(Convert.ToInt32(m_oHost.Sql("SELECT IDFIC FROM DTSPAYGENFILE WHERE IDJOB = ?", l_strJob)), l_dicJob["idfic"]);
+        }
+
+        /// <summary>
+        /// FrpSessionConnInfo drops the generated payment file in the folder of the workflow of its session and
+        /// connection; the AF worker stores it, reads its two transfers (CFONB 160) and controls it by the workflow's
+        /// procedure, then carries it on (17).
+        /// </summary>
+        [Fact]
+        public void FrpSessionConnInfo_HandsThePaymentFileToAntiFraud()
+        {
+            string l_strJob = m_oHost.GeneratedJob;
+            string l_strWorkflow = (string)m_oHost.Pay("workflowcreate", new
+            {
+                product = "ORIGIN1", description = "WF FRP", sens = "0", format = "VIR_160", folder = @"\AFFRP", ctrlaf = "1", cancelfileafteraf = "0", cleanfileafteraf = "0",
+                donmod = "0", suite = "2", suitesession = "SES1", suiteconnexion = "CON1", suitefolder = ""
+            })["elmntid"];
+            m_oHost.Pay("ctrlproccreate", new { product = "ORIGIN1", description = "BLACK LIST FRP", workflow = l_strWorkflow, continueafter = "0", ctrlpoints = new[] { new { type = "2", data = new object[0] } } });
+            Directory.CreateDirectory(Path.Combine(m_oHost.Run, "afbkfiles", "WG1", "AFFRP", "VIR_160"));
+            string l_strFile = (string)m_oHost.Pay("payfilegen", new { payidfile = Convert.ToString(m_oHost.Sql("SELECT IDFIC FROM DTSPAYGENFILE WHERE IDJOB = ?", l_strJob)) })["paygenfile"];
+
+            Dictionary<string, object> l_dicRep = m_oHost.Pay("frpsessionconninfo", new { codetrn = "NOT_USED", issuingagentbic = "NOT_USED", parties = "[SES1][CON1]", payidjob = l_strJob, filedata = l_strFile, federatewkgrp = "WG1", send = "AF" });
+            Assert.Equal("SES1|CON1", l_dicRep["sessioncode"] + "|" + l_dicRep["connectioncode"]);
+            Assert.Equal("17", m_oHost.WaitFor("17", "SELECT STATUS FROM DTSAFBANKFILE WHERE EXTREFPOST = ?", l_strJob));
+            string l_strFileId = Convert.ToString(m_oHost.Sql("SELECT FILE_ID FROM DTSAFBANKFILE WHERE EXTREFPOST = ?", l_strJob)).Trim();
+            Assert.Equal("PAYREF1:1250.500000|PAYREF2:300.000000", Convert.ToString(m_oHost.Sql("SELECT GROUP_CONCAT(CONCAT(CTL_REF_TRANS, ':', CTL_MONTANT) ORDER BY POSITION SEPARATOR '|') FROM DTSAFBANKFILECP WHERE FILE_ID = ?", l_strFileId)));
+            Assert.Equal("1|2", Convert.ToString(m_oHost.Sql("SELECT CONCAT(CTRLAF, '|', STATUS) FROM DTSAFPROC_EXEC WHERE IDPROC IS NOT NULL AND FILE_ID = ?", l_strFileId)));
+        }
+
+        /// <summary>
+        /// SxaCodetrnIssuingagentbic reads the communication product's payments of the job's transfers (data link NEXT):
+        /// their transaction code and issuing agent's BIC for the bank's BIC, none for another bank (41).
+        /// </summary>
+        [Fact]
+        public void SxaCodetrnIssuingagentbic_CodeAndBicOfTheJob()
+        {
+            string l_strJob = m_oHost.GeneratedJob;
+            m_oHost.Sql("INSERT INTO CS_TRNTP (TRNTP_ID, CODE) VALUES (1, 'PAYSUPP')");
+            m_oHost.Sql("INSERT INTO CS_BLTF_SETUP (BLTF_SETUP_ID, ISSUINGAGENTBIC) VALUES (1, 'BNPAFRPPXXX')");
+            m_oHost.Sql("INSERT INTO CS_BNKBATCH (BNKBATCH_ID, IDSERVICEJOB) VALUES (1, ?)", l_strJob);
+            m_oHost.Sql("INSERT INTO CS_PAYTBASE (GNRLTRNNUMBER, BNKBATCH_ID, TRNTP_ID_GNRLTYPE, BLTF_SETUP_ID) VALUES ('PAYREF1', 1, 1, 1), ('PAYREF2', 1, 1, 1)");
+
+            Dictionary<string, object> l_dicRep = m_oHost.Pay("sxacodetrnissuingagentbic", new { payidjob = l_strJob, bicbank = "BNPAFRPP", profilpay = "VIR_160" });
+            Assert.Equal("PAYSUPP|BNPAFRPPXXX", l_dicRep["codetrn"] + "|" + l_dicRep["issuingagentbic"]);
+            TestHttp.Reply l_oReply = TestHttp.Send("POST", m_oHost.Url + "/DTSPAY/sxacodetrnissuingagentbic", new JavaScriptSerializer().Serialize(new { payidjob = l_strJob, bicbank = "AGRIFRPP", profilpay = "VIR_160" }), "application/json", m_oHost.Session);
+            Assert.Equal(41, TestHttp.Error(l_oReply.Json));
         }
 
         /// <summary>

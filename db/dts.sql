@@ -219,9 +219,10 @@ CREATE TABLE DTSPAYIMPXML (
   VIRTMPERROR LONGTEXT
 );
 
--- Payees of the imported transactions (IMP.RecordFromXmlFile, payee mapping of impfield.xml).
+-- Payees of the imported transactions (IMP.RecordFromXmlFile, payee mapping of impfield.xml); once a transaction is
+-- stored its payee row leaves the staging ids (IDTRSVIR NULL) for the stored one (IDTRSVIRPROD).
 CREATE TABLE DTSPAYBENEF_TMP (
-  IDTRSVIR BIGINT NOT NULL PRIMARY KEY,
+  IDTRSVIR BIGINT UNIQUE,
   BENEF_LABEL VARCHAR(255),
   BENEF_RIB VARCHAR(50),
   VPNAME VARCHAR(128),
@@ -691,6 +692,31 @@ CREATE TABLE VPS_CLIENTUSER (
   CLIENT VARCHAR(64) NOT NULL,
   TYPE INT NOT NULL,
   USER_OR_PROFILE VARCHAR(128) NOT NULL
+);
+
+-- Payments of the communication product as its database keeps them (data link NEXT, PAY.SxaCodetrnIssuingagentbic):
+-- a payment (its general transaction number, the DTS transfer reference) in a bank batch of a service job (the DTS
+-- payment job), of a transaction type (its code) and a bank file setup (its issuing agent's BIC).
+CREATE TABLE CS_PAYTBASE (
+  GNRLTRNNUMBER VARCHAR(255),
+  BNKBATCH_ID BIGINT,
+  TRNTP_ID_GNRLTYPE BIGINT,
+  BLTF_SETUP_ID BIGINT
+);
+
+CREATE TABLE CS_BNKBATCH (
+  BNKBATCH_ID BIGINT NOT NULL PRIMARY KEY,
+  IDSERVICEJOB VARCHAR(50)
+);
+
+CREATE TABLE CS_TRNTP (
+  TRNTP_ID BIGINT NOT NULL PRIMARY KEY,
+  CODE VARCHAR(25)
+);
+
+CREATE TABLE CS_BLTF_SETUP (
+  BLTF_SETUP_ID BIGINT NOT NULL PRIMARY KEY,
+  ISSUINGAGENTBIC VARCHAR(11)
 );
 
 -- Beneficiaries of an origin (ZALDALIN IMP / BENEFICIARY, the white (1) and black (2) lists of the anti-fraud rule

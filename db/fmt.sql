@@ -52,12 +52,21 @@ CREATE TABLE FMTTASK (
   PRIMARY KEY (WORKID, TASKNUM)
 );
 
+-- The format families and formats of the projects below (ApifmtFamilyList, ApifmtFormatList; a project names its
+-- family and format by id, 0 for none): the bank statements and reports, the transfers; the formats by the codes
+-- the statement import (camt.053, camt.054, pain.002, MT940) and the anti-fraud workflows (CFONB 160 transfers,
+-- VIR_160) give them. Ids from 2, clear of the tester's start data (scripts/data/client.sql).
+INSERT INTO FMTFAMTYPE (ID, NAME, DESCRIPTION) VALUES (2, 'STMT', 'Bank statements and reports'), (3, 'VIR', 'Transfers');
+INSERT INTO FMTFORMAT (ID, NAME, DESCRIPTION) VALUES (2, 'CAMT053', 'camt.053 bank to customer statement'),
+  (3, 'CAMT054', 'camt.054 debit / credit notification'), (4, 'PAIN002', 'pain.002 payment status report'),
+  (5, 'MT940', 'MT940 customer statement'), (6, 'VIR_160', 'CFONB 160 transfers');
+
 -- The works that the DTS server and its workers run: product DTS (statement imports of camt.053 / camt.054 /
 -- pain.002, statement reports, exports and editions) and RALMEDEX (payment requests of PayPostTrn to payment_list XML).
 INSERT INTO FMTPRODUCT (ID, NAME, DESCRIPTION) VALUES (2, 'DTS', 'DTS'), (3, 'RALMEDEX', 'RALMEDEX');
-INSERT INTO FMTPROJECT (ID, PRODUCTID, NAME, DESCRIPTION) VALUES (1, 2, 'XML_CAMT053', 'XML_CAMT053'),
-  (2, 2, 'XML_CAMT054', 'XML_CAMT054'), (3, 2, 'XMLB2C', 'XMLB2C'), (4, 2, 'STMT_REPORT', 'STMT_REPORT'),
-  (5, 2, 'XML', 'XML'), (6, 2, 'MT940', 'MT940'), (7, 2, 'RDC_EDITION', 'RDC_EDITION'), (8, 3, 'DTSPAY', 'DTSPAY');
+INSERT INTO FMTPROJECT (ID, PRODUCTID, NAME, DESCRIPTION, FAMILYID, FORMATID) VALUES (1, 2, 'XML_CAMT053', 'XML_CAMT053', 2, 2),
+  (2, 2, 'XML_CAMT054', 'XML_CAMT054', 2, 3), (3, 2, 'XMLB2C', 'XMLB2C', 2, 4), (4, 2, 'STMT_REPORT', 'STMT_REPORT', 2, 0),
+  (5, 2, 'XML', 'XML', 2, 0), (6, 2, 'MT940', 'MT940', 2, 5), (7, 2, 'RDC_EDITION', 'RDC_EDITION', 2, 0), (8, 3, 'DTSPAY', 'DTSPAY', 3, 0);
 INSERT INTO FMTWORK (PROJECTID, NAME, DESCRIPTION) VALUES (1, 'CAMT053_2_NEXTBKMVT', 'CAMT053_2_NEXTBKMVT'),
   (2, 'CAMT054_2_NEXTBKMVT', 'CAMT054_2_NEXTBKMVT'), (3, 'PAIN002_2_NEXTBKMVT', 'PAIN002_2_NEXTBKMVT'),
   (4, 'ACCOUNT_VISU_CTRL', 'ACCOUNT_VISU_CTRL'), (4, 'ACCOUNT_VISU_DET', 'ACCOUNT_VISU_DET'),
@@ -78,14 +87,14 @@ INSERT INTO FMTWORK (PROJECTID, NAME, DESCRIPTION) VALUES (100, 'FILE_GENERATION
 -- The anti-fraud bank files (product RALMEDEX, one project per format): the work DEMAT reads the transactions of a
 -- bank file of the format (AfTasks.ExecDematBankFile), DelRejet writes a link file of some of them (MANAGEFILE), here
 -- for the CFONB 160 transfers (VIR_160).
-INSERT INTO FMTPROJECT (ID, PRODUCTID, NAME, DESCRIPTION) VALUES (301, 3, 'VIR_160', 'VIR_160');
+INSERT INTO FMTPROJECT (ID, PRODUCTID, NAME, DESCRIPTION, FAMILYID, FORMATID) VALUES (301, 3, 'VIR_160', 'VIR_160', 3, 6);
 INSERT INTO FMTWORK (ID, PROJECTID, NAME, DESCRIPTION) VALUES (301, 301, 'DEMAT', 'DEMAT'), (302, 301, 'DelRejet', 'DelRejet');
 
 -- The works of the payment file generation (ZALDALIN CONSTITUTE.GeneratePayFile; stand-in: PayFileWork): per payment
 -- type the intermediate file of the transactions, DTS/DTSPAY/DB_TO_PAYFILE_<type> (DOM and INT: treasury, VDOM, VINT,
 -- PREL), and the payment file of an intermediate file, DTS/DTSPAY/PAYFILE, that a payment profile names (variables
 -- Vtformatproject / Vtformatwork, Vdformat..., Viformat..., Prformat...).
-INSERT INTO FMTPROJECT (ID, PRODUCTID, NAME, DESCRIPTION) VALUES (9, 2, 'DTSPAY', 'Payment files');
+INSERT INTO FMTPROJECT (ID, PRODUCTID, NAME, DESCRIPTION, FAMILYID) VALUES (9, 2, 'DTSPAY', 'Payment files', 3);
 INSERT INTO FMTWORK (PROJECTID, NAME, DESCRIPTION) VALUES
   (9, 'DB_TO_PAYFILE_DOM', 'Domestic treasury transfers to generate'),
   (9, 'DB_TO_PAYFILE_INT', 'International treasury transfers to generate'),

@@ -12,7 +12,7 @@ namespace DTS.Tests
 {
     /// <summary>
     /// The DTS server started by scripts/dts (DtsHost) with XRT (all the rights of the format catalogue and of
-    /// Afterbanks) and ALICE (none of them) signed in, and one family and one format in the format catalogue.
+    /// Afterbanks) and ALICE (none of them) signed in.
     /// </summary>
     public class ApifmtJobHost : DtsHost
     {
@@ -25,8 +25,6 @@ namespace DTS.Tests
             {
                 Xrt = Login("XRT", "xrt-pwd");
                 Alice = Login("ALICE", "alice-pwd");
-                Scalar("INSERT INTO FMTFAMTYPE (ID, NAME, DESCRIPTION) VALUES (?, ?, ?)", 7, "VIR", "Transfers");
-                Scalar("INSERT INTO FMTFORMAT (ID, NAME, DESCRIPTION) VALUES (?, ?, ?)", 8, "VIR_160", "CFONB 160 transfers");
 
                 // Afterbanks as the outside-API stand-in (port + 1, started in the background by scripts/dts) answers it
                 string l_strLog = "";
@@ -102,7 +100,7 @@ namespace DTS.Tests
 
         private void m_AddProject(string p_strCode)
         {
-            Assert.Equal(0, TestHttp.Error(m_Post("apifmtprojectadd", new { product = "BCP", project = new { code = p_strCode, name = p_strCode + " project", type = 5, familyid = 7, formatid = 8 } })));
+            Assert.Equal(0, TestHttp.Error(m_Post("apifmtprojectadd", new { product = "BCP", project = new { code = p_strCode, name = p_strCode + " project", type = 5, familyid = 3, formatid = 6 } })));
         }
 
         private void m_AddWork(string p_strProject, string p_strWork, params string[] p_aParams)
@@ -113,10 +111,10 @@ namespace DTS.Tests
         [Fact]
         public void FamilyAndFormatList_GiveTheCatalogueTables()
         {
-            Dictionary<string, object> l_dicFamily = DtsHost.List(m_Post("apifmtfamilylist", new { }), "families").Single();
-            Assert.Equal(new object[] { 7, "VIR", "Transfers" }, new[] { l_dicFamily["id"], l_dicFamily["code"], l_dicFamily["name"] });
-            Dictionary<string, object> l_dicFormat = DtsHost.List(m_Post("apifmtformatlist", new { }), "formats").Single();
-            Assert.Equal(new object[] { 8, "VIR_160", "CFONB 160 transfers" }, new[] { l_dicFormat["id"], l_dicFormat["code"], l_dicFormat["name"] });
+            Assert.Equal(new[] { "2 STMT Bank statements and reports", "3 VIR Transfers" },
+                         DtsHost.List(m_Post("apifmtfamilylist", new { }), "families").Select(f => f["id"] + " " + f["code"] + " " + f["name"]));
+            Assert.Equal(new[] { "2 CAMT053", "3 CAMT054", "4 PAIN002", "5 MT940", "6 VIR_160" },
+                         DtsHost.List(m_Post("apifmtformatlist", new { }), "formats").Select(f => f["id"] + " " + f["code"]));
         }
 
         [Fact]

@@ -17,7 +17,7 @@ namespace DTS.Tests
     /// <summary>
     /// The DTS server started by scripts/dts for the payment and anti-fraud jobs: workers that wake every 2 seconds
     /// (payasyncfrequency, afasyncfrequency), the anti-fraud notifications on, the Trustpair mode and token of ORIGIN1;
-    /// the format works the jobs run and the payee of ORIGIN1's black list (its account, payment category, profile and
+    /// the payee of ORIGIN1's black list (its account, payment category, profile and
     /// import template are start data); XRT signed in. Stopped on Dispose.
     /// </summary>
     public class PayJobHost : IDisposable
@@ -47,8 +47,6 @@ namespace DTS.Tests
                 DtsHost.Script(DbPort, "stop", Run);
                 throw;
             }
-            Sql("INSERT INTO FMTPROJECT (PRODUCTID, NAME, DESCRIPTION) VALUES (2, 'VIR_160', 'Transfers')");
-            Sql("INSERT INTO FMTWORK (PROJECTID, NAME, DESCRIPTION) SELECT ID, 'EDITION', 'Edition' FROM FMTPROJECT WHERE NAME = 'VIR_160' AND PRODUCTID = 2");
             Sql("INSERT INTO DTSPAYBENEF (BENEF_NAME, VPNAME, BENEF_LABEL, BENEF_RIB, BENEF_TYPELIST, BENEF_TYPELISTDATE) VALUES ('BAD1', 'ORIGIN1', 'Bad Guy Ltd', '300060000112345678901', 2, NOW())");
 
             Environment.SetEnvironmentVariable("XDLO_DATALINKS", Path.Combine(Run, "datalinks.xml"));

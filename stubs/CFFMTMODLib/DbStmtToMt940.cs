@@ -4,6 +4,8 @@
 // condition selects (DTSACCTSTMT_STATEMENT) is written as one MT940 message with its entries (DTSACCTSTMT_ENTRY):
 // :20: reference, :25: account (IBAN), :28C: statement number, :60F: opening balance, one :61: statement line and
 // :86: information per entry, :62F: closing balance, :64: closing available balance when there is one; "-" ends it.
+// A :61: line carries the value date of its entry, or its booking date where it has none (a balance correction on
+// the booking date).
 using System;
 using System.Collections.Generic;
 using System.Globalization;
@@ -40,7 +42,7 @@ namespace CFFMTMODLib
                     string l_strMark = (FmtDb.Int(l_arrEntry[3]) == 1 ? "R" : "") + (FmtDb.Int(l_arrEntry[2]) == 1 ? "C" : "D");
                     string l_strRef = m_Cut(FmtDb.Str(l_arrEntry[5]).Trim(), 16);
                     string l_strBankRef = m_Cut(FmtDb.Str(l_arrEntry[6]).Trim(), 16);
-                    l_sbOut.Append(":61:").Append(m_Date(l_arrEntry[0], "yyMMdd")).Append(m_Date(l_arrEntry[1], "MMdd")).Append(l_strMark)
+                    l_sbOut.Append(":61:").Append(m_Date(l_arrEntry[0] is DBNull ? l_arrEntry[1] : l_arrEntry[0], "yyMMdd")).Append(m_Date(l_arrEntry[1], "MMdd")).Append(l_strMark)
                            .Append(m_Amount(l_arrEntry[4])).Append("NTRF").Append(l_strRef.Length > 0 ? l_strRef : "NONREF")
                            .Append(l_strBankRef.Length > 0 ? "//" + l_strBankRef : "").Append("\r\n");
                     string l_strInfo = FmtDb.Str(l_arrEntry[7]).Trim();

@@ -70,18 +70,28 @@ namespace DTS.Tests
             return DtsHost.Scalar(DbPort, p_strSql, p_aValues);
         }
 
-        /// <summary>
-        /// A JSON payment request of ORIGIN1 of two supplier transfers to the payees SUPP1 (IBAN) and SUPP2 (local
-        /// account) with the references p_strRef1 and p_strRef2 (amount p_strAmount1 for the first).
-        /// </summary>
-        public static string PaymentRequest(string p_strRef1, string p_strAmount1, string p_strRef2)
+        /// <summary>The payees of the domestic supplier transfers: SUPP1 (IBAN) and SUPP2 (local account).</summary>
+        private static readonly string[][] m_arrDomesticPayees =
         {
-            const string l_strTrn = "{{\"TransactionType\":\"SUPP\",\"IssuingAgentBIC\":\"BNPAFRPPXXX\",\"DebtorAgentBIC\":\"BNPAFRPPXXX\",\"InitiatingPartyName\":\"Debtor SA\",\"DebtorName1\":\"Debtor SA\"," +
-                                    "\"DebtorAcctId\":\"FR7630004000031234567890143\",\"DebtorAcctType\":\"1\",\"DebtorAcctCountryCode\":\"FR\",\"CreditorCode\":\"{0}\",\"CreditorName\":\"{1}\"," +
-                                    "\"CreditorAcctId\":\"{2}\",\"CreditorAcctType\":\"{3}\",\"CreditorAgtBIC\":\"{4}\",\"CreditorAgtCountryCode\":\"FR\",\"TransactionAmount\":\"{5}\"," +
+            new[] { "SUPP1", "Supplier One SARL", "FR7630006000011234567890189", "1", "AGRIFRPPXXX", "FR" }, new[] { "SUPP2", "Supplier Two SA", "30002005500000157845Z02", "0", "CRLYFRPPXXX", "FR" }
+        };
+
+        /// <summary>
+        /// A JSON payment request of ORIGIN1 of two transfers of type p_strType to the payees p_aPayees, each { code,
+        /// name, account, account type, bank BIC, bank country } (by default supplier transfers to the domestic
+        /// payees), with the references p_strRef1 and p_strRef2 (amount p_strAmount1 for the first); a treasury
+        /// transfer (TREA) names its payee as the beneficiary too.
+        /// </summary>
+        public static string PaymentRequest(string p_strRef1, string p_strAmount1, string p_strRef2, string p_strType = "SUPP", string[][] p_aPayees = null)
+        {
+            const string l_strTrn = "{{\"TransactionType\":\"{7}\",\"IssuingAgentBIC\":\"BNPAFRPPXXX\",\"DebtorAgentBIC\":\"BNPAFRPPXXX\",\"InitiatingPartyName\":\"Debtor SA\",\"DebtorName1\":\"Debtor SA\"," +
+                                    "\"DebtorAcctId\":\"FR7630004000031234567890143\",\"DebtorAcctType\":\"1\",\"DebtorAcctCountryCode\":\"FR\",\"CreditorCode\":\"{0}\",\"CreditorName\":\"{1}\",{9}" +
+                                    "\"CreditorAcctId\":\"{2}\",\"CreditorAcctType\":\"{3}\",\"CreditorAgtBIC\":\"{4}\",\"CreditorAgtCountryCode\":\"{8}\",\"TransactionAmount\":\"{5}\"," +
                                     "\"TransactionAmountDecimalNb\":\"2\",\"TransactionTransfertCurrency\":\"EUR\",\"TransactionReference\":\"{6}\",\"TransactionExecutionDate\":\"15122026\"}}";
-            return "{\"Transaction\":[" + string.Format(l_strTrn, "SUPP1", "Supplier One SARL", "FR7630006000011234567890189", "1", "AGRIFRPPXXX", p_strAmount1, p_strRef1) + "," +
-                   string.Format(l_strTrn, "SUPP2", "Supplier Two SA", "30002005500000157845Z02", "0", "CRLYFRPPXXX", "300", p_strRef2) + "]}";
+            p_aPayees = p_aPayees ?? m_arrDomesticPayees;
+            string[] l_arrRefs = { p_strRef1, p_strRef2 }, l_arrAmounts = { p_strAmount1, "300" };
+            return "{\"Transaction\":[" + string.Join(",", p_aPayees.Select((p, i) => string.Format(l_strTrn, p[0], p[1], p[2], p[3], p[4], l_arrAmounts[i], l_arrRefs[i], p_strType, p[5],
+                   p_strType == "TREA" ? "\"BeneficiaryName\":\"" + p[1] + "\"," : ""))) + "]}";
         }
 
         /// <summary>PayPostTrn of a JSON request of p_iNbr transactions of ORIGIN1, with enrichment; the job.</summary>
@@ -212,6 +222,16 @@ namespace DTS.Tests
             new[] { "REF3", "Other Supplier", "300020055000001234567", "31225", "" }
         };
 
+        /// <summary>The payees of the international transfers (foreign IBANs) and of the treasury transfers (companies of the group).</summary>
+        private static readonly string[][] m_arrForeignPayees =
+        {
+            new[] { "INTL1", "Lieferant GmbH", "DE89370400440532013000", "1", "COBADEFFXXX", "DE" }, new[] { "INTL2", "Supplier Ltd", "GB29NWBK60161331926819", "1", "NWBKGB2LXXX", "GB" }
+        };
+        private static readonly string[][] m_arrTreasuryPayees =
+        {
+            new[] { "TRS1", "Debtor Treasury", "FR7630003000701234567890185", "1", "SOGEFRPPXXX", "FR" }, new[] { "TRS2", "Debtor Services", "FR7610107001011234567890129", "1", "BREDFRPPXXX", "FR" }
+        };
+
         public PayJobTests(PayJobHost p_oHost)
         {
             m_oHost = p_oHost;
@@ -318,6 +338,46 @@ namespace DTS.Tests
             Dictionary<string, object> l_dicFollow = new JavaScriptSerializer().Deserialize<Dictionary<string, object>>(PayJobHost.GUnzipBase64((string)m_oHost.Pay("followbatch", new { idjob = l_strJob, origin = "ORIGIN1" })["file"]));
             Assert.Equal("TrnControlError", m_List(l_dicFollow, "trn_list").Single(t => (string)t["reftrn"] == "PAYREF3")["statustrn"]);
             Assert.Equal("{IDS_MONTANT_DE_}{}", Convert.ToString(m_oHost.Sql("SELECT X.VIRTMPERROR FROM DTSPAYIMPXML X, DTSPAYVIR_TMP V WHERE X.IDTRSVIR = V.IDTRSVIR AND V.REFERENCE = 'PAYREF3'")));
+        }
+
+        /// <summary>
+        /// Two international supplier transfers (SUPP to foreign IBANs, the international series) and two treasury
+        /// transfers (TREA) posted by PayPostTrn reach their payment file through their category and profile;
+        /// PayFileGen gives the file, FollowBatch the file, remittance and transfers generated.
+        /// </summary>
+        [Theory]
+        [InlineData("SUPP", "INT", "H;BNPAFRPPXXX;ORIGIN1;INT;2;1550.50|T;INT1;30004000031234567890143;INTL1;370400440532013000;1250.50;EUR;2026-12-15|T;INT2;30004000031234567890143;INTL2;NWBK60161331926819;300.00;EUR;2026-12-15|")]
+        [InlineData("TREA", "TRS", "H;BNPAFRPPXXX;ORIGIN1;TRS;2;1550.50|T;TRS1;30004000031234567890143;Debtor Treasury;30003000701234567890185;1250.50;EUR;2026-12-15|T;TRS2;30004000031234567890143;Debtor Services;10107001011234567890129;300.00;EUR;2026-12-15|")]
+        public void PayPostTrn_InternationalAndTreasury_GenerateTheirFile(string p_strType, string p_strRef, string p_strFile)
+        {
+            string l_strJob = m_oHost.PostPayments(PayJobHost.PaymentRequest(p_strRef + "1", "1250.50", p_strRef + "2", p_strType, p_strType == "TREA" ? m_arrTreasuryPayees : m_arrForeignPayees), 2);
+            Assert.Equal("1", m_oHost.WaitFor("1", "SELECT COUNT(*) FROM DTSPAYGENFILE WHERE IDFIC > 0 AND IDJOB = ?", l_strJob));
+            string l_strFile = Convert.ToString(m_oHost.Sql("SELECT IDFIC FROM DTSPAYGENFILE WHERE IDJOB = ?", l_strJob));
+            Assert.Equal(p_strFile.Replace("|", "\r\n"), PayJobHost.GUnzipBase64((string)m_oHost.Pay("payfilegen", new { payidfile = l_strFile })["paygenfile"]));
+
+            Dictionary<string, object> l_dicFollow = new JavaScriptSerializer().Deserialize<Dictionary<string, object>>(PayJobHost.GUnzipBase64((string)m_oHost.Pay("followbatch", new { idjob = l_strJob, origin = "ORIGIN1" })["file"]));
+            Assert.Equal("FileGenerated", m_List(l_dicFollow, "file_list").Single()["statusfic"]);
+            Assert.Equal("RmGenerated", m_List(l_dicFollow, "remittance_list").Single()["statusrm"]);
+            Assert.Equal(new[] { p_strRef + "1|TrnGenerated", p_strRef + "2|TrnGenerated" }, m_List(l_dicFollow, "trn_list").Select(t => t["reftrn"] + "|" + t["statustrn"]).OrderBy(t => t).ToArray());
+        }
+
+        /// <summary>
+        /// The check of each type rejects its mistake while the sibling transfer is generated: an international
+        /// transfer whose reference is longer than its profile allows, a treasury transfer to a foreign account under
+        /// a domestic treasury profile; FollowBatch reports the rejected transfer.
+        /// </summary>
+        [Theory]
+        [InlineData("SUPP", "INTERNATIONAL-REF", "INT4", "{IDS_LONGUEUR_RE}{16}")]
+        [InlineData("TREA", "TRS3", "TRS4", "{IDS_PAY_CARACTERE_DOMESTIQUE_NON_RESPECTE}{}")]
+        public void PayPostTrn_InternationalAndTreasury_CheckRejectsTheMistake(string p_strType, string p_strBadRef, string p_strRef, string p_strError)
+        {
+            string[][] l_aPayees = p_strType == "TREA" ? new[] { m_arrForeignPayees[0], m_arrTreasuryPayees[1] } : m_arrForeignPayees;
+            string l_strJob = m_oHost.PostPayments(PayJobHost.PaymentRequest(p_strBadRef, "1250.50", p_strRef, p_strType, l_aPayees), 2);
+            Assert.Equal("1", m_oHost.WaitFor("1", "SELECT COUNT(*) FROM DTSPAYGENFILE WHERE IDFIC > 0 AND IDJOB = ?", l_strJob));
+            Assert.Equal(p_strRef + "|8", Convert.ToString(m_oHost.Sql("SELECT CONCAT(REFERENCE, '|', STATUS) FROM DTSPAYVIR WHERE REFERENCE IN (?, ?)", p_strBadRef, p_strRef)));
+            Assert.Equal(p_strError, Convert.ToString(m_oHost.Sql("SELECT X.VIRTMPERROR FROM DTSPAYIMPXML X, DTSPAYVIR_TMP V WHERE X.IDTRSVIR = V.IDTRSVIR AND V.REFERENCE = ?", p_strBadRef)));
+            Dictionary<string, object> l_dicFollow = new JavaScriptSerializer().Deserialize<Dictionary<string, object>>(PayJobHost.GUnzipBase64((string)m_oHost.Pay("followbatch", new { idjob = l_strJob, origin = "ORIGIN1" })["file"]));
+            Assert.Equal("TrnControlError", m_List(l_dicFollow, "trn_list").Single(t => (string)t["reftrn"] == p_strBadRef)["statustrn"]);
         }
 
         /// <summary>

@@ -63,8 +63,8 @@ namespace CFFMTMODLib
                         l_iLine++;
                     }
                     DateTime l_dtDate = DateTime.ParseExact(l_arrTrn[8], "yyyy-MM-dd", CultureInfo.InvariantCulture);
-                    string l_strDebtor = m_Pad(l_arrTrn[3], 21);
-                    l_sbFile.Append("0302" + new string(' ', 21) + l_dtDate.ToString("ddMM", CultureInfo.InvariantCulture) + (l_dtDate.Year % 10) + m_Pad(l_arrTrn[9], 24) + m_Pad(l_arrTrn[1], 7) +
+                    string l_strDebtor = PayFileWork.Fixed(l_arrTrn[3], 21);
+                    l_sbFile.Append("0302" + new string(' ', 21) + l_dtDate.ToString("ddMM", CultureInfo.InvariantCulture) + (l_dtDate.Year % 10) + PayFileWork.Fixed(l_arrTrn[9], 24) + PayFileWork.Fixed(l_arrTrn[1], 7) +
                                     new string(' ', 19) + (l_arrTrn[7] == "EUR" ? "E" : l_arrTrn[7].Substring(0, 1)) + new string(' ', 5) + l_strDebtor.Substring(5) + new string(' ', 47) +
                                     l_strDebtor.Substring(0, 5) + new string(' ', 6) + "\r\n");
                     l_iLine++;
@@ -72,9 +72,9 @@ namespace CFFMTMODLib
                     l_lTotal = 0;
                 }
                 long l_lAmount = (long)Math.Round(decimal.Parse(l_arrTrn[6], CultureInfo.InvariantCulture) * 100);
-                string l_strCreditor = m_Pad(l_arrTrn[5], 21);
-                l_sbFile.Append("0602" + new string(' ', 14) + m_Pad(l_arrTrn[2], 12) + m_Pad(l_arrTrn[10], 24) + m_Pad(l_arrTrn[11], 20) + m_Pad(l_arrTrn[12], 6) + l_strCreditor.Substring(5) +
-                                l_lAmount.ToString("D16", CultureInfo.InvariantCulture) + m_Pad(l_arrTrn[13], 31) + l_strCreditor.Substring(0, 5) + new string(' ', 12) + "\r\n");
+                string l_strCreditor = PayFileWork.Fixed(l_arrTrn[5], 21);
+                l_sbFile.Append("0602" + new string(' ', 14) + PayFileWork.Fixed(l_arrTrn[2], 12) + PayFileWork.Fixed(l_arrTrn[10], 24) + PayFileWork.Fixed(l_arrTrn[11], 20) + PayFileWork.Fixed(l_arrTrn[12], 6) + l_strCreditor.Substring(5) +
+                                l_lAmount.ToString("D16", CultureInfo.InvariantCulture) + PayFileWork.Fixed(l_arrTrn[13], 31) + l_strCreditor.Substring(0, 5) + new string(' ', 12) + "\r\n");
                 p_lstPositions.Add(++l_iLine);
                 l_lTotal += l_lAmount;
             }
@@ -87,12 +87,6 @@ namespace CFFMTMODLib
         private static void m_Total(StringBuilder p_sbFile, long p_lTotal)
         {
             p_sbFile.Append("0802" + new string(' ', 98) + p_lTotal.ToString("D16", CultureInfo.InvariantCulture) + new string(' ', 42) + "\r\n");
-        }
-
-        /// <summary>p_strValue cut or padded with blanks to p_iWidth characters.</summary>
-        private static string m_Pad(string p_strValue, int p_iWidth)
-        {
-            return p_strValue.Length > p_iWidth ? p_strValue.Substring(0, p_iWidth) : p_strValue.PadRight(p_iWidth);
         }
 
         /// <summary>Runs the work p_strWork on the file p_strInput (and the list p_strList of DelRejet); a line of trace.</summary>

@@ -105,9 +105,9 @@ namespace CFFMTMODLib
             for (int i = 0; i < l_lstTrn.Count; i++)
             {
                 string[] l_arrTrn = l_lstTrn[i];
-                l_sbLinks.Append(m_Fixed(l_lFileId.ToString(CultureInfo.InvariantCulture), 14)).Append(m_Fixed(l_arrTrn[0], 11)).Append(m_Fixed(l_arrTrn[1], 11))
-                         .Append(m_Fixed(l_lFileId.ToString(CultureInfo.InvariantCulture), 14)).Append(m_Fixed(l_arrTrn[1], 16)).Append(m_Fixed(l_arrTrn[2], 16))
-                         .Append(m_Fixed(l_lstPositions[i].ToString(CultureInfo.InvariantCulture), 10)).Append("\r\n");
+                l_sbLinks.Append(Fixed(l_lFileId.ToString(CultureInfo.InvariantCulture), 14)).Append(Fixed(l_arrTrn[0], 11)).Append(Fixed(l_arrTrn[1], 11))
+                         .Append(Fixed(l_lFileId.ToString(CultureInfo.InvariantCulture), 14)).Append(Fixed(l_arrTrn[1], 16)).Append(Fixed(l_arrTrn[2], 16))
+                         .Append(Fixed(l_lstPositions[i].ToString(CultureInfo.InvariantCulture), 10)).Append("\r\n");
             }
             File.WriteAllText(p_strLinkFile, l_sbLinks.ToString(), new UTF8Encoding(false));
             return l_lFileId;
@@ -130,7 +130,7 @@ namespace CFFMTMODLib
         }
 
         /// <summary>p_strValue cut or padded with blanks to p_iWidth characters.</summary>
-        private static string m_Fixed(string p_strValue, int p_iWidth)
+        internal static string Fixed(string p_strValue, int p_iWidth)
         {
             return p_strValue.Length > p_iWidth ? p_strValue.Substring(0, p_iWidth) : p_strValue.PadRight(p_iWidth);
         }

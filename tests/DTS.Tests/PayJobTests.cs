@@ -194,6 +194,12 @@ namespace DTS.Tests
             }
         }
 
+        /// <summary>FollowBatch of a job of ORIGIN1: its files, remittances and transfers.</summary>
+        public Dictionary<string, object> FollowBatch(string p_strJob)
+        {
+            return new JavaScriptSerializer().Deserialize<Dictionary<string, object>>(GUnzipBase64((string)Pay("followbatch", new { idjob = p_strJob, origin = "ORIGIN1" })["file"]));
+        }
+
         public static string GUnzipBase64(string p_strBase64)
         {
             using (GZipStream l_oZip = new GZipStream(new MemoryStream(Convert.FromBase64String(p_strBase64)), CompressionMode.Decompress))
@@ -306,7 +312,7 @@ namespace DTS.Tests
         {
             string l_strJob = m_oHost.GeneratedJob;
             string l_strFile = Convert.ToString(m_oHost.Sql("SELECT IDFIC FROM DTSPAYGENFILE WHERE IDJOB = ?", l_strJob));
-            Dictionary<string, object> l_dicFollow = new JavaScriptSerializer().Deserialize<Dictionary<string, object>>(PayJobHost.GUnzipBase64((string)m_oHost.Pay("followbatch", new { idjob = l_strJob, origin = "ORIGIN1" })["file"]));
+            Dictionary<string, object> l_dicFollow = m_oHost.FollowBatch(l_strJob);
             Assert.Equal("FileGenerated", m_List(l_dicFollow, "file_list").Single(f => (string)f["idfic"] == l_strFile)["statusfic"]);
             Assert.Equal("RmGenerated", m_List(l_dicFollow, "remittance_list").Single()["statusrm"]);
             Assert.Equal(new[] { "PAYREF1|TrnGenerated", "PAYREF2|TrnGenerated" }, m_List(l_dicFollow, "trn_list").Select(t => t["reftrn"] + "|" + t["statustrn"]).OrderBy(t => t).ToArray());
@@ -341,7 +347,7 @@ namespace DTS.Tests
             string l_strJob = m_oHost.PostPayments(PayJobHost.PaymentRequest("PAYREF3", "", "PAYREF4"), 2);
             Assert.Equal("1", m_oHost.WaitFor("1", "SELECT COUNT(*) FROM DTSPAYGENFILE WHERE IDFIC > 0 AND IDJOB = ?", l_strJob));
             Assert.Equal("PAYREF4|8", Convert.ToString(m_oHost.Sql("SELECT CONCAT(REFERENCE, '|', STATUS) FROM DTSPAYVIR WHERE REFERENCE IN ('PAYREF3', 'PAYREF4')")));
-            Dictionary<string, object> l_dicFollow = new JavaScriptSerializer().Deserialize<Dictionary<string, object>>(PayJobHost.GUnzipBase64((string)m_oHost.Pay("followbatch", new { idjob = l_strJob, origin = "ORIGIN1" })["file"]));
+            Dictionary<string, object> l_dicFollow = m_oHost.FollowBatch(l_strJob);
             Assert.Equal("TrnControlError", m_List(l_dicFollow, "trn_list").Single(t => (string)t["reftrn"] == "PAYREF3")["statustrn"]);
             Assert.Equal("{IDS_MONTANT_DE_}{}", Convert.ToString(m_oHost.Sql("SELECT X.VIRTMPERROR FROM DTSPAYIMPXML X, DTSPAYVIR_TMP V WHERE X.IDTRSVIR = V.IDTRSVIR AND V.REFERENCE = 'PAYREF3'")));
         }
@@ -355,7 +361,7 @@ namespace DTS.Tests
         {
             string l_strJob = m_oHost.PostPayments(PayJobHost.PaymentRequest("PAYREF5", "", "PAYREF6", ""), 2);
             Assert.Equal("50009", m_oHost.WaitFor("50009", "SELECT MAX(FILESTATUS) FROM DTSPAYGENFILE WHERE IDJOB = ?", l_strJob));
-            Dictionary<string, object> l_dicFollow = new JavaScriptSerializer().Deserialize<Dictionary<string, object>>(PayJobHost.GUnzipBase64((string)m_oHost.Pay("followbatch", new { idjob = l_strJob, origin = "ORIGIN1" })["file"]));
+            Dictionary<string, object> l_dicFollow = m_oHost.FollowBatch(l_strJob);
             Assert.Equal("No domestic transfer pending process found in the database.", m_List(l_dicFollow, "file_list").Single()["exiterr"]);
             Dictionary<string, object> l_dicJob = m_List(m_oHost.Pay("payjoblist", new { filter = new { } }), "payjoblist").Single(j => (string)j["idjob"] == l_strJob);
             Assert.Equal(50009, l_dicJob["status"]);
@@ -422,7 +428,7 @@ namespace DTS.Tests
             string l_strFile = Convert.ToString(m_oHost.Sql("SELECT IDFIC FROM DTSPAYGENFILE WHERE IDJOB = ?", l_strJob));
             Assert.Equal(p_strFile.Replace("|", "\r\n"), PayJobHost.GUnzipBase64((string)m_oHost.Pay("payfilegen", new { payidfile = l_strFile })["paygenfile"]));
 
-            Dictionary<string, object> l_dicFollow = new JavaScriptSerializer().Deserialize<Dictionary<string, object>>(PayJobHost.GUnzipBase64((string)m_oHost.Pay("followbatch", new { idjob = l_strJob, origin = "ORIGIN1" })["file"]));
+            Dictionary<string, object> l_dicFollow = m_oHost.FollowBatch(l_strJob);
             Assert.Equal("FileGenerated", m_List(l_dicFollow, "file_list").Single()["statusfic"]);
             Assert.Equal("RmGenerated", m_List(l_dicFollow, "remittance_list").Single()["statusrm"]);
             Assert.Equal(new[] { p_strRef + "1|TrnGenerated", p_strRef + "2|TrnGenerated" }, m_List(l_dicFollow, "trn_list").Select(t => t["reftrn"] + "|" + t["statustrn"]).OrderBy(t => t).ToArray());
@@ -443,7 +449,7 @@ namespace DTS.Tests
             Assert.Equal("1", m_oHost.WaitFor("1", "SELECT COUNT(*) FROM DTSPAYGENFILE WHERE IDFIC > 0 AND IDJOB = ?", l_strJob));
             Assert.Equal(p_strRef + "|8", Convert.ToString(m_oHost.Sql("SELECT CONCAT(REFERENCE, '|', STATUS) FROM DTSPAYVIR WHERE REFERENCE IN (?, ?)", p_strBadRef, p_strRef)));
             Assert.Equal(p_strError, Convert.ToString(m_oHost.Sql("SELECT X.VIRTMPERROR FROM DTSPAYIMPXML X, DTSPAYVIR_TMP V WHERE X.IDTRSVIR = V.IDTRSVIR AND V.REFERENCE = ?", p_strBadRef)));
-            Dictionary<string, object> l_dicFollow = new JavaScriptSerializer().Deserialize<Dictionary<string, object>>(PayJobHost.GUnzipBase64((string)m_oHost.Pay("followbatch", new { idjob = l_strJob, origin = "ORIGIN1" })["file"]));
+            Dictionary<string, object> l_dicFollow = m_oHost.FollowBatch(l_strJob);
             Assert.Equal("TrnControlError", m_List(l_dicFollow, "trn_list").Single(t => (string)t["reftrn"] == p_strBadRef)["statustrn"]);
         }
 

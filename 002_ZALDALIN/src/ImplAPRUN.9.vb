@@ -244,11 +244,11 @@ Public Class ImplAPRUN
                     ' Text before the first "." is the database name. A schema without "." throws,
                     ' and that error is reported as 12021.
                     strCom.Append("USE " + p_strSysSchema.Substring(0, p_strSysSchema.IndexOf(".")))
-                End If
 
-                oCmd.CommandText = strCom.ToString()
-                strCom.Remove(0, strCom.Length)
-                oCmd.Execute(, , 128)
+                    oCmd.CommandText = strCom.ToString()
+                    strCom.Remove(0, strCom.Length)
+                    oCmd.Execute(, , 128)
+                End If
 
                 For nIndex = 0 To strTables.GetLength(1) - 1
 
@@ -351,11 +351,11 @@ Public Class ImplAPRUN
                     ' Text before the first "." is the database name. A schema without "." throws,
                     ' and that error is reported as 12022.
                     strCom.Append("USE " + p_strSysSchema.Substring(0, p_strSysSchema.IndexOf(".")))
-                End If
 
-                oCmd.CommandText = strCom.ToString()
-                strCom.Remove(0, strCom.Length)
-                oCmd.Execute(, , 128)
+                    oCmd.CommandText = strCom.ToString()
+                    strCom.Remove(0, strCom.Length)
+                    oCmd.Execute(, , 128)
+                End If
 
                 For nIndex = 0 To strTables.GetLength(1) - 1
 

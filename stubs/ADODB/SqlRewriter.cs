@@ -13,6 +13,13 @@
 // and, of the SQL Server forms (DsnFiType 1), the drop of a trigger where it exists:
 //   if exists (select 1 from sysobjects where id = object_id('X') and type = 'TR') BEGIN drop trigger X END
 //                                                ->  DROP TRIGGER IF EXISTS X
+// and the drop of a procedure where it exists:
+//   IF EXISTS (SELECT name FROM sysobjects WHERE name = N'X' AND type = 'P') BEGIN DROP PROCEDURE X END
+//                                                ->  DROP PROCEDURE IF EXISTS X
+// and the grant of a procedure, which MariaDB names as one:
+//   GRANT EXECUTE ON X TO u                      ->  GRANT EXECUTE ON PROCEDURE X TO u
+// and the ORDER BY of a UNION, whose columns MariaDB takes without their table:
+//   … UNION … ORDER BY t.a ASC, t.b              ->  … UNION … ORDER BY a ASC, b
 // and the scalar subqueries over a derived table whose selects refer to the outer query (Oracle resolves them,
 // MariaDB answers "Unknown column"):
 //   (SELECT COUNT(*) FROM (SELECT c FROM … WHERE … GROUP BY c) t)
@@ -43,6 +50,9 @@ namespace ADODB
         private static readonly Regex m_rxNVarchar2 = new Regex(@"\bAS\s+NVARCHAR2\s*\(", RegexOptions.IgnoreCase);
         private static readonly Regex m_rxDateDays = new Regex(@"\b((?:\w+\.)?\w*DATE\w*)\s*([+-])\s*(\d+)\b(?!\s*\.)", RegexOptions.IgnoreCase);
         private static readonly Regex m_rxDropTrigger = new Regex(@"^\s*IF\s+EXISTS\s*\(\s*SELECT\s+1\s+FROM\s+sysobjects\s+WHERE\s+id\s*=\s*object_id\s*\(\s*'(\w+)'\s*\)\s+AND\s+type\s*=\s*'TR'\s*\)\s*BEGIN\s+DROP\s+TRIGGER\s+\1\s+END\s*$", RegexOptions.IgnoreCase);
+        private static readonly Regex m_rxDropProcedure = new Regex(@"^\s*IF\s+EXISTS\s*\(\s*SELECT\s+name\s+FROM\s+sysobjects\s+WHERE\s+name\s*=\s*N?'(\w+)'\s+AND\s+type\s*=\s*'P'\s*\)\s*BEGIN\s+DROP\s+PROCEDURE\s+\1\s+END\s*$", RegexOptions.IgnoreCase);
+        private static readonly Regex m_rxGrantExecute = new Regex(@"^\s*GRANT\s+EXECUTE\s+ON\s+(?!(?:PROCEDURE|FUNCTION|PACKAGE)\s)(?=\w+\s+TO\s)", RegexOptions.IgnoreCase);
+        private static readonly Regex m_rxQualifiedColumn = new Regex(@"\b\w+\.(\w+)\b");
         private static readonly Regex m_rxAlterSession = new Regex(@"^\s*ALTER\s+SESSION\s+SET\s+(NLS_NUMERIC_CHARACTERS\s*=\s*'\.[^']?'|""_optimizer_push_pred_cost_based""\s*=\s*FALSE)\s*;?\s*$", RegexOptions.IgnoreCase);
         private static readonly Regex m_rxScalarAggregate = new Regex(@"\(\s*SELECT\s+(COUNT|MIN|MAX)\s*\(", RegexOptions.IgnoreCase);
         private static readonly Regex m_rxFromDerived = new Regex(@"\G\s*FROM\s*\(", RegexOptions.IgnoreCase);
@@ -73,6 +83,12 @@ namespace ADODB
             Match l_oDropTrigger = m_rxDropTrigger.Match(p_strSql);
             if (l_oDropTrigger.Success)
                 return "DROP TRIGGER IF EXISTS " + l_oDropTrigger.Groups[1].Value;
+            Match l_oDropProcedure = m_rxDropProcedure.Match(p_strSql);
+            if (l_oDropProcedure.Success)
+                return "DROP PROCEDURE IF EXISTS " + l_oDropProcedure.Groups[1].Value;
+            Match l_oGrantExecute = m_rxGrantExecute.Match(p_strSql);
+            if (l_oGrantExecute.Success)
+                return l_oGrantExecute.Value + "PROCEDURE " + p_strSql.Substring(l_oGrantExecute.Length);
 
             string l_strSql = p_strSql;
             int l_iStart = 0;
@@ -177,6 +193,9 @@ namespace ADODB
                 l_iStart = l_oMatch.Index + 1;
             }
 
+            // ORDER BY of a UNION
+            l_strSql = m_UnionOrderBy(l_strSql);
+
             // RETURNING col INTO ? / var
             while (true)
             {
@@ -200,6 +219,22 @@ namespace ADODB
                     break;
             }
             return l_strSql;
+        }
+        #endregion
+
+        #region UNION
+        // SELECT … UNION … ORDER BY t.a, t.b -> SELECT … UNION … ORDER BY a, b: the ORDER BY of a UNION names the columns of
+        // its result.
+        private static string m_UnionOrderBy(string p_strSql)
+        {
+            List<Match> l_lstKeywords = m_KeywordsAtTop(m_Mask(p_strSql), 0, p_strSql.Length);
+            Match l_oOrderBy = l_lstKeywords.Count > 0 ? l_lstKeywords[l_lstKeywords.Count - 1] : null;
+            if (l_oOrderBy == null || p_strSql.Substring(0, l_lstKeywords[0].Index).Trim() != "" ||
+                !Regex.IsMatch(l_oOrderBy.Value, @"^ORDER\s+BY$", RegexOptions.IgnoreCase) ||
+                !l_lstKeywords.Exists(k => k.Value.StartsWith("UNION", StringComparison.OrdinalIgnoreCase)))
+                return p_strSql;
+            int l_iItems = l_oOrderBy.Index + l_oOrderBy.Length;
+            return p_strSql.Substring(0, l_iItems) + m_ReplaceInCode(p_strSql.Substring(l_iItems), m_rxQualifiedColumn, m => m.Groups[1].Value);
         }
         #endregion
 

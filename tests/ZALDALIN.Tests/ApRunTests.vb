@@ -163,4 +163,77 @@ Public Class ApRunTests
         Next
     End Sub
 
+    <Fact>
+    Public Sub RunMigrData_MakesOneMigrationProcedurePerSystemTableWhoseCallsFillTheUnifiedTable()
+        m_Product("ZTMIGR", 9801, "BOOK", "ACCT", "BANK")
+        TestEnv.Sql("INSERT INTO UP_TCO_UNI_ELM (IDUELM, IDUTAB, NAME, USETOPK, CANINSERT, FORMULE) VALUES (9853, 9841, 'BOOK_ORIGIN', 0, 1, '''MIGR''')")
+        TestEnv.Sql("INSERT INTO ZT_SYS_ACCT (ACCT_ID, ACCT_NAME) VALUES (1, 'acct one'), (2, 'acct two')")
+        TestEnv.Sql("INSERT INTO ZT_SYS_BANK (BANK_ID, BANK_NAME) VALUES (11, 'bank eleven'), (12, 'bank twelve')")
+        Dim l_strDir As String = Path.Combine(TestEnv.InstallPath(), "migr") & Path.DirectorySeparatorChar
+        Directory.CreateDirectory(l_strDir)
+        ' the model makes the unified table, the data of the product marks its nature for the migration
+        File.WriteAllText(l_strDir & "xrtsolutionmodel.sql", "CREATE TABLE ZT_UNI_BOOK (BOOK_ID INT, BOOK_NAME VARCHAR(64), BOOK_ORIGIN VARCHAR(8))")
+        File.WriteAllText(l_strDir & "xrtsolutiondata[ZTMIGR].sql", "UPDATE UP_TCO_NAT SET MIGRSYSTOUNI = 1 WHERE IDNAT = 9811")
+        File.WriteAllText(l_strDir & "insteadofmap[ZTMIGR].xml", "<lsttrt/>")
+        Dim l_oRun As Object = Facades2.Facade("ZALDALIN.APRUN", "ZTMIGR")
+
+        l_oRun.RunMigrData("ZTMIGR", "fcs.dbo", "fcs", "fcs.dbo", "fcs", l_strDir)
+        TestEnv.Sql("CALL UP_ZTACCT_MIGR()")
+        TestEnv.Sql("CALL UP_ZTBANK_MIGR()")
+
+        Assert.Equal("UP_ZTACCT_MIGR,UP_ZTBANK_MIGR", TestEnv.Scalar("SELECT GROUP_CONCAT(ROUTINE_NAME ORDER BY ROUTINE_NAME) FROM information_schema.ROUTINES WHERE ROUTINE_NAME IN ('UP_ZTACCT_MIGR', 'UP_ZTBANK_MIGR', 'UP_ZTBOOK_MIGR')"))
+        Assert.Equal("1 acct one MIGR,2 acct two MIGR,11 bank eleven MIGR,12 bank twelve MIGR", TestEnv.Scalar("SELECT GROUP_CONCAT(CONCAT_WS(' ', BOOK_ID, BOOK_NAME, BOOK_ORIGIN) ORDER BY BOOK_ID) FROM ZT_UNI_BOOK"))
+    End Sub
+
+    <Fact>
+    Public Sub RunCleanMigr_DropsTheMigrationProceduresOfTheProductInTheSqlServerAndOracleBranches()
+        m_Product("ZTCMIGR", 9901, "ROOM", "DESK", "DOOR")
+        Dim l_strProcedures As String = "SELECT COUNT(*) FROM information_schema.ROUTINES WHERE ROUTINE_NAME IN ('UP_ZTROOM_MIGR', 'UP_ZTDESK_MIGR', 'UP_ZTDOOR_MIGR')"
+        Dim l_oRun As Object = Facades2.Facade("ZALDALIN.APRUN", "ZTCMIGR")
+
+        For Each l_iType As Short In New Short() {2, 1}
+            For Each l_strAlias As String In New String() {"ZTROOM", "ZTDESK", "ZTDOOR"}
+                TestEnv.Sql("CREATE PROCEDURE UP_" & l_strAlias & "_MIGR AS BEGIN NULL; END;")
+            Next
+            l_oRun.DsnFiType = l_iType
+            l_oRun.RunCleanMigr("ZTCMIGR", "fcs.dbo", "fcs.dbo")
+            Assert.Equal(0L, CLng(TestEnv.Scalar(l_strProcedures)))
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub RunCleanUpgrade_DropsTheUpgradeProceduresOfTheProductInTheSqlServerAndOracleBranches()
+        m_Product("ZTCUPG", 9951, "LAKE", "POND", "WELL")
+        Dim l_strProcedures As String = "SELECT COUNT(*) FROM information_schema.ROUTINES WHERE ROUTINE_NAME IN ('UP_ZTLAKE_UPGRADE', 'UP_ZTPOND_UPGRADE', 'UP_ZTWELL_UPGRADE')"
+        Dim l_oRun As Object = Facades2.Facade("ZALDALIN.APRUN", "ZTCUPG")
+
+        For Each l_iType As Short In New Short() {2, 1}
+            For Each l_strAlias As String In New String() {"ZTLAKE", "ZTPOND", "ZTWELL"}
+                TestEnv.Sql("CREATE PROCEDURE UP_" & l_strAlias & "_UPGRADE AS BEGIN NULL; END;")
+            Next
+            l_oRun.DsnFiType = l_iType
+            l_oRun.RunCleanUpgrade("ZTCUPG", "fcs.dbo", "fcs.dbo")
+            Assert.Equal(0L, CLng(TestEnv.Scalar(l_strProcedures)))
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' The catalogue rows of the product p_strProduct (ids from p_iId): its system tables ZT_SYS_&lt;name&gt; of p_arrSys
+    ''' (made here, alias ZT&lt;name&gt;, columns &lt;name&gt;_ID and &lt;name&gt;_NAME) mapped to the columns &lt;p_strUni&gt;_ID
+    ''' (key) and &lt;p_strUni&gt;_NAME of its unified table ZT_UNI_&lt;p_strUni&gt; (alias ZT&lt;p_strUni&gt;).
+    ''' </summary>
+    Private Sub m_Product(ByVal p_strProduct As String, ByVal p_iId As Integer, ByVal p_strUni As String, ParamArray p_arrSys As String())
+        TestEnv.Sql("INSERT INTO UP_TCO_PARAM (IDPARAM, NAME) VALUES (?, ?)", p_iId, p_strProduct)
+        TestEnv.Sql("INSERT INTO UP_TCO_NAT (IDNAT, IDPARAM) VALUES (?, ?)", p_iId + 10, p_iId)
+        TestEnv.Sql("INSERT INTO UP_TCO_UNI_TAB (IDUTAB, NAME, IDNAT, ALIAS) VALUES (?, ?, ?, ?)", p_iId + 40, "ZT_UNI_" & p_strUni, p_iId + 10, "ZT" & p_strUni)
+        TestEnv.Sql("INSERT INTO UP_TCO_UNI_ELM (IDUELM, IDUTAB, NAME, USETOPK, CANINSERT) VALUES (?, ?, ?, 1, 1), (?, ?, ?, 0, 1)", p_iId + 50, p_iId + 40, p_strUni & "_ID", p_iId + 51, p_iId + 40, p_strUni & "_NAME")
+        For l_iTab As Integer = 0 To p_arrSys.Length - 1
+            Dim l_strSys As String = p_arrSys(l_iTab)
+            TestEnv.Sql("CREATE TABLE ZT_SYS_" & l_strSys & " (" & l_strSys & "_ID INT NOT NULL PRIMARY KEY, " & l_strSys & "_NAME VARCHAR(64))")
+            TestEnv.Sql("INSERT INTO UP_TCO_SYS_TAB (IDSTAB, NAME, IDNAT, ALIAS) VALUES (?, ?, ?, ?)", p_iId + 20 + l_iTab, "ZT_SYS_" & l_strSys, p_iId + 10, "ZT" & l_strSys)
+            TestEnv.Sql("INSERT INTO UP_TCO_SYS_ELM (IDSELM, IDSTAB, NAME) VALUES (?, ?, ?), (?, ?, ?)", p_iId + 30 + 2 * l_iTab, p_iId + 20 + l_iTab, l_strSys & "_ID", p_iId + 31 + 2 * l_iTab, p_iId + 20 + l_iTab, l_strSys & "_NAME")
+            TestEnv.Sql("INSERT INTO UP_TCO_MAP (IDSELM, IDUELM) VALUES (?, ?), (?, ?)", p_iId + 30 + 2 * l_iTab, p_iId + 50, p_iId + 31 + 2 * l_iTab, p_iId + 51)
+        Next
+    End Sub
+
 End Class

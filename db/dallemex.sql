@@ -996,9 +996,11 @@ CREATE TABLE DTSGROUP (
   GRPOWNER VARCHAR(50)
 );
 
+-- GroupDelete deletes the group only: its items go with it.
 CREATE TABLE DTSGROUP_ELEMT (
   GRPNAME VARCHAR(128) NOT NULL,
-  TVARCHAR VARCHAR(255)
+  TVARCHAR VARCHAR(255),
+  FOREIGN KEY (GRPNAME) REFERENCES DTSGROUP (GRPNAME) ON DELETE CASCADE
 );
 
 -- referential shared with the payment part: partners (banks 1, companies 2), agencies, accounts and their currencies

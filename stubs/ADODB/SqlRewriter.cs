@@ -10,6 +10,7 @@
 //   d + n / d - n  (a date d: SYSDATE, CURRENT_DATE or a ...DATE... column; n days)  ->  d + INTERVAL n DAY / d - INTERVAL n DAY
 //   ALTER SESSION SET NLS_NUMERIC_CHARACTERS = '.…' ->  nothing to run (MariaDB's decimal separator is '.')
 //   ALTER SESSION SET "_optimizer_push_pred_cost_based" = FALSE  ->  nothing to run (an Oracle optimizer setting)
+//   'a' + ? + 'b'  (SQL Server's concatenation of strings)  ->  CONCAT('a', ?, 'b')
 // and, of the SQL Server forms (DsnFiType 1), the drop of a trigger where it exists:
 //   if exists (select 1 from sysobjects where id = object_id('X') and type = 'TR') BEGIN drop trigger X END
 //                                                ->  DROP TRIGGER IF EXISTS X
@@ -41,6 +42,7 @@ namespace ADODB
         private static readonly Regex m_rxWithinGroup = new Regex(@"\G\s*WITHIN\s+GROUP\s*\(", RegexOptions.IgnoreCase);
         private static readonly Regex m_rxReturning = new Regex(@"\bRETURNING\s+([\w.]+)\s+INTO\s+(\?|\w+)", RegexOptions.IgnoreCase);
         private static readonly Regex m_rxNVarchar2 = new Regex(@"\bAS\s+NVARCHAR2\s*\(", RegexOptions.IgnoreCase);
+        private static readonly Regex m_rxConcatMarker = new Regex(@"(N?'[^']*')\s*\+\s*\?\s*\+\s*(N?'[^']*')", RegexOptions.IgnoreCase);
         private static readonly Regex m_rxDateDays = new Regex(@"\b((?:\w+\.)?\w*DATE\w*)\s*([+-])\s*(\d+)\b(?!\s*\.)", RegexOptions.IgnoreCase);
         private static readonly Regex m_rxDropTrigger = new Regex(@"^\s*IF\s+EXISTS\s*\(\s*SELECT\s+1\s+FROM\s+sysobjects\s+WHERE\s+id\s*=\s*object_id\s*\(\s*'(\w+)'\s*\)\s+AND\s+type\s*=\s*'TR'\s*\)\s*BEGIN\s+DROP\s+TRIGGER\s+\1\s+END\s*$", RegexOptions.IgnoreCase);
         private static readonly Regex m_rxAlterSession = new Regex(@"^\s*ALTER\s+SESSION\s+SET\s+(NLS_NUMERIC_CHARACTERS\s*=\s*'\.[^']?'|""_optimizer_push_pred_cost_based""\s*=\s*FALSE)\s*;?\s*$", RegexOptions.IgnoreCase);
@@ -130,6 +132,9 @@ namespace ADODB
 
             // CAST(x AS NVARCHAR2(n))
             l_strSql = m_ReplaceInCode(l_strSql, m_rxNVarchar2, m => "AS VARCHAR2(");
+
+            // a string + ? + a string
+            l_strSql = m_ReplaceInCode(l_strSql, m_rxConcatMarker, m => "CONCAT(" + l_strSql.Substring(m.Groups[1].Index, m.Groups[1].Length) + ", ?, " + l_strSql.Substring(m.Groups[2].Index, m.Groups[2].Length) + ")");
 
             // a date ± a number of days
             l_strSql = m_ReplaceInCode(l_strSql, m_rxDateDays, m => m.Groups[1].Value + " " + m.Groups[2].Value + " INTERVAL " + m.Groups[3].Value + " DAY");

@@ -228,6 +228,30 @@ namespace DTS.Tests
         }
 
         [Fact]
+        public void IntradayConsolidatedBalancesList_ByPartOfAnAccount_GivesTheGroupOfTheMatchingAccounts()
+        {
+            m_oHost.Import("statement.json", "1", "JSON");
+            m_oHost.Import("intraday.json", "2", "JSON");
+
+            Dictionary<string, object> l_dicGroup = StmtHost.List(m_oHost.Post("DTSBKSTMT/intradayconsolidatedbalanceslist", StmtHost.Page("GROUP", new { account = "0079412" })), "accountbalancelist").Single(g => (string)g["group"] == "GRP-MAIN");
+            Assert.Equal("1|1,137.50|1,187.50|50.00", l_dicGroup["nbaccounts"] + "|" + l_dicGroup["closingamount"] + "|" + l_dicGroup["nextclosingamount"] + "|" + l_dicGroup["nextvariation"]);
+            Assert.Empty(StmtHost.List(m_oHost.Post("DTSBKSTMT/intradayconsolidatedbalanceslist", StmtHost.Page("GROUP", new { account = "99999" })), "accountbalancelist"));
+        }
+
+        /// <summary>The bank's description is its correspondence in the transcoding table BIC_DESC.</summary>
+        [Fact]
+        public void IntradayConsolidatedBalancesList_ByPartOfABankDescription_GivesTheGroupOfTheBanksAccounts()
+        {
+            m_oHost.Sql("INSERT INTO XC_TABLES (NOM, DESCRIPTION) VALUES ('BIC_DESC', 'Bank descriptions');\n" +
+                        "INSERT INTO XC_TRANSCO (ID_TABLE, INPUT, OUTPUT) SELECT ID_TABLE, 'BNPAFRPP', 'BNP Paribas Paris' FROM XC_TABLES WHERE NOM = 'BIC_DESC';");
+            m_oHost.Import("statement.json", "1", "JSON");
+            m_oHost.Import("intraday.json", "2", "JSON");
+
+            Dictionary<string, object> l_dicGroup = StmtHost.List(m_oHost.Post("DTSBKSTMT/intradayconsolidatedbalanceslist", StmtHost.Page("GROUP", new { libbank = "Paribas" })), "accountbalancelist").Single(g => (string)g["group"] == "GRP-MAIN");
+            Assert.Equal("1|1,137.50|1,187.50|50.00", l_dicGroup["nbaccounts"] + "|" + l_dicGroup["closingamount"] + "|" + l_dicGroup["nextclosingamount"] + "|" + l_dicGroup["nextvariation"]);
+        }
+
+        [Fact]
         public void OperationLists_GiveTheImportedNotification()
         {
             m_oHost.Import("notification.xml", "3", "CAMT054");
@@ -389,6 +413,17 @@ namespace DTS.Tests
 
             m_oHost.Post("DTSBKSTMT/groupdelete", new { listgrpname = new[] { "GRP-1" } });
             Assert.Equal("0", Convert.ToString(m_oHost.Scalar("SELECT COUNT(*) FROM DTSGROUP WHERE GRPNAME = 'GRP-1'")));
+        }
+
+        /// <summary>A group made again under the name of a deleted one holds its own items only.</summary>
+        [Fact]
+        public void GroupDelete_TakesTheItemsOfTheGroup()
+        {
+            m_oHost.Post("DTSBKSTMT/groupcreate", new { grpname = "GRP-BANKS", grptype = "0", grpsubtype = "1", grpdesc = "Banks", grppublic = "1", listgroupdata = new[] { new { typedata = "VARCHAR", valdata = "CEPAFRPPXXX" }, new { typedata = "VARCHAR", valdata = "CMCIFRPPXXX" } } });
+            m_oHost.Post("DTSBKSTMT/groupdelete", new { listgrpname = new[] { "GRP-BANKS" } });
+            m_oHost.Post("DTSBKSTMT/groupcreate", new { grpname = "GRP-BANKS", grptype = "0", grpsubtype = "1", grpdesc = "Banks", grppublic = "1", listgroupdata = new[] { new { typedata = "VARCHAR", valdata = "AGRIFRPPXXX" } } });
+
+            Assert.Equal("AGRIFRPPXXX", StmtHost.List(m_oHost.Post("DTSBKSTMT/groupgetdata", new { grpname = "GRP-BANKS" }), "listgroupdata").Single()["bank_key"]);
         }
 
         /// <summary>The data of the BKGROUP model by type: companies, banks, and the accounts not yet in a group.</summary>

@@ -1047,23 +1047,36 @@ namespace TorsaTo.Service
             }
             catch (System.TimeoutException timeProblem)
             {
-                // All start failures are caught, so OnStart returns normally and the worker
-                // threads already started keep running. ReadLine blocks until input in console
-                // mode.
+                // All start failures are caught and traced. Under the service manager they are
+                // rethrown so the start fails. In console mode OnStart returns normally, the worker
+                // threads already started keep running, and ReadLine blocks until input.
                 Console.WriteLine(timeProblem.Message);
+                System.Diagnostics.Trace.TraceError(timeProblem.Message);
+                System.Diagnostics.Trace.Flush();
+                if (!Environment.UserInteractive)
+                    throw;
                 Console.ReadLine();
             }
             catch (System.ServiceModel.CommunicationException commProblem)
             {
                 Console.WriteLine(commProblem.Message);
+                System.Diagnostics.Trace.TraceError(commProblem.Message);
+                System.Diagnostics.Trace.Flush();
+                if (!Environment.UserInteractive)
+                    throw;
                 Console.ReadLine();
             }
             catch (Exception ex)
             {
                 // The generic handler logs the HResult, message and stack trace to the console
-                // only, not to Trace.
+                // and to Trace.
                 Console.WriteLine("OnStart error : HResult = [" + ex.HResult.ToString()
                                 + "] ,Message = [" + ex.Message + "], StackTrace = [" + ex.StackTrace + "]");
+                System.Diagnostics.Trace.TraceError("OnStart error : HResult = [" + ex.HResult.ToString()
+                                + "] ,Message = [" + ex.Message + "], StackTrace = [" + ex.StackTrace + "]");
+                System.Diagnostics.Trace.Flush();
+                if (!Environment.UserInteractive)
+                    throw;
                 Console.ReadLine();
             }
 

@@ -172,6 +172,7 @@ namespace TorsaTo
                 m_strInstallPath = strInstallPath;
             }
 
+            lock (m_dicWidgetInfo)
             if (!m_dicWidgetInfo.ContainsKey(m_strWebWorkgroup))
             {
                 string strDataBaseName = "";

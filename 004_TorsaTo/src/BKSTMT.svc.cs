@@ -100,6 +100,7 @@ namespace TorsaTo
                 }
                 
                 // Cache setup of profile, initialcatalog in server
+                lock (m_dicWidgetInfo)
                 if (!m_dicWidgetInfo.ContainsKey(m_strWebWorkgroup))
                 {
                     string strInitCatalog = "";

@@ -165,6 +165,7 @@ namespace TorsaTo
 
 
 			// Widget information is built once per workgroup and cached.
+			lock (m_dicWidgetInfo)
 			if (m_strWebWorkgroup != "" && !m_dicWidgetInfo.ContainsKey(m_strWebWorkgroup))
 			{
 				string strInitCatalog = "";

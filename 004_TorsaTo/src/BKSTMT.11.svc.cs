@@ -503,11 +503,11 @@ namespace TorsaTo
         {
             /// <summary>
             /// This uses the attribute defined above. More than 1000 ids fail, and each id is
-            /// checked against [0-9]{1,16} through IsMatch.
+            /// checked whole against [0-9]{1,16} (the pattern is anchored).
             /// </summary>
             [DataMember]
             [Required]
-            [EnsureElementRegularExpression("[0-9]{1,16}", 1000, ErrorMessage = "Value is not allowed or number of items greater than the maximum size for attribute '{0}'.")]
+            [EnsureElementRegularExpression("\\A[0-9]{1,16}\\z", 1000, ErrorMessage = "Value is not allowed or number of items greater than the maximum size for attribute '{0}'.")]
             [SwaggerWcfProperty(Pattern = "[\\d]{1,16}", Example = new string[] { "101", "250" }, Required = true, Description = "Element Id List")]
             public string[] listelement { get; set; }
 

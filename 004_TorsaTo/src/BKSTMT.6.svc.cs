@@ -434,11 +434,11 @@ namespace TorsaTo
             public string accountcurr { get; set; }
 
             /// <summary>
-            /// Plain bool with no initializer, so it is false when omitted.
+            /// Plain bool with an initializer, so it is true when omitted.
             /// </summary>
             [DataMember]
             [SwaggerWcfProperty(Example = "true", Required = false, Description = "Operation in filter must match exactly : true (default) or false")]
-            public bool bMatchExactAccount { get; set; }
+            public bool bMatchExactAccount { get; set; } = true;
 
             /// <summary>
             /// Up to 255 characters, the same limit as the account description in the list filter.

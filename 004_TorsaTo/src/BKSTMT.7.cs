@@ -117,7 +117,7 @@ namespace TorsaTo
 
             [DataMember]
             [SwaggerWcfProperty(Example = "true", Required = false, Description = "Intraday in filter must match exactly : true (default) or false")]
-            public bool bMatchExactAccount { get; set; }
+            public bool bMatchExactAccount { get; set; } = true;
 
             /// <summary>
             /// Allows up to 255 characters, longer than the 128 allowed for bank.

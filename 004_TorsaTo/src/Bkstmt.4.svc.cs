@@ -234,7 +234,7 @@ namespace TorsaTo
             
             [DataMember]
             [SwaggerWcfPropertyAttribute(Example = "true", Required = false, Description = "Account in filter must match exactly : true (default) or false")]
-            public bool bMatchExactAccount{ get; set; }
+            public bool bMatchExactAccount{ get; set; } = true;
 
             [DataMember]
             [StringLength(255, ErrorMessage = "The attribute '{0}' must be at max {1} characters long.")]

@@ -206,7 +206,7 @@ namespace TorsaTo
             [DataMember]
             [EnsureElementInList(new[] { "IDPROC", "DESCRIPTION", "STATUS", "BEGIN", "END", "IDFILE", "PRODUCT" }, ErrorMessage = "Value for {0} is incorrect.")]            
             [SwaggerWcfProperty(Example = "SERVICE", Required = false, Description = "Sorted column : ID, DESCRIPTION, STATUS, BEGIN, END, IDFILE (default), PRODUCT")]
-            public string sortedColumn { get; set; } = "NAME";
+            public string sortedColumn { get; set; } = "IDFILE";
             [DataMember]
             [EnsureElementInList(new[] { "ASC", "DESC" }, ErrorMessage = "Value for {0} is incorrect.")]            
             [SwaggerWcfProperty(Example = "ASC", Required = false, Description = "Sort order : ASC, DESC (default)")]

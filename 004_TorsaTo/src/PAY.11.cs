@@ -158,13 +158,12 @@ namespace TorsaTo
         public static byte[] ZipFromFile(this string p_strFilePath)
         {
 
-            using (var input = new StreamReader(p_strFilePath))
+            using (var input = File.OpenRead(p_strFilePath))
             using (var output = new MemoryStream())
             {
                 // Closing gzip here flushes the trailer before the bytes are taken.
                 using (var gzip = new GZipStream(output, CompressionMode.Compress))
-                    while (input.Peek() >= 0)
-                        gzip.WriteByte((byte)input.Read());
+                    input.CopyTo(gzip);
                 return output.ToArray();
             }
 

@@ -518,8 +518,9 @@ Partial Public Class ImplCONSTITUTE
                                                                                                                                       .UseShellExecute = False,
                                                                                                                                       .RedirectStandardOutput = True,
                                                                                                                                       .RedirectStandardError = True})
+            Dim errTask = script.StandardError.ReadToEndAsync()
             Result = script.StandardOutput.ReadToEnd()
-            strStderr = script.StandardError.ReadToEnd()
+            strStderr = errTask.Result
             script.WaitForExit()
             exitCode = script.ExitCode
             script.Close()

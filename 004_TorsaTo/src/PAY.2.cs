@@ -307,8 +307,9 @@ namespace TorsaTo
 
                 Process process = Process.Start(start);
 
+                var errTask = process.StandardError.ReadToEndAsync();
                 output = process.StandardOutput.ReadToEnd();
-                err = process.StandardError.ReadToEnd();
+                err = errTask.Result;
 
                 if (PAY.Debug)
                 {

@@ -94,7 +94,7 @@ namespace TorsaTo
                 }
 
                 // On réalise une vérification basique sur les fichiers JSON fourni afin d'éviter des fichiers trop pourris (on compte simplement les accolades et leurs types)
-                if (p_oDataReq.format == "JSON")
+                if (p_oDataReq.format == "JSON" && strFile != "")
                 {
                     int iBufferSize = 512;
                     int iCountReqStart = 0;

@@ -230,11 +230,11 @@ namespace TorsaTo
 
                     if (String.IsNullOrWhiteSpace(p_oDataReq.parties))
                     {
-                        navigator = xPathNavigator.SelectSingleNode("/sesconn/item[@codetrn = '" + p_oDataReq.codetrn + "' and @issuingagentbic = '" + p_oDataReq.issuingagentbic + "']");
+                        navigator = xPathNavigator.SelectSingleNode("/sesconn/item[@codetrn = " + XPathLiteral(p_oDataReq.codetrn) + " and @issuingagentbic = " + XPathLiteral(p_oDataReq.issuingagentbic) + "]");
                     }
                     else
                     {
-                        navigator = xPathNavigator.SelectSingleNode("/sesconn/item[@codetrn = '" + p_oDataReq.codetrn + "' and @parties = '" + p_oDataReq.parties + "' and @issuingagentbic = '" + p_oDataReq.issuingagentbic + "']");
+                        navigator = xPathNavigator.SelectSingleNode("/sesconn/item[@codetrn = " + XPathLiteral(p_oDataReq.codetrn) + " and @parties = " + XPathLiteral(p_oDataReq.parties) + " and @issuingagentbic = " + XPathLiteral(p_oDataReq.issuingagentbic) + "]");
                     }
 
                     if (navigator != null)
@@ -286,7 +286,7 @@ namespace TorsaTo
                         XPathDocument pathDocument = new XPathDocument(m_strInstallPath + @"\Tasks\SendToFrpSignUsingTrnCode.xml");
                         xPathNavigator = pathDocument.CreateNavigator();
 
-                        XPathNavigator navigator = xPathNavigator.SelectSingleNode("/sesconn/item[@codetrn = '" + p_oDataReq.codetrn + "' and @issuingagentbic = '" + p_oDataReq.issuingagentbic + "']");
+                        XPathNavigator navigator = xPathNavigator.SelectSingleNode("/sesconn/item[@codetrn = " + XPathLiteral(p_oDataReq.codetrn) + " and @issuingagentbic = " + XPathLiteral(p_oDataReq.issuingagentbic) + "]");
                         if (navigator != null)
                         {
                             oDataRep.sessioncode = navigator.SelectSingleNode("codeses").Value;
@@ -422,6 +422,14 @@ namespace TorsaTo
                 && p_strSegment != "."
                 && p_strSegment != ".."
                 && p_strSegment.IndexOfAny(Path.GetInvalidFileNameChars()) < 0;
+        }
+
+        private static string XPathLiteral(string p_strValue)
+        {
+            if (p_strValue == null) p_strValue = "";
+            if (p_strValue.IndexOf('\'') < 0) return "'" + p_strValue + "'";
+            if (p_strValue.IndexOf('"') < 0) return "\"" + p_strValue + "\"";
+            return "concat('" + p_strValue.Replace("'", "',\"'\",'") + "')";
         }
     }
 }

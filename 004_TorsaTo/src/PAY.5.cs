@@ -19,6 +19,7 @@ namespace TorsaTo
         {
             if (Debug) Console.WriteLine("WorkflowCreate method has been called");
             PAY.WorkflowCreateRep oRep = new PAY.WorkflowCreateRep();
+            bool bInTrans = false;
             oRep.error = new PAY.Erreur();
             ADODB.Connection pConnection = new Connection();
             ADODB.Command pCommand = new Command();
@@ -54,6 +55,7 @@ namespace TorsaTo
                 // The origin check and both statements run inside one transaction, so any failure
                 // in the insert or the read-back leaves no partial row.
                 pConnection.BeginTrans();
+                bInTrans = true;
 
                 // An exception thrown by m_CheckOrigin lands in the catch and the transaction is
                 // rolled back.
@@ -102,6 +104,7 @@ namespace TorsaTo
                 if (!pRecordset.EOF) oRep.elmntid = pRecordset.Fields[0].Value.ToString();
 
                 pConnection.CommitTrans();
+                bInTrans = false;
                 pCommand = null;
                 pConnection.Close();
                 pConnection = null;
@@ -118,12 +121,12 @@ namespace TorsaTo
             finally
             {
                 // On success, pConnection has already been set to null, so this branch runs only
-                // after an exception while the connection is open. The uncommitted INSERT is then
-                // rolled back. After the early permission return the connection was never opened,
-                // so State is not open and this is skipped.
+                // after an exception while the connection is open. If the transaction has begun,
+                // the uncommitted INSERT is then rolled back. After the early permission return the
+                // connection was never opened, so State is not open and this is skipped.
                 if ((pConnection != null) && (pConnection.State == (int)ADODB.ObjectStateEnum.adStateOpen))
                 {
-                    pConnection.RollbackTrans();
+                    if (bInTrans) pConnection.RollbackTrans();
                     pConnection.Close();
                 }
             }

@@ -139,6 +139,7 @@ namespace TorsaTo
                                     _oCmd.Parameters.Delete("VPNAME");
                                     _oCmd.Parameters.Delete("IDJOB");
                                     bool _bFlag = true;
+                                    bool _bFirstId = true;
                                     while (!_oRst.EOF)
                                     {
                                         string _sStatus = ((string)_oRst["ELMNTSTATUS"]).Trim();
@@ -153,10 +154,11 @@ namespace TorsaTo
                                         // "A" and "B" give "A,B".
                                         if (_sStatus == "pending")
                                         {
-                                            if (_bFlag)
+                                            if (_bFirstId)
                                                 _sResponseId = ((string)_oRst["RESPONSEID"]).Trim();
                                             else
                                                 _sResponseId += "," + ((string)_oRst["RESPONSEID"]).Trim();
+                                            _bFirstId = false;
                                         }
                                         // _bFlag puts a comma before every element except the
                                         // first, so the array stays valid JSON, including when it

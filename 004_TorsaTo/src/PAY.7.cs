@@ -97,7 +97,7 @@ namespace TorsaTo
                     // STUFF(..., 1, 1, '') removes the leading 'µ' or '#' that FOR XML PATH leaves
                     // before the first item. Tasks without data rows emit the _NULL_ marker, so
                     // every entry always has a third field.
-                    strSQLTaskData = string.Format("(SELECT STUFF((SELECT N'µ' + CAST(TASKTYPE AS NVARCHAR(5)) + N'~' + CAST(IDTASK AS NVARCHAR(16)) + N'~' + CASE WHEN NOT EXISTS (SELECT 1 FROM DTSPAYPROC_TASK_DATA D WHERE D.IDTASK = T.IDTASK) THEN N'{0}' ELSE (SELECT STUFF((SELECT N'#' + DATANAME + N'¤' + TVARCHAR FROM DTSPAYPROC_TASK_DATA D WHERE D.IDTASK = T.IDTASK FOR XML PATH('')), 1, 1, '')) END FROM DTSPAYPROC_TASK T WHERE T.IDPROC = PP.IDPROC ORDER BY TASKPOS ASC FOR XML PATH('')), 1, 1, ''))", _NULL_);
+                    strSQLTaskData = string.Format("(SELECT STUFF((SELECT N'µ' + CAST(TASKTYPE AS NVARCHAR(5)) + N'~' + CAST(IDTASK AS NVARCHAR(16)) + N'~' + CASE WHEN NOT EXISTS (SELECT 1 FROM DTSPAYPROC_TASK_DATA D WHERE D.IDTASK = T.IDTASK) THEN N'{0}' ELSE (SELECT STUFF((SELECT N'#' + DATANAME + N'¤' + TVARCHAR FROM DTSPAYPROC_TASK_DATA D WHERE D.IDTASK = T.IDTASK FOR XML PATH(''), TYPE).value('.', 'NVARCHAR(MAX)'), 1, 1, '')) END FROM DTSPAYPROC_TASK T WHERE T.IDPROC = PP.IDPROC ORDER BY TASKPOS ASC FOR XML PATH(''), TYPE).value('.', 'NVARCHAR(MAX)'), 1, 1, ''))", _NULL_);
                 }
 
                 oConn.Open(m_oLoggedUser.ActiveConnection, "", "", -1);

@@ -491,9 +491,10 @@ namespace TorsaTo
 				m_ClintExecutePay(strCset, strEncode, strInFilePay, strLinkFilePay, strCodeRegime, ref resFilePay, ref resLinkFilePay);
 
 				oRet.file = Convert.ToBase64String(JsonHelpers.Zip(File.ReadAllText(resFilePay)));
-				oRet.linkfile = Convert.ToBase64String(JsonHelpers.Zip(File.ReadAllText(resLinkFilePay)));
+				if (resLinkFilePay != null)
+					oRet.linkfile = Convert.ToBase64String(JsonHelpers.Zip(File.ReadAllText(resLinkFilePay)));
 
-				// Usage is charged only after both converted files were read back, so a failed
+				// Usage is charged only after the converted files were read back, so a failed
 				// conversion does not consume a credit. A Histo failure still reports error 10
 				// even though the result was built.
 				Histo(p_oDPIF);

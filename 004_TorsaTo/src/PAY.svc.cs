@@ -198,6 +198,7 @@ namespace TorsaTo
                                                 }
                                                 else
                                                 {
+                                                    strActionExit = "";
                                                     string strFollowFileCLIKey = "";
                                                     // A command configured for this origin and workgroup
                                                     // takes priority over the origin's DEFAULT entry. If
@@ -218,9 +219,7 @@ namespace TorsaTo
 
                                                     // The script also runs only when there is a
                                                     // non-blank external reference to substitute for
-                                                    // $idjobext$. Otherwise strActionExit keeps the
-                                                    // value from the previous row, or the empty string
-                                                    // on the first row.
+                                                    // $idjobext$. Otherwise strActionExit stays empty.
                                                     if (HashFollowFileCmd.ContainsKey(strFollowFileCLIKey) && !String.IsNullOrWhiteSpace(strActionExitCode))
                                                     {
 
@@ -369,11 +368,9 @@ namespace TorsaTo
                                             strRemittanceStatus = "RmPending";
                                         }
 
-                                        // Remittance rows are written only when files exist.
-                                        // Without files, the output still holds a
-                                        // "remittance_list" with no elements whenever remittances
-                                        // exist.
-                                        if (bolRecordWrittem) {
+                                        // Remittance rows are always written. Without files,
+                                        // the file id is written empty.
+                                        {
 						                    swFile.Write("{0}\"idfic\":\"{1}\",\"idrm\":\"{2}\",\"refrm\":\"{3}\",\"statusrm\":\"{4}\",\"status_daterm\":\"{5}\"{6}",
                                                                                                                                             (!bolRemittanceWrittem) ? "{" : ",{",
                                                                                                                                             (bolRecordWrittem) ? objRecordSet["IDFIC"]: "",

@@ -222,7 +222,7 @@ namespace TorsaTo
         /// <summary>
         /// Paging and sorting values are plain strings and ints checked by attributes before the
         /// call. pageSize and currentPage use Range on int, so values outside 1 to 1000 and 1 to
-        /// 100000 are rejected. When a member is absent from the message, the property initializer
+        /// 100000 are rejected. When a member is absent from the message, the deserializing callback
         /// supplies the value, so an omitted pageSize becomes 1000 and an omitted currentPage
         /// becomes 1.
         /// </summary>
@@ -255,6 +255,13 @@ namespace TorsaTo
             [SwaggerWcfProperty(Example = "1", Required = false, Description = "Page number : from 1 (default) to 100000")]
             [DataMember(IsRequired = false)]
             public int currentPage { get; set; } = 1;
+
+            [OnDeserializing]
+            private void SetPagingDefaults(StreamingContext context)
+            {
+                pageSize = 1000;
+                currentPage = 1;
+            }
 
             /// <summary>Data filter</summary>
             [DataMember(IsRequired = false)]

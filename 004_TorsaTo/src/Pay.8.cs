@@ -148,6 +148,9 @@ namespace TorsaTo
                 conn.Open(m_oLoggedUser.ActiveConnection, "", "", -1);
                 cmd.ActiveConnection = conn;
 
+                // Begin transaction
+                conn.BeginTrans();
+
                 // Check data permission
                 cmd.CommandText = string.Format("SELECT 1 FROM DTSPAYPROC WHERE VPNAME {0} AND IDPROC = N'{1}'", m_OriginRights(m_dicWidgetInfo[m_strWebWorkgroup].DicoWidgetInfos["PAYCTRLPROC"].Profile), m_EscapeSql(p_oReq.elmntid));
                 rs = cmd.Execute(out records, Type.Missing, (int)CommandTypeEnum.adCmdText);
@@ -188,6 +191,8 @@ namespace TorsaTo
                     }
                 }
 
+                conn.CommitTrans();
+
                 cmd = null;
                 conn.Close();
                 conn = null;
@@ -205,6 +210,7 @@ namespace TorsaTo
             {
                 if (conn != null && conn.State == 1)
                 {
+                    conn.RollbackTrans();
                     conn.Close();
                 }
             }

@@ -695,11 +695,13 @@ namespace TorsaTo
           }
           catch (Exception exc)
           {
+            string strError = "[Thread:" + Thread.CurrentThread.ManagedThreadId.ToString() + "] ExecutePayBatch(3) error for workgroup {" + p_strWorkGroup + "}: HResult = [" + exc.HResult.ToString() + 
+                              "] ,Message = [" + exc.Message + "], StackTrace = [" + exc.StackTrace + "]";
             if (PayTasks.Debug)
             {
-              Console.WriteLine("[Thread:" + Thread.CurrentThread.ManagedThreadId.ToString() + "] ExecutePayBatch(3) error for workgroup {" + p_strWorkGroup + "}: HResult = [" + exc.HResult.ToString() + 
-                                "] ,Message = [" + exc.Message + "], StackTrace = [" + exc.StackTrace + "]");
+              Console.WriteLine(strError);
             }
+            throw new System.Exception(strError);
           }
           
           // Release the mutex

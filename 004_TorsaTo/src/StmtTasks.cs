@@ -1035,13 +1035,14 @@ namespace TorsaTo
                     {
                         // Meeting its own older claim again means the report of that job is not in
                         // DTSSTMTIMPRPT yet, so the claim is dropped and the job may be taken
-                        // again further down.
+                        // again at a later pass.
                         if (l_oLock.owner == Thread.CurrentThread.ManagedThreadId)
                         {
                             m_dicoDematImpRpt[p_strWorkGroup].Remove(l_oLock); // release lock done by us
                         }
                     }
 
+                    l_strResponse = "";
                     l_objRecordSet.MoveNext();
                 }
                 l_objRecordSet.Close();

@@ -361,7 +361,7 @@ namespace Sage.fcs.client
                 eReq.user = "RALDEVIO";
                 eReq.password = "RALDEVIO";
                 // The message box is modal, so DoLogin does not run until the user closes it.
-                MessageBox.Show(this, "Login with : " + eReq.workgroup + " / " + eReq.user + " / " + eReq.password, "Login", MessageBoxButtons.OK, MessageBoxIcon.Information);
+                MessageBox.Show(this, "Login with : " + eReq.workgroup + " / " + eReq.user, "Login", MessageBoxButtons.OK, MessageBoxIcon.Information);
 
                 m_oSageFcsClient.DoLogin(eReq);
 

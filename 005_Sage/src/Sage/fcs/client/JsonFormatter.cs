@@ -59,7 +59,7 @@ namespace Sage.fcs.client
                         {
                             // A quote ends the string only when it is preceded by an even number
                             // of backslashes.
-                            if (!input.IsEscaped(i))
+                            if (ch == quoted && !input.IsEscaped(i))
                                 quoted = null;
                         }
                         else quoted = ch;

@@ -46,13 +46,13 @@ namespace DALLEMEX
                                 (p_bUseIntradays ? " + CASE WHEN " + SQLDateEvtDateTime + " = " + m_CastTimeStampFieldToSQLDate("DTSPAYCPTE.DATE_SVALEUR", p_bOracle) + " THEN 0 ELSE " +
                                 "CASE WHEN " + SQLDateEvtDateTime + " <= " + m_CastTimeStampFieldToSQLDate("DTSPAYCPTE.DATE_SVALEUR", p_bOracle) + " THEN -1 ELSE 1 END END " +
                                 "* (SUM(CASE WHEN T2.INTRA_TOTALCREDIT IS NULL OR (" + SQLDateEvtDateTime + " <= " + m_CastTimeStampFieldToSQLDate("DTSPAYCPTE.DATE_SVALEUR", p_bOracle) + " AND " + SQLDateEvtDateTime + " = " + SQLDateEvtVariationDateTime + ") THEN 0 ELSE T2.INTRA_TOTALCREDIT END)" +
-                                " - SUM(CASE WHEN T2.INTRA_TOTALDEBIT IS NULL THEN 0 ELSE T2.INTRA_TOTALDEBIT END))" : " ") +
+                                " - SUM(CASE WHEN T2.INTRA_TOTALDEBIT IS NULL OR (" + SQLDateEvtDateTime + " <= " + m_CastTimeStampFieldToSQLDate("DTSPAYCPTE.DATE_SVALEUR", p_bOracle) + " AND " + SQLDateEvtDateTime + " = " + SQLDateEvtVariationDateTime + ") THEN 0 ELSE T2.INTRA_TOTALDEBIT END))" : " ") +
                                 " AS BALANCE, 0 AS TYPE_BALANCE," +
                                 " SUM(CASE WHEN T2.TOTALCREDIT IS NULL OR (" + SQLDateEvtDateTime + " <= " + m_CastTimeStampFieldToSQLDate("DTSPAYCPTE.DATE_SVALEUR", p_bOracle) + " AND " + SQLDateEvtDateTime + " = " + SQLDateEvtVariationDateTime + ") THEN 0 ELSE T2.TOTALCREDIT END)" +
                                 " - SUM(CASE WHEN T2.TOTALDEBIT IS NULL OR (" + SQLDateEvtDateTime + " <= " + m_CastTimeStampFieldToSQLDate("DTSPAYCPTE.DATE_SVALEUR", p_bOracle) + " AND " + SQLDateEvtDateTime + " = " + SQLDateEvtVariationDateTime + ") THEN 0 ELSE T2.TOTALDEBIT END)" +
                                 " AS TOTAL_OTHER, " +
                                 (p_bUseIntradays ? "SUM(CASE WHEN T2.INTRA_TOTALCREDIT IS NULL OR (" + SQLDateEvtDateTime + " <= " + m_CastTimeStampFieldToSQLDate("DTSPAYCPTE.DATE_SVALEUR", p_bOracle) + " AND " + SQLDateEvtDateTime + " = " + SQLDateEvtVariationDateTime + ") THEN 0 ELSE T2.INTRA_TOTALCREDIT END)" +
-                                " - SUM(CASE WHEN T2.INTRA_TOTALDEBIT IS NULL THEN 0 ELSE T2.INTRA_TOTALDEBIT END) AS INTRA_TOTAL_OTHER, " :
+                                " - SUM(CASE WHEN T2.INTRA_TOTALDEBIT IS NULL OR (" + SQLDateEvtDateTime + " <= " + m_CastTimeStampFieldToSQLDate("DTSPAYCPTE.DATE_SVALEUR", p_bOracle) + " AND " + SQLDateEvtDateTime + " = " + SQLDateEvtVariationDateTime + ") THEN 0 ELSE T2.INTRA_TOTALDEBIT END) AS INTRA_TOTAL_OTHER, " :
                                 "0 AS INTRA_TOTAL_OTHER, ") +
                                 "SUM(CASE WHEN T2.TOTALCREDIT IS NULL OR " + SQLDateEvtVariationDateTime + " <> " + SQLDateEvtDateTime + " THEN 0 ELSE T2.TOTALCREDIT END)" +
                                 " - SUM(CASE WHEN T2.TOTALDEBIT IS NULL OR " + SQLDateEvtVariationDateTime + " <> " + SQLDateEvtDateTime + " THEN 0 ELSE T2.TOTALDEBIT END)" +

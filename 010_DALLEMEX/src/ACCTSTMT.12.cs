@@ -53,7 +53,7 @@ namespace DALLEMEX
             if (!string.IsNullOrWhiteSpace(p_sSortedOrder))
                 p_sSortedOrder = string.Equals(p_sSortedOrder.Trim(), "DESC", StringComparison.OrdinalIgnoreCase) ? "DESC" : "ASC";
             // Any other character in the column name switches the sort to the account ordering.
-            if (p_sSortedColumn != null && !p_sSortedColumn.All(ch => char.IsLetterOrDigit(ch) || ch == '_'))
+            if (p_sSortedColumn == null || !p_sSortedColumn.All(ch => char.IsLetterOrDigit(ch) || ch == '_'))
                 p_sSortedColumn = "ACCOUNT";
             switch (p_sSortedColumn.ToUpper())
             {

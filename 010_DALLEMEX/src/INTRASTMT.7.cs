@@ -49,8 +49,8 @@ namespace DALLEMEX
             // default direction.
             p_sSortedOrder = (l_sOrder == "ASC" || l_sOrder == "DESC") ? l_sOrder : string.Empty;
 
-            // p_sSortedColumn must not be null.
-            switch (p_sSortedColumn.ToUpper())
+            // A missing column sorts by account.
+            switch ((p_sSortedColumn ?? "ACCOUNT").ToUpper())
             {
                 case "ACCOUNT":
                     // The tie-breakers keep a fixed direction whatever the requested order.

@@ -78,11 +78,10 @@ namespace DALLEMEX
             }
             else
             {
-                // This reads the calculated closing amount again, this time with no DBNull check,
-                // so a null throws here even though the earlier read maps it to zero. The opening
-                // and "next" fields are never set in this branch, so they keep whatever the passed
-                // object already held.
-                p_oAccountBalance.closingamount = ((decimal)p_oRs["CALC_CLOSINGBALANCEAMOUNT"]).ToString(string.Format("N{0}", (object)p_oAccountBalance.accountcurrnbdec), (IFormatProvider)culture);
+                // This reads the calculated closing amount again and, like the earlier read, maps
+                // a null to zero. The opening and "next" fields are never set in this branch, so
+                // they keep whatever the passed object already held.
+                p_oAccountBalance.closingamount = ((DBNull.Value.Equals(p_oRs["CALC_CLOSINGBALANCEAMOUNT"]) ? 0M : (decimal)p_oRs["CALC_CLOSINGBALANCEAMOUNT"])).ToString(string.Format("N{0}", (object)p_oAccountBalance.accountcurrnbdec), (IFormatProvider)culture);
                 // The closing date shown is the search date, not a date from the row.
                 p_oAccountBalance.closingdate = p_searchdate.ToString("d", (IFormatProvider)culture);
             }

@@ -655,41 +655,48 @@ namespace DALLEMEX
       CFFmtRun o = new CFFmtRun();
 
       cnn.Open(DsnFi, "", "", -1);
-      o.ActiveConnection = cnn;
-
-      iConnection = o.FMTConnect("DTS");
-
-      prmEdt = type;
-      // 10 selects PDF output from the engine.
-      nPrintFileFormat = 10; //PdF
-      acc = 0;
-
-      // acc starts at 0, so clearing bits 1 and 3 leaves it at 0. The value handed to the engine
-      // is 0 until some call here sets a bit.
-      m_UpdateWorkType(ref acc, 1, false);
-      m_UpdateWorkType(ref acc, 3, false);
-
-      lRowCount = ((ICFFmtRun)o).FMTWorkExecute("DTS", prmEdt, stationType, strParam, "", false, nPrintFileFormat, acc);
-
-      // A nonzero result means the run failed. The error text is read here, before the trace is
-      // read and the engine is disconnected.
-      if (lRowCount != 0)
+      try
       {
-        int iErrorNum;
-        o.FMTGetErrorString(out strRdcPrm, out iErrorNum);
-        if (Debug) Console.WriteLine("PublishingPdf Error [" + strRdcPrm + "]");
+        o.ActiveConnection = cnn;
+
+        iConnection = o.FMTConnect("DTS");
+
+        prmEdt = type;
+        // 10 selects PDF output from the engine.
+        nPrintFileFormat = 10; //PdF
+        acc = 0;
+
+        // acc starts at 0, so clearing bits 1 and 3 leaves it at 0. The value handed to the engine
+        // is 0 until some call here sets a bit.
+        m_UpdateWorkType(ref acc, 1, false);
+        m_UpdateWorkType(ref acc, 3, false);
+
+        lRowCount = ((ICFFmtRun)o).FMTWorkExecute("DTS", prmEdt, stationType, strParam, "", false, nPrintFileFormat, acc);
+
+        // A nonzero result means the run failed. The error text is read here, before the trace is
+        // read and the engine is disconnected.
+        if (lRowCount != 0)
+        {
+          int iErrorNum;
+          o.FMTGetErrorString(out strRdcPrm, out iErrorNum);
+          if (Debug) Console.WriteLine("PublishingPdf Error [" + strRdcPrm + "]");
+        }
+
+        prmTrc = o.FMTReadTraceEx();
+
+        if (Debug) Console.WriteLine("PublishingPdf Trace [" + prmTrc + "]");
+
+        o.FMTDisconnect(iConnection);
+
+        // The throw comes only after FMTDisconnect, so a failed run still releases the engine
+        // connection. The message carries both the error text and the trace.
+        if (lRowCount != 0)
+          throw new Exception("PublishingPdf Error[" + strRdcPrm + "] Trace [" + prmTrc + "]");
       }
-
-      prmTrc = o.FMTReadTraceEx();
-
-      if (Debug) Console.WriteLine("PublishingPdf Trace [" + prmTrc + "]");
-
-      o.FMTDisconnect(iConnection);
-
-      // The throw comes only after FMTDisconnect, so a failed run still releases the engine
-      // connection. The message carries both the error text and the trace.
-      if (lRowCount != 0)
-        throw new Exception("PublishingPdf Error[" + strRdcPrm + "] Trace [" + prmTrc + "]");
+      finally
+      {
+        if (cnn.State == (int)ADODB.ObjectStateEnum.adStateOpen) cnn.Close();
+      }
     }
   }
 }

@@ -94,7 +94,7 @@ namespace DALLEMEX
 					m_strOriginRights = " IN ('" + p_strWidgetProfile + "') ";
 					m_strAccountList = Encoding.UTF8.GetString(Convert.FromBase64String(xPathNavigator.SelectSingleNode("security/account/" + (p_oLoggedUser.IsOracleConnection() ? "ora" : "sql")).Value.ToString()));
 					m_strAccountList = m_strAccountList.Replace("$INITCATALOG$", p_strWidgetInitCatalog);
-					m_strAccountList = m_strAccountList.Replace("$UMUSER$", (p_foruser == null) ? p_oLoggedUser.Code : p_foruser);
+					m_strAccountList = m_strAccountList.Replace("$UMUSER$", m_SqlEscape((p_foruser == null) ? p_oLoggedUser.Code : p_foruser));
 				}
 				else
 				{
@@ -374,6 +374,10 @@ namespace DALLEMEX
 				p_oDeleteData.allaccounts = ((short)p_oRs["TSHORT"]).ToString();
 				break;
 			case "ACCOUNT":
+				if (p_oDeleteData.accounts == null)
+				{
+					p_oDeleteData.accounts = new List<string>();
+				}
 				p_oDeleteData.accounts.Add(p_oRs["TVARCHAR"]);
 				break;
 			case "EXECDATEFROM":

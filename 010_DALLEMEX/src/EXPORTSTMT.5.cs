@@ -97,6 +97,8 @@ namespace DALLEMEX
                 oCmd.CommandText += m_Add4eyesSQL(p_oLoggedUser, oUMAPI);
                 // 128 is adExecuteNoRecords, because no rowset is expected from this statement.
                 oCmd.Execute(out ExportId, ref ocmd, 128);
+                for (int j = oCmd.Parameters.Count - 1; j >= 0; j--)
+                    oCmd.Parameters.Delete(j);
 
                 //update exportdata
                 if (p_oNewExportData.imppertyp != null)

@@ -834,6 +834,9 @@ namespace DALLEMEX
                                 m_GenRpt(oStream, oReport, "[" + p + "] [" + Ex.Message + "]");
 
                                 oReport = null; oReport = new Report();
+                                lstEntryDetails.Clear(); lstEntryCharges.Clear(); lstEntryInerest.Clear();
+                                lstEntryDetailsCharges.Clear(); lstEntryDetailsInterest.Clear();
+                                dicEntryDetailsCharges.Clear(); dicEntryDetailsInterest.Clear();
 
                                 if (iTranId != 0) { adoCnx.RollbackTrans(); iTranId = 0; }
 

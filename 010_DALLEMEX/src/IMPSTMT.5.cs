@@ -65,6 +65,7 @@ namespace DALLEMEX
                             jsonProperty = "";
                             while (reader.Read())
                             {
+                                if (string.Compare(reader.Path, "statement_list") == 0 && reader.TokenType.ToString() == "EndArray") break;
                                 // A value is applied on the token after its PropertyName, so this
                                 // check must run before the name capture below. Swapped, the name
                                 // token would be taken as its own value. An unknown name stays
@@ -197,6 +198,7 @@ namespace DALLEMEX
                             jsonProperty = "";
                             while (reader.Read())
                             {
+                                if (string.Compare(reader.Path, "report_list") == 0 && reader.TokenType.ToString() == "EndArray") break;
                                 if (!string.IsNullOrEmpty(jsonProperty))
                                 {
                                     PropertyInfo t_PropertyInfo = t_report.GetType().GetProperty(jsonProperty);
@@ -278,6 +280,7 @@ namespace DALLEMEX
                             jsonProperty = "";
                             while (reader.Read())
                             {
+                                if (string.Compare(reader.Path, "notification_list") == 0 && reader.TokenType.ToString() == "EndArray") break;
                                 if (!string.IsNullOrEmpty(jsonProperty))
                                 {
                                     PropertyInfo t_PropertyInfo = t_notification.GetType().GetProperty(jsonProperty);
@@ -357,6 +360,7 @@ namespace DALLEMEX
                             jsonProperty = "";
                             while (reader.Read())
                             {
+                                if (string.Compare(reader.Path, "message_list") == 0 && reader.TokenType.ToString() == "EndArray") break;
                                 if (!string.IsNullOrEmpty(jsonProperty))
                                 {
                                     PropertyInfo t_PropertyInfo = t_message.GetType().GetProperty(jsonProperty);

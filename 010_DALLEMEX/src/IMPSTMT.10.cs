@@ -822,8 +822,6 @@ namespace DALLEMEX
 
                                         if (reader.TokenType.ToString() == "EndObject")
                                         {
-                                            reader.Read();
-
                                             break;
                                         }
                                     }
@@ -845,12 +843,6 @@ namespace DALLEMEX
                                 if (oStreamSql != null)
                                 {
                                     oStreamSql.Close(); oStreamSql.Dispose(); oStreamSql = null;
-                                }
-
-                                reader.Read();
-                                if (string.Compare(reader.Path, "Report") == 0 && reader.TokenType.ToString() == "EndArray")
-                                {
-                                    break;
                                 }
                             }
 
@@ -891,6 +883,7 @@ namespace DALLEMEX
                 oStream.Write(@",""nbrstmtcreated"": ""{0}"", ""nbrstmtrejected"": ""{1}"", ""mode"": ""{2}""", iNbrRecordsWritten, iNbrRecordsNotWritten, p_hashParams["STMTMODE"]);
 
                 oStream.Write(@"}");
+                adoCnx.Close();
 
             }
             catch (Exception e)

@@ -430,7 +430,6 @@ namespace DALLEMEX
                                             if (reader.TokenType.ToString() == "EndObject")
                                             {
                                                 //EndObject Message
-                                                reader.Read();
                                                 break;
                                             }
                                         }
@@ -502,6 +501,7 @@ namespace DALLEMEX
                 }
                 streamrequest.Write(",\"nbrmessagecreated\": \"{0}\", \"nbrmessagerejected\": \"{1}\", \"mode\": \"{2}\"", MsgCreated, MsgRejected, p_hashParams["STMTMODE"]);
                 streamrequest.Write("}");
+                objConnection.Close();
             }
             catch (Exception e)
             {

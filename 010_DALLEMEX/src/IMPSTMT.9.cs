@@ -761,7 +761,6 @@ namespace DALLEMEX
 
                                                     if (l_jsonReader.TokenType.ToString() == "EndObject")
                                                     {
-                                                        l_jsonReader.Read();
                                                         break;
                                                     }
                                                 }
@@ -836,6 +835,7 @@ namespace DALLEMEX
                 }
                 l_streamReport.Write(",\"nbrntfcreated\": \"{0}\", \"nbrntfrejected\": \"{1}\", \"mode\": \"{2}\"", l_iNtfCreated, l_iNtfFaulty, p_hashParams["STMTMODE"]);
                 l_streamReport.Write("}");
+                l_cnxnDatabase.Close();
             }
             catch (Exception e)
             {

@@ -844,7 +844,6 @@ namespace DALLEMEX
                                                         strPropName = reader.Value.ToString();
                                                     if (reader.TokenType.ToString() == "EndObject")
                                                     {
-                                                        reader.Read();
                                                         break;
                                                     }
                                                 }
@@ -917,6 +916,7 @@ namespace DALLEMEX
                     iCtrlCreated, iCtrlRejected, p_hashParams["STMTMODE"]);
 
                 ofileReport.Write("}");
+                oConnForRdc.Close();
 
             }
             catch (Exception ex)

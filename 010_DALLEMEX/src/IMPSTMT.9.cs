@@ -772,6 +772,13 @@ namespace DALLEMEX
 
                                             l_ntfNotificationEntity = null;
                                             l_ntfNotificationEntity = new Notification();
+                                            l_listEntryDetailsNtf.Clear();
+                                            l_listEntryChargesNtf.Clear();
+                                            l_listEntryInterestNtf.Clear();
+                                            l_listEntryDetailsChargesNtf.Clear();
+                                            l_listEntryDetailsInterestNtf.Clear();
+                                            l_dicEntryDetailsChargesNtf.Clear();
+                                            l_dicEntryDetailsInterestNtf.Clear();
                                             if (l_iPreviousTrans != 0)
                                             {
                                                 l_cnxnDatabase.RollbackTrans();

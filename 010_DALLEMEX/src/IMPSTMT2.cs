@@ -864,6 +864,14 @@ namespace DALLEMEX
                                                 iTrans = 0;
                                             }
 
+                                            listEntryDetails.Clear();
+                                            listEntryCharges.Clear();
+                                            listEntryInterest.Clear();
+                                            lEntryDetailsCharges.Clear();
+                                            lEntryDetailsInterest.Clear();
+                                            dictEntryDetailsCharges.Clear();
+                                            dictEntryDetailsInterest.Clear();
+
                                             for (int i = oCmdForRdc.Parameters.Count - 1; i >= 0; i--)
                                                 oCmdForRdc.Parameters.Delete(i);
                                             if (ofileSql != null)

@@ -445,6 +445,7 @@ namespace DALLEMEX
                 Console.WriteLine("PublishingPdf Trace [" + sTrace + "]");
 
             objFMT.FMTDisconnect(connectId);
+            oConn.Close();
 
             // The exception is thrown only after FMTDisconnect, so a failed job still releases the
             // engine connection.

@@ -199,7 +199,7 @@ namespace DALLEMEX
                 oConnection.Open(p_oLoggedUser.ActiveConnection, "", "", -1);
                 oCommand.ActiveConnection = oConnection;
                 // groups
-                oCommand.CommandText = String.Format("SELECT GRPNAME, GRPSUBTYPE, GRPPUBLIC FROM DTSGROUP WHERE GRPTYPE = 0 AND GRPSUBTYPE IN (0,1,2) AND GRPPUBLIC <> 0 OR GRPOWNER = N'{0}' ORDER BY GRPPUBLIC ASC, GRPNAME ASC",
+                oCommand.CommandText = String.Format("SELECT GRPNAME, GRPSUBTYPE, GRPPUBLIC FROM DTSGROUP WHERE GRPTYPE = 0 AND GRPSUBTYPE IN (0,1,2) AND (GRPPUBLIC <> 0 OR GRPOWNER = N'{0}') ORDER BY GRPPUBLIC ASC, GRPNAME ASC",
                     m_EscapeSqlLiteral(p_oLoggedUser.Code));
                 // fetch records
                 object oRowAffected;

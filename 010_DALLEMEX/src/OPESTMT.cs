@@ -200,10 +200,7 @@ namespace DALLEMEX
                 con.Open(p_oLoggedUser.ActiveConnection, "", "", -1);
                 cmd.ActiveConnection = con;
 
-                // AND binds tighter than OR, so rows owned by the user are returned whatever their
-                // GRPTYPE, GRPSUBTYPE or GRPPUBLIC. Only the public rows are limited to type 0 and
-                // subtypes 0 to 2.
-                cmd.CommandText = String.Format("SELECT GRPNAME, GRPSUBTYPE, GRPPUBLIC FROM DTSGROUP WHERE GRPTYPE = 0 AND GRPSUBTYPE IN (0,1,2) AND GRPPUBLIC <> 0 OR GRPOWNER = N'{0}' ORDER BY GRPPUBLIC ASC, GRPNAME ASC", m_EscapeSqlLiteral(p_oLoggedUser.Code));
+                cmd.CommandText = String.Format("SELECT GRPNAME, GRPSUBTYPE, GRPPUBLIC FROM DTSGROUP WHERE GRPTYPE = 0 AND GRPSUBTYPE IN (0,1,2) AND (GRPPUBLIC <> 0 OR GRPOWNER = N'{0}') ORDER BY GRPPUBLIC ASC, GRPNAME ASC", m_EscapeSqlLiteral(p_oLoggedUser.Code));
                 rs = cmd.Execute(out object oRec);
 
                 while (!rs.EOF)

@@ -237,9 +237,9 @@ namespace DALLEMEX
         {
             p_oOperationNotificationType.accountcurr = p_oRs["ACCOUNTCURRENCY"];
             short nbdec = m_GetCurrencynbDec(l_lstCcy, p_oOperationNotificationType.accountcurr);
-            p_oOperationNotificationType.type = p_oRs["TYPE"];
-            p_oOperationNotificationType.total = ((decimal)p_oRs["TOTAL"]).ToString(string.Format("N{0}", nbdec), culture);
-            p_oOperationNotificationType.nbope = (int)p_oRs["NBOPE"];
+            p_oOperationNotificationType.type = p_oRs["TYPE"] is DBNull ? "" : p_oRs["TYPE"];
+            p_oOperationNotificationType.total = (p_oRs["TOTAL"] is DBNull ? 0m : (decimal)p_oRs["TOTAL"]).ToString(string.Format("N{0}", nbdec), culture);
+            p_oOperationNotificationType.nbope = p_oRs["NBOPE"] is DBNull ? 0 : (int)p_oRs["NBOPE"];
         }
 
         public List<OperationNotificationType> OperationNotificationsTypes(UMAPIUser p_oLoggedUser, sqlparamsnotif p_oParams, ref int p_iCount)

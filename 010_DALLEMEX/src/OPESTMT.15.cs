@@ -349,6 +349,8 @@ namespace DALLEMEX
             
             // open a new connection
             oCnx.Open(DsnFi);
+            try
+            {
             oCFFmtRun.ActiveConnection = oCnx;
 
             // Start to trace the work.
@@ -384,10 +386,15 @@ namespace DALLEMEX
             oCFFmtRun.FMTDisconnect(traceid);
 
             // The error is raised only after the trace is read and the session is closed, so both
-            // go into the exception message. The connection opened on DsnFi is never closed in
-            // this method.
+            // go into the exception message. The connection opened on DsnFi is closed on every
+            // path once it is open.
             if (l_lngRes != 0) 
                 throw (new System.Exception("PublishingPdf Error[" + l_strError + "] Trace [" + l_strTrace + "]"));
+            }
+            finally
+            {
+                if (oCnx.State == 1) oCnx.Close();
+            }
         }
     }
 }

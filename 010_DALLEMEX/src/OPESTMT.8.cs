@@ -35,10 +35,10 @@ namespace DALLEMEX
                 if (p_oParams.filter.searchdatefrom != null) sFilterQuery += string.Format(" AND CREATIONDATE >= {0}", Schema.SQLDate(DateTime.ParseExact(p_oParams.filter.searchdatefrom, "yyyy-MM-dd", System.Globalization.CultureInfo.InvariantCulture), p_oLoggedUser.Workgroup));
                 if (p_oParams.filter.searchdateto != null) sFilterQuery += string.Format(" AND CREATIONDATE < {0}", Schema.SQLDate(DateTime.ParseExact(p_oParams.filter.searchdateto, "yyyy-MM-dd", System.Globalization.CultureInfo.InvariantCulture), p_oLoggedUser.Workgroup));
 
-                string sGroupHisto = string.Format("(SELECT CREATIONDATE, COUNT(LOCALACCOUNTID) AS NBACCOUNTS, " +
+                string sGroupHisto = "(SELECT CREATIONDATE, COUNT(LOCALACCOUNTID) AS NBACCOUNTS, " +
                     string.Format("(SELECT COUNT(*) FROM (SELECT BTCINTERNE FROM DTSACCTNTF_ENTRY E2, DTSACCTNTF_NOTIFICATION T2 WHERE E2.IDNTF = T2.IDNTF AND " +
                     m_CastTimeStampFieldToSQLDate("T2.CREATIONDATETIME", bIsOracle) + " = T.CREATIONDATE AND T2.ACCOUNTCURRENCY =  N'{1}' AND T2.VPNAME =  N'{2}' AND T2.LOCALACCOUNTID IN (SELECT DTSPAYCPTE.COMPTE FROM DTSPAYCPTE, DTSPAYAGENCE WHERE DTSPAYAGENCE.CODEAGENCE = DTSPAYCPTE.CODEAGENCE AND DTSPAYAGENCE.LIBBANK = N'{0}') AND E2.BTCINTERNE <> N'_NO_MVT_SAGE_' {3} GROUP BY BTCINTERNE) NBTYPE) AS NBTYPE, ", sBank, sAccountCurr, sOrigin, m_GetStatusSQL("E2", p_oParams.filter.withpendingstatus, p_oParams.filter.withinfostatus)) +
-                    "SUM(TOTDEB) AS TOTDEB, SUM(TOTCRED) AS TOTCRED, SUM(NBOPE) AS NBOPE, SUM(CORRDOM) AS CORRDOM FROM ({0}) T GROUP BY CREATIONDATE) T", sFilterQuery);
+                    "SUM(TOTDEB) AS TOTDEB, SUM(TOTCRED) AS TOTCRED, SUM(NBOPE) AS NBOPE, SUM(CORRDOM) AS CORRDOM FROM (" + sFilterQuery + ") T GROUP BY CREATIONDATE) T";
 
                 DBCmd.CommandText = string.Format(
                     "SELECT * FROM (SELECT ROW_NUMBER() OVER (ORDER BY CREATIONDATE DESC) SQLROWNUM, T.* FROM {0}) TAB WHERE TAB.SQLROWNUM BETWEEN {1} AND {2}",

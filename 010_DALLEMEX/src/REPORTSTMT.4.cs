@@ -57,6 +57,7 @@ namespace DALLEMEX
             {
                 m_FillReport(p_oReport, oRst,false);
             }
+            oRst.Close();
             oCmd = null;
         }
 

@@ -75,7 +75,7 @@ namespace DALLEMEX
         private static string m_GetTransactionSortedOrder(string p_sSortedColumn, string p_sSortedOrder)
         {       
             p_sSortedOrder = m_SqlSortOrder(p_sSortedOrder);
-            switch (p_sSortedColumn.ToUpper())
+            switch ((p_sSortedColumn ?? "BANK").ToUpper())
             {
                 case "BANK": 
                     return String.Format("MESSAGEBIC {0}, CREATIONDATETIME DESC", p_sSortedOrder);

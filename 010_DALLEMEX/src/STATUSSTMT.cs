@@ -147,9 +147,9 @@ namespace DALLEMEX
 
                 l_oCmd.ActiveConnection = l_oConnection;
                 object l_oObj;
-                // In self-working mode, or for types other than 1 and 2, the query is built here.
+                // In self-working mode, or for types other than 1, the query is built here.
                 // Type 1 filters on IDBIC and every other type filters on VPNAME.
-                if (!m_bSelfWorking && (p_iType == 1 || p_iType == 2))
+                if (!m_bSelfWorking && p_iType == 1)
                 {
                     string l_strTemp = m_GetConstraintType(p_iType);
                     int l_iStart = l_strTemp.IndexOf('(');

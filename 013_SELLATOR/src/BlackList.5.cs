@@ -25,7 +25,7 @@ namespace SELLATOR
 						// runs in the same open transaction and can see the row inserted there
 						// before commit.
 						l_oCmd.ActiveConnection = p_oConn;
-						l_oCmd.CommandText = "SELECT * FROM DTSAFBLACKLISTBENEF WHERE IDTYPE=? AND BENEF_RAISOC=? AND VPNAME=?";
+						l_oCmd.CommandText = "SELECT * FROM DTSAFBLACKLISTBENEF WHERE IDTYPE=? AND BENEF_RAISOC=? AND VPNAME=? ORDER BY ELMNTID DESC";
 
 						// l_iNb holds the index of the parameter just appended, so NumericScale
 						// and Precision are set on that parameter and not on an earlier one.

@@ -121,6 +121,19 @@ public class BlackListTests
     }
 
     [Fact]
+    public void IndividualCreatedTwiceUnderOneNameKeepsItsAccounts()
+    {
+        var l_oFirst = Individual("TWIN SA", "ALICE");
+        BlackList.IndivCreate(User("ALICE"), ref l_oFirst, new List<BlackList.IdentityAccount>());
+        var l_oSecond = Individual("TWIN SA", "ALICE");
+        BlackList.IndivCreate(User("ALICE"), ref l_oSecond, new List<BlackList.IdentityAccount> { new BlackList.IdentityAccount { BENEF_RIB = "DE89370400440532013000", BENEF_RIB_TYPE = -1 } });
+        Assert.NotEqual(l_oFirst.ELMNTID, l_oSecond.ELMNTID);
+        var l_oRead = new List<BlackList.IdentityAccount>();
+        BlackList.GetIdentityAccounts(User("BOB"), l_oSecond, ref l_oRead);
+        Assert.Single(l_oRead);
+    }
+
+    [Fact]
     public void IndividualCreateRollsBackTheIdentityWhenAnAccountFails()
     {
         var l_oIdentity = Individual("ROLLBACK SA", "ALICE");

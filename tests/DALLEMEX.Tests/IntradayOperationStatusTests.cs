@@ -31,6 +31,20 @@ public class IntradayOperationStatusTests : StmtTestBase
     }
 
     [Fact]
+    public void IntradayReportsGiveTheRunningBalanceFromTheStatementClosingBalance()
+    {
+        Import("statement.json", 1, "JSON");
+        Import("intraday.json", 2, "JSON");
+        // the report gives no account currency (taken as EUR), and an earlier one of the day has no entries yet
+        TestEnv.Sql("UPDATE DTSACCTRPT_REPORT SET ACCOUNTCURRENCY = NULL");
+        TestEnv.Sql("INSERT INTO DTSACCTRPT_REPORT (CREATIONDATETIME, IBANACCOUNTID, ACCOUNTCURRENCY, VPNAME, LOCALACCOUNTID) VALUES ('2024-03-06 09:00:00', 'FR7630001007941234567890185', 'EUR', '" + _ORIGIN_ + "', '" + _ACCOUNT_ + "')");
+        int l_iCount = 0;
+        var l_oReports = new INTRASTMT(Widgets(), "SELFWORKING", "", User()).IntradayReportList(User(), new INTRASTMT.sqlparamsrpt { pageSize = 10, currentPage = 1,
+            filter = new INTRASTMT.sqlfilterrpt { idstmt = TestEnv.Scalar("SELECT IDSTMT FROM DTSACCTSTMT_STATEMENT").ToString() } }, ref l_iCount);
+        Assert.Equal(new List<string> { "1,187.50", "1,137.50" }, l_oReports.ConvertAll(r => r.totamount));
+    }
+
+    [Fact]
     public void NotificationsAreListedWithTransactionsAndDetails()
     {
         Import("notification.xml", 3, "CAMT054");

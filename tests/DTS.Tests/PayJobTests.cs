@@ -502,6 +502,25 @@ namespace DTS.Tests
         }
 
         /// <summary>
+        /// A control procedure update that fails on its second control point (sent without its data) leaves the
+        /// procedure's control points as they were.
+        /// </summary>
+        [Fact]
+        public void CtrlprocUpdate_ThatFails_KeepsTheControlPoints()
+        {
+            string l_strWorkflow = m_oHost.Workflow("WF PROC UPD", "WFPROCUPD", true, true);
+            string l_strId = (string)m_oHost.Pay("ctrlproccreate", new
+            {
+                product = "ORIGIN1", description = "PROC UPD", workflow = l_strWorkflow, continueafter = "0",
+                ctrlpoints = new[] { new { type = "2", data = new object[0] } }
+            })["elmntid"];
+
+            TestHttp.Reply l_oReply = TestHttp.Send("POST", m_oHost.Url + "/DTSPAY/ctrlprocupdate", new JavaScriptSerializer().Serialize(new { elmntid = l_strId, ctrlpoints = new object[] { new { type = "1", data = new object[0] }, new { type = "2" } } }), "application/json", m_oHost.Session);
+            Assert.Equal(40, TestHttp.Error(l_oReply.Json));
+            Assert.Equal("2", Convert.ToString(m_oHost.Sql("SELECT GROUP_CONCAT(TASKTYPE ORDER BY TASKPOS) FROM DTSPAYPROC_TASK WHERE IDPROC = ?", l_strId)));
+        }
+
+        /// <summary>
         /// A bank file of a workflow without anti-fraud control is stored, available (11) and its result made
         /// available (17) without procedure; file tracking gives its status history, the download its content.
         /// </summary>

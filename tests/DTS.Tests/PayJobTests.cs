@@ -660,6 +660,14 @@ namespace DTS.Tests
             Assert.Equal("13|not wanted", Convert.ToString(m_oHost.Sql("SELECT CONCAT(STATUS, '|', STATUS_CAUSE) FROM DTSAFBANKFILE WHERE FILE_ID = ?", l_strFileId)));
         }
 
+        /// <summary>PayManageFileChildList of a message without paging takes the default page size and number.</summary>
+        [Fact]
+        public void ManageFileChildList_WithoutPaging()
+        {
+            Dictionary<string, object> l_dicRep = m_oHost.Pay("paymanagefilechildlist/0", new { sortedColumn = "id", sortOrder = "DESC", filter = new { } });
+            Assert.Empty((ArrayList)l_dicRep["childlist"]);
+        }
+
         /// <summary>The banks of the bank-API profile (BankApiList), with their security settings.</summary>
         [Fact]
         public void BankApiList_GivesTheBanksOfTheProfile()

@@ -44,4 +44,14 @@ public class ImportTests : StmtTestBase
         Assert.Equal(2L, Convert.ToInt64(TestEnv.Scalar("SELECT COUNT(*) FROM DTSACCTSTATUS_TRANSACTIONS")));
         Assert.Equal(2L, Convert.ToInt64(TestEnv.Scalar("SELECT COUNT(*) FROM DTSACCTSTATUS_REM_NBSTATUS")));
     }
+
+    [Fact]
+    public void StatementsAfterARejectedOneAreImportedWithoutItsCharges()
+    {
+        string l_strReport = Import("statements-rejected.json", 1, "JSON");
+        Assert.Contains("\"nbrstmtcreated\":\"1\",\"nbrstmtrejected\":\"1\"", l_strReport.Replace(" ", ""));
+        Assert.Equal(1L, Convert.ToInt64(TestEnv.Scalar("SELECT COUNT(*) FROM DTSACCTSTMT_STATEMENT WHERE STATEMENTID = 2002")));
+        Assert.Equal(0L, Convert.ToInt64(TestEnv.Scalar("SELECT COUNT(*) FROM DTSACCTSTMT_E_CHRGS")));
+    }
+
 }

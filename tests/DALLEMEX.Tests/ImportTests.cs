@@ -54,4 +54,11 @@ public class ImportTests : StmtTestBase
         Assert.Equal(0L, Convert.ToInt64(TestEnv.Scalar("SELECT COUNT(*) FROM DTSACCTSTMT_E_CHRGS")));
     }
 
+    [Fact]
+    public void StatusMessagesAfterARejectedOneAreImported()
+    {
+        string l_strReport = Import("status-rejected.json", 5, "JSON");
+        Assert.Contains("\"nbrmessagecreated\":\"1\",\"nbrmessagerejected\":\"1\"", l_strReport.Replace(" ", ""));
+        Assert.Equal(1L, Convert.ToInt64(TestEnv.Scalar("SELECT COUNT(*) FROM DTSACCTSTATUS_REMITTANCE WHERE ORIGINALPAYMENTINFORMATIONIDEN = 'REM-003'")));
+    }
 }

@@ -135,4 +135,13 @@ public class DefinitionTests : StmtTestBase
         new IMPSTMT { DsnFi = User().ActiveConnection, DsnFiType = (short)IMPSTMT.BASETYPE.ORACLE }.DematImpReportStmt(l_strFile, l_strJob, TestEnv.Workgroup, 0, 0);
         Assert.Equal(1L, Convert.ToInt64(TestEnv.Scalar("SELECT COUNT(*) FROM DTSSTMTIMPRPT WHERE IDJOB = '" + l_strJob + "' AND STATEMENTID = 1001 AND STATUS = 1")));
     }
+
+    [Fact]
+    public void EmptyImportReportAddsNoRow()
+    {
+        string l_strFile = Path.Combine(Path.GetTempPath(), Guid.NewGuid() + "_resp.json");
+        File.WriteAllText(l_strFile, "{\"statement_list\": [],\"nbrstmtcreated\": \"0\", \"nbrstmtrejected\": \"0\", \"mode\": \"0\"}");
+        new IMPSTMT { DsnFi = User().ActiveConnection, DsnFiType = (short)IMPSTMT.BASETYPE.ORACLE }.DematImpReportStmt(l_strFile, "JOB-EMPTY", TestEnv.Workgroup, 0, 0);
+        Assert.Equal(0L, Convert.ToInt64(TestEnv.Scalar("SELECT COUNT(*) FROM DTSSTMTIMPRPT WHERE IDJOB = 'JOB-EMPTY'")));
+    }
 }

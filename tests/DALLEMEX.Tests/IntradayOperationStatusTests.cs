@@ -75,6 +75,17 @@ public class IntradayOperationStatusTests : StmtTestBase
         Assert.Equal(1, l_oOperation.OperationConsolidatedNotificationsHisto(User(), Notifications("", l_oHisto), ref l_iCount)[0].nbtype);
     }
 
+    [Fact]
+    public void NotificationTypesListANotificationWhoseEntriesAreAllHidden()
+    {
+        Import("notification.xml", 3, "CAMT054");
+        TestEnv.Sql("UPDATE DTSACCTNTF_ENTRY SET STATUS = 'PDNG';");
+        int l_iCount = 0;
+        var l_oTypes = new OPESTMT(Widgets(), "SELFWORKING", "", User()).OperationNotificationsTypes(User(), Notifications("",
+            new OPESTMT.sqlfilternotif { origin = _ORIGIN_, account = _ACCOUNT_, accountcurr = "EUR", searchdatefrom = "2024-03-07", withpendingstatus = "0" }), ref l_iCount);
+        Assert.Equal(0, l_oTypes[0].nbope);
+    }
+
     private static OPESTMT.sqlparamsnotif Notifications(string p_strSortedColumn, OPESTMT.sqlfilternotif p_oFilter)
     {
         return new OPESTMT.sqlparamsnotif { sortedColumn = p_strSortedColumn, sortOrder = "ASC", pageSize = 10, currentPage = 1, bGetCount = true, filter = p_oFilter };

@@ -4,6 +4,9 @@ using System.Collections.Generic;
 using System.Diagnostics;
 using System.IO;
 using System.Linq;
+using System.Net;
+using System.Net.Sockets;
+using System.Threading;
 using Xunit;
 
 namespace DTS.Tests
@@ -142,6 +145,35 @@ namespace DTS.Tests
             finally
             {
                 l_oHost.Dispose();
+            }
+        }
+
+        /// <summary>A start whose Swagger address is taken fails: the server ends instead of running on.</summary>
+        [Fact]
+        public void Start_AHostThatCannotOpen_EndsTheServer()
+        {
+            string l_strRun = Path.Combine(Path.GetTempPath(), "dts-tests-" + Guid.NewGuid().ToString("N").Substring(0, 8));
+            int l_iDbPort = TestEnv.FreePort();
+            TcpListener l_oTaken = new TcpListener(IPAddress.Loopback, TestEnv.FreePort());
+            l_oTaken.Start();
+            try
+            {
+                try
+                {
+                    DtsHost.Script(l_iDbPort, "start", l_strRun, TestEnv.FreePort().ToString(), "swaggerhost=http://127.0.0.1:" + ((IPEndPoint)l_oTaken.LocalEndpoint).Port);
+                }
+                catch (Exception)
+                {
+                    // the start fails, unless the services answered before the server ended
+                }
+                int l_iPid = int.Parse(File.ReadAllText(Path.Combine(l_strRun, "dts.pid")).Trim());
+                Assert.True(SpinWait.SpinUntil(() => !Process.GetProcesses().Any(p => p.Id == l_iPid), 20000));
+            }
+            finally
+            {
+                l_oTaken.Stop();
+                DtsHost.Script(l_iDbPort, "stop", l_strRun);
+                Directory.Delete(l_strRun, true);
             }
         }
     }

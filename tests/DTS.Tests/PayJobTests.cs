@@ -566,6 +566,13 @@ namespace DTS.Tests
                                                               .Any(f => File.ReadAllText(f).Contains("bank file [" + l_strFileId + "] status [20] anomalies [1]")), 20000));
         }
 
+        /// <summary>CtrlprocMonitoring without a sort column takes its default, the file id.</summary>
+        [Fact]
+        public void CtrlprocMonitoring_WithoutASortColumn_IsAnswered()
+        {
+            Assert.NotNull(m_oHost.Pay("ctrlprocmonitoring", new { filter = new { } })["ctrlprocs"]);
+        }
+
         /// <summary>
         /// The same bank file in a workflow that cleans the files after the control: the transfers without anomaly go
         /// on in a link file (DelRejet of the format engine), written to the workflow's outbound folder, and the

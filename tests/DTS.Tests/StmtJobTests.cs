@@ -238,6 +238,16 @@ namespace DTS.Tests
             Assert.Empty(StmtHost.List(m_oHost.Post("DTSBKSTMT/intradayconsolidatedbalanceslist", StmtHost.Page("GROUP", new { account = "99999" })), "accountbalancelist"));
         }
 
+        /// <summary>A transaction list filtered by an account matches it exactly unless bMatchExactAccount is false.</summary>
+        [Fact]
+        public void AccountTransactionsList_ByAnAccount_MatchesItExactlyByDefault()
+        {
+            m_oHost.Import("statement.json", "1", "JSON");
+
+            Assert.Empty(StmtHost.List(m_oHost.Post("DTSBKSTMT/accounttransactionslist", StmtHost.Page("ACCOUNT", new { account = "0079412" })), "accounttransactionlist"));
+            Assert.Contains(StmtHost.List(m_oHost.Post("DTSBKSTMT/accounttransactionslist", StmtHost.Page("ACCOUNT", new { account = _ACCOUNT_ })), "accounttransactionlist"), t => (string)t["description"] == "Customer payment");
+        }
+
         /// <summary>The bank's description is its correspondence in the transcoding table BIC_DESC.</summary>
         [Fact]
         public void IntradayConsolidatedBalancesList_ByPartOfABankDescription_GivesTheGroupOfTheBanksAccounts()

@@ -370,7 +370,6 @@ namespace TorsaTo
 
                                         // Remittance rows are always written. Without files,
                                         // the file id is written empty.
-                                        {
 						                    swFile.Write("{0}\"idfic\":\"{1}\",\"idrm\":\"{2}\",\"refrm\":\"{3}\",\"statusrm\":\"{4}\",\"status_daterm\":\"{5}\"{6}",
                                                                                                                                             (!bolRemittanceWrittem) ? "{" : ",{",
                                                                                                                                             (bolRecordWrittem) ? objRecordSet["IDFIC"]: "",
@@ -380,7 +379,6 @@ namespace TorsaTo
 								                                                                                            objRecordSet["STATUS_DATE"],
                                                                                                                                             "}"
                                                                                                                                             );
-                                        }
                                         if (!bolRemittanceWrittem)
                                         {
                                             bolRemittanceWrittem = true;

@@ -253,7 +253,7 @@ namespace TorsaTo
 
                 if (!oRecordSet.EOF)
                 {
-                    szProvider = oRecordSet["PROVIDER"].TrimEnd(new char[0]);
+                    szProvider = oRecordSet["PROVIDER"].TrimEnd();
                 }
                 else
                 {

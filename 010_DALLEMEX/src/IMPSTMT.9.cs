@@ -761,7 +761,6 @@ namespace DALLEMEX
 
                                                     if (l_jsonReader.TokenType.ToString() == "EndObject")
                                                     {
-                                                        l_jsonReader.Read();
                                                         break;
                                                     }
                                                 }
@@ -773,6 +772,13 @@ namespace DALLEMEX
 
                                             l_ntfNotificationEntity = null;
                                             l_ntfNotificationEntity = new Notification();
+                                            l_listEntryDetailsNtf.Clear();
+                                            l_listEntryChargesNtf.Clear();
+                                            l_listEntryInterestNtf.Clear();
+                                            l_listEntryDetailsChargesNtf.Clear();
+                                            l_listEntryDetailsInterestNtf.Clear();
+                                            l_dicEntryDetailsChargesNtf.Clear();
+                                            l_dicEntryDetailsInterestNtf.Clear();
                                             if (l_iPreviousTrans != 0)
                                             {
                                                 l_cnxnDatabase.RollbackTrans();
@@ -836,6 +842,7 @@ namespace DALLEMEX
                 }
                 l_streamReport.Write(",\"nbrntfcreated\": \"{0}\", \"nbrntfrejected\": \"{1}\", \"mode\": \"{2}\"", l_iNtfCreated, l_iNtfFaulty, p_hashParams["STMTMODE"]);
                 l_streamReport.Write("}");
+                l_cnxnDatabase.Close();
             }
             catch (Exception e)
             {

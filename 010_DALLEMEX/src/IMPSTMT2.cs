@@ -844,7 +844,6 @@ namespace DALLEMEX
                                                         strPropName = reader.Value.ToString();
                                                     if (reader.TokenType.ToString() == "EndObject")
                                                     {
-                                                        reader.Read();
                                                         break;
                                                     }
                                                 }
@@ -864,6 +863,14 @@ namespace DALLEMEX
                                                 oConnForRdc.RollbackTrans();
                                                 iTrans = 0;
                                             }
+
+                                            listEntryDetails.Clear();
+                                            listEntryCharges.Clear();
+                                            listEntryInterest.Clear();
+                                            lEntryDetailsCharges.Clear();
+                                            lEntryDetailsInterest.Clear();
+                                            dictEntryDetailsCharges.Clear();
+                                            dictEntryDetailsInterest.Clear();
 
                                             for (int i = oCmdForRdc.Parameters.Count - 1; i >= 0; i--)
                                                 oCmdForRdc.Parameters.Delete(i);
@@ -917,6 +924,7 @@ namespace DALLEMEX
                     iCtrlCreated, iCtrlRejected, p_hashParams["STMTMODE"]);
 
                 ofileReport.Write("}");
+                oConnForRdc.Close();
 
             }
             catch (Exception ex)

@@ -31,6 +31,20 @@ public class IntradayOperationStatusTests : StmtTestBase
     }
 
     [Fact]
+    public void IntradayReportsGiveTheRunningBalanceFromTheStatementClosingBalance()
+    {
+        Import("statement.json", 1, "JSON");
+        Import("intraday.json", 2, "JSON");
+        // the report gives no account currency (taken as EUR), and an earlier one of the day has no entries yet
+        TestEnv.Sql("UPDATE DTSACCTRPT_REPORT SET ACCOUNTCURRENCY = NULL");
+        TestEnv.Sql("INSERT INTO DTSACCTRPT_REPORT (CREATIONDATETIME, IBANACCOUNTID, ACCOUNTCURRENCY, VPNAME, LOCALACCOUNTID) VALUES ('2024-03-06 09:00:00', 'FR7630001007941234567890185', 'EUR', '" + _ORIGIN_ + "', '" + _ACCOUNT_ + "')");
+        int l_iCount = 0;
+        var l_oReports = new INTRASTMT(Widgets(), "SELFWORKING", "", User()).IntradayReportList(User(), new INTRASTMT.sqlparamsrpt { pageSize = 10, currentPage = 1,
+            filter = new INTRASTMT.sqlfilterrpt { idstmt = TestEnv.Scalar("SELECT IDSTMT FROM DTSACCTSTMT_STATEMENT").ToString() } }, ref l_iCount);
+        Assert.Equal(new List<string> { "1,187.50", "1,137.50" }, l_oReports.ConvertAll(r => r.totamount));
+    }
+
+    [Fact]
     public void NotificationsAreListedWithTransactionsAndDetails()
     {
         Import("notification.xml", 3, "CAMT054");
@@ -59,6 +73,17 @@ public class IntradayOperationStatusTests : StmtTestBase
         Assert.NotEmpty(l_oOperation.OperationBankNotificationsHisto(User(), Notifications("", l_oHisto), ref l_iCount));
         l_iCount = 0;
         Assert.Equal(1, l_oOperation.OperationConsolidatedNotificationsHisto(User(), Notifications("", l_oHisto), ref l_iCount)[0].nbtype);
+    }
+
+    [Fact]
+    public void NotificationTypesListANotificationWhoseEntriesAreAllHidden()
+    {
+        Import("notification.xml", 3, "CAMT054");
+        TestEnv.Sql("UPDATE DTSACCTNTF_ENTRY SET STATUS = 'PDNG';");
+        int l_iCount = 0;
+        var l_oTypes = new OPESTMT(Widgets(), "SELFWORKING", "", User()).OperationNotificationsTypes(User(), Notifications("",
+            new OPESTMT.sqlfilternotif { origin = _ORIGIN_, account = _ACCOUNT_, accountcurr = "EUR", searchdatefrom = "2024-03-07", withpendingstatus = "0" }), ref l_iCount);
+        Assert.Equal(0, l_oTypes[0].nbope);
     }
 
     private static OPESTMT.sqlparamsnotif Notifications(string p_strSortedColumn, OPESTMT.sqlfilternotif p_oFilter)

@@ -502,6 +502,25 @@ namespace DTS.Tests
         }
 
         /// <summary>
+        /// A control procedure update that fails on its second control point (sent without its data) leaves the
+        /// procedure's control points as they were.
+        /// </summary>
+        [Fact]
+        public void CtrlprocUpdate_ThatFails_KeepsTheControlPoints()
+        {
+            string l_strWorkflow = m_oHost.Workflow("WF PROC UPD", "WFPROCUPD", true, true);
+            string l_strId = (string)m_oHost.Pay("ctrlproccreate", new
+            {
+                product = "ORIGIN1", description = "PROC UPD", workflow = l_strWorkflow, continueafter = "0",
+                ctrlpoints = new[] { new { type = "2", data = new object[0] } }
+            })["elmntid"];
+
+            TestHttp.Reply l_oReply = TestHttp.Send("POST", m_oHost.Url + "/DTSPAY/ctrlprocupdate", new JavaScriptSerializer().Serialize(new { elmntid = l_strId, ctrlpoints = new object[] { new { type = "1", data = new object[0] }, new { type = "2" } } }), "application/json", m_oHost.Session);
+            Assert.Equal(40, TestHttp.Error(l_oReply.Json));
+            Assert.Equal("2", Convert.ToString(m_oHost.Sql("SELECT GROUP_CONCAT(TASKTYPE ORDER BY TASKPOS) FROM DTSPAYPROC_TASK WHERE IDPROC = ?", l_strId)));
+        }
+
+        /// <summary>
         /// A bank file of a workflow without anti-fraud control is stored, available (11) and its result made
         /// available (17) without procedure; file tracking gives its status history, the download its content.
         /// </summary>
@@ -545,6 +564,13 @@ namespace DTS.Tests
             Assert.Equal("201", m_List(l_dicAno, "anolist").Single()["anomaly"]);
             Assert.True(SpinWait.SpinUntil(() => Directory.GetFiles(Path.Combine(m_oHost.Run, "eventlog", "XRTSolutionServices"), "*.log")
                                                               .Any(f => File.ReadAllText(f).Contains("bank file [" + l_strFileId + "] status [20] anomalies [1]")), 20000));
+        }
+
+        /// <summary>CtrlprocMonitoring without a sort column takes its default, the file id.</summary>
+        [Fact]
+        public void CtrlprocMonitoring_WithoutASortColumn_IsAnswered()
+        {
+            Assert.NotNull(m_oHost.Pay("ctrlprocmonitoring", new { filter = new { } })["ctrlprocs"]);
         }
 
         /// <summary>
@@ -639,6 +665,14 @@ namespace DTS.Tests
 
             m_oHost.Pay("paymanagefiledropout", new { fileid = l_strFileId, cause = "not wanted" });
             Assert.Equal("13|not wanted", Convert.ToString(m_oHost.Sql("SELECT CONCAT(STATUS, '|', STATUS_CAUSE) FROM DTSAFBANKFILE WHERE FILE_ID = ?", l_strFileId)));
+        }
+
+        /// <summary>PayManageFileChildList of a message without paging takes the default page size and number.</summary>
+        [Fact]
+        public void ManageFileChildList_WithoutPaging()
+        {
+            Dictionary<string, object> l_dicRep = m_oHost.Pay("paymanagefilechildlist/0", new { sortedColumn = "id", sortOrder = "DESC", filter = new { } });
+            Assert.Empty((ArrayList)l_dicRep["childlist"]);
         }
 
         /// <summary>The banks of the bank-API profile (BankApiList), with their security settings.</summary>

@@ -426,13 +426,13 @@ Partial Public Class ImplMANAGEFILE
                     oCFFmtRun.FMTConnect("RALMEDEX")
 
                     Dim iFmtStatus As Integer = 10
-                    Dim WorkType As Integer = 0
-                    UpdateWorkType(WorkType, 1, False)
-                    UpdateWorkType(WorkType, 3, False)
+                    Dim iWorkType As Integer = 0
+                    UpdateWorkType(iWorkType, 1, False)
+                    UpdateWorkType(iWorkType, 3, False)
 
                     ' A nonzero result only fetches the error text. The trace is read in every
                     ' case, and the raise below depends on ErrDescription alone.
-                    Dim iFmtResult As Integer = oCFFmtRun.FMTWorkExecute("RALMEDEX", ActualAfFmt, ActualAfPrf, strCmd, "", False, iFmtStatus, WorkType)
+                    Dim iFmtResult As Integer = oCFFmtRun.FMTWorkExecute("RALMEDEX", ActualAfFmt, ActualAfPrf, strCmd, "", False, iFmtStatus, iWorkType)
                     If iFmtResult <> 0 Then
                         Dim errNumberLCL As Integer
                         oCFFmtRun.FMTGetErrorString(ErrDescription, errNumberLCL)

@@ -334,7 +334,7 @@ Partial Public Class ImplCONSTITUTE
                     '''''''''Vtsamecurrency
                     Dim l_strVtsamecurrency As String = Me.GetValueProfilEx(Me.Service_Name, Me.Dsn_App, l_strProforme, "Vtsamecurrency", "NO")
                     '''''''''Vtdebittype
-                    Dim l_strVtdebittype As Integer = Me.GetValueProfilEx(Me.Service_Name, Me.Dsn_App, l_strProforme, "Vtdebittype", 0)
+                    Dim l_intVtdebittype As Integer = Me.GetValueProfilEx(Me.Service_Name, Me.Dsn_App, l_strProforme, "Vtdebittype", 0)
                     '''''''''Vtmakemultiremittancefile
                     Dim l_strVtmakemultiremittancefile As String = Me.GetValueProfilEx(Me.Service_Name, Me.Dsn_App, l_strProforme, "Vtmakemultiremittancefile", "")
                     If String.IsNullOrWhiteSpace(l_strVtmakemultiremittancefile) Then
@@ -351,9 +351,9 @@ Partial Public Class ImplCONSTITUTE
                         ' Vttype 0 selects the domestic mapping; every other value selects the
                         ' international one.
                         If l_intVttype = 0 Then
-                            l_strFic = Me.m_IntermediateFileGeneration(l_strBankEmet, l_strVPName, l_strPayeur, l_strIdProfil, l_strVtformatcode, l_strVtformatregime, l_strVtsameexecutiondate, l_strVtsamecurrency, "", "DB_TO_PAYFILE_DOM", l_strVtdebittype, l_strRandom, l_strClearing, IFmtRun, p_strPayMode)
+                            l_strFic = Me.m_IntermediateFileGeneration(l_strBankEmet, l_strVPName, l_strPayeur, l_strIdProfil, l_strVtformatcode, l_strVtformatregime, l_strVtsameexecutiondate, l_strVtsamecurrency, "", "DB_TO_PAYFILE_DOM", l_intVtdebittype, l_strRandom, l_strClearing, IFmtRun, p_strPayMode)
                         Else
-                            l_strFic = Me.m_IntermediateFileGeneration(l_strBankEmet, l_strVPName, l_strPayeur, l_strIdProfil, l_strVtformatcode, l_strVtformatregime, l_strVtsameexecutiondate, l_strVtsamecurrency, "", "DB_TO_PAYFILE_INT", l_strVtdebittype, l_strRandom, l_strClearing, IFmtRun, p_strPayMode)
+                            l_strFic = Me.m_IntermediateFileGeneration(l_strBankEmet, l_strVPName, l_strPayeur, l_strIdProfil, l_strVtformatcode, l_strVtformatregime, l_strVtsameexecutiondate, l_strVtsamecurrency, "", "DB_TO_PAYFILE_INT", l_intVtdebittype, l_strRandom, l_strClearing, IFmtRun, p_strPayMode)
                         End If
                         ' An empty intermediate path skips final generation, the payment
                         ' update and queueing of the exit.
@@ -408,9 +408,9 @@ Partial Public Class ImplCONSTITUTE
                             Me.m_SetStatusById(p_objConn, l_strVPName, l_strIdRemise, l_strBankEmet, l_strRandomPerReference, l_strProforme)
 
                             If l_intVttype = 0 Then
-                                l_strFic = Me.m_IntermediateFileGeneration(l_strBankEmet, l_strVPName, l_strPayeur, l_strIdProfil, l_strVtformatcode, l_strVtformatregime, l_strVtsameexecutiondate, l_strVtsamecurrency, l_strIdRemise, "DB_TO_PAYFILE_DOM", l_strVtdebittype, l_strRandomPerReference, l_strClearing, IFmtRun, p_strPayMode)
+                                l_strFic = Me.m_IntermediateFileGeneration(l_strBankEmet, l_strVPName, l_strPayeur, l_strIdProfil, l_strVtformatcode, l_strVtformatregime, l_strVtsameexecutiondate, l_strVtsamecurrency, l_strIdRemise, "DB_TO_PAYFILE_DOM", l_intVtdebittype, l_strRandomPerReference, l_strClearing, IFmtRun, p_strPayMode)
                             Else
-                                l_strFic = Me.m_IntermediateFileGeneration(l_strBankEmet, l_strVPName, l_strPayeur, l_strIdProfil, l_strVtformatcode, l_strVtformatregime, l_strVtsameexecutiondate, l_strVtsamecurrency, l_strIdRemise, "DB_TO_PAYFILE_INT", l_strVtdebittype, l_strRandomPerReference, l_strClearing, IFmtRun, p_strPayMode)
+                                l_strFic = Me.m_IntermediateFileGeneration(l_strBankEmet, l_strVPName, l_strPayeur, l_strIdProfil, l_strVtformatcode, l_strVtformatregime, l_strVtsameexecutiondate, l_strVtsamecurrency, l_strIdRemise, "DB_TO_PAYFILE_INT", l_intVtdebittype, l_strRandomPerReference, l_strClearing, IFmtRun, p_strPayMode)
                             End If
 
                             If Not String.IsNullOrWhiteSpace(l_strFic) Then
@@ -517,20 +517,20 @@ Partial Public Class ImplCONSTITUTE
                     ' with real file ids. MIN over an empty set is NULL, which leaves "0";
                     ' after that each run goes one lower, e.g. a smallest IDFIC of -3 gives
                     ' -4.
-                    Dim l_intFICMIN As String = "0"
+                    Dim l_strFICMIN As String = "0"
 
                     l_cmdVir.CommandText = "SELECT MIN(IDFIC) AS IDFICMIN FROM DTSPAYGENFILE WHERE IDFIC <= 0"
                     l_rstVir = l_cmdVir.Execute
 
                     If Not l_rstVir.EOF Then
                         If l_rstVir.Fields("IDFICMIN").Value IsNot DBNull.Value Then
-                            l_intFICMIN = (CLng(l_rstVir.Fields("IDFICMIN").Value) - 1).ToString()
+                            l_strFICMIN = (CLng(l_rstVir.Fields("IDFICMIN").Value) - 1).ToString()
                         End If
                     End If
                     l_rstVir.Close()
                     l_rstVir = Nothing
 
-                    l_cmdVir.CommandText = "INSERT INTO DTSPAYGENFILE (RECDATE,FILEDATA,FILESTATUS,FILEERROR,IDJOB,IDFIC) VALUES ({fn now()},?,50009,?,?," & l_intFICMIN & ")"
+                    l_cmdVir.CommandText = "INSERT INTO DTSPAYGENFILE (RECDATE,FILEDATA,FILESTATUS,FILEERROR,IDJOB,IDFIC) VALUES ({fn now()},?,50009,?,?," & l_strFICMIN & ")"
                     l_cmdVir.Parameters.Append(l_cmdVir.CreateParameter("FILEDATA", DataTypeEnum.adLongVarBinary, ParameterDirectionEnum.adParamInput, Integer.MaxValue, "NO DATA"))
                     l_cmdVir.Parameters.Append(l_cmdVir.CreateParameter("FILEERROR", DataTypeEnum.adLongVarChar, ParameterDirectionEnum.adParamInput, Integer.MaxValue, "No funds transfer pending process found in the database."))
                     l_cmdVir.Parameters.Append(l_cmdVir.CreateParameter("IDJOB", DataTypeEnum.adChar, ParameterDirectionEnum.adParamInput, 50, p_strIdJob))

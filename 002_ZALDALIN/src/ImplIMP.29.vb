@@ -39,7 +39,7 @@ Partial Public Class ImplIMP
         Dim strColName As String = Nothing
         Dim i As Integer
         Dim fieldType As DataTypeEnum
-        Dim strSearchValue As Short
+        Dim iSearchValue As Short
 
         Try
             ' Opens the per-transfer element. The trace always gets it and the report only when
@@ -234,9 +234,9 @@ Partial Public Class ImplIMP
                         String.Compare(strColName, "PRELEV_TYPE") = 0 OrElse _
                         String.Compare(strColName, "FIRSTPRESENTATIONDAY") = 0 OrElse _
                         String.Compare(strColName, "ACHAT_PREALABLE") = 0 Then
-                        strSearchValue = -1
+                        iSearchValue = -1
                     Else
-                        strSearchValue = 0
+                        iSearchValue = 0
                     End If
 
                     If fieldType = ADODB.DataTypeEnum.adBoolean Then
@@ -250,7 +250,7 @@ Partial Public Class ImplIMP
                             If String.IsNullOrEmpty(strLeftVal) OrElse String.Compare(p_strForceModelValues, "1") = 0 Then
                                 ' A template False (0) passes this test only for the listed
                                 ' columns.
-                                If CType(strRightVal.ToString, Integer) > strSearchValue Then
+                                If CType(strRightVal.ToString, Integer) > iSearchValue Then
                                     Trace.TraceInformation("<item><label i=""{2}""/><old><![CDATA[{0}]]></old><new><![CDATA[{1}]]></new></item>", strLeftVal, strRightVal, p_hashDesc(strColName))
                                     If Gen_Rpt Then
                                         p_hwdFieldModFile.WriteLine("<item><label i=""{2}""/><old><![CDATA[{0}]]></old><new><![CDATA[{1}]]></new></item>", strLeftVal, strRightVal, p_hashDesc(strColName))
@@ -274,7 +274,7 @@ Partial Public Class ImplIMP
                                 ' The text is parsed as Double with the current culture. The
                                 ' threshold test therefore applies to the numeric value, not the
                                 ' text.
-                                If CType(strRightVal.ToString, Double) > strSearchValue Then
+                                If CType(strRightVal.ToString, Double) > iSearchValue Then
                                     Trace.TraceInformation("<item><label i=""{2}""/><old><![CDATA[{0}]]></old><new><![CDATA[{1}]]></new></item>", strLeftVal, strRightVal, p_hashDesc(strColName))
                                     If Gen_Rpt Then
                                         p_hwdFieldModFile.WriteLine("<item><label i=""{2}""/><old><![CDATA[{0}]]></old><new><![CDATA[{1}]]></new></item>", strLeftVal, strRightVal, p_hashDesc(strColName))

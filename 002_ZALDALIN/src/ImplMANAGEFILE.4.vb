@@ -35,7 +35,7 @@ Partial Public Class ImplMANAGEFILE
         Dim iTxnBeginning As Integer = 0
         Dim oByteArray As Byte() = Nothing
         Dim strVPNAME As String = ""
-        Dim strDestFmtFamType As Integer = 0   'Native format
+        Dim iDestFmtFamType As Integer = 0   'Native format
         Dim strDestProfile As String = ""
         Dim strDestCreator As String = ""
         Dim strDestAfCat As String = ""
@@ -103,7 +103,7 @@ Partial Public Class ImplMANAGEFILE
                 ActualAfFmt = oADODBRecordSetLCL.Fields("FMTFORMAT").Value.ToString
                 xmlByteArray = CType(oADODBRecordSetLCL.Fields("FILECONTENT").Value, Byte())
                 strVPNAME = If(oADODBRecordSetLCL.Fields("VPNAME").Value Is DBNull.Value, "", CStr(oADODBRecordSetLCL.Fields("VPNAME").Value))
-                strDestFmtFamType = If(oADODBRecordSetLCL.Fields("FMTFAMTYPE").Value Is DBNull.Value, 0, CInt(oADODBRecordSetLCL.Fields("FMTFAMTYPE").Value))
+                iDestFmtFamType = If(oADODBRecordSetLCL.Fields("FMTFAMTYPE").Value Is DBNull.Value, 0, CInt(oADODBRecordSetLCL.Fields("FMTFAMTYPE").Value))
                 strDestProfile = If(oADODBRecordSetLCL.Fields("JOBPROFILE").Value Is DBNull.Value, "", CStr(oADODBRecordSetLCL.Fields("JOBPROFILE").Value))
                 strDestCreator = If(oADODBRecordSetLCL.Fields("JOBCREATOR").Value Is DBNull.Value, "", CStr(oADODBRecordSetLCL.Fields("JOBCREATOR").Value))
                 strDestAfCat = If(oADODBRecordSetLCL.Fields("JOBCATALOG").Value Is DBNull.Value, "", CStr(oADODBRecordSetLCL.Fields("JOBCATALOG").Value))
@@ -464,7 +464,7 @@ Partial Public Class ImplMANAGEFILE
             oADODBCommandLCL.CommandText = "INSERT INTO DTSAFBANKFILE (FILE_ID_CHILDOF,STATUS,DATECREA,VPNAME,FMTFAMTYPE,FMTFORMAT,FILECONTENT,JOBPROFILE,JOBCREATOR,JOBCATALOG,FILE_ID,IDWF,STATUS_USER_CODE) VALUES (?,102,{fn now()},?,?,?,?,?,?,?,?,?,?)"
             oADODBCommandLCL.Parameters.Append(oADODBCommandLCL.CreateParameter("FILE_ID_CHILDOF", ADODB.DataTypeEnum.adChar, ADODB.ParameterDirectionEnum.adParamInput, 37, parentId))
             oADODBCommandLCL.Parameters.Append(oADODBCommandLCL.CreateParameter("VPNAME", ADODB.DataTypeEnum.adWChar, ADODB.ParameterDirectionEnum.adParamInput, 128, strVPNAME))
-            oADODBCommandLCL.Parameters.Append(oADODBCommandLCL.CreateParameter("FMTFAMTYPE", ADODB.DataTypeEnum.adNumeric, ADODB.ParameterDirectionEnum.adParamInput, 50, strDestFmtFamType))
+            oADODBCommandLCL.Parameters.Append(oADODBCommandLCL.CreateParameter("FMTFAMTYPE", ADODB.DataTypeEnum.adNumeric, ADODB.ParameterDirectionEnum.adParamInput, 50, iDestFmtFamType))
             oADODBCommandLCL.Parameters(2).NumericScale = 0
             oADODBCommandLCL.Parameters(2).Precision = 1
             oADODBCommandLCL.Parameters.Append(oADODBCommandLCL.CreateParameter("FMTFORMAT", ADODB.DataTypeEnum.adVarWChar, ADODB.ParameterDirectionEnum.adParamInput, 25, ActualAfFmt))

@@ -30,7 +30,7 @@ Public Class ImplMANAGEFILE
         Dim nbRows
         Dim trans As Integer = 0
 
-        Dim strNewStatus As Integer = -1
+        Dim iNewStatus As Integer = -1
         Dim strBaseFolderFrom As String = ""
         Dim strCodSession As String = ""
         Dim strCodConnexion As String = ""
@@ -54,7 +54,7 @@ Public Class ImplMANAGEFILE
             cmd.Parameters.Delete("WORKGROUP")
             cmd.Parameters.Delete("FILE_ID")
             If Not rsm.EOF Then
-                strNewStatus = If(rsm.Fields("POSTCTRL").Value Is DBNull.Value, -1, rsm.Fields("POSTCTRL").Value)
+                iNewStatus = If(rsm.Fields("POSTCTRL").Value Is DBNull.Value, -1, rsm.Fields("POSTCTRL").Value)
                 strBaseFolderFrom = If(rsm.Fields("DISPOFOLDER").Value Is DBNull.Value, "", rsm.Fields("DISPOFOLDER").Value)
                 strCodSession = If(rsm.Fields("CODSESSION").Value Is DBNull.Value, "", rsm.Fields("CODSESSION").Value.ToString.Trim)
                 strCodConnexion = If(rsm.Fields("CODCONNEXION").Value Is DBNull.Value, "", rsm.Fields("CODCONNEXION").Value.ToString.Trim)
@@ -74,18 +74,18 @@ Public Class ImplMANAGEFILE
             ' POSTCTRL picks the closing action: 0 sends to the signature service (status 105), 1
             ' writes a link file (104), 2 only sets status 106, and 3 sends to the communication
             ' service (107).
-            If strNewStatus <> 0 _
-                AndAlso strNewStatus <> 1 _
-                AndAlso strNewStatus <> 2 _
-                AndAlso strNewStatus <> 3 Then
-                RaiseComException("File [" & p_strFileId & "] post control action unknown [" & strNewStatus & "]")
-            ElseIf strNewStatus = 0 Then
+            If iNewStatus <> 0 _
+                AndAlso iNewStatus <> 1 _
+                AndAlso iNewStatus <> 2 _
+                AndAlso iNewStatus <> 3 Then
+                RaiseComException("File [" & p_strFileId & "] post control action unknown [" & iNewStatus & "]")
+            ElseIf iNewStatus = 0 Then
                 iPsObsFile = 105
-            ElseIf strNewStatus = 1 Then
+            ElseIf iNewStatus = 1 Then
                 iPsObsFile = 104
-            ElseIf strNewStatus = 2 Then
+            ElseIf iNewStatus = 2 Then
                 iPsObsFile = 106
-            ElseIf strNewStatus = 3 Then
+            ElseIf iNewStatus = 3 Then
                 iPsObsFile = 107
             End If
 

@@ -32,6 +32,6 @@ End Enum
 ''' Bit numbers of the work type flags of the format engine (see UpdateWorkType).
 ''' </summary>
 Public Enum WorkType As Integer
-    ERROR0UT = 1
+    ERROROUT = 1
     TRACE = 3
 End Enum

@@ -61,7 +61,7 @@ Partial Public Class ImplMANAGEFILE
 
             ' m_iWorkType is declared outside the loop, so its value carries into every
             ' iteration.
-            UpdateWorkType(m_iWorkType, WorkType.ERROR0UT, False)
+            UpdateWorkType(m_iWorkType, WorkType.ERROROUT, False)
             UpdateWorkType(m_iWorkType, WorkType.TRACE, False)
 
             Dim m_iWorkNum = m_oCFFmtRun.FMTWorkExecute("DTS", p_strProject, p_strWork, m_strParam, "", False, m_iCharset, m_iWorkType)

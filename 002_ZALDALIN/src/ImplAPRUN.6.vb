@@ -359,9 +359,9 @@ Public Class ImplAPRUN
             ' later errors carry only the message and code.
             If (WriteStackTrace = False) Then
                 WriteStackTrace = True
-                RaiseComException(CStr("[12007]") + ex.Message + CStr("<!--") + ex.StackTrace + "-->")
+                RaiseComException("[12007]" + ex.Message + "<!--" + ex.StackTrace + "-->")
             Else
-                RaiseComException(CStr("[12007]") + ex.Message)
+                RaiseComException("[12007]" + ex.Message)
             End If
         End Try
     End Sub
@@ -426,9 +426,9 @@ Public Class ImplAPRUN
         Catch ex As Exception
             If (WriteStackTrace = False) Then
                 WriteStackTrace = True
-                RaiseComException(CStr("[12008]") + ex.Message + CStr("<!--") + ex.StackTrace + "-->")
+                RaiseComException("[12008]" + ex.Message + "<!--" + ex.StackTrace + "-->")
             Else
-                RaiseComException(CStr("[12008]") + ex.Message)
+                RaiseComException("[12008]" + ex.Message)
             End If
         End Try
     End Sub
@@ -528,9 +528,9 @@ Public Class ImplAPRUN
             l_strSql = Nothing
             If (WriteStackTrace = False) Then
                 WriteStackTrace = True
-                RaiseComException(CStr("[12013]") + ex.Message + CStr("<!--") + ex.StackTrace + "-->")
+                RaiseComException("[12013]" + ex.Message + "<!--" + ex.StackTrace + "-->")
             Else
-                RaiseComException(CStr("[12013]") + ex.Message)
+                RaiseComException("[12013]" + ex.Message)
             End If
         End Try
     End Sub

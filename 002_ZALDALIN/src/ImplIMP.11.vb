@@ -34,7 +34,7 @@ Partial Public Class ImplIMP
                 End If
             ElseIf p_strXmlPath.Contains("general/transaction_category") Then
                 'CETOP_CAT_NOTEXIST
-                If Not m_TestCatSerie(1, p_strLevel, p_oCmd, p_strValue) Then
+                If Not m_TestCatSerie(TypeTransaction.VTS, p_strLevel, p_oCmd, p_strValue) Then
                     ' Which error is raised depends on the level. Only the exact,
                     ' case-sensitive "RM" gives the RM error, and any other level, including
                     ' empty, gives the TRM error.

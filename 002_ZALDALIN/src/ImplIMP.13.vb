@@ -88,7 +88,7 @@ Partial Public Class ImplIMP
             End If
 
             If p_strXmlPath.Contains("general/transaction_category") Then
-                If Not m_TestCatSerie(3, p_strLevel, p_oCmd, p_strValue) Then
+                If Not m_TestCatSerie(TypeTransaction.VIRINTERNAL, p_strLevel, p_oCmd, p_strValue) Then
                     If String.Compare(p_strLevel, "RM") = 0 Then
                         RaiseComException(ERROR2_RM_LEVEL)
                     Else

@@ -31,7 +31,7 @@ Partial Public Class ImplIMP
             ElseIf p_strXmlPath.Contains("general/transaction_category") Then
                 'CACHEUR DE CATEGORIE COMPTANT
                 '--------------------------------------------------------------------------------------
-                If Not m_TestCatSerie(4, p_strLevel, p_oCmd, p_strValue) Then
+                If Not m_TestCatSerie(TypeTransaction.VIRCOMMERCE, p_strLevel, p_oCmd, p_strValue) Then
                     If String.Compare(p_strLevel, "RM") = 0 Then
                         RaiseComException(ERROR2_RM_LEVEL)
                     Else
@@ -216,7 +216,7 @@ Partial Public Class ImplIMP
             ElseIf p_strXmlPath.Contains("general/transaction_category") Then
                 'CACHEUR DE CATEGORIE COMPTANT
                 '--------------------------------------------------------------------------------------
-                If Not m_TestCatSerie(5, p_strLevel, p_oCmd, p_strValue) Then
+                If Not m_TestCatSerie(TypeTransaction.CHK, p_strLevel, p_oCmd, p_strValue) Then
                     If String.Compare(p_strLevel, "RM") = 0 Then
                         RaiseComException(ERROR2_RM_LEVEL)
                     Else
@@ -303,7 +303,7 @@ Partial Public Class ImplIMP
             ElseIf p_strXmlPath.Contains("general/transaction_category") Then
                 'CACHEUR DE CATEGORIE COMPTANT
                 '--------------------------------------------------------------------------------------
-                If Not m_TestCatSerie(6, p_strLevel, p_oCmd, p_strValue) Then
+                If Not m_TestCatSerie(TypeTransaction.COR, p_strLevel, p_oCmd, p_strValue) Then
                     If String.Compare(p_strLevel, "RM") = 0 Then
                         RaiseComException(ERROR2_RM_LEVEL)
                     Else

@@ -88,8 +88,8 @@ Public Class ImplMANAGEFILE
             Dim l_iRetCode As Integer
             Dim l_iTWM As Integer = 10
             Dim l_iWT As Integer = 0
-            UpdateWorkType(l_iWT, 1, False)
-            UpdateWorkType(l_iWT, 3, False)
+            UpdateWorkType(l_iWT, WorkType.ERROROUT, False)
+            UpdateWorkType(l_iWT, WorkType.TRACE, False)
             l_iRetCode = l_objFMTCF.FMTWorkExecute("DTS", l_strProj, l_strWork, l_strParam, "", False, l_iTWM, l_iWT)
 
 

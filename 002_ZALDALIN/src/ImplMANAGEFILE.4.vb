@@ -427,8 +427,8 @@ Partial Public Class ImplMANAGEFILE
 
                     Dim iFmtStatus As Integer = 10
                     Dim iWorkType As Integer = 0
-                    UpdateWorkType(iWorkType, 1, False)
-                    UpdateWorkType(iWorkType, 3, False)
+                    UpdateWorkType(iWorkType, WorkType.ERROROUT, False)
+                    UpdateWorkType(iWorkType, WorkType.TRACE, False)
 
                     ' A nonzero result only fetches the error text. The trace is read in every
                     ' case, and the raise below depends on ErrDescription alone.

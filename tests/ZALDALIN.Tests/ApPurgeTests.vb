@@ -9,14 +9,14 @@ Public Class ApPurgeTests
         TestEnv.Sql("INSERT INTO GRP_BENEF (LIBELLE, VPNAME) VALUES ('Group A', 'ZTPURGE')")
         Dim l_strCats As String = TestEnv.Scalar("SELECT GROUP_CONCAT(IDCAT ORDER BY IDCAT) FROM CAT_TRANS_PAY WHERE VPNAME = 'ZTPURGE'").ToString()
         Dim l_strGrp As String = TestEnv.Scalar("SELECT IDGRP FROM GRP_BENEF WHERE VPNAME = 'ZTPURGE'").ToString()
-        Dim l_oPurge As Object = Facades2.Facade("ZALDALIN.APPURGE", "ZTPURGE")
+        Dim l_oPurge As Object = Facades.Facade("ZALDALIN.APPURGE", "ZTPURGE")
 
-        Dim l_iTrn As Integer = l_oPurge.CreatePurge(Facades2.Values("APLABEL", "Old transfers", "DATATYPE", "1", "IDCATLST", l_strCats, "trnstatus", "13", "trncreanum", "3",
+        Dim l_iTrn As Integer = l_oPurge.CreatePurge(Facades.Values("APLABEL", "Old transfers", "DATATYPE", "1", "IDCATLST", l_strCats, "trnstatus", "13", "trncreanum", "3",
                                                                      "STARTDATE", "15/01/2025", "STARTHOUR", "08:30", "PERIOD", "1", "P1_WEEK", "1", "P1_LUN", "1", "END", "0"))
-        Dim l_iBenef As Integer = l_oPurge.CreatePurge(Facades2.Values("APLABEL", "Old payees", "DATATYPE", "0", "IDGRPLST", l_strGrp, "beneftype", "1",
+        Dim l_iBenef As Integer = l_oPurge.CreatePurge(Facades.Values("APLABEL", "Old payees", "DATATYPE", "0", "IDGRPLST", l_strGrp, "beneftype", "1",
                                                                        "STARTDATE", "1/2/2025", "STARTHOUR", "22:00", "PERIOD", "0", "P0_DAYS", "0", "P0_NB_DAYS", "2", "END", "1", "ENDDATE", "31/12/2025"))
         Dim l_strList As String = l_oPurge.LstPurge("1", "10")
-        Dim l_blnError As Boolean = l_oPurge.ChgStatusPurge(Facades2.Values("NB_REF", "&ref=" & l_iTrn & "&ref=" & l_iBenef), 1)
+        Dim l_blnError As Boolean = l_oPurge.ChgStatusPurge(Facades.Values("NB_REF", "&ref=" & l_iTrn & "&ref=" & l_iBenef), 1)
 
         Assert.EndsWith("<lstap><row><id>" & l_iTrn & "</id><label><![CDATA[Old transfers]]></label><datatype>1</datatype><level></level><status>0</status><lstcat><n><![CDATA[Suppliers]]></n><n><![CDATA[Salaries]]></n></lstcat><lstgrp></lstgrp></row>" &
                         "<row><id>" & l_iBenef & "</id><label><![CDATA[Old payees]]></label><datatype>0</datatype><level></level><status>0</status><lstcat></lstcat><lstgrp><n><![CDATA[Group A]]></n></lstgrp></row></lstap>", l_strList)

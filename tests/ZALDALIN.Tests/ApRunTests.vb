@@ -20,7 +20,7 @@ Public Class ApRunTests
         For Each l_objBatch As Object In New Object() {l_lngImported, DBNull.Value, DBNull.Value}
             TestEnv.Sql("INSERT INTO VIR_TMP (IDBATCH, VPNAME, IDCAT, VIR_TYPE, VUNAME) SELECT ?, 'ZTAPRUN', IDCAT, 1, 'ZTAPUSER' FROM CAT_TRANS_PAY WHERE VPNAME = 'ZTAPRUN'", l_objBatch)
         Next
-        Dim l_oRun As Object = Facades2.Facade("ZALDALIN.APRUN", "ZTAPRUN")
+        Dim l_oRun As Object = Facades.Facade("ZALDALIN.APRUN", "ZTAPRUN")
         Dim l_iAsso As Integer = 0, l_strWarning As String = ""
 
         Assert.False(l_oRun.AssoBatchWithAp(l_iAsso))
@@ -52,7 +52,7 @@ Public Class ApRunTests
         TestEnv.Sql("INSERT INTO MANDAT (VPNAME, REFERENCE, STATUS) VALUES ('ZTPRG', 'MDT-CLOSED-LONG-AGO', 5), ('ZTPRG', 'MDT-CLOSED-LATELY', 5), ('ZTPRG', 'MDT-ACTIVE', 1)")
         TestEnv.Sql("INSERT INTO MANDATHST (IDMANDAT, VPNAME, STATUS, DATE_TIME_CREA) SELECT IDMANDAT, 'ZTPRG', 5, CASE REFERENCE WHEN 'MDT-CLOSED-LATELY' THEN SYSDATE - INTERVAL 10 DAY ELSE SYSDATE - INTERVAL 90 DAY END FROM MANDAT WHERE VPNAME = 'ZTPRG' AND STATUS = 5")
         TestEnv.Sql("INSERT INTO BENEF (BENEF_NAME, VPNAME, BENEF_LABEL, SOURCE) VALUES ('PAYEE1', 'ZTPRG', 'paid', '2'), ('PAYEE2', 'ZTPRG', 'unpaid', '2'), ('PAYEE3', 'ZTPRG', 'other source', '1')")
-        Dim l_oRun As Object = Facades2.Facade("ZALDALIN.APRUN", "ZTPRG")
+        Dim l_oRun As Object = Facades.Facade("ZALDALIN.APRUN", "ZTPRG")
 
         Assert.False(l_oRun.RunApPurges("VIR"))
         Assert.False(l_oRun.RunApPurges("MANDAT"))
@@ -72,7 +72,7 @@ Public Class ApRunTests
                     "FROM MANDAT WHERE REFERENCE IN ('MDT-USED-OLD', 'MDT-USED-LATELY')")
         Dim l_oNotif As Object = New ZALDALIN.REQUESTDATA()
 
-        Facades2.Facade("ZALDALIN.APRUN", "ZTCLOSE").RunCloseMandat(36, 30, l_oNotif)
+        Facades.Facade("ZALDALIN.APRUN", "ZTCLOSE").RunCloseMandat(36, 30, l_oNotif)
 
         Assert.Equal("MDT-USED-OLD" & Environment.NewLine & "MDT-UNUSED-OLD" & Environment.NewLine, l_oNotif("ZTCLOSE"))
         Assert.Equal("MDT-SOON" & Environment.NewLine, l_oNotif("ZTCLOSE2"))
@@ -91,7 +91,7 @@ Public Class ApRunTests
         TestEnv.Sql("INSERT INTO AP_TASK (IDAP, TASKPOS, LABEL, TASKTYPE, RUNTASK) SELECT IDAP, 1, 'Group the orders', 10, 1 FROM AP WHERE VPNAME = 'ZTCP'")
         TestEnv.Sql("INSERT INTO ORDERPAYDATA (IDCAT, VPNAME, VIR_TYPE, STATUS) SELECT IDCAT, 'ZTFI1', 7, 14 FROM CAT_TRANS_PAY WHERE VPNAME = 'ZTCP' " &
                     "UNION ALL SELECT IDCAT, 'ZTFI2', 7, 14 FROM CAT_TRANS_PAY WHERE VPNAME = 'ZTCP' AND LIBELLE = 'Orders A'")
-        Dim l_oRun As Object = Facades2.Facade("ZALDALIN.APRUN", "ZTCP")
+        Dim l_oRun As Object = Facades.Facade("ZALDALIN.APRUN", "ZTCP")
         Dim l_strFirst As String = "", l_strSecond As String = "x"
 
         l_oRun.GenIdBatch("ZTCP", "ZTCPUSER", l_strFirst)
@@ -120,7 +120,7 @@ Public Class ApRunTests
         File.WriteAllText(l_strDir & "xrtsolutiondata[ZTPROD].sql", "INSERT INTO UP_TCO_SYS_PK (STABNAME, FIELDNAME, NATURE, LNG, PKNAME, PKNATURE, PKLNG) VALUES ('ZT_SYS_CUST', 'CUST_ID', 'NUMERIC', '10,0', 'CUST_ID', 'NUMERIC', '10,0');" & vbLf &
                           "INSERT INTO UP_TCO_UNI_PK (UTABNAME, FIELDNAME, NATURE, LNG, PKNAME, PKNATURE, PKLNG) VALUES ('ZT_UNI_PARTY', 'PARTY_ID', 'NUMERIC', '10,0', 'PARTY_ID', 'NUMERIC', '10,0')")
         File.WriteAllText(l_strDir & "insteadofmap[ZTPROD].xml", "<lsttrt/>")
-        Dim l_oRun As Object = Facades2.Facade("ZALDALIN.APRUN", "ZTSYNC")
+        Dim l_oRun As Object = Facades.Facade("ZALDALIN.APRUN", "ZTSYNC")
 
         l_oRun.RunMigrData("ZTPROD", "fcs.dbo", "fcs", "fcs.dbo", "fcs", l_strDir)
         l_oRun.RunSyncData("ZTPROD", "fcs.dbo", "fcs.dbo", "HOLD1", l_strDir)
@@ -149,7 +149,7 @@ Public Class ApRunTests
         TestEnv.Sql("INSERT INTO UP_TCO_MAP (IDSELM, IDUELM) VALUES (9731, 9751), (9732, 9751)")
         TestEnv.Sql("INSERT INTO UP_TCO_SYS_PK (STABNAME, FIELDNAME, NATURE, LNG, PKNAME, PKNATURE, PKLNG) VALUES ('ZT_SYS_ITEM', 'ITEM_ID', 'NUMERIC', '10,0', 'ITEM_ID', 'NUMERIC', '10,0')")
         Dim l_strTriggers As String = "SELECT COUNT(*) FROM information_schema.TRIGGERS WHERE TRIGGER_NAME LIKE 'UP\_ZTITEM\_%' OR TRIGGER_NAME LIKE 'UP\_ZTSITE\_%'"
-        Dim l_oRun As Object = Facades2.Facade("ZALDALIN.APRUN", "ZTCLEAN")
+        Dim l_oRun As Object = Facades.Facade("ZALDALIN.APRUN", "ZTCLEAN")
 
         For Each l_iType As Short In New Short() {2, 1}
             l_oRun.DsnFiType = 2
@@ -175,7 +175,7 @@ Public Class ApRunTests
         File.WriteAllText(l_strDir & "xrtsolutionmodel.sql", "CREATE TABLE ZT_UNI_BOOK (BOOK_ID INT, BOOK_NAME VARCHAR(64), BOOK_ORIGIN VARCHAR(8))")
         File.WriteAllText(l_strDir & "xrtsolutiondata[ZTMIGR].sql", "UPDATE UP_TCO_NAT SET MIGRSYSTOUNI = 1 WHERE IDNAT = 9811")
         File.WriteAllText(l_strDir & "insteadofmap[ZTMIGR].xml", "<lsttrt/>")
-        Dim l_oRun As Object = Facades2.Facade("ZALDALIN.APRUN", "ZTMIGR")
+        Dim l_oRun As Object = Facades.Facade("ZALDALIN.APRUN", "ZTMIGR")
 
         l_oRun.RunMigrData("ZTMIGR", "fcs.dbo", "fcs", "fcs.dbo", "fcs", l_strDir)
         TestEnv.Sql("CALL UP_ZTACCT_MIGR()")
@@ -189,7 +189,7 @@ Public Class ApRunTests
     Public Sub RunCleanMigr_DropsTheMigrationProceduresOfTheProductInTheSqlServerAndOracleBranches()
         m_Product("ZTCMIGR", 9901, "ROOM", "DESK", "DOOR")
         Dim l_strProcedures As String = "SELECT COUNT(*) FROM information_schema.ROUTINES WHERE ROUTINE_NAME IN ('UP_ZTROOM_MIGR', 'UP_ZTDESK_MIGR', 'UP_ZTDOOR_MIGR')"
-        Dim l_oRun As Object = Facades2.Facade("ZALDALIN.APRUN", "ZTCMIGR")
+        Dim l_oRun As Object = Facades.Facade("ZALDALIN.APRUN", "ZTCMIGR")
 
         For Each l_iType As Short In New Short() {2, 1}
             For Each l_strAlias As String In New String() {"ZTROOM", "ZTDESK", "ZTDOOR"}
@@ -205,7 +205,7 @@ Public Class ApRunTests
     Public Sub RunCleanUpgrade_DropsTheUpgradeProceduresOfTheProductInTheSqlServerAndOracleBranches()
         m_Product("ZTCUPG", 9951, "LAKE", "POND", "WELL")
         Dim l_strProcedures As String = "SELECT COUNT(*) FROM information_schema.ROUTINES WHERE ROUTINE_NAME IN ('UP_ZTLAKE_UPGRADE', 'UP_ZTPOND_UPGRADE', 'UP_ZTWELL_UPGRADE')"
-        Dim l_oRun As Object = Facades2.Facade("ZALDALIN.APRUN", "ZTCUPG")
+        Dim l_oRun As Object = Facades.Facade("ZALDALIN.APRUN", "ZTCUPG")
 
         For Each l_iType As Short In New Short() {2, 1}
             For Each l_strAlias As String In New String() {"ZTLAKE", "ZTPOND", "ZTWELL"}

@@ -10,11 +10,11 @@ Public Class ApSeriesTests
     Public Sub CreateSerie_LstSeries_History_StartTaskNow()
         TestEnv.Sql("INSERT INTO CAT_TRANS_PAY (TYPETRANS, VPNAME, LIBELLE) VALUES (1, 'ZTSERIE', 'Suppliers'), (1, 'ZTSERIE', 'Salaries')")
         Dim l_strCats As String = TestEnv.Scalar("SELECT GROUP_CONCAT(IDCAT ORDER BY IDCAT) FROM CAT_TRANS_PAY WHERE VPNAME = 'ZTSERIE'").ToString()
-        Dim l_oSeries As Object = Facades2.Facade("ZALDALIN.APSERIES", "ZTSERIE")
+        Dim l_oSeries As Object = Facades.Facade("ZALDALIN.APSERIES", "ZTSERIE")
 
-        Dim l_iFirst As Integer = l_oSeries.CreateSerie(Facades2.Values("APLABEL", "Transfers", "DATATYPE", "1", "APLEVEL", "0", "IDCATLST", l_strCats, "APSTATUS", "1",
+        Dim l_iFirst As Integer = l_oSeries.CreateSerie(Facades.Values("APLABEL", "Transfers", "DATATYPE", "1", "APLEVEL", "0", "IDCATLST", l_strCats, "APSTATUS", "1",
                                                                         "BREAKNOTIF", "1", "GRP1", "treasury", "GRP2", "audit"))
-        Dim l_iSecond As Integer = l_oSeries.CreateSerie(Facades2.Values("APLABEL", "Salaries only", "DATATYPE", "1", "APLEVEL", "1", "IDCATLST", l_strCats.Split(","c)(1)))
+        Dim l_iSecond As Integer = l_oSeries.CreateSerie(Facades.Values("APLABEL", "Salaries only", "DATATYPE", "1", "APLEVEL", "1", "IDCATLST", l_strCats.Split(","c)(1)))
         TestEnv.Sql("INSERT INTO PAYBATCH (APP_ORI, APP_DESC, STATUS) VALUES ('ERP', 'batch one', 3)")
         Dim l_lngBatch As Long = CLng(TestEnv.Scalar("SELECT MAX(IDBATCH) FROM PAYBATCH WHERE APP_ORI = 'ERP'"))
         TestEnv.Sql("INSERT INTO AP_EXEC (IDAP, IDBATCH, STATUS, ISNOTIFSENT, ISLOCKBY) VALUES (?, ?, 5, 0, 0)", l_iFirst, l_lngBatch)

@@ -7,12 +7,12 @@ Public Class ApTaskTests
     Public Sub CreateTask_LstTasks_SortTask()
         TestEnv.Sql("INSERT INTO AP (APTYPE, STATUS, VPNAME, LABEL, DATATYPE, APLEVEL) VALUES (0, 1, 'ZTTASK', 'series', 1, 0)")
         Dim l_strIdAp As String = TestEnv.Scalar("SELECT IDAP FROM AP WHERE VPNAME = 'ZTTASK'").ToString()
-        Dim l_oTask As Object = Facades2.Facade("ZALDALIN.APTASK", "ZTTASK")
+        Dim l_oTask As Object = Facades.Facade("ZALDALIN.APTASK", "ZTTASK")
 
-        Dim l_iEnrich As Integer = l_oTask.CreateTask(Facades2.Values("IDAP", l_strIdAp, "TASKRANK", "1", "TASKLABEL", "Enrich", "TASKTYPE", "1", "RUNTASK", "1", "apply_model", "1", "model_for_nocat", "DEFAULT"))
-        Dim l_iPlanned As Integer = l_oTask.CreateTask(Facades2.Values("IDAP", l_strIdAp, "TASKRANK", "2", "TASKLABEL", "Enrich at night", "TASKTYPE", "1", "RUNTASK", "0", "force_model_values", "0",
+        Dim l_iEnrich As Integer = l_oTask.CreateTask(Facades.Values("IDAP", l_strIdAp, "TASKRANK", "1", "TASKLABEL", "Enrich", "TASKTYPE", "1", "RUNTASK", "1", "apply_model", "1", "model_for_nocat", "DEFAULT"))
+        Dim l_iPlanned As Integer = l_oTask.CreateTask(Facades.Values("IDAP", l_strIdAp, "TASKRANK", "2", "TASKLABEL", "Enrich at night", "TASKTYPE", "1", "RUNTASK", "0", "force_model_values", "0",
                                                                        "STARTDATE", "20/06/2025", "STARTHOUR", "23:15", "PERIOD", "0", "P0_DAYS", "1"))
-        Dim l_iManual As Integer = l_oTask.CreateTask(Facades2.Values("IDAP", l_strIdAp, "TASKRANK", "3", "TASKLABEL", "By hand", "TASKTYPE", "1", "RUNTASK", "2", "ACTIONMANU", "1"))
+        Dim l_iManual As Integer = l_oTask.CreateTask(Facades.Values("IDAP", l_strIdAp, "TASKRANK", "3", "TASKLABEL", "By hand", "TASKTYPE", "1", "RUNTASK", "2", "ACTIONMANU", "1"))
         Dim l_blnError As Boolean = l_oTask.SortTask(l_strIdAp, "2", "UP")
         Dim l_strList As String = l_oTask.LstTasks("1", "10", l_strIdAp)
 

@@ -15,7 +15,7 @@ Public Class BatchTests
         TestEnv.Sql("INSERT INTO AP_EXEC (IDAP, IDBATCH, STATUS, ISNOTIFSENT, ISLOCKBY) VALUES (?, ?, 3, 0, 0)", CLng(l_strIdAp), CLng(l_strFirst))
         TestEnv.Sql("INSERT INTO STATUS_PAYBATCH (IDBATCH, STATUS, STATUS_DATE, STATUS_VUNAME, STATUS_FULLVUNAME) VALUES (?, 1, {ts '2024-03-01 10:00:00'}, 'ZTBUSER', 'User B')", CLng(l_strFirst))
         TestEnv.Sql("INSERT INTO STATUS_PAYBATCH (IDBATCH, STATUS, STATUS_DATE, STATUS_VUNAME, STATUS_FULLVUNAME) VALUES (?, 5, {ts '2024-03-02 11:30:00'}, 'ZTBUSER', 'User B')", CLng(l_strFirst))
-        Dim l_oBatch As Object = Facades2.Facade("ZALDALIN.BATCH", "ZTBATCH")
+        Dim l_oBatch As Object = Facades.Facade("ZALDALIN.BATCH", "ZTBATCH")
 
         Dim l_strList As String = l_oBatch.List("Batches", "Help", " WHERE PAYBATCH.APP_ORI = 'ZTBATCHORI'", "2", "2")
         Dim l_strHst As String = l_oBatch.HstList("1", "3")

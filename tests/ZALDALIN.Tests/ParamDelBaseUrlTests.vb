@@ -12,9 +12,9 @@ Public Class ParamDelBaseUrlTests
         For Each l_strUrl As String In New String() {"http://127.0.0.1/x", "http://127.0.0.1/z"}
             l_strIds &= "&ref=" & TestEnv.Scalar("SELECT IDURL FROM URL WHERE URLBASE = ? AND VPNAME = 'ZTDELURL'", l_strUrl).ToString()
         Next
-        Dim l_oParam As Object = Facades2.Facade("ZALDALIN.PARAMETERS", "ZTDELURL")
+        Dim l_oParam As Object = Facades.Facade("ZALDALIN.PARAMETERS", "ZTDELURL")
 
-        Assert.True(l_oParam.DelBaseUrl(Facades2.Values("NB_REF", l_strIds)))
+        Assert.True(l_oParam.DelBaseUrl(Facades.Values("NB_REF", l_strIds)))
 
         Assert.Equal("http://127.0.0.1/y", TestEnv.Scalar("SELECT GROUP_CONCAT(URLBASE) FROM URL WHERE VPNAME = 'ZTDELURL'"))
     End Sub

@@ -14,7 +14,7 @@ Public Class PayRptTests
         Next
         Dim l_dtNow As Date = Date.Today, l_dtLast As Date = Date.Today.AddMonths(-1)
 
-        Dim l_strChart As String = Facades2.Facade("ZALDALIN.PAYRPT", "ZTRPT").GetChartData("CHART1", "EUR")
+        Dim l_strChart As String = Facades.Facade("ZALDALIN.PAYRPT", "ZTRPT").GetChartData("CHART1", "EUR")
 
         Assert.StartsWith("<chart1><devref>EUR</devref><lstmonth><r i=""0""><m>" & l_dtNow.Month & "</m><y>" & l_dtNow.Year & "</y></r><r i=""1""><m>" & l_dtLast.Month & "</m>", l_strChart)
         Assert.Matches("</lstmonth><data><row month=""" & l_dtLast.Month & """ year=""" & l_dtLast.Year & """><nbtrs>1</nbtrs><sumtrs>40(\.0*)?</sumtrs><label><!\[CDATA\[Suppliers\]\]></label></row>" &

@@ -22,7 +22,7 @@ Public Class ProcedureTests
         Dim l_lngCancel As Long = m_Batch("to cancel", New String() {"91001", "91001", "91002"})
         Dim l_lngReplay As Long = m_Batch("to replay", New String() {"91003", "91003"})
         TestEnv.Sql("INSERT INTO PAYCORRID (IDFIC, IDREMISE, IDTRSVIR) SELECT '9100', IDREMISE, IDTRSVIR FROM VIR WHERE IDREMISE = '91001'")
-        Dim l_oProc As Object = Facades2.Facade("ZALDALIN.PROCEDURE", "ZTPROC")
+        Dim l_oProc As Object = Facades.Facade("ZALDALIN.PROCEDURE", "ZTPROC")
 
         Assert.Equal(2, System.Text.RegularExpressions.Regex.Matches(l_oProc.LstProcExcep("2", "REF91001"), "<row><idbatch>" & l_lngCancel & "</idbatch><idrem>91001</idrem><lib_rem><!\[CDATA\[Remittance 91001\]\]></lib_rem><idtrs>\d+</idtrs><ref><!\[CDATA\[REF91001\]\]></ref><op_date>07/05/2024</op_date><vir_type>1</vir_type><vs>2005</vs><rs>3</rs><m>BADIBAN</m></row>").Count)
         Assert.Equal("<lst><row><idbatch>" & l_lngCancel & "</idbatch><desc><![CDATA[to cancel]]></desc><vtype>1</vtype><cat><![CDATA[Salaries]]></cat><dcrea>06/05/2024</dcrea><nbrm>2</nbrm><nbtrs>3</nbtrs><s>2</s></row></lst>", l_oProc.LstProcExcepBatch("1", l_lngCancel.ToString()))
@@ -35,7 +35,7 @@ Public Class ProcedureTests
         Assert.Equal("13,13,13/12,12,12", TestEnv.Scalar("SELECT CONCAT(GROUP_CONCAT(V.STATUS), '/', (SELECT GROUP_CONCAT(S.IDCAUSE) FROM STATUS_VIR S, VIR W WHERE S.IDTRSVIR = W.IDTRSVIR AND W.IDBATCH = ?)) FROM VIR V WHERE V.IDBATCH = ?", l_lngCancel, l_lngCancel))
         Assert.Equal("6,6,7", TestEnv.Scalar("SELECT GROUP_CONCAT(STATUS ORDER BY IDREMISE) FROM REMISE WHERE VPNAME = 'ZTPROC'"))
         Assert.Equal("6,6", TestEnv.Scalar("SELECT GROUP_CONCAT(STATUS) FROM VIR WHERE IDBATCH = ?", l_lngReplay))
-        Assert.Equal("91001:6,91002:6,91003:7", TestEnv.Scalar("SELECT GROUP_CONCAT(CONCAT(IDREMISE, ':', STATUS) ORDER BY IDREMISE) FROM STATUS_REMISE WHERE STATUS_VUNAME = ?", Facades2.USER))
+        Assert.Equal("91001:6,91002:6,91003:7", TestEnv.Scalar("SELECT GROUP_CONCAT(CONCAT(IDREMISE, ':', STATUS) ORDER BY IDREMISE) FROM STATUS_REMISE WHERE STATUS_VUNAME = ?", Facades.USER))
     End Sub
 
 End Class

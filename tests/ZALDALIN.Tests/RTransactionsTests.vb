@@ -11,10 +11,10 @@ Public Class RTransactionsTests
     <Fact>
     Public Sub CreaTypeInc_ListTypeInc()
         TestEnv.Sql("INSERT INTO ENTITE (VPNAME, NOM) VALUES ('ZTBANK1', 'First bank')")
-        Dim l_oRtrn As Object = Facades2.Facade("ZALDALIN.RTRANSACTIONS", "ZTINCTYPE")
+        Dim l_oRtrn As Object = Facades.Facade("ZALDALIN.RTRANSACTIONS", "ZTINCTYPE")
 
-        l_oRtrn.CreaTypeInc(Facades2.Values("BANK", "ZTBANK1", "MOTIFINC", "AC01", "DATEINC", "5", "TYPEINC", "20003"))
-        l_oRtrn.CreaTypeInc(Facades2.Values("BANK", "ZTBANK2", "MOTIFINC", "MD06", "DATEINC", "10", "TYPEINC", "20007"))
+        l_oRtrn.CreaTypeInc(Facades.Values("BANK", "ZTBANK1", "MOTIFINC", "AC01", "DATEINC", "5", "TYPEINC", "20003"))
+        l_oRtrn.CreaTypeInc(Facades.Values("BANK", "ZTBANK2", "MOTIFINC", "MD06", "DATEINC", "10", "TYPEINC", "20007"))
 
         Assert.Equal(PAGE & "<lsttypeinc><row><nom>First bank</nom><bank>ZTBANK1</bank><motifinc>AC01</motifinc><dateinc>5</dateinc><typeinc>20003</typeinc></row>" &
                      "<row><nom></nom><bank>ZTBANK2</bank><motifinc>MD06</motifinc><dateinc>10</dateinc><typeinc>20007</typeinc></row></lsttypeinc>", l_oRtrn.ListTypeInc("1", "10"))
@@ -22,13 +22,13 @@ Public Class RTransactionsTests
 
     <Fact>
     Public Sub CreaRegRetrait_ListRegRetrait_CreaRegleRep_ListRegleRep()
-        Dim l_oRtrn As Object = Facades2.Facade("ZALDALIN.RTRANSACTIONS", "ZTINCRULE")
+        Dim l_oRtrn As Object = Facades.Facade("ZALDALIN.RTRANSACTIONS", "ZTINCRULE")
 
-        l_oRtrn.CreaRegRetrait(Facades2.Values("BANK", "ZTBANKA", "MOTIFINC", "AM04", "TYPEINC", "20003", "FLAG_MODE_RET", "1", "OPTION_MODE_RET", "2",
+        l_oRtrn.CreaRegRetrait(Facades.Values("BANK", "ZTBANKA", "MOTIFINC", "AM04", "TYPEINC", "20003", "FLAG_MODE_RET", "1", "OPTION_MODE_RET", "2",
                                                "ALTREGTRAITFLAG", "1", "ALTREGTRAITDEST_AL", "ops@example.test", "ALTREGTRAITOBJECT", "Debit withdrawn", "ALTREGTRAITMSG", "See the debit"))
-        l_oRtrn.CreaRegRetrait(Facades2.Values("BANK", "ZTBANKB", "MOTIFINC", "MS02", "TYPEINC", "20004", "FLAG_MODE_RET", "0"))
-        l_oRtrn.CreaRegleRep(Facades2.Values("BANK", "ZTBANKA", "RSTATUS", "20003", "SEQINIT", "1", "SEQREP", "2"))
-        l_oRtrn.CreaRegleRep(Facades2.Values("BANK", "ZTBANKB", "RSTATUS", "20004", "SEQINIT", "2", "SEQREP", "2"))
+        l_oRtrn.CreaRegRetrait(Facades.Values("BANK", "ZTBANKB", "MOTIFINC", "MS02", "TYPEINC", "20004", "FLAG_MODE_RET", "0"))
+        l_oRtrn.CreaRegleRep(Facades.Values("BANK", "ZTBANKA", "RSTATUS", "20003", "SEQINIT", "1", "SEQREP", "2"))
+        l_oRtrn.CreaRegleRep(Facades.Values("BANK", "ZTBANKB", "RSTATUS", "20004", "SEQINIT", "2", "SEQREP", "2"))
 
         Assert.Equal(PAGE & "<lstregretrait><row><nom></nom><bank>ZTBANKA</bank><motifinc>AM04</motifinc><typeinc>20003</typeinc><flag_mode_ret>1</flag_mode_ret></row>" &
                      "<row><nom></nom><bank>ZTBANKB</bank><motifinc>MS02</motifinc><typeinc>20004</typeinc><flag_mode_ret>0</flag_mode_ret></row></lstregretrait>", l_oRtrn.ListRegRetrait("1", "10"))
@@ -50,13 +50,13 @@ Public Class RTransactionsTests
         TestEnv.Sql("INSERT INTO TYPAGEINC (IDTRSVIR, VPNAME, PROFORMNAME, TYPEINC) VALUES (?, 'ZTINC', 'ZTPRFSDD', 20003), (?, 'ZTINC', 'ZTPRFSDD', 20004)", CLng(l_arrIds(0)), CLng(l_arrIds(1)))
         TestEnv.Sql("INSERT INTO PROFIL_PAY_VAR (PROFORMNAME, VARNAME, VARVALUE) VALUES ('ZTPRFSDD', 'prformatregime', '790')")
         TestEnv.Sql("INSERT INTO GESTION_REGLE (VPNAME, SIGNALINC) VALUES ('ZTINC', 1)")
-        Dim l_oRtrn As Object = Facades2.Facade("ZALDALIN.RTRANSACTIONS", "ZTINC")
+        Dim l_oRtrn As Object = Facades.Facade("ZALDALIN.RTRANSACTIONS", "ZTINC")
 
         Dim l_strList As String = l_oRtrn.LstIncTrs("1006", " WHERE CAT_TRANS_PAY.IDCAT = VIR.IDCAT AND CPTE.COMPTE = VIR.ACCT_FROM", "1", "10")
-        l_oRtrn.SignalInc(Facades2.Values("page", "signalinctrs", "NB_REF", "&ref=" & String.Join("&ref=", l_arrIds), "MOTIFINC", "AC01", "DATEINC", "10/06/2024"))
+        l_oRtrn.SignalInc(Facades.Values("page", "signalinctrs", "NB_REF", "&ref=" & String.Join("&ref=", l_arrIds), "MOTIFINC", "AC01", "DATEINC", "10/06/2024"))
         Dim l_strUntyped As String = l_oRtrn.RunTypageInc()
-        l_oRtrn.AnnulInc(Facades2.Values("page", "retraitinctrs", "NB_REF", "&ref=" & l_arrIds(1)))
-        l_oRtrn.RetraitInc(Facades2.Values("page", "retraitinctrs", "NB_REF", "&ref=" & l_arrIds(2)))
+        l_oRtrn.AnnulInc(Facades.Values("page", "retraitinctrs", "NB_REF", "&ref=" & l_arrIds(1)))
+        l_oRtrn.RetraitInc(Facades.Values("page", "retraitinctrs", "NB_REF", "&ref=" & l_arrIds(2)))
 
         Assert.Contains("<numelmt>3</numelmt>", l_strList)
         Assert.Contains("<lstinctrs><row><idremise>93001</idremise><idtrsvir>" & l_arrIds(2) & "</idtrsvir><status>2002</status><acct_from>FR7630001007941234567890185</acct_from><reference><![CDATA[DD-PAYER3]]></reference><op_date>07/06/2024</op_date><amount>80.00</amount><currency_amount>EUR</currency_amount><payeur><![CDATA[PAYER3]]></payeur>", l_strList)

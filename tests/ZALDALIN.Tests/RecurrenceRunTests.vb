@@ -21,7 +21,7 @@ Public Class RecurrenceRunTests
         Dim l_lngWeekly As Long = m_Recurrence("ZTRB2", 3, 0, Date.Today.AddDays(3))
         Dim l_lngLater As Long = m_Recurrence("ZTRB1", 4, 30, DBNull.Value)
 
-        Facades2.Facade("ZALDALIN.RECURRENCE", "ZTRECRUN").CreateVirFromRec("1", "3")
+        Facades.Facade("ZALDALIN.RECURRENCE", "ZTRECRUN").CreateVirFromRec("1", "3")
 
         Dim l_strDue As String = Date.Today.AddDays(2).ToString("yyyy-MM-dd")
         Assert.Equal("ZTRB1 " & l_strDue & " 250.000 1 1|ZTRB2 " & Date.Today.ToString("yyyy-MM-dd") & " 250.000 10 1",

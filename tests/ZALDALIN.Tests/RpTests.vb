@@ -24,7 +24,7 @@ Public Class RpTests
             TestEnv.Sql("INSERT INTO VIR (VPNAME, VIR_TYPE, IDCAT, PAYEUR, BANKEMET, ACCT_FROM, AMOUNT, CURRENCY_AMOUNT, STATUS, REC_DATE) SELECT 'ZTOBJ', 1, IDCAT, 'PAYER1', ?, ?, ?, 'EUR', ?, SYSDATE FROM CAT_TRANS_PAY WHERE VPNAME = 'ZTOBJ'",
                         l_arrVir(0), l_arrVir(1), l_arrVir(2), l_arrVir(3))
         Next
-        Dim l_oObj As Object = Facades2.Facade("ZALDALIN.RPObjectif", "ZTOBJ")
+        Dim l_oObj As Object = Facades.Facade("ZALDALIN.RPObjectif", "ZTOBJ")
 
         Assert.True(l_oObj.RunObjectifTask())
         Assert.True(l_oObj.RunAllPools())
@@ -57,7 +57,7 @@ Public Class RpTests
         TestEnv.Sql("INSERT INTO RP_SCHEMA_REGLE (IDSCH, REG_TYPE, RANK) VALUES (?, 1, 1)", l_lngSchema)
         TestEnv.Sql("INSERT INTO RP_SCHEMA_REGLE_AFF (IDREG, PAYEUR, BANQUE, CPTE, IDNUM) SELECT R.IDREG, 'PAYER1', 'BANK2', 'ACC2', C.IDCAT FROM RP_SCHEMA_REGLE R, CAT_TRANS_PAY C WHERE R.IDSCH = ? AND C.VPNAME = 'ZTSCH'", l_lngSchema)
         Dim l_strSchemas As String = TestEnv.Scalar("SELECT GROUP_CONCAT(IDSCH ORDER BY IDSCH) FROM RP_SCHEMA WHERE VPNAME = 'ZTSCH'").ToString()
-        Dim l_oSchema As Object = Facades2.Facade("ZALDALIN.RPSchema", "ZTSCH")
+        Dim l_oSchema As Object = Facades.Facade("ZALDALIN.RPSchema", "ZTSCH")
         Dim l_strSimulation As String = "", l_strRun As String = ""
 
         Assert.True(l_oSchema.RunSimulations(l_strSchemas, l_lngBatch, l_strSimulation))

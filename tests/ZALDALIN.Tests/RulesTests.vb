@@ -10,8 +10,8 @@ Public Class RulesTests
         TestEnv.Sql("INSERT INTO FNTRSW (FNNAME, IDGRPFN) VALUES ('SAISCPCPFR', 9201), ('SAISPRELFR', 9201), ('SAISORPAYFR', 9201), ('SAISVINTFR', 9201), ('SAISOPFR', 9201), ('SAISVDOMFR', 9202)")
         TestEnv.Sql("INSERT INTO PRF (IDPRF, VPNAME) VALUES (9301, 'ZTRULES'), (9302, 'ZTOTHER')")
         TestEnv.Sql("INSERT INTO PRF_FN (IDPRF, FNNAME, VXNAME) VALUES (9301, 'SAISCPCPFR', 'PAYEFR'), (9301, 'SAISPRELFR', 'PAYEFR'), (9301, 'SAISORPAYFR', 'PAYEFR'), (9301, 'SAISVDOMFR', 'PAYEFR'), (9302, 'SAISVINTFR', 'PAYEFR')")
-        TestEnv.Sql("INSERT INTO PRU (IDPRF, VUNAME) VALUES (9301, ?), (9302, ?)", Facades2.USER, Facades2.USER)
-        Dim l_oRules As Object = Facades2.Facade("ZALDALIN.RULES", "ZTRULES")
+        TestEnv.Sql("INSERT INTO PRU (IDPRF, VUNAME) VALUES (9301, ?), (9302, ?)", Facades.USER, Facades.USER)
+        Dim l_oRules As Object = Facades.Facade("ZALDALIN.RULES", "ZTRULES")
 
         Assert.True(l_oRules.ExistSeries("6"))
         Assert.False(l_oRules.ExistSeries("3"))

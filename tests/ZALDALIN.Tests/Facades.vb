@@ -4,7 +4,7 @@ Imports System.Runtime.InteropServices
 ''' The payment facades as a COM client makes them (CreateObject of the ProgId: the class whose ProgId fits) and
 ''' sets them: entity, the ODBC string of the test database as DsnFi, the Oracle branch (DsnFiType 2), the user.
 ''' </summary>
-Public Module Facades2
+Public Module Facades
 
     Public Const USER As String = "ZTUSER"
 

@@ -82,9 +82,9 @@ namespace DALLEMEX
 			}
 			if (p_strWidgetProfile == "SELFWORKING")
 			{
-				string text = m_getProfilesList(p_oLoggedUser, p_foruser);
-				m_strOriginRights = $" NOT IN (SELECT VPNAME FROM UM_PROFILES_ORIGIN WHERE PROFILE_CODE IN ({text})) ";
-				m_strAccountList = $"SELECT COMPTE AS UCMPT FROM UM_PROFILES_ACCOUNT WHERE PROFILE_CODE IN ({text})";
+				string strLstProfile = m_getProfilesList(p_oLoggedUser, p_foruser);
+				m_strOriginRights = $" NOT IN (SELECT VPNAME FROM UM_PROFILES_ORIGIN WHERE PROFILE_CODE IN ({strLstProfile})) ";
+				m_strAccountList = $"SELECT COMPTE AS UCMPT FROM UM_PROFILES_ACCOUNT WHERE PROFILE_CODE IN ({strLstProfile})";
 			}
 			else
 			{
@@ -221,17 +221,17 @@ namespace DALLEMEX
 			ADODB.Connection oConn = new ADODB.Connection();
 			ADODB.Command command = new ADODB.Command();
 			ADODB.Recordset recordset = new ADODB.Recordset();
-			int num = 0;
+			int nRecordCount = 0;
 			try
 			{
 				oConn.Open(p_oLoggedUser.ActiveConnection);
 				command.ActiveConnection = oConn;
 				command.CommandText = "SELECT COUNT(*) FROM DTSREPORT WHERE RPTTYPE IN (201,202,203,204) AND RPTSTATUS=?";
-				int num2 = 0;
+				int position = 0;
 				command.Parameters.Append(command.CreateParameter("STATUS", ADODB.DataTypeEnum.adNumeric, ADODB.ParameterDirectionEnum.adParamInput, 50, 0));
-				command.Parameters[num2].NumericScale = 0;
-				command.Parameters[num2].Precision = 1;
-				num2++;
+				command.Parameters[position].NumericScale = 0;
+				command.Parameters[position].Precision = 1;
+				position++;
 
 				// C# trick to omit optional parameters
                 object oRecordAffected = System.Reflection.Missing.Value;
@@ -240,12 +240,12 @@ namespace DALLEMEX
 				recordset = command.Execute(out oRecordAffected, ref noParameters, -1);
 				if (!recordset.EOF)
 				{
-					num = (int)recordset[0];
+					nRecordCount = (int)recordset[0];
 				}
 				command = null;
 				oConn.Close();
 				oConn = null;
-				return num;
+				return nRecordCount;
 			}
 			catch (Exception ex)
 			{
@@ -661,8 +661,8 @@ namespace DALLEMEX
 			}
 			if (p_oDeleteData.accounts != null)
 			{
-				int num = p_oDeleteData.accounts.Count - 1;
-				for (int i = 0; i <= num; i++)
+				int nLastAccount = p_oDeleteData.accounts.Count - 1;
+				for (int i = 0; i <= nLastAccount; i++)
 				{
 					command.CommandText = string.Format("INSERT INTO DTSREPORTDATA(RPTID,RPTDATANAME,TVARCHAR) VALUES ({0}, N'ACCOUNT', N'{1}')", p_elmntid, m_SqlEscape(p_oDeleteData.accounts[i]));
 
@@ -880,37 +880,37 @@ namespace DALLEMEX
 				ADODB.Command command = new ADODB.Command();
 				command.ActiveConnection = connection;
 				command.CommandText = "INSERT INTO DTSREPORT(RPTUSERCODE,RPTRUNUSERCODE,RPTLCID,RPTVPNAME,RPTTYPE,RPTSUBTYPE,RPTNAME,RPTTITLE,RPTFORMAT,RPTSTATUS) VALUES (?,?,?,?,?,?,?,?,?,?)";
-				int num = 0;
+				int iParam = 0;
 				command.Parameters.Append(command.CreateParameter("RPTUSERCODE", ADODB.DataTypeEnum.adVarWChar, ADODB.ParameterDirectionEnum.adParamInput, 50, p_oLoggedUser.Code));
-				num++;
+				iParam++;
 				command.Parameters.Append(command.CreateParameter("RPTRUNUSERCODE", ADODB.DataTypeEnum.adVarWChar, ADODB.ParameterDirectionEnum.adParamInput, 50, p_oDelete.foruser));
-				num++;
+				iParam++;
 				command.Parameters.Append(command.CreateParameter("RPTLCID", ADODB.DataTypeEnum.adNumeric, ADODB.ParameterDirectionEnum.adParamInput, 50, 1033));
-				command.Parameters[num].NumericScale = 0;
-				command.Parameters[num].Precision = 5;
-				num++;
+				command.Parameters[iParam].NumericScale = 0;
+				command.Parameters[iParam].Precision = 5;
+				iParam++;
 				command.Parameters.Append(command.CreateParameter("RPTVPNAME", ADODB.DataTypeEnum.adWChar, ADODB.ParameterDirectionEnum.adParamInput, 128, p_oDelete.origin));
-				num++;
+				iParam++;
 				command.Parameters.Append(command.CreateParameter("RPTTYPE", ADODB.DataTypeEnum.adNumeric, ADODB.ParameterDirectionEnum.adParamInput, 50, int.Parse(p_oDelete.type)));
-				command.Parameters[num].NumericScale = 0;
-				command.Parameters[num].Precision = 5;
-				num++;
+				command.Parameters[iParam].NumericScale = 0;
+				command.Parameters[iParam].Precision = 5;
+				iParam++;
 				command.Parameters.Append(command.CreateParameter("RPTSUBTYPE", ADODB.DataTypeEnum.adNumeric, ADODB.ParameterDirectionEnum.adParamInput, 50, 0));
-				command.Parameters[num].NumericScale = 0;
-				command.Parameters[num].Precision = 5;
-				num++;
+				command.Parameters[iParam].NumericScale = 0;
+				command.Parameters[iParam].Precision = 5;
+				iParam++;
 				command.Parameters.Append(command.CreateParameter("RPTNAME", ADODB.DataTypeEnum.adVarWChar, ADODB.ParameterDirectionEnum.adParamInput, 16, p_oDelete.name));
-				num++;
+				iParam++;
 				command.Parameters.Append(command.CreateParameter("RPTTITLE", ADODB.DataTypeEnum.adVarWChar, ADODB.ParameterDirectionEnum.adParamInput, 80, p_oDelete.title));
-				num++;
+				iParam++;
 				command.Parameters.Append(command.CreateParameter("RPTFORMAT", ADODB.DataTypeEnum.adNumeric, ADODB.ParameterDirectionEnum.adParamInput, 50, 0));
-				command.Parameters[num].NumericScale = 0;
-				command.Parameters[num].Precision = 5;
-				num++;
+				command.Parameters[iParam].NumericScale = 0;
+				command.Parameters[iParam].Precision = 5;
+				iParam++;
 				command.Parameters.Append(command.CreateParameter("STATUS", ADODB.DataTypeEnum.adNumeric, ADODB.ParameterDirectionEnum.adParamInput, 50, pp.ActivateBankdelete ? 0 : 1));
-				command.Parameters[num].NumericScale = 0;
-				command.Parameters[num].Precision = 1;
-				num++;
+				command.Parameters[iParam].NumericScale = 0;
+				command.Parameters[iParam].Precision = 1;
+				iParam++;
 
                 // C# trick to omit optional parameters
                 object noParameters = System.Reflection.Missing.Value;
@@ -953,7 +953,7 @@ namespace DALLEMEX
 				ADODB.Command command = new ADODB.Command();
 				command.ActiveConnection = connection;
 				command.CommandText = "UPDATE DTSREPORT SET RPTUSERCODE=?";
-				int num = 0;
+				int iParam = 0;
 				if (p_oNewDelete.foruser != null)
 				{
 					command.CommandText += ",RPTRUNUSERCODE=?";
@@ -964,21 +964,21 @@ namespace DALLEMEX
 				}
 				command.CommandText += " WHERE RPTID=?";
 				command.Parameters.Append(command.CreateParameter("RPTUSERCODE", ADODB.DataTypeEnum.adVarWChar, ADODB.ParameterDirectionEnum.adParamInput, 50, p_oLoggedUser.Code));
-				num++;
+				iParam++;
 				if (p_oNewDelete.foruser != null)
 				{
 					command.Parameters.Append(command.CreateParameter("RPTRUNUSERCODE", ADODB.DataTypeEnum.adVarWChar, ADODB.ParameterDirectionEnum.adParamInput, 50, p_oNewDelete.foruser));
-					num++;
+					iParam++;
 				}
 				if (p_oNewDelete.title != null)
 				{
 					command.Parameters.Append(command.CreateParameter("RPTTITLE", ADODB.DataTypeEnum.adVarWChar, ADODB.ParameterDirectionEnum.adParamInput, 80, p_oNewDelete.title));
-					num++;
+					iParam++;
 				}
 				command.Parameters.Append(command.CreateParameter("RPTID", ADODB.DataTypeEnum.adNumeric, ADODB.ParameterDirectionEnum.adParamInput, 50, p_oOldDelete.elmntid));
-				command.Parameters[num].NumericScale = 0;
-				command.Parameters[num].Precision = 16;
-				num++;
+				command.Parameters[iParam].NumericScale = 0;
+				command.Parameters[iParam].Precision = 16;
+				iParam++;
 				command.CommandText += m_Add4eyesSQL(p_oLoggedUser, pp);
 				command.Execute(out affectedRows, System.Reflection.Missing.Value, (int)ADODB.ExecuteOptionEnum.adExecuteNoRecords);
 				if (p_oNewDeleteData.imppertyp != null)

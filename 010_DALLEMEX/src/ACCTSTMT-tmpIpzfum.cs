@@ -47,19 +47,19 @@ namespace DALLEMEX
 			// Only "ASC", "DESC" or an empty string reaches the sort clause. An empty string
 			// leaves the database default direction.
 			p_sSortedOrder = m_GetSafeSortDirection(p_sSortedOrder);
-			string text = p_sSortedColumn.ToUpper();
+			string l_sColumn = p_sSortedColumn.ToUpper();
 			string result;
-			if (text != null)
+			if (l_sColumn != null)
 			{
-				if (!(text == "BANK"))
+				if (!(l_sColumn == "BANK"))
 				{
-					if (!(text == "LIBBANK"))
+					if (!(l_sColumn == "LIBBANK"))
 					{
-						if (!(text == "NBACCOUNTS"))
+						if (!(l_sColumn == "NBACCOUNTS"))
 						{
-							if (!(text == "CLOSINGAMOUNT"))
+							if (!(l_sColumn == "CLOSINGAMOUNT"))
 							{
-								if (text == "NEXTCLOSINGAMOUNT")
+								if (l_sColumn == "NEXTCLOSINGAMOUNT")
 								{
 									result = string.Format("LST.NEXT_CALC_CLOSINGBALANCEAMOUNT {0}", p_sSortedOrder);
 									return result;

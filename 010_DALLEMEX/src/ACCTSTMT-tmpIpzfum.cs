@@ -48,7 +48,6 @@ namespace DALLEMEX
 			// leaves the database default direction.
 			p_sSortedOrder = m_GetSafeSortDirection(p_sSortedOrder);
 			string l_sColumn = p_sSortedColumn.ToUpper();
-			string result;
 			if (l_sColumn != null)
 			{
 				if (!(l_sColumn == "BANK"))
@@ -61,33 +60,28 @@ namespace DALLEMEX
 							{
 								if (l_sColumn == "NEXTCLOSINGAMOUNT")
 								{
-									result = string.Format("LST.NEXT_CALC_CLOSINGBALANCEAMOUNT {0}", p_sSortedOrder);
-									return result;
+									return string.Format("LST.NEXT_CALC_CLOSINGBALANCEAMOUNT {0}", p_sSortedOrder);
 								}
 							}
 							else
 							{
-								result = string.Format("LST.CALC_CLOSINGBALANCEAMOUNT {0}", p_sSortedOrder);
-								return result;
+								return string.Format("LST.CALC_CLOSINGBALANCEAMOUNT {0}", p_sSortedOrder);
 							}
 						}
 						else
 						{
-							result = string.Format("LST.NBACCOUNTS {0}", p_sSortedOrder);
-							return result;
+							return string.Format("LST.NBACCOUNTS {0}", p_sSortedOrder);
 						}
 					}
 					else
 					{
-						result = string.Format("LST.BANKDESC {0}", p_sSortedOrder);
-						return result;
+						return string.Format("LST.BANKDESC {0}", p_sSortedOrder);
 					}
 				}
 				else
 				{
 					// Both sort keys take the same direction.
-					result = string.Format("LST.LIBBANK {0}, LST.ACCOUNTCURRENCY {0}", p_sSortedOrder);
-					return result;
+					return string.Format("LST.LIBBANK {0}, LST.ACCOUNTCURRENCY {0}", p_sSortedOrder);
 				}
 			}
 			// A column outside the known keys passes through only if it has nothing but letters,
@@ -95,11 +89,9 @@ namespace DALLEMEX
 			// order.
 			if (!global::System.Text.RegularExpressions.Regex.IsMatch(p_sSortedColumn, "^[A-Za-z0-9_.]+$"))
 			{
-				result = string.Format("LST.LIBBANK {0}, LST.ACCOUNTCURRENCY {0}", p_sSortedOrder);
-				return result;
+				return string.Format("LST.LIBBANK {0}, LST.ACCOUNTCURRENCY {0}", p_sSortedOrder);
 			}
-			result = string.Format("{1} {0}", p_sSortedOrder, p_sSortedColumn);
-			return result;
+			return string.Format("{1} {0}", p_sSortedOrder, p_sSortedColumn);
 		}
 	}
 }

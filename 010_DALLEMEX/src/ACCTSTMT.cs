@@ -217,7 +217,7 @@ namespace DALLEMEX
 						l_oCmd.CommandText = string.Format("SELECT VPNAME FROM DTSPAYPARTIES WHERE TYPE_PARTENAIRE = {0} AND VPNAME {1} ORDER BY VPNAME ASC", p_iType, m_GetConstraintType(p_iType));
 				}
 
-				l_oRecords = (Recordset)l_oCmd.Execute(out l_objRecords);
+				l_oRecords = l_oCmd.Execute(out l_objRecords);
 
 				while (!l_oRecords.EOF)
 				{
@@ -260,7 +260,7 @@ namespace DALLEMEX
                 // Each row becomes "name;subtype;public", so for example "GRP1;2;1". Callers split
                 // the string on ';'. A name that contains ';' would shift the fields.
                 l_oCmd.CommandText = string.Format("SELECT GRPNAME, GRPSUBTYPE, GRPPUBLIC FROM DTSGROUP WHERE GRPTYPE = 0 AND GRPSUBTYPE IN (0,1,2) AND (GRPPUBLIC <> 0 OR GRPOWNER = N'{0}') ORDER BY GRPPUBLIC ASC, GRPNAME ASC", (p_oLoggedUser.Code ?? "").Replace("'", "''"));
-				l_oRecords = (Recordset)l_oCmd.Execute(out l_objRecords);
+				l_oRecords = l_oCmd.Execute(out l_objRecords);
 
 				while (!l_oRecords.EOF)
 				{

@@ -483,21 +483,21 @@ namespace DALLEMEX
 				// catch, which rolls back the transaction. The same holds for type, subtype and
 				// format below.
 				oCmd.Parameters.Append(oCmd.CreateParameter("RPTLCID", ADODB.DataTypeEnum.adNumeric, ADODB.ParameterDirectionEnum.adParamInput, 50, int.Parse(p_oExport.language)));
-				((ADODB.Parameter)oCmd.Parameters[iParam]).NumericScale = 0;
-				((ADODB.Parameter)oCmd.Parameters[iParam]).Precision = 5;
+				oCmd.Parameters[iParam].NumericScale = 0;
+				oCmd.Parameters[iParam].Precision = 5;
 				iParam++;
 
 				oCmd.Parameters.Append(oCmd.CreateParameter("RPTVPNAME", ADODB.DataTypeEnum.adWChar, ADODB.ParameterDirectionEnum.adParamInput, 128, p_oExport.origin));
 				iParam++;
 
 				oCmd.Parameters.Append(oCmd.CreateParameter("RPTTYPE", ADODB.DataTypeEnum.adNumeric, ADODB.ParameterDirectionEnum.adParamInput, 50, int.Parse(p_oExport.type)));
-				((ADODB.Parameter)oCmd.Parameters[iParam]).NumericScale = 0;
-				((ADODB.Parameter)oCmd.Parameters[iParam]).Precision = 5;
+				oCmd.Parameters[iParam].NumericScale = 0;
+				oCmd.Parameters[iParam].Precision = 5;
 				iParam++;
 
 				oCmd.Parameters.Append(oCmd.CreateParameter("RPTSUBTYPE", ADODB.DataTypeEnum.adNumeric, ADODB.ParameterDirectionEnum.adParamInput, 50, int.Parse(p_oExport.subtype)));
-				((ADODB.Parameter)oCmd.Parameters[iParam]).NumericScale = 0;
-				((ADODB.Parameter)oCmd.Parameters[iParam]).Precision = 5;
+				oCmd.Parameters[iParam].NumericScale = 0;
+				oCmd.Parameters[iParam].Precision = 5;
 				iParam++;
 
 				// The name parameter is sized to 16 characters, and the same name together with
@@ -509,16 +509,16 @@ namespace DALLEMEX
 				iParam++;
 
 				oCmd.Parameters.Append(oCmd.CreateParameter("RPTFORMAT", ADODB.DataTypeEnum.adNumeric, ADODB.ParameterDirectionEnum.adParamInput, 50, int.Parse(p_oExport.format)));
-				((ADODB.Parameter)oCmd.Parameters[iParam]).NumericScale = 0;
-				((ADODB.Parameter)oCmd.Parameters[iParam]).Precision = 5;
+				oCmd.Parameters[iParam].NumericScale = 0;
+				oCmd.Parameters[iParam].Precision = 5;
 				iParam++;
 
 				// The status is the inverse of the policy flag: 0 when ActivateBankexport is true
 				// and 1 otherwise. The precision is 1 because only these two values are written
 				// here.
 				oCmd.Parameters.Append(oCmd.CreateParameter("STATUS", ADODB.DataTypeEnum.adNumeric, ADODB.ParameterDirectionEnum.adParamInput, 50, (oPwdPolicy.ActivateBankexport) ? 0 : 1));
-				((ADODB.Parameter)oCmd.Parameters[iParam]).NumericScale = 0;
-				((ADODB.Parameter)oCmd.Parameters[iParam]).Precision = 1;
+				oCmd.Parameters[iParam].NumericScale = 0;
+				oCmd.Parameters[iParam].Precision = 1;
 				iParam++;
 
 				oCmd.Execute(out oIndex, Type.Missing, (int)ADODB.ExecuteOptionEnum.adExecuteNoRecords);

@@ -142,18 +142,18 @@ namespace DALLEMEX
 				// Index 6 is STMTTYPE by append order: IDJOB 0, REQUEST 1, WORKGROUP 2, VPNAME 3,
 				// STMTMODE 4, JOBPROFILE 5, STMTTYPE 6. Inserting or moving a parameter above it
 				// shifts these indexes.
-				oDBCommand.Parameters[(object)6].NumericScale = 0;
-				oDBCommand.Parameters[(object)6].Precision		= 5;
+				oDBCommand.Parameters[6].NumericScale = 0;
+				oDBCommand.Parameters[6].Precision		= 5;
 				oDBCommand.Parameters.Append(oDBCommand.CreateParameter("STMTFORMAT"	,ADODB.DataTypeEnum.adVarWChar,ADODB.ParameterDirectionEnum.adParamInput, 50, p_hashParams["STMTFORMAT"].ToString()));
 				oDBCommand.Parameters.Append(oDBCommand.CreateParameter("STMTINTEGRITY"	,ADODB.DataTypeEnum.adNumeric,ADODB.ParameterDirectionEnum.adParamInput, 50, int.Parse(p_hashParams["STMTINTEGRITY"].ToString())));
 				// Index 8 is STMTINTEGRITY, after STMTFORMAT at 7. A precision of 1 allows a
 				// single digit, from -9 to 9.
-				oDBCommand.Parameters[(object)8].NumericScale = 0;
-				oDBCommand.Parameters[(object)8].Precision		= 1;  
+				oDBCommand.Parameters[8].NumericScale = 0;
+				oDBCommand.Parameters[8].Precision		= 1;  
 				oDBCommand.Parameters.Append(oDBCommand.CreateParameter("STMTCONYINUITY",ADODB.DataTypeEnum.adNumeric,ADODB.ParameterDirectionEnum.adParamInput, 50, int.Parse(p_hashParams["STMTCONYINUITY"].ToString())));
 				// Index 9 is STMTCONYINUITY, also one digit.
-				oDBCommand.Parameters[(object)9].NumericScale = 0;
-				oDBCommand.Parameters[(object)9].Precision		= 1;
+				oDBCommand.Parameters[9].NumericScale = 0;
+				oDBCommand.Parameters[9].Precision		= 1;
 
 				oDBCommand.Parameters.Append(oDBCommand.CreateParameter("JOBCREATOR"	,ADODB.DataTypeEnum.adVarWChar,ADODB.ParameterDirectionEnum.adParamInput, 50, p_hashParams["JOBCREATOR"].ToString())); 
 				// An empty catalog is stored as "UNDEFINED".

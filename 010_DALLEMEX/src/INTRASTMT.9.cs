@@ -427,7 +427,7 @@ namespace DALLEMEX
             m_UpdateWorkType(ref workType, 1, false); // do not send immediatly, send later
             m_UpdateWorkType(ref workType, 3, false); // do not return the file content
 
-            lStatus = objFMT.FMTWorkExecute("DTS", printId, sFMTTable, sOptions, "", (object)false, (object)prio, (object)workType, oColl);
+            lStatus = objFMT.FMTWorkExecute("DTS", printId, sFMTTable, sOptions, "", false, prio, workType, oColl);
 
             // The error text is read before the trace and the disconnect, so the exception thrown
             // at the end can report both.

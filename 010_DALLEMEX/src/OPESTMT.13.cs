@@ -56,21 +56,21 @@ namespace DALLEMEX
                 case "ACCOUNT":
                     // Ties within an account always fall back to IDSTMT descending, then
                     // STATEMENTENTRYID ascending, whatever direction was chosen.
-                    result = string.Format("LOCALACCOUNTID {0}, IDSTMT DESC, STATEMENTENTRYID ASC", (object)p_sSortedOrder);
+                    result = string.Format("LOCALACCOUNTID {0}, IDSTMT DESC, STATEMENTENTRYID ASC", p_sSortedOrder);
                     break;
                 case "BANK":
-                    result = string.Format("LIBBANK {0}", (object)p_sSortedOrder);
+                    result = string.Format("LIBBANK {0}", p_sSortedOrder);
                     break;
                 case "BOOKINGDATE":
-                    result = string.Format("BOOKINGDATETIME {0}", (object)p_sSortedOrder);
+                    result = string.Format("BOOKINGDATETIME {0}", p_sSortedOrder);
                     break;
                 case "CREATIONDATE":
-                    result = string.Format("CREATIONDATETIME {0}", (object)p_sSortedOrder);
+                    result = string.Format("CREATIONDATETIME {0}", p_sSortedOrder);
                     break;
                 case "DESCRIPTION":
                     // Rows whose BANKTRANSACTIONLOCALCODE is N'33' sort as if their description
                     // were NULL.
-                    result = string.Format("CASE WHEN BANKTRANSACTIONLOCALCODE = N'33' THEN NULL ELSE DESCRIPTION END {0}", (object)p_sSortedOrder);
+                    result = string.Format("CASE WHEN BANKTRANSACTIONLOCALCODE = N'33' THEN NULL ELSE DESCRIPTION END {0}", p_sSortedOrder);
                     break;
                 default:
                     // Plain identifiers pass through unchanged; anything else is bracket-quoted
@@ -78,7 +78,7 @@ namespace DALLEMEX
                     string l_sColumn = Regex.IsMatch(p_sSortedColumn, @"^[A-Za-z_][A-Za-z0-9_]*$")
                         ? p_sSortedColumn
                         : "[" + p_sSortedColumn.Replace("]", "]]") + "]";
-                    result = string.Format("{1} {0}", (object)p_sSortedOrder, (object)l_sColumn);
+                    result = string.Format("{1} {0}", p_sSortedOrder, l_sColumn);
                     break;
             }
             return result;

@@ -10,7 +10,7 @@ namespace DALLEMEX
 {
 	public partial class ACCTSTMT
 	{
-		private static void m_FillAccountBankBalance(ACCTSTMT.AccountBankBalance p_oAccountBankBalance, global::ADODB.Recordset p_oRs, global::System.Globalization.CultureInfo culture, global::System.Collections.Generic.List<global::DTSCOMMONPAY.SERVEROBRLib.Ccy> l_lstCcy)
+		private static void m_FillAccountBankBalance(ACCTSTMT.AccountBankBalance p_oAccountBankBalance, ADODB.Recordset p_oRs, System.Globalization.CultureInfo culture, System.Collections.Generic.List<DTSCOMMONPAY.SERVEROBRLib.Ccy> l_lstCcy)
 		{
 			p_oAccountBankBalance.accountcurr = p_oRs["ACCOUNTCURRENCY"];
 			p_oAccountBankBalance.accountcurrnbdec = m_GetCurrencynbDec(l_lstCcy, p_oAccountBankBalance.accountcurr);
@@ -87,7 +87,7 @@ namespace DALLEMEX
 			// A column outside the known keys passes through only if it has nothing but letters,
 			// digits, underscores and dots; anything else falls back to the bank and currency
 			// order.
-			if (!global::System.Text.RegularExpressions.Regex.IsMatch(p_sSortedColumn, "^[A-Za-z0-9_.]+$"))
+			if (!System.Text.RegularExpressions.Regex.IsMatch(p_sSortedColumn, "^[A-Za-z0-9_.]+$"))
 			{
 				return string.Format("LST.LIBBANK {0}, LST.ACCOUNTCURRENCY {0}", p_sSortedOrder);
 			}

@@ -228,7 +228,7 @@ namespace DALLEMEX
 				command.ActiveConnection = oConn;
 				command.CommandText = "SELECT COUNT(*) FROM DTSREPORT WHERE RPTTYPE IN (201,202,203,204) AND RPTSTATUS=?";
 				int position = 0;
-				command.Parameters.Append(command.CreateParameter("STATUS", ADODB.DataTypeEnum.adNumeric, ADODB.ParameterDirectionEnum.adParamInput, 50, 0));
+				command.Parameters.Append(command.CreateParameter("STATUS", ADODB.DataTypeEnum.adNumeric, ADODB.ParameterDirectionEnum.adParamInput, 50, _STATUS_INACTIF_));
 				command.Parameters[position].NumericScale = 0;
 				command.Parameters[position].Precision = 1;
 				position++;
@@ -338,7 +338,7 @@ namespace DALLEMEX
 			p_oDelete.type = ((int)p_oRs["RPTTYPE"]).ToString();
 			p_oDelete.name = p_oRs["RPTNAME"];
 			p_oDelete.title = p_oRs["RPTTITLE"];
-			p_oDelete.active = ((int)p_oRs["RPTSTATUS"] == 1);
+			p_oDelete.active = ((int)p_oRs["RPTSTATUS"] == _STATUS_ACTIF_);
 			if (bGetLastGenDate)
 			{
 				p_oDelete.lastdeldate = ((!DBNull.Value.Equals(p_oRs["RPTLASTDELDATE"])) ? DateTime.Parse(p_oRs["RPTLASTDELDATE"].ToString()).ToString("yyyy-MM-dd", CultureInfo.InvariantCulture) : null);
@@ -907,7 +907,7 @@ namespace DALLEMEX
 				command.Parameters[iParam].NumericScale = 0;
 				command.Parameters[iParam].Precision = 5;
 				iParam++;
-				command.Parameters.Append(command.CreateParameter("STATUS", ADODB.DataTypeEnum.adNumeric, ADODB.ParameterDirectionEnum.adParamInput, 50, pp.ActivateBankdelete ? 0 : 1));
+				command.Parameters.Append(command.CreateParameter("STATUS", ADODB.DataTypeEnum.adNumeric, ADODB.ParameterDirectionEnum.adParamInput, 50, pp.ActivateBankdelete ? _STATUS_INACTIF_ : _STATUS_ACTIF_));
 				command.Parameters[iParam].NumericScale = 0;
 				command.Parameters[iParam].Precision = 1;
 				iParam++;
@@ -1069,7 +1069,7 @@ namespace DALLEMEX
 				Delete storedDelete = m_GetStoredDelete(connection, p_oDelete.elmntid);
 				m_Check4eyes(p_oLoggedUser, storedDelete, pp);
 				command.ActiveConnection = connection;
-				command.CommandText = string.Format("UPDATE DTSREPORT SET RPTSTATUS = {0}, RPTUSERCODE = N'{1}' WHERE RPTID = {2}", 1, m_SqlEscape(p_oLoggedUser.Code), p_oDelete.elmntid);
+				command.CommandText = string.Format("UPDATE DTSREPORT SET RPTSTATUS = {0}, RPTUSERCODE = N'{1}' WHERE RPTID = {2}", _STATUS_ACTIF_, m_SqlEscape(p_oLoggedUser.Code), p_oDelete.elmntid);
 				command.CommandText += m_Add4eyesSQL(p_oLoggedUser, pp);
 				command.Execute(out affectedRows, System.Reflection.Missing.Value, (int)ADODB.ExecuteOptionEnum.adExecuteNoRecords);
 				command = null;
@@ -1102,7 +1102,7 @@ namespace DALLEMEX
 				Delete storedDelete = m_GetStoredDelete(connection, p_oDelete.elmntid);
 				m_Check4eyes(p_oLoggedUser, storedDelete, pp);
 				command.ActiveConnection = connection;
-				command.CommandText = string.Format("UPDATE DTSREPORT SET RPTSTATUS = {0}, RPTUSERCODE = N'{1}' WHERE RPTID = {2}", 0, m_SqlEscape(p_oLoggedUser.Code), p_oDelete.elmntid);
+				command.CommandText = string.Format("UPDATE DTSREPORT SET RPTSTATUS = {0}, RPTUSERCODE = N'{1}' WHERE RPTID = {2}", _STATUS_INACTIF_, m_SqlEscape(p_oLoggedUser.Code), p_oDelete.elmntid);
 				command.CommandText += m_Add4eyesSQL(p_oLoggedUser, pp);
 				command.Execute(out affectedRows, System.Reflection.Missing.Value, (int)ADODB.ExecuteOptionEnum.adExecuteNoRecords);
 				command = null;

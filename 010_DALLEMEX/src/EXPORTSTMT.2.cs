@@ -25,7 +25,7 @@ namespace DALLEMEX
             p_oExport.title = p_oRs["RPTTITLE"];
             p_oExport.format = ((int)p_oRs["RPTFORMAT"]).ToString();
             // Any status other than 1 means inactive.
-            p_oExport.active = (int)p_oRs["RPTSTATUS"] == 1 ? true : false;
+            p_oExport.active = (int)p_oRs["RPTSTATUS"] == _STATUS_ACTIF_ ? true : false;
 
             if (bGetLastGenDate)
             {

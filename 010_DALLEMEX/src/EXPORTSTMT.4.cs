@@ -516,7 +516,7 @@ namespace DALLEMEX
 				// The status is the inverse of the policy flag: 0 when ActivateBankexport is true
 				// and 1 otherwise. The precision is 1 because only these two values are written
 				// here.
-				oCmd.Parameters.Append(oCmd.CreateParameter("STATUS", ADODB.DataTypeEnum.adNumeric, ADODB.ParameterDirectionEnum.adParamInput, 50, (oPwdPolicy.ActivateBankexport) ? 0 : 1));
+				oCmd.Parameters.Append(oCmd.CreateParameter("STATUS", ADODB.DataTypeEnum.adNumeric, ADODB.ParameterDirectionEnum.adParamInput, 50, (oPwdPolicy.ActivateBankexport) ? _STATUS_INACTIF_ : _STATUS_ACTIF_));
 				oCmd.Parameters[iParam].NumericScale = 0;
 				oCmd.Parameters[iParam].Precision = 1;
 				iParam++;

@@ -211,7 +211,7 @@ namespace DALLEMEX
 
                 // RPTUSERCODE is updated with the status so the change is attributed to the logged
                 // user.
-                oCmd.CommandText = $"UPDATE DTSREPORT SET RPTSTATUS = {1}, RPTUSERCODE = ? WHERE RPTID = {p_oExport.elmntid}";
+                oCmd.CommandText = $"UPDATE DTSREPORT SET RPTSTATUS = {_STATUS_ACTIF_}, RPTUSERCODE = ? WHERE RPTID = {p_oExport.elmntid}";
                 oCmd.Parameters.Append(oCmd.CreateParameter("RPTUSERCODE", ADODB.DataTypeEnum.adVarWChar, ADODB.ParameterDirectionEnum.adParamInput, 50, p_oLoggedUser.Code));
                 oCmd.CommandText += m_Add4eyesSQL(p_oLoggedUser, oUMAPI);
                 oCmd.Execute(out ExportId, ref ocmd, 128);
@@ -243,7 +243,7 @@ namespace DALLEMEX
                 oCmd.ActiveConnection = oConn;
 
                 // Status 0 here mirrors the 1 written by ExportActivate.
-                oCmd.CommandText = $"UPDATE DTSREPORT SET RPTSTATUS = {0}, RPTUSERCODE = ? WHERE RPTID = {p_oExport.elmntid}";
+                oCmd.CommandText = $"UPDATE DTSREPORT SET RPTSTATUS = {_STATUS_INACTIF_}, RPTUSERCODE = ? WHERE RPTID = {p_oExport.elmntid}";
                 oCmd.Parameters.Append(oCmd.CreateParameter("RPTUSERCODE", ADODB.DataTypeEnum.adVarWChar, ADODB.ParameterDirectionEnum.adParamInput, 50, p_oLoggedUser.Code));
                 oCmd.CommandText += m_Add4eyesSQL(p_oLoggedUser, oUMAPI);
                 oCmd.Execute(out ExportId, ref ocmd, 128);

@@ -460,7 +460,7 @@ namespace DALLEMEX
                 V_INDEX++;
                 // Status is 0 when the policy's ActivateBankreport is true and 1 when it is false.
                 oCmd.Parameters.Append(oCmd.CreateParameter("STATUS", DataTypeEnum.adNumeric, ParameterDirectionEnum.adParamInput, 50,
-                    oPasswordPolicyWeb.ActivateBankreport ? 0 : 1)); //Statut param : si PasswordPolicyWeb.ActivateBankreport = false alors on active le reporting
+                    oPasswordPolicyWeb.ActivateBankreport ? _STATUS_INACTIF_ : _STATUS_ACTIF_)); //Statut param : si PasswordPolicyWeb.ActivateBankreport = false alors on active le reporting
                 oCmd.Parameters[V_INDEX].NumericScale = 0;
                 oCmd.Parameters[V_INDEX].Precision = 1;
                 V_INDEX++;

@@ -281,7 +281,7 @@ namespace DALLEMEX
                 cmd.ActiveConnection = cn;
                 // Status 1 is written for an active report; ReportDeactivate writes 0. The last
                 // modifying user code is recorded together with the status change.
-                cmd.CommandText = string.Format("UPDATE DTSREPORT SET RPTSTATUS = {0}, RPTUSERCODE = ? WHERE RPTID = ?", 1);
+                cmd.CommandText = string.Format("UPDATE DTSREPORT SET RPTSTATUS = {0}, RPTUSERCODE = ? WHERE RPTID = ?", _STATUS_ACTIF_);
                 cmd.Parameters.Append(cmd.CreateParameter("RPTUSERCODE", ADODB.DataTypeEnum.adVarWChar, ParameterDirectionEnum.adParamInput, 50, p_oLoggedUser.Code));
                 m_AppendReportIdParameter(cmd, p_oReport.elmntid);
                 cmd.CommandText += m_Add4eyesSQL(p_oLoggedUser, oPasswordPolicyWeb);
@@ -319,7 +319,7 @@ namespace DALLEMEX
                cn.Open(p_oLoggedUser.ActiveConnection)                   ;
 
                 cmd.ActiveConnection = cn;
-                cmd.CommandText = string.Format("UPDATE DTSREPORT SET RPTSTATUS = {0}, RPTUSERCODE = ? WHERE RPTID = ?", 0);
+                cmd.CommandText = string.Format("UPDATE DTSREPORT SET RPTSTATUS = {0}, RPTUSERCODE = ? WHERE RPTID = ?", _STATUS_INACTIF_);
                 cmd.Parameters.Append(cmd.CreateParameter("RPTUSERCODE", ADODB.DataTypeEnum.adVarWChar, ParameterDirectionEnum.adParamInput, 50, p_oLoggedUser.Code));
                 m_AppendReportIdParameter(cmd, p_oReport.elmntid);
                 cmd.CommandText += m_Add4eyesSQL(p_oLoggedUser, oPasswordPolicyWeb);

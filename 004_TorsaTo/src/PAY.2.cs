@@ -533,7 +533,7 @@ namespace TorsaTo
                 // input, not concatenated into the SQL.
                 oAdoCmd.Parameters.Append(oAdoCmd.CreateParameter("IDJOB", ADODB.DataTypeEnum.adChar, ADODB.ParameterDirectionEnum.adParamInput, 50, p_oDataReq.payidjob));
 
-                oAdoRs = oAdoCmd.Execute(out ra, (object)ra);
+                oAdoRs = oAdoCmd.Execute(out ra, ra);
                 // The parameter is removed again once the command has run.
                 oAdoCmd.Parameters.Delete("IDJOB");
 

@@ -47,7 +47,7 @@ namespace TorsaTo
                 oCmd.CommandText = "SELECT IDWF, LABEL, CTRLAF, VPNAME, STATUS FROM DTSPAYWORKFLOW ORDER BY LABEL ASC, IDWF ASC";
                 object oRecordsAffected;
                 object oParameters = Type.Missing;
-                oRsRecord = (Recordset)oCmd.Execute(out oRecordsAffected, ref oParameters, -1);
+                oRsRecord = oCmd.Execute(out oRecordsAffected, ref oParameters, -1);
                 // An empty table yields an empty list, never null.
                 while (!oRsRecord.EOF)
                 {

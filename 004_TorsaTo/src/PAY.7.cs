@@ -106,7 +106,7 @@ namespace TorsaTo
                 // repeats a procedure once for each such row.
                 oCmd.CommandText = string.Format("SELECT PP.IDPROC, PP.LABEL, PP.STATUS, PP.VPNAME, PP.CONTINUEAFTERTKERR, WP.IDWF, (SELECT COUNT(*) FROM DTSAFBANKFILE B, DTSAFPROC_EXEC_HST H WHERE H.IDPROC = PP.IDPROC AND B.FILE_ID = H.FILE_ID AND B.STATUS NOT IN (13,14,15,16,17,21,104,105,106)) AS NBFILES, {0} AS POINTS FROM DTSPAYPROC PP, DTSPAYWORKFLOWPROC WP WHERE WP.IDPROC = PP.IDPROC AND PP.VPNAME {1}", strSQLTaskData, strQueryWhere);
                 object oParams = Type.Missing;
-                oRs = (ADODB.Recordset)oCmd.Execute(out missing, ref oParams, -1);
+                oRs = oCmd.Execute(out missing, ref oParams, -1);
 
                 while (!oRs.EOF)
                 {

@@ -379,15 +379,14 @@ namespace TorsaTo
                         // Slot 0 is read again on every pass because deleting it shifts the
                         // remaining tasks down. The loop ends when slot 0 comes back with a blank
                         // name.
-                        short num = 0;
                         CFFMTMODLib.TaskDescr oTaskDescr = new CFFMTMODLib.TaskDescr();
-                        oWorkCurr.GetTask(num, oTaskDescr);
+                        oWorkCurr.GetTask(0, oTaskDescr);
                         if (string.IsNullOrWhiteSpace(oTaskDescr.Name))
                         {
                             break;
                         }
                         // La tache semble exister
-                        oWorkCurr.DelWork(num);
+                        oWorkCurr.DelWork(0);
                     }
 
                     // S'il y a des taches en entrées

@@ -28,7 +28,7 @@ namespace SELLATOR
             p_oIdentity.BENEF_SIRET = DBNull.Value.Equals(p_oRs["BENEF_SIRET"]) ? null : p_oRs["BENEF_SIRET"];
             p_oIdentity.BENEF_NUMTVA = DBNull.Value.Equals(p_oRs["BENEF_NUMTVA"]) ? null : p_oRs["BENEF_NUMTVA"];
             // A missing other-ID type becomes -1, so null and a stored type are kept apart.
-            p_oIdentity.BENEF_ID_OTHER_TYPE = DBNull.Value.Equals(p_oRs["BENEF_ID_OTHER_TYPE"]) ? -1 : (int)p_oRs["BENEF_ID_OTHER_TYPE"];
+            p_oIdentity.BENEF_ID_OTHER_TYPE = DBNull.Value.Equals(p_oRs["BENEF_ID_OTHER_TYPE"]) ? (int)Enums.IdentityType.Undefined : (int)p_oRs["BENEF_ID_OTHER_TYPE"];
             p_oIdentity.BENEF_ID_OTHER = DBNull.Value.Equals(p_oRs["BENEF_ID_OTHER"]) ? null : p_oRs["BENEF_ID_OTHER"];
             // The date is parsed with the current culture and written back as yyyy-MM-dd in the
             // invariant culture. For example, a stored date of 14 March 1980 becomes "1980-03-14".

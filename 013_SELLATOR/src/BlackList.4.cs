@@ -116,7 +116,7 @@ namespace SELLATOR
                 if (p_oIdentity.BENEF_BANK_BIC is object) cmd.CommandText += ",BENEF_BANK_BIC";
                 if (p_oIdentity.BENEF_BANK_COUNTRY is object) cmd.CommandText += ",BENEF_BANK_COUNTRY";
                 if (p_oIdentity.BENEF_BANK_RAISOC is object) cmd.CommandText += ",BENEF_BANK_RAISOC";
-                if (p_oIdentity.BENEF_RIB_TYPE != -1) cmd.CommandText += ",BENEF_RIB_TYPE";
+                if (p_oIdentity.BENEF_RIB_TYPE != (int)Enums.BenefRibType.Undefined) cmd.CommandText += ",BENEF_RIB_TYPE";
                 if (p_oIdentity.BENEF_RIB_IBANCOUNTRY is object) cmd.CommandText += ",BENEF_RIB_IBANCOUNTRY";
                 if (p_oIdentity.BENEF_RIB_IBANKEY is object) cmd.CommandText += ",BENEF_RIB_IBANKEY";
                 if (p_oIdentity.BENEF_RIB is object) cmd.CommandText += ",BENEF_RIB";
@@ -131,7 +131,7 @@ namespace SELLATOR
                 if (p_oIdentity.BENEF_BANK_BIC is object) cmd.CommandText += ",?";
                 if (p_oIdentity.BENEF_BANK_COUNTRY is object) cmd.CommandText += ",?";
                 if (p_oIdentity.BENEF_BANK_RAISOC is object) cmd.CommandText += ",?";
-                if (p_oIdentity.BENEF_RIB_TYPE != -1) cmd.CommandText += ",?";
+                if (p_oIdentity.BENEF_RIB_TYPE != (int)Enums.BenefRibType.Undefined) cmd.CommandText += ",?";
                 if (p_oIdentity.BENEF_RIB_IBANCOUNTRY is object) cmd.CommandText += ",?";
                 if (p_oIdentity.BENEF_RIB_IBANKEY is object) cmd.CommandText += ",?";
                 if (p_oIdentity.BENEF_RIB is object) cmd.CommandText += ",?";
@@ -150,7 +150,7 @@ namespace SELLATOR
                 // When blacklist activation is enabled, a new entry starts at STATUS 0, the value
                 // CollectDeactivate writes, and has to be activated separately. When activation is
                 // disabled, the entry starts at STATUS 1.
-                cmd.Parameters.Append(cmd.CreateParameter("STATUS", DataTypeEnum.adNumeric, ParameterDirectionEnum.adParamInput, 50, oPwdPolicy.ActivateBlacklist ? 0 : 1));
+                cmd.Parameters.Append(cmd.CreateParameter("STATUS", DataTypeEnum.adNumeric, ParameterDirectionEnum.adParamInput, 50, oPwdPolicy.ActivateBlacklist ? (int)Enums.StatusType.Disabled : (int)Enums.StatusType.Enabled));
                 cmd.Parameters[param].NumericScale = 0; cmd.Parameters[param].Precision = 1;
                 param++;
                 cmd.Parameters.Append(cmd.CreateParameter("FULLVUNAME_CREA", DataTypeEnum.adVarWChar, ParameterDirectionEnum.adParamInput, 128, p_oIdentity.FULLVUNAME_CREA)); param++;
@@ -182,7 +182,7 @@ namespace SELLATOR
                 {
                     cmd.Parameters.Append(cmd.CreateParameter("BENEF_BANK_RAISOC", DataTypeEnum.adVarWChar, ParameterDirectionEnum.adParamInput, 140, p_oIdentity.BENEF_BANK_RAISOC)); param++;
                 }
-                if (p_oIdentity.BENEF_RIB_TYPE != -1)
+                if (p_oIdentity.BENEF_RIB_TYPE != (int)Enums.BenefRibType.Undefined)
                 {
                     cmd.Parameters.Append(cmd.CreateParameter("BENEF_RIB_TYPE", DataTypeEnum.adNumeric, ParameterDirectionEnum.adParamInput, 50, p_oIdentity.BENEF_RIB_TYPE));
                     cmd.Parameters[param].NumericScale = 0; cmd.Parameters[param].Precision = 1; param++;
@@ -225,7 +225,7 @@ namespace SELLATOR
         /// p_oNewIdentity. BODYTYPE or BENEF_RIB_TYPE equal to -1, and null strings, leave those
         /// columns untouched. l_iLastAction defaults to 3.
         /// </summary>
-        public static void CollectUpdate(UMAPIUser p_oLoggedUser, BlackList.Identity p_oOldIdentity, BlackList.Identity p_oNewIdentity, int l_iLastAction = 3)
+        public static void CollectUpdate(UMAPIUser p_oLoggedUser, BlackList.Identity p_oOldIdentity, BlackList.Identity p_oNewIdentity, int l_iLastAction = (int)Enums.TransactionType.ManualFix)
         {
             Connection oConn = new Connection();
             Command cmd = new Command();
@@ -244,13 +244,13 @@ namespace SELLATOR
                 cmd.CommandText = "UPDATE DTSAFBLACKLISTBENEF SET LASTACTION=?,VUNAME_MOD=?,FULLVUNAME_MOD=?";
                 // Unlike the insert, BODYTYPE is optional here, with -1 meaning "keep the current
                 // value".
-                if (p_oNewIdentity.BODYTYPE != -1) cmd.CommandText += ",BODYTYPE=?";
+                if (p_oNewIdentity.BODYTYPE != (int)Enums.IdentityBodyType.Undefined) cmd.CommandText += ",BODYTYPE=?";
                 if (p_oNewIdentity.BENEF_RAISOC is object) cmd.CommandText += ",BENEF_RAISOC=?";
                 if (p_oNewIdentity.BENEF_COUNTRY is object) cmd.CommandText += ",BENEF_COUNTRY=?";
                 if (p_oNewIdentity.BENEF_BANK_BIC is object) cmd.CommandText += ",BENEF_BANK_BIC=?";
                 if (p_oNewIdentity.BENEF_BANK_COUNTRY is object) cmd.CommandText += ",BENEF_BANK_COUNTRY=?";
                 if (p_oNewIdentity.BENEF_BANK_RAISOC is object) cmd.CommandText += ",BENEF_BANK_RAISOC=?";
-                if (p_oNewIdentity.BENEF_RIB_TYPE != -1)  cmd.CommandText += ",BENEF_RIB_TYPE=?";
+                if (p_oNewIdentity.BENEF_RIB_TYPE != (int)Enums.BenefRibType.Undefined)  cmd.CommandText += ",BENEF_RIB_TYPE=?";
                 if (p_oNewIdentity.BENEF_RIB_IBANCOUNTRY is object) cmd.CommandText += ",BENEF_RIB_IBANCOUNTRY=?";
                 if (p_oNewIdentity.BENEF_RIB_IBANKEY is object) cmd.CommandText += ",BENEF_RIB_IBANKEY=?";
                 if (p_oNewIdentity.BENEF_RIB is object) cmd.CommandText += ",BENEF_RIB=?";
@@ -265,7 +265,7 @@ namespace SELLATOR
                 cmd.Parameters.Append(cmd.CreateParameter("FULLVUNAME_MOD", DataTypeEnum.adVarWChar, ParameterDirectionEnum.adParamInput, 128, p_oNewIdentity.FULLVUNAME_MOD)); param++;
                 // The order of the conditional parameters must match the order of the SET clauses
                 // built above.
-                if (p_oNewIdentity.BODYTYPE != -1)
+                if (p_oNewIdentity.BODYTYPE != (int)Enums.IdentityBodyType.Undefined)
                 {
                     cmd.Parameters.Append(cmd.CreateParameter("BODYTYPE", DataTypeEnum.adNumeric, ParameterDirectionEnum.adParamInput, 50, p_oNewIdentity.BODYTYPE));
                     cmd.Parameters[param].NumericScale = 0; cmd.Parameters[param].Precision = 1; param++;
@@ -290,7 +290,7 @@ namespace SELLATOR
                 {
                     cmd.Parameters.Append(cmd.CreateParameter("BENEF_BANK_RAISOC", DataTypeEnum.adVarWChar, ParameterDirectionEnum.adParamInput, 140, p_oNewIdentity.BENEF_BANK_RAISOC)); param++;
                 }
-                if (p_oNewIdentity.BENEF_RIB_TYPE != -1)
+                if (p_oNewIdentity.BENEF_RIB_TYPE != (int)Enums.BenefRibType.Undefined)
                 { 
                     cmd.Parameters.Append(cmd.CreateParameter("BENEF_RIB_TYPE", DataTypeEnum.adNumeric, ParameterDirectionEnum.adParamInput, 50, p_oNewIdentity.BENEF_RIB_TYPE));
                     cmd.Parameters[param].NumericScale = 0; cmd.Parameters[param].Precision = 1; param++;
@@ -380,7 +380,7 @@ namespace SELLATOR
                 cmd.CommandText = "UPDATE DTSAFBLACKLISTBENEF SET STATUS=?,VUNAME_MOD=?,FULLVUNAME_MOD=? WHERE ELMNTID=?";
                 cmd.CommandText += m_Add4eyesSQL(p_oLoggedUser, oPwdPolicy);
                 int param = 0;
-                cmd.Parameters.Append(cmd.CreateParameter("STATUS", DataTypeEnum.adNumeric, ParameterDirectionEnum.adParamInput, 50, 1));
+                cmd.Parameters.Append(cmd.CreateParameter("STATUS", DataTypeEnum.adNumeric, ParameterDirectionEnum.adParamInput, 50, (int)Enums.StatusType.Enabled));
                 cmd.Parameters[param].NumericScale = 0; cmd.Parameters[param].Precision = 1; param++;
                 cmd.Parameters.Append(cmd.CreateParameter("VUNAME_MOD", DataTypeEnum.adWChar, ParameterDirectionEnum.adParamInput, 8, "$SYSTEM$")); param++;
                 // Here the modifier's full name is the logged-in user's Code, whereas
@@ -420,7 +420,7 @@ namespace SELLATOR
                 cmd.CommandText = "UPDATE DTSAFBLACKLISTBENEF SET STATUS=?,VUNAME_MOD=?,FULLVUNAME_MOD=? WHERE ELMNTID=?";
                 cmd.CommandText += m_Add4eyesSQL(p_oLoggedUser, oPwdPolicy);
                 int param = 0;
-                cmd.Parameters.Append(cmd.CreateParameter("STATUS", DataTypeEnum.adNumeric, ParameterDirectionEnum.adParamInput, 50, 0));
+                cmd.Parameters.Append(cmd.CreateParameter("STATUS", DataTypeEnum.adNumeric, ParameterDirectionEnum.adParamInput, 50, (int)Enums.StatusType.Disabled));
                 cmd.Parameters[param].NumericScale = 0; cmd.Parameters[param].Precision = 1; param++;
                 cmd.Parameters.Append(cmd.CreateParameter("VUNAME_MOD", DataTypeEnum.adWChar, ParameterDirectionEnum.adParamInput, 8, "$SYSTEM$")); param++;
                 cmd.Parameters.Append(cmd.CreateParameter("FULLVUNAME_MOD", DataTypeEnum.adVarWChar, ParameterDirectionEnum.adParamInput, 128, p_oLoggedUser.Code)); param++;

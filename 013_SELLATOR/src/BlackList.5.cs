@@ -96,7 +96,7 @@ namespace SELLATOR
 										l_oCmd.CommandText += ",BENEF_NUMTVA";
 								// For numeric fields, -1 means "not set" and the column is left
 								// out of the insert.
-								if(p_oIdentity.BENEF_ID_OTHER_TYPE != -1)
+								if(p_oIdentity.BENEF_ID_OTHER_TYPE != (int)Enums.IdentityType.Undefined)
 									l_oCmd.CommandText += ",BENEF_ID_OTHER_TYPE";
 								if(p_oIdentity.BENEF_ID_OTHER != null)
 										l_oCmd.CommandText += ",BENEF_ID_OTHER";
@@ -112,7 +112,7 @@ namespace SELLATOR
 										l_oCmd.CommandText += ",BENEF_BANK_COUNTRY";
 								if(p_oIdentity.BENEF_BANK_RAISOC != null)
 										l_oCmd.CommandText += ",BENEF_BANK_RAISOC";
-								if(p_oIdentity.BENEF_RIB_TYPE != -1)
+								if(p_oIdentity.BENEF_RIB_TYPE != (int)Enums.BenefRibType.Undefined)
 										l_oCmd.CommandText += ",BENEF_RIB_TYPE";
 								if(p_oIdentity.BENEF_RIB_IBANCOUNTRY != null)
 										l_oCmd.CommandText += ",BENEF_RIB_IBANCOUNTRY";
@@ -140,7 +140,7 @@ namespace SELLATOR
 										l_oCmd.CommandText += ",?";
 								if(p_oIdentity.BENEF_NUMTVA != null)
 										l_oCmd.CommandText += ",?";
-								if(p_oIdentity.BENEF_ID_OTHER_TYPE != -1)
+								if(p_oIdentity.BENEF_ID_OTHER_TYPE != (int)Enums.IdentityType.Undefined)
 								  l_oCmd.CommandText += ",?";
 								if(p_oIdentity.BENEF_ID_OTHER != null)
 										l_oCmd.CommandText += ",?";
@@ -156,7 +156,7 @@ namespace SELLATOR
 										l_oCmd.CommandText += ",?";
 								if(p_oIdentity.BENEF_BANK_RAISOC != null)
 										l_oCmd.CommandText += ",?";
-								if(p_oIdentity.BENEF_RIB_TYPE != -1)
+								if(p_oIdentity.BENEF_RIB_TYPE != (int)Enums.BenefRibType.Undefined)
 										l_oCmd.CommandText += ",?";
 								if(p_oIdentity.BENEF_RIB_IBANCOUNTRY != null)
 									l_oCmd.CommandText += ",?";
@@ -187,7 +187,7 @@ namespace SELLATOR
 
 								// A true ActivateBlacklist gives STATUS 0, and false gives STATUS
 								// 1. This is where a new entry starts either active or pending.
-								l_oCmd.Parameters.Append(l_oCmd.CreateParameter("STATUS", DataTypeEnum.adNumeric, ParameterDirectionEnum.adParamInput, 50, l_oPolicyWeb.ActivateBlacklist ? 0 : 1));
+								l_oCmd.Parameters.Append(l_oCmd.CreateParameter("STATUS", DataTypeEnum.adNumeric, ParameterDirectionEnum.adParamInput, 50, l_oPolicyWeb.ActivateBlacklist ? (int)Enums.StatusType.Disabled : (int)Enums.StatusType.Enabled));
 								l_oCmd.Parameters[l_iNb].NumericScale = 0;
 								l_oCmd.Parameters[l_iNb].Precision = 1;
 								l_iNb++;
@@ -257,7 +257,7 @@ namespace SELLATOR
 										l_iNb++;
 								}
 
-								if(p_oIdentity.BENEF_ID_OTHER_TYPE != -1)
+								if(p_oIdentity.BENEF_ID_OTHER_TYPE != (int)Enums.IdentityType.Undefined)
 								{
 										// Precision 5 here, unlike the precision of 1 used for the
 										// other single-digit numeric codes.
@@ -312,7 +312,7 @@ namespace SELLATOR
 										l_iNb++;
 								}
 
-								if(p_oIdentity.BENEF_RIB_TYPE != -1)
+								if(p_oIdentity.BENEF_RIB_TYPE != (int)Enums.BenefRibType.Undefined)
 								{
 										l_oCmd.Parameters.Append(l_oCmd.CreateParameter("BENEF_RIB_TYPE", DataTypeEnum.adNumeric, ParameterDirectionEnum.adParamInput, 50, p_oIdentity.BENEF_RIB_TYPE));
 										l_oCmd.Parameters[l_iNb].NumericScale = 0;
@@ -367,7 +367,7 @@ namespace SELLATOR
 												l_oCmdAccount.CommandText += ",BENEF_BANK_COUNTRY";
 										if(l_oIdentityAccounts[i].BENEF_BANK_RAISOC != null)
 												l_oCmdAccount.CommandText += ",BENEF_BANK_RAISOC";
-										if(l_oIdentityAccounts[i].BENEF_RIB_TYPE != -1)
+										if(l_oIdentityAccounts[i].BENEF_RIB_TYPE != (int)Enums.BenefRibType.Undefined)
 												l_oCmdAccount.CommandText += ",BENEF_RIB_TYPE";
 										if(l_oIdentityAccounts[i].BENEF_IBAN_COUNTRY != null)
 												l_oCmdAccount.CommandText += ",BENEF_IBAN_COUNTRY";
@@ -380,7 +380,7 @@ namespace SELLATOR
 												l_oCmdAccount.CommandText += ",?";
 										if(l_oIdentityAccounts[i].BENEF_BANK_RAISOC != null)
 												l_oCmdAccount.CommandText += ",?";
-										if(l_oIdentityAccounts[i].BENEF_RIB_TYPE != -1)
+										if(l_oIdentityAccounts[i].BENEF_RIB_TYPE != (int)Enums.BenefRibType.Undefined)
 												l_oCmdAccount.CommandText += ",?";
 										if(l_oIdentityAccounts[i].BENEF_IBAN_COUNTRY != null)
 												l_oCmdAccount.CommandText += ",?";
@@ -412,7 +412,7 @@ namespace SELLATOR
 												l_oCmdAccount.Parameters.Append(l_oCmdAccount.CreateParameter("BENEF_BANK_RAISOC", DataTypeEnum.adVarWChar, ParameterDirectionEnum.adParamInput, 140, l_oIdentityAccounts[i].BENEF_BANK_RAISOC));
 												l_iNb++;
 										}
-										if(l_oIdentityAccounts[i].BENEF_RIB_TYPE != -1)
+										if(l_oIdentityAccounts[i].BENEF_RIB_TYPE != (int)Enums.BenefRibType.Undefined)
 										{
 												l_oCmdAccount.Parameters.Append(l_oCmdAccount.CreateParameter("BENEF_RIB_TYPE", DataTypeEnum.adNumeric, ParameterDirectionEnum.adParamInput, 50, l_oIdentityAccounts[i].BENEF_RIB_TYPE));
 												l_oCmdAccount.Parameters[l_iNb].NumericScale = 0;

@@ -34,7 +34,7 @@ namespace SELLATOR
 
                 //STATUS
                 command.Parameters.Append(
-                    command.CreateParameter("STATUS", DataTypeEnum.adNumeric, ParameterDirectionEnum.adParamInput, 50, (object)0));
+                    command.CreateParameter("STATUS", DataTypeEnum.adNumeric, ParameterDirectionEnum.adParamInput, 50, (int)Enums.StatusType.Disabled));
                 // Scale 0 and precision 1 limit the parameter to a single digit, enough for the 0
                 // status it binds.
                 command.Parameters[parameterIndex].NumericScale = 0;

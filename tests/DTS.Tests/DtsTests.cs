@@ -12,7 +12,7 @@ using Xunit;
 namespace DTS.Tests
 {
     /// <summary>
-    /// The jobs of the DTS server (issue 13) against one started server, signed in as XRT (administrator of WG1).
+    /// The jobs of the DTS server against one started server, signed in as XRT (administrator of WG1).
     /// </summary>
     public class DtsTests : IClassFixture<DtsHost>
     {

@@ -14,7 +14,7 @@ namespace SCAS.Tests
     }
 
     /// <summary>
-    /// The jobs of the SCAS server (issue 10) against one started server and its test data
+    /// The jobs of the SCAS server against one started server and its test data
     /// (scripts/data/scas: WG1 users XRT, ALICE, EXPIRED; WG2 user BOB; federation WG1 -> WG2).
     /// </summary>
     public class AuthTests : IClassFixture<AuthFixture>

@@ -10,7 +10,7 @@ using Xunit;
 namespace SCPS.Tests
 {
     /// <summary>
-    /// The jobs of the SCPS server (issue 11) against one started server, signed in as XRT (administrator) or ALICE
+    /// The jobs of the SCPS server against one started server, signed in as XRT (administrator) or ALICE
     /// (the second pair of eyes) of workgroup WG1.
     /// </summary>
     public class ScpsTests : IClassFixture<ScpsHost>

@@ -8,7 +8,7 @@ namespace ADODB
         adCmdText = 1,
         adCmdStoredProc = 4,
         adCmdUnknown = 8,
-        // The payment part adds it to adCmdText as an execute option (ImplAPRUN.8.vb:392).
+        // The payment part adds it to adCmdText as an execute option (ImplAPRUN.MigrData.vb:392).
         adExecuteNoRecords = 128
     }
     #endregion
@@ -20,7 +20,7 @@ namespace ADODB
         adExecuteNoRecords = 128
     }
 
-    // Name the payment part gives the execute option (ImplCONSTITUTE.11.vb:264).
+    // Name the payment part gives the execute option (ImplCONSTITUTE.PayFileVintChq.vb:264).
     public enum CommandExecuteOptionsEnum
     {
         adExecuteNoRecords = 128
@@ -80,7 +80,7 @@ namespace ADODB
         adXactReadUncommitted = 256
     }
 
-    // Imported by ImplIMP.11.vb; no member is named.
+    // Imported by ImplIMP.CtrlIVts.vb; no member is named.
     public enum ConnectModeEnum
     {
     }
@@ -92,7 +92,7 @@ namespace ADODB
         adOpenStatic = 3
     }
 
-    // Imported by ImplIMP.11.vb; no member is named.
+    // Imported by ImplIMP.CtrlIVts.vb; no member is named.
     public enum LockTypeEnum
     {
     }

@@ -898,7 +898,7 @@ CREATE TABLE DTSREPORTDATA (
 
 -- DTSCANRUNRPT(RPTID): 1 when the report / export / purge definition is due now (004 StmtTasks.CreateRptJobStmt
 -- queues a DTSSTMTRPTJOB for it), else 0. Its schedule is in DTSREPORTDATA (REPORTSTMT / EXPORTSTMT / DELETESTMT,
--- 004 BKSTMT.3.cs, BKSTMT.5.cs, BKSTMT.ExportingSetup.svc.cs): EXECDATEFROM first day; EXECTIME (exports) time of day from
+-- 004 BKSTMT.ReportingSetup.cs, BKSTMT.DeleteSetup.cs, BKSTMT.ExportingSetup.svc.cs): EXECDATEFROM first day; EXECTIME (exports) time of day from
 -- which it runs; EXECDATETO 0 no end, 1 until EXECDATETODATE, 2 for EXECDATETONB runs; PERIODTYPE 1 daily
 -- (PERIODDAY 1 every day, 0 every PERIODDAYNB days), 2 weekly (every PERIODWEEKNB weeks on the days
 -- PERIODWEEKMONDAY..SUNDAY = 1), else monthly (PERIODMONTH 0: day PERIODMONTHNUMDAY every PERIODMONTHNUMNB months;

@@ -45,7 +45,7 @@ namespace TorsaTo
         #region Properties
         /// <summary>
         /// Folder of the files of a work (inputs "&lt;idreq&gt;_file.&lt;ext&gt;", outputs named from the request id).
-        /// It ends with a backslash: the callers cut the output paths at their last backslash (DTS.2.cs).
+        /// It ends with a backslash: the callers cut the output paths at their last backslash (DTS.ApifmtWorks.cs).
         /// </summary>
         public string FileLocation
         {

@@ -1,4 +1,4 @@
--- Anti-fraud bank files (004 AfTasks, 002 ImplMANAGEFILE): the transactions of a bank file taken into the link file
+-- Anti-fraud bank files (TorsaTo AfTasks, ZALDALIN ImplMANAGEFILE): the transactions of a bank file taken into the link file
 -- made without them (GenLinkFile), read by the manage-file lists and purged with their file (AfTasks.DeleteBankFile).
 -- (DTSAFBANKFILE and the other DTSAF* tables are in dts.sql.)
 CREATE TABLE DTSAFBANKFILEREJ (

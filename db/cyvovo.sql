@@ -1,4 +1,4 @@
--- Afterbanks connector settings and subscriptions (001_CYVOVO).
+-- Afterbanks connector settings and subscriptions (CYVOVO).
 CREATE TABLE CYVOVOCONFIG (
   PROVIDER VARCHAR(50) NOT NULL PRIMARY KEY,
   VPNAME CHAR(128),

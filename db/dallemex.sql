@@ -1,4 +1,4 @@
--- Bank statements (010_DALLEMEX): imported statements, intraday reports, operation notifications and payment status
+-- Bank statements (DALLEMEX): imported statements, intraday reports, operation notifications and payment status
 -- messages with their entries, details, charges and interests; per-user display options; the import and
 -- report/export/purge job queues; report/export/purge definitions; account groups; and the referential tables of
 -- accounts, agencies and partners it shares with the payment part. The columns of the imported objects are the
@@ -757,7 +757,7 @@ CREATE TABLE DTSACCTSTATUS_TRANSACTIONS (
   CREDITORAGENTBIC VARCHAR(50)
 );
 
--- The purges (004 StmtTasks.DeleteStmtAndRpt, IMPSTMT.RunRptExpStmt 201-204) and the replace mode of the import delete
+-- The purges (TorsaTo StmtTasks.DeleteStmtAndRpt, IMPSTMT.RunRptExpStmt 201-204) and the replace mode of the import delete
 -- the statements, reports, notifications and status messages only: what hangs on them goes with them.
 ALTER TABLE DTSACCTSTMT_ENTRY ADD FOREIGN KEY (IDSTMT) REFERENCES DTSACCTSTMT_STATEMENT (IDSTMT) ON DELETE CASCADE;
 
@@ -812,7 +812,7 @@ CREATE TABLE DTSACCTNTF_USERPREF (USER_CODE VARCHAR(50) NOT NULL, OPTNAME VARCHA
 
 CREATE TABLE DTSACCTSTATUS_USERPREF (USER_CODE VARCHAR(50) NOT NULL, OPTNAME VARCHAR(100) NOT NULL, OPTVALUE TEXT);
 
--- statement import jobs (IMPSTMT.RecordJob / FollowJob, 004 StmtTasks)
+-- statement import jobs (IMPSTMT.RecordJob / FollowJob, TorsaTo StmtTasks)
 CREATE TABLE DTSSTMTJOB (
   IDJOB VARCHAR(64) NOT NULL PRIMARY KEY,
   JOBSTATUS INT,
@@ -855,7 +855,7 @@ CREATE TABLE DTSSTMTIMPRPT (
   CREADATE DATETIME
 );
 
--- scheduled report / export / purge runs (IMPSTMT.RunRptExpStmt, 004 StmtTasks)
+-- scheduled report / export / purge runs (IMPSTMT.RunRptExpStmt, TorsaTo StmtTasks)
 CREATE TABLE DTSSTMTRPTJOB (
   IDJOB VARCHAR(64) NOT NULL PRIMARY KEY,
   RPTID BIGINT,
@@ -896,9 +896,9 @@ CREATE TABLE DTSREPORTDATA (
   TVARCHAR VARCHAR(255)
 );
 
--- DTSCANRUNRPT(RPTID): 1 when the report / export / purge definition is due now (004 StmtTasks.CreateRptJobStmt
+-- DTSCANRUNRPT(RPTID): 1 when the report / export / purge definition is due now (TorsaTo StmtTasks.CreateRptJobStmt
 -- queues a DTSSTMTRPTJOB for it), else 0. Its schedule is in DTSREPORTDATA (REPORTSTMT / EXPORTSTMT / DELETESTMT,
--- 004 BKSTMT.ReportingSetup.cs, BKSTMT.DeleteSetup.cs, BKSTMT.ExportingSetup.svc.cs): EXECDATEFROM first day; EXECTIME (exports) time of day from
+-- TorsaTo BKSTMT.ReportingSetup.cs, BKSTMT.DeleteSetup.cs, BKSTMT.ExportingSetup.svc.cs): EXECDATEFROM first day; EXECTIME (exports) time of day from
 -- which it runs; EXECDATETO 0 no end, 1 until EXECDATETODATE, 2 for EXECDATETONB runs; PERIODTYPE 1 daily
 -- (PERIODDAY 1 every day, 0 every PERIODDAYNB days), 2 weekly (every PERIODWEEKNB weeks on the days
 -- PERIODWEEKMONDAY..SUNDAY = 1), else monthly (PERIODMONTH 0: day PERIODMONTHNUMDAY every PERIODMONTHNUMNB months;

@@ -1,4 +1,4 @@
--- DTS server (004_TorsaTo): the tables its services and workers read and write themselves.
+-- DTS server (TorsaTo): the tables its services and workers read and write themselves.
 -- (DTSPAYPARTIES, DTSPAYCPTE..., the statement tables and DTSREPORT are in dallemex.sql, UM_* in umapi.sql,
 -- FMT* in fmt.sql.)
 

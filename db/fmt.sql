@@ -91,7 +91,7 @@ INSERT INTO FMTPROJECT (ID, PRODUCTID, NAME, DESCRIPTION, FAMILYID, FORMATID) VA
 INSERT INTO FMTWORK (ID, PROJECTID, NAME, DESCRIPTION) VALUES (301, 301, 'DEMAT', 'DEMAT'), (302, 301, 'DelRejet', 'DelRejet');
 
 -- The same format under product DTS (ZALDALIN MANAGEFILE): the printed edition of a bank file (PayManageFileEdition),
--- the work that 003_TorsaToService/config/dts_editions.xml names for the format, EDITION, and DelRejet, the link file
+-- the work that TorsaTo.Service/config/dts_editions.xml names for the format, EDITION, and DelRejet, the link file
 -- of the transfers whose execution date was changed, one run per date (PayManageGenLinkFile).
 INSERT INTO FMTPROJECT (ID, PRODUCTID, NAME, DESCRIPTION, FAMILYID, FORMATID) VALUES (302, 2, 'VIR_160', 'VIR_160', 3, 6);
 INSERT INTO FMTWORK (ID, PROJECTID, NAME, DESCRIPTION) VALUES (303, 302, 'EDITION', 'EDITION'), (304, 302, 'DelRejet', 'DelRejet');

@@ -1,4 +1,4 @@
--- Anti-fraud black list (013_SELLATOR) and the risk transactions of the control procedures.
+-- Anti-fraud black list (SELLATOR) and the risk transactions of the control procedures.
 -- 'NA' marks an unset collective id or name: the entries of the other kind leave them out.
 CREATE TABLE DTSAFBLACKLISTBENEF (
   ELMNTID BIGINT NOT NULL AUTO_INCREMENT PRIMARY KEY,

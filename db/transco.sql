@@ -1,7 +1,7 @@
 -- Transcoding tables kept by the stand-in stubs/TranscodageLib (CTranscodage): a table, its input (SENS 1) and
 -- output (SENS 0) columns numbered from 1, and its correspondences. INPUT and OUTPUT hold the column values joined
--- with '|' in column order (as 010_DALLEMEX reads them directly). Lengths: name 20, description 50, input 255,
--- output 2000 (009 Transco.svc.cs).
+-- with '|' in column order (as DALLEMEX reads them directly). Lengths: name 20, description 50, input 255,
+-- output 2000 (Sage.SCPSServer Transco.svc.cs).
 CREATE TABLE XC_TABLES (
   ID_TABLE       INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
   NOM            VARCHAR(20) NOT NULL UNIQUE,

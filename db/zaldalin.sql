@@ -1,4 +1,4 @@
--- Payments library (002_ZALDALIN): the tables of its "bare" family (ENTITE, MANDAT, VIR_RECCUR ...) that its list, recurrence
+-- Payments library (ZALDALIN): the tables of its "bare" family (ENTITE, MANDAT, VIR_RECCUR ...) that its list, recurrence
 -- and settings jobs read and write, and the settings tables its helpers (TOOLS) read: profile variables, list
 -- options, entity modules, notifications, base URLs, the BIC directory, filters, export models and distribution
 -- schemas. The DTSPAY* / DTSAF* tables of the DTS server are in dts.sql, DTSPAYPARTIES / DTSPAYCPTE in dallemex.sql,

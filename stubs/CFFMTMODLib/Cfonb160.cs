@@ -2,12 +2,12 @@
 // in the CFONB 160 transfer format (project VIR_160): records of 160 characters, per remittance one sender record "03"
 // (date DDMMY, payer's name, currency, branch, account and bank codes), its payee records "06" (reference, name, bank
 // name, balance-of-payments code, branch, account, amount in cents, label, bank code) and a total record "08".
-//   DEMAT (004 AfTasks) reads the transactions: {"Transaction":[{…}]}, one object per "06" record whose properties are
+//   DEMAT (TorsaTo AfTasks) reads the transactions: {"Transaction":[{…}]}, one object per "06" record whose properties are
 //     the columns of DTSAFBANKFILECP: HPNUM (rank of the remittance), POSITION (rank in the remittance), CTL_REF_TRANS,
 //     CTL_CPTDEBIT, CTL_DEVISE, CTL_MONTANT, CTL_EXEC_DATE (yyyy-MM-dd), CTL_URGENT, DEBTOR_NAME, DEBTOR_ACCOUNT,
 //     CREDITOR_NAME, CREDITOR_ACCOUNT, CTL_CPTCREDIT, CREDITOR_BANK_NAME, CREDITOR_MOTIF, CREDITOR_BANK_COUNTRY,
 //     MOTIF_ECO, LOCALACCOUNTID; an account is bank code + branch code + account number.
-//   DelRejet (002 MANAGEFILE GenLinkFile) writes the link file: the transfers listed in the /AFMODIF file (a header
+//   DelRejet (ZALDALIN MANAGEFILE GenLinkFile) writes the link file: the transfers listed in the /AFMODIF file (a header
 //     line, then one row "HPNUM";"POSITION";"DATEOPE";… per transfer, DATEOPE ddMMyyyy when the date was changed) with
 //     the sender records (date changed) and totals of their remittances.
 //   The payment file of the profile VIR_160 (PayFileWork) is written in this format: a remittance per remittance id,

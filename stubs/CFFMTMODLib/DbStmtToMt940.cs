@@ -1,5 +1,5 @@
 // Stand-in for the format conversion / printing engine (COM library CFFMTMODLib): the work
-// DTS/MT940/DBDTSACCTSTMT_TO_MT940, which the statement export of 010's IMPSTMT.RunRptExpStmt (type 101, format 21)
+// DTS/MT940/DBDTSACCTSTMT_TO_MT940, which the statement export of DALLEMEX's IMPSTMT.RunRptExpStmt (type 101, format 21)
 // runs with the condition " WHERE dtsacctstmt_statement.VPNAME = ... AND ..." and an output file. Each statement the
 // condition selects (DTSACCTSTMT_STATEMENT) is written as one MT940 message with its entries (DTSACCTSTMT_ENTRY):
 // :20: reference, :25: account (IBAN), :28C: statement number, :60F: opening balance, one :61: statement line and

@@ -8,7 +8,7 @@ namespace CFFMTMODLib
     #region FMTWKWorkTypeConstant
     /// <summary>
     /// Bit numbers of the work type flags handed to FMTWorkExecute (callers clear them with their UpdateWorkType
-    /// helper: 002 ImplCONSTITUTE.FileGeneration.vb:152 uses these names where ImplAPRUN.JsonToXml.vb:396 uses the bits 1 and 3).
+    /// helper: ZALDALIN ImplCONSTITUTE.FileGeneration.vb:152 uses these names where ImplAPRUN.JsonToXml.vb:396 uses the bits 1 and 3).
     /// </summary>
     public enum FMTWKWorkTypeConstant
     {

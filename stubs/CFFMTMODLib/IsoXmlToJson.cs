@@ -1,6 +1,6 @@
 // Stand-in for the format conversion / printing engine (COM library CFFMTMODLib): the works
 // DTS/XML_CAMT053/CAMT053_2_NEXTBKMVT, DTS/XML_CAMT054/CAMT054_2_NEXTBKMVT and DTS/XMLB2C/PAIN002_2_NEXTBKMVT, which
-// turn a bank's ISO 20022 XML file into the JSON that 010's importer reads (IMPSTMT2, IMPSTMT.9, IMPSTMT.8): one output
+// turn a bank's ISO 20022 XML file into the JSON that DALLEMEX's importer reads (IMPSTMT.JsonToDatabaseStatement, .JsonToDatabaseNotification, .JsonToDatabaseStatus): one output
 // "<output>.0", "<output>.1", … per statement (Stmt), notification (Ntfctn) or status message (CstmrPmtStsRpt) of the
 // input, holding {"Statement":[{…, "Entry":[{…, "Charges":[…], "Interest":[…], "EntryDetails":[…]}]}]},
 // {"Notification":[{…, "Entry":[…]}]} or {"Message":[{…, "OriginalPaymentInformationAndStatus":[{…,

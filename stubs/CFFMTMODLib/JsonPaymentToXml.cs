@@ -1,9 +1,9 @@
 // Stand-in for the format conversion / printing engine (COM library CFFMTMODLib): the work
-// RALMEDEX/DTSPAY/JSONPYSXA_TO_XMLPYDTS, which turns the JSON payment request stored by 004's PayPostTrn
+// RALMEDEX/DTSPAY/JSONPYSXA_TO_XMLPYDTS, which turns the JSON payment request stored by TorsaTo's PayPostTrn
 // ({"Transaction":[{TransactionType, IssuingAgentBIC, DebtorAgentBIC, InitiatingParty*, Debtor*, Beneficiary*,
 // Creditor* (CreditorCode: the payee's code), TransactionAmount, TransactionAmountDecimalNb, TransactionTransfertCurrency, TransactionReference,
 // TransactionExecutionDate (ddMMyyyy), TransactionReason, TransactionIntraCompanyIndicator,
-// TransactionUrgentIndicator}]}) into the payment_list XML that 002's APRUN.SplitXmlFile and IMP.RecordFromXmlFile
+// TransactionUrgentIndicator}]}) into the payment_list XML that ZALDALIN's APRUN.SplitXmlFile and IMP.RecordFromXmlFile
 // read (//payment_list/payment/general/type, general/transaction_category, parties/..., transfer/...,
 // instructions/...). One <payment> per transaction; an element is written only when its value is not empty; an IBAN
 // account (AcctType 1) is written in its parts (bank country, IBAN key, BBAN).

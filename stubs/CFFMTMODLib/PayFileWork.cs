@@ -1,5 +1,5 @@
 // Stand-in for the format conversion / printing engine (COM library CFFMTMODLib): the payment file works that
-// 002's CONSTITUTE.GeneratePayFile runs per payment type.
+// ZALDALIN's CONSTITUTE.GeneratePayFile runs per payment type.
 //   - DTS/DTSPAY/DB_TO_PAYFILE_<type> (DOM, INT: treasury; VDOM, VINT, PREL), the intermediate file: arguments
 //     (connection, intermediate file, issuing bank, entity, parties, profile id, format code, regime, same execution
 //     date, same currency, remittance id, debit type, random, connection type, pay mode); it writes the transactions

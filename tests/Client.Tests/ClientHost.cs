@@ -10,7 +10,7 @@ namespace Client.Tests
     /// <summary>
     /// The servers the client calls, started once for the tests in a run folder of their own (own database port and
     /// HTTP ports): SCAS and SCPS with the start data of scripts/data/scas plus scripts/data/client.sql, DTS when scripts/dts and its build
-    /// ($DTS_BIN or 003's bin/Debug) are there. The
+    /// ($DTS_BIN or TorsaTo.Service's bin/Debug) are there. The
     /// data links get the workgroup UNICODE of the tester (scripts/tester does the same); the client's
     /// Sage.fcs.client.dll.config beside the test assembly is pointed at these servers; an Xvfb display is started
     /// for the dialogs when DISPLAY is not set. Everything is stopped on Dispose.
@@ -30,7 +30,7 @@ namespace Client.Tests
             int l_iScps = TestEnv.FreePort();
             int l_iDts = TestEnv.FreePort();
             Run = Path.Combine(Path.GetTempPath(), "client-tests-" + Guid.NewGuid().ToString("N").Substring(0, 8));
-            string l_strDtsBin = Environment.GetEnvironmentVariable("DTS_BIN") ?? Path.Combine(TestEnv.Root, "003_TorsaToService", "bin", "Debug");
+            string l_strDtsBin = Environment.GetEnvironmentVariable("DTS_BIN") ?? Path.Combine(TestEnv.Root, "TorsaTo.Service", "bin", "Debug");
             HasDts = File.Exists(Path.Combine(TestEnv.Root, "scripts", "dts")) && File.Exists(Path.Combine(l_strDtsBin, "Sage.SCDTSServer.Service.exe"));
             ScasUrl = "http://127.0.0.1:" + l_iScas + "/SCAS";
             ScpsUrl = "http://127.0.0.1:" + l_iScps + "/SCPS";

@@ -235,7 +235,7 @@ namespace Client.Tests
         [Fact]
         public void ProductList_HasDts()
         {
-            Assert.True(m_oHost.HasDts, "the DTS server (scripts/dts, 003 build) is missing");
+            Assert.True(m_oHost.HasDts, "the DTS server (scripts/dts, TorsaTo.Service build) is missing");
             var l_oRep = (Sage.fcs.client.Public.ApifmtProductListRep)m_SignedIn().ProductList();
             var l_oProduct = l_oRep.products.Single(p => p.code == "DTS");
             Assert.Equal(m_oHost.Sql("SELECT COUNT(*) FROM FMTPROJECT P, FMTPRODUCT D WHERE P.PRODUCTID = D.ID AND D.NAME = 'DTS'").Trim(), l_oProduct.nbrproject.ToString());
@@ -244,7 +244,7 @@ namespace Client.Tests
         [Fact]
         public void FamilyList_HasTheFamily()
         {
-            Assert.True(m_oHost.HasDts, "the DTS server (scripts/dts, 003 build) is missing");
+            Assert.True(m_oHost.HasDts, "the DTS server (scripts/dts, TorsaTo.Service build) is missing");
             var l_oRep = (Sage.fcs.client.Public.ApifmtFamilyListRep)m_SignedIn().FamilyList();
             Assert.Contains(l_oRep.families, f => f.id == 1 && f.code == "SCT");
         }
@@ -252,7 +252,7 @@ namespace Client.Tests
         [Fact]
         public void FormatList_HasTheFormat()
         {
-            Assert.True(m_oHost.HasDts, "the DTS server (scripts/dts, 003 build) is missing");
+            Assert.True(m_oHost.HasDts, "the DTS server (scripts/dts, TorsaTo.Service build) is missing");
             var l_oRep = (Sage.fcs.client.Public.ApifmtFormatListRep)m_SignedIn().FormatList();
             Assert.Contains(l_oRep.formats, f => f.id == 1 && f.code == "PAIN001");
         }
@@ -260,7 +260,7 @@ namespace Client.Tests
         [Fact]
         public void ProjectList_OfDts()
         {
-            Assert.True(m_oHost.HasDts, "the DTS server (scripts/dts, 003 build) is missing");
+            Assert.True(m_oHost.HasDts, "the DTS server (scripts/dts, TorsaTo.Service build) is missing");
             ProjectListReq l_oReq = new ProjectListReq();
             l_oReq.product = "DTS";
             var l_oRep = (Sage.fcs.client.Public.ProjectListRep)m_SignedIn().ProjectList(l_oReq);
@@ -272,7 +272,7 @@ namespace Client.Tests
         [Fact]
         public void WorkList_OfSctdom()
         {
-            Assert.True(m_oHost.HasDts, "the DTS server (scripts/dts, 003 build) is missing");
+            Assert.True(m_oHost.HasDts, "the DTS server (scripts/dts, TorsaTo.Service build) is missing");
             WorkListReq l_oReq = new WorkListReq();
             l_oReq.product = "DTS";
             l_oReq.project = "SCTDOM";
@@ -285,7 +285,7 @@ namespace Client.Tests
         [Fact]
         public void ApifmtConsole_BehindItsCheck_WritesEachModesOutputs()
         {
-            Assert.True(m_oHost.HasDts, "the DTS server (scripts/dts, 003 build) is missing");
+            Assert.True(m_oHost.HasDts, "the DTS server (scripts/dts, TorsaTo.Service build) is missing");
             string l_strDir = Directory.CreateDirectory(Path.Combine(m_oHost.Run, "apifmt")).FullName + "/";
             File.WriteAllText(l_strDir + "in.txt", "0001 ACME 1200.00 EUR\r\n");
 
@@ -320,7 +320,7 @@ namespace Client.Tests
         [Fact]
         public void ServersOfOneRunFolder_AnswerTogether()
         {
-            Assert.True(m_oHost.HasDts, "the DTS server (scripts/dts, 003 build) is missing");
+            Assert.True(m_oHost.HasDts, "the DTS server (scripts/dts, TorsaTo.Service build) is missing");
             TestHttp.Login(m_oHost.ScasUrl + "/Auth", "WG2", "XRT", "xrt-pwd");
             Assert.False(String.IsNullOrEmpty((string)TestHttp.Send("POST", m_oHost.ScpsUrl + "/SCPSHome/productversions", "{}", "application/json").Json["xcs"]));
             Assert.Equal(0, TestHttp.Error(TestHttp.Post(m_oHost.DtsUrl + "/DTSPAY/payjoblist", new { }, TestHttp.Login(m_oHost.ScasUrl + "/Auth", "WG1", "XRT", "xrt-pwd"))));

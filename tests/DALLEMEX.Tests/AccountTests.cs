@@ -4,7 +4,7 @@ using System.IO;
 using DALLEMEX;
 using Xunit;
 
-/// <summary>BKACCOUNT jobs (004 BKSTMT.svc.cs, BKSTMT.Accounts.svc.cs, BKSTMT.RightsDeleteActivation.cs) on an imported statement.</summary>
+/// <summary>BKACCOUNT jobs (TorsaTo BKSTMT.svc.cs, BKSTMT.Accounts.svc.cs, BKSTMT.RightsDeleteActivation.cs) on an imported statement.</summary>
 public class AccountTests : StmtTestBase
 {
     public AccountTests()

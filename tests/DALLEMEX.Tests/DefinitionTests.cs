@@ -6,7 +6,7 @@ using DALLEMEX;
 using Xunit;
 
 /// <summary>
-/// BKREPORT, BKEXPORT, BKDELETE and BKGROUP jobs (004 BKSTMT.ReportingSetup.cs, BKSTMT.ExportingSetup.svc.cs, BKSTMT.DeleteSetup.cs, BKSTMT.ReportFilesGroups.cs), the
+/// BKREPORT, BKEXPORT, BKDELETE and BKGROUP jobs (TorsaTo BKSTMT.ReportingSetup.cs, BKSTMT.ExportingSetup.svc.cs, BKSTMT.DeleteSetup.cs, BKSTMT.ReportFilesGroups.cs), the
 /// import follow-up and report loading (BKSTMT.svc.cs, StmtTasks) and the scheduled runs (StmtTasks.ExecRptJobStmt).
 /// </summary>
 public class DefinitionTests : StmtTestBase

@@ -4,7 +4,7 @@ using System.IO;
 using DALLEMEX;
 using Xunit;
 
-/// <summary>BKINTRADAY, BKOPERATION and BKSTATUS jobs (004 BKSTMT.cs, BKSTMT.OperationDetailsStatus.cs) on imported files.</summary>
+/// <summary>BKINTRADAY, BKOPERATION and BKSTATUS jobs (TorsaTo BKSTMT.cs, BKSTMT.OperationDetailsStatus.cs) on imported files.</summary>
 public class IntradayOperationStatusTests : StmtTestBase
 {
     [Fact]

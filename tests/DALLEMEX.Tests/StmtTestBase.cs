@@ -7,7 +7,7 @@ using UMAPILib;
 
 /// <summary>
 /// What the DALLEMEX tests share: the test database (tests/run), a clean set of statement tables, the signed-in user
-/// of workgroup WG1 and the import chain as 004's StmtTasks runs it.
+/// of workgroup WG1 and the import chain as TorsaTo's StmtTasks runs it.
 /// </summary>
 public abstract class StmtTestBase
 {
@@ -31,10 +31,10 @@ public abstract class StmtTestBase
         return new UMAPIUser { Code = p_strCode, Workgroup = TestEnv.Workgroup, Lang = "09" };
     }
 
-    /// <summary>Widget definitions as 004 loads them (003_TorsaToService/config); the tests use the SELFWORKING profile.</summary>
+    /// <summary>Widget definitions as TorsaTo loads them (TorsaTo.Service/config); the tests use the SELFWORKING profile.</summary>
     protected static XPathNavigator Widgets()
     {
-        return new XPathDocument(Path.Combine(TestEnv.Root, "003_TorsaToService", "config", "dts_profilswidget.xml")).CreateNavigator();
+        return new XPathDocument(Path.Combine(TestEnv.Root, "TorsaTo.Service", "config", "dts_profilswidget.xml")).CreateNavigator();
     }
 
     /// <summary>

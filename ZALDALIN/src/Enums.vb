@@ -1,7 +1,7 @@
 ' Types de base de donnees (Dsn_FiType) : 1 SQL Server, 2 Oracle (et MariaDB), 3 MySQL.
 
 ''' <summary>
-''' Database type as 004 sets it on the objects it creates (DsnFiType).
+''' Database type as TorsaTo sets it on the objects it creates (DsnFiType).
 ''' </summary>
 Public Enum DsnType As Short
     Otherwise = 1

@@ -59,7 +59,10 @@ Public Class BASE
         MyBase.New()
         TIMEOUT = m_iDbTo * 1000
         If (g_Semaphore Is Nothing) Then
-            g_Semaphore = New Semaphore(1, 1)
+            Dim objSemaphore As New Semaphore(1, 1)
+            If Not (Interlocked.CompareExchange(g_Semaphore, objSemaphore, Nothing) Is Nothing) Then
+                objSemaphore.Close()
+            End If
         End If
     End Sub
 

@@ -319,7 +319,7 @@ Partial Public Class ImplCONSTITUTE
                         osqlWhere.Append(vidprofil)
                         osqlWhere.Append(" and DTSPAYVIR.BANKEMET=N'")
                         osqlWhere.Append(vbankemet)
-                        osqlWhere.Append("' and DTSPAYCPTE.COMPTE = DTSPAYVIR.ACCT_FROM and DTSPAYBENEF.BENEF_NAME=DTSPAYVIR.PAYE and DTSPAYCPTE.CODEAGENCE=DTSPAYAGENCE.CODEAGENCE and (DTSPAYAGENCE.CODEAGENCE='FR' and DTSPAYBENEF.BENEF_BANK_COUNTRY='FR' and DTSPAYVIR.CURRENCY_AMOUNT='EUR') AND DTSPAYVIR.IDTRSVIR = TABENV.IDTRSVIR")
+                        osqlWhere.Append("' and DTSPAYCPTE.COMPTE = DTSPAYVIR.ACCT_FROM and DTSPAYBENEF.BENEF_NAME=DTSPAYVIR.PAYE and DTSPAYCPTE.CODEAGENCE=DTSPAYAGENCE.CODEAGENCE and (DTSPAYAGENCE.CODEPAYS='FR' and DTSPAYBENEF.BENEF_BANK_COUNTRY='FR' and DTSPAYVIR.CURRENCY_AMOUNT='EUR') AND DTSPAYVIR.IDTRSVIR = TABENV.IDTRSVIR")
                         If String.Compare(stmakeunitremittanceifurgentpayment, "YES") = 0 Then
                             osqlWhere.Append(" and DTSPAYVIR.EXECPRIORIT=0")
                         End If
@@ -346,7 +346,7 @@ Partial Public Class ImplCONSTITUTE
                         ' column satisfies neither. DTSPAYBENEF is joined on BENEF_NAME=PAYE, so a
                         ' transfer with no matching beneficiary is left out of both queries. One
                         ' whose name matches several beneficiary rows comes back once per match.
-                        osqlWhere.Append("' and DTSPAYCPTE.COMPTE=DTSPAYVIR.ACCT_FROM and DTSPAYBENEF.BENEF_NAME=DTSPAYVIR.PAYE and DTSPAYCPTE.CODEAGENCE=DTSPAYAGENCE.CODEAGENCE and not (DTSPAYAGENCE.CODEAGENCE='FR' and DTSPAYBENEF.BENEF_BANK_COUNTRY='FR' and DTSPAYVIR.CURRENCY_AMOUNT='EUR') AND DTSPAYVIR.IDTRSVIR = TABENV.IDTRSVIR ")
+                        osqlWhere.Append("' and DTSPAYCPTE.COMPTE=DTSPAYVIR.ACCT_FROM and DTSPAYBENEF.BENEF_NAME=DTSPAYVIR.PAYE and DTSPAYCPTE.CODEAGENCE=DTSPAYAGENCE.CODEAGENCE and not (DTSPAYAGENCE.CODEPAYS='FR' and DTSPAYBENEF.BENEF_BANK_COUNTRY='FR' and DTSPAYVIR.CURRENCY_AMOUNT='EUR') AND DTSPAYVIR.IDTRSVIR = TABENV.IDTRSVIR ")
                         If String.Compare(stmakeunitremittanceifurgentpayment, "YES") = 0 Then
                             osqlWhere.Append(" and DTSPAYVIR.EXECPRIORIT=0")
                         End If

@@ -114,7 +114,7 @@ Partial Public Class ImplCONSTITUTE
                         ' two sets never share a remittance. A row with a NULL country and EUR
                         ' currency matches neither condition, and neither does a row with no
                         ' matching beneficiary or agency.
-                        sWhere.Append("' and DTSPAYCPTE.COMPTE=DTSPAYVIR.ACCT_FROM and DTSPAYBENEF.BENEF_NAME=DTSPAYVIR.PAYE and DTSPAYCPTE.CODEAGENCE=DTSPAYAGENCE.CODEAGENCE and (DTSPAYAGENCE.CODEAGENCE='FR' and (DTSPAYBENEF.BENEF_BANK_COUNTRY<>'FR' or  DTSPAYVIR.CURRENCY_AMOUNT<>'EUR')) AND DTSPAYVIR.IDTRSVIR = TABENV.IDTRSVIR")
+                        sWhere.Append("' and DTSPAYCPTE.COMPTE=DTSPAYVIR.ACCT_FROM and DTSPAYBENEF.BENEF_NAME=DTSPAYVIR.PAYE and DTSPAYCPTE.CODEAGENCE=DTSPAYAGENCE.CODEAGENCE and (DTSPAYAGENCE.CODEPAYS='FR' and (DTSPAYBENEF.BENEF_BANK_COUNTRY<>'FR' or  DTSPAYVIR.CURRENCY_AMOUNT<>'EUR')) AND DTSPAYVIR.IDTRSVIR = TABENV.IDTRSVIR")
                         ' Cas du paiement urgent executé dans une remise spécifique
                         If String.Compare(sBUrgent, "YES") = 0 Then
                             sWhere.Append(" and DTSPAYVIR.EXECPRIORIT=0")
@@ -141,7 +141,7 @@ Partial Public Class ImplCONSTITUTE
                         sWhere.Append(sIDProfil)
                         sWhere.Append(" and DTSPAYVIR.BANKEMET=N'")
                         sWhere.Append(Replace(sEmetteur, "'", "''"))
-                        sWhere.Append("' and DTSPAYCPTE.COMPTE=DTSPAYVIR.ACCT_FROM and DTSPAYBENEF.BENEF_NAME=DTSPAYVIR.PAYE and DTSPAYCPTE.CODEAGENCE=DTSPAYAGENCE.CODEAGENCE and not (DTSPAYAGENCE.CODEAGENCE='FR' and (DTSPAYBENEF.BENEF_BANK_COUNTRY<>'FR' or  DTSPAYVIR.CURRENCY_AMOUNT<>'EUR')) AND DTSPAYVIR.IDTRSVIR = TABENV.IDTRSVIR")
+                        sWhere.Append("' and DTSPAYCPTE.COMPTE=DTSPAYVIR.ACCT_FROM and DTSPAYBENEF.BENEF_NAME=DTSPAYVIR.PAYE and DTSPAYCPTE.CODEAGENCE=DTSPAYAGENCE.CODEAGENCE and not (DTSPAYAGENCE.CODEPAYS='FR' and (DTSPAYBENEF.BENEF_BANK_COUNTRY<>'FR' or  DTSPAYVIR.CURRENCY_AMOUNT<>'EUR')) AND DTSPAYVIR.IDTRSVIR = TABENV.IDTRSVIR")
                         ' Cas du paiement urgent executé dans une remise spécifique
                         If String.Compare(sBUrgent, "YES") = 0 Then
                             sWhere.Append(" and DTSPAYVIR.EXECPRIORIT=0")

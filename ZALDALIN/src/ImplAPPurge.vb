@@ -45,6 +45,7 @@ Public Class ImplAPPURGE
         Dim l_cmdDB As New ADODB.Command
 
         Dim l_lngCpt As Integer
+        Dim l_lngNbAp As Long
 
         Dim l_arrIdGRP() As String
         Dim l_arrIdCAT() As String
@@ -97,6 +98,17 @@ Public Class ImplAPPURGE
             l_cmdDB.Execute()
 
             l_strSQLStringBuilder.Remove(0, l_strSQLStringBuilder.Length)
+
+            ' The links and the task are rewritten only for an AP of the current entity.
+            l_cmdDB.CommandText = "SELECT COUNT(*) FROM AP WHERE IDAP = ? AND VPNAME = ?"
+            l_cmdDB.Parameters.Append(l_cmdDB.CreateParameter("IDAP", ADODB.DataTypeEnum.adInteger, ADODB.ParameterDirectionEnum.adParamInput, 4, CLng(p_arrValues.Item("IDAP").ToString)))
+            l_cmdDB.Parameters.Append(l_cmdDB.CreateParameter("VPNAME", ADODB.DataTypeEnum.adVarWChar, ADODB.ParameterDirectionEnum.adParamInput, 128, Entity_Name))
+            l_lngNbAp = CLng(l_cmdDB.Execute().Fields(0).Value)
+            l_cmdDB.Parameters.Delete("IDAP")
+            l_cmdDB.Parameters.Delete("VPNAME")
+            If l_lngNbAp = 0 Then
+                Throw New Exception("IDAP " & CLng(p_arrValues.Item("IDAP").ToString) & " not found")
+            End If
 
 
             ' Only the link table that matches DATATYPE is cleared and refilled. The test is
@@ -198,7 +210,7 @@ Public Class ImplAPPURGE
             End If
 
             If l_cnDB IsNot Nothing Then
-
+                Call m_ReleaseConnection(l_cnDB, True)
                 l_cnDB = Nothing
             End If
 
@@ -400,7 +412,7 @@ Public Class ImplAPPURGE
             End If
 
             If l_cnDB IsNot Nothing Then
-
+                Call m_ReleaseConnection(l_cnDB, True)
                 l_cnDB = Nothing
             End If
 
@@ -592,7 +604,7 @@ Public Class ImplAPPURGE
             End If
 
             If l_cnDB IsNot Nothing Then
-
+                Call m_ReleaseConnection(l_cnDB, True)
                 l_cnDB = Nothing
             End If
 
@@ -847,6 +859,7 @@ Public Class ImplAPPURGE
 
         Catch e As Exception
             If l_rs IsNot Nothing Then
+                If l_rs.State <> ADODB.ObjectStateEnum.adStateClosed Then l_rs.Close()
                 l_rs = Nothing
             End If
 
@@ -855,7 +868,7 @@ Public Class ImplAPPURGE
             End If
 
             If l_cnDB IsNot Nothing Then
-
+                Call m_ReleaseConnection(l_cnDB, False)
                 l_cnDB = Nothing
             End If
 
@@ -1179,6 +1192,7 @@ Public Class ImplAPPURGE
             End If
 
             If l_cnDB IsNot Nothing Then
+                Call m_ReleaseConnection(l_cnDB, False)
                 l_cnDB = Nothing
             End If
 
@@ -1383,7 +1397,7 @@ Public Class ImplAPPURGE
             End If
 
             If l_cnDB IsNot Nothing Then
-                l_cnDB.RollbackTrans()
+                Call m_ReleaseConnection(l_cnDB, True)
                 l_cnDB = Nothing
             End If
 
@@ -1413,6 +1427,28 @@ Public Class ImplAPPURGE
         l_sbQuery.Append("'")
         Return l_sbQuery.ToString()
     End Function
+
+    ''' ****************************************************************
+    ''' <commdesc>
+    '''     Method which rolls back any open transaction and closes the connection
+    ''' </commdesc>
+    ''' <param name="p_cnDB">connection to release</param>
+    ''' <param name="p_blnRollback">True to roll back a pending transaction first</param>
+    ''' ****************************************************************
+    Private Sub m_ReleaseConnection(ByVal p_cnDB As ADODB.Connection, ByVal p_blnRollback As Boolean)
+        If p_cnDB Is Nothing Then Exit Sub
+        If p_cnDB.State = ADODB.ObjectStateEnum.adStateClosed Then Exit Sub
+        If p_blnRollback Then
+            Try
+                p_cnDB.RollbackTrans()
+            Catch
+            End Try
+        End If
+        Try
+            p_cnDB.Close()
+        Catch
+        End Try
+    End Sub
 
     ''' ****************************************************************
     ''' <commdesc>

@@ -205,10 +205,11 @@ Public Class ImplAPRUN
     Catch e As COMException
       FreeDbContext(oRs, oCommand, oConnection, lTrans)
       s = Nothing
-      ' This one COM error code is swallowed and reported as success (False) without raising.
-      ' The count keeps whatever value it had when the error occurred.
+      ' This one COM error code is not raised. It is reported as a failure (True) and the count
+      ' is reset to zero because the work was rolled back.
       If e.ErrorCode = -2147217871 Then
-        ImplAssoBatchWithAp = False
+        p_iNbOfBatchAsso = 0
+        ImplAssoBatchWithAp = True
         Exit Function
       Else
         ' The stack trace is appended only on the first error, because the flag stays set

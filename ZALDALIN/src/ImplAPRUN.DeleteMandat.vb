@@ -102,6 +102,8 @@ Public Class ImplAPRUN
 
                         cmd.CommandText = str_req.ToString
 
+                        rs.Close()
+                        rs = Nothing
                         rs = cmd.Execute()
                         str_req.Remove(0, str_req.Length)
 
@@ -225,6 +227,9 @@ Public Class ImplAPRUN
                         End If
 
                     End If
+
+                    rs.Close()
+                    rs = Nothing
 
                 Next
 

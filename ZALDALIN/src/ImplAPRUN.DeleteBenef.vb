@@ -71,6 +71,7 @@ Partial Public Class ImplAPRUN
 
                     ocmd.CommandText = sqlstr.ToString
                     sqlstr.Remove(0, sqlstr.Length)
+                    If rec IsNot Nothing Then rec.Close() : rec = Nothing
                     rec = ocmd.Execute
 
                     ' Only tasks for which RunApLevelII returns 1 are purged. A NULL result fails
@@ -91,6 +92,7 @@ Partial Public Class ImplAPRUN
                         sqlstr.Append(CStr(array1.GetValue(0, index)))
 
                         ocmd.CommandText = sqlstr.ToString
+                        rec.Close() : rec = Nothing
                         rec = ocmd.Execute
                         sqlstr.Remove(0, sqlstr.Length)
 
@@ -244,6 +246,7 @@ Partial Public Class ImplAPRUN
                             sqlstr.Append(array1.GetValue(3, index).ToString())
                             ocmd.CommandText = sqlstr.ToString
                             sqlstr.Remove(0, sqlstr.Length)
+                            rec.Close() : rec = Nothing
                             rec = ocmd.Execute
 
                             Dim listGrp As String = ""
@@ -276,6 +279,7 @@ Partial Public Class ImplAPRUN
 
             End If
 
+            If rec IsNot Nothing Then rec.Close() : rec = Nothing
             ocmd = Nothing
             ocn.Close()
             ocn = Nothing

@@ -83,6 +83,8 @@ Public Class ImplAPRUN
                     ' Only a RES of exactly 1 processes the task. A NULL RES makes CInt throw
                     ' and ends the whole run through the Catch.
                     If CInt(l_oDBRs.Fields("RES").Value) = 1 Then
+                        l_oDBRs.Close()
+                        l_oDBRs = Nothing
                         'Donnees TK
                         l_sSql.Append("select ")
                         l_sSql.Append("D1.TVARCHAR AS IDBKLST, D2.TSHORT AS trnsrc, D3.TSHORT AS trncreanum,")
@@ -340,6 +342,9 @@ Public Class ImplAPRUN
                                 l_oDBRs = Nothing
                             End If
                         End If
+                    Else
+                        l_oDBRs.Close()
+                        l_oDBRs = Nothing
                     End If
                 Next
             End If

@@ -155,11 +155,15 @@ Partial Public Class ImplAPRUN
                             rsTemp.Close()
                             rsTemp = Nothing
                             m_CreateOpBatchId(oCommand, p_strCpEntityName, p_strCpVuname, oSQLIn, arrIDAP.GetValue(0, i).ToString)
+                        Else
+                            rsTemp.Close()
+                            rsTemp = Nothing
                         End If
                     Next
                 End If
             End If
 
+            If rsTemp IsNot Nothing Then rsTemp.Close()
             rsTemp = Nothing
             oSQL = Nothing
             oConnection.CommitTrans()

@@ -114,6 +114,7 @@ Partial Public Class ImplAPRUN
                     ' A row with a parent table is skipped when some other row names it as
                     ' CHILDOF. The extra lookup is run only for rows that have a parent.
                     Dim nStabParent As Object = oArr.GetValue(3, j)
+                    bContinue = False
                     If nStabParent IsNot DBNull.Value Then
                         bContinue = False
                         strQuery.Append("SELECT IDSTAB FROM UP_TCO_SYS_TAB WHERE CHILDOF =")
@@ -243,7 +244,7 @@ Partial Public Class ImplAPRUN
                 Dim oRegKeyDomain As RegistryKey
                 oRegKeyDomain = Registry.LocalMachine.OpenSubKey("SOFTWARE\RALDEVIO\BCP\Setting")
                 If Not oRegKeyDomain Is Nothing Then
-                    sDomain = oRegKeyDomain.GetValue("DOMAINE").ToString
+                    sDomain = oRegKeyDomain.GetValue("DOMAINE", "").ToString
                     oRegKeyDomain.Close()
                 End If
 
@@ -313,12 +314,12 @@ Partial Public Class ImplAPRUN
                     strQuery.Remove(0, strQuery.Length)
                     oCmd.Execute()
 
-                    oCmd = Nothing
-
-                    oConnSys.Close()
-                    oConnSys = Nothing
                 End If
 
+                oCmd = Nothing
+
+                oConnSys.Close()
+                oConnSys = Nothing
             End If
 
 

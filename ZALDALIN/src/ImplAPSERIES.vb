@@ -16,6 +16,8 @@ Public Class ImplAPSERIES
         Dim oCmd As ADODB.Command = New ADODB.Command
         Dim i As Integer
         Dim arrCat As String()
+        Dim intIndex As Integer = 0
+        Dim lngApCount As Long = 0
 
         ' The return value is inverted. It stays True until every statement has committed and
         ' becomes False only on success, and the catch block leaves it True.
@@ -31,7 +33,7 @@ Public Class ImplAPSERIES
 
             oCmd.ActiveConnection = oCnx
 
-            oCnx.BeginTrans()
+            intIndex = oCnx.BeginTrans()
 
             strSqlQuery.Append("UPDATE AP SET ")
             ' Each flag comes from whether the key is present, not from its value. A posted "0"
@@ -114,7 +116,15 @@ Public Class ImplAPSERIES
 
             oCmd.Execute()
 
-            If p_iAll = 1 AndAlso p_arrValues.Item("IDCATLST") IsNot Nothing Then
+            ' The categories are replaced only for a series of the current entity.
+            oCmd.CommandText = "SELECT COUNT(*) FROM AP WHERE IDAP = ? AND VPNAME = ?"
+            oCmd.Parameters.Append(oCmd.CreateParameter("IDAP", DataTypeEnum.adInteger, ParameterDirectionEnum.adParamInput, 4, SqlInteger(p_arrValues.Item("IDAP").ToString)))
+            oCmd.Parameters.Append(oCmd.CreateParameter("VPNAME", DataTypeEnum.adVarWChar, ParameterDirectionEnum.adParamInput, 128, Entity_Name))
+            lngApCount = CLng(oCmd.Execute().Fields(0).Value)
+            oCmd.Parameters.Delete("IDAP")
+            oCmd.Parameters.Delete("VPNAME")
+
+            If p_iAll = 1 AndAlso p_arrValues.Item("IDCATLST") IsNot Nothing AndAlso lngApCount > 0 Then
                 ' Categories are replaced wholesale: every AP_CAT row of the series is deleted,
                 ' then one row is inserted per comma-separated id. An empty list or a trailing
                 ' comma makes SqlInteger throw after the delete has run. A repeated id produces a
@@ -150,6 +160,8 @@ Public Class ImplAPSERIES
 
         Catch ex As Exception
             strSqlQuery = Nothing
+            Dim oRs As Recordset = Nothing
+            Call FreeDbContext(oRs, oCmd, oCnx, intIndex)
             If oCmd IsNot Nothing Then
                 oCmd = Nothing
             End If
@@ -185,6 +197,7 @@ Public Class ImplAPSERIES
         Dim strLstAPRq As String = ""
         Dim IdAPs As StringBuilder = New StringBuilder("", 2048)
         Dim strSplit As String() = Nothing
+        Dim intIndex As Integer = 0
 
         ImplDelSerie = True
 
@@ -220,7 +233,7 @@ Public Class ImplAPSERIES
             End If
             Call Me.goAsyncMode(strAllAP, strLstAPRq, strLstAPRem, strLstAP, IdAPs, strSplit, oCmd, "AP", "AP.IDAP", "", False) 'MCR000567
 
-            oCnx.BeginTrans()
+            intIndex = oCnx.BeginTrans()
             ' String.Compare is case-sensitive here. Only exactly "ALL" takes the whole-selection
             ' path; "all", an empty string or any other value uses the id list in strSplit.
             If String.Compare(strAllAP, "ALL") = 0 Then
@@ -295,6 +308,8 @@ Public Class ImplAPSERIES
         Catch ex As Exception
             strSqlQuery = Nothing
             IdAPs = Nothing
+            Dim oRs As Recordset = Nothing
+            Call FreeDbContext(oRs, oCmd, oCnx, intIndex)
             If oCmd IsNot Nothing Then
                 oCmd = Nothing
             End If
@@ -325,6 +340,7 @@ Public Class ImplAPSERIES
         Dim strLstAPRq As String = ""
         Dim IdAPs As StringBuilder = New StringBuilder("", 2048)
         Dim strSplit As String() = Nothing
+        Dim intIndex As Integer = 0
 
         ImplChgStatusSerie = True
 
@@ -357,7 +373,7 @@ Public Class ImplAPSERIES
             End If
             Call Me.goAsyncMode(strAllAP, strLstAPRq, strLstAPRem, strLstAP, IdAPs, strSplit, oCmd, "AP", "AP.IDAP", "", False) 'MCR000567
 
-            oCnx.BeginTrans()
+            intIndex = oCnx.BeginTrans()
             If String.Compare(strAllAP, "ALL") = 0 Then                ''' VB Project Work Item: 12502
 
                 If Not String.IsNullOrEmpty(strLstAPRq) Then
@@ -425,6 +441,8 @@ Public Class ImplAPSERIES
         Catch ex As Exception
             strSqlQuery = Nothing
             IdAPs = Nothing
+            Dim oRs As Recordset = Nothing
+            Call FreeDbContext(oRs, oCmd, oCnx, intIndex)
 
             If oCmd IsNot Nothing Then
                 oCmd = Nothing

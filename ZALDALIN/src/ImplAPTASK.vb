@@ -22,6 +22,8 @@ Public Class ImplAPTASK
             InitConnection(cnCnx)
             cmCmd.ActiveConnection = cnCnx
 
+            p_strIdAp = CLng(p_strIdAp).ToString()
+            p_strPos = CLng(p_strPos).ToString()
             If String.Compare(p_strUpOrDown, "UP") = 0 Then
                 strSQL.Append("UPDATE AP_TASK SET TASKPOS = CASE WHEN TASKPOS = ")
                 strSQL.Append(p_strPos)
@@ -106,6 +108,7 @@ Public Class ImplAPTASK
                 cmCmd.ActiveConnection = cnCnx
 
 
+                p_strIdAp = CLng(p_strIdAp).ToString()
                 strSQLCount.Append("SELECT COUNT(*) AS NUMELMNT FROM AP_TASK WHERE AP_TASK.IDAP = ")
                 strSQLCount.Append(p_strIdAp)
 
@@ -311,6 +314,8 @@ Public Class ImplAPTASK
         Try
 
             'get information task
+            p_strIdTask = CLng(p_strIdTask).ToString()
+            p_strIdAp = CLng(p_strIdAp).ToString()
             strSQL.Append("SELECT TASKPOS,LABEL,TASKTYPE,RUNTASK,MODEGESTBATCH FROM AP_TASK WHERE IDTASK = ")
             strSQL.Append(p_strIdTask)
             strSQL.Append(" AND IDAP = ")
@@ -1789,7 +1794,7 @@ Public Class ImplAPTASK
 
 
             If String.Compare(p_arrValues.Item("RUNTASK").ToString(), "0") = 0 Then
-                arrDate = p_arrValues.Item("STARTDATE").ToString().Split("/"c)
+                arrDate = Array.ConvertAll(Of String, String)(p_arrValues.Item("STARTDATE").ToString().Split("/"c), Function(s As String) CInt(s).ToString())
                 strSQL.Append("INSERT INTO AP_TASK_CAL (IDTASK,RECDATE,RANDOM,STARTDAYHOUR,CALTYPE) VALUES (")
                 strSQL.Append(p_lngIdTask.ToString())
                 strSQL.Append(",")
@@ -1825,10 +1830,11 @@ Public Class ImplAPTASK
 
 
                 strSQL.Append(" ")
-                strSQL.Append(p_arrValues.Item("STARTHOUR").ToString())
+                arrDate = Array.ConvertAll(Of String, String)(p_arrValues.Item("STARTHOUR").ToString().Split(":"c), Function(s As String) CInt(s).ToString("00"))
+                strSQL.Append(String.Join(":", arrDate))
                 strSQL.Append(":00'}")
                 strSQL.Append(",")
-                strSQL.Append(p_arrValues.Item("PERIOD").ToString())
+                strSQL.Append(CLng(p_arrValues.Item("PERIOD").ToString()).ToString())
                 strSQL.Append(")")
 
                 p_oCmd.CommandText = strSQL.ToString()
@@ -1851,7 +1857,7 @@ Public Class ImplAPTASK
                         strSQL.Append("INSERT INTO AP_TASK_CAL_DATA (DATANAME,IDCAL,TSHORT) VALUES ('P0_DAYS',")
                         strSQL.Append(lngIdCal.ToString())
                         strSQL.Append(",")
-                        strSQL.Append(p_arrValues.Item("P0_DAYS").ToString())
+                        strSQL.Append(CLng(p_arrValues.Item("P0_DAYS").ToString()).ToString())
                         strSQL.Append(")")
 
                         p_oCmd.CommandText = strSQL.ToString()
@@ -1863,7 +1869,7 @@ Public Class ImplAPTASK
                                 strSQL.Append("INSERT INTO AP_TASK_CAL_DATA (DATANAME,IDCAL,TINTEGER) VALUES ('P0_NB_DAYS',")
                                 strSQL.Append(lngIdCal.ToString())
                                 strSQL.Append(",")
-                                strSQL.Append(p_arrValues.Item("P0_NB_DAYS").ToString())
+                                strSQL.Append(CLng(p_arrValues.Item("P0_NB_DAYS").ToString()).ToString())
                                 strSQL.Append(")")
 
                                 p_oCmd.CommandText = strSQL.ToString()
@@ -1878,7 +1884,7 @@ Public Class ImplAPTASK
                         strSQL.Append("INSERT INTO AP_TASK_CAL_DATA (DATANAME,IDCAL,TSHORT) VALUES ('P1_WEEK',")
                         strSQL.Append(lngIdCal.ToString())
                         strSQL.Append(",")
-                        strSQL.Append(p_arrValues.Item("P1_WEEK").ToString())
+                        strSQL.Append(CLng(p_arrValues.Item("P1_WEEK").ToString()).ToString())
                         strSQL.Append(")")
 
                         p_oCmd.CommandText = strSQL.ToString()
@@ -1890,7 +1896,7 @@ Public Class ImplAPTASK
                         strSQL.Append("INSERT INTO AP_TASK_CAL_DATA (DATANAME,IDCAL,TSHORT) VALUES ('P1_LUN',")
                         strSQL.Append(lngIdCal.ToString())
                         strSQL.Append(",")
-                        strSQL.Append(p_arrValues.Item("P1_LUN").ToString())
+                        strSQL.Append(CLng(p_arrValues.Item("P1_LUN").ToString()).ToString())
                         strSQL.Append(")")
 
                         p_oCmd.CommandText = strSQL.ToString()
@@ -1902,7 +1908,7 @@ Public Class ImplAPTASK
                         strSQL.Append("INSERT INTO AP_TASK_CAL_DATA (DATANAME,IDCAL,TSHORT) VALUES ('P1_MAR',")
                         strSQL.Append(lngIdCal.ToString())
                         strSQL.Append(",")
-                        strSQL.Append(p_arrValues.Item("P1_MAR").ToString())
+                        strSQL.Append(CLng(p_arrValues.Item("P1_MAR").ToString()).ToString())
                         strSQL.Append(")")
 
                         p_oCmd.CommandText = strSQL.ToString()
@@ -1914,7 +1920,7 @@ Public Class ImplAPTASK
                         strSQL.Append("INSERT INTO AP_TASK_CAL_DATA (DATANAME,IDCAL,TSHORT) VALUES ('P1_MER',")
                         strSQL.Append(lngIdCal.ToString())
                         strSQL.Append(",")
-                        strSQL.Append(p_arrValues.Item("P1_MER").ToString())
+                        strSQL.Append(CLng(p_arrValues.Item("P1_MER").ToString()).ToString())
                         strSQL.Append(")")
 
                         p_oCmd.CommandText = strSQL.ToString()
@@ -1926,7 +1932,7 @@ Public Class ImplAPTASK
                         strSQL.Append("INSERT INTO AP_TASK_CAL_DATA (DATANAME,IDCAL,TSHORT) VALUES ('P1_JEU',")
                         strSQL.Append(lngIdCal.ToString())
                         strSQL.Append(",")
-                        strSQL.Append(p_arrValues.Item("P1_JEU").ToString())
+                        strSQL.Append(CLng(p_arrValues.Item("P1_JEU").ToString()).ToString())
                         strSQL.Append(")")
 
                         p_oCmd.CommandText = strSQL.ToString()
@@ -1938,7 +1944,7 @@ Public Class ImplAPTASK
                         strSQL.Append("INSERT INTO AP_TASK_CAL_DATA (DATANAME,IDCAL,TSHORT) VALUES ('P1_VEN',")
                         strSQL.Append(lngIdCal.ToString())
                         strSQL.Append(",")
-                        strSQL.Append(p_arrValues.Item("P1_VEN").ToString())
+                        strSQL.Append(CLng(p_arrValues.Item("P1_VEN").ToString()).ToString())
                         strSQL.Append(")")
 
                         p_oCmd.CommandText = strSQL.ToString()
@@ -1950,7 +1956,7 @@ Public Class ImplAPTASK
                         strSQL.Append("INSERT INTO AP_TASK_CAL_DATA (DATANAME,IDCAL,TSHORT) VALUES ('P1_SAM',")
                         strSQL.Append(lngIdCal.ToString())
                         strSQL.Append(",")
-                        strSQL.Append(p_arrValues.Item("P1_SAM").ToString())
+                        strSQL.Append(CLng(p_arrValues.Item("P1_SAM").ToString()).ToString())
                         strSQL.Append(")")
 
                         p_oCmd.CommandText = strSQL.ToString()
@@ -1962,7 +1968,7 @@ Public Class ImplAPTASK
                         strSQL.Append("INSERT INTO AP_TASK_CAL_DATA (DATANAME,IDCAL,TSHORT) VALUES ('P1_DIM',")
                         strSQL.Append(lngIdCal.ToString())
                         strSQL.Append(",")
-                        strSQL.Append(p_arrValues.Item("P1_DIM").ToString())
+                        strSQL.Append(CLng(p_arrValues.Item("P1_DIM").ToString()).ToString())
                         strSQL.Append(")")
 
                         p_oCmd.CommandText = strSQL.ToString()
@@ -1975,7 +1981,7 @@ Public Class ImplAPTASK
                         strSQL.Append("INSERT INTO AP_TASK_CAL_DATA (DATANAME,IDCAL,TSHORT) VALUES ('P2_MONTH',")
                         strSQL.Append(lngIdCal.ToString())
                         strSQL.Append(",")
-                        strSQL.Append(p_arrValues.Item("P2_MONTH").ToString())
+                        strSQL.Append(CLng(p_arrValues.Item("P2_MONTH").ToString()).ToString())
                         strSQL.Append(")")
 
                         p_oCmd.CommandText = strSQL.ToString()
@@ -1987,7 +1993,7 @@ Public Class ImplAPTASK
                                 strSQL.Append("INSERT INTO AP_TASK_CAL_DATA (DATANAME,IDCAL,TSHORT) VALUES ('P2_NUMDAY',")
                                 strSQL.Append(lngIdCal.ToString())
                                 strSQL.Append(",")
-                                strSQL.Append(p_arrValues.Item("P2_NUMDAY").ToString())
+                                strSQL.Append(CLng(p_arrValues.Item("P2_NUMDAY").ToString()).ToString())
                                 strSQL.Append(")")
 
                                 p_oCmd.CommandText = strSQL.ToString()
@@ -2000,7 +2006,7 @@ Public Class ImplAPTASK
                                 strSQL.Append("INSERT INTO AP_TASK_CAL_DATA (DATANAME,IDCAL,TSHORT) VALUES ('P2_NUMDAY_MONTH',")
                                 strSQL.Append(lngIdCal.ToString())
                                 strSQL.Append(",")
-                                strSQL.Append(p_arrValues.Item("P2_NUMDAY_MONTH").ToString())
+                                strSQL.Append(CLng(p_arrValues.Item("P2_NUMDAY_MONTH").ToString()).ToString())
                                 strSQL.Append(")")
 
                                 p_oCmd.CommandText = strSQL.ToString()
@@ -2012,7 +2018,7 @@ Public Class ImplAPTASK
                                 strSQL.Append("INSERT INTO AP_TASK_CAL_DATA (DATANAME,IDCAL,TSHORT) VALUES ('P2_NIEME',")
                                 strSQL.Append(lngIdCal.ToString())
                                 strSQL.Append(",")
-                                strSQL.Append(p_arrValues.Item("P2_NIEME").ToString())
+                                strSQL.Append(CLng(p_arrValues.Item("P2_NIEME").ToString()).ToString())
                                 strSQL.Append(")")
 
                                 p_oCmd.CommandText = strSQL.ToString()
@@ -2024,7 +2030,7 @@ Public Class ImplAPTASK
                                 strSQL.Append("INSERT INTO AP_TASK_CAL_DATA (DATANAME,IDCAL,TSHORT) VALUES ('P2_DAYS',")
                                 strSQL.Append(lngIdCal.ToString())
                                 strSQL.Append(",")
-                                strSQL.Append(p_arrValues.Item("P2_DAYS").ToString())
+                                strSQL.Append(CLng(p_arrValues.Item("P2_DAYS").ToString()).ToString())
                                 strSQL.Append(")")
 
                                 p_oCmd.CommandText = strSQL.ToString()
@@ -2036,7 +2042,7 @@ Public Class ImplAPTASK
                                 strSQL.Append("INSERT INTO AP_TASK_CAL_DATA (DATANAME,IDCAL,TSHORT) VALUES ('P2_NIEME_MONTH',")
                                 strSQL.Append(lngIdCal.ToString())
                                 strSQL.Append(",")
-                                strSQL.Append(p_arrValues.Item("P2_NIEME_MONTH").ToString())
+                                strSQL.Append(CLng(p_arrValues.Item("P2_NIEME_MONTH").ToString()).ToString())
                                 strSQL.Append(")")
 
                                 p_oCmd.CommandText = strSQL.ToString()
@@ -2052,7 +2058,7 @@ Public Class ImplAPTASK
                         strSQL.Append("INSERT INTO AP_TASK_CAL_DATA (DATANAME,IDCAL,TSHORT) VALUES ('P3_YEAR',")
                         strSQL.Append(lngIdCal.ToString())
                         strSQL.Append(",")
-                        strSQL.Append(p_arrValues.Item("P3_YEAR").ToString())
+                        strSQL.Append(CLng(p_arrValues.Item("P3_YEAR").ToString()).ToString())
                         strSQL.Append(")")
 
                         p_oCmd.CommandText = strSQL.ToString()
@@ -2064,7 +2070,7 @@ Public Class ImplAPTASK
                                 strSQL.Append("INSERT INTO AP_TASK_CAL_DATA (DATANAME,IDCAL,TSHORT) VALUES ('P3_DAYS_0',")
                                 strSQL.Append(lngIdCal.ToString())
                                 strSQL.Append(",")
-                                strSQL.Append(p_arrValues.Item("P3_DAYS_0").ToString())
+                                strSQL.Append(CLng(p_arrValues.Item("P3_DAYS_0").ToString()).ToString())
                                 strSQL.Append(")")
 
                                 p_oCmd.CommandText = strSQL.ToString()
@@ -2076,7 +2082,7 @@ Public Class ImplAPTASK
                                 strSQL.Append("INSERT INTO AP_TASK_CAL_DATA (DATANAME,IDCAL,TSHORT) VALUES ('P3_MONTH_0',")
                                 strSQL.Append(lngIdCal.ToString())
                                 strSQL.Append(",")
-                                strSQL.Append(p_arrValues.Item("P3_MONTH_0").ToString())
+                                strSQL.Append(CLng(p_arrValues.Item("P3_MONTH_0").ToString()).ToString())
                                 strSQL.Append(")")
 
                                 p_oCmd.CommandText = strSQL.ToString()
@@ -2088,7 +2094,7 @@ Public Class ImplAPTASK
                                 strSQL.Append("INSERT INTO AP_TASK_CAL_DATA (DATANAME,IDCAL,TSHORT) VALUES ('P3_NIEME',")
                                 strSQL.Append(lngIdCal.ToString())
                                 strSQL.Append(",")
-                                strSQL.Append(p_arrValues.Item("P3_NIEME").ToString())
+                                strSQL.Append(CLng(p_arrValues.Item("P3_NIEME").ToString()).ToString())
                                 strSQL.Append(")")
 
                                 p_oCmd.CommandText = strSQL.ToString()
@@ -2100,7 +2106,7 @@ Public Class ImplAPTASK
                                 strSQL.Append("INSERT INTO AP_TASK_CAL_DATA (DATANAME,IDCAL,TSHORT) VALUES ('P3_DAYS_1',")
                                 strSQL.Append(lngIdCal.ToString())
                                 strSQL.Append(",")
-                                strSQL.Append(p_arrValues.Item("P3_DAYS_1").ToString())
+                                strSQL.Append(CLng(p_arrValues.Item("P3_DAYS_1").ToString()).ToString())
                                 strSQL.Append(")")
 
                                 p_oCmd.CommandText = strSQL.ToString()
@@ -2112,7 +2118,7 @@ Public Class ImplAPTASK
                                 strSQL.Append("INSERT INTO AP_TASK_CAL_DATA (DATANAME,IDCAL,TSHORT) VALUES ('P3_MONTH_1',")
                                 strSQL.Append(lngIdCal.ToString())
                                 strSQL.Append(",")
-                                strSQL.Append(p_arrValues.Item("P3_MONTH_1").ToString())
+                                strSQL.Append(CLng(p_arrValues.Item("P3_MONTH_1").ToString()).ToString())
                                 strSQL.Append(")")
 
                                 p_oCmd.CommandText = strSQL.ToString()
@@ -2129,7 +2135,7 @@ Public Class ImplAPTASK
                     strSQL.Append("INSERT INTO AP_TASK_CAL_DATA (DATANAME,IDCAL,TSHORT) VALUES ('END',")
                     strSQL.Append(lngIdCal.ToString())
                     strSQL.Append(",")
-                    strSQL.Append(p_arrValues.Item("END").ToString())
+                    strSQL.Append(CLng(p_arrValues.Item("END").ToString()).ToString())
                     strSQL.Append(")")
 
                     p_oCmd.CommandText = strSQL.ToString()
@@ -2138,7 +2144,7 @@ Public Class ImplAPTASK
 
                     If String.Compare(p_arrValues.Item("END").ToString(), "1") = 0 Then
                         If Not p_arrValues.Item("ENDDATE") Is Nothing Then
-                            arrDate = p_arrValues.Item("ENDDATE").ToString().Split("/"c)
+                            arrDate = Array.ConvertAll(Of String, String)(p_arrValues.Item("ENDDATE").ToString().Split("/"c), Function(s As String) CInt(s).ToString())
 
                             strSQL.Append("INSERT INTO AP_TASK_CAL_DATA (DATANAME,IDCAL,TDATETIME) VALUES ('ENDDATE',")
                             strSQL.Append(lngIdCal.ToString())
@@ -2183,7 +2189,7 @@ Public Class ImplAPTASK
                     strSQL.Append("INSERT INTO AP_TASK_DATA (DATANAME,IDTASK,TSHORT) VALUES ('ACTIONMANU',")
                     strSQL.Append(p_lngIdTask.ToString())
                     strSQL.Append(",")
-                    strSQL.Append(p_arrValues.Item("ACTIONMANU").ToString())
+                    strSQL.Append(CLng(p_arrValues.Item("ACTIONMANU").ToString()).ToString())
                     strSQL.Append(")")
 
                     p_oCmd.CommandText = strSQL.ToString()
@@ -2482,7 +2488,7 @@ Public Class ImplAPTASK
             cnCnx.CommitTrans()
 
             cmCmd = Nothing
-            cnCnx = Nothing
+            cnCnx.Close()
             strSQL = Nothing
             strMassCmd = Nothing
             cnCnx = Nothing
@@ -2492,9 +2498,9 @@ Public Class ImplAPTASK
         Catch objException As Exception
             strSQL = Nothing
             strMassCmd = Nothing
-            cnCnx = Nothing
 
             FreeDbContext(Nothing, cmCmd, cnCnx, intInd)
+            cnCnx = Nothing
 
             If WriteStackTrace = False Then
                 WriteStackTrace = True
@@ -2542,19 +2548,19 @@ Public Class ImplAPTASK
             rndVar = Nothing
 
             strSQL.Append("INSERT INTO AP_TASK (IDAP,RECDATE,RANDOM,TASKPOS,LABEL,TASKTYPE,RUNTASK) VALUES (")
-            strSQL.Append(p_arrValues.Item("IDAP").ToString())
+            strSQL.Append(CLng(p_arrValues.Item("IDAP").ToString()).ToString())
             strSQL.Append(",")
             strSQL.Append(strDate)
             strSQL.Append(",")
             strSQL.Append(strRandom)
             strSQL.Append(",")
-            strSQL.Append(p_arrValues.Item("TASKRANK").ToString())
+            strSQL.Append(CLng(p_arrValues.Item("TASKRANK").ToString()).ToString())
             strSQL.Append(",N'")
             strSQL.Append(p_arrValues.Item("TASKLABEL").ToString().Replace("'", "''"))
             strSQL.Append("',")
-            strSQL.Append(p_arrValues.Item("TASKTYPE").ToString())
+            strSQL.Append(CLng(p_arrValues.Item("TASKTYPE").ToString()).ToString())
             strSQL.Append(",")
-            strSQL.Append(p_arrValues.Item("RUNTASK").ToString())
+            strSQL.Append(CLng(p_arrValues.Item("RUNTASK").ToString()).ToString())
             strSQL.Append(")")
 
             cmCmd.CommandText = strSQL.ToString()
@@ -2653,9 +2659,11 @@ Public Class ImplAPTASK
 
 
             strSQL.Append("UPDATE AP_TASK SET RUNTASK = ")
-            strSQL.Append(p_arrValues.Item("RUNTASK").ToString())
+            strSQL.Append(CLng(p_arrValues.Item("RUNTASK").ToString()).ToString())
             strSQL.Append(" WHERE IDTASK = ")
-            strSQL.Append(p_arrValues.Item("IDTASK").ToString())
+            strSQL.Append(lngIdTask.ToString())
+            strSQL.Append(" AND IDAP = ")
+            strSQL.Append(CLng(p_arrValues.Item("IDAP").ToString()).ToString())
 
             cmCmd.CommandText = strSQL.ToString()
             cmCmd.Execute(, , 128)

@@ -224,6 +224,8 @@ Partial Public Class ImplAPRUN
                                         End If
                                     End If
                                 End If
+                                l_lrsRecordSet.Close()
+                                l_lrsRecordSet = Nothing
 
                             ElseIf (CType(l_aRows.GetValue(2, i), Integer) = 3 Or CType(l_aRows.GetValue(2, i), Integer) = 6) Then  'Exécution phase II
                                 If m_RunActionCplmnt(l_lcmdCommand, CType(l_aRows.GetValue(10, i), String), CType(l_aRows.GetValue(1, i), String), CType(l_aRows.GetValue(11, i), String), CType(l_aRows.GetValue(4, i), String), CType(l_aRows.GetValue(0, i), String)) = True Then

@@ -12,6 +12,7 @@ Public Class ImplBATCH
         Dim oCommand As New ADODB.Command
         Dim oRecordset As ADODB.Recordset = Nothing
         Dim oDataTable As Array
+        Dim iCpt As Integer = 0
         Dim i As Integer
         Dim strCountSql As StringBuilder
         Dim strSql As StringBuilder
@@ -46,7 +47,7 @@ Public Class ImplBATCH
             'initialisation de la session
             InitConnection(oConnection)
             'debut de la transaction
-            oConnection.BeginTrans()
+            iCpt = oConnection.BeginTrans()
             oCommand.ActiveConnection = oConnection
 
 
@@ -117,6 +118,7 @@ Public Class ImplBATCH
             strSql = Nothing
             l_strToolsSB = Nothing
             l_strSB = Nothing
+            FreeDbContext(oRecordset, oCommand, oConnection, iCpt)
             If oRecordset IsNot Nothing Then oRecordset = Nothing
             If oCommand IsNot Nothing Then oCommand = Nothing
             If oConnection IsNot Nothing Then oConnection = Nothing

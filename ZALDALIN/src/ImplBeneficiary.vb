@@ -20,7 +20,7 @@ Public Class ImplBeneficiary
         Try
 
             l_strTemp.Append("SELECT BENEFFICREA.STATUSBENEF,BENEFFICREA.ACCESSBENEF FROM BENEFFICREA WHERE BENEFFICREA.VPNAME='")
-            l_strTemp.Append(p_strEntity)
+            l_strTemp.Append(p_strEntity.Replace("'", "''"))
             l_strTemp.Append("'")
             p_oCmd.CommandText = l_strTemp.ToString()
             l_oRs = p_oCmd.Execute()
@@ -34,6 +34,8 @@ Public Class ImplBeneficiary
                 l_strResXml.Append("</acccess>")
             End If
             l_strResXml.Append("</opt>")
+            l_oRs.Close()
+            l_oRs = Nothing
             l_strTemp = Nothing
             m_GetCreaBenefOpt = l_strResXml.ToString()
         Catch e As System.Exception
@@ -81,6 +83,8 @@ Public Class ImplBeneficiary
                 l_oRs.MoveNext()
             End While
             l_strResXml.Append("</lstgrp>")
+            l_oRs.Close()
+            l_oRs = Nothing
             l_strTemp = Nothing
             m_LstGrp = l_strResXml.ToString()
 
@@ -130,16 +134,16 @@ Public Class ImplBeneficiary
 
                 If Not String.IsNullOrEmpty(p_strGrp) Then
 
-                    l_strSQLWhere.Append(" AND BENEF.BENEF_NAME IN (SELECT GRP_BENEF_LIST.BENEF_NAME FROM GRP_BENEF_LIST WHERE GRP_BENEF_LIST.IDGRP=")
-                    l_strSQLWhere.Append(p_strGrp)
-                    l_strSQLWhere.Append(" AND GRP_BENEF_LIST.VPNAME='")
+                    l_strSQLWhere.Append(" AND BENEF.BENEF_NAME IN (SELECT GRP_BENEF_LIST.BENEF_NAME FROM GRP_BENEF_LIST WHERE GRP_BENEF_LIST.IDGRP='")
+                    l_strSQLWhere.Append(p_strGrp.Replace("'", "''"))
+                    l_strSQLWhere.Append("' AND GRP_BENEF_LIST.VPNAME='")
                     l_strSQLWhere.Append(Entity_Name)
                     l_strSQLWhere.Append("')")
 
                 End If
 
                 l_strWhere.Append(" select COUNT(distinct BENEF.BENEF_NAME) AS NUMELMNT from BENEF LEFT OUTER JOIN BENEFFIACCESS ON BENEFFIACCESS.BENEF_NAME = BENEF.BENEF_NAME AND BENEFFIACCESS.VPNAME = '")
-                l_strWhere.Append(p_strEntity)
+                l_strWhere.Append(p_strEntity.Replace("'", "''"))
                 l_strWhere.Append("' where ")
                 l_strWhere.Append(" BENEF.VPNAME = '")
                 l_strWhere.Append(Entity_Name)
@@ -149,7 +153,7 @@ Public Class ImplBeneficiary
                 End If
 
                 l_strSQLQuery.Append(" select distinct BENEF.BENEF_NAME,BENEF.BENEF_LABEL,CASE WHEN BENEFFIACCESS.BENEF_NAME IS NULL THEN 0 ELSE 1 END AS ACC,BENEF.BENEF_BANK_COUNTRY,BENEF.BENEF_RIB,BENEF.BENEF_BANK_NAME,BENEF.SOURCE from BENEF LEFT OUTER JOIN BENEFFIACCESS ON BENEFFIACCESS.BENEF_NAME = BENEF.BENEF_NAME AND BENEFFIACCESS.VPNAME = '")
-                l_strSQLQuery.Append(p_strEntity)
+                l_strSQLQuery.Append(p_strEntity.Replace("'", "''"))
                 l_strSQLQuery.Append("' where ")
                 l_strSQLQuery.Append(" BENEF.VPNAME = '")
                 l_strSQLQuery.Append(Entity_Name)
@@ -170,7 +174,7 @@ Public Class ImplBeneficiary
                 l_strResXml.Append("]]></nb_ref_all>")
                 l_strResXml.Append("<nb_ref_rq><![CDATA[")
                 l_strTempNomenclature.Append("SELECT distinct BENEF.BENEF_NAME FROM BENEF LEFT OUTER JOIN BENEFFIACCESS ON BENEFFIACCESS.BENEF_NAME = BENEF.BENEF_NAME AND BENEFFIACCESS.VPNAME = '")
-                l_strTempNomenclature.Append(p_strEntity)
+                l_strTempNomenclature.Append(p_strEntity.Replace("'", "''"))
                 l_strTempNomenclature.Append("' where ")
                 l_strTempNomenclature.Append(" BENEF.VPNAME = '")
                 l_strTempNomenclature.Append(Entity_Name)
@@ -319,14 +323,14 @@ Public Class ImplBeneficiary
                 l_strSQLQuery.Append(l_strNbRefRq)
                 l_strSQLQuery.Append(") ")
                 l_strSQLQuery.Append(" AND BENEFFIACCESS.VPNAME = '")
-                l_strSQLQuery.Append(p_strEntity)
+                l_strSQLQuery.Append(p_strEntity.Replace("'", "''"))
                 l_strSQLQuery.Append("'")
                 l_oCmd.CommandText = l_strSQLQuery.ToString()
                 l_strSQLQuery.Remove(0, l_strSQLQuery.Length)
                 l_oCmd.Execute()
 
                 l_strSQLQuery.Append(" INSERT INTO BENEFFIACCESS (VPNAME,BENEF_NAME) SELECT '")
-                l_strSQLQuery.Append(p_strEntity)
+                l_strSQLQuery.Append(p_strEntity.Replace("'", "''"))
                 l_strSQLQuery.Append("',BENEF.BENEF_NAME FROM BENEF WHERE BENEF.BENEF_NAME in (")
                 l_strSQLQuery.Append(l_strNbRefRq)
                 l_strSQLQuery.Append(") ")
@@ -575,7 +579,7 @@ Public Class ImplBeneficiary
                 l_strNbRefAll = p_arrValues.Item("NB_REF_ALL").ToString
             End If
             If Not p_arrValues.Item("NB_REF_RQ") Is Nothing Then
-                l_strNbRefRq = Base64ToTxt(p_arrValues.Item("NB_REF_RQ").ToString)
+                l_strNbRefRq = " select UTILS.VUNAME from UTILS LEFT OUTER JOIN BENEFUSRCREA ON BENEFUSRCREA.VUNAME = UTILS.VUNAME AND BENEFUSRCREA.VPNAME = '" & Entity_Name & "' where  UTILS.VPNAME = '" & Entity_Name & "'"
             End If
             goAsyncMode(l_strNbRefAll, l_strNbRefRq, l_strNbRefRmv, l_strNbRef, l_strTemp, l_arrBenef, l_oCmd, "BENEFUSRCREA", "BENEFUSRCREA.VUNAME", Chr(39), True)
             If String.Compare(l_strNbRefAll, "ALL") = 0 And Not String.IsNullOrEmpty(l_strNbRefRq) Then
@@ -646,6 +650,10 @@ Public Class ImplBeneficiary
         Try
 
             p_strElmntValStartBy = p_strElmntValStartBy.Trim()
+
+            If Not System.Text.RegularExpressions.Regex.IsMatch(p_strElmntName, "^[A-Za-z0-9_]+$") Then
+                RaiseComException("Invalid element name.")
+            End If
 
             If Not String.IsNullOrEmpty(p_strElmntValStartBy) Then
                 l_strSort.Append(" AND BENEF.")

@@ -171,6 +171,7 @@ Partial Public Class ImplCONSTITUTE
                         strSql = "SELECT DISTINCT IDREMISE FROM DTSPAYVIR WHERE VIR_TYPE=2 AND STATUS=1008 AND IDPROFIL=" + strProfilId + " AND BANKEMET='" + strBankEmet.Replace("'", "''") + "' AND VPNAME='" + strVpName.Replace("'", "''") + "' AND RANDOM = " + m_strRnd
                         m_ObjSavedCmd.CommandText = strSql
                         m_ObjRsById = m_ObjSavedCmd.Execute()
+                        Try
                         While Not m_ObjRsById.EOF
                             ' Each remittance gets its own random value, so its transfers can be
                             ' regrouped apart from the rest of the group.
@@ -205,8 +206,10 @@ Partial Public Class ImplCONSTITUTE
                             End If
                             m_ObjRsById.MoveNext()
                         End While
+                        Finally
                         m_ObjRsById.Close()
                         m_ObjRsById = Nothing
+                        End Try
                     End If
 
                     If Debug Then
@@ -250,6 +253,9 @@ Partial Public Class ImplCONSTITUTE
                                 m_ObjSavedCmd.Parameters.Delete("IDFIC")
                             Catch Exc As Exception
                                 WriteEventLog("DTSPAY", ("Error1 running exit post generation for idjob [" + itemExistPostGenData.IdJob + "] : [" + Exc.Message + "<!--" + Exc.StackTrace + "-->]"), EventLogEntryType.Warning)
+                                While m_ObjSavedCmd.Parameters.Count > 0
+                                    m_ObjSavedCmd.Parameters.Delete(0)
+                                End While
                             End Try
 
                         End If
@@ -271,6 +277,9 @@ Partial Public Class ImplCONSTITUTE
                             m_ObjSavedCmd.Parameters.Delete("IDFIC")
                         Catch Exc2 As Exception
                             WriteEventLog("DTSPAY", ("Error2 running exit post generation for idjob [" + itemExistPostGenData.IdJob + "] : [" + Exc2.Message + "<!--" + Exc2.StackTrace + "-->]"), EventLogEntryType.Warning)
+                            While m_ObjSavedCmd.Parameters.Count > 0
+                                m_ObjSavedCmd.Parameters.Delete(0)
+                            End While
                         End Try
 
                     End Try

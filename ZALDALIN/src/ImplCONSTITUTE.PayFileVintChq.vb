@@ -189,6 +189,7 @@ Partial Public Class ImplCONSTITUTE
                         objCommand.Parameters.Delete("BANKEMET")
                         objCommand.Parameters.Delete("VPNAME")
 
+                        Try
                         While Not objTmpRecordset.EOF
 
                             ' Each remittance gets its own tag, so m_SetStatusById and the
@@ -227,8 +228,10 @@ Partial Public Class ImplCONSTITUTE
                             objTmpRecordset.MoveNext()
                         End While
 
-                        objTmpRecordset.Close()
-                        objTmpRecordset = Nothing
+                        Finally
+                            objTmpRecordset.Close()
+                            objTmpRecordset = Nothing
+                        End Try
 
                     End If
 
@@ -267,6 +270,10 @@ Partial Public Class ImplCONSTITUTE
                                 objCommand.Parameters.Delete("IDFIC")
                             Catch ex As Exception
                                 Me.WriteEventLog("DTSPAY", "Error1 running exit post generation for idjob [" + objFinalFilePostGeneration.IdJob + "] : [" + ex.Message + "<!--" + ex.StackTrace + "-->]", 2)
+                            Finally
+                                Do While objCommand.Parameters.Count > 0
+                                    objCommand.Parameters.Delete(0)
+                                Loop
                             End Try
                         End If
                     Catch ex As Exception
@@ -285,6 +292,10 @@ Partial Public Class ImplCONSTITUTE
                             objCommand.Parameters.Delete("IDFIC")
                         Catch ex2 As Exception
                             Me.WriteEventLog("DTSPAY", "Error2 running exit post generation for idjob [" + objFinalFilePostGeneration.IdJob + "] : [" + ex2.Message + "<!--" + ex2.StackTrace + "-->]", 2)
+                        Finally
+                            Do While objCommand.Parameters.Count > 0
+                                objCommand.Parameters.Delete(0)
+                            Loop
                         End Try
                     End Try
                     'Delete temporary files

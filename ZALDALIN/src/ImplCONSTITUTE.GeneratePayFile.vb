@@ -148,7 +148,7 @@ Partial Public Class ImplCONSTITUTE
                         ' BANKEMET and VPNAME are bound by position, in the same order as the
                         ' question marks. The profile id and token are concatenated directly into
                         ' the statement.
-                        strSQL = "SELECT DISTINCT IDREMISE FROM DTSPAYVIR WHERE VIR_TYPE=3 AND STATUS=1008 AND IDPROFIL=" + strIdProfil + " AND BANKEMET=? AND VPNAME=? AND RANDOM = " + strRandom
+                        strSQL = "SELECT DISTINCT IDREMISE FROM DTSPAYVIR WHERE VIR_TYPE=6 AND STATUS=1008 AND IDPROFIL=" + strIdProfil + " AND BANKEMET=? AND VPNAME=? AND RANDOM = " + strRandom
                         objCmd.CommandText = strSQL
                         objCmd.Parameters.Append(objCmd.CreateParameter("BANKEMET", DataTypeEnum.adVarWChar, ParameterDirectionEnum.adParamInput, 255, strBanqueEmet))
                         objCmd.Parameters.Append(objCmd.CreateParameter("VPNAME", DataTypeEnum.adVarWChar, ParameterDirectionEnum.adParamInput, 255, strVPName))
@@ -158,6 +158,7 @@ Partial Public Class ImplCONSTITUTE
                         ' the next statement's placeholders.
                         objCmd.Parameters.Delete("BANKEMET")
                         objCmd.Parameters.Delete("VPNAME")
+                        Try
                         While Not objRsLC.EOF
                             ' Each remittance gets its own token, passed to m_SetStatusById and
                             ' m_UpdatePayment, so every file is tied to one remittance's rows.
@@ -186,8 +187,10 @@ Partial Public Class ImplCONSTITUTE
                             End If
                             objRsLC.MoveNext()
                         End While
+                        Finally
                         objRsLC.Close()
                         objRsLC = Nothing
+                        End Try
                     End If
                     If Debug Then Console.WriteLine("Ended the generation of direct debit for Entity/Issuing Bank/Profile/Id Job ({0},{1},{2},{3})", strVPName, strBanqueEmet, strProfName, p_strIdJob)
                     objRs.MoveNext()
@@ -208,7 +211,7 @@ Partial Public Class ImplCONSTITUTE
                                 objCmd.Parameters.Append(objCmd.CreateParameter("FILEREFEXT", DataTypeEnum.adVarWChar, ParameterDirectionEnum.adParamInput, 256, tmpDir))
                                 objCmd.Parameters.Append(objCmd.CreateParameter("IDJOB", DataTypeEnum.adChar, ParameterDirectionEnum.adParamInput, 50, objPostGen.IdJob))
                                 ' Long.Parse throws if CorrFileID is not numeric. The inner catch
-                                ' then only logs it.
+                                ' then clears the parameters and logs it.
                                 objCmd.Parameters.Append(objCmd.CreateParameter("IDFIC", DataTypeEnum.adNumeric, ParameterDirectionEnum.adParamInput, 0, Long.Parse(objPostGen.CorrFileID)))
                                 ' Index 2 is IDFIC only because it is appended third. The
                                 ' adNumeric parameter is created with size 0, so precision and
@@ -220,6 +223,9 @@ Partial Public Class ImplCONSTITUTE
                                 objCmd.Parameters.Delete("IDJOB")
                                 objCmd.Parameters.Delete("IDFIC")
                             Catch ex As Exception
+                                While objCmd.Parameters.Count > 0
+                                    objCmd.Parameters.Delete(0)
+                                End While
                                 MyBase.WriteEventLog("DTSPAY", "Error1 running exit post generation for idjob [" + objPostGen.IdJob + "] : [" + ex.Message + "<!--" + ex.StackTrace + "-->]", 2)
                             End Try
                         End If
@@ -239,6 +245,9 @@ Partial Public Class ImplCONSTITUTE
                             objCmd.Parameters.Delete("IDJOB")
                             objCmd.Parameters.Delete("IDFIC")
                         Catch ex2 As Exception
+                            While objCmd.Parameters.Count > 0
+                                objCmd.Parameters.Delete(0)
+                            End While
                             MyBase.WriteEventLog("DTSPAY", "Error2 running exit post generation for idjob [" + objPostGen.IdJob + "] : [" + ex2.Message + "<!--" + ex2.StackTrace + "-->]", 2)
                         End Try
                     End Try
@@ -318,6 +327,7 @@ Partial Public Class ImplCONSTITUTE
         Dim objConnAux As New ADODB.Connection()
 
         Dim lngCnxDataKey As Integer = 0
+        Dim blnFmtConnected As Boolean = False
         Try
             InitCommand(objCmd, True)
             If (objCmd.CommandTimeout <= 300) Then
@@ -357,6 +367,7 @@ Partial Public Class ImplCONSTITUTE
             ' The format engine must be connected before dispatch. The vcom and chq generators do
             ' not receive it or the pay mode.
             lngCnxDataKey = objRun.FMTConnect("DTS")
+            blnFmtConnected = True
             If (String.Compare(p_strTypeVir, "vts") = 0) Then
                 ' VTS : 1
                 m_GenVtsPayFile(objConn, "1", p_blnCossBatch, p_strIdJob, objRun, strPayMode)
@@ -377,12 +388,19 @@ Partial Public Class ImplCONSTITUTE
                 m_GenPrelevPayFile(objConn, "6", p_blnCossBatch, p_strIdJob, objRun, strPayMode)
             End If
             objRun.FMTDisconnect(lngCnxDataKey)
+            blnFmtConnected = False
             objCmd = Nothing
             objConn.Close()
             objConn = Nothing
             objConnAux.Close()
             objConnAux = Nothing
         Catch err As Exception
+            If (blnFmtConnected) Then
+                Try
+                    objRun.FMTDisconnect(lngCnxDataKey)
+                Catch
+                End Try
+            End If
             ' Both connections are released here, because the success path that closes them was
             ' not reached.
             FreeDbContext(objRs, objCmd, objConn, 0)

@@ -623,6 +623,7 @@ Partial Public Class ImplCONSTITUTE
                 Next l_iCptArray
 
             Else
+                l_rs.Close()
                 l_rs = Nothing
             End If
 

@@ -79,6 +79,7 @@ Partial Public Class ImplCONSTITUTE : Inherits BASE
 
 			Dim strGrpByFeesImputation As String = GetValueProfilEx(Service_Name, Dsn_App, p_strProfilName,
 																	"Vtsamefeesimputation", "NO")
+			Dim strPreFeesImputation As String = ""
 
 			' Each enabled criterion adds a column to the ORDER BY, with a comma only after the
 			' first one. Example: agency and currency enabled give
@@ -264,6 +265,10 @@ Partial Public Class ImplCONSTITUTE : Inherits BASE
 					strCurVtsPriority = ""
 					strPreVtsPriority = ""
 				End If
+				Dim strCurFeesImputation As String = ""
+				If (String.Compare(strGrpByFeesImputation, "YES") = 0) Then
+					strCurFeesImputation = Convert.ToString(oRecordset.Fields("IMP_FRAIS").Value).Trim()
+				End If
 
 
 				' A new batch opens only when some enabled key differs from the previous
@@ -275,7 +280,8 @@ Partial Public Class ImplCONSTITUTE : Inherits BASE
 					Or (strCurPayeurAcct <> strPrePayeurAcct) Or (strCurValueDate <> strPreValueDate) Or
 					(strCurExecutDate <>
 					 strPreExecutDate) Or (strCurVtsCurrency <> strPreVtsCurrency) Or
-					(strCurVtsFinality <> strPreVtsFinality) Or (strCurVtsPriority <> strPreVtsPriority)) Then
+					(strCurVtsFinality <> strPreVtsFinality) Or (strCurVtsPriority <> strPreVtsPriority) Or
+					(strCurFeesImputation <> strPreFeesImputation)) Then
 					bFirstLoop = True
 				End If
 				' The row is advanced before the update. The transfer id was already read into
@@ -296,6 +302,7 @@ Partial Public Class ImplCONSTITUTE : Inherits BASE
 					strPreVtsCurrency = strCurVtsCurrency
 					strPreVtsFinality = strCurVtsFinality
 					strPreVtsPriority = strCurVtsPriority
+					strPreFeesImputation = strCurFeesImputation
 					' Counts batches opened, not transfers.
 					p_iCompteurRemise = p_iCompteurRemise + 1
 				End If
@@ -424,6 +431,7 @@ Partial Public Class ImplCONSTITUTE : Inherits BASE
 
 		Dim strGrpByFeesImputation As String =
 				GetValueProfilEx(Service_Name, Dsn_App, p_strProfilName, "Vdsamefeesimputation", "NO")
+		Dim strPreFeesImputation As String = ""
 
 		' Builds the ORDER BY the same way as for SEPA transfers, plus EXECRTGS when RTGS grouping
 		' is enabled.
@@ -610,6 +618,10 @@ Partial Public Class ImplCONSTITUTE : Inherits BASE
 						strCurVdsRtgs = ""
 						strPreVdsRtgs = ""
 					End If
+					Dim strCurFeesImputation As String = ""
+					If (String.Compare(strGrpByFeesImputation, "YES") = 0) Then
+						strCurFeesImputation = Convert.ToString(oRecordset.Fields("IMP_FRAIS").Value).Trim()
+					End If
 
 					' The break check also covers RTGS. Every key compared here is part of the
 					' ORDER BY, which keeps equal keys adjacent.
@@ -620,7 +632,7 @@ Partial Public Class ImplCONSTITUTE : Inherits BASE
 						(strCurExecutDate <>
 						 strPreExecutDate) OrElse (strCurVdsCurrency <> strPreVdsCurrency) OrElse
 						(strCurVdsFinality <> strPreVdsFinality) OrElse (strCurVdsPriority <> strPreVdsPriority) _
-						OrElse (strCurVdsRtgs <> strPreVdsRtgs)) Then
+						OrElse (strCurVdsRtgs <> strPreVdsRtgs) OrElse (strCurFeesImputation <> strPreFeesImputation)) Then
 						bFirstLoop = True
 					End If
 					oRecordset.MoveNext()
@@ -638,6 +650,7 @@ Partial Public Class ImplCONSTITUTE : Inherits BASE
 						strPreVdsFinality = strCurVdsFinality
 						strPreVdsPriority = strCurVdsPriority
 						strPreVdsRtgs = strCurVdsRtgs
+						strPreFeesImputation = strCurFeesImputation
 						' Counts batches opened, not transfers.
 						p_iCompteurRemise = p_iCompteurRemise + 1
 					End If

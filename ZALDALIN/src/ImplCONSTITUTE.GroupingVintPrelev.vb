@@ -42,6 +42,7 @@ Partial Public Class ImplCONSTITUTE
         Dim l_strAncDevisePaie As String
         Dim l_strAncRtgs As String
         Dim l_strAncPriorite As String
+        Dim l_strAncImputFrais As String
         Dim l_strCodeagence As String
         Dim l_strCodeDonorder As String
         Dim l_strCodePayeur As String
@@ -51,6 +52,7 @@ Partial Public Class ImplCONSTITUTE
         Dim l_strCodeDevisePaie As String
         Dim l_strCodePriorite As String
         Dim l_strCodeRtgs As String
+        Dim l_strCodeImputFrais As String
         ' Starts True so the first row always opens a batch. When no criterion is enabled, every
         ' later row compares "" with "", so all orders fall into that single batch.
         Dim l_bChangementCritere As Boolean = True
@@ -60,7 +62,7 @@ Partial Public Class ImplCONSTITUTE
             l_strAncAgenceDO = "" : l_strAncDonneurOrdre = "" : l_strAncPayeur = ""
             l_strAncCompteDebit = "" : l_strAncDateExecution = "" : l_strAncDateValeur = ""
             l_strAncDevisePaie = ""
-            l_strAncRtgs = "" : l_strAncPriorite = ""
+            l_strAncRtgs = "" : l_strAncPriorite = "" : l_strAncImputFrais = ""
 
             'Lire le profil associï¿½ ï¿½ la remise par dï¿½faut ou non
             l_strAgenceDO = GetValueProfilEx(SERVICE_NAME, DSN_APP, p_strProfilName, "Visameagencyfordebitedaccount", "NO")
@@ -207,6 +209,13 @@ Partial Public Class ImplCONSTITUTE
                     l_strCodePriorite = ""
                     l_strAncPriorite = ""
                 End If
+                If String.Compare(l_strImputFrais, "YES") = 0 Then
+                    If l_oRs.Fields("IMP_FRAIS").Value Is Nothing _
+                    Then l_strCodeImputFrais = "" Else l_strCodeImputFrais = l_oRs.Fields("IMP_FRAIS").Value.ToString.Trim()
+                Else
+                    l_strCodeImputFrais = ""
+                    l_strAncImputFrais = ""
+                End If
                 'Dï¿½tecter un changement de critï¿½re de regroupement
                 ' on redï¿½finit le changement de critï¿½re par defaut.
                 If l_strCodeagence <> l_strAncAgenceDO _
@@ -217,7 +226,8 @@ Partial Public Class ImplCONSTITUTE
                       OrElse l_strCodeDateExecution <> l_strAncDateExecution _
                       OrElse l_strCodeDevisePaie <> l_strAncDevisePaie _
                       OrElse l_strCodePriorite <> l_strAncPriorite _
-                      OrElse l_strCodeRtgs <> l_strAncRtgs Then
+                      OrElse l_strCodeRtgs <> l_strAncRtgs _
+                      OrElse l_strCodeImputFrais <> l_strAncImputFrais Then
                     l_bChangementCritere = True
                 End If
                 l_oRs.MoveNext()
@@ -241,6 +251,7 @@ Partial Public Class ImplCONSTITUTE
                     l_strAncDevisePaie = l_strCodeDevisePaie
                     l_strAncPriorite = l_strCodePriorite
                     l_strAncRtgs = l_strCodeRtgs
+                    l_strAncImputFrais = l_strCodeImputFrais
                     ' Counts batches, not orders. Rows with agency A, A, B add 2.
                     p_iCompteurRemise = p_iCompteurRemise + 1
 
@@ -535,7 +546,7 @@ Partial Public Class ImplCONSTITUTE
                 If String.Compare(l_strTypeOperation, "YES") = 0 Then
                     ' CInt turns the field into plain integer text before the comparison, so equal
                     ' numbers stored in different numeric formats still compare equal.
-                    If l_oRs.Fields("VIR_MODE").Value Is Nothing _
+                    If l_oRs.Fields("VIR_MODE").Value Is Nothing OrElse IsDBNull(l_oRs.Fields("VIR_MODE").Value) _
                     Then l_strTypeVirement = "0" Else l_strTypeVirement = CInt(l_oRs.Fields("VIR_MODE").Value).ToString
                 Else
                     l_strTypeVirement = "0"
@@ -591,7 +602,7 @@ Partial Public Class ImplCONSTITUTE
                 If String.Compare(l_strFinalite, "YES") = 0 Then
                     ' Same rule as the operation type: a null value and a disabled criterion both
                     ' give "0".
-                    If l_oRs.Fields("FINALITY").Value Is Nothing _
+                    If l_oRs.Fields("FINALITY").Value Is Nothing OrElse IsDBNull(l_oRs.Fields("FINALITY").Value) _
                     Then l_strCodeFinalite = "0" Else l_strCodeFinalite = CInt(l_oRs.Fields("FINALITY").Value).ToString
                 Else
                     l_strCodeFinalite = "0"

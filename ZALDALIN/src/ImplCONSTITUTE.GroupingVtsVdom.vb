@@ -240,7 +240,7 @@ Partial Public Class ImplCONSTITUTE : Inherits BASE
 					strPreVtsCurrency = ""
 				End If
 				If (String.Compare(strGrpByFinality, "YES") = 0) Then
-					If (oRecordset.Fields("FINALITY").Value Is Nothing) Then
+					If (oRecordset.Fields("FINALITY").Value Is Nothing OrElse IsDBNull(oRecordset.Fields("FINALITY").Value)) Then
 						strCurVtsFinality = ""
 					Else
 						' Finality is compared as Integer text. A value that cannot convert to
@@ -585,7 +585,7 @@ Partial Public Class ImplCONSTITUTE : Inherits BASE
 					strPreVdsCurrency = ""
 				End If
 				If (String.Compare(strGrpByFinality, "YES") = 0) Then
-					If (oRecordset.Fields("FINALITY").Value Is Nothing) Then
+					If (oRecordset.Fields("FINALITY").Value Is Nothing OrElse IsDBNull(oRecordset.Fields("FINALITY").Value)) Then
 						strCurVdsFinality = ""
 					Else
 						strCurVdsFinality = (CType(oRecordset.Fields("FINALITY").Value, Integer)).

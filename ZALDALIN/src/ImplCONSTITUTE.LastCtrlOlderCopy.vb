@@ -257,6 +257,7 @@ Public Class ImplCONSTITUTE
                     End If
                 Next
             Else
+                l_objRs.Close()
                 l_objRs = Nothing
             End If
         End If

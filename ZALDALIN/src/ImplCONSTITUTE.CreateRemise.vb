@@ -53,6 +53,7 @@ Partial Public Class ImplCONSTITUTE
             l_lngKEPTDAY = 0
          End If
 
+         FreeDbContext(l_oRecordsetRemise, Nothing, Nothing, 0)
          If l_lngKEPTDAY > 0 Then
             ' These branches differ only in the current-date function for each database
             ' dialect. The order date minus the delay in days opens the window; with a delay of
@@ -154,7 +155,7 @@ Partial Public Class ImplCONSTITUTE
             If l_bAnnulOrder AndAlso String.Compare(p_objOption.Item("ANNULBATCH").ToString, "1") = 0 Then
                Exit While
             End If
-            If Gen_Rpt Then
+            If Gen_Rpt AndAlso p_oRptFile IsNot Nothing Then
                ' The label sits in CDATA so characters such as & or < need no escaping.
                ' Example: <row s="7"><id>12</id><ref><![CDATA[A&B]]></ref><n>1</n></row>.
                p_oRptFile.Write("<row s=""{3}""><id>{0}</id><ref><![CDATA[{1}]]></ref><n>{2}</n></row>", l_oRecordsetRemise.Fields("IDREMISE").Value.ToString, l_oRecordsetRemise.Fields("LIB_REMISE").Value.ToString, l_oRecordsetRemise.Fields("NUM").Value.ToString, "7")
@@ -304,9 +305,10 @@ Partial Public Class ImplCONSTITUTE
          l_oCnx = Nothing
          ImplCreateRemise = True
       Catch e As Exception
-         ' The writer is dropped without Close, so a report file left by a failure may be
-         ' partial.
+         ' The writer is closed without the closing root tag, so a report file left by a
+         ' failure may be partial.
          If l_oRptFile IsNot Nothing Then
+            l_oRptFile.Dispose()
             l_oRptFile = Nothing
          End If
          FreeDbContext(Nothing, l_oComInsert, l_oCnx, l_lngTransCounter)
@@ -390,6 +392,7 @@ Partial Public Class ImplCONSTITUTE
          l_oCnx = Nothing
       Catch e As Exception
          If l_oRptFile IsNot Nothing Then
+            l_oRptFile.Dispose()
             l_oRptFile = Nothing
          End If
          FreeDbContext(Nothing, l_oComInsert, l_oCnx, l_lngTransCounter)

@@ -33,6 +33,7 @@ Partial Public Class ImplCONSTITUTE
             ' Only the marker skips the update. A blank translation leaves the result empty,
             ' and that is still recorded as 50008 with an empty FILEREFEXT.
             If [String].Compare(l_strExitPostGenPath, "NO_EXITPOSTGEN_EXIST") <> 0 Then
+                Dim l_intParamCount As Integer = p_oCmd.Parameters.Count
                 Try
 
                     p_oCmd.CommandText = "UPDATE DTSPAYGENFILE SET FILESTATUS = 50008, FILEREFEXT = ? WHERE IDJOB = ? AND IDFIC = ?"
@@ -51,10 +52,15 @@ Partial Public Class ImplCONSTITUTE
                     p_oCmd.Parameters.Delete("IDFIC")
                 Catch ex As Exception
                     WriteEventLog("DTSPAY", "Error1 running relaunch exit post generation for idjob [" & p_strIdJob & "] : [" & ex.Message & "<!--" & ex.StackTrace & "-->]", 2)
+                Finally
+                    While p_oCmd.Parameters.Count > l_intParamCount
+                        p_oCmd.Parameters.Delete(p_oCmd.Parameters.Count - 1)
+                    End While
                 End Try
             End If
 
         Catch ex As Exception
+            Dim l_intParamCount As Integer = p_oCmd.Parameters.Count
             Try
 
                 p_oCmd.CommandText = "UPDATE DTSPAYGENFILE SET FILESTATUS = 50009, FILEERROR = ? WHERE IDJOB = ? AND IDFIC = ?"
@@ -71,6 +77,10 @@ Partial Public Class ImplCONSTITUTE
                 p_oCmd.Parameters.Delete("IDFIC")
             Catch ex2 As Exception
                 WriteEventLog("DTSPAY", "Error2 running relaunch exit post generation for idjob [" & p_strIdJob & "] : [" & ex2.Message & "<!--" & ex2.StackTrace & "-->]", 2)
+            Finally
+                While p_oCmd.Parameters.Count > l_intParamCount
+                    p_oCmd.Parameters.Delete(p_oCmd.Parameters.Count - 1)
+                End While
             End Try
         End Try
 
@@ -208,6 +218,7 @@ Partial Public Class ImplCONSTITUTE
         Dim l_strSQLQuery As String = ""
         Dim l_cmdVir As New Command
         Dim l_rstVir As Recordset = Nothing
+        Dim l_rstVirPerReference As Recordset = Nothing
         Dim l_rnd As New Random()
         Dim l_strRandom As String = ""
         Dim l_strIdProfil As String
@@ -385,7 +396,6 @@ Partial Public Class ImplCONSTITUTE
                         End If
                     Else
 
-                        Dim l_rstVirPerReference As Recordset
                         Dim l_strRandomPerReference As String = ""
                         Dim l_strIdRemise As String = ""
 
@@ -458,6 +468,7 @@ Partial Public Class ImplCONSTITUTE
                         l_strExitPostGenPath = m_RunExitsPostGeneration(l_objExitPostGenData.BankEmet, l_objExitPostGenData.Parties, l_objExitPostGenData.ProfilName, l_objExitPostGenData.IdJob, l_objExitPostGenData.PayMode, l_objExitPostGenData.FinalFileBase64Zip, l_objExitPostGenData.CorrFileID)
 
                         If [String].Compare(l_strExitPostGenPath, "NO_EXITPOSTGEN_EXIST") <> 0 Then
+                            Dim l_intParamCount As Integer = l_cmdVir.Parameters.Count
                             Try
                                 l_cmdVir.CommandText = "UPDATE DTSPAYGENFILE SET FILESTATUS = 50008, FILEREFEXT = ? WHERE IDJOB = ? AND IDFIC = ?"
                                 l_cmdVir.Parameters.Append(l_cmdVir.CreateParameter("FILEREFEXT", DataTypeEnum.adVarWChar, ParameterDirectionEnum.adParamInput, 256, l_strExitPostGenPath))
@@ -474,10 +485,15 @@ Partial Public Class ImplCONSTITUTE
                                 l_cmdVir.Parameters.Delete("IDFIC")
                             Catch ex As Exception
                                 WriteEventLog("DTSPAY", "Error1 running exit post generation for idjob [" & l_objExitPostGenData.IdJob & "] : [" & ex.Message & "<!--" & ex.StackTrace & "-->]", 2)
+                            Finally
+                                While l_cmdVir.Parameters.Count > l_intParamCount
+                                    l_cmdVir.Parameters.Delete(l_cmdVir.Parameters.Count - 1)
+                                End While
                             End Try
 
                         End If
                     Catch ex As Exception
+                        Dim l_intParamCount As Integer = l_cmdVir.Parameters.Count
                         Try
                             l_cmdVir.CommandText = "UPDATE DTSPAYGENFILE SET FILESTATUS = 50009, FILEERROR = ? WHERE IDJOB = ? AND IDFIC = ?"
                             l_cmdVir.Parameters.Append(l_cmdVir.CreateParameter("FILEERROR", DataTypeEnum.adLongVarChar, ParameterDirectionEnum.adParamInput, Integer.MaxValue, ex.Message & "<!--" & ex.StackTrace & "-->"))
@@ -491,6 +507,10 @@ Partial Public Class ImplCONSTITUTE
                             l_cmdVir.Parameters.Delete("IDFIC")
                         Catch ex2 As Exception
                             WriteEventLog("DTSPAY", "Error2 running exit post generation for idjob [" & l_objExitPostGenData.IdJob & "] : [" & ex2.Message & "<!--" & ex2.StackTrace & "-->]", 2)
+                        Finally
+                            While l_cmdVir.Parameters.Count > l_intParamCount
+                                l_cmdVir.Parameters.Delete(l_cmdVir.Parameters.Count - 1)
+                            End While
                         End Try
                     End Try
 
@@ -546,6 +566,12 @@ Partial Public Class ImplCONSTITUTE
         Catch ex As Exception
 
             ' The recordset and command are released before the error is raised with [11025].
+            If l_rstVirPerReference IsNot Nothing Then
+                If (l_rstVirPerReference.State And ObjectStateEnum.adStateOpen) <> 0 Then
+                    l_rstVirPerReference.Close()
+                End If
+                l_rstVirPerReference = Nothing
+            End If
             FreeDbContext(l_rstVir, l_cmdVir, Nothing, 0)
 
             If Debug = True Then

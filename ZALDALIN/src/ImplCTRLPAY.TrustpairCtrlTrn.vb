@@ -373,7 +373,13 @@ Partial Public Class ImplCTRLPAY
                 If resp.StatusCode = HttpStatusCode.BadRequest OrElse resp.StatusCode = HttpStatusCode.Unauthorized OrElse resp.StatusCode = HttpStatusCode.Forbidden OrElse resp.StatusCode = CType(422, System.Net.HttpStatusCode) Then
                     Dim stream As IO.Stream = resp.GetResponseStream()
                     Dim sr As New StreamReader(stream)
-                    Dim res = sr.ReadToEnd()
+                    Dim res As String
+                    Try
+                        res = sr.ReadToEnd()
+                    Finally
+                        sr.Close()
+                        resp.Close()
+                    End Try
                     If Debug Then
                         Console.WriteLine("Response Error [{0}]", res)
                     End If

@@ -142,6 +142,7 @@ Public Class ImplCTRLPAY
         'This list of currencies is available specifically by the creditor country, by the debtor account number, bic or debtor name. 
       ElseIf (CollRiskId(RiskId) = "1") Then
         Dim CollRisk As List(Of RiskTrnCurrency) = New List(Of RiskTrnCurrency)
+        Dim HashRiskIncl As System.Collections.Hashtable = New System.Collections.Hashtable(10)
         Dim HashRiskPiece As System.Collections.Hashtable = New System.Collections.Hashtable(10)
         Dim incl As Boolean = False
 
@@ -194,11 +195,13 @@ Public Class ImplCTRLPAY
           Else
             incl = False
           End If
+          HashRiskIncl(riskKey) = incl
         Next
 
         'control the file by currency list
         Dim hashEnum As IDictionaryEnumerator = HashRiskPiece.GetEnumerator()
         While (hashEnum.MoveNext())
+          incl = CBool(HashRiskIncl(hashEnum.Key))
           ' The key is split back into exactly four parts in the order it was built: country,
           ' account, BIC, name. A configured value containing µ would produce more parts and shift
           ' them.
@@ -225,6 +228,7 @@ Public Class ImplCTRLPAY
         'This list of countries is available specifically by the debtor account number, bic or debtor name. 
       ElseIf (CollRiskId(RiskId) = "2") Then
         Dim CollRisk As List(Of RiskTrnCountry) = New List(Of RiskTrnCountry)
+        Dim HashRiskIncl As System.Collections.Hashtable = New System.Collections.Hashtable(10)
         Dim HashRiskPiece As System.Collections.Hashtable = New System.Collections.Hashtable(10)
         Dim incl As Boolean = False
 
@@ -265,7 +269,7 @@ Public Class ImplCTRLPAY
             ' Code 603 flags rows whose creditor country differs from the creditor bank country.
             ' Rows where either value is NULL or empty are left out, so a missing country never
             ' counts as a mismatch.
-            p_oCmd.CommandText = "UPDATE DTSAFBANKFILECP SET AFANOID = 1, AFANODESC = CASE WHEN AFANODESC IS NULL THEN N'603' ELSE CONCAT(AFANODESC,N';603') END WHERE (DTSAFBANKFILECP.CREDITOR_BANK_COUNTRY IS NOT NULL AND DTSAFBANKFILECP.CREDITOR_BANK_COUNTRY != '') AND (DTSAFBANKFILECP.CREDITOR_COUNTRY IS NOT NULL AND DTSAFBANKFILECP.CREDITOR_COUNTRY != '') AND DTSAFBANKFILECP.CREDITOR_COUNTRY != DTSAFBANKFILECP.CREDITOR_BANK_COUNTRY AND DTSAFBANKFILECP.FILE_ID = ?"
+            p_oCmd.CommandText = "UPDATE DTSAFBANKFILECP SET AFANOID = 1, AFANODESC = CASE WHEN AFANODESC IS NULL THEN N'603' ELSE CONCAT(AFANODESC,N';603') END WHERE (AFANODESC NOT LIKE N'%603%' OR AFANODESC IS NULL) AND (DTSAFBANKFILECP.CREDITOR_BANK_COUNTRY IS NOT NULL AND DTSAFBANKFILECP.CREDITOR_BANK_COUNTRY != '') AND (DTSAFBANKFILECP.CREDITOR_COUNTRY IS NOT NULL AND DTSAFBANKFILECP.CREDITOR_COUNTRY != '') AND DTSAFBANKFILECP.CREDITOR_COUNTRY != DTSAFBANKFILECP.CREDITOR_BANK_COUNTRY AND DTSAFBANKFILECP.FILE_ID = ?"
             p_oCmd.Parameters.Append(p_oCmd.CreateParameter("FILE_ID", DataTypeEnum.adChar, ParameterDirectionEnum.adParamInput, 37, p_strFileId))
 
             p_oCmd.Execute(record_no, , ExecuteOptionEnum.adExecuteNoRecords)
@@ -288,12 +292,14 @@ Public Class ImplCTRLPAY
           Else
             incl = False
           End If
+          HashRiskIncl(riskKey) = incl
         Next
 
         'control the file by creditor bank country list
         Dim hashEnum As IDictionaryEnumerator = HashRiskPiece.GetEnumerator()
         While (hashEnum.MoveNext())
           Dim riskAttributes() As String = hashEnum.Key.ToString().Split("µ"c)
+          incl = CBool(HashRiskIncl(hashEnum.Key))
           ' TYPDEF "1" makes the list the allowed creditor bank countries, so rows NOT IN it get
           ' code 602. Otherwise the list is forbidden and rows IN it get code 602.
           p_oCmd.CommandText = "UPDATE DTSAFBANKFILECP SET AFANOID = 1, AFANODESC = CASE WHEN AFANODESC IS NULL THEN N'602' ELSE CONCAT(AFANODESC,N';602') END WHERE (AFANODESC NOT LIKE N'%602%' OR AFANODESC IS NULL)

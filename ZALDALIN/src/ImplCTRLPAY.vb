@@ -27,6 +27,9 @@ Public Class ImplCTRLPAY
                 rsiKey.Close()
             End If
 
+            If temppath = "" Then
+                Throw New InvalidOperationException("INSTALLPATH not found in registry key HKLM\SOFTWARE\RALDEVIO\Common.")
+            End If
             ' Adds a trailing backslash when the registry path has none.
             If (String.Compare(temppath.Substring(temppath.Length - 1, 1), "\") <> 0) Then
                 temppath = temppath & "\"
@@ -463,12 +466,15 @@ Public Class ImplCTRLPAY
                     Dim streamBlock As Stream = resp.GetResponseStream()
                     Dim reader As New StreamReader(streamBlock)
                     Dim strError As String = reader.ReadToEnd()
+                    Dim intStatusCode As Integer = CType(resp.StatusCode, Integer)
+                    reader.Close()
+                    resp.Close()
 
                     If Debug Then
                         Console.WriteLine("SisId Response Error [{0}]", strError)
                     End If
 
-                    Me.RaiseComException("[106113] HTTP SisId STATUS CODE [" & CType(resp.StatusCode, Integer) & "] HTTP SisId STATUS DESC : [" & strError & "]")
+                    Me.RaiseComException("[106113] HTTP SisId STATUS CODE [" & intStatusCode & "] HTTP SisId STATUS DESC : [" & strError & "]")
                 Else
                     Me.RaiseComException("[106112] HTTP STATUS CODE : [" & CType(resp.StatusCode, Integer) & "] HTTP STATUS DESC :[" & resp.StatusDescription & "]")
                 End If

@@ -154,9 +154,9 @@ Partial Public Class ImplCTRLPAY
                         l_objPostHttpRequest.ContentType = "application/json"
                         l_objPostHttpRequest.Method = l_strMethod
 
-                        ' ContentLength must be the byte count. ASCIIEncoding replaces any
-                        ' non-ASCII character, such as one in an accented creditor name, with "?".
-                        Dim l_bytPost As Byte() = (New ASCIIEncoding()).GetBytes(l_strPostRequestJson)
+                        ' ContentLength must be the byte count. UTF-8 keeps non-ASCII characters,
+                        ' such as one in an accented creditor name, intact.
+                        Dim l_bytPost As Byte() = Encoding.UTF8.GetBytes(l_strPostRequestJson)
                         l_objPostHttpRequest.ContentLength = l_bytPost.Length
 
                         Using l_objPostBodyStream As Stream = l_objPostHttpRequest.GetRequestStream()
@@ -306,8 +306,11 @@ Partial Public Class ImplCTRLPAY
                 ' report only the code and description.
                 If exWebResponse.StatusCode = HttpStatusCode.BadRequest OrElse exWebResponse.StatusCode = HttpStatusCode.Unauthorized OrElse exWebResponse.StatusCode = HttpStatusCode.Forbidden OrElse exWebResponse.StatusCode = 422 Then
                     Dim dataStream As Stream = exWebResponse.GetResponseStream()
-                    Dim reader = New StreamReader(dataStream)
-                    Dim responseFromServer As String = reader.ReadToEnd()
+                    Dim responseFromServer As String
+                    Using reader = New StreamReader(dataStream)
+                        responseFromServer = reader.ReadToEnd()
+                    End Using
+                    exWebResponse.Close()
 
                     If Debug Then System.Console.WriteLine("Response Error [{0}]", responseFromServer)
                     RaiseComException("[101003]" + responseFromServer)

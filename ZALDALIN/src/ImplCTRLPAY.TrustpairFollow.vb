@@ -220,11 +220,9 @@ Partial Public Class ImplCTRLPAY
                         p_blnFindAno = True
                     Else
                         If (p_blnLastFollow = True) Then
-                            ' blnPending here reflects only items earlier in this response; the
-                            ' current item sets it at 206, after this check. So on the last
-                            ' follow-up, code 1003 is written only once a pending item has already
-                            ' been processed.
-                            If blnPending Then
+                            ' On the last follow-up, code 1003 is written for each item that is
+                            ' still pending.
+                            If (p_objPayItem.attributes.state = "pending") Then
                                 Dim strSplit() As String = p_objPayItem.attributes.payment_id.Split(":")
                                 objStrBuild.Append("UPDATE DTSAFBANKFILECP SET AFANOID = 1, AFANODESC = CASE WHEN AFANODESC IS NULL THEN N'1003' ELSE CONCAT(AFANODESC,';1003') END WHERE DTSAFBANKFILECP.FILE_ID = ? AND DTSAFBANKFILECP.POSITION = ? AND DTSAFBANKFILECP.HPNUM = ?")
                                 objDbCmd.CommandText = objStrBuild.ToString
@@ -257,7 +255,7 @@ Partial Public Class ImplCTRLPAY
             ' carry only the status description, and non-HTTP failures (timeouts, DNS, TLS) raise
             ' 106006.
             If objEx1.Status = WebExceptionStatus.ProtocolError AndAlso Not objEx1.Response Is Nothing Then
-                Dim objHttpResp As HttpWebResponse = CType(objEx1.Response, HttpWebResponse)
+                Using objHttpResp As HttpWebResponse = CType(objEx1.Response, HttpWebResponse)
                 If objHttpResp.StatusCode = HttpStatusCode.BadRequest OrElse objHttpResp.StatusCode = HttpStatusCode.Unauthorized OrElse objHttpResp.StatusCode = HttpStatusCode.Forbidden Then
                     Dim objReceiveStream As IO.Stream = objHttpResp.GetResponseStream()
                     Dim strReader As New StreamReader(objReceiveStream)
@@ -267,6 +265,7 @@ Partial Public Class ImplCTRLPAY
                 Else
                     Me.RaiseComException("[106012] HTTP STATUS CODE : [" + CStr(objHttpResp.StatusCode) + "] HTTP STATUS DESC :[" + objHttpResp.StatusDescription + "]")
                 End If
+                End Using
             Else
                 Me.RaiseComException("[106006]" + objEx1.Message)
             End If
@@ -417,7 +416,7 @@ Partial Public Class ImplCTRLPAY
             Exit Sub
         Catch objEx1 As WebException
             If objEx1.Status = WebExceptionStatus.ProtocolError AndAlso Not objEx1.Response Is Nothing Then
-                Dim objHttpResp As HttpWebResponse = CType(objEx1.Response, HttpWebResponse)
+                Using objHttpResp As HttpWebResponse = CType(objEx1.Response, HttpWebResponse)
                 If objHttpResp.StatusCode = HttpStatusCode.BadRequest OrElse objHttpResp.StatusCode = HttpStatusCode.Unauthorized OrElse objHttpResp.StatusCode = HttpStatusCode.Forbidden Then
                     Dim objReceiveStream As IO.Stream = objHttpResp.GetResponseStream()
                     Dim objReader As New StreamReader(objReceiveStream)
@@ -427,6 +426,7 @@ Partial Public Class ImplCTRLPAY
                 Else
                     Me.RaiseComException("[101012] HTTP STATUS CODE : [" + CStr(objHttpResp.StatusCode) + "] HTTP STATUS DESC :[" + objHttpResp.StatusDescription + "]")
                 End If
+                End Using
             Else
                 Me.RaiseComException("[101006]" + objEx1.Message)
             End If

@@ -140,7 +140,7 @@ Partial Public Class ImplCTRLPAY
                 r.ContentType = "application/json"
                 r.Method = strMethod
 
-                Dim enc As ASCIIEncoding = New ASCIIEncoding
+                Dim enc As UTF8Encoding = New UTF8Encoding(False)
                 Dim byte1 As Byte() = enc.GetBytes(l_CustJson)
                 ' ContentLength must equal the number of bytes written to the request stream.
                 r.ContentLength = byte1.Length
@@ -269,7 +269,11 @@ Partial Public Class ImplCTRLPAY
                                                             OrElse r.StatusCode = HttpStatusCode.RequestTimeout _
                                                             OrElse r.StatusCode = CType(429, HttpStatusCode) Then
                     Dim body As Stream = r.GetResponseStream()
-                    Dim text = (New StreamReader(body)).ReadToEnd()
+                    Dim text As String
+                    Using sr As New StreamReader(body)
+                        text = sr.ReadToEnd()
+                    End Using
+                    r.Close()
                     If Debug Then
                         Console.WriteLine("Response Error [{0}]", text)
                     End If

@@ -12,6 +12,7 @@ Partial Public Class ImplCutOffTime
 
     Public Function LoadCalendrier(ByRef pConnection As ADODB.Connection, ByVal pCalName As String, ByRef pCal As Calendrier) As Boolean
         If Not m_MyCalendriers.Find(pCalName, pCal) Then
+            pCal = New Calendrier
             pCal.Load(pConnection, pCalName)
             m_MyCalendriers.Add(pCalName, pCal)
         End If
@@ -112,6 +113,10 @@ Partial Public Class ImplCutOffTime
 
         Catch e As Exception
 
+            'close recordset and connection
+            If Not (MyRecordset Is Nothing) AndAlso (MyRecordset.State And ADODB.ObjectStateEnum.adStateOpen) <> 0 Then MyRecordset.Close()
+            If Not (MyConnection Is Nothing) AndAlso (MyConnection.State And ADODB.ObjectStateEnum.adStateOpen) <> 0 Then MyConnection.Close()
+
             'release objects
             If Not (MyRecordset Is Nothing) Then MyRecordset = Nothing
             If Not (MyCommand Is Nothing) Then MyCommand = Nothing
@@ -152,6 +157,9 @@ Partial Public Class ImplCutOffTime
             Exit Function
 
         Catch e As Exception
+
+            'close connection
+            If Not (MyConnection Is Nothing) AndAlso (MyConnection.State And ADODB.ObjectStateEnum.adStateOpen) <> 0 Then MyConnection.Close()
 
             'release objects
             If Not (MyConnection Is Nothing) Then MyConnection = Nothing
@@ -310,6 +318,7 @@ Partial Public Class ImplCutOffTime
         Dim iIdCat As Integer
         Dim iVirType As Integer
         Dim dVirDate As Date
+        Dim dVirDateOrig As Date
         Dim strBank As String
         Dim strDevise As String
         Dim strDeviseCal As String
@@ -345,6 +354,7 @@ Partial Public Class ImplCutOffTime
             Do While Not MyRecordset.EOF
 
                 dVirDate = MyRecordset.Fields("OP_DATE").Value
+                dVirDateOrig = dVirDate
                 iVirType = MyRecordset.Fields("VIR_TYPE").Value
                 iIdCat = MyRecordset.Fields("IDCAT").Value
                 If Not Convert.IsDBNull(MyRecordset.Fields("BANKEMET").Value) Then
@@ -369,7 +379,7 @@ Partial Public Class ImplCutOffTime
 
                 ' Calcul de la date d'effet asynchrone
                 If _DoCalculCutOffTime(pConnection, iVirType, dVirDate, strBank, strBankCal, strDevise, strDeviseCal, gestiondate, CutOffTime) Then
-                    strSQL = "UPDATE VIR_TMP SET OP_DATE=" & dVirDate.ToString("{\t\s \'yyyy-MM-dd 00:00:00\'}", DateTimeFormatInfo.InvariantInfo) & " where VIR_TYPE=" & iVirType & " and CURRENCY_AMOUNT='" & Replace(strDevise, "'", "''") & "' and IDCAT=" & iIdCat & " and BANKEMET='" & Replace(strBank, "'", "''") & "' and " & p_SQLRequestWhere
+                    strSQL = "UPDATE VIR_TMP SET OP_DATE=" & dVirDate.ToString("{\t\s \'yyyy-MM-dd 00:00:00\'}", DateTimeFormatInfo.InvariantInfo) & " where VIR_TYPE=" & iVirType & " and CURRENCY_AMOUNT='" & Replace(strDevise, "'", "''") & "' and IDCAT=" & iIdCat & " and BANKEMET='" & Replace(strBank, "'", "''") & "' and OP_DATE=" & dVirDateOrig.ToString("{\t\s \'yyyy-MM-dd HH:mm:ss\'}", DateTimeFormatInfo.InvariantInfo) & " and " & p_SQLRequestWhere
                     MyCommand.CommandText = strSQL
                     MyCommand.Execute()
                 End If
@@ -422,6 +432,9 @@ Partial Public Class ImplCutOffTime
 
             Exit Function
         Catch e As Exception
+
+            'close connection
+            If Not (MyConnection Is Nothing) AndAlso (MyConnection.State And ADODB.ObjectStateEnum.adStateOpen) <> 0 Then MyConnection.Close()
 
             'release objects
             If Not (MyConnection Is Nothing) Then MyConnection = Nothing
@@ -673,6 +686,7 @@ Partial Public Class ImplCutOffTime
         Dim bankCalendrier As New Calendrier
 
         Dim iIdCat As Integer
+        Dim dVirOpDate As Date
         Dim dVirDate As Date
         Dim strBank As String
         Dim strBankCal As String
@@ -701,6 +715,7 @@ Partial Public Class ImplCutOffTime
 
                 iIdCat = MyRecordset.Fields("IDCAT").Value
                 dVirDate = MyRecordset.Fields("OP_DATE").Value
+                dVirOpDate = dVirDate
                 If Not Convert.IsDBNull(MyRecordset.Fields("BANKEMET").Value) Then
                     strBank = CStr(MyRecordset.Fields("BANKEMET").Value).Trim
                 Else
@@ -718,7 +733,7 @@ Partial Public Class ImplCutOffTime
                 CatCondition.Load(pConnection, Entity_Name, iIdCat, strBank)
 
                 If _DoCalculDateValeur(pConnection, dVirDate, CatCondition, bankCalendrier, gestiondate) Then
-                    strSQL = "update VIR_TMP set VAL_DATE =" & dVirDate.ToString("{\t\s \'yyyy-MM-dd 00:00:00\'}", DateTimeFormatInfo.InvariantInfo) & " where IDCAT=" & iIdCat & " and BANKEMET='" & Replace(strBank, "'", "''") & "' and " & p_SQLRequestWhere
+                    strSQL = "update VIR_TMP set VAL_DATE =" & dVirDate.ToString("{\t\s \'yyyy-MM-dd 00:00:00\'}", DateTimeFormatInfo.InvariantInfo) & " where IDCAT=" & iIdCat & " and BANKEMET='" & Replace(strBank, "'", "''") & "' and OP_DATE=" & dVirOpDate.ToString("{\t\s \'yyyy-MM-dd HH:mm:ss\'}", DateTimeFormatInfo.InvariantInfo) & " and " & p_SQLRequestWhere
                     MyCommand.CommandText = strSQL
                     MyCommand.Execute()
                 End If
@@ -1005,6 +1020,10 @@ Partial Public Class ImplCutOffTime
             Exit Function
         Catch e As Exception
 
+            'close recordset and connection
+            If Not (MyRecordset Is Nothing) AndAlso (MyRecordset.State And ADODB.ObjectStateEnum.adStateOpen) <> 0 Then MyRecordset.Close()
+            If Not (MyConnection Is Nothing) AndAlso (MyConnection.State And ADODB.ObjectStateEnum.adStateOpen) <> 0 Then MyConnection.Close()
+
             'release objects
             If Not (MyRecordset Is Nothing) Then MyRecordset = Nothing
             If Not (MyCommand Is Nothing) Then MyCommand = Nothing
@@ -1026,6 +1045,7 @@ Partial Public Class ImplCutOffTime
         Dim CutOffTime As New CutOffTimeRef
         Dim CatCondition2 As New CategorieCondition
         Dim bankCalendrier2 As New Calendrier
+        Dim bForceValueInit As Boolean = p_bForceValue
 
         Dim iVirId As Integer
         Dim iVirType As Integer
@@ -1067,6 +1087,7 @@ Partial Public Class ImplCutOffTime
                 dVirDate = MyRecordset.Fields("OP_DATE").Value
                 dVirDate2 = dVirDate
                 dVirDateOld2 = dVirDate
+                p_bForceValue = bForceValueInit
                 iVirType = MyRecordset.Fields("VIR_TYPE").Value
                 strBank = MyRecordset.Fields("BANKEMET").Value
                 strDevise = MyRecordset.Fields("CURRENCY_AMOUNT").Value

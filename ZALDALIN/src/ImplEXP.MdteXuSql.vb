@@ -112,9 +112,10 @@ Public Class ImplEXP
             ' FORMAT is read without a null check, so it must be set whenever MDTEDATES is. MDTEXU
             ' and MDTEL1000 use MDTMASTERHST; every other format uses MANDATHST.
             p_strConstraint.Append(If(String.Compare(p_oValues.Item("FORMAT").ToString, "MDTEXU") = 0 OrElse String.Compare(p_oValues.Item("FORMAT").ToString, "MDTEL1000") = 0, "MDTMASTERHST", "MANDATHST"))
-            ' A history row counts only if it has the mandate's current status and ID_ACTION is
-            ' not 20.
-            p_strConstraint.Append(" MDTEHST WHERE MDTEHST.ID_ACTION <> 20 AND MDTEHST.IDMANDAT = MDTE.IDMANDAT AND MDTEHST.STATUS = MDTE.STATUS ")
+            ' A history row counts only if it has the mandate's current status and its action
+            ' (ID_ACTION in MDTMASTERHST, IDACTION in MANDATHST) is not 20.
+            p_strConstraint.Append(If(String.Compare(p_oValues.Item("FORMAT").ToString, "MDTEXU") = 0 OrElse String.Compare(p_oValues.Item("FORMAT").ToString, "MDTEL1000") = 0, " MDTEHST WHERE MDTEHST.ID_ACTION <> 20", " MDTEHST WHERE MDTEHST.IDACTION <> 20"))
+            p_strConstraint.Append(" AND MDTEHST.IDMANDAT = MDTE.IDMANDAT AND MDTEHST.STATUS = MDTE.STATUS ")
 
             If Dsn_FiType = 2 Then
                 If p_inToday < 0 Then

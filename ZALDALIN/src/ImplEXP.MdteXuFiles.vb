@@ -115,6 +115,10 @@ Partial Public Class ImplEXP
                 RaiseComException("[9016]" & ex.Message)
             End If
         Finally
+            If (Not l_oADODBRs Is Nothing) AndAlso l_oADODBRs.State <> ObjectStateEnum.adStateClosed Then
+                l_oADODBRs.Close()
+            End If
+            l_oADODBRs = Nothing
             l_oSB = Nothing
             l_strProvalueForRalmedexCurrency = Nothing
             l_strProvalueForRalmedexExecutionDate = Nothing
@@ -439,10 +443,10 @@ Partial Public Class ImplEXP
             If Not p_oValues.item("DATES") Is Nothing AndAlso Not String.IsNullOrEmpty(p_oValues.item("DATES").ToString()) Then
                 l_intTime = CInt(p_oValues.item("DATES"))
 
-                ' The subquery is tied to the outer row only through STATUS, so a transfer
-                ' qualifies when any record in the status table with the same status code has a
-                ' STATUS_DATE inside the window.
-                l_oSbSQLConstr.Append("AND EXISTS ( SELECT STATUS_VIR.IDTRSVIR FROM " & m_strStatusTab & " STATUS_VIR WHERE STATUS_VIR.STATUS = VIR.STATUS ")
+                ' The subquery is tied to the outer row through IDTRSVIR and STATUS, so a transfer
+                ' qualifies when one of its own records in the status table with its current
+                ' status code has a STATUS_DATE inside the window.
+                l_oSbSQLConstr.Append("AND EXISTS ( SELECT STATUS_VIR.IDTRSVIR FROM " & m_strStatusTab & " STATUS_VIR WHERE STATUS_VIR.IDTRSVIR = VIR.IDTRSVIR AND STATUS_VIR.STATUS = VIR.STATUS ")
 
                 ' Same day-window rules and dialect choice as for DATECREA, applied to the status
                 ' date.

@@ -245,7 +245,7 @@ Partial Public Class ImplEXP
                     End If
                     If Not p_oValues("MDTEDATES") Is Nothing AndAlso Not String.IsNullOrEmpty(p_oValues("MDTEDATES").ToString()) Then 'DFE 2645
                         Dim myint As Integer = CInt(p_oValues("MDTEDATES"))
-                        lstJoins.Append(" AND EXISTS ( SELECT MDTEHST.IDMANDATHST FROM MANDATHST MDTEHST WHERE MDTEHST.ID_ACTION <> 20 AND " &
+                        lstJoins.Append(" AND EXISTS ( SELECT MDTEHST.IDMANDATHST FROM MANDATHST MDTEHST WHERE MDTEHST.IDACTION <> 20 AND " &
                             "MDTEHST.IDMANDAT = MANDAT.IDMANDAT AND MDTEHST.STATUS = MANDAT.STATUS ")
                         If Dsn_FiType = 2 Then
                             If myint < 0 Then
@@ -628,7 +628,7 @@ Partial Public Class ImplEXP
                         Dim myint As Integer = CInt(p_oValues("DATES"))
                         lstJoins.Append(" AND EXISTS ( SELECT STATUS_VIR.IDTRSVIR" &
                                                 " FROM " & m_strStatusTab & " STATUS_VIR" &
-                                                " WHERE STATUS_VIR.STATUS = VIR.STATUS ")
+                                                " WHERE STATUS_VIR.IDTRSVIR = VIR.IDTRSVIR AND STATUS_VIR.STATUS = VIR.STATUS ")
                         If Dsn_FiType = 2 Then
                             If myint < 0 Then
                                 lstJoins.Append(" AND trunc(STATUS_VIR.STATUS_DATE) ")

@@ -47,6 +47,7 @@ Partial Public Class ImplEXP
             hsAttributes.Add("mdtcompxbe", "")
             hsAttributes.Add("ics", "")
             hsAttributes.Add("icscompxbe", "")
+            hsAttributes.Add("use", "")
 
             For Each objNode In objListProp
                 For i = 0 To objNode.ChildNodes.Count - 1

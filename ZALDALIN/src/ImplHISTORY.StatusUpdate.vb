@@ -305,7 +305,8 @@ Public Class ImplHISTORY
 
                         If strOrgnlMsgId <> "" Then
                             strGrpSts = nextMessageSts.Current.SelectSingleNode("GrpSts").Value.Trim
-                            strStsRsn = nextMessageSts.Current.SelectSingleNode("StsRsnInf/StsRsn/Cd").Value.Trim
+                            Dim l_NodeRsn As XPathNavigator = nextMessageSts.Current.SelectSingleNode("StsRsnInf/StsRsn/Cd")
+                            strStsRsn = If(l_NodeRsn Is Nothing, "", l_NodeRsn.Value.Trim)
                             If strStsRsn = "NARR" Then
                                 strStsRsn = nextMessageSts.Current.SelectSingleNode("StsRsnInf/StsRsn/Rsn").Value.Trim
                             End If

@@ -406,7 +406,7 @@ Partial Public Class ImplIMP
                         ' cap.
                         strAddress1 = p_strValue.Substring(0, 70).Replace("'", "''")
                         strAddress2 = p_strValue.Substring(70).Replace("'", "''")
-                        p_strValue = "N'" + strAddress1 + "','" + strAddress2 + "'"
+                        p_strValue = "N'" + strAddress1 + "',N'" + strAddress2 + "'"
                     End If
                 End If
                 m_CtrlI_vdom = False

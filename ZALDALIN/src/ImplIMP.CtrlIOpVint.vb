@@ -294,7 +294,7 @@ Partial Public Class ImplIMP
                         ' characters give 70 and 30; exactly 70 gives an empty second literal.
                         p_strValue = "N'" & p_strValue.Substring(0, p_strValue.Length).Replace("'", "''") & "',null"
                     Else
-                        p_strValue = "N'" & p_strValue.Substring(0, 70).Replace("'", "''") & "','" & p_strValue.Substring(70).Replace("'", "''") & "'"
+                        p_strValue = "N'" & p_strValue.Substring(0, 70).Replace("'", "''") & "',N'" & p_strValue.Substring(70).Replace("'", "''") & "'"
                     End If
                 End If
                 Return False

@@ -101,7 +101,7 @@ Partial Public Class ImplIMP
                     If (p_strValue.Length < 70) Then
                         p_strValue = "N'" + p_strValue.Substring(0, p_strValue.Length).Replace("'", "''") + "',null"
                     Else
-                        p_strValue = "N'" + p_strValue.Substring(0, 70).Replace("'", "''") + "','" + p_strValue.Substring(70).Replace("'", "''") + "'"
+                        p_strValue = "N'" + p_strValue.Substring(0, 70).Replace("'", "''") + "',N'" + p_strValue.Substring(70).Replace("'", "''") + "'"
                     End If
                 End If
 

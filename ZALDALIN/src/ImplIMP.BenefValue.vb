@@ -381,10 +381,10 @@ Partial Public Class ImplIMP
                 p_hwdRptRejectFile.WriteLine("<class>clsRqLst</class>")
             End If
             ' Paths start with //, so each value comes from the first matching node in the whole
-            ' document. Unlike the country and account below, these two nodes have no Nothing
-            ' check. If either is missing, .Value throws and the Catch reports [14005] after the
-            ' opening lines were already written.
-            p_hwdRptRejectFile.WriteLine("<b_name><![CDATA[{0}-{1}]]></b_name>", p_objXmlDoc.SelectSingleNode("//beneficiary_list/beneficiary/identification/identification_code").Value, p_objXmlDoc.SelectSingleNode("//beneficiary_list/beneficiary/identification/beneficiary_name").Value)
+            ' document. As with the country and account below, a missing node is written as "?".
+            Dim l_elName As XPathNavigator = p_objXmlDoc.SelectSingleNode("//beneficiary_list/beneficiary/identification/beneficiary_name")
+            l_elNode = p_objXmlDoc.SelectSingleNode("//beneficiary_list/beneficiary/identification/identification_code")
+            p_hwdRptRejectFile.WriteLine("<b_name><![CDATA[{0}-{1}]]></b_name>", If(l_elNode Is Nothing, "?", l_elNode.Value), If(l_elName Is Nothing, "?", l_elName.Value))
             'Le Pays du Bénéficaire (Compte)
             l_elNode = p_objXmlDoc.SelectSingleNode("//beneficiary_list/beneficiary/beneficiary_bank/country_code")
             ' A missing bank country is written as "?" so the item always contains this element.

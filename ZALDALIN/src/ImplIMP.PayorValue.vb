@@ -187,6 +187,7 @@ Partial Public Class ImplIMP
                     SetTagValue(p_oHashPayorValue, "BENEF_RIB_TYPE", "//payment_list/payment/parties/payor/payor_account/identifier_type", p_objXmlDoc, False)
                     p_oHashPayorType.Add("BENEF_RIB_TYPE", "INTEGER")
                     SetTagValue(p_oHashPayorValue, "IBAN_KEY", "//payment_list/payment/parties/payor/payor_account/IBAN_key", p_objXmlDoc, False)
+                    p_oHashPayorType.Add("IBAN_KEY", "STRING")
                     SetTagValue(p_oHashPayorValue, "BENEF_RIB", "//payment_list/payment/parties/payor/payor_account/local_account_identifier", p_objXmlDoc, False)
                     p_oHashPayorType.Add("BENEF_RIB", "STRING")
                     SetTagValue(p_oHashPayorValue, "DEVISE_ACCT", "//payment_list/payment/parties/payor/payor_account/currency_code", p_objXmlDoc, False)

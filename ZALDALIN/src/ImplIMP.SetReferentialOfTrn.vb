@@ -382,6 +382,8 @@ Partial Public Class ImplIMP
                                 l_oStrSQL.Append("1,")
                             Case "BBAN"
                                 l_oStrSQL.Append("2,")
+                            Case Else
+                                l_oStrSQL.Append("NULL,")
                         End Select
                         l_oStrSQL.Append("'")
                         l_oStrSQL.Append(Convert.ToString(p_oHashValue(UCase("BENEF_BANK_COUNTRY"))).Replace("'", "''"))

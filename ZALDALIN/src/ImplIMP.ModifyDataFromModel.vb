@@ -43,7 +43,7 @@ Partial Public Class ImplIMP
 
         Try
             ' Opens the per-transfer element. The trace always gets it and the report only when
-            ' Gen_Rpt is set. It is closed with </fmdf> after the update.
+            ' Gen_Rpt is set. It is closed with </fmdf> before the method returns.
             Trace.TraceInformation("<fmdf id=""{0}"">", p_objOldValRs.Fields("IDTRSVIR").Value.ToString)
             If Gen_Rpt Then
                 p_hwdFieldModFile.WriteLine("<fmdf id=""{0}"">", p_objOldValRs.Fields("IDTRSVIR").Value.ToString)
@@ -126,7 +126,11 @@ Partial Public Class ImplIMP
             If objNewValRs.EOF Then
                 If Gen_Rpt Then
                     p_hwdFieldModFile.WriteLine("<item><label i=""IDS_IMPMOD_NOFOUND"">{0}</label><old/><new/></item>", p_strModelTemplate.ToString)
+                    p_hwdFieldModFile.WriteLine("</fmdf>")
                 End If
+                Trace.TraceInformation("</fmdf>")
+                objNewValRs.Close()
+                objNewValRs = Nothing
                 Exit Sub
             End If
 

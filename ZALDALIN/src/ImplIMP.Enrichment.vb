@@ -234,11 +234,11 @@ Partial Public Class ImplIMP
             Else
                 strBuff.Append(",")
                 strBuff.Append("{ts '")
-                strBuff.Append(p_strOpDate.Substring(6, 4))
+                strBuff.Append(p_strOpDateInit.Substring(6, 4))
                 strBuff.Append("-")
-                strBuff.Append(p_strOpDate.Substring(0, 2))
+                strBuff.Append(p_strOpDateInit.Substring(0, 2))
                 strBuff.Append("-")
-                strBuff.Append(p_strOpDate.Substring(3, 2))
+                strBuff.Append(p_strOpDateInit.Substring(3, 2))
                 strBuff.Append(" 00:00:00'}")
             End If
             strBuff.Append(" )")

@@ -349,13 +349,16 @@ Partial Public Class ImplIMP
             rs = p_oCmd.Execute()
             strSql.Remove(0, strSql.Length)
 
-            If Not rs.EOF Then
-                lngMaxAmount = CLng(rs.Fields("MAXAMOUNT").Value)
-            Else
-                lngMaxAmount = 0
-            End If
-            rs.Close()
-            rs = Nothing
+            Try
+                If Not rs.EOF Then
+                    lngMaxAmount = CLng(rs.Fields("MAXAMOUNT").Value)
+                Else
+                    lngMaxAmount = 0
+                End If
+            Finally
+                rs.Close()
+                rs = Nothing
+            End Try
 
             'test MAX AMOUNT
             If lngMaxAmount > 0 Then
@@ -448,11 +451,13 @@ Partial Public Class ImplIMP
         ElseIf CInt(rs.Fields("VIR_MODE").Value) = 2 Then
             p_hashVal.Item("VIR_MODE") = "2"
         Else
+            rs.Close()
             rs = Nothing
             'Renvoi d'un rejet
             m_GenXmlRptRejet(p_i, p_hashVal, "IDS_OPDATE_INF_DATE_J", "", p_hwdRjFile, p_strType)
             Exit Function
         End If
+        rs.Close()
         rs = Nothing
 
         Return False

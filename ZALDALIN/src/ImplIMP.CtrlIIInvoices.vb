@@ -332,16 +332,9 @@ Public Class ImplIMP
                 End While
                 rsMulTaux.Close()
                 rsMulTaux = Nothing
-                ' The inserts run only after every line has passed, so a line rejected inside
-                ' the loop leaves none of this transfer's lines in the final table. The total
-                ' check below runs after these inserts, so a total mismatch sets p_blnSuccess
-                ' to False while the lines are already written.
-                If Not tbsqlInsertFactPay Is Nothing Then
-                    For i = 0 To tbsqlInsertFactPay.Length - 1
-                        p_oCmd.CommandText = tbsqlInsertFactPay(i)
-                        p_oCmd.Execute(Options:=ExecuteOptionEnum.adExecuteNoRecords)
-                    Next
-                End If
+                ' The inserts run only after every line has passed and the total check below
+                ' has passed, so a rejected transfer leaves none of its lines in the final
+                ' table.
                 'Vérifier que la somme des montants des factures par subvirements = montant du virement
                 If String.Compare(GetValueProfilEx(Service_Name, Dsn_App, p_strProfilName, p_hashProfilVar.Item("vxinvoiceamountstructured").ToString, "NO"), "YES") = 0 OrElse String.Compare(p_strVirType, "op") = 0 Then
                     ' Both sides are compared as absolute values, so a net total of -70
@@ -350,7 +343,14 @@ Public Class ImplIMP
                     If Math.Abs(mntInvoice) <> Math.Abs(CDec(AmountToDbl(p_hashVal.Item("AMOUNT").ToString))) Then
                         m_GenXmlRptRejet(p_i, p_hashVal, "IDS_LE_MONTANT_T", "", p_hwdRjFile, p_strVirType)
                         p_blnSuccess = False
+                        Exit Sub
                     End If
+                End If
+                If Not tbsqlInsertFactPay Is Nothing Then
+                    For i = 0 To tbsqlInsertFactPay.Length - 1
+                        p_oCmd.CommandText = tbsqlInsertFactPay(i)
+                        p_oCmd.Execute(Options:=ExecuteOptionEnum.adExecuteNoRecords)
+                    Next
                 End If
             End If
             ' Return inside Try still runs the Finally block.
@@ -367,6 +367,7 @@ Public Class ImplIMP
                 RaiseComException("[3016]" & ex.Message)
             End If
         Finally
+            If Not rsMulTaux Is Nothing AndAlso rsMulTaux.State = ObjectStateEnum.adStateOpen Then rsMulTaux.Close()
             strSQL = Nothing
             strTypeFact = Nothing
             strDateFact = Nothing

@@ -418,7 +418,7 @@ Partial Public Class ImplIMP
                     p_blnError = True
                     Exit Sub
                 End If
-                Select Case strType
+                Select Case hwTab("BANK_ID_OTHER_TYPE").ToString()
                     Case "26", "28", "31", "33"
                         If (strType.Length > 4) Then
                             m_GenXmlRptRejet(p_i, p_hashVal, "IDS_LONGUEUR_AU", "", p_hwdRjFile, p_strVirType.ToString())

@@ -567,7 +567,13 @@ Partial Public Class ImplIMP
                 p_blnSuccess = False
                 Exit Sub
             Else
-                l_strChamp = CDbl(l_strChamp).ToString()
+                Try
+                    l_strChamp = CDbl(l_strChamp).ToString()
+                Catch Exp As InvalidCastException
+                    m_GenXmlRptRejet(p_i, p_hashVal, "IDS_MONTANT_DE_T", "", p_hwdRjFile, "vts")
+                    p_blnSuccess = False
+                    Exit Sub
+                End Try
                 If l_strChamp.Length > l_intLgMax Then
                     m_GenXmlRptRejet(p_i, p_hashVal, "IDS_LONGUEUR_MO", l_intLgMax.ToString(), p_hwdRjFile, "vts")
                     p_blnSuccess = False
@@ -1344,7 +1350,7 @@ Partial Public Class ImplIMP
                             Next
 
                             If GetValueProfilEx(Service_Name, Dsn_App, l_strProfilName, "VtBEseries", 0) - 1 < 11 Then
-                                For i = GetValueProfilEx(Service_Name, Dsn_App, l_strProfilName, "VtBEseries", 0) - 1 To 11
+                                For i = GetValueProfilEx(Service_Name, Dsn_App, l_strProfilName, "VtBEseries", 0) To 11
                                     p_hashVal("MOTIF_ECO" & (i + 1).ToString() & "") = ""
                                     p_hashVal("AMOUNT" & (i + 1).ToString() & "") = ""
                                     p_hashVal("DATE" & (i + 1).ToString() & "") = ""
@@ -1955,7 +1961,11 @@ Partial Public Class ImplIMP
                     p_hashVal("BENEF_NAME").ToString(), p_hashVal("PAYE").ToString(), p_hashVal("OP_DATE_INIT").ToString(), "")
 
             If GetValueProfilEx(Service_Name, Dsn_App, l_strProfilName, "vturldoc", 0) = 1 Then
+                p_blnSuccess = True
                 m_CtrlII_urlvir(p_oCmd, p_hashVal, "vts", l_lngId, p_hwdRjFile, p_blnSuccess, p_i)
+                If Not p_blnSuccess Then
+                    Exit Sub
+                End If
             End If
 
             If String.Compare(GetValueProfilEx(Service_Name, Dsn_App, l_strProfilName, "vtinvoicestructuredmode", "NO"), "YES") = 0 Then
@@ -1986,6 +1996,7 @@ Partial Public Class ImplIMP
             Dim l_oCmd As ADODB.Command = Nothing
             Dim l_oCnx As ADODB.Connection = Nothing
             FreeDbContext(l_oRs, l_oCmd, l_oCnx, 0)
+            l_oRs = Nothing
             If Not WriteStackTrace Then
                 WriteStackTrace = True
                 RaiseComException("[3001]" & Exp.Message & "<!--" & Exp.StackTrace & "-->")
@@ -1994,6 +2005,10 @@ Partial Public Class ImplIMP
             End If
             Exit Sub
         Finally
+            If l_oRs IsNot Nothing AndAlso (l_oRs.State And ADODB.ObjectStateEnum.adStateOpen) <> 0 Then
+                l_oRs.Close()
+            End If
+            l_oRs = Nothing
             l_enumerator_AML = Nothing
 
             l_AsbSQLInsert = Nothing

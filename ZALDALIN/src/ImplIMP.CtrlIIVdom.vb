@@ -2155,7 +2155,11 @@ Partial Public Class ImplIMP
             If GetValueProfilEx(Service_Name, Dsn_App, strProfil, "vdurldoc", 0) = 1 Then
                 ' Runs only when vdurldoc is 1. It needs the id read back after the insert, so it
                 ' cannot move above the insert.
+                p_blnSuccess = True
                 m_CtrlII_urlvir(p_oCmd, p_hashVal, "vdom", lngIdTrn, p_hwdRjFile, p_blnSuccess, p_i)
+                If p_blnSuccess = False Then
+                    Exit Sub
+                End If
             End If
 
             If (String.Compare(GetValueProfilEx(Service_Name, Dsn_App, strProfil, "vdinvoicestructuredmode", "NO"), "YES") = 0) Then
@@ -2213,6 +2217,10 @@ Partial Public Class ImplIMP
             End If
         Finally
             ' Runs on every exit, including each early Exit Sub after a rejection.
+            If oRs IsNot Nothing Then
+                If oRs.State = ObjectStateEnum.adStateOpen Then oRs.Close()
+                oRs = Nothing
+            End If
             oEnum = Nothing
             ostrField = Nothing
             ostrValue = Nothing

@@ -71,7 +71,7 @@ Partial Public Class ImplIMP
                 End Try
 
                 ' la banque company n'existe pas
-                If rs.Fields("NAME_CP").Value Is DBNull.Value Then
+                If rs.EOF = True OrElse rs.Fields("NAME_CP").Value Is DBNull.Value Then
                     rs.Close()
                     rs = Nothing
                     m_GenXmlRptRejet(p_i, p_hashVal, "IDS_PAYEUR_NOT_DONORDRE", "", p_hwdRjFile, "op")
@@ -136,6 +136,8 @@ Partial Public Class ImplIMP
 
             ' Categorie non trouvéé
             If rs.EOF = True Then
+                rs.Close()
+                rs = Nothing
                 m_GenXmlRptRejet(p_i, p_hashVal, "IDS_CATEGORIE_DE_TRA", "", p_hwdRjFile, "op")
                 p_blnSuccess = False
                 Exit Sub
@@ -168,6 +170,8 @@ Partial Public Class ImplIMP
 
                 If CInt(rs.Fields("VALIDTIERS").Value) = 0 Then
 
+                    rs.Close()
+                    rs = Nothing
                     m_GenXmlRptRejet(p_i, p_hashVal, "IDS_PAYE_NON_ACTIF", "", p_hwdRjFile, "op")
                     p_blnSuccess = False
                     Exit Sub
@@ -208,6 +212,8 @@ Partial Public Class ImplIMP
                 End Try
 
                 If rs.EOF = True Then
+                    rs.Close()
+                    rs = Nothing
                     m_GenXmlRptRejet(p_i, p_hashVal, "IDS_DONNEUR_DOR", "", p_hwdRjFile, "op")
                     p_blnSuccess = False
                     Exit Sub
@@ -306,6 +312,8 @@ Partial Public Class ImplIMP
 
             If rs.EOF = True Then
                 ' le payeur doit etre dans SIGN_ENT
+                rs.Close()
+                rs = Nothing
                 m_GenXmlRptRejet(p_i, p_hashVal, "IDS_PAYEUR_INEX", "", p_hwdRjFile, "op")
                 p_blnSuccess = False
                 Exit Sub
@@ -335,6 +343,8 @@ Partial Public Class ImplIMP
 
             If rs.EOF = True Then
                 ' le compte a debiter n'existe pas
+                rs.Close()
+                rs = Nothing
                 m_GenXmlRptRejet(p_i, p_hashVal, "IDS_COMPTE_A_DEBIT", "", p_hwdRjFile, "op")
                 p_blnSuccess = False
                 Exit Sub
@@ -343,6 +353,8 @@ Partial Public Class ImplIMP
             ' pour les comptes associés a des categorie de remise de virement il faut avoir soit
             ' VIREMENT EXTERIEUR MULTI OU VIREMENT EXTERIEUR UNI
             If CInt(rs.Fields("TYPE_TRANSACTION").Value) <> 2 AndAlso CInt(rs.Fields("TYPE_TRANSACTION").Value) <> 3 Then
+                rs.Close()
+                rs = Nothing
                 m_GenXmlRptRejet(p_i, p_hashVal, "IDS_CPTDB_TYPE", "", p_hwdRjFile, "op")
                 p_blnSuccess = False
                 Exit Sub
@@ -350,12 +362,16 @@ Partial Public Class ImplIMP
 
             ' la categorie de ce compte doit etre 2
             If CInt(rs.Fields("CATEGORIE_COMPTE").Value) <> 2 Then
+                rs.Close()
+                rs = Nothing
                 m_GenXmlRptRejet(p_i, p_hashVal, "IDS_TYPECPT_INC", "", p_hwdRjFile, "op")
                 p_blnSuccess = False
                 Exit Sub
             End If
 
             If CInt(rs.Fields("AS_TRANSITION_CPTE").Value) = 0 Then
+                rs.Close()
+                rs = Nothing
                 m_GenXmlRptRejet(p_i, p_hashVal, "IDS_NOT_ACCT_TRANSI", "", p_hwdRjFile, "op")
                 p_blnSuccess = False
                 Exit Sub
@@ -400,6 +416,8 @@ Partial Public Class ImplIMP
 
                 ' le tiers paye n'existe pas
                 If rs.EOF = True Then
+                    rs.Close()
+                    rs = Nothing
                     m_GenXmlRptRejet(p_i, p_hashVal, "IDS_PAY_TIERS_INEXISTANT", "", p_hwdRjFile, "op")
                     p_blnSuccess = False
                     Exit Sub
@@ -408,6 +426,8 @@ Partial Public Class ImplIMP
                 ' verifier que le paye est valide (n'a pas été suprimé)
 
                 If CInt(rs.Fields("VALIDTIERS").Value) = 0 Then
+                    rs.Close()
+                    rs = Nothing
                     m_GenXmlRptRejet(p_i, p_hashVal, "IDS_BENEF_NON_ACTIF", "", p_hwdRjFile, "op")
                     p_blnSuccess = False
                     Exit Sub

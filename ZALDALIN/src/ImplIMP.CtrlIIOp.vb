@@ -487,9 +487,15 @@ Partial Public Class ImplIMP
             End If
 
             ' The length limit applies to the Double's text, not to the raw input: "00012.50"
-            ' becomes "12.5", length 4. CDbl uses the current culture. Text it cannot parse throws
-            ' into the outer handler instead of producing a rejection line.
-            strTemp = CDbl(strTemp).ToString
+            ' becomes "12.5", length 4. CDbl uses the current culture. Text it cannot parse is
+            ' rejected as IDS_MONTANT_DE_T.
+            Try
+                strTemp = CDbl(strTemp).ToString
+            Catch Exp As InvalidCastException
+                m_GenXmlRptRejet(p_i, p_hashVal, "IDS_MONTANT_DE_T", "", p_hwdRjFile, "op")
+                p_blnSuccess = False
+                Exit Sub
+            End Try
 
             If strTemp.Length > intIndex Then
                 m_GenXmlRptRejet(p_i, p_hashVal, "IDS_LONGUEUR_MO", intIndex.ToString(), p_hwdRjFile, "op")

@@ -680,9 +680,15 @@ Partial Public Class ImplIMP
             Else
                 ' The length limit applies to the normalised double text. For example, "00012.50"
                 ' becomes "12.5" (4 characters) under a culture that uses '.' as the decimal
-                ' separator. CDbl follows the current culture, and text it cannot convert throws
-                ' into the outer handler rather than producing a rejection entry.
-                strVal = CDbl(strVal).ToString()
+                ' separator. CDbl follows the current culture, and text it cannot convert is
+                ' rejected as IDS_MONTANT_DE_T.
+                Try
+                    strVal = CDbl(strVal).ToString()
+                Catch Exp As InvalidCastException
+                    m_GenXmlRptRejet(p_i, p_hashVal, "IDS_MONTANT_DE_T", "", p_hwdRjFile, "vdom")
+                    p_blnSuccess = False
+                    Exit Sub
+                End Try
 
                 ' Vdamount defaults to 0, and every amount is longer than that, so a profile
                 ' without Vdamount rejects all amounts.
@@ -1062,9 +1068,7 @@ Partial Public Class ImplIMP
                     p_hashVal.Item("EXECPRIORIT") = "0"
                 End If
             Else
-                ' Strict mode rejects anything but "0", including an empty value. EXECRTGS behaves
-                ' the same way, while the other strict checks below accept an empty value.
-                If m_blnStrictCtrl And String.Compare(p_hashVal.Item("EXECPRIORIT").ToString(), "0") <> 0 Then
+                If m_blnStrictCtrl AndAlso Not String.IsNullOrEmpty(p_hashVal.Item("EXECPRIORIT").ToString()) AndAlso String.Compare(p_hashVal.Item("EXECPRIORIT").ToString(), "0") <> 0 Then
                     m_GenXmlRptRejet(p_i, p_hashVal, "IDS_INSTRUCTION_EX", "", p_hwdRjFile, "vdom")
                     p_blnSuccess = False
                     Exit Sub
@@ -1714,7 +1718,7 @@ Partial Public Class ImplIMP
                     End If
                 Case Else
                     ' executer en RTGS
-                    If m_blnStrictCtrl AndAlso (String.Compare(p_hashVal.Item("EXECRTGS").ToString(), "0") <> 0) Then
+                    If m_blnStrictCtrl AndAlso Not String.IsNullOrEmpty(p_hashVal.Item("EXECRTGS").ToString()) AndAlso (String.Compare(p_hashVal.Item("EXECRTGS").ToString(), "0") <> 0) Then
                         m_GenXmlRptRejet(p_i, p_hashVal, "IDS_INSTRUCTION_EXEC", "", p_hwdRjFile, "vdom")
                         p_blnSuccess = False
                         Exit Sub

@@ -729,10 +729,14 @@ Partial Public Class ImplIMP
                 ' AMOUNT is converted to Double and back in the current culture before its length
                 ' is measured, so the limit applies to the normalised text. Example: in a culture
                 ' using a point, "0012.50" becomes "12.5", length 4. Text that does not convert,
-                ' such as letters, throws InvalidCastException into the outer Catch instead of
-                ' producing a rejection. IsValidAmount also sees the normalised text, while
-                ' m_CtrlMaxAmount below receives AMOUNT as imported.
-                l_strTmp = CType(l_strTmp, Double).ToString
+                ' such as letters, is rejected as IDS_MONTANT_DE_T. IsValidAmount also sees the
+                ' normalised text, while m_CtrlMaxAmount below receives AMOUNT as imported.
+                Dim l_dblAmount As Double
+                If Not Double.TryParse(l_strTmp, l_dblAmount) Then
+                    m_GenXmlRptRejet(p_i, p_hashVal, "IDS_MONTANT_DE_T", "", p_hwdRjFile, "vint")
+                    Exit Sub
+                End If
+                l_strTmp = l_dblAmount.ToString
                 If l_strTmp.Length > l_iLength Then
                     m_GenXmlRptRejet(p_i, p_hashVal, "IDS_LONGUEUR_MO", l_iLength.ToString, p_hwdRjFile, "vint")
                     Exit Sub
@@ -1454,7 +1458,7 @@ Partial Public Class ImplIMP
                         p_hashVal("PAYACOMPENS") = "0"
                     End If
                 Case Else
-                    If m_blnStrictCtrl AndAlso (String.Compare(p_hashVal("PAYACOMPENS").ToString, "0") <> 0) Then
+                    If m_blnStrictCtrl AndAlso Not String.IsNullOrEmpty(p_hashVal("PAYACOMPENS").ToString) AndAlso (String.Compare(p_hashVal("PAYACOMPENS").ToString, "0") <> 0) Then
                         m_GenXmlRptRejet(p_i, p_hashVal, "IDS_INSTRUCTION_PAIE", "", p_hwdRjFile, "vint")
                         Exit Sub
                     Else
@@ -1478,7 +1482,7 @@ Partial Public Class ImplIMP
                         p_hashVal("EXECPRIORIT") = "0"
                     End If
                 Case Else
-                    If m_blnStrictCtrl AndAlso String.Compare(p_hashVal("EXECPRIORIT").ToString, "0") <> 0 Then
+                    If m_blnStrictCtrl AndAlso Not String.IsNullOrEmpty(p_hashVal("EXECPRIORIT").ToString) AndAlso String.Compare(p_hashVal("EXECPRIORIT").ToString, "0") <> 0 Then
                         m_GenXmlRptRejet(p_i, p_hashVal, "IDS_INSTRUCTION_EX", "", p_hwdRjFile, "vint")
                         Exit Sub
                     Else
@@ -1501,7 +1505,7 @@ Partial Public Class ImplIMP
                         p_hashVal("EXECRTGS") = "0"
                     End If
                 Case Else
-                    If m_blnStrictCtrl AndAlso (String.Compare(p_hashVal("EXECRTGS").ToString, "0") <> 0) Then
+                    If m_blnStrictCtrl AndAlso Not String.IsNullOrEmpty(p_hashVal("EXECRTGS").ToString) AndAlso (String.Compare(p_hashVal("EXECRTGS").ToString, "0") <> 0) Then
                         m_GenXmlRptRejet(p_i, p_hashVal, "IDS_INSTRUCTION_EXEC", "", p_hwdRjFile, "vint")
                         Exit Sub
                     Else
@@ -2054,7 +2058,7 @@ Partial Public Class ImplIMP
                             Next
 
                             If GetValueProfilEx(Me.Service_Name, Me.Dsn_App, l_strPROF, "ViBEseries", 0) - 1 < 11 Then
-                                For i = (GetValueProfilEx(Me.Service_Name, Me.Dsn_App, l_strPROF, "ViBEseries", 0) - 1) To 11
+                                For i = GetValueProfilEx(Me.Service_Name, Me.Dsn_App, l_strPROF, "ViBEseries", 0) To 11
                                     p_hashVal("MOTIF_ECO" & (i + 1).ToString() & "") = ""
                                     p_hashVal("AMOUNT" & (i + 1).ToString() & "") = ""
                                     p_hashVal("DATE" & (i + 1).ToString() & "") = ""
@@ -2782,7 +2786,11 @@ Partial Public Class ImplIMP
             '------------------------------------------
             If GetValueProfilEx(Me.Service_Name, Me.Dsn_App, l_strPROF, "viurldoc", 0) = 1 Then
                 ' This step runs after the insert because it needs lngIdTrans.
+                p_blnSuccess = True
                 m_CtrlII_urlvir(p_oCmd, p_hashVal, "vint", lngIdTrans, p_hwdRjFile, p_blnSuccess, p_i)
+                If p_blnSuccess = False Then
+                    Exit Sub
+                End If
             End If
 
             'insertion des donnees invoices dans la table DTSPAYINVOICE
@@ -2839,6 +2847,7 @@ Partial Public Class ImplIMP
             ' stack trace, wrapped in an XML comment, goes out only while WriteStackTrace is
             ' unset; later errors carry the message alone.
             FreeDbContext(l_rdsCOM, Nothing, Nothing, 0)
+            l_rdsCOM = Nothing
             If Not WriteStackTrace Then
                 WriteStackTrace = True
                 RaiseComException("[3010]" & ex.Message & "<!--" & ex.StackTrace & "-->")
@@ -2847,6 +2856,8 @@ Partial Public Class ImplIMP
             End If
 
         Finally
+            If l_rdsCOM IsNot Nothing AndAlso l_rdsCOM.State <> 0 Then l_rdsCOM.Close()
+            l_rdsCOM = Nothing
             l_rcdResult = Nothing
 
             l_strSQL2 = Nothing

@@ -956,7 +956,7 @@ Partial Public Class ImplIMP
                         p_hashVal("REGINCONTRAT") = "0"
                     End If
                 Case Else
-                    If m_blnStrictCtrl AndAlso String.Compare(l_strChamp, "0") <> 0 Then
+                    If m_blnStrictCtrl AndAlso Not String.IsNullOrEmpty(l_strChamp) AndAlso String.Compare(l_strChamp, "0") <> 0 Then
                         m_GenXmlRptRejet(p_i, p_hashVal, "IDS_INSTRUCTION_PA", "", p_hwdRjFile, "vts")
                         p_blnSuccess = False
                         Exit Sub
@@ -977,7 +977,7 @@ Partial Public Class ImplIMP
                         p_hashVal("PAYACOMPENS") = "0"
                     End If
                 Case Else
-                    If m_blnStrictCtrl AndAlso String.Compare(l_strChamp, "0") <> 0 Then
+                    If m_blnStrictCtrl AndAlso Not String.IsNullOrEmpty(l_strChamp) AndAlso String.Compare(l_strChamp, "0") <> 0 Then
                         m_GenXmlRptRejet(p_i, p_hashVal, "IDS_INSTRUCTION_PAIE", "", p_hwdRjFile, "vts")
                         p_blnSuccess = False
                         Exit Sub
@@ -999,7 +999,7 @@ Partial Public Class ImplIMP
                         p_hashVal("EXECPRIORIT") = "0"
                     End If
                 Case Else
-                    If m_blnStrictCtrl AndAlso String.Compare(l_strChamp, "0") <> 0 Then
+                    If m_blnStrictCtrl AndAlso Not String.IsNullOrEmpty(l_strChamp) AndAlso String.Compare(l_strChamp, "0") <> 0 Then
                         m_GenXmlRptRejet(p_i, p_hashVal, "IDS_INSTRUCTION_EX", "", p_hwdRjFile, "vts")
                         p_blnSuccess = False
                         Exit Sub
@@ -1043,7 +1043,7 @@ Partial Public Class ImplIMP
                         p_hashVal("EXECRTGS") = "0"
                     End If
                 Case Else
-                    If m_blnStrictCtrl AndAlso String.Compare(l_strChamp, "0") <> 0 Then
+                    If m_blnStrictCtrl AndAlso Not String.IsNullOrEmpty(l_strChamp) AndAlso String.Compare(l_strChamp, "0") <> 0 Then
                         m_GenXmlRptRejet(p_i, p_hashVal, "IDS_INSTRUCTION_EXEC", "", p_hwdRjFile, "vts")
                         p_blnSuccess = False
                         Exit Sub

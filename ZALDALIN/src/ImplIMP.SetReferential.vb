@@ -213,7 +213,7 @@ Partial Public Class ImplIMP
                         ostrsql.Append(strFields.ToString())
                         ostrsql.Append(" WHERE VPNAME = N'")
                         ostrsql.Append(p_oHashValue("VPNAME").ToString().Replace("'", "''"))
-                        ostrsql.Append("'")
+                        ostrsql.Append("' AND TYPE_PARTENAIRE = 2")
 
                         p_oCmd.CommandText = ostrsql.ToString()
                         p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
@@ -376,6 +376,8 @@ Partial Public Class ImplIMP
                                     ostrsql.Append("1,")
                                 Case "BBAN"
                                     ostrsql.Append("2,")
+                                Case Else
+                                    ostrsql.Append("NULL,")
 
                             End Select
 

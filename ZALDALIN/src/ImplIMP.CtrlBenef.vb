@@ -807,11 +807,13 @@ Partial Public Class ImplIMP
                 If l_rsSearch.EOF Then
                     Call m_BenefRptRej(p_oHashBenefValue, p_hwdRptRejectFile, _
                        p_intI, "IDS_GROUPE_DE_B", "", p_iNbOfRej)
+                    l_rsSearch.Close()
                     GoTo ExitFunction
                 Else
                     p_oHashBenefValue.Item("BENEFICIARY_GROUP") = l_rsSearch.Fields("IDGRP").Value
                 End If
 
+                l_rsSearch.Close()
                 l_rsSearch = Nothing
             End If
 
@@ -872,6 +874,7 @@ Partial Public Class ImplIMP
                             If l_rsSearch.EOF Then
                                 Call m_BenefRptRej(p_oHashBenefValue, p_hwdRptRejectFile, _
                                                     p_intI, "IDS_NIV_DROIT_INSU", "", p_iNbOfRej)
+                                l_rsSearch.Close()
                                 GoTo ExitFunction
                             Else
                                 Call FreeDbContext(l_rsSearch, Nothing, Nothing, 0)
@@ -918,17 +921,20 @@ Partial Public Class ImplIMP
                             If l_rsSearch.EOF Then
                                 Call m_BenefRptRej(p_oHashBenefValue, p_hwdRptRejectFile, _
                                    p_intI, "IDS_ENTITE_INEX", "", p_iNbOfRej)
+                                l_rsSearch.Close()
                                 GoTo ExitFunction
                             Else
                                 If l_rsSearch.Fields("NAME_CP").Value Is System.DBNull.Value Then
                                     Call m_BenefRptRej(p_oHashBenefValue, p_hwdRptRejectFile, _
                                    p_intI, "IDS_ENTITE_RATTACH", "", p_iNbOfRej)
+                                    l_rsSearch.Close()
                                     GoTo ExitFunction
                                 Else
 
                                     If String.Compare(Entity_Name, l_rsSearch.Fields("NAME_CP").Value.ToString.Trim) <> 0 Then
                                         Call m_BenefRptRej(p_oHashBenefValue, p_hwdRptRejectFile, _
                                     p_intI, "IDS_ENTITE_RATTACH", "", p_iNbOfRej)
+                                        l_rsSearch.Close()
                                         GoTo ExitFunction
                                     End If
                                 End If
@@ -990,6 +996,7 @@ Partial Public Class ImplIMP
                 If m_iCanUpdateBenefFromMdtheque = 3 Then
                     Call m_BenefRptRej(p_oHashBenefValue, p_hwdRptRejectFile, _
                        p_intI, "IDS_UPDATE_FROM_MDTHEQUE", "", p_iNbOfRej)
+                    l_rsSearch.Close()
                     GoTo ExitFunction
                 Else
                     If l_rsSearch.Fields("BENEF_RIB").Value Is System.DBNull.Value Then
@@ -1004,12 +1011,14 @@ Partial Public Class ImplIMP
                 If m_iCanCreateBenefFromMdtheque = 3 Then
                     Call m_BenefRptRej(p_oHashBenefValue, p_hwdRptRejectFile, _
                        p_intI, "IDS_CREATE_FROM_MDTHEQUE", "", p_iNbOfRej)
+                    l_rsSearch.Close()
                     GoTo ExitFunction
                 Else
                     If m_iCanUpdateBenefFromRCD = 1 Then
                         ' 20090519 - Affiner le message
                         Call m_BenefRptRej(p_oHashBenefValue, p_hwdRptRejectFile, _
                            p_intI, "IDS_CREATE_FROM_RCD", "", p_iNbOfRej)
+                        l_rsSearch.Close()
                         GoTo ExitFunction
                     End If
                 End If

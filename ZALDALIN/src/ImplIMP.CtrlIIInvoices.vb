@@ -290,7 +290,7 @@ Public Class ImplIMP
                     strSQL.Append("','")
                     strSQL.Append(rsMulTaux.Fields("VPNAME").Value.ToString.Replace("'", "''")) ' VPNAME
                     strSQL.Append("',")
-                    strSQL.Append(strSigne) ' Signé
+                    strSQL.Append(If(String.IsNullOrEmpty(strSigne), "null", strSigne)) ' Signé
                     strSQL.Append(",")
                     strSQL.Append(CStr(i + 1)) ' NumLigFact
                     strSQL.Append(",")

@@ -727,7 +727,13 @@ Partial Public Class ImplIMP
 				Exit Sub
 			End If
 			'RQ-00000-4344
-			strVirType = CDbl(strVirType).ToString()
+			Try
+				strVirType = CDbl(strVirType).ToString()
+			Catch Exp As InvalidCastException
+				m_GenXmlRptRejet(p_i, p_hashVal, "IDS_MONTANT_DE_T", "", p_hwdRjFile, "vcom")
+				p_blnSuccess = False
+				Exit Sub
+			End Try
 			If strVirType.Length > intCptCalc Then
 				m_GenXmlRptRejet(p_i, p_hashVal, "IDS_LONGUEUR_MO", intCptCalc.ToString(), p_hwdRjFile, "vcom")
 				p_blnSuccess = False
@@ -1217,7 +1223,11 @@ Partial Public Class ImplIMP
 			'==============================================================================
 			If GetValueProfilEx(Service_Name, Dsn_App, strProfil, "vcurldoc", 0) = 1 Then
 				' L'existance du fichier sera controlee lors de la generation du script .xml
+				p_blnSuccess = True
 				Call m_CtrlII_urlvir(p_oCmd, p_hashVal, "vcom", lngIdTrsVir, p_hwdRjFile, p_blnSuccess, p_i)
+				If p_blnSuccess = False Then
+					Exit Sub
+				End If
 			End If
 			'RQ-00000-4916
 			sqlQuery.Append("SELECT * FROM DTSPAYFACT_VIRCOM_TMP WHERE IDTRSVIR = ")
@@ -1358,12 +1368,12 @@ Partial Public Class ImplIMP
 				Select Case GetValueProfilEx(Service_Name, Dsn_App, strProfil, "vcinvoicedate", "NO")
 					Case "YES"
 						If String.IsNullOrEmpty(oRs.Fields.Item("DATESAIS").Value.ToString()) = True Then
-							m_GenXmlRptRejet(p_i, p_hashVal, "IDS_DATE_EMISSI", "", p_hwdRjFile, "vdom")
+							m_GenXmlRptRejet(p_i, p_hashVal, "IDS_DATE_EMISSI", "", p_hwdRjFile, "vcom")
 							p_blnSuccess = False
 							Exit Sub
 						Else
 							If IsValidDate(CDate(oRs.Fields.Item("DATESAIS").Value).ToString("MM-dd-yyyy")) = False Then
-								m_GenXmlRptRejet(p_i, p_hashVal, "IDS_FORMAT_DATE_", "", p_hwdRjFile, "vdom")
+								m_GenXmlRptRejet(p_i, p_hashVal, "IDS_FORMAT_DATE_", "", p_hwdRjFile, "vcom")
 								p_blnSuccess = False
 								Exit Sub
 							Else
@@ -1380,12 +1390,12 @@ Partial Public Class ImplIMP
 				Select Case GetValueProfilEx(Service_Name, Dsn_App, strProfil, "vcinvoiceduedate", "NO")
 					Case "YES"
 						If String.IsNullOrEmpty(oRs.Fields.Item("DATEECH").Value.ToString()) = True Then
-							m_GenXmlRptRejet(p_i, p_hashVal, "IDS_VCOM_IMP_ERR3", "", p_hwdRjFile, "vdom")
+							m_GenXmlRptRejet(p_i, p_hashVal, "IDS_VCOM_IMP_ERR3", "", p_hwdRjFile, "vcom")
 							p_blnSuccess = False
 							Exit Sub
 						Else
 							If IsValidDate(CDate(oRs.Fields.Item("DATEECH").Value).ToString("MM-dd-yyyy")) = False Then
-								m_GenXmlRptRejet(p_i, p_hashVal, "IDS_VCOM_IMP_ERR4", "", p_hwdRjFile, "vdom")
+								m_GenXmlRptRejet(p_i, p_hashVal, "IDS_VCOM_IMP_ERR4", "", p_hwdRjFile, "vcom")
 								p_blnSuccess = False
 								Exit Sub
 							Else
@@ -1409,13 +1419,13 @@ Partial Public Class ImplIMP
 					Case "YES"
 						strVirType = oRs.Fields.Item("MONTANTPAYE").Value.ToString()
 						If String.IsNullOrEmpty(strVirType) = True Then
-							m_GenXmlRptRejet(p_i, p_hashVal, "IDS_MONTANT_PAYE_", "", p_hwdRjFile, "vdom")
+							m_GenXmlRptRejet(p_i, p_hashVal, "IDS_MONTANT_PAYE_", "", p_hwdRjFile, "vcom")
 							p_blnSuccess = False
 							Exit Sub
 						End If
 
 						If IsValidAmount(strVirType) = False Then
-							m_GenXmlRptRejet(p_i, p_hashVal, "IDS_MONTANT_PAYE_I", "", p_hwdRjFile, "vdom")
+							m_GenXmlRptRejet(p_i, p_hashVal, "IDS_MONTANT_PAYE_I", "", p_hwdRjFile, "vcom")
 							p_blnSuccess = False
 							Exit Sub
 						End If
@@ -1562,7 +1572,11 @@ Partial Public Class ImplIMP
 				sqlQuery.Append("','")
 				sqlQuery.Append(oRs.Fields.Item("VPNAME").Value.ToString().Replace("'", "''"))
 				sqlQuery.Append("',")
-				sqlQuery.Append(Long.Parse(oRs.Fields.Item("SIGNE").Value.ToString(), NumberStyles.Integer, CultureInfo.InvariantCulture).ToString(CultureInfo.InvariantCulture))
+				If String.IsNullOrEmpty(oRs.Fields.Item("SIGNE").Value.ToString().Trim()) Then
+					sqlQuery.Append("null")
+				Else
+					sqlQuery.Append(Long.Parse(oRs.Fields.Item("SIGNE").Value.ToString(), NumberStyles.Integer, CultureInfo.InvariantCulture).ToString(CultureInfo.InvariantCulture))
+				End If
 				sqlQuery.Append(",")
 				sqlQuery.Append(CStr(i + 1))
 				sqlQuery.Append(",")
@@ -1648,6 +1662,10 @@ Partial Public Class ImplIMP
 			End If
 			Exit Sub
 		Finally
+			If oRs IsNot Nothing AndAlso (oRs.State And ADODB.ObjectStateEnum.adStateOpen) = ADODB.ObjectStateEnum.adStateOpen Then
+				oRs.Close()
+			End If
+			oRs = Nothing
 			ikey = Nothing
 			sqlField = Nothing
 			sqlData = Nothing

@@ -47,6 +47,9 @@ Partial Public Class ImplIMP
             '          *******************************
             If String.IsNullOrEmpty(p_hashVal.Item("IDCAT").ToString) Then
                 p_hashVal.Item("IDCAT") = ""
+                m_GenXmlRptRejet(p_i, p_hashVal, "IDS_CATEGORIE_DE_TRA", "", p_hwdRjFile, "chq")
+                p_blnSuccess = False
+                Exit Sub
             Else
                 Dim lIdCat As Long
                 If Not Long.TryParse(p_hashVal.Item("IDCAT").ToString, System.Globalization.NumberStyles.Integer, System.Globalization.CultureInfo.InvariantCulture, lIdCat) Then
@@ -465,6 +468,12 @@ Partial Public Class ImplIMP
                 p_blnSuccess = False
                 Exit Sub
             End If
+            Dim dAmount As Double
+            If Not Double.TryParse(sTmp, dAmount) Then
+                m_GenXmlRptRejet(p_i, p_hashVal, "IDS_MONTANT_DE_T", "", p_hwdRjFile, "chq")
+                p_blnSuccess = False
+                Exit Sub
+            End If
             sTmp = CType(sTmp, Double).ToString
             If sTmp.Length > lPayIntRef Then
                 m_GenXmlRptRejet(p_i, p_hashVal, "IDS_LONGUEUR_MO", lPayIntRef.ToString, p_hwdRjFile, "chq")
@@ -663,7 +672,11 @@ Partial Public Class ImplIMP
             ' ####################################################################################################
 
             If (GetValueProfilEx(Service_Name, Dsn_App, sProfil, "chqurldoc", 0) = 1) Then
+                p_blnSuccess = True
                 m_CtrlII_urlvir(p_oCmd, p_hashVal, "chq", lIdTrsVir, p_hwdRjFile, p_blnSuccess, p_i)
+                If p_blnSuccess = False Then
+                    Exit Sub
+                End If
             End If
 
             If String.Compare(GetValueProfilEx(Service_Name, Dsn_App, sProfil, "chqinvoicestructuredmode", "NO"), "YES") = 0 Then
@@ -797,7 +810,7 @@ Partial Public Class ImplIMP
                     sSQL1.Append("','")
                     sSQL1.Append(oRs.Fields("VPNAME").Value.ToString)
                     sSQL1.Append("',")
-                    sSQL1.Append(sSigne)
+                    sSQL1.Append(If(String.IsNullOrEmpty(sSigne), "null", sSigne))
                     sSQL1.Append(",")
                     sSQL1.Append(CStr(iArray + 1))
                     sSQL1.Append(",")
@@ -870,6 +883,10 @@ Partial Public Class ImplIMP
             End If
             Exit Sub
         Finally
+            If Not oRs Is Nothing Then
+                If oRs.State = ObjectStateEnum.adStateOpen Then oRs.Close()
+                oRs = Nothing
+            End If
             hashEnum = Nothing
             sSQL2 = Nothing
             sSQL3 = Nothing

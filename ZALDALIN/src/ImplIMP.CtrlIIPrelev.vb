@@ -83,6 +83,8 @@ Partial Public Class ImplIMP
                 If l_oResultSet.EOF Then
                     m_GenXmlRptRejet(p_i, p_hashVal, "IDS_CATEGORIE_DE_TRA", "", p_hwdRjFile, "prelev")
                     p_blnSuccess = False
+                    l_oResultSet.Close()
+                    l_oResultSet = Nothing
                     Exit Sub
                 Else
                     l_oResultSet.Close()
@@ -375,6 +377,8 @@ Partial Public Class ImplIMP
                             If l_oResultSet.Fields("BENEF_LABEL").Value.ToString.Length > l_intLenprbenefAbvLabel Then
                                 m_GenXmlRptRejet(p_i, p_hashVal, "IDS_BENEF_LABEL_LEN", l_intLenprbenefAbvLabel.ToString, p_hwdRjFile, "prelev")
                                 p_blnSuccess = False
+                                l_oResultSet.Close()
+                                l_oResultSet = Nothing
                                 Exit Sub
                             Else
                                 l_oResultSet.Close()
@@ -457,20 +461,28 @@ Partial Public Class ImplIMP
                                 If Not IsCountryInSEPAZone(l_oResultSet.Fields("BENEF_BANK_COUNTRY").Value.ToString) Then
                                     m_GenXmlRptRejet(p_i, p_hashVal, "IDS_CPTDB_ZONE_SEPA", "", p_hwdRjFile, "prelev")
                                     p_blnSuccess = False
+                                    l_oResultSet.Close()
+                                    l_oResultSet = Nothing
                                     Exit Sub
                                 ElseIf CInt(l_oResultSet.Fields("BENEF_RIB_TYPE").Value) <> 1 Then
                                     m_GenXmlRptRejet(p_i, p_hashVal, "IDS_CPTDB_TYPE_IBAN", "", p_hwdRjFile, "prelev")
                                     p_blnSuccess = False
+                                    l_oResultSet.Close()
+                                    l_oResultSet = Nothing
                                     Exit Sub
                                 ElseIf l_oResultSet.Fields("BENEF_BIC_CODE").Value Is DBNull.Value OrElse String.IsNullOrEmpty(l_oResultSet.Fields("BENEF_BIC_CODE").Value.ToString) Then
                                     If IsBicMandatory(GetValueProfilEx(Service_Name, Dsn_App, l_strProfilName, "prbiccontrol", 0), "DEBTOR") Then
                                         m_GenXmlRptRejet(p_i, p_hashVal, "IDS_CODEBIC_BK_TIERS", "", p_hwdRjFile, "prelev")
                                         p_blnSuccess = False
+                                        l_oResultSet.Close()
+                                        l_oResultSet = Nothing
                                         Exit Sub
                                     End If
                                 ElseIf l_oResultSet.Fields("BENEF_BIC_CODE").Value.ToString.Length <> 8 AndAlso l_oResultSet.Fields("BENEF_BIC_CODE").Value.ToString.Length <> 11 Then
                                     m_GenXmlRptRejet(p_i, p_hashVal, "IDS_CODEBIC_BK_TIERS", "", p_hwdRjFile, "prelev")
                                     p_blnSuccess = False
+                                    l_oResultSet.Close()
+                                    l_oResultSet = Nothing
                                     Exit Sub
                                 End If
                             End If
@@ -840,7 +852,13 @@ Partial Public Class ImplIMP
                 p_blnSuccess = False
                 Exit Sub
             Else
-                l_strVal = CDbl(l_strVal).ToString
+                Try
+                    l_strVal = CDbl(l_strVal).ToString
+                Catch ex As Exception
+                    m_GenXmlRptRejet(p_i, p_hashVal, "IDS_MONTANT_DE_T", "", p_hwdRjFile, "prelev")
+                    p_blnSuccess = False
+                    Exit Sub
+                End Try
                 If l_strVal.Length > l_intLenRef Then
                     m_GenXmlRptRejet(p_i, p_hashVal, "IDS_LONGUEUR_MO", l_intLenRef.ToString, p_hwdRjFile, "prelev")
                     p_blnSuccess = False
@@ -1266,7 +1284,7 @@ Partial Public Class ImplIMP
                     p_blnSuccess = False
                     Exit Sub
                 ElseIf GetValueProfilEx(Service_Name, Dsn_App, l_strProfilName, "prtypepreauthorizedrequest", "NO") = "NO" And l_strVal = "4" Then
-                    m_GenXmlRptRejet(p_i, p_hashVal, "IDS_PRELEV_TYPE_INCORRECT%", "", p_hwdRjFile, "prelev")
+                    m_GenXmlRptRejet(p_i, p_hashVal, "IDS_PRELEV_TYPE_INCORRECT", "", p_hwdRjFile, "prelev")
                     p_blnSuccess = False
                     Exit Sub
                 ElseIf GetValueProfilEx(Service_Name, Dsn_App, l_strProfilName, "prtypenonpreauthorizedrequest", "NO") = "NO" And l_strVal = "5" Then
@@ -1328,23 +1346,24 @@ Partial Public Class ImplIMP
                     If Not String.IsNullOrEmpty(l_strVal) Then
                         If String.Compare(l_strPayCty, "ES") = 0 AndAlso String.Compare(GetValueProfilEx(Service_Name, Dsn_App, l_strProfilName, "prdirdebmode", ""), "SEPA") <> 0 Then
                             If Not IsEcomotifES(l_strVal, GetValueProfilEx(Service_Name, Dsn_App, l_strProfilName, "viopenecoreason", "NO")) Then
-                                m_GenXmlRptRejet(p_i, p_hashVal, "IDS_PRELEV_ECO_MOT_INC", "", p_hwdRjFile, "vint")
+                                m_GenXmlRptRejet(p_i, p_hashVal, "IDS_PRELEV_ECO_MOT_INC", "", p_hwdRjFile, "prelev")
                                 p_blnSuccess = False
                                 Exit Sub
                             End If
                         ElseIf Not IsEcomotif(l_strVal, GetValueProfilEx(Service_Name, Dsn_App, l_strProfilName, "viopenecoreason", "NO")) Then
-                            m_GenXmlRptRejet(p_i, p_hashVal, "IDS_PRELEV_ECO_MOT_INC", "", p_hwdRjFile, "vint")
+                            m_GenXmlRptRejet(p_i, p_hashVal, "IDS_PRELEV_ECO_MOT_INC", "", p_hwdRjFile, "prelev")
                             p_blnSuccess = False
                             Exit Sub
                         End If
                     ElseIf l_strBenefNonResident = "1" OrElse l_strPayeNonResident = "1" Then
-                        m_GenXmlRptRejet(p_i, p_hashVal, "IDS_PRELEV_ECO_MOT_NON", "", p_hwdRjFile, "vint")
+                        m_GenXmlRptRejet(p_i, p_hashVal, "IDS_PRELEV_ECO_MOT_NON", "", p_hwdRjFile, "prelev")
                         p_blnSuccess = False
                         Exit Sub
                     End If
                 Case Else
                     If m_blnStrictCtrl AndAlso Not String.IsNullOrEmpty(p_hashVal("ECO_MOTIF").ToString) Then
-                        m_GenXmlRptRejet(p_i, p_hashVal, "IDS_MOTIF_ECONOMI", "", p_hwdRjFile, "vint")
+                        m_GenXmlRptRejet(p_i, p_hashVal, "IDS_MOTIF_ECONOMI", "", p_hwdRjFile, "prelev")
+                        p_blnSuccess = False
                         Exit Sub
                     End If
                     p_hashVal("ECO_MOTIF") = ""

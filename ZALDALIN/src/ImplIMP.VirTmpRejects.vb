@@ -117,6 +117,7 @@ Partial Public Class ImplIMP
                 ' The rejected transfer is excluded here because it was already written above.
                 l_sbSQL.Append(") AND " & l_strColName & " <> ?")
                 p_oCmd.CommandText = l_sbSQL.ToString()
+                l_objRs.Close()
                 l_objRs = m_ExecuteByIdTrsVir(p_oCmd, p_strIdTrsVir)
 
                 While Not l_objRs.EOF
@@ -140,6 +141,7 @@ Partial Public Class ImplIMP
                 l_sbSQL.Append(") AND ")
                 l_sbSQL.Append(l_strColName & " <> ?")
                 p_oCmd.CommandText = l_sbSQL.ToString()
+                l_objRs.Close()
                 l_objRs = m_ExecuteByIdTrsVir(p_oCmd, p_strIdTrsVir)
 
                 While Not l_objRs.EOF
@@ -200,6 +202,7 @@ Partial Public Class ImplIMP
                 l_sbSQL.Append(") AND ")
                 l_sbSQL.Append(l_strColName & " <> ?")
                 p_oCmd.CommandText = l_sbSQL.ToString()
+                l_objRs.Close()
                 l_objRs = m_ExecuteByIdTrsVir(p_oCmd, p_strIdTrsVir)
 
                 While Not l_objRs.EOF

@@ -309,7 +309,8 @@ Partial Public Class ImplIMP
                     & " from VIR_TMP, " _
                     & "(SELECT REMISE.IDREMISE,count(*) AS NUMTRN,REMISE.LIB_REMISE FROM VIR_TMP,REMISE WHERE REMISE.IDREMISE = VIR_TMP.IDREMISE AND VIR_TMP.VPNAME = '" & Replace(Entity_Name, "'", "''") & "' AND VIR_TMP.IDBATCH = " & p_lngIdBatch & " GROUP BY REMISE.IDREMISE,REMISE.LIB_REMISE) RM" _
                     & " WHERE VIR_TMP.VPNAME = '" & Replace(Entity_Name, "'", "''") & "'" _
-                    & " AND VIR_TMP.IDBATCH = " & p_lngIdBatch.ToString & " AND VIR_TMP.IDREMISE = RM.IDREMISE "
+                    & " AND VIR_TMP.IDBATCH = " & p_lngIdBatch.ToString & " AND VIR_TMP.IDREMISE = RM.IDREMISE " _
+                    & " ORDER BY VIR_TMP.IDREMISE, VIR_TMP.IDTRSVIR"
                 objRs = objCmd.Execute()
 
                 '--------if mode reject remise- commencer la transaction

@@ -78,7 +78,7 @@ Partial Public Class ImplIMP
                     ' The XML reject file's root element is opened here, with the batch
                     ' attributes. ImplCheck writes only the declaration before it and the closing
                     ' tag after it.
-                    p_hwdXmlRejectFile.WriteLine("<root origin_application=""" & m_oRs.Fields("APP_ORI").Value.ToString & """ " & "description=""" & m_oRs.Fields("APP_DESC").Value.ToString & """>")
+                    p_hwdXmlRejectFile.WriteLine("<root origin_application=""" & System.Security.SecurityElement.Escape(m_oRs.Fields("APP_ORI").Value.ToString) & """ " & "description=""" & System.Security.SecurityElement.Escape(m_oRs.Fields("APP_DESC").Value.ToString) & """>")
                 End If
             End If
             m_oRs = Nothing
@@ -365,7 +365,8 @@ Partial Public Class ImplIMP
     ' Date      : 2008/07/15 
     Public Function ImplCheckErr(ByVal p_strXmlRejectFile As String) As Int32
         Dim l_iNumXMLTags As Int32 = 0
-        Dim m_objXml As SERVEROBRLib.FastXmlFile
+        Dim m_objXml As SERVEROBRLib.FastXmlFile = Nothing
+        Dim blnDocOpen As Boolean = False
 
         ImplCheckErr = 0
 
@@ -373,9 +374,9 @@ Partial Public Class ImplIMP
             m_objXml = New SERVEROBRLib.FastXmlFile()
 
             m_objXml.SetDoc(p_strXmlRejectFile)
+            blnDocOpen = True
             ' Counts the tags named payment in the given XML reject file.
             l_iNumXMLTags = m_objXml.GetNumberofXMLTag("payment")
-            m_objXml.CloseDoc()
 
             ImplCheckErr = l_iNumXMLTags
         Catch objErr As System.Exception
@@ -386,7 +387,9 @@ Partial Public Class ImplIMP
                 RaiseComException("[3041] " & objErr.Message)
             End If
         Finally
-
+            If blnDocOpen Then
+                m_objXml.CloseDoc()
+            End If
         End Try
     End Function
 #End Region

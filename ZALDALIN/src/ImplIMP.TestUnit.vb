@@ -209,9 +209,9 @@ Partial Public Class ImplIMP
                 If Gen_Rpt Then
                     ' The root element is written only when the batch exists in PAYBATCH.
                     p_hwdXmlRejectFile.WriteLine("<root origin_application=" _
-                    & Chr(34) & objRs.Fields("APP_ORI").Value.ToString & Chr(34) _
+                    & Chr(34) & System.Security.SecurityElement.Escape(objRs.Fields("APP_ORI").Value.ToString) & Chr(34) _
                     & " description=" _
-                    & Chr(34) & objRs.Fields("APP_DESC").Value.ToString & Chr(34) & ">")
+                    & Chr(34) & System.Security.SecurityElement.Escape(objRs.Fields("APP_DESC").Value.ToString) & Chr(34) & ">")
                 End If
             End If
             objRs = Nothing

@@ -424,7 +424,7 @@ Partial Public Class ImplIMP
                                 l_oRs = p_oCmd.Execute
 
                                 If (Not l_oRs.EOF) Then 'Groupe VALIDTIERS=1 : le bénéficiaire est validé
-                                    l_oRs = Nothing
+                                    FreeDbContext(l_oRs, Nothing, Nothing, 0)
 
                                     l_strReq.Append("UPDATE DTSPAYBENEF SET VALIDTIERS = 1,STATUS_ACTION = 1001 WHERE BENEF_NAME = N'")
                                     l_strReq.Append(p_oHashBenefValue("BENEF_NAME").ToString.Replace("'", "''"))
@@ -443,6 +443,7 @@ Partial Public Class ImplIMP
 
                         FreeDbContext(l_oRs, Nothing, Nothing, 0)
                     Catch
+                        Throw
                     End Try
                 End If
 

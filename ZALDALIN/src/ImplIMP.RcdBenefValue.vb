@@ -38,7 +38,7 @@ Partial Public Class ImplIMP
             If Not objXPathNode Is Nothing Then
                 ' Only the first Mod element of the document is processed. Current is not
                 ' positioned on it until MoveNext is called.
-                objXPathNode.MoveNext()
+                If Not objXPathNode.MoveNext() Then RaiseComException(ERROR1)
 
                 'IDMODIF
                 strIdModif = objXPathNode.Current.SelectSingleNode(p_strNameSpace & "Id", p_oManager).Value.Trim()
@@ -79,7 +79,7 @@ Partial Public Class ImplIMP
                     oSbSqlQuery.Append(Me.GetTagValue(p_strNameSpace & "OrgnlPtyAndAcctId/" & p_strNameSpace & "Pty/" & p_strNameSpace & "Nm", objXPathNode.Current, p_oManager).Replace("'", "''"))
                     oSbSqlQuery.Append("',")
                     oSbSqlQuery.Append("N'")
-                    oSbSqlQuery.Append(Me.GetTagValue(p_strNameSpace & "OrgnlPtyAndAcctId/" & p_strNameSpace & "Agt/" & p_strNameSpace & "FinInstnId/BICFI", objXPathNode.Current, p_oManager).Replace("'", "''"))
+                    oSbSqlQuery.Append(Me.GetTagValue(p_strNameSpace & "OrgnlPtyAndAcctId/" & p_strNameSpace & "Agt/" & p_strNameSpace & "FinInstnId/" & p_strNameSpace & "BICFI", objXPathNode.Current, p_oManager).Replace("'", "''"))
                     oSbSqlQuery.Append("',")
                     oSbSqlQuery.Append("N'")
                     oSbSqlQuery.Append(strOriIban.Replace("'", "''"))
@@ -486,7 +486,7 @@ Partial Public Class ImplIMP
                 WriteStackTrace = True
                 RaiseComException("[14105]" & ex.Message & "<!--" & ex.StackTrace & "-->")
             Else
-                RaiseComException("[14005]" & ex.Message)
+                RaiseComException("[14105]" & ex.Message)
             End If
         End Try
     End Sub
@@ -518,7 +518,7 @@ Partial Public Class ImplIMP
                         ' For a line starting with "<ns:Document xmlns:ns=...", this returns
                         ' "ns:", colon included, so callers can put it straight in front of
                         ' element names. An empty result means the elements are unprefixed.
-                        text = strLine.Substring(strLine.IndexOf("<") + 1, iPos)
+                        text = strLine.Substring(strLine.LastIndexOf("<", iPos) + 1, iPos - strLine.LastIndexOf("<", iPos))
                     End If
                 Else
                     iLoop += 1

@@ -115,6 +115,8 @@ Partial Public Class ImplIMP
                 iResult = 0
 
             End If
+            oRs.Close()
+            oRs = Nothing
         Catch oExcep As Exception
             m_Sql = Nothing
             Dim n_oCmd As ADODB.Command = Nothing

@@ -43,7 +43,7 @@ Partial Public Class ImplMANAGEFILE
             ElseIf p_oParentFileParams.sortedColumn = "STATUS" Then
                 sOrderBy = "DTSAFBANKFILE.STATUS " & sSortOrder
             ElseIf p_oParentFileParams.sortedColumn = "DATEEXEC" Then
-                sOrderBy = "DTSAFBANKFILECP.CTL_EXEC_DATE " & sSortOrder
+                sOrderBy = "(SELECT MIN(DTSAFBANKFILECP.CTL_EXEC_DATE) FROM DTSAFBANKFILECP WHERE DTSAFBANKFILECP.FILE_ID = DTSAFBANKFILE.FILE_ID) " & sSortOrder
             Else
                 sOrderBy = "DTSAFBANKFILE.DATECREA " & sSortOrder
             End If
@@ -244,6 +244,7 @@ Partial Public Class ImplMANAGEFILE
 
                 oParentFile.nbrtrn = rs.Fields("NBRTRN").Value
                 oParentFile.format = rs.Fields("FMTFORMAT").Value.ToString
+                sFmtType = ""
                 Dim objFormatNode As XPathNavigator = m_objNavPrepaMapping.SelectSingleNode("/FORMATS/FORMAT[@NAME = '" & oParentFile.format & "']/@TYPE")
                 If objFormatNode IsNot Nothing Then
                     sFmtType = objFormatNode.Value.ToString

@@ -27,11 +27,15 @@ Partial Public Class ImplMANAGEFILE
         End Using
 
         Dim m_oCFFmtRun As New CFFMTMODLib.CFFmtRun
+        Dim m_iFmtCnx As Integer
+        Dim m_blnFmtConnected As Boolean = False
+        Try
         ' The caller's connection is opened here and is not closed in this method.
         p_oConnClint.Open(Dsn_Fi)
         m_oCFFmtRun.ActiveConnection = p_oConnClint
         ' One formatter session serves every split file in the loop.
-        m_oCFFmtRun.FMTConnect("DTS")
+        m_iFmtCnx = m_oCFFmtRun.FMTConnect("DTS")
+        m_blnFmtConnected = True
 
         Dim m_iCharset = 10
         Dim m_iWorkType = 0
@@ -83,6 +87,9 @@ Partial Public Class ImplMANAGEFILE
                 RaiseComException("Error [" & m_strFMTErrorMsg & "] Trace [" & m_strFMTTrace & "] (split)")
             End If
         Next
+        Finally
+            If m_blnFmtConnected Then m_oCFFmtRun.FMTDisconnect(m_iFmtCnx)
+        End Try
     End Sub ' ******************** END OF SUB m_strGenLinkFile ***************************
 
     Private Sub m_strSplitFile(ByVal p_strModFilePath As String, ByVal p_strSep As String, ByRef p_lstModFile As List(Of String), ByVal p_strErrFilePath As String, ByVal p_strSplitType As String)

@@ -224,11 +224,11 @@ Public Class ImplMANAGEFILE
             ' fees, then FILE_ID, POSITION, HPNUM.
             cmd.CommandText = "UPDATE DTSAFBANKFILECP " &
                 "SET " & If(String.IsNullOrEmpty(p_strDataUrgt), "", "CTL_URGENT = ?") &
-                        If(String.IsNullOrEmpty(p_strDataUrgt), "", ",") &
+                        If(String.IsNullOrEmpty(p_strDataUrgt) OrElse (String.IsNullOrEmpty(p_strDataDateexec) AndAlso String.IsNullOrEmpty(p_strDataEcomotif) AndAlso String.IsNullOrEmpty(p_strDataFees)), "", ",") &
                         If(String.IsNullOrEmpty(p_strDataDateexec), "", "CTL_EXEC_DATE = ?") &
-                        If(String.IsNullOrEmpty(p_strDataDateexec), "", ",") &
+                        If(String.IsNullOrEmpty(p_strDataDateexec) OrElse (String.IsNullOrEmpty(p_strDataEcomotif) AndAlso String.IsNullOrEmpty(p_strDataFees)), "", ",") &
                         If(String.IsNullOrEmpty(p_strDataEcomotif), "", "MOTIF_ECO = ?") &
-                        If(String.IsNullOrEmpty(p_strDataEcomotif), "", ",") &
+                        If(String.IsNullOrEmpty(p_strDataEcomotif) OrElse String.IsNullOrEmpty(p_strDataFees), "", ",") &
                         If(String.IsNullOrEmpty(p_strDataFees), "", "FEES_IMPUTATION = ?") &
                 " WHERE FILE_ID = ? AND POSITION = ? AND HPNUM = ? AND FILE_ID IN (SELECT FILE_ID FROM DTSAFBANKFILE WHERE DTSAFBANKFILE.FILE_ID = DTSAFBANKFILECP.FILE_ID AND DTSAFBANKFILE.STATUS in (11,12,20))"
 
@@ -311,7 +311,7 @@ Public Class ImplMANAGEFILE
                             " WHERE DTSAFBANKFILECP_MODIF.MODIFDATE = (SELECT MIN(DTSAFBANKFILECP_MODIF.MODIFDATE) FROM DTSAFBANKFILECP_MODIF WHERE DTSAFBANKFILECP_MODIF.FILE_ID = DTSAFBANKFILECP.FILE_ID AND DTSAFBANKFILECP_MODIF.POSITION = DTSAFBANKFILECP.POSITION AND DTSAFBANKFILECP_MODIF.HPNUM = DTSAFBANKFILECP.HPNUM)" &
                         ")" &
                         " WHERE DTSAFBANKFILECP.FILE_ID = ? AND DTSAFBANKFILECP.POSITION = ? AND DTSAFBANKFILECP.HPNUM = ?" &
-                        " AND DTSAFBANKFILECP.FILE_ID IN (SELECT FILE_ID FROM DTSAFBANKFILE WHERE DTSAFBANKFILE.FILE_ID = DTSAFBANKFILECP.FILE_ID AND DTSAFBANKFILE.STATUS in (11,12))"
+                        " AND DTSAFBANKFILECP.FILE_ID IN (SELECT FILE_ID FROM DTSAFBANKFILE WHERE DTSAFBANKFILE.FILE_ID = DTSAFBANKFILECP.FILE_ID AND DTSAFBANKFILE.STATUS in (11,12,20))"
             Else
                 cmd.CommandText = "UPDATE DTSAFBANKFILECP SET" &
                     " DTSAFBANKFILECP.CTL_URGENT = DTSAFBANKFILECP_MODIF.CTL_URGENT," &
@@ -489,10 +489,13 @@ Public Class ImplMANAGEFILE
             ' 5000 with the status, failures without a response raise 5001, and any other
             ' exception raises 5002.
             If e2.Status = WebExceptionStatus.ProtocolError AndAlso e2.Response IsNot Nothing Then
-                Dim errorResponse As HttpWebResponse = CType(e2.Response, HttpWebResponse)
+                Using errorResponse As HttpWebResponse = CType(e2.Response, HttpWebResponse)
                 If errorResponse.StatusCode = HttpStatusCode.BadRequest Then
                     Dim eResponseStream As IO.Stream = errorResponse.GetResponseStream()
-                    Dim str As String = New StreamReader(eResponseStream).ReadToEnd()
+                    Dim str As String
+                    Using eReader As New StreamReader(eResponseStream)
+                        str = eReader.ReadToEnd()
+                    End Using
 
                     If Debug Then
                         Console.WriteLine("Response Error [{0}]", str)
@@ -502,6 +505,7 @@ Public Class ImplMANAGEFILE
                 Else
                     RaiseComException("[5000] HTTP STATUS CODE : [" & CType(errorResponse.StatusCode, Integer) & "] HTTP STATUS DESC :[" & errorResponse.StatusDescription & "]")
                 End If
+                End Using
             Else
                 'catch web exception
                 RaiseComException("[5001] " & e2.Message)

@@ -96,7 +96,7 @@ Partial Public Class ImplMANAGEFILE
             l_oHTTWReq.Method = "POST"
             ' ContentLength must equal the number of bytes written, which is why it is taken
             ' from the encoded array rather than the string.
-            encodedData = (New System.Text.ASCIIEncoding).GetBytes(p_strJsonData)
+            encodedData = System.Text.Encoding.UTF8.GetBytes(p_strJsonData)
             l_oHTTWReq.ContentType = "application/json"
             l_oHTTWReq.ContentLength = encodedData.Length
 
@@ -105,11 +105,13 @@ Partial Public Class ImplMANAGEFILE
             requestStream = l_oHTTWReq.GetRequestStream()
 
             ' Write the data to the request stream.
-            requestStream.Write(encodedData, 0, encodedData.Length)
-
-            ' The body must be fully written and the stream closed before GetResponse, or the
-            ' request is incomplete.
-            requestStream.Close()
+            Try
+                requestStream.Write(encodedData, 0, encodedData.Length)
+            Finally
+                ' The body must be fully written and the stream closed before GetResponse, or the
+                ' request is incomplete.
+                requestStream.Close()
+            End Try
 
             Dim l_resp As HttpWebResponse = CType(l_oHTTWReq.GetResponse(), HttpWebResponse)
             Dim characterSet As String = l_resp.CharacterSet
@@ -150,14 +152,21 @@ Partial Public Class ImplMANAGEFILE
             ' errors, give [5004]. Anything else gives [5005].
             If ex.Status = WebExceptionStatus.ProtocolError AndAlso ex.Response IsNot Nothing Then
                 Dim response As HttpWebResponse = CType(ex.Response, HttpWebResponse)
-                If response.StatusCode = HttpStatusCode.BadRequest Then
-                    Dim l_bodyStream As Stream = response.GetResponseStream()
-                    Dim l_Body As String = (New StreamReader(l_bodyStream)).ReadToEnd()
-                    If Debug Then Console.WriteLine("Response Error [{0}]", l_Body)
-                    RaiseComException(l_Body)
-                Else
-                    RaiseComException("[5003] HTTP STATUS CODE : [" + CStr(response.StatusCode) + "] HTTP STATUS DESC :[" + response.StatusDescription + "]")
-                End If
+                Try
+                    If response.StatusCode = HttpStatusCode.BadRequest Then
+                        Dim l_bodyStream As Stream = response.GetResponseStream()
+                        Dim l_Body As String
+                        Using l_bodyReader As New StreamReader(l_bodyStream)
+                            l_Body = l_bodyReader.ReadToEnd()
+                        End Using
+                        If Debug Then Console.WriteLine("Response Error [{0}]", l_Body)
+                        RaiseComException(l_Body)
+                    Else
+                        RaiseComException("[5003] HTTP STATUS CODE : [" + CStr(response.StatusCode) + "] HTTP STATUS DESC :[" + response.StatusDescription + "]")
+                    End If
+                Finally
+                    response.Close()
+                End Try
             Else
                 RaiseComException("[5004] " + ex.Message)
             End If

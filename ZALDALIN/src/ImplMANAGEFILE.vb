@@ -81,7 +81,10 @@ Public Class ImplMANAGEFILE
         End If
 
         If m_objNavPrepaMapping Is Nothing Then
-            Dim _scriptProductPath As String = Registry.LocalMachine.OpenSubKey("SOFTWARE\RALDEVIO\Clint\Setting", False).GetValue("SCRIPT_PRODUCT").ToString
+            Dim _scriptProductPath As String
+            Using _rkSetting As RegistryKey = Registry.LocalMachine.OpenSubKey("SOFTWARE\RALDEVIO\Clint\Setting", False)
+                _scriptProductPath = _rkSetting.GetValue("SCRIPT_PRODUCT").ToString
+            End Using
             Dim _xmlConfigDocument As XPathDocument = New XPathDocument(_scriptProductPath & "Common\Prepa_Mapping.xml")
             m_objNavPrepaMapping = _xmlConfigDocument.CreateNavigator()
         End If
@@ -157,7 +160,7 @@ Public Class ImplMANAGEFILE
                 If Not p_oParentFileDataParams.filter.filterTransaction.searchdebbic Is Nothing Then strFrom = strFrom & String.Format(" AND DTSAFBANKFILECP.DEBTOR_BANK_BIC like '%{0}%' ", p_oParentFileDataParams.filter.filterTransaction.searchdebbic.Replace("'", "''"))
                 If Not p_oParentFileDataParams.filter.filterTransaction.searchtrnid Is Nothing Then strFrom = strFrom & String.Format(" AND DTSAFBANKFILECP.CTL_REF_TRANS like '%{0}%' ", p_oParentFileDataParams.filter.filterTransaction.searchtrnid.Replace("'", "''"))
                 If Not p_oParentFileDataParams.filter.filterTransaction.searchtrnamountcurr Is Nothing Then strFrom = strFrom & String.Format(" AND DTSAFBANKFILECP.CTL_DEVISE = '{0}' ", p_oParentFileDataParams.filter.filterTransaction.searchtrnamountcurr.Replace("'", "''"))
-                If Not p_oParentFileDataParams.filter.filterTransaction.searchurgent Is Nothing Then strFrom = strFrom & String.Format(" AND DTSAFBANKFILECP.CTL_URGENT = {0} ", p_oParentFileDataParams.filter.filterTransaction.searchurgent.Replace("'", "''"))
+                If Not p_oParentFileDataParams.filter.filterTransaction.searchurgent Is Nothing Then strFrom = strFrom & String.Format(" AND DTSAFBANKFILECP.CTL_URGENT = {0} ", Convert.ToInt32(p_oParentFileDataParams.filter.filterTransaction.searchurgent, System.Globalization.CultureInfo.InvariantCulture).ToString(System.Globalization.CultureInfo.InvariantCulture))
                 If Not p_oParentFileDataParams.filter.filterTransaction.searchmotif Is Nothing Then strFrom = strFrom & String.Format(" AND (DTSAFBANKFILECP.DEBTOR_MOTIF like '%{0}%' OR DTSAFBANKFILECP.CREDITOR_MOTIF like '%{0}%') ", p_oParentFileDataParams.filter.filterTransaction.searchmotif.Replace("'", "''"))
                 If Not p_oParentFileDataParams.filter.filterTransaction.searchmotifeco Is Nothing Then strFrom = strFrom & String.Format(" AND DTSAFBANKFILECP.MOTIF_ECO like '%{0}%' ", p_oParentFileDataParams.filter.filterTransaction.searchmotifeco.Replace("'", "''"))
             End If

@@ -386,7 +386,7 @@ Public Class ImplMANDATS
             strSQL.Append(" WHERE MANDAT.VPNAME = '")
             strSQL.Append(Entity_Name)
             strSQL.Append("' AND MANDAT.IDMANDAT = ")
-            strSQL.Append(p_strIdMandat)
+            strSQL.Append(CLng(p_strIdMandat))
             p_oCmd.CommandText = strSQL.ToString()
             strSQL.Remove(0, strSQL.Length)
             objRs = p_oCmd.Execute()
@@ -578,6 +578,7 @@ Public Class ImplMANDATS
             'Check If modification of the mandate is allowed
             If String.Compare(p_strCmd, "ADD") <> 0 Then
 
+                p_strIdMandat = CLng(p_strIdMandat).ToString()
                 'We can not select into VIR table an indexed field with Text/Note type like IdMandat
                 'THEN no indexing is done
                 'WORK AROUND : Add "*" to WHERE's clause
@@ -738,6 +739,7 @@ Public Class ImplMANDATS
                 'YYYY-MM-DD
                 p_strSQL.Append("{ts '")
                 arrSplitDate = p_oValues.Item("DATESIGN").ToString.Split("/"c)
+                Call m_NormDateParts(arrSplitDate)
                 p_strSQL.Append(arrSplitDate(2))
                 p_strSQL.Append("-")
                 If GetThreadLocale() = 1033 Then ' MM/dd/yyyy
@@ -768,7 +770,7 @@ Public Class ImplMANDATS
             If p_oValues.Item("DATEMIGROPT") Is Nothing Then
                 p_strSQL.Append("NULL")
             Else
-                p_strSQL.Append(p_oValues.Item("DATEMIGROPT").ToString())
+                p_strSQL.Append(CInt(p_oValues.Item("DATEMIGROPT").ToString()))
             End If
             p_strSQL.Append(",")
 
@@ -781,6 +783,7 @@ Public Class ImplMANDATS
                     'YYYY-MM-DD
                     p_strSQL.Append("{ts '")
                     arrSplitDate = p_oValues.Item("DATEMIGR").ToString.Split("/"c)
+                    Call m_NormDateParts(arrSplitDate)
                     p_strSQL.Append(arrSplitDate(2))
                     p_strSQL.Append("-")
                     If GetThreadLocale() = 1033 Then ' MM/dd/yyyy
@@ -818,7 +821,7 @@ Public Class ImplMANDATS
             End If
 
             p_strSQL.Append(",")
-            p_strSQL.Append(p_oValues.Item("TYPERECUR").ToString)
+            p_strSQL.Append(CInt(p_oValues.Item("TYPERECUR").ToString))
             p_strSQL.Append(",")
 
             If p_oValues.Item("INCOMP") Is Nothing Then
@@ -930,13 +933,13 @@ Public Class ImplMANDATS
 
             If Dsn_FiType = 1 Then
                 p_strSQL.Append("SELECT TOP 1 IDTRSVIR FROM VIR WHERE VIR.VIR_TYPE = 6 AND VIR.STATUS NOT IN (3,5,7,13,18) AND VIR.IDMANDAT = ")
-                p_strSQL.Append(p_oValues.Item("MDTID").ToString())
+                p_strSQL.Append(CLng(p_oValues.Item("MDTID").ToString()))
                 p_strSQL.Append(" AND VIR.VPNAME = '")
                 p_strSQL.Append(Entity_Name)
                 p_strSQL.Append("'")
             Else
                 p_strSQL.Append("SELECT IDTRSVIR FROM VIR WHERE VIR.VIR_TYPE = 6 AND VIR.STATUS NOT IN (3,5,7,13,18) AND VIR.IDMANDAT = ")
-                p_strSQL.Append(p_oValues.Item("MDTID").ToString())
+                p_strSQL.Append(CLng(p_oValues.Item("MDTID").ToString()))
                 p_strSQL.Append(" AND VIR.VPNAME = '")
                 p_strSQL.Append(Entity_Name)
                 p_strSQL.Append("' AND ROWNUM = 1")
@@ -1068,6 +1071,7 @@ Public Class ImplMANDATS
                 Else
                     p_strSQL.Append(",DATE_SIGN = {ts '")
                     arrSplitDate = p_oValues.Item("DATESIGN").ToString.Split("/"c)
+                    Call m_NormDateParts(arrSplitDate)
                     p_strSQL.Append(arrSplitDate(2))
                     p_strSQL.Append("-")
                     If GetThreadLocale() = 1033 Then ' MM/dd/yyyy
@@ -1099,7 +1103,7 @@ Public Class ImplMANDATS
                     p_strSQL.Append(",DATE_MIGR_FLAG=NULL")
                 Else
                     p_strSQL.Append(",DATE_MIGR_FLAG=")
-                    p_strSQL.Append(p_oValues.Item("DATEMIGROPT").ToString())
+                    p_strSQL.Append(CInt(p_oValues.Item("DATEMIGROPT").ToString()))
                 End If
 
                 If p_oValues.Item("DATEMIGR") Is Nothing OrElse p_oValues.Item("DATEMIGROPT") Is Nothing Then
@@ -1111,6 +1115,7 @@ Public Class ImplMANDATS
                     Else
                         p_strSQL.Append(",DATE_MIGR={ts '")
                         arrSplitDate = p_oValues.Item("DATEMIGR").ToString.Split("/"c)
+                        Call m_NormDateParts(arrSplitDate)
                         p_strSQL.Append(arrSplitDate(2))
                         p_strSQL.Append("-")
                         If GetThreadLocale() = 1033 Then ' MM/dd/yyyy
@@ -1185,7 +1190,7 @@ Public Class ImplMANDATS
             End If
 
             p_strSQL.Append(" WHERE STATUS in (0,3) AND IDMANDAT =")
-            p_strSQL.Append(p_oValues.Item("MDTID").ToString())
+            p_strSQL.Append(CLng(p_oValues.Item("MDTID").ToString()))
             p_strSQL.Append(" AND VPNAME = '")
             p_strSQL.Append(Entity_Name)
             p_strSQL.Append("'")
@@ -1205,7 +1210,7 @@ Public Class ImplMANDATS
                 p_strSQL.Append(FullUser_Name.Replace("'", "''"))
                 p_strSQL.Append("'")
                 p_strSQL.Append(" WHERE STATUS in (0,3) AND IDMANDAT = ")
-                p_strSQL.Append(p_oValues.Item("MDTID").ToString)
+                p_strSQL.Append(CLng(p_oValues.Item("MDTID").ToString))
                 p_strSQL.Append(" AND VPNAME = '")
                 p_strSQL.Append(Entity_Name)
                 p_strSQL.Append("'")
@@ -1483,6 +1488,7 @@ Public Class ImplMANDATS
                 Call RaiseComException("IDS_MDTE_ACCESS_ERROR")
             End If
 
+            p_strIdMandat = CLng(p_strIdMandat).ToString()
             strSQLWhere.Append("SELECT COUNT(*) AS NUMELMNT FROM MANDATHST ")
             strSQLWhere.Append(" LEFT OUTER JOIN ENTITE ON MANDATHST.PAYE = ENTITE.VPNAME")
             strSQLWhere.Append(" LEFT OUTER JOIN BENEF ON BENEF.BENEF_NAME = MANDATHST.PAYEUR AND BENEF.VPNAME = MANDATHST.VPNAME")
@@ -1648,6 +1654,7 @@ Public Class ImplMANDATS
         Dim p_objCmd As New ADODB.Command
         Dim intI As Integer
         Dim intPos As Integer
+        Dim TransId As Integer = 0
         ImplDelMandat = True
 
         Try
@@ -1686,7 +1693,7 @@ Public Class ImplMANDATS
 
             Call goAsyncMode(p_strLstNbRefAll, p_strNbRefRq, p_strLstNbRefRmv, p_strLstNbRef, p_strValue, arrTagValue, p_objCmd, "AP", "AP.IDAP", "", False)
 
-            p_objCxn.BeginTrans()
+            TransId = p_objCxn.BeginTrans()
 
             If (String.Compare(p_strLstNbRefAll, "ALL") = 0) Then
                 'FROM screen ALL selected
@@ -1754,6 +1761,7 @@ Public Class ImplMANDATS
             ImplDelMandat = False
 
         Catch e As Exception
+            Call FreeDbContext(Nothing, p_objCmd, p_objCxn, TransId)
             p_strSQL = Nothing
             p_strValue = Nothing
 
@@ -1810,7 +1818,7 @@ Public Class ImplMANDATS
             strSQL.Append("DELETE FROM MANDAT WHERE VPNAME = '")
             strSQL.Append(Entity_Name)
             strSQL.Append("' AND STATUS = 3 AND IDMANDAT = ")
-            strSQL.Append(p_strIdMandat)
+            strSQL.Append(CLng(p_strIdMandat))
 
             p_objCmd.CommandText = strSQL.ToString()
             p_objCmd.Execute(, , 128)
@@ -2830,10 +2838,12 @@ Public Class ImplMANDATS
             End If
         Finally
             If Not p_hwdRptRejectFile Is Nothing Then
+                p_hwdRptRejectFile.Dispose()
                 p_hwdRptRejectFile = Nothing
             End If
 
             If Not p_hwdRptSuccessFile Is Nothing Then
+                p_hwdRptSuccessFile.Dispose()
                 p_hwdRptSuccessFile = Nothing
             End If
 
@@ -3500,6 +3510,7 @@ Public Class ImplMANDATS
                 Call RaiseComException("IDS_MDTE_ACCESS_ERROR")
             End If
 
+            p_strIdMdte = CLng(p_strIdMdte).ToString()
             strSQLWhere.Append("SELECT COUNT(*) AS NUMELMNT FROM VIR,CAT_TRANS_PAY WHERE CAT_TRANS_PAY.IDCAT = VIR.IDCAT AND VIR.VIR_TYPE = 6 AND VIR.IDMANDAT = ")
             strSQLWhere.Append(p_strIdMdte)
             strSQLWhere.Append(" AND VIR.VPNAME = '")
@@ -3667,5 +3678,12 @@ Public Class ImplMANDATS
         End Try
 
     End Function
+
+    Private Sub m_NormDateParts(ByVal p_arrDate() As String)
+        Dim intI As Integer
+        For intI = 0 To 2
+            p_arrDate(intI) = CInt(p_arrDate(intI)).ToString()
+        Next
+    End Sub
 
 End Class

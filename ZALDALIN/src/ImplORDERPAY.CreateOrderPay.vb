@@ -541,10 +541,10 @@ Partial Public Class ImplORDERPAY
             ' Récupération de la date de création
             If GetThreadLocale() = 1033 Then
                 l_dtDate = l_oRs.Fields("DATE_TIME_CREAT").Value
-                l_strGetCreateDate = l_dtDate.ToString("MM/dd/yyyy hh:mm:ss")
+                l_strGetCreateDate = l_dtDate.ToString("MM/dd/yyyy HH:mm:ss")
             Else
                 l_dtDate = l_oRs.Fields("DATE_TIME_CREAT").Value
-                l_strGetCreateDate = l_dtDate.ToString("dd/MM/yyyy hh:mm:ss")
+                l_strGetCreateDate = l_dtDate.ToString("dd/MM/yyyy HH:mm:ss")
             End If
 
             l_oRs.Close()

@@ -70,12 +70,12 @@ Public Class ImplORDERPAY
 
                     FormatValue(l_strFieldValue, l_strImplType)
 
+                    If l_strFields.Length > 0 Then
+                        l_strFields.Append(",")
+                    End If
                     l_strFields.Append(l_strImplDB)
                     l_strFields.Append("=")
                     l_strFields.Append(l_strFieldValue)
-                    If i < l_lngNbField Then
-                        l_strFields.Append(",")
-                    End If
                 End If
                 i += 1
             Next
@@ -253,6 +253,9 @@ GestionErreur:
             ImplCPFullEntityName = l_strRet
         Catch ex As Exception
             If Not l_oRs Is Nothing Then
+                If l_oRs.State <> ADODB.ObjectStateEnum.adStateClosed Then
+                    l_oRs.Close()
+                End If
                 l_oRs = Nothing
             End If
             If l_booCmdCreation = True AndAlso Not p_oCmd Is Nothing Then
@@ -260,6 +263,9 @@ GestionErreur:
             End If
 
             If Not l_oConnection Is Nothing Then
+                If l_oConnection.State <> ADODB.ObjectStateEnum.adStateClosed Then
+                    l_oConnection.Close()
+                End If
                 l_oConnection = Nothing
             End If
 

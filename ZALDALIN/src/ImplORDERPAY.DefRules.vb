@@ -353,6 +353,16 @@ Public Class ImplORDERPAY
         End Try
     End Function
 
+    '+--------------------------------------------------------------------------+
+    '| Retourne le nom de colonne s'il est valide                               |
+    '+--------------------------------------------------------------------------+
+    Private Function m_CheckColName(ByVal p_strName As String) As String
+        If Not System.Text.RegularExpressions.Regex.IsMatch(p_strName, "^\w+$") Then
+            Throw New ArgumentException("Invalid column name: " & p_strName)
+        End If
+        Return p_strName
+    End Function
+
 
 #End Region
 
@@ -453,7 +463,8 @@ Public Class ImplORDERPAY
 
                 If String.Compare(l_arrDon(1), "(s)") = 0 Then
 
-                    l_cmd.Append(l_arrDon(0))
+                    If l_cmd.Length > "UPDATE ORDERPAY SET ".Length Then l_cmd.Append(",")
+                    l_cmd.Append(m_CheckColName(l_arrDon(0)))
                     l_cmd.Append("=N'")
 
                     l_strValue = p_objValues.Item(l_objKey).ToString()
@@ -462,12 +473,13 @@ Public Class ImplORDERPAY
 
                     l_cmd.Append("'")
                 ElseIf String.Compare(l_arrDon(1), "(i)") = 0 Then
-                    l_cmd.Append(l_arrDon(0))
+                    If l_cmd.Length > "UPDATE ORDERPAY SET ".Length Then l_cmd.Append(",")
+                    l_cmd.Append(m_CheckColName(l_arrDon(0)))
                     l_cmd.Append("=")
 
                     l_strValue = p_objValues.Item(l_objKey).ToString()
 
-                    l_cmd.Append(l_strValue)
+                    l_cmd.Append(CLng(l_strValue).ToString())
                 End If
             Next
 

@@ -108,7 +108,7 @@ Public Class ImplORDERPAY
                 Else
                     'Return the Xml string which contains all values
                     '-----------------------------------------------
-                    allData = oRs.GetRows(CInt(p_strPageSize), )
+                    allData = oRs.GetRows()
                 End If
 
                 oRs.Close()
@@ -387,7 +387,7 @@ Public Class ImplORDERPAY
 
         Catch e As Exception
             strXMLDoc = Nothing
-            If v_oSWrtr IsNot Nothing Then v_oSWrtr = Nothing
+            If v_oSWrtr IsNot Nothing Then v_oSWrtr.Close() : v_oSWrtr = Nothing
             FreeDbContext(oRs, Nothing, Nothing, 0)
             If Not WriteStackTrace Then
                 WriteStackTrace = True
@@ -488,6 +488,7 @@ Public Class ImplORDERPAY
 
                 End While
 
+                oRs.Close()
                 oRs = Nothing
 
                 'Update only Op toWhere categorie is equal to AP_CAT.IDCAT AND OP processed by CP
@@ -534,6 +535,9 @@ Public Class ImplORDERPAY
                     oRs.MoveNext()
                 End While
 
+                oRs.Close()
+                oRs = Nothing
+
                 ' The report is closed before the commit, so a failed commit still leaves a
                 ' complete file.
                 If (Not String.IsNullOrEmpty(p_strRptFileName)) AndAlso Gen_Rpt Then
@@ -554,7 +558,7 @@ Public Class ImplORDERPAY
             strXMLDoc = Nothing
         Catch e As System.Exception
             strXMLDoc = Nothing
-            If v_oSWrtr IsNot Nothing Then v_oSWrtr = Nothing
+            If v_oSWrtr IsNot Nothing Then v_oSWrtr.Close() : v_oSWrtr = Nothing
             FreeDbContext(oRs, oCmd, oCn, iTransCount)
             If Not WriteStackTrace Then
                 WriteStackTrace = True

@@ -364,7 +364,7 @@ Public Class ImplORDERPAY
                     ' is rounded to 3 decimals before formatting; for example, 12.34567 becomes
                     ' 12.346.
                     If Gen_Rpt Then v_oSWrtr.Write("<row idbatch=""{0}""><id>{1}</id><ref><![CDATA[{2}]]></ref><opdate>{3}</opdate><acct>{4}</acct><a>{5}</a><cur>{6}</cur></row>", _
-                    p_lngIdBatch, oRs.Fields("IDTRSVIR").Value.ToString(), oRs.Fields("REFERENCE").Value.ToString(), strOpDate, oRs.Fields("ACCT_FROM").Value.ToString(), _
+                    p_lngIdBatch, oRs.Fields("IDTRSVIR").Value.ToString(), oRs.Fields("REFERENCE").Value.ToString(), strOpDate, System.Security.SecurityElement.Escape(oRs.Fields("ACCT_FROM").Value.ToString()), _
                     FormatISOAmount(oRs.Fields("CURRENCY_AMOUNT").Value.ToString(), System.Math.Round(AmountToDbl(oRs.Fields("AMOUNT").Value.ToString()), 3)), _
                     oRs.Fields("CURRENCY_AMOUNT").Value.ToString())
 
@@ -526,9 +526,9 @@ Public Class ImplORDERPAY
                             strOpDate = CDate(oRs.Fields("OP_DATE").Value).ToString("dd/MM/yyyy")
                         End If
                         If Gen_Rpt Then v_oSWrtr.Write("<row idbatch=""{0}""><id>{1}</id><ref><![CDATA[{2}]]></ref><opdate>{3}</opdate><acct>{4}</acct><a>{5}</a><cur>{6}</cur><donordre>{7}</donordre><idbatchori>{8}</idbatchori></row>", _
-                        p_lngIdBatch, oRs.Fields("IDTRSVIR").Value.ToString(), oRs.Fields("REFERENCE").Value.ToString(), strOpDate, oRs.Fields("ACCT_FROM").Value.ToString(), _
+                        p_lngIdBatch, oRs.Fields("IDTRSVIR").Value.ToString(), oRs.Fields("REFERENCE").Value.ToString(), strOpDate, System.Security.SecurityElement.Escape(oRs.Fields("ACCT_FROM").Value.ToString()), _
                         FormatISOAmount(oRs.Fields("CURRENCY_AMOUNT").Value.ToString(), System.Math.Round(AmountToDbl(oRs.Fields("AMOUNT").Value.ToString()), 3)), _
-                        oRs.Fields("CURRENCY_AMOUNT").Value.ToString(), oRs.Fields("DONORDRE").Value.ToString(), oRs.Fields("IDBATCH").Value.ToString())
+                        oRs.Fields("CURRENCY_AMOUNT").Value.ToString(), System.Security.SecurityElement.Escape(oRs.Fields("DONORDRE").Value.ToString()), oRs.Fields("IDBATCH").Value.ToString())
 
                     End If
 

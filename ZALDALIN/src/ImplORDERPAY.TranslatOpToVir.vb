@@ -195,7 +195,7 @@ Partial Public Class ImplORDERPAY
 
                     '------------write rpt--------------------------------------------------------------
                     If Gen_Rpt AndAlso l_fsRpt IsNot Nothing Then
-                        l_fsRpt.Write(String.Format("<row s=""17"" idbatch=""{0}""><id>{1}</id><ref><![CDATA[{2}]]></ref><opdate>{3}</opdate><acct>{4}</acct><a>{5}</a><cur>{6}</cur><donordre>{7}</donordre><idbatchori>{8}</idbatchori></row>", p_lngIdBatch, l_hstOpVals.Item("IDTRSVIR").ToString(), l_hstOpVals.Item("REFERENCE").ToString(), l_strOp_Date, l_hstOpVals.Item("ACCT_FROM").ToString(), MyBase.FormatISOAmount(l_hstOpVals.Item("CURRENCY_AMOUNT").ToString(), Math.Round(MyBase.AmountToDbl(l_hstOpVals.Item("AMOUNT").ToString()), 3)), l_hstOpVals.Item("CURRENCY_AMOUNT").ToString(), l_hstOpVals.Item("DONORDRE").ToString(), l_hstOpVals.Item("IDBATCH").ToString()))
+                        l_fsRpt.Write(String.Format("<row s=""17"" idbatch=""{0}""><id>{1}</id><ref><![CDATA[{2}]]></ref><opdate>{3}</opdate><acct>{4}</acct><a>{5}</a><cur>{6}</cur><donordre>{7}</donordre><idbatchori>{8}</idbatchori></row>", p_lngIdBatch, l_hstOpVals.Item("IDTRSVIR").ToString(), l_hstOpVals.Item("REFERENCE").ToString(), l_strOp_Date, System.Security.SecurityElement.Escape(l_hstOpVals.Item("ACCT_FROM").ToString()), MyBase.FormatISOAmount(l_hstOpVals.Item("CURRENCY_AMOUNT").ToString(), Math.Round(MyBase.AmountToDbl(l_hstOpVals.Item("AMOUNT").ToString()), 3)), l_hstOpVals.Item("CURRENCY_AMOUNT").ToString(), System.Security.SecurityElement.Escape(l_hstOpVals.Item("DONORDRE").ToString()), l_hstOpVals.Item("IDBATCH").ToString()))
                     End If
                     '-----------write rpt end--------------------------------------------------------------
                 Else
@@ -357,7 +357,7 @@ Partial Public Class ImplORDERPAY
                     MyBase.UpdateTableStatus(l_oCMD, l_hstOpVals.Item("IDTRSVIR").ToString(), "16", Me.User_Name, Me.FullUser_Name, "", "", "", l_strOp_Date_initiale, "", "ORDERPAYSTATUS", "")
                     '------------write rpt--------------------------------------------------------------
                     If Gen_Rpt AndAlso l_fsRpt IsNot Nothing Then
-                        l_fsRpt.Write(String.Format("<row s=""16"" newidbatch=""{9}"" idbatch=""{0}""><id>{1}</id><ref><![CDATA[{2}]]></ref><opdate>{3}</opdate><acct>{4}</acct><a>{5}</a><cur>{6}</cur><donordre>{7}</donordre><idbatchori>{8}</idbatchori><labelcat><![CDATA[{10}]]></labelcat></row>", p_lngIdBatch, l_hstOpVals.Item("IDTRSVIR").ToString(), l_hstOpVals.Item("REFERENCE").ToString(), l_strOp_Date, l_hstOpVals.Item("ACCT_FROM").ToString(), MyBase.FormatISOAmount(l_hstOpVals.Item("CURRENCY_AMOUNT").ToString(), Math.Round(MyBase.AmountToDbl(l_hstOpVals.Item("AMOUNT").ToString()), 3)), l_hstOpVals.Item("CURRENCY_AMOUNT").ToString(), l_hstOpVals.Item("DONORDRE").ToString(), l_hstOpVals.Item("IDBATCH").ToString(), l_hstBatchId.Item(l_lngNewIdCat).ToString(), l_hstIdLabel2.Item(l_lngNewIdCat).ToString()))
+                        l_fsRpt.Write(String.Format("<row s=""16"" newidbatch=""{9}"" idbatch=""{0}""><id>{1}</id><ref><![CDATA[{2}]]></ref><opdate>{3}</opdate><acct>{4}</acct><a>{5}</a><cur>{6}</cur><donordre>{7}</donordre><idbatchori>{8}</idbatchori><labelcat><![CDATA[{10}]]></labelcat></row>", p_lngIdBatch, l_hstOpVals.Item("IDTRSVIR").ToString(), l_hstOpVals.Item("REFERENCE").ToString(), l_strOp_Date, System.Security.SecurityElement.Escape(l_hstOpVals.Item("ACCT_FROM").ToString()), MyBase.FormatISOAmount(l_hstOpVals.Item("CURRENCY_AMOUNT").ToString(), Math.Round(MyBase.AmountToDbl(l_hstOpVals.Item("AMOUNT").ToString()), 3)), l_hstOpVals.Item("CURRENCY_AMOUNT").ToString(), System.Security.SecurityElement.Escape(l_hstOpVals.Item("DONORDRE").ToString()), l_hstOpVals.Item("IDBATCH").ToString(), l_hstBatchId.Item(l_lngNewIdCat).ToString(), l_hstIdLabel2.Item(l_lngNewIdCat).ToString()))
                     End If
                 End If
                 '-----------write rpt end...-------------------------------------------------------------
@@ -407,6 +407,7 @@ Partial Public Class ImplORDERPAY
             l_sbValueSql = Nothing
             l_hstType = Nothing
             If Not (l_fsRpt Is Nothing) Then
+                l_fsRpt.Close()
                 l_fsRpt = Nothing
             End If
             FreeDbContext(l_oRsToTrans, l_oCMD, l_oDB, l_iTransaction)

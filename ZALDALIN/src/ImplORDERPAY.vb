@@ -117,7 +117,7 @@ Public Class ImplORDERPAY
                 End If
 
                 If CP_Type = 1 Then
-                    p_strSQLCount.Append("select count(*) as NUMELMNT from BENEF where VPNAME='")
+                    p_strSQLCount.Append("select sum(NUMELMNT) as NUMELMNT from (select count(*) as NUMELMNT from BENEF where VPNAME='")
                     p_strSQLCount.Append(Entity_Name)
                     p_strSQLCount.Append("'")
                     p_strSQLCount.Append(" AND BENEF.VALIDTIERS = 1 and not BENEF_RIB Is Null and (TYPE=1 Or TYPE=3) ")
@@ -144,7 +144,7 @@ Public Class ImplORDERPAY
                     p_strSQLCount.Append("'")
                     p_strSQLCount.Append(") ")
 
-                    p_strSQLCount.Append("UNION ")
+                    p_strSQLCount.Append("UNION ALL ")
 
                     p_strSQLCount.Append("	select count(distinct(GRP_BENEF_LIST.BENEF_NAME)) as NUMELMNT from GRP_BENEF,GRP_BENEF_LIST,BENEF ")
 
@@ -162,7 +162,7 @@ Public Class ImplORDERPAY
                     p_strSQLCount.Append(User_Name)
                     p_strSQLCount.Append("')")
 
-                    p_strSQLCount.Append(" and GRP_BENEF.IDGRP=GRP_BENEF_LIST.IDGRP ")
+                    p_strSQLCount.Append(" and GRP_BENEF.IDGRP=GRP_BENEF_LIST.IDGRP ) CNTBENEF")
 
                     p_strSQLData.Append("select BENEF_NAME AS BN,BENEF.BENEF_LABEL,BENEF_COUNTRY,BENEF_BANK_NAME,BENEF_BANK_COUNTRY,BENEF_BIC_CODE,BENEF_RIB_TYPE,BENEF_RIB,BENEF_TOWN,BENEF_BANK_TOWN from BENEF where VPNAME='")
                     p_strSQLData.Append(Entity_Name)

@@ -347,6 +347,9 @@ Public Class ImplPROCEDURE
                 ' This is the only criterion built. It has no leading AND because it is placed
                 ' straight after WHERE in each subquery and in the outer query.
                 objCountCriterias.Append(" PAYCORRID.IDFIC = " & Long.Parse(p_strTxtSearch).ToString())
+            Else
+                ' Other search types add no filter, but each WHERE still needs a term before AND.
+                objCountCriterias.Append(" 1 = 1")
             End If
 
             InitCommand(objCommand, True)

@@ -752,10 +752,9 @@ Public Class ImplRECURRENCE
                     l_oSb.Append(l_strTableVir)
                     l_oSb.Append(" SET STATUS = 10 WHERE IDTRSVIR = ")
                     l_oSb.Append(p_strIdTrsVir)
-                    ' This update filters on Me.Entity_Name, while the lookups above use
-                    ' l_strVpName, so the status changes only when both name the same entity.
+                    ' This update filters on l_strVpName, the same entity as the lookups above.
                     l_oSb.Append(" AND VPNAME = '")
-                    l_oSb.Append(If(Me.Entity_Name, "").Replace("'", "''"))
+                    l_oSb.Append(If(l_strVpName, "").Replace("'", "''"))
                     l_oSb.Append("'")
                     p_oCmd.CommandText = l_oSb.ToString
                     l_oSb.Remove(0, l_oSb.Length)

@@ -150,6 +150,16 @@ Public Class ImplRPObjectif
                 l_rs = Nothing
             End If
             If Not l_cnADODB Is Nothing Then
+                If l_cnADODB.State <> ADODB.ObjectStateEnum.adStateClosed Then
+                    Try
+                        l_cnADODB.RollbackTrans()
+                    Catch
+                    End Try
+                    Try
+                        l_cnADODB.Close()
+                    Catch
+                    End Try
+                End If
                 l_cnADODB = Nothing
             End If
             l_SQL = Nothing
@@ -350,7 +360,7 @@ ImplRunPool_ERR:
     End Function
 
     ''' <summary>
-    ''' Incremental pool run for every RP_OBJECTIF row, with no OBJ_TYPE filter. p_bDelete is False,
+    ''' Incremental pool run for every RP_OBJECTIF row with OBJ_TYPE 1. p_bDelete is False,
     ''' so today's earlier jobs remain and one more is added.
     ''' </summary>
     Public Function ImplRunAllPools() As Boolean
@@ -386,7 +396,7 @@ ImplRunPool_ERR:
             l_com.ActiveConnection = l_cnADODB
 
             ' on recupere les objectif
-            l_SQL = "select IDOBJ,DATE_INIT from RP_OBJECTIF"
+            l_SQL = "select IDOBJ,DATE_INIT from RP_OBJECTIF where OBJ_TYPE=1"
             l_com.CommandText = l_SQL
             l_rs = l_com.Execute
 
@@ -921,6 +931,8 @@ CalculatePool_ERR:
                 ' are and no computed job is added beside them.
                 If l_rs.Fields("cnt").Value > 0 Then
                     'on a deja fait un job 1 aujourd'hui
+                    l_rs.Close()
+                    l_rs = Nothing
                     CalculatePoolIntermedaire = True
                     Exit Function
                 End If
@@ -1446,7 +1458,7 @@ ImplRunQuota_ERR:
     End Function
 
     ''' <summary>
-    ''' Incremental quota run for every RP_OBJECTIF row, with no OBJ_TYPE filter. Today's earlier
+    ''' Incremental quota run for every RP_OBJECTIF row with OBJ_TYPE 2. Today's earlier
     ''' jobs are kept.
     ''' </summary>
     Public Function ImplRunAllQuotas() As Boolean
@@ -1482,7 +1494,7 @@ ImplRunQuota_ERR:
             l_com.ActiveConnection = l_cnADODB
 
             ' on recupere les objectif
-            l_SQL = "select IDOBJ,DATE_INIT from RP_OBJECTIF"
+            l_SQL = "select IDOBJ,DATE_INIT from RP_OBJECTIF where OBJ_TYPE=2"
             l_com.CommandText = l_SQL
             l_rs = l_com.Execute
 
@@ -1628,7 +1640,7 @@ ImplRunQuota_ERR:
                  " from ( " & _
                  "  select VIR.CURRENCY_AMOUNT " & _
                  "  from VIR, RP_OBJECTIF_QUOTA " & _
-                 "  left outer join RP_OBJECTIF on RP_OBJECTIF.IDOBJ = " & p_iIDOBJ & " and RP_OBJECTIF.OBJ_TYPE = 1 " & _
+                 "  left outer join RP_OBJECTIF on RP_OBJECTIF.IDOBJ = " & p_iIDOBJ & " and RP_OBJECTIF.OBJ_TYPE = 2 " & _
                  "  where RP_OBJECTIF.IDOBJ = RP_OBJECTIF_QUOTA.IDOBJ And VIR.VIR_TYPE = RP_OBJECTIF.VIR_TYPE " & _
                  "  and (VIR.STATUS<>13 and VIR.STATUS<>10002 and VIR.STATUS<>10005 and VIR.STATUS<>10006) " & _
                  "  and VIR.BANKEMET=RP_OBJECTIF_QUOTA.BANQUE and ((VIR.VIR_TYPE<>6 and VIR.PAYEUR=RP_OBJECTIF_QUOTA.PAYEUR) or (VIR.VIR_TYPE=6 and VIR.PAYE=RP_OBJECTIF_QUOTA.PAYEUR)) and VIR.ACCT_FROM=RP_OBJECTIF_QUOTA.CPTE " & _
@@ -2042,7 +2054,7 @@ CalculateQuota_ERR:
                  " from ( " & _
                  "  select VIR.CURRENCY_AMOUNT " & _
                  "  from VIR, RP_OBJECTIF_QUOTA " & _
-                 "  left outer join RP_OBJECTIF on RP_OBJECTIF.IDOBJ = " & p_iIDOBJ & " and RP_OBJECTIF.OBJ_TYPE = 1 " & _
+                 "  left outer join RP_OBJECTIF on RP_OBJECTIF.IDOBJ = " & p_iIDOBJ & " and RP_OBJECTIF.OBJ_TYPE = 2 " & _
                  "  where RP_OBJECTIF.IDOBJ = RP_OBJECTIF_QUOTA.IDOBJ And VIR.VIR_TYPE = RP_OBJECTIF.VIR_TYPE " & _
                  "  and VIR.BANKEMET=RP_OBJECTIF_QUOTA.BANQUE and ((VIR.VIR_TYPE<>6 and VIR.PAYEUR=RP_OBJECTIF_QUOTA.PAYEUR) or (VIR.VIR_TYPE=6 and VIR.PAYE=RP_OBJECTIF_QUOTA.PAYEUR)) and VIR.ACCT_FROM=RP_OBJECTIF_QUOTA.CPTE " & _
                  "  and VIR.REC_DATE between " & l_strDateDebut & " and " & l_strDateFin & " " & _
@@ -2190,10 +2202,17 @@ CalculateQuota_ERR:
                 If Date.Compare(l_dateDebut, p_objDateTimeDebut) < 0 Then l_dateDebut = p_objDateTimeDebut
                 If Date.Compare(l_dateFin, p_objDateTimeFin) > 0 Then l_dateFin = p_objDateTimeFin
 
-                ' The start string drops the time, so a clipped start covers the whole of the last
-                ' job's day from midnight.
+                ' The start string drops the time here. For the additions below, a clipped start
+                ' is moved to the last job's exact timestamp.
                 l_strStart = l_dateDebut.ToString("{\t\s \'yyyy-MM-dd 00:00:00\'}", DateTimeFormatInfo.InvariantInfo)
                 l_strEnd = l_dateFin.ToString("{\t\s \'yyyy-MM-dd 23:59:59\'}", DateTimeFormatInfo.InvariantInfo)
+
+                ' A horizon that began after the previous job starts again from 0.
+                If l_iMaxJob <> 0 And Date.Compare(l_dateDebut, p_objDateTimeDebut) > 0 Then
+                    l_SQL = "update RP_OBJECTIF_JOB_QUOTA set QUOTA = 0, QUOTA_PREV = 0 where RP_OBJECTIF_JOB_QUOTA.IDJOB=" & l_iJobNEW & " and RP_OBJECTIF_JOB_QUOTA.IDCPTEQUOTA in (select IDCPTEQUOTA from RP_OBJECTIF_QUOTA where IDOBJ=" & p_iIDOBJ & " and HORIZON=" & l_iStart & ")"
+                    l_com.CommandText = l_SQL
+                    l_com.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
+                End If
 
                 ' Only with a previous job, and only for EXPRESSION 1 accounts of this horizon. It
                 ' subtracts transfers recorded within the horizon but before the last job's
@@ -2228,6 +2247,10 @@ CalculateQuota_ERR:
 
                     l_com.CommandText = l_SQL
                     l_com.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
+                End If
+
+                If l_iMaxJob <> 0 And Date.Compare(l_dateDebut, p_objDateTimeDebut) = 0 Then
+                    l_strStart = l_strDateDebut
                 End If
 
                 l_SQL = "update RP_OBJECTIF_JOB_QUOTA set QUOTA = RP_OBJECTIF_JOB_QUOTA.QUOTA+ " & _

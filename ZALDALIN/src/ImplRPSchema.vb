@@ -47,7 +47,7 @@ Public Class ImplRPSchema
             If Not rs.EOF Then
                 ' Simulation requires a batch at PAYBATCH status 6 with at least one VIR_TMP row
                 ' at status 12. Only the first grouped row is checked.
-                If CInt(rs.Fields("cnt").Value) <> 0 And CInt(rs.Fields("STATUS").Value) = 6 Then
+                If CInt(rs.Fields("cnt").Value) <> 0 AndAlso Not IsDBNull(rs.Fields("STATUS").Value) AndAlso CInt(rs.Fields("STATUS").Value) = 6 Then
                     'ok
                 Else
                     p_sXMLReturn = p_sXMLReturn & "<error>" & "[ 21002 ] No batch (n°" & p_IDBATCH & ") or payment to dispatch" & "</error>"
@@ -135,15 +135,20 @@ Public Class ImplRPSchema
 
             ' Empties the temp table before the COM error is raised, so a later call on a reused
             ' connection does not find stale rows.
-            Call _DeleteTempTables(db)
+            Try
+                Call _DeleteTempTables(db)
+            Catch
+            End Try
 
             If Not rs Is Nothing Then
+                If rs.State <> ADODB.ObjectStateEnum.adStateClosed Then rs.Close()
                 rs = Nothing
             End If
             If Not Cmd Is Nothing Then
                 Cmd = Nothing
             End If
             If Not db Is Nothing Then
+                If db.State <> ADODB.ObjectStateEnum.adStateClosed Then db.Close()
                 db = Nothing
             End If
 
@@ -254,15 +259,20 @@ Public Class ImplRPSchema
             p_sXMLReturn = p_sXMLReturn & "<error>" & "[ 21002 ] " & ex.Message & "</error>"
             p_sXMLReturn = p_sXMLReturn & "</repartition>"
 
-            Call _DeleteTempTables(db)
+            Try
+                Call _DeleteTempTables(db)
+            Catch
+            End Try
 
             If Not Cmd Is Nothing Then
                 Cmd = Nothing
             End If
             If Not rs Is Nothing Then
+                If rs.State <> ADODB.ObjectStateEnum.adStateClosed Then rs.Close()
                 rs = Nothing
             End If
             If Not db Is Nothing Then
+                If db.State <> ADODB.ObjectStateEnum.adStateClosed Then db.Close()
                 db = Nothing
             End If
 
@@ -350,7 +360,7 @@ Public Class ImplRPSchema
             Cmd.CommandText = sSQL
             rs2 = Cmd.Execute
             While Not rs2.EOF
-                p_sXMLReturn = p_sXMLReturn & "<detail bank='" & CStr(rs2.Fields("bank").Value) & "' pay='" & CStr(rs2.Fields("pay").Value) & "' cpte='" & CStr(rs2.Fields("cpte").Value) & "'>"
+                p_sXMLReturn = p_sXMLReturn & "<detail bank='" & _XmlAttr(rs2.Fields("bank").Value) & "' pay='" & _XmlAttr(rs2.Fields("pay").Value) & "' cpte='" & _XmlAttr(rs2.Fields("cpte").Value) & "'>"
                 p_sXMLReturn = p_sXMLReturn & "<vir_rep>" & CInt(rs2.Fields("vir_rep").Value) & "</vir_rep>"
                 p_sXMLReturn = p_sXMLReturn & "<mnt_rep>" & CDbl(rs2.Fields("mnt_rep").Value) & "</mnt_rep>"
                 p_sXMLReturn = p_sXMLReturn & "<mntdev_rep>" & CStr(rs2.Fields("devise").Value) & "</mntdev_rep>"
@@ -527,8 +537,10 @@ Public Class ImplRPSchema
             ' The wait is limited by TIMEOUT, and the update goes ahead even when the wait times
             ' out. bLocked records whether the semaphore is actually held.
             Dim bLocked As Boolean = g_Semaphore.WaitOne(TIMEOUT, False)
+            Dim bInTrans As Boolean = False
             Try 'try for releasing mutext
                 p_Connection.BeginTrans()
+                bInTrans = True
                 ' MySQL cannot reopen a temporary table more than once in a single statement. Each
                 ' column is therefore copied back in its own UPDATE with a single VT_TEMP
                 ' subquery, while SQL Server does all four at once.
@@ -591,6 +603,7 @@ Public Class ImplRPSchema
 
                 ' The copy-back and the batch closing are committed together, under the semaphore.
                 p_Connection.CommitTrans()
+                bInTrans = False
 
                 ' Release only when acquired; releasing a semaphore that was not taken would raise
                 ' its count above what other callers expect.
@@ -598,6 +611,12 @@ Public Class ImplRPSchema
                     g_Semaphore.Release()
                 End If
             Catch ex As Exception
+                If bInTrans Then
+                    Try
+                        p_Connection.RollbackTrans()
+                    Catch
+                    End Try
+                End If
                 If bLocked Then
                     g_Semaphore.Release()
                 End If
@@ -634,6 +653,10 @@ Public Class ImplRPSchema
         End Try
 
         Return True
+    End Function
+
+    Private Function _XmlAttr(ByVal p_Value As Object) As String
+        Return System.Security.SecurityElement.Escape(Convert.ToString(p_Value))
     End Function
 
 End Class

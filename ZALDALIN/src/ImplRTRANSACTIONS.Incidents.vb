@@ -396,6 +396,9 @@ Public Class ImplRTRANSACTIONS
                 'on détermine le format de sortie de la date (US/FR)
                 l_szDateInc = p_oValues.Item("DATEINC").ToString()
                 l_arySplitRow = l_szDateInc.Split("/"c)
+                l_arySplitRow(0) = Integer.Parse(l_arySplitRow(0)).ToString()
+                l_arySplitRow(1) = Integer.Parse(l_arySplitRow(1)).ToString()
+                l_arySplitRow(2) = Integer.Parse(l_arySplitRow(2)).ToString()
                 l_szXmlDateInc.Append(l_arySplitRow(2))
                 l_szXmlDateInc.Append("-")
                 If (GetThreadLocale() = 1033) Then
@@ -422,6 +425,8 @@ Public Class ImplRTRANSACTIONS
                     l_szXmlDateInc.Append(l_arySplitRow(0))
                 End If
                 l_szXmlDateInc.Append(" 00:00:00'}")
+            Else
+                l_szXmlDateInc.Append("NULL")
             End If
 
             goAsyncMode(l_strNbRefAll, l_strNbRefRq, l_strNbRefRmv, l_strNbRef, p_szIdTrs, l_aryIdTrs, l_rsCommand, "VIR", "VIR.IDTRSVIR", "", False)

@@ -291,7 +291,7 @@ Public Class ImplRTRANSACTIONS
                                     ' The match is a substring test on the list, so "0,1" accepts
                                     ' SCHEMASDD 0 or 1 and "1" accepts only 1. When no mandate row
                                     ' is found, EOF stops the check and the row is listed.
-                                    If Not oRs.EOF AndAlso htTypAgeInc(aRS.GetValue(3, i).ToString & "-" & aRS.GetValue(2, i).ToString).ToString.Contains(oRs.Fields("SCHEMASDD").Value.ToString) Then
+                                    If Not oRs.EOF AndAlso oRs.Fields("SCHEMASDD").Value.ToString <> "" AndAlso htTypAgeInc(aRS.GetValue(3, i).ToString & "-" & aRS.GetValue(2, i).ToString).ToString.Contains(oRs.Fields("SCHEMASDD").Value.ToString) Then
                                         bDoUpdate = True
                                     End If
 

@@ -20,6 +20,7 @@ Public Class ImplRTRANSACTIONS
 		Dim TransactionContext As Integer = 0
 		'recup destination, emetteur, motif du retour, quantite
 		Dim htTransactionMarkers As New Hashtable(50)
+		Dim htProcessedTransfers As New Hashtable(50)
 		Dim MessageContent As New StringBuilder("", 4096)
 		Dim myEnumerator As IDictionaryEnumerator = Nothing
 
@@ -60,7 +61,7 @@ Public Class ImplRTRANSACTIONS
 			Query.Append(" ,")
 			' T3 holds the best score per transfer. The join below keeps only the rule or rules
 			' reaching it, so a specific rule overrides a wildcard. Two rules tied at the top both
-			' survive, and the transfer is then processed once per rule.
+			' survive, but the loop below processes the transfer only for the first of them.
 			Query.Append(" (SELECT MAX(T.NUM) AS NUM, T.IDTRSVIR FROM (SELECT VIR.IDTRSVIR,")
 			Query.Append(" CASE WHEN {fn rtrim(VIR.BANKEMET)} = {fn rtrim(PAYREGLERET.BANK)} THEN 1 ELSE 0 END")
 			Query.Append(" +")
@@ -86,6 +87,8 @@ Public Class ImplRTRANSACTIONS
 				RSRTR = Nothing
 
 				For i = 0 To Recordsdb.GetLength(1) - 1
+					If htProcessedTransfers.ContainsKey(CStr(Recordsdb.GetValue(0, i))) Then Continue For
+					htProcessedTransfers.Add(CStr(Recordsdb.GetValue(0, i)), Nothing)
 					Try
 						' A failure rolls back and logs only this transfer; the loop goes on with
 						' the next one.

@@ -539,13 +539,13 @@ Public Class ImplMANDATS
 
             If p_oValues.Item("PG_CUR") IsNot Nothing Then
                 p_strXml.Append("<pgcur>")
-                p_strXml.Append(p_oValues.Item("PG_CUR"))
+                p_strXml.Append(System.Security.SecurityElement.Escape(p_oValues.Item("PG_CUR").ToString()))
                 p_strXml.Append("</pgcur>")
             End If
 
             If p_oValues.Item("PG_NB") IsNot Nothing Then
                 p_strXml.Append("<pgnb>")
-                p_strXml.Append(p_oValues.Item("PG_NB"))
+                p_strXml.Append(System.Security.SecurityElement.Escape(p_oValues.Item("PG_NB").ToString()))
                 p_strXml.Append("</pgnb>")
             End If
 

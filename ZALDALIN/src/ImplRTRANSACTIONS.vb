@@ -123,12 +123,12 @@ Public Class ImplRTRANSACTIONS
             ' to the same list page.
             If Not p_oValues.Item("PG_CUR") Is Nothing Then
                 v_Xml.Append("<pgcur>")
-                v_Xml.Append(p_oValues.Item("PG_CUR"))
+                v_Xml.Append(System.Security.SecurityElement.Escape(p_oValues.Item("PG_CUR").ToString()))
                 v_Xml.Append("</pgcur>")
             End If
             If Not p_oValues.Item("PG_NB") Is Nothing Then
                 v_Xml.Append("<pgnb>")
-                v_Xml.Append(p_oValues.Item("PG_NB"))
+                v_Xml.Append(System.Security.SecurityElement.Escape(p_oValues.Item("PG_NB").ToString()))
                 v_Xml.Append("</pgnb>")
             End If
 
@@ -557,12 +557,12 @@ Public Class ImplRTRANSACTIONS
 
             If Not p_oValues.Item("PG_CUR") Is Nothing Then
                 v_Xml.Append("<pgcur>")
-                v_Xml.Append(p_oValues.Item("PG_CUR"))
+                v_Xml.Append(System.Security.SecurityElement.Escape(p_oValues.Item("PG_CUR").ToString()))
                 v_Xml.Append("</pgcur>")
             End If
             If Not p_oValues.Item("PG_NB") Is Nothing Then
                 v_Xml.Append("<pgnb>")
-                v_Xml.Append(p_oValues.Item("PG_NB"))
+                v_Xml.Append(System.Security.SecurityElement.Escape(p_oValues.Item("PG_NB").ToString()))
                 v_Xml.Append("</pgnb>")
             End If
 
@@ -694,9 +694,9 @@ Public Class ImplRTRANSACTIONS
     ''' </summary>
     Private Shared Function m_SqlNumber(ByVal p_oValue As Object) As String
         Dim v_Number As Double
-        ' Nothing gives an empty string, not null. ImplCreaTypeInc tests for Nothing before
+        ' Nothing gives the SQL literal null. ImplCreaTypeInc tests for Nothing before
         ' calling, so only the WHERE-clause callers can receive it.
-        If p_oValue Is Nothing Then Return ""
+        If p_oValue Is Nothing Then Return "null"
         ' Parsing uses the invariant culture with NumberStyles.Float, so "12.5", "-3" and "1e3"
         ' pass while "12,5" or "1 000" do not. The parsed Double is discarded and the trimmed
         ' original text goes into the SQL, so " 7 " becomes 7.

@@ -448,7 +448,7 @@ Public Class ImplRULES
             Else
                 'NO ELEMENT FOUND, RETURN A CUSTOM ARRAY
                 oSelect.Append("{""TransactionReference"": ")
-                oSelect.Append("""" & p_strTrnRef & """")
+                oSelect.Append("""" & Me.JSONEncode(p_strTrnRef) & """")
                 oSelect.Append(",""TransactionFound"": false}")
             End If
 
@@ -460,6 +460,9 @@ Public Class ImplRULES
             oCommand = Nothing
         Catch ex As Exception
             ' The caller's connection is left untouched on failure as well.
+            If oRS IsNot Nothing AndAlso oRS.State = ObjectStateEnum.adStateOpen Then
+                oRS.Close()
+            End If
             If Me.WriteStackTrace = False Then
                 Me.WriteStackTrace = True
                 RaiseComException("[19003]" & ex.Message & "<!--" & ex.StackTrace & "-->")

@@ -801,8 +801,8 @@ Public Class MyRPRegle
             l_objCmd.CommandText = l_strSQL
             l_objRs = l_objCmd.Execute
 
-            If Not l_objRs.EOF Then
-                l_dAmountSUM = l_objRs("cnt").Value
+            If Not l_objRs.EOF AndAlso Not Convert.IsDBNull(l_objRs("cnt").Value) Then
+                l_dAmountSUM = CDbl(l_objRs("cnt").Value)
             Else
                 l_dAmountSUM = 0
             End If
@@ -951,6 +951,9 @@ Public Class MyRPRegle
                 l_objRs = Nothing
             End If
             If Not l_objRsTRSV Is Nothing Then
+                If l_objRsTRSV.State = ADODB.ObjectStateEnum.adStateOpen Then
+                    l_objRsTRSV.Close()
+                End If
                 l_objRsTRSV = Nothing
             End If
             RaiseComException(" [ 21701 ] " & e.Message)
@@ -1198,7 +1201,7 @@ Public Class MyRPRegle
 
             While Not l_objRsTRSV.EOF
                 l_strCpteTO = CStr(l_objRsTRSV("ACCT_FROM").Value).Trim()
-                l_strBanqueTO = CStr(l_objRsTRSV("BANKEMET").Value).Trim()
+                l_strBanqueTO = If(Convert.IsDBNull(l_objRsTRSV("BANKEMET").Value), "", CStr(l_objRsTRSV("BANKEMET").Value).Trim())
                 l_strTRSV_PAYEUR = CStr(l_objRsTRSV("PAYEUR").Value).Trim()
                 l_dAmountTRSV = CDbl(l_objRsTRSV("AMOUNT").Value)
 

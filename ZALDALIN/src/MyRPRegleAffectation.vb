@@ -187,8 +187,11 @@ Public Class MyRPRegleAffectation
             End If
 
             If (rs IsNot Nothing) Then
+                If rs.State = ADODB.ObjectStateEnum.adStateOpen Then rs.Close()
                 rs = Nothing
             End If
+
+            Return False
 
         End Try
 

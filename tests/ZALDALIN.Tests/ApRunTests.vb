@@ -186,6 +186,26 @@ Public Class ApRunTests
     End Sub
 
     <Fact>
+    Public Sub RunMigrData_MakesTheProcedureOfATableWithoutParentAfterASkippedChildTable()
+        m_Product("ZTMSKIP", 9401, "LINK", "SUB", "TOP")
+        ' SUB (first nature) is a child of TOP (second nature) and has a child of its own, so it is skipped; TOP has no parent
+        TestEnv.Sql("INSERT INTO UP_TCO_NAT (IDNAT, IDPARAM) VALUES (9412, 9401)")
+        TestEnv.Sql("UPDATE UP_TCO_SYS_TAB SET IDNAT = 9412 WHERE IDSTAB = 9422")
+        TestEnv.Sql("UPDATE UP_TCO_SYS_TAB SET CHILDOF = 9422 WHERE IDSTAB = 9421")
+        TestEnv.Sql("INSERT INTO UP_TCO_SYS_TAB (IDSTAB, NAME, IDNAT, CHILDOF, ALIAS) VALUES (9429, 'ZT_SYS_LEAF', 9413, 9421, 'ZTLEAF')")
+        Dim l_strDir As String = Path.Combine(TestEnv.InstallPath(), "migrskip") & Path.DirectorySeparatorChar
+        Directory.CreateDirectory(l_strDir)
+        File.WriteAllText(l_strDir & "xrtsolutionmodel.sql", "CREATE TABLE ZT_UNI_LINK (LINK_ID INT, LINK_NAME VARCHAR(64))")
+        File.WriteAllText(l_strDir & "xrtsolutiondata[ZTMSKIP].sql", "UPDATE UP_TCO_NAT SET MIGRSYSTOUNI = 1, MIGRSYSTOUNIORDER = IDNAT WHERE IDNAT IN (9411, 9412)")
+        File.WriteAllText(l_strDir & "insteadofmap[ZTMSKIP].xml", "<lsttrt/>")
+        Dim l_oRun As Object = Facades.Facade("ZALDALIN.APRUN", "ZTMSKIP")
+
+        l_oRun.RunMigrData("ZTMSKIP", "fcs.dbo", "fcs", "fcs.dbo", "fcs", l_strDir)
+
+        Assert.Equal("UP_ZTTOP_MIGR", TestEnv.Scalar("SELECT GROUP_CONCAT(ROUTINE_NAME ORDER BY ROUTINE_NAME) FROM information_schema.ROUTINES WHERE ROUTINE_NAME IN ('UP_ZTSUB_MIGR', 'UP_ZTTOP_MIGR')"))
+    End Sub
+
+    <Fact>
     Public Sub RunCleanMigr_DropsTheMigrationProceduresOfTheProductInTheSqlServerAndOracleBranches()
         m_Product("ZTCMIGR", 9901, "ROOM", "DESK", "DOOR")
         Dim l_strProcedures As String = "SELECT COUNT(*) FROM information_schema.ROUTINES WHERE ROUTINE_NAME IN ('UP_ZTROOM_MIGR', 'UP_ZTDESK_MIGR', 'UP_ZTDOOR_MIGR')"

@@ -1,0 +1,27 @@
+Imports Xunit
+
+''' <summary>CONSTITUTE as the payment job calls it: the remittances made of an entity's ready transfers.</summary>
+Public Class ConstituteTests
+
+    <Fact>
+    Public Sub CreateRemise_Vdom_PutsTheMetropolitanTransferInItsOwnRemittance()
+        TestEnv.Sql("INSERT INTO DTSPAYPROFIL_PAY (PROFORMNAME, VPNAME) VALUES ('ZTMETRO_VD', 'ZTMETRO')")
+        Dim l_strProfil As String = TestEnv.Scalar("SELECT IDPROFIL FROM DTSPAYPROFIL_PAY WHERE PROFORMNAME = 'ZTMETRO_VD'").ToString()
+        TestEnv.Sql("INSERT INTO PROFIL_PAY_VAR (PROFORMNAME, VARNAME, VARVALUE) VALUES ('ZTMETRO_VD', 'Vdmetropolitanremittance', 'YES')")
+        TestEnv.Sql("INSERT INTO DTSPAYAGENCE (CODEAGENCE, CODEPAYS) VALUES ('ZTMETROAG', 'FR')")
+        TestEnv.Sql("INSERT INTO DTSPAYCPTE (COMPTE, CODEAGENCE, VPNAME, COMPTE_ACTIF) VALUES ('ZTMETRO01', 'ZTMETROAG', 'ZTMETRO', 1)")
+        TestEnv.Sql("INSERT INTO DTSPAYBENEF (BENEF_NAME, VPNAME, BENEF_BANK_COUNTRY) VALUES ('ZTMPARIS', 'ZTMETRO', 'FR'), ('ZTMBERLIN', 'ZTMETRO', 'DE')")
+        TestEnv.Sql("INSERT INTO DTSPAYVIR (IDPROFIL, VIR_TYPE, BANKEMET, PAYE, VPNAME, REFERENCE, STATUS, ACCT_FROM, CURRENCY_AMOUNT, EXECPRIORIT) VALUES " &
+                    "(?, 2, 'BANK1', 'ZTMPARIS', 'ZTMETRO', 'ZTM-PARIS', 1, 'ZTMETRO01', 'EUR', 0), (?, 2, 'BANK1', 'ZTMBERLIN', 'ZTMETRO', 'ZTM-BERLIN', 1, 'ZTMETRO01', 'EUR', 0)", l_strProfil, l_strProfil)
+        Dim l_oConstitute As Object = Facades.Facade("ZALDALIN.CONSTITUTE", "ZTMETRO")
+        l_oConstitute.UserName = "ZTMETROUSER"
+        Dim l_iCount As Integer = 0
+
+        Assert.True(l_oConstitute.CreateRemise("vdom", 0L, "", l_iCount))
+
+        ' the domestic euro transfer of the French branch goes to the metropolitan remittance, the other one apart
+        Assert.Equal(2, l_iCount)
+        Assert.Equal(2L, CLng(TestEnv.Scalar("SELECT COUNT(DISTINCT IDREMISE) FROM DTSPAYVIR WHERE VPNAME = 'ZTMETRO' AND STATUS = 6")))
+    End Sub
+
+End Class

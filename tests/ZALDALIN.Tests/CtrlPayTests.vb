@@ -47,4 +47,26 @@ Public Class CtrlPayTests
         Assert.Equal("unfavorable", m_Status("ZTTRUST1", "2:1"))
     End Sub
 
+    <Fact>
+    Public Sub LastFollowByTrustpair_FlagsTheCheckStillPendingAndNotTheFavorableOne()
+        Dim l_strReasons As String = """state_reasons"":{""payment"":{},""bank_account"":{},""company"":{},""correlation"":{}}"
+        Dim l_strTrustpair As String = TestEnv.Answer("{""data"":[{""id"":""c1"",""attributes"":{""payment_id"":""1:1"",""state"":""pending""," & l_strReasons & "}}," &
+                                                          "{""id"":""c2"",""attributes"":{""payment_id"":""2:1"",""state"":""favorable""," & l_strReasons & "}}]}")
+        File.WriteAllText(Path.Combine(TestEnv.InstallPath(), "ralmedex_profilsantifraude.xml"),
+            "<provider_list><provider><id><code>Trustpair</code></id><payment><test><followchecks><method>GET</method><endpoint>" & l_strTrustpair &
+            "</endpoint><resource>checks</resource></followchecks></test></payment></provider></provider_list>")
+        m_PendingJob("ZTTRUST2", "Trustpair")
+        TestEnv.Sql("INSERT INTO DTSAFBANKFILECP (FILE_ID, POSITION, HPNUM) VALUES ('ZTFILE3', 1, 1), ('ZTFILE3', 2, 1)")
+        Dim l_oCtrl As New ZALDALIN.CTRLPAY()
+        l_oCtrl.DsnFi = TestEnv.Odbc
+        l_oCtrl.DsnFiType = 2
+        l_oCtrl.EntityName = "ZTAF"
+        Dim l_blnFindAno As Boolean = False
+
+        l_oCtrl.FollowCtrlPayByTrustpair("TEST", "token", "ZTFILE3", "ZTTRUST2", l_blnFindAno, True)
+
+        Assert.Equal("1003", TestEnv.Scalar("SELECT AFANODESC FROM DTSAFBANKFILECP WHERE FILE_ID = 'ZTFILE3' AND POSITION = 1").ToString())
+        Assert.IsType(Of DBNull)(TestEnv.Scalar("SELECT AFANODESC FROM DTSAFBANKFILECP WHERE FILE_ID = 'ZTFILE3' AND POSITION = 2"))
+    End Sub
+
 End Class

@@ -89,4 +89,16 @@ Public Class BeneficiaryTests
         Assert.Contains("IDS_PAY_TYPE_TIERS_IN", IO.File.ReadAllText(IO.Path.Combine(l_strDir, "benef-rej.xml")))
     End Sub
 
+    <Fact>
+    Public Sub AccessOfASiteWhoseNameHoldsAnApostrophe_IsListedAndGiven()
+        TestEnv.Sql("INSERT INTO BENEF (BENEF_NAME, VPNAME, BENEF_LABEL, BENEF_RIB, SOURCE) VALUES ('SUPQ', 'ZTQUO', 'Label SUPQ', 'FR7630006000011234567890189', 0)")
+        Dim l_oBenef As Object = ComClient.Payment("ZTQUO").THIRDPARTY()
+
+        Dim l_strRq As String = System.Text.RegularExpressions.Regex.Match(l_oBenef.LstBenefAccess("L'ISLE", "1", "10"), "<nb_ref_rq><!\[CDATA\[([^]]*)\]\]>").Groups(1).Value
+        l_oBenef.SetBenefAccess("L'ISLE", ComClient.Values("NB_REF_ALL", "ALL", "NB_REF_RQ", l_strRq))
+
+        Assert.Equal("SUPQ", TestEnv.Scalar("SELECT BENEF_NAME FROM BENEFFIACCESS WHERE VPNAME = ?", "L'ISLE"))
+        Assert.Contains("<row a=""1""><id>53555051</id>", l_oBenef.LstBenefAccess("L'ISLE", "1", "10"))
+    End Sub
+
 End Class

@@ -69,4 +69,28 @@ Public Class CtrlPayTests
         Assert.IsType(Of DBNull)(TestEnv.Scalar("SELECT AFANODESC FROM DTSAFBANKFILECP WHERE FILE_ID = 'ZTFILE3' AND POSITION = 2"))
     End Sub
 
+    <Fact>
+    Public Sub CurrencyRisk_AllowedListForOneDebtorAndForbiddenListForAnother_FlagsOnlyTheForbiddenCurrency()
+        File.WriteAllText(Path.Combine(TestEnv.InstallPath(), "ralmedex_profilsantifraude.xml"), "<provider_list/>")
+        TestEnv.Sql("INSERT INTO DTSAFPROC_EXEC (FILE_ID, IDPROC) VALUES ('ZTFILE4', 9601)")
+        TestEnv.Sql("INSERT INTO DTSPAYPROC_TASK (IDTASK, IDPROC, TASKTYPE) VALUES (9601, 9601, 6)")
+        TestEnv.Sql("INSERT INTO DTSPAYPROC_TASK_DATA (IDTASK, DATANAME, TVARCHAR) VALUES (9601, 'RISKID', '9601')")
+        TestEnv.Sql("INSERT INTO DTSAFTRNRISK (RISKID, RISKTYPE) VALUES (9601, 1)")
+        TestEnv.Sql("INSERT INTO DTSAFTRNRISKELMNT (RISKELMNTID, RISKID, ELTPOS) VALUES (9601, 9601, 1), (9602, 9601, 2)")
+        TestEnv.Sql("INSERT INTO DTSAFTRNRISKDATA (RISKELMNTID, RISKDATANAME, TVARCHAR) VALUES (9601, 'TYPDEF', '1'), (9601, 'CURRENCY', 'EUR'), (9601, 'DEBTORACCOUNT', 'ACC1')," &
+                    " (9602, 'TYPDEF', '0'), (9602, 'CURRENCY', 'USD'), (9602, 'DEBTORACCOUNT', 'ACC2')")
+        TestEnv.Sql("INSERT INTO DTSAFBANKFILECP (FILE_ID, POSITION, HPNUM, CTL_DEVISE, DEBTOR_ACCOUNT) VALUES ('ZTFILE4', 1, 1, 'EUR', 'ACC1'), ('ZTFILE4', 2, 1, 'USD', 'ACC2')")
+        Dim l_oCtrl As New ZALDALIN.CTRLPAY()
+        l_oCtrl.DsnFi = TestEnv.Odbc
+        l_oCtrl.DsnFiType = 2
+        l_oCtrl.EntityName = "ZTAF"
+        Dim l_blnFindAno As Boolean = False
+
+        l_oCtrl.CtrlTrn("ZTFILE4", "6", l_blnFindAno)
+
+        Assert.True(l_blnFindAno)
+        Assert.IsType(Of DBNull)(TestEnv.Scalar("SELECT AFANODESC FROM DTSAFBANKFILECP WHERE FILE_ID = 'ZTFILE4' AND POSITION = 1"))
+        Assert.Equal("601", TestEnv.Scalar("SELECT AFANODESC FROM DTSAFBANKFILECP WHERE FILE_ID = 'ZTFILE4' AND POSITION = 2").ToString())
+    End Sub
+
 End Class

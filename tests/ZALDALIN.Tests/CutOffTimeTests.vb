@@ -44,4 +44,20 @@ Public Class CutOffTimeTests
         Assert.Equal(New Date(2026, 12, 21), CDate(TestEnv.Scalar("SELECT OP_DATE FROM STATUS_VIR WHERE IDTRSVIR = ?", l_objId)))
     End Sub
 
+    <Fact>
+    Public Sub ExecutionDatesOfTemporaryTransfers_KeepEachOperationDate()
+        ' 15/12/2026 is a bank holiday: that transfer moves to 16/12, the one of 22/12 keeps its date.
+        m_Calendar("ZTCALTMP", "0C0FFFFF", 1)
+        TestEnv.Sql("INSERT INTO ENTITE (VPNAME, NOM, CAL) VALUES ('ZTCOV', 'Cut-off tmp entity', NULL), ('ZTCOVBANK', 'Cut-off tmp bank', 'ZTCALTMP')")
+        TestEnv.Sql("INSERT INTO GESTION_DATE (VPNAME, CTRL_CAL_VIR, CTRL_COT_VIR, CTRL_CAL_OPA, DATE_ANT_OPA, DATE_EGA_OPA, CTRL_DATE_VAL_VIR) VALUES ('ZTCOV', 1, 0, 0, 0, 0, 1)")
+        For Each l_strRow As String() In New String()() {New String() {"ZTCOV-1", "2026-12-15"}, New String() {"ZTCOV-2", "2026-12-22"}}
+            TestEnv.Sql("INSERT INTO DTSPAYVIR_TMP (IDBATCH, VIR_TYPE, IDCAT, BANKEMET, VPNAME, REFERENCE, CURRENCY_AMOUNT, OP_DATE) VALUES (7711, 1, 1, 'ZTCOVBANK', 'ZTCOV', ?, 'EUR', ?)",
+                        l_strRow(0), Date.Parse(l_strRow(1)))
+        Next
+
+        Assert.True(ComClient.Payment("ZTCOV").CUTOFFTIME().CalculDateExecutionVirTmpByWhere("VIR_TMP.IDBATCH = 7711"))
+        Assert.Equal(New Date(2026, 12, 16), CDate(TestEnv.Scalar("SELECT OP_DATE FROM DTSPAYVIR_TMP WHERE REFERENCE = 'ZTCOV-1'")))
+        Assert.Equal(New Date(2026, 12, 22), CDate(TestEnv.Scalar("SELECT OP_DATE FROM DTSPAYVIR_TMP WHERE REFERENCE = 'ZTCOV-2'")))
+    End Sub
+
 End Class

@@ -46,4 +46,26 @@ Public Class ExpTests
         Assert.DoesNotContain("FR12ZZZ", l_strXml)
     End Sub
 
+    <Fact>
+    Public Sub IntermediateFile_FiltersTheMandatesByTheDatesAndAmendmentsOfTheirHistory()
+        ' Both mandates have a history row of today; only RUM-Y1 was amended (history action 1).
+        TestEnv.Sql("INSERT INTO ENTITE (VPNAME, NOM) VALUES ('ZTEXQ', 'Export entity two')")
+        TestEnv.Sql("INSERT INTO SIGN_ENT (VPNAME, VILLE, CODEPAYS) VALUES ('ZTEXQ', 'Lyon', 'FR')")
+        TestEnv.Sql("INSERT INTO BENEF (BENEF_NAME, VPNAME, BENEF_LABEL, BENEF_COUNTRY) VALUES ('PAYOR1', 'ZTEXQ', 'Payor one', 'FR'), ('PAYOR2', 'ZTEXQ', 'Payor two', 'FR')")
+        TestEnv.Sql("INSERT INTO MANDAT (VPNAME, REFERENCE, IDCREAN, PAYE, PAYEUR, DATE_SIGN, RECURRENCE, STATUS, ID_LAST_ACTION, DATE_TIME_CREA) VALUES " &
+                    "('ZTEXQ', 'RUM-Y1', 'FR12ZZZ123456', 'ZTEXQ', 'PAYOR1', {ts '2026-12-01 00:00:00'}, 0, 0, 1, {fn now()}), " &
+                    "('ZTEXQ', 'RUM-Y2', 'FR12ZZZ123456', 'ZTEXQ', 'PAYOR2', {ts '2026-12-02 00:00:00'}, 0, 0, NULL, {fn now()})")
+        Dim l_strDir As String = TestEnv.InstallPath()
+        Dim l_strFields As String = IO.Path.Combine(l_strDir, "exq-fields.xml")
+        IO.File.WriteAllText(l_strFields, "<fields><Mandat><f id=""701"" mdt=""true""><![CDATA[Reference]]></f></Mandat></fields>")
+        Dim l_oExp As Object = ComClient.Facade("ZALDALIN.EXP", "ZTEXQ")
+        l_oExp.ExpModExpField = l_strFields
+
+        Dim l_strFile As String = IO.Path.Combine(l_strDir, "exq.xml")
+        l_oExp.GenIntermediateFile(l_strFile, ComClient.Values("TYPETRANS", "20", "MDTEDATES", "0", "MDTEAMD", "0"))
+        Dim l_strXml As String = IO.File.ReadAllText(l_strFile)
+        Assert.Contains("RUM-Y1", l_strXml)
+        Assert.DoesNotContain("RUM-Y2", l_strXml)
+    End Sub
+
 End Class

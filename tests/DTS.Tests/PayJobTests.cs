@@ -667,6 +667,18 @@ namespace DTS.Tests
             Assert.Equal("13|not wanted", Convert.ToString(m_oHost.Sql("SELECT CONCAT(STATUS, '|', STATUS_CAUSE) FROM DTSAFBANKFILE WHERE FILE_ID = ?", l_strFileId)));
         }
 
+        /// <summary>PayManageFileModifData of the urgency alone changes it and leaves the other data of the transaction.</summary>
+        [Fact]
+        public void ManageFile_ModifyTheUrgencyAlone()
+        {
+            m_oHost.Workflow("WF URGENT", "AFURG", false, true);
+            string l_strFileId = m_oHost.DropBankFile("AFURG", "[URG1]transfers.txt", PayJobHost.Cfonb160(new[] { "UREF1", "Supplier 1", "300060000112345678901", "1000", "E1" }));
+            Assert.Equal("11", m_oHost.WaitFor("11", "SELECT STATUS FROM DTSAFBANKFILE WHERE FILE_ID = ?", l_strFileId));
+
+            m_oHost.Pay("paymanagefilemodifdata", new { fileid = l_strFileId, pos = "1", hpnum = "1", dataurgt = "1" });
+            Assert.Equal("1|E1", Convert.ToString(m_oHost.Sql("SELECT CONCAT(CTL_URGENT, '|', MOTIF_ECO) FROM DTSAFBANKFILECP WHERE FILE_ID = ? AND POSITION = 1", l_strFileId)));
+        }
+
         /// <summary>PayManageFileChildList of a message without paging takes the default page size and number.</summary>
         [Fact]
         public void ManageFileChildList_WithoutPaging()

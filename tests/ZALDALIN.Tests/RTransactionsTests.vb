@@ -65,4 +65,16 @@ Public Class RTransactionsTests
         Assert.Equal("20000:AC01,20000:AC01,20000:AC01,20004:,20003:,20:7,13:9", TestEnv.Scalar("SELECT GROUP_CONCAT(CONCAT(S.STATUS, ':', COALESCE(S.CAUSE, S.IDCAUSE, '')) ORDER BY S.STATUS = 20000 DESC, S.STATUS DESC) FROM STATUS_VIR S, VIR V WHERE S.IDTRSVIR = V.IDTRSVIR AND V.VPNAME = 'ZTINC'"))
     End Sub
 
+    <Fact>
+    Public Sub SignalInc_SignalsADebitGivenWithoutIncidentDate()
+        TestEnv.Sql("INSERT INTO CAT_TRANS_PAY (TYPETRANS, VPNAME, LIBELLE) VALUES (6, 'ZTINCND', 'Debits')")
+        TestEnv.Sql("INSERT INTO VIR (VPNAME, VIR_TYPE, STATUS, IDCAT, ACCT_FROM, REFERENCE, OP_DATE, AMOUNT, CURRENCY_AMOUNT, BENEF_NAME) " &
+                    "SELECT 'ZTINCND', 6, 2002, IDCAT, 'FR7630001007941234567890185', 'DD-NODATE', {ts '2024-06-07 00:00:00'}, 80, 'EUR', 'PAYER1' FROM CAT_TRANS_PAY WHERE VPNAME = 'ZTINCND'")
+        Dim l_strId As String = TestEnv.Scalar("SELECT IDTRSVIR FROM VIR WHERE VPNAME = 'ZTINCND'").ToString()
+
+        Facades.Facade("ZALDALIN.RTRANSACTIONS", "ZTINCND").SignalInc(Facades.Values("page", "signalinctrs", "NB_REF", "&ref=" & l_strId, "MOTIFINC", "AC01"))
+
+        Assert.Equal("20000 AC01", TestEnv.Scalar("SELECT CONCAT_WS(' ', STATUS, RTRN_MOTIFINC, RTRN_DATEINC) FROM VIR WHERE VPNAME = 'ZTINCND'"))
+    End Sub
+
 End Class

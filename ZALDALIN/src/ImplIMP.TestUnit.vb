@@ -209,9 +209,9 @@ Partial Public Class ImplIMP
                 If Gen_Rpt Then
                     ' The root element is written only when the batch exists in PAYBATCH.
                     p_hwdXmlRejectFile.WriteLine("<root origin_application=" _
-                    & Chr(34) & objRs.Fields("APP_ORI").Value.ToString & Chr(34) _
+                    & Chr(34) & System.Security.SecurityElement.Escape(objRs.Fields("APP_ORI").Value.ToString) & Chr(34) _
                     & " description=" _
-                    & Chr(34) & objRs.Fields("APP_DESC").Value.ToString & Chr(34) & ">")
+                    & Chr(34) & System.Security.SecurityElement.Escape(objRs.Fields("APP_DESC").Value.ToString) & Chr(34) & ">")
                 End If
             End If
             objRs = Nothing
@@ -309,7 +309,8 @@ Partial Public Class ImplIMP
                     & " from VIR_TMP, " _
                     & "(SELECT REMISE.IDREMISE,count(*) AS NUMTRN,REMISE.LIB_REMISE FROM VIR_TMP,REMISE WHERE REMISE.IDREMISE = VIR_TMP.IDREMISE AND VIR_TMP.VPNAME = '" & Replace(Entity_Name, "'", "''") & "' AND VIR_TMP.IDBATCH = " & p_lngIdBatch & " GROUP BY REMISE.IDREMISE,REMISE.LIB_REMISE) RM" _
                     & " WHERE VIR_TMP.VPNAME = '" & Replace(Entity_Name, "'", "''") & "'" _
-                    & " AND VIR_TMP.IDBATCH = " & p_lngIdBatch.ToString & " AND VIR_TMP.IDREMISE = RM.IDREMISE "
+                    & " AND VIR_TMP.IDBATCH = " & p_lngIdBatch.ToString & " AND VIR_TMP.IDREMISE = RM.IDREMISE " _
+                    & " ORDER BY VIR_TMP.IDREMISE, VIR_TMP.IDTRSVIR"
                 objRs = objCmd.Execute()
 
                 '--------if mode reject remise- commencer la transaction

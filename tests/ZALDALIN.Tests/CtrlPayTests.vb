@@ -19,6 +19,15 @@ Public Class CtrlPayTests
         Return TestEnv.Scalar("SELECT ELMNTSTATUS FROM DTSAFDATA WHERE IDJOB = ? AND ELMNTID = ?", p_strIdJob, p_strElmnt).ToString().Trim()
     End Function
 
+    ''' <summary>CTRLPAY of the entity ZTAF on the test database.</summary>
+    Private Shared Function m_Ctrl() As ZALDALIN.CTRLPAY
+        Dim l_oCtrl As New ZALDALIN.CTRLPAY()
+        l_oCtrl.DsnFi = TestEnv.Odbc
+        l_oCtrl.DsnFiType = 2
+        l_oCtrl.EntityName = "ZTAF"
+        Return l_oCtrl
+    End Function
+
     <Fact>
     Public Sub FollowCtrlPay_ReadsTheAnswerOfEachProviderWithItsOwnTypes()
         Dim l_strSisId As String = TestEnv.Answer("{""content"":[{""input"":{""reference"":""1:1""},""status"":""SUCCEEDED"",""score"":95}," &
@@ -32,10 +41,7 @@ Public Class CtrlPayTests
             "</provider_list>")
         m_PendingJob("ZTSISID1", "SisId")
         m_PendingJob("ZTTRUST1", "Trustpair")
-        Dim l_oCtrl As New ZALDALIN.CTRLPAY()
-        l_oCtrl.DsnFi = TestEnv.Odbc
-        l_oCtrl.DsnFiType = 2
-        l_oCtrl.EntityName = "ZTAF"
+        Dim l_oCtrl As ZALDALIN.CTRLPAY = m_Ctrl()
         Dim l_blnFindAno As Boolean = False
 
         l_oCtrl.FollowCtrlPayBySisId("TEST", "client|secret", "ZTFILE1", "ZTSISID1", l_blnFindAno)
@@ -57,10 +63,7 @@ Public Class CtrlPayTests
             "</endpoint><resource>checks</resource></followchecks></test></payment></provider></provider_list>")
         m_PendingJob("ZTTRUST2", "Trustpair")
         TestEnv.Sql("INSERT INTO DTSAFBANKFILECP (FILE_ID, POSITION, HPNUM) VALUES ('ZTFILE3', 1, 1), ('ZTFILE3', 2, 1)")
-        Dim l_oCtrl As New ZALDALIN.CTRLPAY()
-        l_oCtrl.DsnFi = TestEnv.Odbc
-        l_oCtrl.DsnFiType = 2
-        l_oCtrl.EntityName = "ZTAF"
+        Dim l_oCtrl As ZALDALIN.CTRLPAY = m_Ctrl()
         Dim l_blnFindAno As Boolean = False
 
         l_oCtrl.FollowCtrlPayByTrustpair("TEST", "token", "ZTFILE3", "ZTTRUST2", l_blnFindAno, True)
@@ -80,10 +83,7 @@ Public Class CtrlPayTests
         TestEnv.Sql("INSERT INTO DTSAFTRNRISKDATA (RISKELMNTID, RISKDATANAME, TVARCHAR) VALUES (9601, 'TYPDEF', '1'), (9601, 'CURRENCY', 'EUR'), (9601, 'DEBTORACCOUNT', 'ACC1')," &
                     " (9602, 'TYPDEF', '0'), (9602, 'CURRENCY', 'USD'), (9602, 'DEBTORACCOUNT', 'ACC2')")
         TestEnv.Sql("INSERT INTO DTSAFBANKFILECP (FILE_ID, POSITION, HPNUM, CTL_DEVISE, DEBTOR_ACCOUNT) VALUES ('ZTFILE4', 1, 1, 'EUR', 'ACC1'), ('ZTFILE4', 2, 1, 'USD', 'ACC2')")
-        Dim l_oCtrl As New ZALDALIN.CTRLPAY()
-        l_oCtrl.DsnFi = TestEnv.Odbc
-        l_oCtrl.DsnFiType = 2
-        l_oCtrl.EntityName = "ZTAF"
+        Dim l_oCtrl As ZALDALIN.CTRLPAY = m_Ctrl()
         Dim l_blnFindAno As Boolean = False
 
         l_oCtrl.CtrlTrn("ZTFILE4", "6", l_blnFindAno)

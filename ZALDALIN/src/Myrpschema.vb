@@ -101,6 +101,9 @@ Public Class MyRPSchema
                 objCmd = Nothing
             End If
             If Not objRecordset Is Nothing Then
+                If objRecordset.State = ADODB.ObjectStateEnum.adStateOpen Then
+                    objRecordset.Close()
+                End If
                 objRecordset = Nothing
             End If
             LoadFromDatabase = False

@@ -75,6 +75,7 @@ Public Class GestionDate
 
         Catch ex As Exception
             If (objRs Is Nothing = False) Then
+                If objRs.State = ObjectStateEnum.adStateOpen Then objRs.Close()
                 objRs = Nothing
             End If
 
@@ -282,6 +283,7 @@ Public Class Calendrier
 
         Catch ex As Exception
             If (adoRs Is Nothing = False) Then
+                If adoRs.State = ObjectStateEnum.adStateOpen Then adoRs.Close()
                 adoRs = Nothing
             End If
 
@@ -437,6 +439,7 @@ Public Class CutOffTimeRef
 
         Catch ex As Exception
             If (adoRs Is Nothing = False) Then
+                If adoRs.State = ObjectStateEnum.adStateOpen Then adoRs.Close()
                 adoRs = Nothing
             End If
 
@@ -503,6 +506,7 @@ Public Class CutOffTimeRef
 
         Catch ex As Exception
             If (adoRs Is Nothing = False) Then
+                If adoRs.State = ObjectStateEnum.adStateOpen Then adoRs.Close()
                 adoRs = Nothing
             End If
 
@@ -569,6 +573,7 @@ Public Class CutOffTimeRef
 
         Catch ex As Exception
             If (adoRs Is Nothing = False) Then
+                If adoRs.State = ObjectStateEnum.adStateOpen Then adoRs.Close()
                 adoRs = Nothing
             End If
 
@@ -755,7 +760,7 @@ Public Class CategorieCondition
                 m_iType = CInt(adoRs.Fields("TYPE").Value)
                 m_iNbDays = CInt(adoRs.Fields("NB_JOURS").Value)
                 ' TYPETRANS 6 steps forward. Every other value steps backward.
-                If CInt(adoRs.Fields("TYPETRANS").Value) <> 6 Then
+                If Convert.IsDBNull(adoRs.Fields("TYPETRANS").Value) OrElse CInt(adoRs.Fields("TYPETRANS").Value) <> 6 Then
                     m_iStepDir = -1
                 Else
                     m_iStepDir = 1
@@ -800,6 +805,7 @@ Public Class CategorieCondition
 
         Catch ex As Exception
             If (adoRs Is Nothing = False) Then
+                If adoRs.State = ObjectStateEnum.adStateOpen Then adoRs.Close()
                 adoRs = Nothing
             End If
 

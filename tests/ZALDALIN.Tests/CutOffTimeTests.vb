@@ -60,4 +60,17 @@ Public Class CutOffTimeTests
         Assert.Equal(New Date(2026, 12, 22), CDate(TestEnv.Scalar("SELECT OP_DATE FROM DTSPAYVIR_TMP WHERE REFERENCE = 'ZTCOV-2'")))
     End Sub
 
+    <Fact>
+    Public Sub ValueDate_OfACategoryWithAConditionButNoTransactionType_StepsBackward()
+        m_Calendar("ZTCALCON", "0C0FFFFF", 1)
+        TestEnv.Sql("INSERT INTO ENTITE (VPNAME, NOM, CAL) VALUES ('ZTCON', 'Condition entity', NULL), ('ZTCONBANK', 'Condition bank', 'ZTCALCON')")
+        TestEnv.Sql("INSERT INTO GESTION_DATE VALUES ('ZTCON', 1, 1, 0, 0, 0, 1)")
+        TestEnv.Sql("INSERT INTO CAT_CONDITION (VPNAME, IDCAT, BANQUE, TYPE, NB_JOURS) VALUES ('ZTCON', 9901, 'ZTCONBANK', 1, 1)")
+
+        ' one day back from Monday 21/12/2026 is a Sunday, so Friday 18/12
+        Dim l_objDate As Object = "21/12/2026"
+        Assert.True(ComClient.Payment("ZTCON").CUTOFFTIME().CalculDateValeur(l_objDate, 9901, "ZTCONBANK"))
+        Assert.Equal(New Date(2026, 12, 18), l_objDate)
+    End Sub
+
 End Class

@@ -48,8 +48,9 @@ Partial Public Class ImplCONSTITUTE
         Dim p_Cpt_Currency As String
         Dim p_Cpt_Finality As String
         Dim p_idvir As String
-        ' Declared outside the profile loop, so it is True only for the first order of the whole
-        ' call. After that, a new remittance is opened only when a grouping value breaks.
+        ' Declared outside the profile loop and set again for each profile, so it is True for the
+        ' first order of each profile. After that, a new remittance is opened only when a grouping
+        ' value breaks.
         Dim bSwitchRemise As Boolean = True
         Dim p_ID_REMISE As String = ""
 
@@ -95,6 +96,7 @@ Partial Public Class ImplCONSTITUTE
                     p_OpDate = ""
                     p_Currency = ""
                     p_Finality = "0"
+                    bSwitchRemise = True
                     'post traitement sur les ordres de virement.
                     p_strSqlAccoutCond.Append("select VIR.IDTRSVIR,CPTE.CODEAGENCE,VIR.DONORDRE,VIR.PAYEUR,VIR.ACCT_FROM,VIR.OP_DATE,VIR.VAL_DATE,VIR.CURRENCY_AMOUNT,VIR.FINALITY from VIR,CPTE,(")
                     ' Only the orders listed in T_ENV are taken, joined on IDTRSVIR.
@@ -153,7 +155,7 @@ Partial Public Class ImplCONSTITUTE
 
                     ' With no option enabled there is no ORDER BY and every grouping value stays
                     ' empty, with finality "0". No break occurs, so the orders stay in the
-                    ' remittance already open.
+                    ' remittance opened for the profile.
                     If p_strSqlCpt.Length <> 0 Then
                         p_strSqlAccoutCond.Append(" order by ")
                         p_strSqlAccoutCond.Append(p_strSqlCpt.ToString)
@@ -243,7 +245,7 @@ Partial Public Class ImplCONSTITUTE
                             p_Currency = ""
                         End If
                         If String.Compare(p_UseSameFinality, "YES") = 0 Then
-                            If p_oRsCpt.Fields("FINALITY").Value Is Nothing Then
+                            If p_oRsCpt.Fields("FINALITY").Value Is Nothing OrElse IsDBNull(p_oRsCpt.Fields("FINALITY").Value) Then
                                 p_Cpt_Finality = ""
                             Else
                                 ' Finality is compared as integer text, e.g. 3 gives "3".
@@ -330,6 +332,9 @@ Partial Public Class ImplCONSTITUTE
                     End If
                     p_strSqlAccoutCond.Append(" and VIR.IDPROFIL=")
                     p_strSqlAccoutCond.Append(p_lngIdProfil)
+                    p_strSqlAccoutCond.Append(" and VIR.BANKEMET=N'")
+                    p_strSqlAccoutCond.Append(p_strBankEmet.Replace("'", "''"))
+                    p_strSqlAccoutCond.Append("'")
                     p_strSqlAccoutCond.Append(" AND VIR.IDTRSVIR = TABENV.IDTRSVIR")
                     p_oCmd.CommandText = p_strSqlAccoutCond.ToString
                     p_strSqlAccoutCond.Remove(0, p_strSqlAccoutCond.Length)

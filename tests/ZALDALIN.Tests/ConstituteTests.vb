@@ -24,4 +24,39 @@ Public Class ConstituteTests
         Assert.Equal(2L, CLng(TestEnv.Scalar("SELECT COUNT(DISTINCT IDREMISE) FROM DTSPAYVIR WHERE VPNAME = 'ZTMETRO' AND STATUS = 6")))
     End Sub
 
+    Private Shared Function m_Profile(ByVal p_strName As String, ByVal p_strVpName As String, ByVal p_strVar As String) As String
+        TestEnv.Sql("INSERT INTO DTSPAYPROFIL_PAY (PROFORMNAME, VPNAME) VALUES (?, ?)", p_strName, p_strVpName)
+        If p_strVar <> "" Then TestEnv.Sql("INSERT INTO PROFIL_PAY_VAR (PROFORMNAME, VARNAME, VARVALUE) VALUES (?, ?, 'YES')", p_strName, p_strVar)
+        Return TestEnv.Scalar("SELECT IDPROFIL FROM DTSPAYPROFIL_PAY WHERE PROFORMNAME = ?", p_strName).ToString()
+    End Function
+
+    Private Shared Function m_CreateRemise(ByVal p_strVpName As String, ByVal p_strType As String) As Integer
+        Dim l_oConstitute As Object = Facades.Facade("ZALDALIN.CONSTITUTE", p_strVpName)
+        l_oConstitute.UserName = p_strVpName & "USER"
+        Dim l_iCount As Integer = 0
+        Assert.True(l_oConstitute.CreateRemise(p_strType, 0L, "", l_iCount))
+        Assert.Equal(l_iCount, CInt(TestEnv.Scalar("SELECT COUNT(DISTINCT IDREMISE) FROM DTSPAYVIR WHERE VPNAME = ? AND STATUS = 6", p_strVpName)))
+        Return l_iCount
+    End Function
+
+    <Fact>
+    Public Sub CreateRemise_Chq_OpensARemittanceForEachProfile()
+        TestEnv.Sql("INSERT INTO DTSPAYCPTE (COMPTE, VPNAME, COMPTE_ACTIF) VALUES ('ZTCHQ01', 'ZTCHQ', 1)")
+        For Each l_strProfil As String In New String() {m_Profile("ZTCHQ_A", "ZTCHQ", ""), m_Profile("ZTCHQ_B", "ZTCHQ", "")}
+            TestEnv.Sql("INSERT INTO DTSPAYVIR (IDPROFIL, VIR_TYPE, BANKEMET, VPNAME, REFERENCE, STATUS, ACCT_FROM, CURRENCY_AMOUNT) VALUES (?, 5, 'BANK1', 'ZTCHQ', ?, 1, 'ZTCHQ01', 'EUR')", l_strProfil, "ZTCHQ-" & l_strProfil)
+        Next
+
+        Assert.Equal(2, m_CreateRemise("ZTCHQ", "chq"))
+    End Sub
+
+    <Fact>
+    Public Sub CreateRemise_Chq_GroupsByFinalityTheOrdersWithoutFinality()
+        Dim l_strProfil As String = m_Profile("ZTCHQF", "ZTCHQF", "chqsamefinality")
+        TestEnv.Sql("INSERT INTO DTSPAYCPTE (COMPTE, VPNAME, COMPTE_ACTIF) VALUES ('ZTCHQF01', 'ZTCHQF', 1)")
+        TestEnv.Sql("INSERT INTO DTSPAYVIR (IDPROFIL, VIR_TYPE, BANKEMET, VPNAME, REFERENCE, STATUS, ACCT_FROM, CURRENCY_AMOUNT) VALUES " &
+                    "(?, 5, 'BANK1', 'ZTCHQF', 'ZTCHQF-1', 1, 'ZTCHQF01', 'EUR'), (?, 5, 'BANK1', 'ZTCHQF', 'ZTCHQF-2', 1, 'ZTCHQF01', 'EUR')", l_strProfil, l_strProfil)
+
+        Assert.Equal(1, m_CreateRemise("ZTCHQF", "chq"))
+    End Sub
+
 End Class

@@ -166,11 +166,11 @@ Partial Public Class ImplCONSTITUTE
                         End If
                         osqlWhere.Append(" and VIR.IDPROFIL=")
                         osqlWhere.Append(vidprofil)
-                        ' Unlike the grouped queries, there is no BANKEMET filter here, so this
-                        ' takes every urgent transfer of the profile. It still runs once for each
-                        ' first-level row of that profile, that is, once per issuing bank
-                        ' returned.
-                        osqlWhere.Append(" and VIR.EXECPRIORIT=1 AND VIR.IDTRSVIR = TABENV.IDTRSVIR")
+                        ' As the grouped queries, this takes the urgent transfers of the profile and
+                        ' issuing bank of this first-level row.
+                        osqlWhere.Append(" and VIR.BANKEMET=N'")
+                        osqlWhere.Append(vbankemet)
+                        osqlWhere.Append("' and VIR.EXECPRIORIT=1 AND VIR.IDTRSVIR = TABENV.IDTRSVIR")
 
                         Call m_MakeSecondLevelGroupmentUnitaryVts(p_oCmd, osqlWhere.ToString, p_iCompteurRemise, p_oRptFile)
                         osqlWhere.Remove(0, osqlWhere.Length)
@@ -191,10 +191,11 @@ Partial Public Class ImplCONSTITUTE
                     End If
                     osqlWhere.Append(" and VIR.IDPROFIL=")
                     osqlWhere.Append(vidprofil)
-                    ' In unit mode every transfer of the profile goes to the unit builder, with no
-                    ' bank, destination or priority filter. As at 148, this runs once per
-                    ' first-level row of the profile.
-                    osqlWhere.Append(" AND VIR.IDTRSVIR = TABENV.IDTRSVIR")
+                    ' In unit mode every transfer of the profile and issuing bank goes to the unit
+                    ' builder, with no destination or priority filter.
+                    osqlWhere.Append(" and VIR.BANKEMET=N'")
+                    osqlWhere.Append(vbankemet)
+                    osqlWhere.Append("' AND VIR.IDTRSVIR = TABENV.IDTRSVIR")
 
                     Call m_MakeSecondLevelGroupmentUnitaryVts(p_oCmd, osqlWhere.ToString, p_iCompteurRemise, p_oRptFile)
                     osqlWhere.Remove(0, osqlWhere.Length)
@@ -319,7 +320,7 @@ Partial Public Class ImplCONSTITUTE
                         osqlWhere.Append(vidprofil)
                         osqlWhere.Append(" and DTSPAYVIR.BANKEMET=N'")
                         osqlWhere.Append(vbankemet)
-                        osqlWhere.Append("' and DTSPAYCPTE.COMPTE = DTSPAYVIR.ACCT_FROM and DTSPAYBENEF.BENEF_NAME=DTSPAYVIR.PAYE and DTSPAYCPTE.CODEAGENCE=DTSPAYAGENCE.CODEAGENCE and (DTSPAYAGENCE.CODEPAYS='FR' and DTSPAYBENEF.BENEF_BANK_COUNTRY='FR' and DTSPAYVIR.CURRENCY_AMOUNT='EUR') AND DTSPAYVIR.IDTRSVIR = TABENV.IDTRSVIR")
+                        osqlWhere.Append("' and DTSPAYCPTE.COMPTE = DTSPAYVIR.ACCT_FROM and DTSPAYBENEF.BENEF_NAME=DTSPAYVIR.PAYE and DTSPAYCPTE.CODEAGENCE=DTSPAYAGENCE.CODEAGENCE and (DTSPAYAGENCE.CODEPAYS='FR' and COALESCE(DTSPAYBENEF.BENEF_BANK_COUNTRY,'FR')='FR' and DTSPAYVIR.CURRENCY_AMOUNT='EUR') AND DTSPAYVIR.IDTRSVIR = TABENV.IDTRSVIR")
                         If String.Compare(stmakeunitremittanceifurgentpayment, "YES") = 0 Then
                             osqlWhere.Append(" and DTSPAYVIR.EXECPRIORIT=0")
                         End If
@@ -342,11 +343,12 @@ Partial Public Class ImplCONSTITUTE
                         osqlWhere.Append(vidprofil)
                         osqlWhere.Append(" and DTSPAYVIR.BANKEMET=N'")
                         osqlWhere.Append(vbankemet)
-                        ' This is the negation of the test at 283. A row with a NULL in any tested
-                        ' column satisfies neither. DTSPAYBENEF is joined on BENEF_NAME=PAYE, so a
+                        ' This is the negation of the test at 283. A NULL beneficiary bank country
+                        ' counts as FR in both; a row with a NULL in another tested column satisfies
+                        ' neither. DTSPAYBENEF is joined on BENEF_NAME=PAYE, so a
                         ' transfer with no matching beneficiary is left out of both queries. One
                         ' whose name matches several beneficiary rows comes back once per match.
-                        osqlWhere.Append("' and DTSPAYCPTE.COMPTE=DTSPAYVIR.ACCT_FROM and DTSPAYBENEF.BENEF_NAME=DTSPAYVIR.PAYE and DTSPAYCPTE.CODEAGENCE=DTSPAYAGENCE.CODEAGENCE and not (DTSPAYAGENCE.CODEPAYS='FR' and DTSPAYBENEF.BENEF_BANK_COUNTRY='FR' and DTSPAYVIR.CURRENCY_AMOUNT='EUR') AND DTSPAYVIR.IDTRSVIR = TABENV.IDTRSVIR ")
+                        osqlWhere.Append("' and DTSPAYCPTE.COMPTE=DTSPAYVIR.ACCT_FROM and DTSPAYBENEF.BENEF_NAME=DTSPAYVIR.PAYE and DTSPAYCPTE.CODEAGENCE=DTSPAYAGENCE.CODEAGENCE and not (DTSPAYAGENCE.CODEPAYS='FR' and COALESCE(DTSPAYBENEF.BENEF_BANK_COUNTRY,'FR')='FR' and DTSPAYVIR.CURRENCY_AMOUNT='EUR') AND DTSPAYVIR.IDTRSVIR = TABENV.IDTRSVIR ")
                         If String.Compare(stmakeunitremittanceifurgentpayment, "YES") = 0 Then
                             osqlWhere.Append(" and DTSPAYVIR.EXECPRIORIT=0")
                         End If
@@ -368,9 +370,10 @@ Partial Public Class ImplCONSTITUTE
                         End If
                         osqlWhere.Append(" and DTSPAYVIR.IDPROFIL=")
                         osqlWhere.Append(vidprofil)
-                        ' As in the VTS pass, there is no BANKEMET filter, and this runs once per
-                        ' first-level row of the profile.
-                        osqlWhere.Append(" and DTSPAYVIR.EXECPRIORIT=1 AND DTSPAYVIR.IDTRSVIR = TABENV.IDTRSVIR ")
+                        ' As in the VTS pass, this takes the profile and issuing bank of the row.
+                        osqlWhere.Append(" and DTSPAYVIR.BANKEMET=N'")
+                        osqlWhere.Append(vbankemet)
+                        osqlWhere.Append("' and DTSPAYVIR.EXECPRIORIT=1 AND DTSPAYVIR.IDTRSVIR = TABENV.IDTRSVIR ")
 
                         Call m_MakeSecondLevelGroupmentUnitaryVdom(p_oCmd, osqlWhere.ToString, p_iCompteurRemise, p_oRptFile)
                         osqlWhere.Remove(0, osqlWhere.Length)
@@ -390,9 +393,10 @@ Partial Public Class ImplCONSTITUTE
                     End If
                     osqlWhere.Append(" and DTSPAYVIR.IDPROFIL=")
                     osqlWhere.Append(vidprofil)
-                    ' This takes every transfer of the profile for unit remittances, once per
-                    ' first-level row of that profile.
-                    osqlWhere.Append(" AND DTSPAYVIR.IDTRSVIR = TABENV.IDTRSVIR ")
+                    ' This takes every transfer of the profile and issuing bank for unit remittances.
+                    osqlWhere.Append(" and DTSPAYVIR.BANKEMET=N'")
+                    osqlWhere.Append(vbankemet)
+                    osqlWhere.Append("' AND DTSPAYVIR.IDTRSVIR = TABENV.IDTRSVIR ")
 
                     Call m_MakeSecondLevelGroupmentUnitaryVdom(p_oCmd, osqlWhere.ToString, p_iCompteurRemise, p_oRptFile)
                     osqlWhere.Remove(0, osqlWhere.Length)

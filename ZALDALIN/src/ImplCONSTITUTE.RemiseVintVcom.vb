@@ -112,8 +112,8 @@ Partial Public Class ImplCONSTITUTE
                         ' Beneficiaries of an FR agency with a bank outside FR or a non-EUR
                         ' amount. The next query takes the negation of this same condition, so the
                         ' two sets never share a remittance. A row with a NULL country and EUR
-                        ' currency matches neither condition, and neither does a row with no
-                        ' matching beneficiary or agency.
+                        ' currency is taken by the next query. A row with no matching
+                        ' beneficiary or agency matches neither condition.
                         sWhere.Append("' and DTSPAYCPTE.COMPTE=DTSPAYVIR.ACCT_FROM and DTSPAYBENEF.BENEF_NAME=DTSPAYVIR.PAYE and DTSPAYCPTE.CODEAGENCE=DTSPAYAGENCE.CODEAGENCE and (DTSPAYAGENCE.CODEPAYS='FR' and (DTSPAYBENEF.BENEF_BANK_COUNTRY<>'FR' or  DTSPAYVIR.CURRENCY_AMOUNT<>'EUR')) AND DTSPAYVIR.IDTRSVIR = TABENV.IDTRSVIR")
                         ' Cas du paiement urgent executé dans une remise spécifique
                         If String.Compare(sBUrgent, "YES") = 0 Then
@@ -141,7 +141,7 @@ Partial Public Class ImplCONSTITUTE
                         sWhere.Append(sIDProfil)
                         sWhere.Append(" and DTSPAYVIR.BANKEMET=N'")
                         sWhere.Append(Replace(sEmetteur, "'", "''"))
-                        sWhere.Append("' and DTSPAYCPTE.COMPTE=DTSPAYVIR.ACCT_FROM and DTSPAYBENEF.BENEF_NAME=DTSPAYVIR.PAYE and DTSPAYCPTE.CODEAGENCE=DTSPAYAGENCE.CODEAGENCE and not (DTSPAYAGENCE.CODEPAYS='FR' and (DTSPAYBENEF.BENEF_BANK_COUNTRY<>'FR' or  DTSPAYVIR.CURRENCY_AMOUNT<>'EUR')) AND DTSPAYVIR.IDTRSVIR = TABENV.IDTRSVIR")
+                        sWhere.Append("' and DTSPAYCPTE.COMPTE=DTSPAYVIR.ACCT_FROM and DTSPAYBENEF.BENEF_NAME=DTSPAYVIR.PAYE and DTSPAYCPTE.CODEAGENCE=DTSPAYAGENCE.CODEAGENCE and not (DTSPAYAGENCE.CODEPAYS='FR' and (COALESCE(DTSPAYBENEF.BENEF_BANK_COUNTRY,'FR')<>'FR' or  DTSPAYVIR.CURRENCY_AMOUNT<>'EUR')) AND DTSPAYVIR.IDTRSVIR = TABENV.IDTRSVIR")
                         ' Cas du paiement urgent executé dans une remise spécifique
                         If String.Compare(sBUrgent, "YES") = 0 Then
                             sWhere.Append(" and DTSPAYVIR.EXECPRIORIT=0")
@@ -156,7 +156,7 @@ Partial Public Class ImplCONSTITUTE
                     ' Cas du paiement urgent
                     If String.Compare(sBUrgent, "YES") = 0 Then
                         ' Urgent transactions of the profile, each passed to the unitary grouping.
-                        ' This query filters on the profile but not on the issuer.
+                        ' This query filters on the profile and on the issuer.
                         sWhere.Append("select DTSPAYVIR.IDTRSVIR from DTSPAYVIR,(")
                         sWhere.Append(sTabEnv)
                         sWhere.Append(") TABENV  where DTSPAYVIR.VPNAME='")
@@ -170,7 +170,9 @@ Partial Public Class ImplCONSTITUTE
                         End If
                         sWhere.Append(" and DTSPAYVIR.IDPROFIL=")
                         sWhere.Append(sIDProfil)
-                        sWhere.Append(" and DTSPAYVIR.EXECPRIORIT=1 AND DTSPAYVIR.IDTRSVIR = TABENV.IDTRSVIR")
+                        sWhere.Append(" and DTSPAYVIR.BANKEMET=N'")
+                        sWhere.Append(Replace(sEmetteur, "'", "''"))
+                        sWhere.Append("' and DTSPAYVIR.EXECPRIORIT=1 AND DTSPAYVIR.IDTRSVIR = TABENV.IDTRSVIR")
 
                         ' Second regroupment
                         m_MakeSecondLevelGroupmentUnitaryVint(p_oCmd, sWhere.ToString(), p_iCompteurRemise, p_oRptFile)
@@ -180,7 +182,7 @@ Partial Public Class ImplCONSTITUTE
                 Else
                     ' Cas de la constitution unitaire
                     sWhere.Append("select DTSPAYVIR.IDTRSVIR from DTSPAYVIR,(")
-                    ' Unitary constitution: every transaction of the profile, with no issuer or
+                    ' Unitary constitution: every transaction of the profile and issuer, with no
                     ' account join, goes to the unitary grouping.
                     sWhere.Append(sTabEnv)
                     sWhere.Append(") TABENV  where DTSPAYVIR.VPNAME='")
@@ -194,7 +196,9 @@ Partial Public Class ImplCONSTITUTE
                     End If
                     sWhere.Append(" and DTSPAYVIR.IDPROFIL=")
                     sWhere.Append(sIDProfil)
-                    sWhere.Append(" AND DTSPAYVIR.IDTRSVIR = TABENV.IDTRSVIR")
+                    sWhere.Append(" and DTSPAYVIR.BANKEMET=N'")
+                    sWhere.Append(Replace(sEmetteur, "'", "''"))
+                    sWhere.Append("' AND DTSPAYVIR.IDTRSVIR = TABENV.IDTRSVIR")
 
                     ' Second regroupment
                     m_MakeSecondLevelGroupmentUnitaryVint(p_oCmd, sWhere.ToString(), p_iCompteurRemise, p_oRptFile)
@@ -274,8 +278,8 @@ Partial Public Class ImplCONSTITUTE
         Dim sOutputCodeDevise As String
         Dim sOutputIndPaiement As String
         Dim sOutputIdTrsVir As String
-        ' Starts True so the first transaction read opens a remittance. It is set only here and
-        ' after each opening, not once per profile.
+        ' Starts True so the first transaction read opens a remittance. It is set True again for
+        ' each profile and False after each opening.
         Dim bChangeRemise As Boolean = True
         Dim sOutputIdRemise As String = ""
 
@@ -312,6 +316,7 @@ Partial Public Class ImplCONSTITUTE
                 sSameIndPayment = MyBase.GetValueProfilEx(Service_Name, Dsn_App, sProfil, "Vcsameindpayment", "NO")
 
                 If String.Compare(sUnitOrNot, "YES") <> 0 Then
+                    bChangeRemise = True
                     ' Last values are cleared for each profile, so a transaction whose enabled
                     ' criteria differ from these empty values opens a new remittance.
                     sLastCodeAgence = ""
@@ -558,8 +563,10 @@ Partial Public Class ImplCONSTITUTE
                     End If
                     sWhere.Append(" and VIR.IDPROFIL=")
                     sWhere.Append(sIDProfil)
+                    sWhere.Append(" and VIR.BANKEMET=N'")
+                    sWhere.Append(Replace(sEmetteur, "'", "''"))
                     ' Ajout des tables temporaires
-                    sWhere.Append(" AND VIR.IDTRSVIR = TABENV.IDTRSVIR")
+                    sWhere.Append("' AND VIR.IDTRSVIR = TABENV.IDTRSVIR")
                     p_oCmd.CommandText = sWhere.ToString()
                     sWhere.Remove(0, sWhere.Length)
                     rsVirements = p_oCmd.Execute()

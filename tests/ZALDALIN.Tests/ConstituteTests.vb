@@ -59,4 +59,15 @@ Public Class ConstituteTests
         Assert.Equal(1, m_CreateRemise("ZTCHQF", "chq"))
     End Sub
 
+    <Fact>
+    Public Sub CreateRemise_MetropolitanVint_TakesTheEuroTransferOfABeneficiaryWithoutBankCountry()
+        Dim l_strProfil As String = m_Profile("ZTVINTM", "ZTVINTM", "Vimetropolitanremittance")
+        TestEnv.Sql("INSERT INTO DTSPAYAGENCE (CODEAGENCE, CODEPAYS) VALUES ('ZTVINTMAG', 'FR')")
+        TestEnv.Sql("INSERT INTO DTSPAYCPTE (COMPTE, CODEAGENCE, VPNAME, COMPTE_ACTIF) VALUES ('ZTVINTM01', 'ZTVINTMAG', 'ZTVINTM', 1)")
+        TestEnv.Sql("INSERT INTO DTSPAYBENEF (BENEF_NAME, VPNAME, BENEF_BANK_COUNTRY) VALUES ('ZTVMNOWHERE', 'ZTVINTM', NULL)")
+        TestEnv.Sql("INSERT INTO DTSPAYVIR (IDPROFIL, VIR_TYPE, BANKEMET, PAYE, VPNAME, REFERENCE, STATUS, ACCT_FROM, CURRENCY_AMOUNT, EXECPRIORIT) VALUES (?, 3, 'BANK1', 'ZTVMNOWHERE', 'ZTVINTM', 'ZTVINTM-1', 1, 'ZTVINTM01', 'EUR', 0)", l_strProfil)
+
+        Assert.Equal(1, m_CreateRemise("ZTVINTM", "vint"))
+    End Sub
+
 End Class

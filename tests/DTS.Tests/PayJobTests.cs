@@ -346,7 +346,7 @@ namespace DTS.Tests
             Assert.NotEmpty(m_oHost.GeneratedJob);
             string l_strJob = m_oHost.PostPayments(PayJobHost.PaymentRequest("PAYREF3", "", "PAYREF4"), 2);
             Assert.Equal("1", m_oHost.WaitFor("1", "SELECT COUNT(*) FROM DTSPAYGENFILE WHERE IDFIC > 0 AND IDJOB = ?", l_strJob));
-            Assert.Equal("PAYREF4|8", Convert.ToString(m_oHost.Sql("SELECT CONCAT(REFERENCE, '|', STATUS) FROM DTSPAYVIR WHERE REFERENCE IN ('PAYREF3', 'PAYREF4')")));
+            Assert.Equal("PAYREF4|8", m_oHost.WaitFor("PAYREF4|8", "SELECT CONCAT(REFERENCE, '|', STATUS) FROM DTSPAYVIR WHERE REFERENCE IN ('PAYREF3', 'PAYREF4')"));
             Dictionary<string, object> l_dicFollow = m_oHost.FollowBatch(l_strJob);
             Assert.Equal("TrnControlError", m_List(l_dicFollow, "trn_list").Single(t => (string)t["reftrn"] == "PAYREF3")["statustrn"]);
             Assert.Equal("{IDS_MONTANT_DE_}{}", Convert.ToString(m_oHost.Sql("SELECT X.VIRTMPERROR FROM DTSPAYIMPXML X, DTSPAYVIR_TMP V WHERE X.IDTRSVIR = V.IDTRSVIR AND V.REFERENCE = 'PAYREF3'")));
@@ -447,7 +447,7 @@ namespace DTS.Tests
             string[][] l_aPayees = p_strType == "TREA" ? new[] { m_arrForeignPayees[0], m_arrTreasuryPayees[1] } : m_arrForeignPayees;
             string l_strJob = m_oHost.PostPayments(PayJobHost.PaymentRequest(p_strBadRef, "1250.50", p_strRef, "300", p_strType, l_aPayees), 2);
             Assert.Equal("1", m_oHost.WaitFor("1", "SELECT COUNT(*) FROM DTSPAYGENFILE WHERE IDFIC > 0 AND IDJOB = ?", l_strJob));
-            Assert.Equal(p_strRef + "|8", Convert.ToString(m_oHost.Sql("SELECT CONCAT(REFERENCE, '|', STATUS) FROM DTSPAYVIR WHERE REFERENCE IN (?, ?)", p_strBadRef, p_strRef)));
+            Assert.Equal(p_strRef + "|8", m_oHost.WaitFor(p_strRef + "|8", "SELECT CONCAT(REFERENCE, '|', STATUS) FROM DTSPAYVIR WHERE REFERENCE IN (?, ?)", p_strBadRef, p_strRef));
             Assert.Equal(p_strError, Convert.ToString(m_oHost.Sql("SELECT X.VIRTMPERROR FROM DTSPAYIMPXML X, DTSPAYVIR_TMP V WHERE X.IDTRSVIR = V.IDTRSVIR AND V.REFERENCE = ?", p_strBadRef)));
             Dictionary<string, object> l_dicFollow = m_oHost.FollowBatch(l_strJob);
             Assert.Equal("TrnControlError", m_List(l_dicFollow, "trn_list").Single(t => (string)t["reftrn"] == p_strBadRef)["statustrn"]);

@@ -15,7 +15,7 @@ Partial Public Class ImplAPRUN
         Dim ocn As ADODB.Connection = New ADODB.Connection()
         Dim ocmd As ADODB.Command = New ADODB.Command()
         Dim rec As ADODB.Recordset = Nothing
-        Dim array1 As Array
+        Dim tasks As Array
         Dim index As Integer
 
         Dim sqlstr As New StringBuilder("", 512)
@@ -46,26 +46,26 @@ Partial Public Class ImplAPRUN
                 ' GetRows returns a fields-by-rows array. The first index selects the field: 0 is
                 ' IDTASK, 1 DATATYPE, 2 VPNAME and 3 IDAP. The second index selects the row.
                 ' Closing now frees rec for the queries inside the loop.
-                array1 = rec.GetRows()
+                tasks = rec.GetRows()
                 rec.Close()
                 rec = Nothing
 
-                For index = 0 To array1.GetLength(1) - 1
+                For index = 0 To tasks.GetLength(1) - 1
 
                     ' The scalar call needs FROM DUAL on Oracle and the dbo schema prefix on SQL
                     ' Server; MySQL needs neither. Any Dsn_FiType other than 2 or 3 is treated as
                     ' SQL Server.
                     If Dsn_FiType = 2 Then 'Oracle
                         sqlstr.Append("SELECT RunApLevelII(")
-                        sqlstr.Append(CStr(array1.GetValue(0, index)))
+                        sqlstr.Append(CStr(tasks.GetValue(0, index)))
                         sqlstr.Append(") AS RES FROM DUAL")
                     ElseIf Dsn_FiType = 3 Then 'MySql
                         sqlstr.Append("SELECT RunApLevelII(")
-                        sqlstr.Append(CStr(array1.GetValue(0, index)))
+                        sqlstr.Append(CStr(tasks.GetValue(0, index)))
                         sqlstr.Append(") AS RES")
                     Else
                         sqlstr.Append("SELECT dbo.RunApLevelII(")
-                        sqlstr.Append(CStr(array1.GetValue(0, index)))
+                        sqlstr.Append(CStr(tasks.GetValue(0, index)))
                         sqlstr.Append(") AS RES")
                     End If
 
@@ -89,7 +89,7 @@ Partial Public Class ImplAPRUN
                         sqlstr.Append("LEFT OUTER JOIN AP_TASK_DATA D5 ON (D5.IDTASK = AP_TASK.IDTASK AND D5.DATANAME = 'benefinactnum')")
                         sqlstr.Append("LEFT OUTER JOIN AP_TASK_DATA D6 ON (D6.IDTASK = AP_TASK.IDTASK AND D6.DATANAME = 'benefinactsel')")
                         sqlstr.Append("WHERE AP_TASK.IDTASK = ")
-                        sqlstr.Append(CStr(array1.GetValue(0, index)))
+                        sqlstr.Append(CStr(tasks.GetValue(0, index)))
 
                         ocmd.CommandText = sqlstr.ToString
                         rec.Close() : rec = Nothing
@@ -102,17 +102,17 @@ Partial Public Class ImplAPRUN
                         sqlstrf.Append("DELETE FROM BENEF WHERE VPNAME = '")
                         ' Doubling single quotes keeps VPNAME inside the literal, so AB'C becomes
                         ' 'AB''C'.
-                        sqlstrf.Append(CStr(array1.GetValue(2, index)).Replace("'", "''"))
+                        sqlstrf.Append(CStr(tasks.GetValue(2, index)).Replace("'", "''"))
                         sqlstrf.Append("'")
                         ' The IS NOT NULL test keeps NULL names out of this list. A single NULL in
                         ' a NOT IN list makes the test unknown for every payee, and then the
                         ' DELETE would remove nothing. The PAYE list below relies on the same
                         ' rule.
                         sqlstrf.Append(" AND BENEF_NAME NOT IN (SELECT distinct VIR.BENEF_NAME FROM VIR WHERE VIR.STATUS <> 8 AND STATUS < 2001 AND VIR.VPNAME = '")
-                        sqlstrf.Append(CStr(array1.GetValue(2, index)).Replace("'", "''"))
+                        sqlstrf.Append(CStr(tasks.GetValue(2, index)).Replace("'", "''"))
                         sqlstrf.Append("' AND (VIR.BENEF_NAME IS NOT NULL OR VIR.BENEF_NAME <> ''))")
                         sqlstrf.Append(" AND BENEF_NAME NOT IN (SELECT distinct VIR.PAYE FROM VIR WHERE VIR.STATUS <> 8 AND STATUS < 2001 AND VIR.VPNAME = '")
-                        sqlstrf.Append(CStr(array1.GetValue(2, index)).Replace("'", "''"))
+                        sqlstrf.Append(CStr(tasks.GetValue(2, index)).Replace("'", "''"))
                         sqlstrf.Append("' AND (VIR.PAYE IS NOT NULL OR VIR.PAYE <> ''))")
 
                         ' The DELETE runs only inside this branch, so a task whose settings row is
@@ -143,31 +143,31 @@ Partial Public Class ImplAPRUN
                                 If CType(rec.Fields("benefinactsel").Value, Integer) = 0 Then 'jour
                                     If Dsn_FiType = 2 Then 'Oracle
                                         sqlstrf.Append(" AND BENEF.BENEF_NAME IN (SELECT STATUS_BENEF.BENEF_NAME FROM STATUS_BENEF WHERE STATUS_BENEF.STATUS = 0 AND STATUS_BENEF.VPNAME = '")
-                                        sqlstrf.Append(CStr(array1.GetValue(2, index)).Replace("'", "''"))
+                                        sqlstrf.Append(CStr(tasks.GetValue(2, index)).Replace("'", "''"))
                                         ' Adding a number to an Oracle DATE adds that many days.
                                         sqlstrf.Append("' AND STATUS_BENEF.STATUS_DATE + ")
                                         sqlstrf.Append(rec.Fields("benefinactnum").Value.ToString())
                                         sqlstrf.Append(" <= SYSDATE")
                                         sqlstrf.Append(" AND (select max(S1.STATUS_DATE) from STATUS_BENEF S1 WHERE S1.BENEF_NAME = STATUS_BENEF.BENEF_NAME AND S1.VPNAME = '")
-                                        sqlstrf.Append(CStr(array1.GetValue(2, index)).Replace("'", "''"))
+                                        sqlstrf.Append(CStr(tasks.GetValue(2, index)).Replace("'", "''"))
                                         sqlstrf.Append("') = STATUS_BENEF.STATUS_DATE)")
                                     ElseIf Dsn_FiType = 3 Then 'MySql
                                         sqlstrf.Append(" AND BENEF.BENEF_NAME IN (SELECT STATUS_BENEF.BENEF_NAME FROM STATUS_BENEF WHERE STATUS_BENEF.STATUS = 0 AND STATUS_BENEF.VPNAME = '")
-                                        sqlstrf.Append(CStr(array1.GetValue(2, index)).Replace("'", "''"))
+                                        sqlstrf.Append(CStr(tasks.GetValue(2, index)).Replace("'", "''"))
                                         sqlstrf.Append("' AND TIMESTAMPADD(day, ")
                                         sqlstrf.Append(rec.Fields("benefinactnum").Value.ToString())
                                         sqlstrf.Append(", STATUS_BENEF.STATUS_DATE) <= CURRENT_TIMESTAMP")
                                         sqlstrf.Append(" AND (select max(S1.STATUS_DATE) from STATUS_BENEF S1 WHERE S1.BENEF_NAME = STATUS_BENEF.BENEF_NAME AND S1.VPNAME = '")
-                                        sqlstrf.Append(CStr(array1.GetValue(2, index)).Replace("'", "''"))
+                                        sqlstrf.Append(CStr(tasks.GetValue(2, index)).Replace("'", "''"))
                                         sqlstrf.Append("') = STATUS_BENEF.STATUS_DATE)")
                                     Else
                                         sqlstrf.Append(" AND BENEF.BENEF_NAME IN (SELECT STATUS_BENEF.BENEF_NAME FROM STATUS_BENEF WHERE STATUS_BENEF.STATUS = 0 AND STATUS_BENEF.VPNAME = '")
-                                        sqlstrf.Append(CStr(array1.GetValue(2, index)).Replace("'", "''"))
+                                        sqlstrf.Append(CStr(tasks.GetValue(2, index)).Replace("'", "''"))
                                         sqlstrf.Append("' AND DATEADD(day, ")
                                         sqlstrf.Append(rec.Fields("benefinactnum").Value.ToString())
                                         sqlstrf.Append(", STATUS_BENEF.STATUS_DATE) <= GETDATE()")
                                         sqlstrf.Append(" AND (select max(S1.STATUS_DATE) from STATUS_BENEF S1 WHERE S1.BENEF_NAME = STATUS_BENEF.BENEF_NAME AND S1.VPNAME = '")
-                                        sqlstrf.Append(CStr(array1.GetValue(2, index)).Replace("'", "''"))
+                                        sqlstrf.Append(CStr(tasks.GetValue(2, index)).Replace("'", "''"))
                                         sqlstrf.Append("') = STATUS_BENEF.STATUS_DATE)")
                                     End If
 
@@ -175,30 +175,30 @@ Partial Public Class ImplAPRUN
 
                                     If Dsn_FiType = 2 Then 'Oracle
                                         sqlstrf.Append(" AND BENEF.BENEF_NAME IN (SELECT STATUS_BENEF.BENEF_NAME FROM STATUS_BENEF WHERE STATUS_BENEF.STATUS = 0 AND STATUS_BENEF.VPNAME = '")
-                                        sqlstrf.Append(CStr(array1.GetValue(2, index)).Replace("'", "''"))
+                                        sqlstrf.Append(CStr(tasks.GetValue(2, index)).Replace("'", "''"))
                                         sqlstrf.Append("' AND add_months(STATUS_BENEF.STATUS_DATE, ")
                                         sqlstrf.Append(rec.Fields("benefinactnum").Value.ToString())
                                         sqlstrf.Append(") <= SYSDATE")
                                         sqlstrf.Append(" AND (select max(S1.STATUS_DATE) from STATUS_BENEF S1 WHERE S1.BENEF_NAME = STATUS_BENEF.BENEF_NAME AND S1.VPNAME = '")
-                                        sqlstrf.Append(CStr(array1.GetValue(2, index)).Replace("'", "''"))
+                                        sqlstrf.Append(CStr(tasks.GetValue(2, index)).Replace("'", "''"))
                                         sqlstrf.Append("') = STATUS_BENEF.STATUS_DATE)")
                                     ElseIf Dsn_FiType = 3 Then 'MySql
                                         sqlstrf.Append(" AND BENEF.BENEF_NAME IN (SELECT STATUS_BENEF.BENEF_NAME FROM STATUS_BENEF WHERE STATUS_BENEF.STATUS = 0 AND STATUS_BENEF.VPNAME = '")
-                                        sqlstrf.Append(CStr(array1.GetValue(2, index)).Replace("'", "''"))
+                                        sqlstrf.Append(CStr(tasks.GetValue(2, index)).Replace("'", "''"))
                                         sqlstrf.Append("' AND TIMESTAMPADD(Month, ")
                                         sqlstrf.Append(rec.Fields("benefinactnum").Value.ToString())
                                         sqlstrf.Append(", STATUS_BENEF.STATUS_DATE) <= CURRENT_TIMESTAMP")
                                         sqlstrf.Append(" AND (select max(S1.STATUS_DATE) from STATUS_BENEF S1 WHERE S1.BENEF_NAME = STATUS_BENEF.BENEF_NAME AND S1.VPNAME = '")
-                                        sqlstrf.Append(CStr(array1.GetValue(2, index)).Replace("'", "''"))
+                                        sqlstrf.Append(CStr(tasks.GetValue(2, index)).Replace("'", "''"))
                                         sqlstrf.Append("') = STATUS_BENEF.STATUS_DATE)")
                                     Else
                                         sqlstrf.Append(" AND BENEF.BENEF_NAME IN (SELECT STATUS_BENEF.BENEF_NAME FROM STATUS_BENEF WHERE STATUS_BENEF.STATUS = 0 AND STATUS_BENEF.VPNAME = '")
-                                        sqlstrf.Append(CStr(array1.GetValue(2, index)).Replace("'", "''"))
+                                        sqlstrf.Append(CStr(tasks.GetValue(2, index)).Replace("'", "''"))
                                         sqlstrf.Append("' AND DATEADD(Month, ")
                                         sqlstrf.Append(rec.Fields("benefinactnum").Value.ToString())
                                         sqlstrf.Append(", STATUS_BENEF.STATUS_DATE) <= GETDATE()")
                                         sqlstrf.Append(" AND (select max(S1.STATUS_DATE) from STATUS_BENEF S1 WHERE S1.BENEF_NAME = STATUS_BENEF.BENEF_NAME AND S1.VPNAME = '")
-                                        sqlstrf.Append(CStr(array1.GetValue(2, index)).Replace("'", "''"))
+                                        sqlstrf.Append(CStr(tasks.GetValue(2, index)).Replace("'", "''"))
                                         sqlstrf.Append("') = STATUS_BENEF.STATUS_DATE)")
                                     End If
 
@@ -206,7 +206,7 @@ Partial Public Class ImplAPRUN
 
                                     If Dsn_FiType = 2 Then 'Oracle
                                         sqlstrf.Append(" AND BENEF.BENEF_NAME IN (SELECT STATUS_BENEF.BENEF_NAME FROM STATUS_BENEF WHERE STATUS_BENEF.STATUS = 0 AND STATUS_BENEF.VPNAME = '")
-                                        sqlstrf.Append(CStr(array1.GetValue(2, index)).Replace("'", "''"))
+                                        sqlstrf.Append(CStr(tasks.GetValue(2, index)).Replace("'", "''"))
                                         sqlstrf.Append("' AND add_months(STATUS_BENEF.STATUS_DATE, ")
                                         ' add_months counts only months, so years are converted to
                                         ' months: 2 years gives add_months(date, 24). A
@@ -214,25 +214,25 @@ Partial Public Class ImplAPRUN
                                         sqlstrf.Append((CType(rec.Fields("benefinactnum").Value, Integer) * 12).ToString())
                                         sqlstrf.Append(") <= SYSDATE")
                                         sqlstrf.Append(" AND (select max(S1.STATUS_DATE) from STATUS_BENEF S1 WHERE S1.BENEF_NAME = STATUS_BENEF.BENEF_NAME AND S1.VPNAME = '")
-                                        sqlstrf.Append(CStr(array1.GetValue(2, index)).Replace("'", "''"))
+                                        sqlstrf.Append(CStr(tasks.GetValue(2, index)).Replace("'", "''"))
                                         sqlstrf.Append("') = STATUS_BENEF.STATUS_DATE)")
                                     ElseIf Dsn_FiType = 3 Then 'MySql
                                         sqlstrf.Append(" AND BENEF.BENEF_NAME IN (SELECT STATUS_BENEF.BENEF_NAME FROM STATUS_BENEF WHERE STATUS_BENEF.STATUS = 0 AND STATUS_BENEF.VPNAME = '")
-                                        sqlstrf.Append(CStr(array1.GetValue(2, index)).Replace("'", "''"))
+                                        sqlstrf.Append(CStr(tasks.GetValue(2, index)).Replace("'", "''"))
                                         sqlstrf.Append("' AND TIMESTAMPADD(Year, ")
                                         sqlstrf.Append(rec.Fields("benefinactnum").Value.ToString())
                                         sqlstrf.Append(", STATUS_BENEF.STATUS_DATE) <= CURRENT_TIMESTAMP")
                                         sqlstrf.Append(" AND (select max(S1.STATUS_DATE) from STATUS_BENEF S1 WHERE S1.BENEF_NAME = STATUS_BENEF.BENEF_NAME AND S1.VPNAME = '")
-                                        sqlstrf.Append(CStr(array1.GetValue(2, index)).Replace("'", "''"))
+                                        sqlstrf.Append(CStr(tasks.GetValue(2, index)).Replace("'", "''"))
                                         sqlstrf.Append("') = STATUS_BENEF.STATUS_DATE)")
                                     Else
                                         sqlstrf.Append(" AND BENEF.BENEF_NAME IN (SELECT STATUS_BENEF.BENEF_NAME FROM STATUS_BENEF WHERE STATUS_BENEF.STATUS = 0 AND STATUS_BENEF.VPNAME = '")
-                                        sqlstrf.Append(CStr(array1.GetValue(2, index)).Replace("'", "''"))
+                                        sqlstrf.Append(CStr(tasks.GetValue(2, index)).Replace("'", "''"))
                                         sqlstrf.Append("' AND DATEADD(Year, ")
                                         sqlstrf.Append(rec.Fields("benefinactnum").Value.ToString())
                                         sqlstrf.Append(", STATUS_BENEF.STATUS_DATE) <= GETDATE()")
                                         sqlstrf.Append(" AND (select max(S1.STATUS_DATE) from STATUS_BENEF S1 WHERE S1.BENEF_NAME = STATUS_BENEF.BENEF_NAME AND S1.VPNAME = '")
-                                        sqlstrf.Append(CStr(array1.GetValue(2, index)).Replace("'", "''"))
+                                        sqlstrf.Append(CStr(tasks.GetValue(2, index)).Replace("'", "''"))
                                         sqlstrf.Append("') = STATUS_BENEF.STATUS_DATE)")
                                     End If
                                 End If
@@ -243,7 +243,7 @@ Partial Public Class ImplAPRUN
                             ' them. The IDs are joined with commas, so groups 3, 7 and 12 give
                             ' IDGRP in (3,7,12). With no group, the purge is not limited by group.
                             sqlstr.Append("SELECT IDGRP FROM AP_GRP WHERE IDAP =")
-                            sqlstr.Append(array1.GetValue(3, index).ToString())
+                            sqlstr.Append(tasks.GetValue(3, index).ToString())
                             ocmd.CommandText = sqlstr.ToString
                             sqlstr.Remove(0, sqlstr.Length)
                             rec.Close() : rec = Nothing
@@ -260,7 +260,7 @@ Partial Public Class ImplAPRUN
                             Loop
                             If Not String.IsNullOrEmpty(listGrp) Then
                                 sqlstrf.Append(" AND BENEF.BENEF_NAME in (SELECT DISTINCT BENEF_NAME FROM GRP_BENEF_LIST WHERE GRP_BENEF_LIST.VPNAME = '")
-                                sqlstrf.Append(CStr(array1.GetValue(2, index)).Replace("'", "''"))
+                                sqlstrf.Append(CStr(tasks.GetValue(2, index)).Replace("'", "''"))
                                 sqlstrf.Append("' AND GRP_BENEF_LIST.IDGRP in (")
                                 sqlstrf.Append(listGrp)
                                 sqlstrf.Append("))")

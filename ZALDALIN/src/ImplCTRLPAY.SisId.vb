@@ -141,12 +141,12 @@ Partial Public Class ImplCTRLPAY
                 r.Method = strMethod
 
                 Dim enc As UTF8Encoding = New UTF8Encoding(False)
-                Dim byte1 As Byte() = enc.GetBytes(l_CustJson)
+                Dim bytes As Byte() = enc.GetBytes(l_CustJson)
                 ' ContentLength must equal the number of bytes written to the request stream.
-                r.ContentLength = byte1.Length
+                r.ContentLength = bytes.Length
 
                 Using postStream As Stream = r.GetRequestStream()
-                    postStream.Write(byte1, 0, byte1.Length)
+                    postStream.Write(bytes, 0, bytes.Length)
                 End Using
 
                 Dim response As HttpWebResponse = r.GetResponse()

@@ -91,7 +91,7 @@ Public Class ImplCHANGE
                                  ByRef p_blnGoAsyncMode As Boolean, _
                                  ByRef p_lngNbTrnAnnu As Long, _
                                  ByVal p_blnAsyncMode As Boolean) As String
-        Dim l_lngIDBATCH As String
+        Dim l_strIDBATCH As String
         Dim l_strRefRequest, l_strRefRmv, l_strRefAll, l_strRefRq As String
         Dim l_arlstRefAExtr() As String = Nothing
         Dim l_lngCountArr, l_lngCountIn As Integer
@@ -113,7 +113,7 @@ Public Class ImplCHANGE
             l_strRefRmv = p_objValues.Item("NB_REF_RMV").ToString()
             l_strRefAll = p_objValues.Item("NB_REF_ALL").ToString()
             l_strRefRq = p_objValues.Item("NB_REF_RQ").ToString()
-            l_lngIDBATCH = p_objValues.Item("IDBATCH").ToString
+            l_strIDBATCH = p_objValues.Item("IDBATCH").ToString
             l_strAnnul = p_objValues.Item("ANNUL").ToString.Trim
             If String.Compare(p_strTypeTrans, "7") = 0 Then
                 If Dsn_FiType = 2 Then
@@ -159,19 +159,19 @@ Public Class ImplCHANGE
                     l_strUpdateStatusRq.Append("  and VIR.VPNAME = '")
                     l_strUpdateStatusRq.Append(Entity_Name)
                     l_strUpdateStatusRq.Append("' AND VIR.IDBATCH = ")
-                    l_strUpdateStatusRq.Append(l_lngIDBATCH)
+                    l_strUpdateStatusRq.Append(l_strIDBATCH)
                     l_oCmd.CommandText = l_strUpdateStatusRq.ToString
                     l_strUpdateStatusRq.Remove(0, l_strUpdateStatusRq.Length)
                     l_oCmd.Execute(l_objCnt, , 128)
                     p_lngNbTrnAnnu = CLng(l_objCnt)
                     If p_lngNbTrnAnnu <> 0 Then
                         l_strUpdateStatusRq.Append("UPDATE PAYBATCH SET PAYBATCH.STATUS = 7 WHERE PAYBATCH.IDBATCH = ")
-                        l_strUpdateStatusRq.Append(l_lngIDBATCH)
+                        l_strUpdateStatusRq.Append(l_strIDBATCH)
                         l_oCmd.CommandText = l_strUpdateStatusRq.ToString
                         l_strUpdateStatusRq.Remove(0, l_strUpdateStatusRq.Length)
                         l_oCmd.Execute(, , 128)
                         l_strUpdateStatusRq.Append("INSERT INTO STATUS_PAYBATCH (IDBATCH,STATUS,STATUS_DATE,STATUS_VUNAME,STATUS_FULLVUNAME) values (")
-                        l_strUpdateStatusRq.Append(l_lngIDBATCH)
+                        l_strUpdateStatusRq.Append(l_strIDBATCH)
                         l_strUpdateStatusRq.Append(",7,{fn now()},'")
                         l_strUpdateStatusRq.Append(User_Name)
                         l_strUpdateStatusRq.Append("',N'")
@@ -191,14 +191,14 @@ Public Class ImplCHANGE
                         l_strUpdateStatusRq.Append("  and VIR.VPNAME = '")
                         l_strUpdateStatusRq.Append(Entity_Name)
                         l_strUpdateStatusRq.Append("' AND VIR.IDBATCH = ")
-                        l_strUpdateStatusRq.Append(l_lngIDBATCH)
+                        l_strUpdateStatusRq.Append(l_strIDBATCH)
                         m_AnnuInsertStatusVir(l_strUpdateStatusRq.ToString, l_oCmd, l_strXml, p_strTypeTrans)
                     End If
                 Else
-                    If String.Compare(l_lngIDBATCH, "0") = 0 Then
+                    If String.Compare(l_strIDBATCH, "0") = 0 Then
                         l_strFilter = " AND VIR.IDBATCH is null "
                     Else
-                        l_strFilter = " AND VIR.IDBATCH = " & l_lngIDBATCH
+                        l_strFilter = " AND VIR.IDBATCH = " & l_strIDBATCH
                     End If
                     '--- Annulation de tout 
                     If String.Compare(l_strRefAll, "ALL") = 0 Then
@@ -320,7 +320,7 @@ Public Class ImplCHANGE
                 l_strXml.Append("</ntrn>")
 
                 l_strXml.Append("<idbatch>")
-                l_strXml.Append(l_lngIDBATCH)
+                l_strXml.Append(l_strIDBATCH)
                 l_strXml.Append("</idbatch>")
             End If
             l_oCmd = Nothing
@@ -2264,7 +2264,7 @@ Public Class ImplCHANGE
                                                          ByRef p_blnGoAsyncMode As Boolean, _
                                                          ByRef p_lngNbTrn As Long, _
                                                          ByVal p_blnAsyncMode As Boolean) As String
-        Dim l_lngIDBATCH As String
+        Dim l_strIDBATCH As String
         Dim l_strRefRequest, l_strRefRmv, l_strRefAll, l_strRefRq As String
         Dim l_arlstRefAExtr() As String = Nothing
         Dim l_lngCountArr, l_lngCountIn As Integer
@@ -2308,7 +2308,7 @@ Public Class ImplCHANGE
             l_strRefRmv = p_objValues.Item("NB_REF_RMV").ToString()
             l_strRefAll = p_objValues.Item("NB_REF_ALL").ToString()
             l_strRefRq = p_objValues.Item("NB_REF_RQ").ToString()
-            l_lngIDBATCH = p_objValues.Item("IDBATCH").ToString
+            l_strIDBATCH = p_objValues.Item("IDBATCH").ToString
 
             InitCommand(l_oCmd, True)
 
@@ -2330,10 +2330,10 @@ Public Class ImplCHANGE
                 p_lngNbTrn = 0
                 l_oCnx.BeginTrans()
                 Dim l_strFilterIdBatch As String
-                If String.Compare(l_lngIDBATCH, "0") = 0 Then
+                If String.Compare(l_strIDBATCH, "0") = 0 Then
                     l_strFilterIdBatch = " AND VIR.IDBATCH is null "
                 Else
-                    l_strFilterIdBatch = " AND VIR.IDBATCH = " & l_lngIDBATCH
+                    l_strFilterIdBatch = " AND VIR.IDBATCH = " & l_strIDBATCH
                 End If
 
                 l_strXml.Append("<val>")
@@ -2543,7 +2543,7 @@ Public Class ImplCHANGE
                 l_strXml.Append("</ntrn>")
 
                 l_strXml.Append("<idbatch>")
-                l_strXml.Append(l_lngIDBATCH)
+                l_strXml.Append(l_strIDBATCH)
                 l_strXml.Append("</idbatch>")
 
                 l_strXml.Append("<date>")
@@ -2812,7 +2812,7 @@ Public Class ImplCHANGE
                                ByRef p_blnGoAsyncMode As Boolean, _
                                ByRef p_lngNbTrn As Long, _
                                ByVal p_blnAsyncMode As Boolean) As String
-        Dim l_lngIDBATCH As String
+        Dim l_strIDBATCH As String
         Dim l_strRefRequest, l_strRefRmv, l_strRefAll, l_strRefRq As String
         Dim l_arlstRefAExtr() As String = Nothing
         Dim l_lngCountArr, l_lngCountIn As Integer
@@ -2856,7 +2856,7 @@ Public Class ImplCHANGE
             l_strRefRmv = p_objValues.Item("NB_REF_RMV").ToString()
             l_strRefAll = p_objValues.Item("NB_REF_ALL").ToString()
             l_strRefRq = p_objValues.Item("NB_REF_RQ").ToString()
-            l_lngIDBATCH = p_objValues.Item("IDBATCH").ToString
+            l_strIDBATCH = p_objValues.Item("IDBATCH").ToString
 
             InitCommand(l_oCmd, True)
 
@@ -2877,10 +2877,10 @@ Public Class ImplCHANGE
                 p_lngNbTrn = 0
                 l_oCnx.BeginTrans()
                 Dim l_strFilterIdBatch As String
-                If String.Compare(l_lngIDBATCH, "0") = 0 Then
+                If String.Compare(l_strIDBATCH, "0") = 0 Then
                     l_strFilterIdBatch = " AND VIR.IDBATCH is null "
                 Else
-                    l_strFilterIdBatch = " AND VIR.IDBATCH = " & l_lngIDBATCH
+                    l_strFilterIdBatch = " AND VIR.IDBATCH = " & l_strIDBATCH
                 End If
 
                 l_strXml.Append("<aut>")
@@ -3091,7 +3091,7 @@ Public Class ImplCHANGE
                 l_strXml.Append("</ntrn>")
 
                 l_strXml.Append("<idbatch>")
-                l_strXml.Append(l_lngIDBATCH)
+                l_strXml.Append(l_strIDBATCH)
                 l_strXml.Append("</idbatch>")
 
                 l_strXml.Append("<date>")

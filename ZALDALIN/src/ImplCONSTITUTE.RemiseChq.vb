@@ -19,7 +19,7 @@ Partial Public Class ImplCONSTITUTE
         Dim p_oRs As ADODB.Recordset = Nothing
         Dim p_oRsCpt As ADODB.Recordset = Nothing
 
-        Dim p_lngIdProfil As String
+        Dim p_strIdProfil As String
         Dim p_strProfileName As String
         Dim p_strBankEmet As String
         Dim p_strTabEnv As String = ""
@@ -68,7 +68,7 @@ Partial Public Class ImplCONSTITUTE
             p_oRs = p_oCmd.Execute
             'Boucle sur les profils
             Do While Not p_oRs.EOF
-                p_lngIdProfil = p_oRs.Fields("IDPROFIL").Value.ToString
+                p_strIdProfil = p_oRs.Fields("IDPROFIL").Value.ToString
                 p_strProfileName = p_oRs.Fields("PROFORMNAME").Value.ToString.Trim
                 p_strBankEmet = p_oRs.Fields("BANKEMET").Value.ToString.Trim
                 ' Profile settings default to "NO", and only the exact text "YES" turns an option
@@ -114,7 +114,7 @@ Partial Public Class ImplCONSTITUTE
                         p_strSqlAccoutCond.Append(p_lngIdBatch.ToString)
                     End If
                     p_strSqlAccoutCond.Append(" and VIR.IDPROFIL=")
-                    p_strSqlAccoutCond.Append(p_lngIdProfil)
+                    p_strSqlAccoutCond.Append(p_strIdProfil)
                     p_strSqlAccoutCond.Append(" and CPTE.COMPTE=VIR.ACCT_FROM and VIR.BANKEMET=N'")
                     p_strSqlAccoutCond.Append(p_strBankEmet.Replace("'", "''"))
                     p_strSqlAccoutCond.Append("' AND VIR.IDTRSVIR = TABENV.IDTRSVIR")
@@ -331,7 +331,7 @@ Partial Public Class ImplCONSTITUTE
                         p_strSqlAccoutCond.Append(p_lngIdBatch.ToString)
                     End If
                     p_strSqlAccoutCond.Append(" and VIR.IDPROFIL=")
-                    p_strSqlAccoutCond.Append(p_lngIdProfil)
+                    p_strSqlAccoutCond.Append(p_strIdProfil)
                     p_strSqlAccoutCond.Append(" and VIR.BANKEMET=N'")
                     p_strSqlAccoutCond.Append(p_strBankEmet.Replace("'", "''"))
                     p_strSqlAccoutCond.Append("'")

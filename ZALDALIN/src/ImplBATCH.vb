@@ -7,7 +7,7 @@ Public Class ImplBATCH
 
     Public Function ImplList(ByVal p_strTitle As String, ByVal p_strHelp As String, ByVal p_strSQL As String, ByVal p_strCurrentPage As String, ByVal p_strPageSize As String) As String
         Dim l_strSB As StringBuilder
-        Dim l_strToolsSB As TOOLS
+        Dim l_objTools As TOOLS
         Dim oConnection As New ADODB.Connection
         Dim oCommand As New ADODB.Command
         Dim oRecordset As ADODB.Recordset = Nothing
@@ -20,7 +20,7 @@ Public Class ImplBATCH
 
         'All declarations go above the following line  
         l_strSB = New StringBuilder("", 4096)
-        l_strToolsSB = New TOOLS
+        l_objTools = New TOOLS
         strCountSql = New StringBuilder("", 2048)
         strSql = New StringBuilder("", 2048)
 
@@ -59,7 +59,7 @@ Public Class ImplBATCH
             strSql.Append(p_strSQL)
             strSql.Append(" ORDER BY PAYBATCH.IDBATCH DESC ")
 
-            l_strSB.Append(l_strToolsSB.GetPagination(p_strCurrentPage, p_strPageSize, strCountSql.ToString(), oCommand, ""))
+            l_strSB.Append(l_objTools.GetPagination(p_strCurrentPage, p_strPageSize, strCountSql.ToString(), oCommand, ""))
 
             oCommand.CommandText = strSql.ToString()
             strSql.Remove(0, strSql.Length)
@@ -109,14 +109,14 @@ Public Class ImplBATCH
             strCountSql = Nothing
             strSql = Nothing
 
-            l_strToolsSB = Nothing
+            l_objTools = Nothing
             'envoi de la reponse et sortie de la fonction
             ImplList = l_strSB.ToString()
 
         Catch l_objException As Exception
             strCountSql = Nothing
             strSql = Nothing
-            l_strToolsSB = Nothing
+            l_objTools = Nothing
             l_strSB = Nothing
             FreeDbContext(oRecordset, oCommand, oConnection, iCpt)
             If oRecordset IsNot Nothing Then oRecordset = Nothing
@@ -135,7 +135,7 @@ Public Class ImplBATCH
 
     Public Function ImplHstList(ByVal p_strCurrentPage As String, ByVal p_strPageSize As String, ByVal p_strType As String, ByVal p_strWhere As String) As String
         Dim l_strSB As StringBuilder
-        Dim l_strToolsSB As TOOLS
+        Dim l_objTools As TOOLS
         Dim l_objBatchConnection As New ADODB.Connection
         Dim l_objBatchCommand As New ADODB.Command
         Dim l_objBatchRs As ADODB.Recordset = Nothing
@@ -149,7 +149,7 @@ Public Class ImplBATCH
         Dim iCpt As Integer = 0
 
         l_strSB = New StringBuilder("", 4096)
-        l_strToolsSB = New TOOLS
+        l_objTools = New TOOLS
         strCountSql = New StringBuilder("", 2048)
         strCountSqlOptW = New StringBuilder("", 128)
         strSql = New StringBuilder("", 2048)
@@ -213,7 +213,7 @@ Public Class ImplBATCH
             strSql.Append(Entity_Name) : strSql.Append("'")
             strSql.Append(strCountSqlOptW.ToString)
 
-            l_strSB.Append(l_strToolsSB.GetPagination(p_strCurrentPage, p_strPageSize, strCountSql.ToString(), l_objBatchCommand, ""))
+            l_strSB.Append(l_objTools.GetPagination(p_strCurrentPage, p_strPageSize, strCountSql.ToString(), l_objBatchCommand, ""))
 
             l_objBatchCommand.CommandText = LimiteRow(strSql.ToString(), p_strPageSize, p_strCurrentPage, "PAYBATCH.IDBATCH DESC", Dsn_FiType)
             strSql.Remove(0, strSql.Length)
@@ -267,14 +267,14 @@ Public Class ImplBATCH
             strCountSql = Nothing
             strSql = Nothing
 
-            l_strToolsSB = Nothing
+            l_objTools = Nothing
             'envoi de la reponse et sortie de la fonction
             ImplHstList = l_strSB.ToString()
 
         Catch l_objException As Exception
             strCountSql = Nothing
             strSql = Nothing
-            l_strToolsSB = Nothing
+            l_objTools = Nothing
             l_strSB = Nothing
             FreeDbContext(l_objBatchRs, l_objBatchCommand, l_objBatchConnection, iCpt)
             If Not WriteStackTrace Then

@@ -19,7 +19,7 @@ Public Class ImplAPRUN
         Dim nTransNum As Integer = 0
         Dim strCom As New StringBuilder("", 512)
         Dim xrs As ADODB.Recordset = Nothing
-        Dim strTables As Array
+        Dim arrTables As Array
         Dim nIndex As Integer
 
         Try
@@ -46,7 +46,7 @@ Public Class ImplAPRUN
             If Not xrs.EOF Then
                 ' GetRows copies every row out, so the recordset can be closed before the DDL
                 ' below runs on the same command. The array is indexed (field, row).
-                strTables = xrs.GetRows()
+                arrTables = xrs.GetRows()
                 xrs.Close()
                 xrs = Nothing
 
@@ -63,7 +63,7 @@ Public Class ImplAPRUN
 
                 ' GetLength(1) is the row count, e.g. 3 aliases give rows 0 to 2. GetValue(0,
                 ' nIndex) is the ALIAS of that row.
-                For nIndex = 0 To strTables.GetLength(1) - 1
+                For nIndex = 0 To arrTables.GetLength(1) - 1
 
 
                     ' When Dsn_FiType is 2, the UNI-side triggers are left in place, while the
@@ -71,9 +71,9 @@ Public Class ImplAPRUN
                     If Dsn_FiType <> 2 Then
                         ' The existence check keeps a missing trigger from raising an error and
                         ' aborting the whole transaction.
-                        strCom.AppendLine("if exists (select 1 from sysobjects where id = object_id('UP_" + strTables.GetValue(0, nIndex).ToString() + "_INSERT') and type = 'TR')")
+                        strCom.AppendLine("if exists (select 1 from sysobjects where id = object_id('UP_" + arrTables.GetValue(0, nIndex).ToString() + "_INSERT') and type = 'TR')")
                         strCom.AppendLine("BEGIN")
-                        strCom.AppendLine(" drop trigger UP_" + strTables.GetValue(0, nIndex).ToString() + "_INSERT")
+                        strCom.AppendLine(" drop trigger UP_" + arrTables.GetValue(0, nIndex).ToString() + "_INSERT")
                         strCom.AppendLine("END")
                         oCmd.CommandText = strCom.ToString()
                         strCom.Remove(0, strCom.Length)
@@ -81,17 +81,17 @@ Public Class ImplAPRUN
                         oCmd.Execute(, , 128)
 
 
-                        strCom.AppendLine("if exists (select 1 from sysobjects where id = object_id('UP_" + strTables.GetValue(0, nIndex).ToString() + "_UPDATE') and type = 'TR')")
+                        strCom.AppendLine("if exists (select 1 from sysobjects where id = object_id('UP_" + arrTables.GetValue(0, nIndex).ToString() + "_UPDATE') and type = 'TR')")
                         strCom.AppendLine("BEGIN")
-                        strCom.AppendLine(" drop trigger UP_" + strTables.GetValue(0, nIndex).ToString() + "_UPDATE")
+                        strCom.AppendLine(" drop trigger UP_" + arrTables.GetValue(0, nIndex).ToString() + "_UPDATE")
                         strCom.AppendLine("END")
                         oCmd.CommandText = strCom.ToString()
                         strCom.Remove(0, strCom.Length)
                         oCmd.Execute(, , 128)
 
-                        strCom.AppendLine("if exists (select 1 from sysobjects where id = object_id('UP_" + strTables.GetValue(0, nIndex).ToString() + "_DELETE') and type = 'TR')")
+                        strCom.AppendLine("if exists (select 1 from sysobjects where id = object_id('UP_" + arrTables.GetValue(0, nIndex).ToString() + "_DELETE') and type = 'TR')")
                         strCom.AppendLine("BEGIN")
-                        strCom.AppendLine(" drop trigger UP_" + strTables.GetValue(0, nIndex).ToString() + "_DELETE")
+                        strCom.AppendLine(" drop trigger UP_" + arrTables.GetValue(0, nIndex).ToString() + "_DELETE")
                         strCom.AppendLine("END")
                         oCmd.CommandText = strCom.ToString()
                         strCom.Remove(0, strCom.Length)
@@ -108,7 +108,7 @@ Public Class ImplAPRUN
             xrs = oCmd.Execute()
 
             If Not xrs.EOF Then
-                strTables = xrs.GetRows()
+                arrTables = xrs.GetRows()
                 xrs.Close()
                 xrs = Nothing
 
@@ -120,27 +120,27 @@ Public Class ImplAPRUN
                     oCmd.Execute(, , 128)
                 End If
 
-                For nIndex = 0 To strTables.GetLength(1) - 1
+                For nIndex = 0 To arrTables.GetLength(1) - 1
 
-                    strCom.AppendLine("if exists (select 1 from sysobjects where id = object_id('UP_" + strTables.GetValue(0, nIndex).ToString() + "_INSERT') and type = 'TR')")
+                    strCom.AppendLine("if exists (select 1 from sysobjects where id = object_id('UP_" + arrTables.GetValue(0, nIndex).ToString() + "_INSERT') and type = 'TR')")
                     strCom.AppendLine("BEGIN")
-                    strCom.AppendLine(" drop trigger UP_" + strTables.GetValue(0, nIndex).ToString() + "_INSERT")
+                    strCom.AppendLine(" drop trigger UP_" + arrTables.GetValue(0, nIndex).ToString() + "_INSERT")
                     strCom.AppendLine("END")
                     oCmd.CommandText = strCom.ToString()
                     strCom.Remove(0, strCom.Length)
                     oCmd.Execute(, , 128)
 
-                    strCom.AppendLine("if exists (select 1 from sysobjects where id = object_id('UP_" + strTables.GetValue(0, nIndex).ToString() + "_UPDATE') and type = 'TR')")
+                    strCom.AppendLine("if exists (select 1 from sysobjects where id = object_id('UP_" + arrTables.GetValue(0, nIndex).ToString() + "_UPDATE') and type = 'TR')")
                     strCom.AppendLine("BEGIN")
-                    strCom.AppendLine(" drop trigger UP_" + strTables.GetValue(0, nIndex).ToString() + "_UPDATE")
+                    strCom.AppendLine(" drop trigger UP_" + arrTables.GetValue(0, nIndex).ToString() + "_UPDATE")
                     strCom.AppendLine("END")
                     oCmd.CommandText = strCom.ToString()
                     strCom.Remove(0, strCom.Length)
                     oCmd.Execute(, , 128)
 
-                    strCom.AppendLine("if exists (select 1 from sysobjects where id = object_id('UP_" + strTables.GetValue(0, nIndex).ToString() + "_DELETE') and type = 'TR')")
+                    strCom.AppendLine("if exists (select 1 from sysobjects where id = object_id('UP_" + arrTables.GetValue(0, nIndex).ToString() + "_DELETE') and type = 'TR')")
                     strCom.AppendLine(" BEGIN")
-                    strCom.AppendLine(" drop trigger UP_" + strTables.GetValue(0, nIndex).ToString() + "_DELETE")
+                    strCom.AppendLine(" drop trigger UP_" + arrTables.GetValue(0, nIndex).ToString() + "_DELETE")
                     strCom.AppendLine(" END")
                     oCmd.CommandText = strCom.ToString()
                     strCom.Remove(0, strCom.Length)
@@ -183,7 +183,7 @@ Public Class ImplAPRUN
         Dim nTransNum As Integer = 0
         Dim strCom As New StringBuilder("", 512)
         Dim xrs As ADODB.Recordset = Nothing
-        Dim strTables As Array
+        Dim arrTables As Array
         Dim nIndex As Integer
 
         Try
@@ -206,19 +206,19 @@ Public Class ImplAPRUN
             strCom.Remove(0, strCom.Length)
             xrs = oCmd.Execute()
             If Not xrs.EOF Then
-                strTables = xrs.GetRows()
+                arrTables = xrs.GetRows()
                 xrs.Close()
                 xrs = Nothing
 
                 ' No USE is sent before this loop, so the UNI procedures are looked up in the
                 ' connection's current database.
-                For nIndex = 0 To strTables.GetLength(1) - 1
+                For nIndex = 0 To arrTables.GetLength(1) - 1
 
                     ' Procedures are matched by name and type 'P'. The check keeps a missing
                     ' procedure from aborting the transaction.
-                    strCom.AppendLine("IF EXISTS (SELECT name FROM sysobjects WHERE  name = N'UP_" + strTables.GetValue(0, nIndex).ToString() + "_MIGR' AND type = 'P')")
+                    strCom.AppendLine("IF EXISTS (SELECT name FROM sysobjects WHERE  name = N'UP_" + arrTables.GetValue(0, nIndex).ToString() + "_MIGR' AND type = 'P')")
                     strCom.AppendLine("BEGIN")
-                    strCom.AppendLine(" DROP PROCEDURE UP_" + strTables.GetValue(0, nIndex).ToString() + "_MIGR")
+                    strCom.AppendLine(" DROP PROCEDURE UP_" + arrTables.GetValue(0, nIndex).ToString() + "_MIGR")
                     strCom.AppendLine("END")
                     oCmd.CommandText = strCom.ToString()
                     strCom.Remove(0, strCom.Length)
@@ -236,7 +236,7 @@ Public Class ImplAPRUN
             xrs = oCmd.Execute()
 
             If Not xrs.EOF Then
-                strTables = xrs.GetRows()
+                arrTables = xrs.GetRows()
                 xrs.Close()
                 xrs = Nothing
 
@@ -250,11 +250,11 @@ Public Class ImplAPRUN
                     oCmd.Execute(, , 128)
                 End If
 
-                For nIndex = 0 To strTables.GetLength(1) - 1
+                For nIndex = 0 To arrTables.GetLength(1) - 1
 
-                    strCom.AppendLine("IF EXISTS (SELECT name FROM sysobjects WHERE  name = N'UP_" + strTables.GetValue(0, nIndex).ToString() + "_MIGR' AND type = 'P')")
+                    strCom.AppendLine("IF EXISTS (SELECT name FROM sysobjects WHERE  name = N'UP_" + arrTables.GetValue(0, nIndex).ToString() + "_MIGR' AND type = 'P')")
                     strCom.AppendLine("BEGIN")
-                    strCom.AppendLine(" DROP PROCEDURE UP_" + strTables.GetValue(0, nIndex).ToString() + "_MIGR")
+                    strCom.AppendLine(" DROP PROCEDURE UP_" + arrTables.GetValue(0, nIndex).ToString() + "_MIGR")
                     strCom.AppendLine("END")
                     oCmd.CommandText = strCom.ToString()
                     strCom.Remove(0, strCom.Length)
@@ -294,7 +294,7 @@ Public Class ImplAPRUN
         Dim nTransNum As Integer = 0
         Dim strCom As New StringBuilder("", 512)
         Dim xrs As ADODB.Recordset = Nothing
-        Dim strTables As Array
+        Dim arrTables As Array
         Dim nIndex As Integer
 
         Try
@@ -316,18 +316,18 @@ Public Class ImplAPRUN
             xrs = oCmd.Execute()
 
             If Not xrs.EOF Then
-                strTables = xrs.GetRows()
+                arrTables = xrs.GetRows()
                 xrs.Close()
                 xrs = Nothing
 
                 ' No USE precedes this loop, so lookups use the connection's current database.
-                For nIndex = 0 To strTables.GetLength(1) - 1
+                For nIndex = 0 To arrTables.GetLength(1) - 1
 
                     ' The existence check skips aliases that have no upgrade procedure without
                     ' raising an error.
-                    strCom.AppendLine("IF EXISTS (SELECT name FROM sysobjects WHERE  name = N'UP_" + strTables.GetValue(0, nIndex).ToString() + "_UPGRADE' AND type = 'P')")
+                    strCom.AppendLine("IF EXISTS (SELECT name FROM sysobjects WHERE  name = N'UP_" + arrTables.GetValue(0, nIndex).ToString() + "_UPGRADE' AND type = 'P')")
                     strCom.AppendLine("BEGIN")
-                    strCom.AppendLine(" DROP PROCEDURE UP_" + strTables.GetValue(0, nIndex).ToString() + "_UPGRADE")
+                    strCom.AppendLine(" DROP PROCEDURE UP_" + arrTables.GetValue(0, nIndex).ToString() + "_UPGRADE")
                     strCom.AppendLine("END")
                     oCmd.CommandText = strCom.ToString()
                     strCom.Remove(0, strCom.Length)
@@ -343,7 +343,7 @@ Public Class ImplAPRUN
             xrs = oCmd.Execute()
 
             If Not xrs.EOF Then
-                strTables = xrs.GetRows()
+                arrTables = xrs.GetRows()
                 xrs.Close()
                 xrs = Nothing
 
@@ -357,11 +357,11 @@ Public Class ImplAPRUN
                     oCmd.Execute(, , 128)
                 End If
 
-                For nIndex = 0 To strTables.GetLength(1) - 1
+                For nIndex = 0 To arrTables.GetLength(1) - 1
 
-                    strCom.AppendLine("IF EXISTS (SELECT name FROM sysobjects WHERE  name = N'UP_" + strTables.GetValue(0, nIndex).ToString() + "_UPGRADE' AND type = 'P')")
+                    strCom.AppendLine("IF EXISTS (SELECT name FROM sysobjects WHERE  name = N'UP_" + arrTables.GetValue(0, nIndex).ToString() + "_UPGRADE' AND type = 'P')")
                     strCom.AppendLine("BEGIN")
-                    strCom.AppendLine(" DROP PROCEDURE UP_" + strTables.GetValue(0, nIndex).ToString() + "_UPGRADE")
+                    strCom.AppendLine(" DROP PROCEDURE UP_" + arrTables.GetValue(0, nIndex).ToString() + "_UPGRADE")
                     strCom.AppendLine("END")
                     oCmd.CommandText = strCom.ToString()
                     strCom.Remove(0, strCom.Length)

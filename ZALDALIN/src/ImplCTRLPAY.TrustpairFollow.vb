@@ -129,22 +129,22 @@ Partial Public Class ImplCTRLPAY
 
                 Dim objHttpResponse As HttpWebResponse = objHttpRequest.GetResponse()
                 Dim strCharacterSet As String = objHttpResponse.CharacterSet
-                Dim strReponseEncoding As Encoding = Nothing
+                Dim objReponseEncoding As Encoding = Nothing
                 ' A charset starting with "utf" and containing an 8 after the first character
                 ' (such as "utf-8") is read as UTF-8. Any other declared charset, such as
                 ' "iso-8859-1", is read as ASCII, where non-ASCII bytes become '?'. A missing
                 ' charset falls back to UTF-8.
                 If Not String.IsNullOrEmpty(strCharacterSet) Then
                     If strCharacterSet.StartsWith("utf", StringComparison.InvariantCultureIgnoreCase) AndAlso strCharacterSet.IndexOf("8") > 0 Then
-                        strReponseEncoding = Encoding.UTF8
+                        objReponseEncoding = Encoding.UTF8
                     Else
-                        strReponseEncoding = Encoding.ASCII
+                        objReponseEncoding = Encoding.ASCII
                     End If
                 Else
-                    strReponseEncoding = Encoding.UTF8
+                    objReponseEncoding = Encoding.UTF8
                 End If
                 Dim strContent As String = ""
-                Using objSr As New StreamReader(objHttpResponse.GetResponseStream(), strReponseEncoding)
+                Using objSr As New StreamReader(objHttpResponse.GetResponseStream(), objReponseEncoding)
                     strContent = objSr.ReadToEnd
                 End Using
 
@@ -348,18 +348,18 @@ Partial Public Class ImplCTRLPAY
 
             Dim objHttpResponse As HttpWebResponse = objHttpRequest.GetResponse()
             Dim strCharacterSet As String = objHttpResponse.CharacterSet
-            Dim strReponseEncoding As Encoding = Nothing
+            Dim objReponseEncoding As Encoding = Nothing
             If Not String.IsNullOrEmpty(strCharacterSet) Then
                 If strCharacterSet.StartsWith("utf", StringComparison.InvariantCultureIgnoreCase) AndAlso strCharacterSet.IndexOf("8") > 0 Then
-                    strReponseEncoding = Encoding.UTF8
+                    objReponseEncoding = Encoding.UTF8
                 Else
-                    strReponseEncoding = Encoding.ASCII
+                    objReponseEncoding = Encoding.ASCII
                 End If
             Else
-                strReponseEncoding = Encoding.UTF8
+                objReponseEncoding = Encoding.UTF8
             End If
             Dim strContent As String = ""
-            Using objSr As New StreamReader(objHttpResponse.GetResponseStream(), strReponseEncoding)
+            Using objSr As New StreamReader(objHttpResponse.GetResponseStream(), objReponseEncoding)
                 strContent = objSr.ReadToEnd
             End Using
 

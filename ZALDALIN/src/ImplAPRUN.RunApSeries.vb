@@ -319,7 +319,7 @@ Partial Public Class ImplAPRUN
         Dim l_strSQL As New Text.StringBuilder("", 512)
 
         Dim l_rsTemp As ADODB.Recordset = Nothing
-        Dim l_sngBatchType As String = ""
+        Dim l_strBatchType As String = ""
         Dim l_iActionCplmnt As Integer = -1
 
         m_RunActionCplmnt = True
@@ -350,28 +350,28 @@ Partial Public Class ImplAPRUN
 
                 If l_rsTemp.EOF = False Then
 
-                    l_sngBatchType = l_rsTemp.Fields("IMPTYPE").Value.ToString()
+                    l_strBatchType = l_rsTemp.Fields("IMPTYPE").Value.ToString()
 
                     ' Known import types are mapped to codes 1 to 6. An unmatched IMPTYPE is
                     ' passed on unchanged, and a missing batch row leaves an empty string.
-                    Select Case l_sngBatchType
+                    Select Case l_strBatchType
                         Case "vts"
-                            l_sngBatchType = "1"
+                            l_strBatchType = "1"
 
                         Case "vdom"
-                            l_sngBatchType = "2"
+                            l_strBatchType = "2"
 
                         Case "vint"
-                            l_sngBatchType = "3"
+                            l_strBatchType = "3"
 
                         Case "vcom"
-                            l_sngBatchType = "4"
+                            l_strBatchType = "4"
 
                         Case "chq"
-                            l_sngBatchType = "5"
+                            l_strBatchType = "5"
 
                         Case "prelev"
-                            l_sngBatchType = "6"
+                            l_strBatchType = "6"
 
                     End Select
                 End If
@@ -396,7 +396,7 @@ Partial Public Class ImplAPRUN
                 l_oConstitute.UserName = "$SYSTEM$"
                 l_oConstitute.FullUserName = "$SYSTEM$"
 
-                If l_oConstitute.RunPreActionCplmnt(p_strIdBatch, l_sngBatchType, l_oRequestData) = True Then m_RunActionCplmnt = False
+                If l_oConstitute.RunPreActionCplmnt(p_strIdBatch, l_strBatchType, l_oRequestData) = True Then m_RunActionCplmnt = False
 
                 l_oRequestData = Nothing
 

@@ -203,12 +203,12 @@ Public Class ImplCONSTITUTE
             dateString = dtSystemDateTime.ToString("{\t\s \'yyyy-MM-dd HH:mm:ss\'}", System.Globalization.DateTimeFormatInfo.InvariantInfo)
             dtSystemDateTime = Nothing
 
-            Dim oRndNumber As Integer
+            Dim intRndNumber As Integer
             ' The random value is below this Random object's hash code. Together with the
             ' timestamp it identifies the row inserted below. Two remises created in the same
             ' second by the same user can only be told apart by this number.
-            oRndNumber = oRandom.Next(oRandom.GetHashCode And Integer.MaxValue)
-            strRandom = oRndNumber.ToString()
+            intRndNumber = oRandom.Next(oRandom.GetHashCode And Integer.MaxValue)
+            strRandom = intRndNumber.ToString()
             oRandom = Nothing
 
             'Insertion de la remise

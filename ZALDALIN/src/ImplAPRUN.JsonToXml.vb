@@ -393,8 +393,8 @@ Public Class ImplAPRUN
 
             Dim iThr As Integer = 10
             Dim iFlags As Integer = 0
-            UpdateWorkType(iFlags, 1, False)
-            UpdateWorkType(iFlags, 3, False)
+            UpdateWorkType(iFlags, WorkType.ERROROUT, False)
+            UpdateWorkType(iFlags, WorkType.TRACE, False)
             Dim iRet As Integer = oFmt.FMTWorkExecute("RALMEDEX", "DTSPAY", "JSONPYSXA_TO_XMLPYDTS", cmd, "", False, iThr, iFlags)
 
             ' A non-zero return fills strError; a zero return leaves it empty.

@@ -248,7 +248,7 @@ Public Class BASE
         End Get
         Set(value As String)
 
-            If ([String].Compare(value.ToString(), "M") = 0 Or [String].Compare(value.ToString(), "A") = 0) Then
+            If (String.Compare(value.ToString(), "M") = 0 Or String.Compare(value.ToString(), "A") = 0) Then
                 m_strTypeImp = value
             Else
                 RaiseComException(" [ 0001 ] This property admit only two values M : Manual Or A : Automatic ")
@@ -406,7 +406,7 @@ Public Class BASE
             strExtraParams = ""
         End If
         If Not strExtraParams = "" Then
-            If [String].Compare(strConnString.Substring(strConnString.Length - 1, 1), ";") = 0 Then
+            If String.Compare(strConnString.Substring(strConnString.Length - 1, 1), ";") = 0 Then
                 strConnString = strConnString + strExtraParams
             Else
                 strConnString = strConnString + ";" + strExtraParams

@@ -30,7 +30,7 @@ Public Class CutOffTime
         ' If the caller passed a Date it is used as is. Any other value is turned into a
         ' string and parsed with the thread locale and '/' as separator. A Nothing argument
         ' throws here, because GetType is called on it.
-        l_OP_DATE = If(p_OP_DATE.[GetType]() Is l_OP_DATE.[GetType](), CDate(p_OP_DATE), MyBase.CStrToDate(CStr(p_OP_DATE), GetThreadLocale(), "/"c))
+        l_OP_DATE = If(p_OP_DATE.GetType() Is l_OP_DATE.GetType(), CDate(p_OP_DATE), MyBase.CStrToDate(CStr(p_OP_DATE), GetThreadLocale(), "/"c))
         CalculCutOffTimeFull = ImpCalculCutOffTimeFull(CInt(p_VIR_TYPE), CInt(p_IDCAT), l_OP_DATE, CStr(p_BANK), CStr(p_BANK_CAL), CStr(p_DEVISE), CStr(p_DEVISE_CAL))
         ' The date is written back through ByRef, so a caller that sent a string gets a Date
         ' after the call.
@@ -40,7 +40,7 @@ Public Class CutOffTime
         Dim l_OP_DATE As Date
         ' This uses the same date handling as CalculCutOffTimeFull, but without the bank and
         ' currency calendars.
-        l_OP_DATE = If(p_OP_DATE.[GetType]() Is l_OP_DATE.[GetType](), CDate(p_OP_DATE), MyBase.CStrToDate(CStr(p_OP_DATE), GetThreadLocale(), "/"c))
+        l_OP_DATE = If(p_OP_DATE.GetType() Is l_OP_DATE.GetType(), CDate(p_OP_DATE), MyBase.CStrToDate(CStr(p_OP_DATE), GetThreadLocale(), "/"c))
         CalculCutOffTime = ImpCalculCutOffTime(CInt(p_VIR_TYPE), CInt(p_IDCAT), l_OP_DATE, CStr(p_BANK), CStr(p_DEVISE))
         p_OP_DATE = l_OP_DATE
     End Function
@@ -55,7 +55,7 @@ Public Class CutOffTime
         Dim l_VAL_DATE As Date
         ' Value dates follow the same rule: a Date is kept, anything else is parsed with the
         ' thread locale.
-        l_VAL_DATE = If(p_VAL_DATE.[GetType]() Is l_VAL_DATE.[GetType](), CDate(p_VAL_DATE), MyBase.CStrToDate(CStr(p_VAL_DATE), GetThreadLocale(), "/"c))
+        l_VAL_DATE = If(p_VAL_DATE.GetType() Is l_VAL_DATE.GetType(), CDate(p_VAL_DATE), MyBase.CStrToDate(CStr(p_VAL_DATE), GetThreadLocale(), "/"c))
         CalculDateValeur = ImpCalculDateValeur(l_VAL_DATE, CInt(p_IDCAT), CStr(p_BANK))
         p_VAL_DATE = l_VAL_DATE
     End Function

@@ -32,7 +32,7 @@ Partial Public Class ImplCONSTITUTE
 
             ' Only the marker skips the update. A blank translation leaves the result empty,
             ' and that is still recorded as 50008 with an empty FILEREFEXT.
-            If [String].Compare(l_strExitPostGenPath, "NO_EXITPOSTGEN_EXIST") <> 0 Then
+            If String.Compare(l_strExitPostGenPath, "NO_EXITPOSTGEN_EXIST") <> 0 Then
                 Dim l_intParamCount As Integer = p_oCmd.Parameters.Count
                 Try
 
@@ -118,7 +118,7 @@ Partial Public Class ImplCONSTITUTE
             'CHECK IF TRANSCODE EXITSPOSTGEN EXIST
             If l_objTranscodage.TableExists("EXITSPOSTGEN") > 0 Then
                 '''''''''''''''Search in EXITSPOSTGEN''''''''''''''
-                If [String].Compare(p_strPayMode, "CENTRAL") = 0 Then
+                If String.Compare(p_strPayMode, "CENTRAL") = 0 Then
                     ' In CENTRAL mode the parties part is "*", so one entry covers every
                     ' entity, e.g. bank BNK and profile PR give "BNK|*|PR".
                     l_strTrscdgEntryVal = p_strBank & "|*|" & p_strProfile
@@ -147,7 +147,7 @@ Partial Public Class ImplCONSTITUTE
                             End If
                             ' Makes sure the install path ends in a backslash, e.g. "C:\App"
                             ' gives "C:\App\Tasks\run.ps1".
-                            If [String].Compare(l_strIFMTRunPath.Substring(l_strIFMTRunPath.Length - 1, 1), "\") <> 0 Then
+                            If String.Compare(l_strIFMTRunPath.Substring(l_strIFMTRunPath.Length - 1, 1), "\") <> 0 Then
                                 l_strIFMTRunPath = l_strIFMTRunPath & "\"
                             End If
                             l_strPSScriptPath = l_strIFMTRunPath & "Tasks\" & l_tabResvalues(0)
@@ -269,7 +269,7 @@ Partial Public Class ImplCONSTITUTE
                     ' This tag marks the rows of this group. It is passed to m_SetStatus and
                     ' then used as the RANDOM filter of the IDREMISE query and in
                     ' m_UpdatePayment, so one value must follow the group through every step.
-                    Dim l_rand As Integer = l_rnd.[Next](l_rnd.GetHashCode() And Integer.MaxValue)
+                    Dim l_rand As Integer = l_rnd.Next(l_rnd.GetHashCode() And Integer.MaxValue)
 
                     l_strRandom = l_rand.ToString()
 
@@ -280,11 +280,11 @@ Partial Public Class ImplCONSTITUTE
 
                     ' Only PAYOR, PAYEE and APPLICANT pick a payer column. Any other mode,
                     ' CENTRAL included, leaves the payer empty.
-                    If [String].Compare(p_strPayMode, "PAYOR") = 0 Then
+                    If String.Compare(p_strPayMode, "PAYOR") = 0 Then
                         l_strPayeur = l_rstVir.Fields("PAYEUR").Value.ToString().Trim()
-                    ElseIf [String].Compare(p_strPayMode, "PAYEE") = 0 Then
+                    ElseIf String.Compare(p_strPayMode, "PAYEE") = 0 Then
                         l_strPayeur = l_rstVir.Fields("PAYE").Value.ToString().Trim()
-                    ElseIf [String].Compare(p_strPayMode, "APPLICANT") = 0 Then
+                    ElseIf String.Compare(p_strPayMode, "APPLICANT") = 0 Then
                         l_strPayeur = l_rstVir.Fields("DONORDRE").Value.ToString().Trim()
                     End If
 
@@ -409,7 +409,7 @@ Partial Public Class ImplCONSTITUTE
 
                         While Not l_rstVirPerReference.EOF
 
-                            l_rand = l_rnd.[Next](l_rnd.GetHashCode() And Integer.MaxValue)
+                            l_rand = l_rnd.Next(l_rnd.GetHashCode() And Integer.MaxValue)
 
                             l_strRandomPerReference = l_rand.ToString()
                             l_strIdRemise = l_rstVirPerReference.Fields("IDREMISE").Value.ToString()
@@ -467,7 +467,7 @@ Partial Public Class ImplCONSTITUTE
                     Try
                         l_strExitPostGenPath = m_RunExitsPostGeneration(l_objExitPostGenData.BankEmet, l_objExitPostGenData.Parties, l_objExitPostGenData.ProfilName, l_objExitPostGenData.IdJob, l_objExitPostGenData.PayMode, l_objExitPostGenData.FinalFileBase64Zip, l_objExitPostGenData.CorrFileID)
 
-                        If [String].Compare(l_strExitPostGenPath, "NO_EXITPOSTGEN_EXIST") <> 0 Then
+                        If String.Compare(l_strExitPostGenPath, "NO_EXITPOSTGEN_EXIST") <> 0 Then
                             Dim l_intParamCount As Integer = l_cmdVir.Parameters.Count
                             Try
                                 l_cmdVir.CommandText = "UPDATE DTSPAYGENFILE SET FILESTATUS = 50008, FILEREFEXT = ? WHERE IDJOB = ? AND IDFIC = ?"

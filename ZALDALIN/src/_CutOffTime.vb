@@ -20,12 +20,12 @@ Imports System.Data.OleDb
     ''' [Object] is the Object type escaped with brackets. Every argument is ByRef, so the
     ''' callee may write back into any of them.
     ''' </summary>
-    <DispId(100)> Function CalculDateExecutionBatch(ByRef p_IDBATCH As [Object]) As Boolean
-    <DispId(101)> Function CalculDateExecutionVir(ByRef p_IDVIR As [Object]) As Boolean
-    <DispId(102)> Function CalculCutOffTimeFull(ByRef p_VIR_TYPE As [Object], ByRef p_IDCAT As [Object], ByRef p_OP_DATE As [Object], ByRef p_BANK As [Object], ByRef p_BANK_CAL As [Object], ByRef p_DEVISE As [Object], ByRef p_DEVISE_CAL As [Object]) As Boolean
-    <DispId(103)> Function CalculCutOffTime(ByRef p_VIR_TYPE As [Object], ByRef p_IDCAT As [Object], ByRef p_OP_DATE As [Object], ByRef p_BANK As [Object], ByRef p_DEVISE As [Object]) As Boolean
-    <DispId(104)> Function CalculDateExecutionVirByWhere(ByRef p_SQLWHERE As [Object]) As Boolean
-    <DispId(105)> Function CalculDateExecutionVirTmpByWhere(ByRef p_SQLWHERE As [Object]) As Boolean
-    <DispId(106)> Function CalculDateValeur(ByRef p_VAL_DATE As [Object], ByRef p_IDCAT As [Object], ByRef p_BANK As [Object]) As Boolean
-    <DispId(107)> Function CalculDateValeurVir(ByRef p_IDVIR As [Object]) As Boolean
+    <DispId(100)> Function CalculDateExecutionBatch(ByRef p_IDBATCH As Object) As Boolean
+    <DispId(101)> Function CalculDateExecutionVir(ByRef p_IDVIR As Object) As Boolean
+    <DispId(102)> Function CalculCutOffTimeFull(ByRef p_VIR_TYPE As Object, ByRef p_IDCAT As Object, ByRef p_OP_DATE As Object, ByRef p_BANK As Object, ByRef p_BANK_CAL As Object, ByRef p_DEVISE As Object, ByRef p_DEVISE_CAL As Object) As Boolean
+    <DispId(103)> Function CalculCutOffTime(ByRef p_VIR_TYPE As Object, ByRef p_IDCAT As Object, ByRef p_OP_DATE As Object, ByRef p_BANK As Object, ByRef p_DEVISE As Object) As Boolean
+    <DispId(104)> Function CalculDateExecutionVirByWhere(ByRef p_SQLWHERE As Object) As Boolean
+    <DispId(105)> Function CalculDateExecutionVirTmpByWhere(ByRef p_SQLWHERE As Object) As Boolean
+    <DispId(106)> Function CalculDateValeur(ByRef p_VAL_DATE As Object, ByRef p_IDCAT As Object, ByRef p_BANK As Object) As Boolean
+    <DispId(107)> Function CalculDateValeurVir(ByRef p_IDVIR As Object) As Boolean
 End Interface

@@ -498,7 +498,7 @@ Partial Public Class ImplIMP
     ''******************************************************************************
     Private Function m_GetNameSpace(ByVal p_strFilePath As String) As String
         '* Fonction qui retourne le nameSpace
-        Dim text As String = ""
+        Dim strNameSpace As String = ""
         Dim strLine As String = ""
         ' At most five lines are read. The loop stops at the first line containing "Document "
         ' after its first character.
@@ -518,7 +518,7 @@ Partial Public Class ImplIMP
                         ' For a line starting with "<ns:Document xmlns:ns=...", this returns
                         ' "ns:", colon included, so callers can put it straight in front of
                         ' element names. An empty result means the elements are unprefixed.
-                        text = strLine.Substring(strLine.LastIndexOf("<", iPos) + 1, iPos - strLine.LastIndexOf("<", iPos))
+                        strNameSpace = strLine.Substring(strLine.LastIndexOf("<", iPos) + 1, iPos - strLine.LastIndexOf("<", iPos))
                     End If
                 Else
                     iLoop += 1
@@ -539,7 +539,7 @@ Partial Public Class ImplIMP
                 hRdrIn = Nothing
             End If
         End Try
-        Return text
+        Return strNameSpace
     End Function
 
     ''******************************************************************************

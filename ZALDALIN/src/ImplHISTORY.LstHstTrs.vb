@@ -57,7 +57,7 @@ Public Class ImplHISTORY
             'On déclare une transaction dautomatisme
             idTran = cn.BeginTrans()
 
-            If String.Compare(CStr(p_strType), "1") = 0 Then
+            If String.Compare(p_strType, "1") = 0 Then
 
                 'Init SqlCount
                 sbCount.Append(" Select count(*) AS NUMELMNT from CAT_TRANS_PAY,CPTE,VIR ")
@@ -75,7 +75,7 @@ Public Class ImplHISTORY
                 sbXml.Append(Entity_Name)
                 sbXml.Append("'")
 
-            ElseIf String.Compare(CStr(p_strType), "2") = 0 Then
+            ElseIf String.Compare(p_strType, "2") = 0 Then
 
                 'Init SqlCount
                 sbCount.Append(" select count(*) AS NUMELMNT from CAT_TRANS_PAY,CPTE,VIR ")
@@ -103,7 +103,7 @@ Public Class ImplHISTORY
                 sbXml.Append(Entity_Name)
                 sbXml.Append("'")
 
-            ElseIf String.Compare(CStr(p_strType), "3") = 0 Then
+            ElseIf String.Compare(p_strType, "3") = 0 Then
 
                 'Init SqlCount
                 sbCount.Append(" select count(*) AS NUMELMNT from CAT_TRANS_PAY,CPTE,VIR ")
@@ -131,7 +131,7 @@ Public Class ImplHISTORY
                 sbXml.Append(Entity_Name)
                 sbXml.Append("'")
 
-            ElseIf String.Compare(CStr(p_strType), "4") = 0 Then
+            ElseIf String.Compare(p_strType, "4") = 0 Then
 
                 'Init SqlCount
                 sbCount.Append(" select count(*) AS NUMELMNT from CAT_TRANS_PAY,CPTE,VIR ")
@@ -159,7 +159,7 @@ Public Class ImplHISTORY
                 sbXml.Append(Entity_Name)
                 sbXml.Append("'")
 
-            ElseIf String.Compare(CStr(p_strType), "5") = 0 Then
+            ElseIf String.Compare(p_strType, "5") = 0 Then
 
                 'Init SqlCount
                 sbCount.Append(" select count(*) AS NUMELMNT from CAT_TRANS_PAY,CPTE,VIR ")
@@ -187,7 +187,7 @@ Public Class ImplHISTORY
                 sbXml.Append(Entity_Name)
                 sbXml.Append("'")
 
-            ElseIf String.Compare(CStr(p_strType), "6") = 0 Then
+            ElseIf String.Compare(p_strType, "6") = 0 Then
 
                 'Init SqlCount
                 sbCount.Append(" select count(*) AS NUMELMNT from CAT_TRANS_PAY,CPTE,VIR ")
@@ -216,7 +216,7 @@ Public Class ImplHISTORY
                 sbXml.Append(Entity_Name)
                 sbXml.Append("'")
 
-            ElseIf String.Compare(CStr(p_strType), "7") = 0 Then
+            ElseIf String.Compare(p_strType, "7") = 0 Then
 
                 'Init SqlCount
                 sbCount.Append(" select count(*) AS NUMELMNT from CAT_TRANS_PAY,CPTE,ORDERPAYDATA VIR ")
@@ -357,7 +357,7 @@ Public Class ImplHISTORY
                     sbPaging.Append("]]></paye>")
 
                     'p_strType = 1 :  hideTrsVir
-                    If String.Compare(CStr(p_strType), "1") = 0 Then
+                    If String.Compare(p_strType, "1") = 0 Then
                         sbPaging.Append("<vpname><![CDATA[")
                         sbPaging.Append(myArray.GetValue(10, i).ToString())
                         sbPaging.Append("]]></vpname>")
@@ -418,16 +418,16 @@ Public Class ImplHISTORY
 
                     End If
 
-                    If (String.Compare(CStr(p_strType), "2") = 0) _
-                            OrElse (String.Compare(CStr(p_strType), "3") = 0) _
-                            OrElse (String.Compare(CStr(p_strType), "4") = 0) Then
+                    If (String.Compare(p_strType, "2") = 0) _
+                            OrElse (String.Compare(p_strType, "3") = 0) _
+                            OrElse (String.Compare(p_strType, "4") = 0) Then
                         sbPaging.Append("<idtrsop>")
                         sbPaging.Append(myArray.GetValue(19, i).ToString())
                         sbPaging.Append("</idtrsop>")
                     End If
 
                     ' Commonpay ( idbatchvircp : champ qui n'est pas nul si opération issue dune import CP)
-                    If String.Compare(CStr(p_strType), "7") = 0 Then
+                    If String.Compare(p_strType, "7") = 0 Then
 
                         sbPaging.Append("<idbatchvircp>")
                         sbPaging.Append(myArray.GetValue(19, i).ToString())
@@ -451,7 +451,7 @@ Public Class ImplHISTORY
                     End If
 
                     ' FS#81852 - recuperer la date de notification debteur dans le showtrfdet
-                    If String.Compare(CStr(p_strType), "6") = 0 Then
+                    If String.Compare(p_strType, "6") = 0 Then
 
                         If myArray.GetValue(19, i) IsNot DBNull.Value Then
                             If GetThreadLocale() = 1033 Then

@@ -101,7 +101,7 @@ Partial Public Class ImplIMP
             m_Sql.Append("SELECT MODREJBENEF from OPT_IMPORT1 where VPNAME = '")
             ' Single quotes are doubled so an entity name containing an apostrophe stays inside
             ' the SQL string literal.
-            m_Sql.Append(Replace(CStr(Me.Entity_Name), "'", "''"))
+            m_Sql.Append(Replace(Me.Entity_Name, "'", "''"))
             m_Sql.Append("'")
             p_oCmd.CommandText = m_Sql.ToString()
             oRs = p_oCmd.Execute(m_Sql.ToString)

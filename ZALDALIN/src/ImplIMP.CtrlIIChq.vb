@@ -854,12 +854,12 @@ Partial Public Class ImplIMP
                 Select Case GetValueProfilEx(Service_Name, Dsn_App, sProfil, "chqinvoicepaidamount", "NO")
                     Case "YES"
                         If GetValueProfilEx(Service_Name, Dsn_App, sProfil, "chqinvoicesign", "NO") = "YES" Then
-                            If CType(dAmountTotal, Decimal) <> CType(AmountToDbl(p_hashVal.Item("AMOUNT").ToString), Decimal) Then
+                            If dAmountTotal <> CType(AmountToDbl(p_hashVal.Item("AMOUNT").ToString), Decimal) Then
                                 m_GenXmlRptRejet(p_i, p_hashVal, "IDS_LE_MONTANT_T", "", p_hwdRjFile, "chq")
                                 p_blnSuccess = False
                                 Exit Sub
                             End If
-                        ElseIf Math.Abs(CType(dAmountTotal, Decimal)) <> Math.Abs(CType(AmountToDbl(p_hashVal.Item("AMOUNT").ToString), Decimal)) Then
+                        ElseIf Math.Abs(dAmountTotal) <> Math.Abs(CType(AmountToDbl(p_hashVal.Item("AMOUNT").ToString), Decimal)) Then
                             m_GenXmlRptRejet(p_i, p_hashVal, "IDS_LE_MONTANT_T", "", p_hwdRjFile, "chq")
                             p_blnSuccess = False
                             Exit Sub

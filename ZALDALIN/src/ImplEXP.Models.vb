@@ -386,7 +386,7 @@ Partial Public Class ImplEXP : Inherits BASE
                 dtCreation = DateTime.Now
                 ' The backslashes make t, s and the quotes literal, so this yields an ODBC
                 ' timestamp escape of the form {ts 'yyyy-MM-dd HH:mm:ss'}, to the second.
-                strDateCreation = CStr(dtCreation.ToString("{\t\s \'yyyy-MM-dd HH:mm:ss\'}"))
+                strDateCreation = dtCreation.ToString("{\t\s \'yyyy-MM-dd HH:mm:ss\'}")
 
                 ' Random.Next with an upper bound gives a value from 0 up to, but not including,
                 ' that bound. It only helps tell apart rows created in the same second.

@@ -314,12 +314,12 @@ Partial Public Class ImplIMP
                 (String.Compare(p_strTypeRef, "PAYEE") = 0 AndAlso String.Compare(p_strVirType, "vts") <> 0 AndAlso String.Compare(p_strVirType, "prelev") <> 0) OrElse
                 (String.Compare(p_strTypeRef, "PAYOR") = 0 AndAlso String.Compare(p_strVirType, "prelev") = 0) Then
 
-                Dim l_blnExist As Boolean = False
-                Dim l_blnAS_TRANSITION_Found As Integer = 0
-                Dim l_AS_TRANSITION As Integer = 0
-                Dim l_blnNON_CONTROLE_Found As Integer = 0
-                Dim l_NON_CONTROLE As Integer = 0
-                Dim l_IS_CP As Integer = 0
+                Dim l_blnSuccess As Boolean = False
+                Dim l_iMode As Integer = 0
+                Dim l_iNbOfCrea As Integer = 0
+                Dim l_iNbOfRej As Integer = 0
+                Dim l_iNbOfMod As Integer = 0
+                Dim l_iIbanMod As Integer = 0
                 Dim sw As StreamWriter
 
                 If String.Compare(p_strTypeRef, "BENEFICIARY") = 0 AndAlso String.Compare(p_strVirType, "vts") <> 0 Then
@@ -335,7 +335,7 @@ Partial Public Class ImplIMP
                     If (CInt(l_oRs.Fields("CNT").Value) <= 0) Then
                         'Enregistrer le ou les bénéficiaires en toute transitivité
                         sw = Nothing
-                        RecordBenef(p_oCmd, sw, l_blnExist, 0, 0, p_oHashValue, p_oHashType, l_blnAS_TRANSITION_Found, l_AS_TRANSITION, l_blnNON_CONTROLE_Found, l_NON_CONTROLE, l_IS_CP)
+                        RecordBenef(p_oCmd, sw, l_blnSuccess, 0, 0, p_oHashValue, p_oHashType, l_iMode, l_iNbOfCrea, l_iNbOfRej, l_iNbOfMod, l_iIbanMod)
                     End If
                     l_oRs.Close()
                     l_oRs = Nothing
@@ -432,7 +432,7 @@ Partial Public Class ImplIMP
                     End If
 
                     sw = Nothing
-                    RecordBenef(p_oCmd, sw, l_blnExist, 0, 0, p_oHashValue, p_oHashType, l_blnAS_TRANSITION_Found, l_AS_TRANSITION, l_blnNON_CONTROLE_Found, l_NON_CONTROLE, l_IS_CP)
+                    RecordBenef(p_oCmd, sw, l_blnSuccess, 0, 0, p_oHashValue, p_oHashType, l_iMode, l_iNbOfCrea, l_iNbOfRej, l_iNbOfMod, l_iIbanMod)
                 End If
 
             ElseIf String.Compare(p_strTypeRef, "SUFFIXPAYOR") = 0 OrElse String.Compare(p_strTypeRef, "SUFFIXORDERING") = 0 Then

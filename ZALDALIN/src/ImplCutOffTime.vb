@@ -1272,7 +1272,7 @@ Partial Public Class ImplCutOffTime
         Try
             _DoCalculDateValeur = False
             Dim iStepDir As Integer = 1
-            Dim bAdjust As Integer = 3
+            Dim iAdjust As Integer = 3
             Dim iNbDays As Integer = 0
 
             ' Contrôle des date instruction et date valeur
@@ -1282,12 +1282,12 @@ Partial Public Class ImplCutOffTime
                     iStepDir = -1
                 End If
                 If p_CatCondition.m_iType = 0 Then
-                    bAdjust = 0
+                    iAdjust = 0
                 ElseIf p_CatCondition.m_iType = 1 Then
-                    bAdjust = 3
+                    iAdjust = 3
                 End If
                 iNbDays = p_CatCondition.m_iNbDays
-                p_CalBank.CheckDate(p_VAL_DATE, iNbDays, iStepDir, bAdjust)
+                p_CalBank.CheckDate(p_VAL_DATE, iNbDays, iStepDir, iAdjust)
                 _DoCalculDateValeur = True
             End If
 

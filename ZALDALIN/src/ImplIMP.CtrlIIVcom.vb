@@ -23,7 +23,7 @@ Partial Public Class ImplIMP
 		Dim sqlQuery As New StringBuilder("", 4096)
 		Dim sqlField As New StringBuilder("", 4096)
 		Dim sqlData As New StringBuilder("", 4096)
-		Dim strVirType As String = ""
+		Dim strVal As String = ""
 		Dim oRs As ADODB.Recordset = Nothing
 		Dim intmajautbenef As Integer
 		Dim blnKO As Boolean = False
@@ -61,13 +61,13 @@ Partial Public Class ImplIMP
 		Try
 
 			'CAT_TRANS
-			strVirType = p_hashVal.Item("VIR_TYPE").ToString()
-			If String.IsNullOrEmpty(strVirType) = True Then
+			strVal = p_hashVal.Item("VIR_TYPE").ToString()
+			If String.IsNullOrEmpty(strVal) = True Then
 				m_GenXmlRptRejet(p_i, p_hashVal, "IDS_TYPE_DE_TRANSA", "", p_hwdRjFile, "vcom")
 				p_blnSuccess = False
 				Exit Sub
 			End If
-			If String.Compare(strVirType, "4") <> 0 Then
+			If String.Compare(strVal, "4") <> 0 Then
 				m_GenXmlRptRejet(p_i, p_hashVal, "IDS_TYPE_DE_TRANSAC", "", p_hwdRjFile, "vcom")
 				p_blnSuccess = False
 				Exit Sub
@@ -109,11 +109,11 @@ Partial Public Class ImplIMP
 			' ---------------------------------------------------------------------------------
 			' Controles table ENTITE colonne VPNAME : Banque emetteur virement
 			' ---------------------------------------------------------------------------------
-			strVirType = p_hashVal.Item("BANKEMET").ToString()
-			If String.IsNullOrEmpty(strVirType) = False Then
+			strVal = p_hashVal.Item("BANKEMET").ToString()
+			If String.IsNullOrEmpty(strVal) = False Then
 				' Check ENTITE
 				sqlQuery.Append("SELECT VPNAME from ENTITE where VPNAME = '")
-				sqlQuery.Append(strVirType.Trim().Replace("'", "''"))
+				sqlQuery.Append(strVal.Trim().Replace("'", "''"))
 				sqlQuery.Append("' and TYPE_PARTENAIRE = 1")
 				Try
 					p_oCmd.CommandText = sqlQuery.ToString()
@@ -138,11 +138,11 @@ Partial Public Class ImplIMP
 				Exit Sub
 			End If
 
-			strVirType = p_hashVal.Item("DONORDRE").ToString()
-			If String.IsNullOrEmpty(strVirType) = False Then
+			strVal = p_hashVal.Item("DONORDRE").ToString()
+			If String.IsNullOrEmpty(strVal) = False Then
 				'Check SIGN_ENT
 				sqlQuery.Append("SELECT NONRESIDENT from SIGN_ENT where VPNAME = '")
-				sqlQuery.Append(strVirType.Trim().Replace("'", "''"))
+				sqlQuery.Append(strVal.Trim().Replace("'", "''"))
 				sqlQuery.Append("'")
 				Try
 					p_oCmd.CommandText = sqlQuery.ToString()
@@ -245,11 +245,11 @@ Partial Public Class ImplIMP
 			' Controles table BENEF : PAYE
 			' ---------------------------------------------------------------------------------
 			If intmajautbenef = 0 Then
-				strVirType = p_hashVal.Item("PAYE").ToString()
-				If String.IsNullOrEmpty(strVirType) = False Then
+				strVal = p_hashVal.Item("PAYE").ToString()
+				If String.IsNullOrEmpty(strVal) = False Then
 					' Check BENEF
 					sqlQuery.Append("SELECT BENEF_NON_RESIDENT,BENEF_BANK_COUNTRY from BENEF where BENEF_NAME = '")
-					sqlQuery.Append(strVirType.Replace("'", "''").Trim())
+					sqlQuery.Append(strVal.Replace("'", "''").Trim())
 					sqlQuery.Append("' and VPNAME = '")
 					sqlQuery.Append(Entity_Name)
 					sqlQuery.Append("'")
@@ -289,9 +289,9 @@ Partial Public Class ImplIMP
 							Exit Sub
 						End Try
 						If oRs.EOF = True Then
-							strVirType = ""
+							strVal = ""
 						Else
-							strVirType = oRs.Fields.Item("BENEF_RIB").Value.ToString()
+							strVal = oRs.Fields.Item("BENEF_RIB").Value.ToString()
 
 							If String.Compare(GetValueProfilEx(Service_Name, Dsn_App, strProfil, "VcPAYMULmode", ""), "SEPA") = 0 Then
 								If IsCountryInSEPAZone(oRs.Fields.Item("BENEF_BANK_COUNTRY").Value.ToString()) = False Then
@@ -328,13 +328,13 @@ Partial Public Class ImplIMP
 						End If
 						oRs.Close()
 						oRs = Nothing
-						If String.IsNullOrEmpty(strVirType) = True Then
+						If String.IsNullOrEmpty(strVal) = True Then
 							m_GenXmlRptRejet(p_i, p_hashVal, "IDS_IDENTIFIANT_BA", "", p_hwdRjFile, "vcom")
 							p_blnSuccess = False
 							Exit Sub
 						End If
 						sqlQuery.Append("SELECT BENEF_NAME from BENEF where BENEF_RIB=N'")
-						sqlQuery.Append(strVirType.Replace("'", "''"))
+						sqlQuery.Append(strVal.Replace("'", "''"))
 						sqlQuery.Append("' and BENEF_NAME = '")
 						sqlQuery.Append(p_hashVal.Item("PAYE").ToString().Replace("'", "''").Trim())
 						sqlQuery.Append("' and VPNAME = '")
@@ -374,9 +374,9 @@ Partial Public Class ImplIMP
 							Exit Sub
 						End Try
 						If oRs.EOF = True Then
-							strVirType = ""
+							strVal = ""
 						Else
-							strVirType = oRs.Fields.Item("BENEF_RIB").Value.ToString()
+							strVal = oRs.Fields.Item("BENEF_RIB").Value.ToString()
 
 							If String.Compare(GetValueProfilEx(Service_Name, Dsn_App, strProfil, "VcPAYMULmode", ""), "SEPA") = 0 Then
 								If IsCountryInSEPAZone(oRs.Fields.Item("BENEF_BANK_COUNTRY").Value.ToString()) = False Then
@@ -413,7 +413,7 @@ Partial Public Class ImplIMP
 						End If
 						oRs.Close()
 						oRs = Nothing
-						If String.IsNullOrEmpty(strVirType) = True Then
+						If String.IsNullOrEmpty(strVal) = True Then
 							m_GenXmlRptRejet(p_i, p_hashVal, "IDS_IDENTIFIANT_BA", "", p_hwdRjFile, "vcom")
 							p_blnSuccess = False
 							Exit Sub
@@ -474,11 +474,11 @@ Partial Public Class ImplIMP
 			End If
 
 			'Controles table GRP_BENEF
-			strVirType = p_hashVal.Item("PAYEE_GROUP").ToString()
+			strVal = p_hashVal.Item("PAYEE_GROUP").ToString()
 			'Check GRP_BENEF
-			If String.IsNullOrEmpty(strVirType) = False Then
+			If String.IsNullOrEmpty(strVal) = False Then
 				sqlQuery.Append("SELECT IDGRP from GRP_BENEF where LIBELLE =N'")
-				sqlQuery.Append(strVirType.Replace("'", "''").Trim())
+				sqlQuery.Append(strVal.Replace("'", "''").Trim())
 				sqlQuery.Append("' and VPNAME='")
 				sqlQuery.Append(Entity_Name)
 				sqlQuery.Append("' and IDGRP not in (select IDGRP from AUTOACCBENE where VUNAME='")
@@ -522,11 +522,11 @@ Partial Public Class ImplIMP
 			' ---------------------------------------------------------------------------------
 			If String.Compare(GetValueProfilEx(Service_Name, Dsn_App,  _
 								strProfil, "vconbehalfof", "NO"), "YES") = 0 Then
-				strVirType = p_hashVal.Item("PAYEUR").ToString()
-				If String.IsNullOrEmpty(strVirType) = False Then
+				strVal = p_hashVal.Item("PAYEUR").ToString()
+				If String.IsNullOrEmpty(strVal) = False Then
 					'Check SIGN_ENT
 					sqlQuery.Append("SELECT NONRESIDENT from SIGN_ENT where VPNAME = '")
-					sqlQuery.Append(strVirType.Trim().Replace("'", "''"))
+					sqlQuery.Append(strVal.Trim().Replace("'", "''"))
 					sqlQuery.Append("'")
 					Try
 						p_oCmd.CommandText = sqlQuery.ToString()
@@ -684,14 +684,14 @@ Partial Public Class ImplIMP
 			' ---------------------------------------------------------------------------------
 			' Controle du champs USER_REFERENCE
 			' ---------------------------------------------------------------------------------
-			strVirType = p_hashVal.Item("USER_REFERENCE").ToString()
+			strVal = p_hashVal.Item("USER_REFERENCE").ToString()
 			intCptCalc = GetValueProfilEx(Service_Name, Dsn_App, strProfil, "vcuserreference", 128)
-			If intCptCalc > 0 And String.IsNullOrEmpty(strVirType) = True Then
+			If intCptCalc > 0 And String.IsNullOrEmpty(strVal) = True Then
 				m_GenXmlRptRejet(p_i, p_hashVal, "IDS_USERREFERENCE_N", "", p_hwdRjFile, "vcom")
 				p_blnSuccess = False
 				Exit Sub
 			Else
-				If strVirType.Length > intCptCalc Then
+				If strVal.Length > intCptCalc Then
 					m_GenXmlRptRejet(p_i, p_hashVal, "IDS_LONGUEUR_RE", intCptCalc.ToString(), p_hwdRjFile, "vcom")
 					p_blnSuccess = False
 					Exit Sub
@@ -701,15 +701,15 @@ Partial Public Class ImplIMP
 			' ---------------------------------------------------------------------------------
 			' Controle du champs REFERENCE
 			' ---------------------------------------------------------------------------------
-			strVirType = p_hashVal.Item("REFERENCE").ToString()
+			strVal = p_hashVal.Item("REFERENCE").ToString()
 
 			intCptCalc = GetValueProfilEx(Service_Name, Dsn_App, strProfil, "vcreference", 16)
-			If intCptCalc > 0 And String.IsNullOrEmpty(strVirType) = True Then
+			If intCptCalc > 0 And String.IsNullOrEmpty(strVal) = True Then
 				m_GenXmlRptRejet(p_i, p_hashVal, "IDS_REFERENCE_N", "", p_hwdRjFile, "vcom")
 				p_blnSuccess = False
 				Exit Sub
 			Else
-				If strVirType.Length > intCptCalc Then
+				If strVal.Length > intCptCalc Then
 					m_GenXmlRptRejet(p_i, p_hashVal, "IDS_LONGUEUR_RE", intCptCalc.ToString(), p_hwdRjFile, "vcom")
 					p_blnSuccess = False
 					Exit Sub
@@ -719,27 +719,27 @@ Partial Public Class ImplIMP
 			' ---------------------------------------------------------------------------------
 			' Controle du champs AMOUNT : montant du virement
 			' ---------------------------------------------------------------------------------
-			strVirType = p_hashVal.Item("AMOUNT").ToString()
+			strVal = p_hashVal.Item("AMOUNT").ToString()
 			intCptCalc = GetValueProfilEx(Service_Name, Dsn_App, strProfil, "vcamount", 0)
-			If String.IsNullOrEmpty(strVirType) = True Then
+			If String.IsNullOrEmpty(strVal) = True Then
 				m_GenXmlRptRejet(p_i, p_hashVal, "IDS_MONTANT_DE_", "", p_hwdRjFile, "vcom")
 				p_blnSuccess = False
 				Exit Sub
 			End If
 			'RQ-00000-4344
 			Try
-				strVirType = CDbl(strVirType).ToString()
+				strVal = CDbl(strVal).ToString()
 			Catch Exp As InvalidCastException
 				m_GenXmlRptRejet(p_i, p_hashVal, "IDS_MONTANT_DE_T", "", p_hwdRjFile, "vcom")
 				p_blnSuccess = False
 				Exit Sub
 			End Try
-			If strVirType.Length > intCptCalc Then
+			If strVal.Length > intCptCalc Then
 				m_GenXmlRptRejet(p_i, p_hashVal, "IDS_LONGUEUR_MO", intCptCalc.ToString(), p_hwdRjFile, "vcom")
 				p_blnSuccess = False
 				Exit Sub
 			End If
-			If IsValidAmount(strVirType) = False Then
+			If IsValidAmount(strVal) = False Then
 				m_GenXmlRptRejet(p_i, p_hashVal, "IDS_MONTANT_DE_T", "", p_hwdRjFile, "vcom")
 				p_blnSuccess = False
 				Exit Sub
@@ -748,20 +748,20 @@ Partial Public Class ImplIMP
 			' ---------------------------------------------------------------------------------
 			' Controle du champs CURRENCY_AMOUNT : code devise
 			' ---------------------------------------------------------------------------------
-			strVirType = p_hashVal.Item("CURRENCY_AMOUNT").ToString()
-			If String.IsNullOrEmpty(strVirType) = True Then
+			strVal = p_hashVal.Item("CURRENCY_AMOUNT").ToString()
+			If String.IsNullOrEmpty(strVal) = True Then
 				m_GenXmlRptRejet(p_i, p_hashVal, "IDS_DEVISE_NON_", "", p_hwdRjFile, "vcom")
 				p_blnSuccess = False
 				Exit Sub
 			Else
 				' Check CURRENCY_AMOUNT
-				If IsCurrencyCode(strVirType) = False Then
+				If IsCurrencyCode(strVal) = False Then
 					m_GenXmlRptRejet(p_i, p_hashVal, "IDS_CODE_DEVISE_", "", p_hwdRjFile, "vcom")
 					p_blnSuccess = False
 					Exit Sub
 				Else
 					If String.Compare(GetValueProfilEx(Service_Name, Dsn_App, strProfil, "VcPAYMULmode", ""), "SEPA") = 0 Then
-						If String.Compare(strVirType, "EUR") <> 0 Then
+						If String.Compare(strVal, "EUR") <> 0 Then
 							m_GenXmlRptRejet(p_i, p_hashVal, "IDS_CURRENCY_AMOUNT_SEPA", "", p_hwdRjFile, "vcom")
 							p_blnSuccess = False
 							Exit Sub
@@ -773,13 +773,13 @@ Partial Public Class ImplIMP
 			' ---------------------------------------------------------------------------------
 			' Controle du champs OP_DATE : date execution souhaitee
 			' ---------------------------------------------------------------------------------
-			strVirType = p_hashVal.Item("OP_DATE").ToString()
-			If String.IsNullOrEmpty(strVirType) = True Then
+			strVal = p_hashVal.Item("OP_DATE").ToString()
+			If String.IsNullOrEmpty(strVal) = True Then
 				m_GenXmlRptRejet(p_i, p_hashVal, "IDS_DATE_DEXECUTION", "", p_hwdRjFile, "vcom")
 				p_blnSuccess = False
 				Exit Sub
 			Else
-				If IsValidDate(strVirType) = False Then
+				If IsValidDate(strVal) = False Then
 					m_GenXmlRptRejet(p_i, p_hashVal, "IDS_FORMAT_DATE", "", p_hwdRjFile, "vcom")
 					p_blnSuccess = False
 					Exit Sub
@@ -789,9 +789,9 @@ Partial Public Class ImplIMP
 			' ---------------------------------------------------------------------------------
 			' Controle du champs VAL_DATE : date de valeur
 			' ---------------------------------------------------------------------------------
-			strVirType = p_hashVal.Item("VAL_DATE").ToString()
+			strVal = p_hashVal.Item("VAL_DATE").ToString()
 			' La date de valeur peut etre Null
-			If IsValidDate(strVirType) = False Then
+			If IsValidDate(strVal) = False Then
 				m_GenXmlRptRejet(p_i, p_hashVal, "IDS_FORMAT_VALDATE", "", p_hwdRjFile, "vcom")
 				p_blnSuccess = False
 				Exit Sub
@@ -800,17 +800,17 @@ Partial Public Class ImplIMP
 			' ---------------------------------------------------------------------------------
 			' Controle du champs IMP_FRAIS : imputation des frais
 			' ---------------------------------------------------------------------------------
-			strVirType = p_hashVal.Item("IMP_FRAIS").ToString()
+			strVal = p_hashVal.Item("IMP_FRAIS").ToString()
 			Select Case GetValueProfilEx(Service_Name, Dsn_App, strProfil, "vcfees", "NO")
 				Case "YES"
 					' Obligatoire
-					If String.IsNullOrEmpty(strVirType) = True Then
+					If String.IsNullOrEmpty(strVal) = True Then
 						m_GenXmlRptRejet(p_i, p_hashVal, "IDS_IMPUTATION_DE", "", p_hwdRjFile, "vcom")
 						p_blnSuccess = False
 						Exit Sub
 					Else
 						' Check IMP_FRAIS
-						Select Case strVirType
+						Select Case strVal
 							Case "1"
 								If String.Compare(GetValueProfilEx(Service_Name, Dsn_App,  _
 												strProfil, "vcfeespayor", "NO"), "NO") = 0 Then
@@ -841,7 +841,7 @@ Partial Public Class ImplIMP
 					End If
 
 				Case Else
-					If String.IsNullOrEmpty(strVirType) = False Then
+					If String.IsNullOrEmpty(strVal) = False Then
 						m_GenXmlRptRejet(p_i, p_hashVal, "IDS_IMPUTATION_DES_", "", p_hwdRjFile, "vcom")
 						p_blnSuccess = False
 						Exit Sub
@@ -852,10 +852,10 @@ Partial Public Class ImplIMP
 			' ---------------------------------------------------------------------------------
 			' Controle du champs FRAIS_ACCOUNT : compte spec. pour debiter frais virement
 			' ---------------------------------------------------------------------------------
-			strVirType = p_hashVal.Item("FRAIS_ACCOUNT").ToString()
+			strVal = p_hashVal.Item("FRAIS_ACCOUNT").ToString()
 			Select Case p_hashVal.Item("IMP_FRAIS").ToString()
 				Case "1", "3"
-					If String.IsNullOrEmpty(strVirType) = True Then
+					If String.IsNullOrEmpty(strVal) = True Then
 						' Valeur par defaut : compte a debiter du virement
 						p_hashVal.Item("FRAIS_ACCOUNT") = p_hashVal.Item("ACCT_FROM").ToString()
 					Else
@@ -863,7 +863,7 @@ Partial Public Class ImplIMP
 						sqlQuery.Append("SELECT COMPTE from CPTE where VPNAME = '")
 						sqlQuery.Append(p_hashVal.Item("PAYEUR").ToString().Replace("'", "''"))
 						sqlQuery.Append("' and COMPTE=N'")
-						sqlQuery.Append(strVirType.Replace("'", "''"))
+						sqlQuery.Append(strVal.Replace("'", "''"))
 						sqlQuery.Append("'")
 						Try
 							p_oCmd.CommandText = sqlQuery.ToString()
@@ -897,13 +897,13 @@ Partial Public Class ImplIMP
 			' ---------------------------------------------------------------------------------
 			Select Case GetValueProfilEx(Service_Name, Dsn_App, strProfil, "vcpaymentmode", "NO")
 				Case "YES"			    ' Obligatoire
-					strVirType = p_hashVal.Item("REG_MODE").ToString()
-					If String.IsNullOrEmpty(strVirType) = True Then
+					strVal = p_hashVal.Item("REG_MODE").ToString()
+					If String.IsNullOrEmpty(strVal) = True Then
 						m_GenXmlRptRejet(p_i, p_hashVal, "IDS_MODE_DE_REGL", "", p_hwdRjFile, "vcom")
 						p_blnSuccess = False
 						Exit Sub
 					Else
-						Select Case strVirType
+						Select Case strVal
 							Case "1"
 								If String.Compare(GetValueProfilEx(Service_Name, Dsn_App,  _
 												strProfil, "vcpaymentmodest", "NO"), "NO") = 0 Then
@@ -931,10 +931,10 @@ Partial Public Class ImplIMP
 			' ---------------------------------------------------------------------------------
 			' Controle du champs BENEF_LETCHQ :
 			' ---------------------------------------------------------------------------------
-			strVirType = p_hashVal.Item("BENEF_LETCHQ").ToString()
+			strVal = p_hashVal.Item("BENEF_LETCHQ").ToString()
 			intCptCalc = GetValueProfilEx(Service_Name, Dsn_App, strProfil, "vcbenefletchq", 0)
-			If String.IsNullOrEmpty(strVirType) = False Then
-				If strVirType.Length > intCptCalc Then
+			If String.IsNullOrEmpty(strVal) = False Then
+				If strVal.Length > intCptCalc Then
 					m_GenXmlRptRejet(p_i, p_hashVal, "IDS_LONGUEUR_DU", intCptCalc.ToString(), p_hwdRjFile, "vcom")
 					p_blnSuccess = False
 					Exit Sub
@@ -952,18 +952,18 @@ Partial Public Class ImplIMP
 			' ---------------------------------------------------------------------------------
 			' Controle du champs NBR_FACTURE : nombre de factures (occurrences)
 			' ---------------------------------------------------------------------------------
-			strVirType = p_hashVal.Item("NBR_FACTURE").ToString()
-			If String.IsNullOrEmpty(strVirType) = True Then
+			strVal = p_hashVal.Item("NBR_FACTURE").ToString()
+			If String.IsNullOrEmpty(strVal) = True Then
 				m_GenXmlRptRejet(p_i, p_hashVal, "IDS_NOMBRE_DE_FAC", "", p_hwdRjFile, "vcom")
 				p_blnSuccess = False
 				Exit Sub
 			Else
-				If IsValidNumber(strVirType) = False Then
+				If IsValidNumber(strVal) = False Then
 					m_GenXmlRptRejet(p_i, p_hashVal, "IDS_NOMBRE_DE_FACT", "", p_hwdRjFile, "vcom")
 					p_blnSuccess = False
 					Exit Sub
 				Else
-					If CInt(strVirType) <> intCptCalc2 Then
+					If CInt(strVal) <> intCptCalc2 Then
 						m_GenXmlRptRejet(p_i, p_hashVal, "IDS_NOMBRE_DE_FACTU", "", p_hwdRjFile, "vcom")
 						p_blnSuccess = False
 						Exit Sub
@@ -977,18 +977,18 @@ Partial Public Class ImplIMP
 			Select Case GetValueProfilEx(Service_Name, Dsn_App, strProfil, "vcecoreason", "NO")
 				Case "YES"			    ' Obligatoire
 					If CInt(strNonResidentDonOrdre) <> CInt(strNonResidentBenef) Then
-						strVirType = p_hashVal.Item("ECO_MOTIF").ToString()
-						If (String.IsNullOrEmpty(strVirType) = False) Then
+						strVal = p_hashVal.Item("ECO_MOTIF").ToString()
+						If (String.IsNullOrEmpty(strVal) = False) Then
 							If String.Compare(strCountryEmetteur, "ES") = 0 AndAlso
 							   String.Compare(GetValueProfilEx(Service_Name, Dsn_App, strProfil, "VcPAYMULmode", ""), "SEPA") <> 0 Then
-								If IsEcomotifES(strVirType, GetValueProfilEx(Service_Name, Dsn_App,  _
+								If IsEcomotifES(strVal, GetValueProfilEx(Service_Name, Dsn_App,  _
 											strProfil, "vcopenecoreason", "NO")) = False Then
 									m_GenXmlRptRejet(p_i, p_hashVal, "IDS_MOTIF_ECONOM", "", p_hwdRjFile, "vcom")
 									p_blnSuccess = False
 									Exit Sub
 								End If
 							Else
-								If IsEcomotif(strVirType, GetValueProfilEx(Service_Name, Dsn_App,  _
+								If IsEcomotif(strVal, GetValueProfilEx(Service_Name, Dsn_App,  _
 											strProfil, "vcopenecoreason", "NO")) = False Then
 									m_GenXmlRptRejet(p_i, p_hashVal, "IDS_MOTIF_ECONOM", "", p_hwdRjFile, "vcom")
 									p_blnSuccess = False
@@ -1016,11 +1016,11 @@ Partial Public Class ImplIMP
 			' ---------------------------------------------------------------------------------
 			Select Case GetValueProfilEx(Service_Name, Dsn_App, strProfil, "vccountrycode", "NO")
 				Case "YES"			    ' Obligatoire
-					strVirType = p_hashVal.Item("COUNTRY").ToString()
-					If String.IsNullOrEmpty(strVirType) = False Then
+					strVal = p_hashVal.Item("COUNTRY").ToString()
+					If String.IsNullOrEmpty(strVal) = False Then
 						' Controle uniquement si le paiement est international
 						If CInt(strNonResidentDonOrdre) <> CInt(strNonResidentBenef) Then
-							If IsCountryCode(strVirType) = False Then
+							If IsCountryCode(strVal) = False Then
 								m_GenXmlRptRejet(p_i, p_hashVal, "IDS_PAYS_DECLAR", "", p_hwdRjFile, "vcom")
 								p_blnSuccess = False
 								Exit Sub
@@ -1110,9 +1110,9 @@ Partial Public Class ImplIMP
 			If String.Compare(p_hashVal.Item("ACTION_PAIEMENT").ToString(), "1") = 0 Then
 				' Indice VCC
 				intCptCalc = GetValueProfilEx(Service_Name, Dsn_App, strProfil, "vcindex", 0)
-				strVirType = p_hashVal.Item("INDEX_VCC").ToString()
-				If String.IsNullOrEmpty(strVirType) = False Then
-					If strVirType.Length > intCptCalc Then
+				strVal = p_hashVal.Item("INDEX_VCC").ToString()
+				If String.IsNullOrEmpty(strVal) = False Then
+					If strVal.Length > intCptCalc Then
 						m_GenXmlRptRejet(p_i, p_hashVal, "IDS_LONGUEUR_IND", intCptCalc.ToString, p_hwdRjFile, "vcom")
 						p_blnSuccess = False
 						Exit Sub
@@ -1120,10 +1120,10 @@ Partial Public Class ImplIMP
 				End If
 
 				' MARGE
-				strVirType = p_hashVal.Item("MARGE").ToString()
+				strVal = p_hashVal.Item("MARGE").ToString()
 				intCptCalc = GetValueProfilEx(Service_Name, Dsn_App, strProfil, "vcmarge", 0)
-				If String.IsNullOrEmpty(strVirType) = False Then
-					If strVirType.Length > intCptCalc Then
+				If String.IsNullOrEmpty(strVal) = False Then
+					If strVal.Length > intCptCalc Then
 						m_GenXmlRptRejet(p_i, p_hashVal, "IDS_LONGUEUR_MA", intCptCalc.ToString, p_hwdRjFile, "vcom")
 						p_blnSuccess = False
 						Exit Sub
@@ -1133,10 +1133,10 @@ Partial Public Class ImplIMP
 				End If
 
 				' TEXTE LIBRE
-				strVirType = p_hashVal.Item("TEXTELIBRE").ToString()
+				strVal = p_hashVal.Item("TEXTELIBRE").ToString()
 				intCptCalc = GetValueProfilEx(Service_Name, Dsn_App, strProfil, "vcfreetext", 0)
-				If String.IsNullOrEmpty(strVirType) = False Then
-					If strVirType.Length > intCptCalc Then
+				If String.IsNullOrEmpty(strVal) = False Then
+					If strVal.Length > intCptCalc Then
 						m_GenXmlRptRejet(p_i, p_hashVal, "IDS_LONGUEUR_TEX", intCptCalc.ToString, p_hwdRjFile, "vcom")
 						p_blnSuccess = False
 						Exit Sub
@@ -1164,7 +1164,7 @@ Partial Public Class ImplIMP
 					String.Compare(ikey.Key.ToString(), "LIB_REMISE") <> 0 AndAlso _
 					String.Compare(ikey.Key.ToString(), "BENEF_LABEL") <> 0 _
 					Then
-					strVirType = ""
+					strVal = ""
 					If sqlField.Length = 0 Then
 						sqlField.Append(ikey.Key.ToString())
 					Else
@@ -1172,18 +1172,18 @@ Partial Public Class ImplIMP
 						sqlField.Append(ikey.Key.ToString())
 					End If
 					If String.Compare(ikey.Key.ToString(), "REC_DATE") = 0 Then
-						strVirType = "{fn now()}"
+						strVal = "{fn now()}"
 					ElseIf String.Compare(ikey.Key.ToString(), "DATE_TIME_CREAT") = 0 Then
-						strVirType = ikey.Value.ToString()
+						strVal = ikey.Value.ToString()
 					Else
-						strVirType = ikey.Value.ToString()
-						FormatValue(strVirType, p_hashType.Item(ikey.Key.ToString()).ToString())
+						strVal = ikey.Value.ToString()
+						FormatValue(strVal, p_hashType.Item(ikey.Key.ToString()).ToString())
 					End If
 					If sqlData.Length = 0 Then
-						sqlData.Append(strVirType.ToString())
+						sqlData.Append(strVal.ToString())
 					Else
 						sqlData.Append(",")
-						sqlData.Append(strVirType.ToString())
+						sqlData.Append(strVal.ToString())
 					End If
 				End If
 			End While
@@ -1270,18 +1270,18 @@ Partial Public Class ImplIMP
 					End If
 				End If
 
-				strVirType = oRs.Fields.Item("TYPE_XML").Value.ToString()
+				strVal = oRs.Fields.Item("TYPE_XML").Value.ToString()
 				If GetValueProfilEx(Service_Name, Dsn_App, strProfil, "vcinvoicexmltype", "NO") = "YES" Then
-					If String.IsNullOrEmpty(strVirType) = True Then
+					If String.IsNullOrEmpty(strVal) = True Then
 						m_GenXmlRptRejet(p_i, p_hashVal, "IDS_XMLTYPE", "", p_hwdRjFile, "vcom")
 						p_blnSuccess = False
 						Exit Sub
 					Else
-						Select Case strVirType
+						Select Case strVal
 							Case "CINV", "CNFA", "CREN", "DEBN", "DNFA", "HIRI", "MSIN", "SBIN"
 								' Ok
 							Case Else
-								m_GenXmlRptRejet(p_i, p_hashVal, "IDS_XMLTYPE_INVALID", strVirType, p_hwdRjFile, "vcom")
+								m_GenXmlRptRejet(p_i, p_hashVal, "IDS_XMLTYPE_INVALID", strVal, p_hwdRjFile, "vcom")
 								p_blnSuccess = False
 								Exit Sub
 						End Select
@@ -1289,9 +1289,9 @@ Partial Public Class ImplIMP
 				End If
 
 				intCptCalc = GetValueProfilEx(Service_Name, Dsn_App, strProfil, "vcinvoiceaddinfo", 0)
-				strVirType = oRs.Fields.Item("ADD_INFO").Value.ToString()
-				If String.IsNullOrEmpty(strVirType) = False Then
-					If strVirType.Length > intCptCalc Then
+				strVal = oRs.Fields.Item("ADD_INFO").Value.ToString()
+				If String.IsNullOrEmpty(strVal) = False Then
+					If strVal.Length > intCptCalc Then
 						m_GenXmlRptRejet(p_i, p_hashVal, "IDS_LONGUEUR_ADDINFO", intCptCalc.ToString, p_hwdRjFile, "vcom")
 						p_blnSuccess = False
 						Exit Sub
@@ -1300,9 +1300,9 @@ Partial Public Class ImplIMP
 
 				' --- Libelle facture
 				intCptCalc = GetValueProfilEx(Service_Name, Dsn_App, strProfil, "vcinvoicelabel", 15)
-				strVirType = oRs.Fields.Item("LIBELLE").Value.ToString()
-				If String.IsNullOrEmpty(strVirType) = False Then
-					If strVirType.Length > intCptCalc Then
+				strVal = oRs.Fields.Item("LIBELLE").Value.ToString()
+				If String.IsNullOrEmpty(strVal) = False Then
+					If strVal.Length > intCptCalc Then
 						m_GenXmlRptRejet(p_i, p_hashVal, "IDS_LONGUEUR_LI", intCptCalc.ToString, p_hwdRjFile, "vcom")
 						p_blnSuccess = False
 						Exit Sub
@@ -1310,9 +1310,9 @@ Partial Public Class ImplIMP
 				End If
 
 				intCptCalc = GetValueProfilEx(Service_Name, Dsn_App, strProfil, "vcinvoicenumber", 0)
-				strVirType = oRs.Fields.Item("NUMDOC").Value.ToString()
-				If String.IsNullOrEmpty(strVirType) = False Then
-					If strVirType.Length > intCptCalc Then
+				strVal = oRs.Fields.Item("NUMDOC").Value.ToString()
+				If String.IsNullOrEmpty(strVal) = False Then
+					If strVal.Length > intCptCalc Then
 						m_GenXmlRptRejet(p_i, p_hashVal, "IDS_VCOM_IMP_ERR1", intCptCalc.ToString, p_hwdRjFile, "vcom")
 						p_blnSuccess = False
 						Exit Sub
@@ -1344,9 +1344,9 @@ Partial Public Class ImplIMP
 
 				' --- Reference interne facture
 				intCptCalc = GetValueProfilEx(Service_Name, Dsn_App, strProfil, "vcinvoiceintref", 15)
-				strVirType = oRs.Fields.Item("REFINTERNE").Value.ToString()
-				If String.IsNullOrEmpty(strVirType) = False Then
-					If strVirType.Length > intCptCalc Then
+				strVal = oRs.Fields.Item("REFINTERNE").Value.ToString()
+				If String.IsNullOrEmpty(strVal) = False Then
+					If strVal.Length > intCptCalc Then
 						m_GenXmlRptRejet(p_i, p_hashVal, "IDS_LONGUEUR_REF", intCptCalc.ToString, p_hwdRjFile, "vcom")
 						p_blnSuccess = False
 						Exit Sub
@@ -1355,9 +1355,9 @@ Partial Public Class ImplIMP
 
 				' --- Reference beneficiaire facture
 				intCptCalc = GetValueProfilEx(Service_Name, Dsn_App, strProfil, "vcinvoicebenefref", 15)
-				strVirType = oRs.Fields.Item("REFBENEF").Value.ToString()
-				If String.IsNullOrEmpty(strVirType) = False Then
-					If strVirType.Length > intCptCalc Then
+				strVal = oRs.Fields.Item("REFBENEF").Value.ToString()
+				If String.IsNullOrEmpty(strVal) = False Then
+					If strVal.Length > intCptCalc Then
 						m_GenXmlRptRejet(p_i, p_hashVal, "IDS_LONGUEUR_REFE", intCptCalc.ToString, p_hwdRjFile, "vcom")
 						p_blnSuccess = False
 						Exit Sub
@@ -1417,26 +1417,26 @@ Partial Public Class ImplIMP
 				' --------------------------------------------------------------------------------------------------------------------------------------------------------------------------------
 				Select Case GetValueProfilEx(Service_Name, Dsn_App, strProfil, "vcinvoicepaidamount", "NO")
 					Case "YES"
-						strVirType = oRs.Fields.Item("MONTANTPAYE").Value.ToString()
-						If String.IsNullOrEmpty(strVirType) = True Then
+						strVal = oRs.Fields.Item("MONTANTPAYE").Value.ToString()
+						If String.IsNullOrEmpty(strVal) = True Then
 							m_GenXmlRptRejet(p_i, p_hashVal, "IDS_MONTANT_PAYE_", "", p_hwdRjFile, "vcom")
 							p_blnSuccess = False
 							Exit Sub
 						End If
 
-						If IsValidAmount(strVirType) = False Then
+						If IsValidAmount(strVal) = False Then
 							m_GenXmlRptRejet(p_i, p_hashVal, "IDS_MONTANT_PAYE_I", "", p_hwdRjFile, "vcom")
 							p_blnSuccess = False
 							Exit Sub
 						End If
 
-						strMontantPaye = AmountToSql(strVirType)
+						strMontantPaye = AmountToSql(strVal)
 
 						' Selon le signe, le montant paye s'ajoute ou se soustrait du total
 						If String.Compare(strSign, "1") = 0 Then
-							decSumTmp = decSumTmp + CDec(AmountToDbl(strVirType))
+							decSumTmp = decSumTmp + CDec(AmountToDbl(strVal))
 						Else
-							decSumTmp = decSumTmp - CDec(AmountToDbl(strVirType))
+							decSumTmp = decSumTmp - CDec(AmountToDbl(strVal))
 						End If
 					Case Else
 						strMontantPaye = "null"
@@ -1447,20 +1447,20 @@ Partial Public Class ImplIMP
 				' --------------------------------------------------------------------------------------------------------------------------------------------------------------------------------
 				Select Case GetValueProfilEx(Service_Name, Dsn_App, strProfil, "vcinvoicedueamount", "NO")
 					Case "YES"
-						strVirType = oRs.Fields.Item("MONTANTFACTURE").Value.ToString()
-						If String.IsNullOrEmpty(strVirType) = True Then
+						strVal = oRs.Fields.Item("MONTANTFACTURE").Value.ToString()
+						If String.IsNullOrEmpty(strVal) = True Then
 							m_GenXmlRptRejet(p_i, p_hashVal, "IDS_MONTANT_FACTU", "", p_hwdRjFile, "vcom")
 							p_blnSuccess = False
 							Exit Sub
 						End If
 
-						If IsValidAmount(strVirType) = False Then
+						If IsValidAmount(strVal) = False Then
 							m_GenXmlRptRejet(p_i, p_hashVal, "IDS_MONTANT_FACTUR", "", p_hwdRjFile, "vcom")
 							p_blnSuccess = False
 							Exit Sub
 						End If
 
-						strMontantFactu = AmountToSql(strVirType)
+						strMontantFactu = AmountToSql(strVal)
 					Case Else
 						strMontantFactu = "null"
 				End Select
@@ -1470,21 +1470,21 @@ Partial Public Class ImplIMP
 				' --------------------------------------------------------------------------------------------------------------------------------------------------------------------------------
 				Select Case GetValueProfilEx(Service_Name, Dsn_App, strProfil, "vcinvoiceamountgap", "NO")
 					Case "YES"			' Obligatoire
-						strVirType = oRs.Fields.Item("AMOUNTGAP").Value.ToString()
-						If String.IsNullOrEmpty(strVirType) = True Then
+						strVal = oRs.Fields.Item("AMOUNTGAP").Value.ToString()
+						If String.IsNullOrEmpty(strVal) = True Then
 							m_GenXmlRptRejet(p_i, p_hashVal, "IDS_MONTANT_ECA", "", p_hwdRjFile, "vcom")
 							p_blnSuccess = False
 							Exit Sub
 						End If
 
 						' montantfacture - montantpaye = montantecart
-						If (AmountToDbl(strMontantFactu) - AmountToDbl(strMontantPaye)) <> AmountToDbl(strVirType) Then
+						If (AmountToDbl(strMontantFactu) - AmountToDbl(strMontantPaye)) <> AmountToDbl(strVal) Then
 							m_GenXmlRptRejet(p_i, p_hashVal, "IDS_MONTANT_ECAR", "", p_hwdRjFile, "vcom")
 							p_blnSuccess = False
 							Exit Sub
 						End If
 
-						strMontantEcar = AmountToSql(strVirType)
+						strMontantEcar = AmountToSql(strVal)
 					Case Else
 						strMontantEcar = "null"
 				End Select
@@ -1531,26 +1531,26 @@ Partial Public Class ImplIMP
 				' Controle du champs feuille de route (Devise facture)
 				' --------------------------------------------------------------------------------------------------------------------------------------------------------------------------------
 				If intCptCalc3 = 1 Then
-					strVirType = oRs.Fields.Item("CURRENCY_AMOUNT").Value.ToString()
-					If String.IsNullOrEmpty(strVirType) = True Then
+					strVal = oRs.Fields.Item("CURRENCY_AMOUNT").Value.ToString()
+					If String.IsNullOrEmpty(strVal) = True Then
 						m_GenXmlRptRejet(p_i, p_hashVal, "IDS_DEVISE_NON_", "", p_hwdRjFile, "vcom")
 						p_blnSuccess = False
 						Exit Sub
 					End If
 
 					' Controle du format du code devise
-					If IsCurrencyCode(strVirType) = False Then
+					If IsCurrencyCode(strVal) = False Then
 						m_GenXmlRptRejet(p_i, p_hashVal, "IDS_CODE_DEVISE_", "", p_hwdRjFile, "vcom")
 						p_blnSuccess = False
 						Exit Sub
 					End If
 
 					' Gestion du cas où la devise de la facture est hétérogène à celle du virement
-					If String.Compare(p_hashVal.Item("CURRENCY_AMOUNT").ToString(), strVirType) <> 0 Then
+					If String.Compare(p_hashVal.Item("CURRENCY_AMOUNT").ToString(), strVal) <> 0 Then
 						blnGlobalCurrencyAmount = False
 					End If
 
-					strCurrencyFact = strVirType
+					strCurrencyFact = strVal
 				Else
 					strCurrencyFact = "null"
 				End If
@@ -1669,7 +1669,7 @@ Partial Public Class ImplIMP
 			ikey = Nothing
 			sqlField = Nothing
 			sqlData = Nothing
-			strVirType = Nothing
+			strVal = Nothing
 			strProfil = Nothing
 			strNonResidentDonOrdre = Nothing
 			strNonResidentBenef = Nothing

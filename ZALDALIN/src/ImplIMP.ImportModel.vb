@@ -428,13 +428,11 @@ Public Class ImplIMP
             ' The caller's command object is reused, and its previous CommandText is overwritten.
             p_oCmd.CommandText = strSQL.ToString
 
-            Dim mypCmd As Command = p_oCmd
-
             ' Missing.Value fills ADODB's optional RecordsAffected and Parameters arguments.
             Dim varRecordsAffected As Object = Reflection.Missing.Value
             Dim varParameters As Object = Reflection.Missing.Value
 
-            rs = mypCmd.Execute(varRecordsAffected, varParameters, -1)
+            rs = p_oCmd.Execute(varRecordsAffected, varParameters, -1)
 
             ' Only the first row is used, and further matches are ignored. Fields(0) is
             ' TEMPLATE_NAME, the only selected column.

@@ -180,48 +180,48 @@ Partial Public Class ImplEXP
                         ' seven days plus today, so eight calendar days. 3 keeps today and the
                         ' next three days. CInt throws on non-numeric text, which the Catch
                         ' reports as [9000]. CInt of "2.5" gives 2, because it rounds to even.
-                        Dim myint As Integer = CInt(p_oValues("MDTEDATECREA"))
+                        Dim iNbDays As Integer = CInt(p_oValues("MDTEDATECREA"))
                         ' The same clause is written three ways because the date functions differ
                         ' by engine. Type 2 uses trunc and SYSDATE, type 3 uses CAST AS DATE and
                         ' CURRENT_DATE, and any other value uses getdate. Each form appends the
                         ' day count as a bare integer after + or -, so it relies on date
                         ' arithmetic in days.
                         If Dsn_FiType = 2 Then
-                            If myint < 0 Then
+                            If iNbDays < 0 Then
                                 lstJoins.Append(" AND trunc(MANDAT.DATE_TIME_CREA) ")
                                 lstJoins.Append(" <= trunc(SYSDATE)")
                                 lstJoins.Append(" AND trunc(MANDAT.DATE_TIME_CREA) ")
                                 lstJoins.Append(" >= trunc(SYSDATE) - ")
-                                lstJoins.Append(Math.Abs(myint))
-                            ElseIf myint > 0 Then
+                                lstJoins.Append(Math.Abs(iNbDays))
+                            ElseIf iNbDays > 0 Then
                                 lstJoins.Append(" AND trunc(MANDAT.DATE_TIME_CREA) ")
                                 lstJoins.Append(" >= trunc(SYSDATE)")
                                 lstJoins.Append(" AND trunc(MANDAT.DATE_TIME_CREA) ")
                                 lstJoins.Append(" <= trunc(SYSDATE) + ")
-                                lstJoins.Append(Math.Abs(myint))
-                            ElseIf myint = 0 Then
+                                lstJoins.Append(Math.Abs(iNbDays))
+                            ElseIf iNbDays = 0 Then
                                 lstJoins.Append(" AND trunc(MANDAT.DATE_TIME_CREA) ")
                                 lstJoins.Append(" = trunc(SYSDATE)")
                             End If
                         ElseIf Dsn_FiType = 3 Then
-                            If myint < 0 Then
+                            If iNbDays < 0 Then
                                 lstJoins.Append(" AND cast(MANDAT.DATE_TIME_CREA AS DATE) ")
                                 lstJoins.Append(" <= CURRENT_DATE")
                                 lstJoins.Append(" AND cast(MANDAT.DATE_TIME_CREA AS DATE) ")
                                 lstJoins.Append(" >= CURRENT_DATE - ")
-                                lstJoins.Append(Math.Abs(myint))
-                            ElseIf myint > 0 Then
+                                lstJoins.Append(Math.Abs(iNbDays))
+                            ElseIf iNbDays > 0 Then
                                 lstJoins.Append(" AND cast(MANDAT.DATE_TIME_CREA AS DATE) ")
                                 lstJoins.Append(" >= CURRENT_DATE")
                                 lstJoins.Append(" AND cast(MANDAT.DATE_TIME_CREA AS DATE) ")
                                 lstJoins.Append(" <= CURRENT_DATE + ")
-                                lstJoins.Append(Math.Abs(myint))
-                            ElseIf myint = 0 Then
+                                lstJoins.Append(Math.Abs(iNbDays))
+                            ElseIf iNbDays = 0 Then
                                 lstJoins.Append(" AND cast(MANDAT.DATE_TIME_CREA AS DATE) ")
                                 lstJoins.Append(" = CURRENT_DATE")
                             End If
                         Else
-                            If myint < 0 Then
+                            If iNbDays < 0 Then
                                 ' Casting a datetime to float gives days as the integer part and
                                 ' time of day as the fraction. FLOOR drops the fraction, so the
                                 ' value is midnight of the same day and compares by calendar date
@@ -230,71 +230,71 @@ Partial Public Class ImplEXP
                                 lstJoins.Append(" <= CAST(FLOOR(CAST( getdate() AS float)) AS datetime)")
                                 lstJoins.Append(" AND CAST(FLOOR(CAST(MANDAT.DATE_TIME_CREA AS float)) AS datetime) ")
                                 lstJoins.Append(" >= CAST(FLOOR(CAST( getdate() AS float)) AS datetime) - ")
-                                lstJoins.Append(Math.Abs(myint))
-                            ElseIf myint > 0 Then
+                                lstJoins.Append(Math.Abs(iNbDays))
+                            ElseIf iNbDays > 0 Then
                                 lstJoins.Append(" AND CAST(FLOOR(CAST(MANDAT.DATE_TIME_CREA AS float)) AS datetime) ")
                                 lstJoins.Append(" >= CAST(FLOOR(CAST( getdate() AS float)) AS datetime)")
                                 lstJoins.Append(" AND CAST(FLOOR(CAST(MANDAT.DATE_TIME_CREA AS float)) AS datetime) ")
                                 lstJoins.Append(" <= CAST(FLOOR(CAST( getdate() AS float)) AS datetime) + ")
-                                lstJoins.Append(Math.Abs(myint))
-                            ElseIf myint = 0 Then
+                                lstJoins.Append(Math.Abs(iNbDays))
+                            ElseIf iNbDays = 0 Then
                                 lstJoins.Append(" AND CAST(FLOOR(CAST(MANDAT.DATE_TIME_CREA AS float)) AS datetime) ")
                                 lstJoins.Append(" = CAST(FLOOR(CAST( getdate() AS float)) AS datetime)")
                             End If
                         End If
                     End If
                     If Not p_oValues("MDTEDATES") Is Nothing AndAlso Not String.IsNullOrEmpty(p_oValues("MDTEDATES").ToString()) Then 'DFE 2645
-                        Dim myint As Integer = CInt(p_oValues("MDTEDATES"))
+                        Dim iNbDays As Integer = CInt(p_oValues("MDTEDATES"))
                         lstJoins.Append(" AND EXISTS ( SELECT MDTEHST.IDMANDATHST FROM MANDATHST MDTEHST WHERE MDTEHST.IDACTION <> 20 AND " &
                             "MDTEHST.IDMANDAT = MANDAT.IDMANDAT AND MDTEHST.STATUS = MANDAT.STATUS ")
                         If Dsn_FiType = 2 Then
-                            If myint < 0 Then
+                            If iNbDays < 0 Then
                                 lstJoins.Append(" AND trunc(MDTEHST.DATE_TIME_CREA) ")
                                 lstJoins.Append(" <= trunc(SYSDATE)")
                                 lstJoins.Append(" AND trunc(MDTEHST.DATE_TIME_CREA) ")
                                 lstJoins.Append(" >= trunc(SYSDATE) - ")
-                                lstJoins.Append(Math.Abs(myint))
-                            ElseIf myint > 0 Then
+                                lstJoins.Append(Math.Abs(iNbDays))
+                            ElseIf iNbDays > 0 Then
                                 lstJoins.Append(" AND trunc(MDTEHST.DATE_TIME_CREA) ")
                                 lstJoins.Append(" >= trunc(SYSDATE)")
                                 lstJoins.Append(" AND trunc(MDTEHST.DATE_TIME_CREA) ")
                                 lstJoins.Append(" <= trunc(SYSDATE) + ")
-                                lstJoins.Append(Math.Abs(myint))
-                            ElseIf myint = 0 Then
+                                lstJoins.Append(Math.Abs(iNbDays))
+                            ElseIf iNbDays = 0 Then
                                 lstJoins.Append(" AND trunc(MDTEHST.DATE_TIME_CREA) ")
                                 lstJoins.Append(" = trunc(SYSDATE)")
                             End If
                         ElseIf Dsn_FiType = 3 Then
-                            If myint < 0 Then
+                            If iNbDays < 0 Then
                                 lstJoins.Append(" AND cast(MDTEHST.DATE_TIME_CREA AS DATE) ")
                                 lstJoins.Append(" <= CURRENT_DATE")
                                 lstJoins.Append(" AND cast(MDTEHST.DATE_TIME_CREA AS DATE) ")
                                 lstJoins.Append(" >= CURRENT_DATE - ")
-                                lstJoins.Append(Math.Abs(myint))
-                            ElseIf myint > 0 Then
+                                lstJoins.Append(Math.Abs(iNbDays))
+                            ElseIf iNbDays > 0 Then
                                 lstJoins.Append(" AND cast(MDTEHST.DATE_TIME_CREA AS DATE) ")
                                 lstJoins.Append(" >= CURRENT_DATE")
                                 lstJoins.Append(" AND cast(MDTEHST.DATE_TIME_CREA AS DATE) ")
                                 lstJoins.Append(" <= CURRENT_DATE + ")
-                                lstJoins.Append(Math.Abs(myint))
-                            ElseIf myint = 0 Then
+                                lstJoins.Append(Math.Abs(iNbDays))
+                            ElseIf iNbDays = 0 Then
                                 lstJoins.Append(" AND cast(MDTEHST.DATE_TIME_CREA AS DATE) ")
                                 lstJoins.Append(" = CURRENT_DATE")
                             End If
                         Else
-                            If myint < 0 Then
+                            If iNbDays < 0 Then
                                 lstJoins.Append(" AND CAST(FLOOR(CAST(MDTEHST.DATE_TIME_CREA AS float)) AS datetime) ")
                                 lstJoins.Append(" <= CAST(FLOOR(CAST( getdate() AS float)) AS datetime)")
                                 lstJoins.Append(" AND CAST(FLOOR(CAST(MDTEHST.DATE_TIME_CREA AS float)) AS datetime) ")
                                 lstJoins.Append(" >= CAST(FLOOR(CAST( getdate() AS float)) AS datetime) - ")
-                                lstJoins.Append(Math.Abs(myint))
-                            ElseIf myint > 0 Then
+                                lstJoins.Append(Math.Abs(iNbDays))
+                            ElseIf iNbDays > 0 Then
                                 lstJoins.Append(" AND CAST(FLOOR(CAST(MDTEHST.DATE_TIME_CREA AS float)) AS datetime) ")
                                 lstJoins.Append(" >= CAST(FLOOR(CAST( getdate() AS float)) AS datetime)")
                                 lstJoins.Append(" AND CAST(FLOOR(CAST(MDTEHST.DATE_TIME_CREA AS float)) AS datetime) ")
                                 lstJoins.Append(" <= CAST(FLOOR(CAST( getdate() AS float)) AS datetime) + ")
-                                lstJoins.Append(Math.Abs(myint))
-                            ElseIf myint = 0 Then
+                                lstJoins.Append(Math.Abs(iNbDays))
+                            ElseIf iNbDays = 0 Then
                                 lstJoins.Append(" AND CAST(FLOOR(CAST(MDTEHST.DATE_TIME_CREA AS float)) AS datetime) ")
                                 lstJoins.Append(" = CAST(FLOOR(CAST( getdate() AS float)) AS datetime)")
                             End If
@@ -302,60 +302,60 @@ Partial Public Class ImplEXP
                         lstJoins.Append(")")
                     End If
                     If Not p_oValues("MDTEAMD") Is Nothing AndAlso Not String.IsNullOrEmpty(p_oValues("MDTEAMD").ToString()) Then ' DFE 2645
-                        Dim myint As Integer = CInt(p_oValues("MDTEAMD"))
+                        Dim iNbDays As Integer = CInt(p_oValues("MDTEAMD"))
                         lstJoins.Append(" AND EXISTS ( SELECT MDTEHST.IDMANDATHST " &
                                                      "FROM MANDATHST MDTEHST " &
                                                      "WHERE MDTEHST.IDMANDAT = MANDAT.IDMANDAT " &
                                                             "AND MDTEHST.IDACTION IN (1,2) " &
                                                             "AND MDTEHST.STATUS IN (0,3)")
                         If Dsn_FiType = 2 Then
-                            If myint < 0 Then
+                            If iNbDays < 0 Then
                                 lstJoins.Append(" AND trunc(MDTEHST.DATE_TIME_CREA) ")
                                 lstJoins.Append(" <= trunc(SYSDATE)")
                                 lstJoins.Append(" AND trunc(MDTEHST.DATE_TIME_CREA) ")
                                 lstJoins.Append(" >= trunc(SYSDATE) - ")
-                                lstJoins.Append(Math.Abs(myint))
-                            ElseIf myint > 0 Then
+                                lstJoins.Append(Math.Abs(iNbDays))
+                            ElseIf iNbDays > 0 Then
                                 lstJoins.Append(" AND trunc(MDTEHST.DATE_TIME_CREA) ")
                                 lstJoins.Append(" >= trunc(SYSDATE)")
                                 lstJoins.Append(" AND trunc(MDTEHST.DATE_TIME_CREA) ")
                                 lstJoins.Append(" <= trunc(SYSDATE) + ")
-                                lstJoins.Append(Math.Abs(myint))
-                            ElseIf myint = 0 Then
+                                lstJoins.Append(Math.Abs(iNbDays))
+                            ElseIf iNbDays = 0 Then
                                 lstJoins.Append(" AND trunc(MDTEHST.DATE_TIME_CREA) ")
                                 lstJoins.Append(" = trunc(SYSDATE)")
                             End If
                         ElseIf Dsn_FiType = 3 Then
-                            If myint < 0 Then
+                            If iNbDays < 0 Then
                                 lstJoins.Append(" AND cast(MDTEHST.DATE_TIME_CREA AS DATE) ")
                                 lstJoins.Append(" <= CURRENT_DATE")
                                 lstJoins.Append(" AND cast(MDTEHST.DATE_TIME_CREA AS DATE) ")
                                 lstJoins.Append(" >= CURRENT_DATE - ")
-                                lstJoins.Append(Math.Abs(myint))
-                            ElseIf myint > 0 Then
+                                lstJoins.Append(Math.Abs(iNbDays))
+                            ElseIf iNbDays > 0 Then
                                 lstJoins.Append(" AND cast(MDTEHST.DATE_TIME_CREA AS DATE) ")
                                 lstJoins.Append(" >= CURRENT_DATE")
                                 lstJoins.Append(" AND cast(MDTEHST.DATE_TIME_CREA AS DATE) ")
                                 lstJoins.Append(" <= CURRENT_DATE + ")
-                                lstJoins.Append(Math.Abs(myint))
-                            ElseIf myint = 0 Then
+                                lstJoins.Append(Math.Abs(iNbDays))
+                            ElseIf iNbDays = 0 Then
                                 lstJoins.Append(" AND cast(MDTEHST.DATE_TIME_CREA AS DATE) ")
                                 lstJoins.Append(" = CURRENT_DATE")
                             End If
                         Else
-                            If myint < 0 Then
+                            If iNbDays < 0 Then
                                 lstJoins.Append(" AND CAST(FLOOR(CAST(MDTEHST.DATE_TIME_CREA AS float)) AS datetime) ")
                                 lstJoins.Append(" <= CAST(FLOOR(CAST( getdate() AS float)) AS datetime)")
                                 lstJoins.Append(" AND CAST(FLOOR(CAST(MDTEHST.DATE_TIME_CREA AS float)) AS datetime) ")
                                 lstJoins.Append(" >= CAST(FLOOR(CAST( getdate() AS float)) AS datetime) - ")
-                                lstJoins.Append(Math.Abs(myint))
-                            ElseIf myint > 0 Then
+                                lstJoins.Append(Math.Abs(iNbDays))
+                            ElseIf iNbDays > 0 Then
                                 lstJoins.Append(" AND CAST(FLOOR(CAST(MDTEHST.DATE_TIME_CREA AS float)) AS datetime) ")
                                 lstJoins.Append(" >= CAST(FLOOR(CAST( getdate() AS float)) AS datetime)")
                                 lstJoins.Append(" AND CAST(FLOOR(CAST(MDTEHST.DATE_TIME_CREA AS float)) AS datetime) ")
                                 lstJoins.Append(" <= CAST(FLOOR(CAST( getdate() AS float)) AS datetime) + ")
-                                lstJoins.Append(Math.Abs(myint))
-                            ElseIf myint = 0 Then
+                                lstJoins.Append(Math.Abs(iNbDays))
+                            ElseIf iNbDays = 0 Then
                                 lstJoins.Append(" AND CAST(FLOOR(CAST(MDTEHST.DATE_TIME_CREA AS float)) AS datetime) ")
                                 lstJoins.Append(" = CAST(FLOOR(CAST( getdate() AS float)) AS datetime)")
                             End If
@@ -371,112 +371,112 @@ Partial Public Class ImplEXP
                         lstJoins.Append(")")
                     End If
                     If Not p_oValues("MDTEDATECREA") Is Nothing AndAlso Not String.IsNullOrEmpty(p_oValues("MDTEDATECREA").ToString()) Then 'DFE 2645
-                        Dim myint As Integer = CInt(p_oValues("MDTEDATECREA"))
+                        Dim iNbDays As Integer = CInt(p_oValues("MDTEDATECREA"))
                         If Dsn_FiType = 2 Then
-                            If myint < 0 Then
+                            If iNbDays < 0 Then
                                 lstJoins.Append(" AND trunc(MDTMASTER.DATE_TIME_CREA) ")
                                 lstJoins.Append(" <= trunc(SYSDATE)")
                                 lstJoins.Append(" AND trunc(MDTMASTER.DATE_TIME_CREA) ")
                                 lstJoins.Append(" >= trunc(SYSDATE) - ")
-                                lstJoins.Append(Math.Abs(myint))
-                            ElseIf myint > 0 Then
+                                lstJoins.Append(Math.Abs(iNbDays))
+                            ElseIf iNbDays > 0 Then
                                 lstJoins.Append(" AND trunc(MDTMASTER.DATE_TIME_CREA) ")
                                 lstJoins.Append(" >= trunc(SYSDATE)")
                                 lstJoins.Append(" AND trunc(MDTMASTER.DATE_TIME_CREA) ")
                                 lstJoins.Append(" <= trunc(SYSDATE) + ")
-                                lstJoins.Append(Math.Abs(myint))
-                            ElseIf myint = 0 Then
+                                lstJoins.Append(Math.Abs(iNbDays))
+                            ElseIf iNbDays = 0 Then
                                 lstJoins.Append(" AND trunc(MDTMASTER.DATE_TIME_CREA) ")
                                 lstJoins.Append(" = trunc(SYSDATE)")
                             End If
                         ElseIf Dsn_FiType = 3 Then
-                            If myint < 0 Then
+                            If iNbDays < 0 Then
                                 lstJoins.Append(" AND cast(MDTMASTER.DATE_TIME_CREA AS DATE) ")
                                 lstJoins.Append(" <= CURRENT_DATE")
                                 lstJoins.Append(" AND cast(MDTMASTER.DATE_TIME_CREA AS DATE) ")
                                 lstJoins.Append(" >= CURRENT_DATE - ")
-                                lstJoins.Append(Math.Abs(myint))
-                            ElseIf myint > 0 Then
+                                lstJoins.Append(Math.Abs(iNbDays))
+                            ElseIf iNbDays > 0 Then
                                 lstJoins.Append(" AND cast(MDTMASTER.DATE_TIME_CREA AS DATE) ")
                                 lstJoins.Append(" >= CURRENT_DATE")
                                 lstJoins.Append(" AND cast(MDTMASTER.DATE_TIME_CREA AS DATE) ")
                                 lstJoins.Append(" <= CURRENT_DATE + ")
-                                lstJoins.Append(Math.Abs(myint))
-                            ElseIf myint = 0 Then
+                                lstJoins.Append(Math.Abs(iNbDays))
+                            ElseIf iNbDays = 0 Then
                                 lstJoins.Append(" AND cast(MDTMASTER.DATE_TIME_CREA AS DATE) ")
                                 lstJoins.Append(" = CURRENT_DATE")
                             End If
                         Else
-                            If myint < 0 Then
+                            If iNbDays < 0 Then
                                 lstJoins.Append(" AND CAST(FLOOR(CAST(MDTMASTER.DATE_TIME_CREA AS float)) AS datetime) ")
                                 lstJoins.Append(" <= CAST(FLOOR(CAST( getdate() AS float)) AS datetime)")
                                 lstJoins.Append(" AND CAST(FLOOR(CAST(MDTMASTER.DATE_TIME_CREA AS float)) AS datetime) ")
                                 lstJoins.Append(" >= CAST(FLOOR(CAST( getdate() AS float)) AS datetime) - ")
-                                lstJoins.Append(Math.Abs(myint))
-                            ElseIf myint > 0 Then
+                                lstJoins.Append(Math.Abs(iNbDays))
+                            ElseIf iNbDays > 0 Then
                                 lstJoins.Append(" AND CAST(FLOOR(CAST(MDTMASTER.DATE_TIME_CREA AS float)) AS datetime) ")
                                 lstJoins.Append(" >= CAST(FLOOR(CAST( getdate() AS float)) AS datetime)")
                                 lstJoins.Append(" AND CAST(FLOOR(CAST(MDTMASTER.DATE_TIME_CREA AS float)) AS datetime) ")
                                 lstJoins.Append(" <= CAST(FLOOR(CAST( getdate() AS float)) AS datetime) + ")
-                                lstJoins.Append(Math.Abs(myint))
-                            ElseIf myint = 0 Then
+                                lstJoins.Append(Math.Abs(iNbDays))
+                            ElseIf iNbDays = 0 Then
                                 lstJoins.Append(" AND CAST(FLOOR(CAST(MDTMASTER.DATE_TIME_CREA AS float)) AS datetime) ")
                                 lstJoins.Append(" = CAST(FLOOR(CAST( getdate() AS float)) AS datetime)")
                             End If
                         End If
                     End If
                     If Not p_oValues("MDTEDATES") Is Nothing AndAlso Not String.IsNullOrEmpty(p_oValues("MDTEDATES").ToString()) Then 'DFE 2645
-                        Dim myint As Integer = CInt(p_oValues("MDTEDATES"))
+                        Dim iNbDays As Integer = CInt(p_oValues("MDTEDATES"))
                         lstJoins.Append(" AND EXISTS ( SELECT MDTEHST.IDMANDATHST FROM MDTMASTERHST MDTEHST WHERE MDTEHST.ID_ACTION <> 20 AND " &
                             "MDTEHST.IDMANDAT = MDTMASTER.IDMANDAT AND MDTEHST.STATUS = MDTMASTER.STATUS ")
                         If Dsn_FiType = 2 Then
-                            If myint < 0 Then
+                            If iNbDays < 0 Then
                                 lstJoins.Append(" AND trunc(MDTEHST.DATE_TIME_CREA) ")
                                 lstJoins.Append(" <= trunc(SYSDATE)")
                                 lstJoins.Append(" AND trunc(MDTEHST.DATE_TIME_CREA) ")
                                 lstJoins.Append(" >= trunc(SYSDATE) - ")
-                                lstJoins.Append(Math.Abs(myint))
-                            ElseIf myint > 0 Then
+                                lstJoins.Append(Math.Abs(iNbDays))
+                            ElseIf iNbDays > 0 Then
                                 lstJoins.Append(" AND trunc(MDTEHST.DATE_TIME_CREA) ")
                                 lstJoins.Append(" >= trunc(SYSDATE)")
                                 lstJoins.Append(" AND trunc(MDTEHST.DATE_TIME_CREA) ")
                                 lstJoins.Append(" <= trunc(SYSDATE) + ")
-                                lstJoins.Append(Math.Abs(myint))
-                            ElseIf myint = 0 Then
+                                lstJoins.Append(Math.Abs(iNbDays))
+                            ElseIf iNbDays = 0 Then
                                 lstJoins.Append(" AND trunc(MDTEHST.DATE_TIME_CREA) ")
                                 lstJoins.Append(" = trunc(SYSDATE)")
                             End If
                         ElseIf Dsn_FiType = 3 Then
-                            If myint < 0 Then
+                            If iNbDays < 0 Then
                                 lstJoins.Append(" AND cast(MDTEHST.DATE_TIME_CREA AS DATE) ")
                                 lstJoins.Append(" <= CURRENT_DATE")
                                 lstJoins.Append(" AND cast(MDTEHST.DATE_TIME_CREA AS DATE) ")
                                 lstJoins.Append(" >= CURRENT_DATE - ")
-                                lstJoins.Append(Math.Abs(myint))
-                            ElseIf myint > 0 Then
+                                lstJoins.Append(Math.Abs(iNbDays))
+                            ElseIf iNbDays > 0 Then
                                 lstJoins.Append(" AND cast(MDTEHST.DATE_TIME_CREA AS DATE) ")
                                 lstJoins.Append(" >= CURRENT_DATE")
                                 lstJoins.Append(" AND cast(MDTEHST.DATE_TIME_CREA AS DATE) ")
                                 lstJoins.Append(" <= CURRENT_DATE + ")
-                                lstJoins.Append(Math.Abs(myint))
-                            ElseIf myint = 0 Then
+                                lstJoins.Append(Math.Abs(iNbDays))
+                            ElseIf iNbDays = 0 Then
                                 lstJoins.Append(" AND cast(MDTEHST.DATE_TIME_CREA AS DATE) ")
                                 lstJoins.Append(" = CURRENT_DATE")
                             End If
                         Else
-                            If myint < 0 Then
+                            If iNbDays < 0 Then
                                 lstJoins.Append(" AND CAST(FLOOR(CAST(MDTEHST.DATE_TIME_CREA AS float)) AS datetime) ")
                                 lstJoins.Append(" <= CAST(FLOOR(CAST( getdate() AS float)) AS datetime)")
                                 lstJoins.Append(" AND CAST(FLOOR(CAST(MDTEHST.DATE_TIME_CREA AS float)) AS datetime) ")
                                 lstJoins.Append(" >= CAST(FLOOR(CAST( getdate() AS float)) AS datetime) - ")
-                                lstJoins.Append(Math.Abs(myint))
-                            ElseIf myint > 0 Then
+                                lstJoins.Append(Math.Abs(iNbDays))
+                            ElseIf iNbDays > 0 Then
                                 lstJoins.Append(" AND CAST(FLOOR(CAST(MDTEHST.DATE_TIME_CREA AS float)) AS datetime) ")
                                 lstJoins.Append(" >= CAST(FLOOR(CAST( getdate() AS float)) AS datetime)")
                                 lstJoins.Append(" AND CAST(FLOOR(CAST(MDTEHST.DATE_TIME_CREA AS float)) AS datetime) ")
                                 lstJoins.Append(" <= CAST(FLOOR(CAST( getdate() AS float)) AS datetime) + ")
-                                lstJoins.Append(Math.Abs(myint))
-                            ElseIf myint = 0 Then
+                                lstJoins.Append(Math.Abs(iNbDays))
+                            ElseIf iNbDays = 0 Then
                                 lstJoins.Append(" AND CAST(FLOOR(CAST(MDTEHST.DATE_TIME_CREA AS float)) AS datetime) ")
                                 lstJoins.Append(" = CAST(FLOOR(CAST( getdate() AS float)) AS datetime)")
                             End If
@@ -484,60 +484,60 @@ Partial Public Class ImplEXP
                         lstJoins.Append(")")
                     End If
                     If Not p_oValues("MDTEAMD") Is Nothing AndAlso Not String.IsNullOrEmpty(p_oValues("MDTEAMD").ToString()) Then ' DFE 2645
-                        Dim myint As Integer = CInt(p_oValues("MDTEAMD"))
+                        Dim iNbDays As Integer = CInt(p_oValues("MDTEAMD"))
                         lstJoins.Append(" AND EXISTS ( SELECT MDTEHST.IDMANDATHST " &
                                                      "FROM MDTMASTERHST MDTEHST " &
                                                      "WHERE MDTEHST.IDMANDAT = MDTMASTER.IDMANDAT " &
                                                             "AND MDTEHST.ID_ACTION IN (1,2) " &
                                                             "AND MDTEHST.STATUS IN (0,3)")
                         If Dsn_FiType = 2 Then
-                            If myint < 0 Then
+                            If iNbDays < 0 Then
                                 lstJoins.Append(" AND trunc(MDTEHST.DATE_TIME_CREA) ")
                                 lstJoins.Append(" <= trunc(SYSDATE)")
                                 lstJoins.Append(" AND trunc(MDTEHST.DATE_TIME_CREA) ")
                                 lstJoins.Append(" >= trunc(SYSDATE) - ")
-                                lstJoins.Append(Math.Abs(myint))
-                            ElseIf myint > 0 Then
+                                lstJoins.Append(Math.Abs(iNbDays))
+                            ElseIf iNbDays > 0 Then
                                 lstJoins.Append(" AND trunc(MDTEHST.DATE_TIME_CREA) ")
                                 lstJoins.Append(" >= trunc(SYSDATE)")
                                 lstJoins.Append(" AND trunc(MDTEHST.DATE_TIME_CREA) ")
                                 lstJoins.Append(" <= trunc(SYSDATE) + ")
-                                lstJoins.Append(Math.Abs(myint))
-                            ElseIf myint = 0 Then
+                                lstJoins.Append(Math.Abs(iNbDays))
+                            ElseIf iNbDays = 0 Then
                                 lstJoins.Append(" AND trunc(MDTEHST.DATE_TIME_CREA) ")
                                 lstJoins.Append(" = trunc(SYSDATE)")
                             End If
                         ElseIf Dsn_FiType = 3 Then
-                            If myint < 0 Then
+                            If iNbDays < 0 Then
                                 lstJoins.Append(" AND cast(MDTEHST.DATE_TIME_CREA AS DATE) ")
                                 lstJoins.Append(" <= CURRENT_DATE")
                                 lstJoins.Append(" AND cast(MDTEHST.DATE_TIME_CREA AS DATE) ")
                                 lstJoins.Append(" >= CURRENT_DATE - ")
-                                lstJoins.Append(Math.Abs(myint))
-                            ElseIf myint > 0 Then
+                                lstJoins.Append(Math.Abs(iNbDays))
+                            ElseIf iNbDays > 0 Then
                                 lstJoins.Append(" AND cast(MDTEHST.DATE_TIME_CREA AS DATE) ")
                                 lstJoins.Append(" >= CURRENT_DATE")
                                 lstJoins.Append(" AND cast(MDTEHST.DATE_TIME_CREA AS DATE) ")
                                 lstJoins.Append(" <= CURRENT_DATE + ")
-                                lstJoins.Append(Math.Abs(myint))
-                            ElseIf myint = 0 Then
+                                lstJoins.Append(Math.Abs(iNbDays))
+                            ElseIf iNbDays = 0 Then
                                 lstJoins.Append(" AND cast(MDTEHST.DATE_TIME_CREA AS DATE) ")
                                 lstJoins.Append(" = CURRENT_DATE")
                             End If
                         Else
-                            If myint < 0 Then
+                            If iNbDays < 0 Then
                                 lstJoins.Append(" AND CAST(FLOOR(CAST(MDTEHST.DATE_TIME_CREA AS float)) AS datetime) ")
                                 lstJoins.Append(" <= CAST(FLOOR(CAST( getdate() AS float)) AS datetime)")
                                 lstJoins.Append(" AND CAST(FLOOR(CAST(MDTEHST.DATE_TIME_CREA AS float)) AS datetime) ")
                                 lstJoins.Append(" >= CAST(FLOOR(CAST( getdate() AS float)) AS datetime) - ")
-                                lstJoins.Append(Math.Abs(myint))
-                            ElseIf myint > 0 Then
+                                lstJoins.Append(Math.Abs(iNbDays))
+                            ElseIf iNbDays > 0 Then
                                 lstJoins.Append(" AND CAST(FLOOR(CAST(MDTEHST.DATE_TIME_CREA AS float)) AS datetime) ")
                                 lstJoins.Append(" >= CAST(FLOOR(CAST( getdate() AS float)) AS datetime)")
                                 lstJoins.Append(" AND CAST(FLOOR(CAST(MDTEHST.DATE_TIME_CREA AS float)) AS datetime) ")
                                 lstJoins.Append(" <= CAST(FLOOR(CAST( getdate() AS float)) AS datetime) + ")
-                                lstJoins.Append(Math.Abs(myint))
-                            ElseIf myint = 0 Then
+                                lstJoins.Append(Math.Abs(iNbDays))
+                            ElseIf iNbDays = 0 Then
                                 lstJoins.Append(" AND CAST(FLOOR(CAST(MDTEHST.DATE_TIME_CREA AS float)) AS datetime) ")
                                 lstJoins.Append(" = CAST(FLOOR(CAST( getdate() AS float)) AS datetime)")
                             End If
@@ -570,113 +570,113 @@ Partial Public Class ImplEXP
                         lstJoins.Append(")")
                     End If
                     If Not p_oValues("DATECREA") Is Nothing AndAlso Not String.IsNullOrEmpty(p_oValues("DATECREA").ToString()) Then 'DFE 2645
-                        Dim myint As Integer = CInt(p_oValues("DATECREA"))
+                        Dim iNbDays As Integer = CInt(p_oValues("DATECREA"))
                         If Dsn_FiType = 2 Then
-                            If myint < 0 Then
+                            If iNbDays < 0 Then
                                 lstJoins.Append(" AND trunc(VIR.REC_DATE) ")
                                 lstJoins.Append(" <= trunc(SYSDATE)")
                                 lstJoins.Append(" AND trunc(VIR.REC_DATE) ")
                                 lstJoins.Append(" >= trunc(SYSDATE) - ")
-                                lstJoins.Append(Math.Abs(myint))
-                            ElseIf myint > 0 Then
+                                lstJoins.Append(Math.Abs(iNbDays))
+                            ElseIf iNbDays > 0 Then
                                 lstJoins.Append(" AND trunc(VIR.REC_DATE) ")
                                 lstJoins.Append(" >= trunc(SYSDATE)")
                                 lstJoins.Append(" AND trunc(VIR.REC_DATE) ")
                                 lstJoins.Append(" <= trunc(SYSDATE) + ")
-                                lstJoins.Append(Math.Abs(myint))
-                            ElseIf myint = 0 Then
+                                lstJoins.Append(Math.Abs(iNbDays))
+                            ElseIf iNbDays = 0 Then
                                 lstJoins.Append(" AND trunc(VIR.REC_DATE) ")
                                 lstJoins.Append(" = trunc(SYSDATE)")
                             End If
                         ElseIf Dsn_FiType = 3 Then
-                            If myint < 0 Then
+                            If iNbDays < 0 Then
                                 lstJoins.Append(" AND cast(VIR.REC_DATE AS DATE) ")
                                 lstJoins.Append(" <= CURRENT_DATE")
                                 lstJoins.Append(" AND cast(VIR.REC_DATE AS DATE) ")
                                 lstJoins.Append(" >= CURRENT_DATE - ")
-                                lstJoins.Append(Math.Abs(myint))
-                            ElseIf myint > 0 Then
+                                lstJoins.Append(Math.Abs(iNbDays))
+                            ElseIf iNbDays > 0 Then
                                 lstJoins.Append(" AND cast(VIR.REC_DATE AS DATE) ")
                                 lstJoins.Append(" >= CURRENT_DATE")
                                 lstJoins.Append(" AND cast(VIR.REC_DATE AS DATE) ")
                                 lstJoins.Append(" <= CURRENT_DATE + ")
-                                lstJoins.Append(Math.Abs(myint))
-                            ElseIf myint = 0 Then
+                                lstJoins.Append(Math.Abs(iNbDays))
+                            ElseIf iNbDays = 0 Then
                                 lstJoins.Append(" AND cast(VIR.REC_DATE AS DATE) ")
                                 lstJoins.Append(" = CURRENT_DATE")
                             End If
                         Else
-                            If myint < 0 Then
+                            If iNbDays < 0 Then
                                 lstJoins.Append(" AND CAST(FLOOR(CAST(VIR.REC_DATE AS float)) AS datetime) ")
                                 lstJoins.Append(" <= CAST(FLOOR(CAST( getdate() AS float)) AS datetime)")
                                 lstJoins.Append(" AND CAST(FLOOR(CAST(VIR.REC_DATE AS float)) AS datetime) ")
                                 lstJoins.Append(" >= CAST(FLOOR(CAST( getdate() AS float)) AS datetime) - ")
-                                lstJoins.Append(Math.Abs(myint))
-                            ElseIf myint > 0 Then
+                                lstJoins.Append(Math.Abs(iNbDays))
+                            ElseIf iNbDays > 0 Then
                                 lstJoins.Append(" AND CAST(FLOOR(CAST(VIR.REC_DATE AS float)) AS datetime) ")
                                 lstJoins.Append(" >= CAST(FLOOR(CAST( getdate() AS float)) AS datetime)")
                                 lstJoins.Append(" AND CAST(FLOOR(CAST(VIR.REC_DATE AS float)) AS datetime) ")
                                 lstJoins.Append(" <= CAST(FLOOR(CAST( getdate() AS float)) AS datetime) + ")
-                                lstJoins.Append(Math.Abs(myint))
-                            ElseIf myint = 0 Then
+                                lstJoins.Append(Math.Abs(iNbDays))
+                            ElseIf iNbDays = 0 Then
                                 lstJoins.Append(" AND CAST(FLOOR(CAST(VIR.REC_DATE AS float)) AS datetime) ")
                                 lstJoins.Append(" = CAST(FLOOR(CAST( getdate() AS float)) AS datetime)")
                             End If
                         End If
                     End If
                     If Not p_oValues("DATES") Is Nothing AndAlso Not String.IsNullOrEmpty(p_oValues("DATES").ToString()) Then 'DFE 2645
-                        Dim myint As Integer = CInt(p_oValues("DATES"))
+                        Dim iNbDays As Integer = CInt(p_oValues("DATES"))
                         lstJoins.Append(" AND EXISTS ( SELECT STATUS_VIR.IDTRSVIR" &
                                                 " FROM " & m_strStatusTab & " STATUS_VIR" &
                                                 " WHERE STATUS_VIR.IDTRSVIR = VIR.IDTRSVIR AND STATUS_VIR.STATUS = VIR.STATUS ")
                         If Dsn_FiType = 2 Then
-                            If myint < 0 Then
+                            If iNbDays < 0 Then
                                 lstJoins.Append(" AND trunc(STATUS_VIR.STATUS_DATE) ")
                                 lstJoins.Append(" <= trunc(SYSDATE)")
                                 lstJoins.Append(" AND trunc(STATUS_VIR.STATUS_DATE) ")
                                 lstJoins.Append(" >= trunc(SYSDATE) - ")
-                                lstJoins.Append(Math.Abs(myint))
-                            ElseIf myint > 0 Then
+                                lstJoins.Append(Math.Abs(iNbDays))
+                            ElseIf iNbDays > 0 Then
                                 lstJoins.Append(" AND trunc(STATUS_VIR.STATUS_DATE) ")
                                 lstJoins.Append(" >= trunc(SYSDATE)")
                                 lstJoins.Append(" AND trunc(STATUS_VIR.STATUS_DATE) ")
                                 lstJoins.Append(" <= trunc(SYSDATE) + ")
-                                lstJoins.Append(Math.Abs(myint))
-                            ElseIf myint = 0 Then
+                                lstJoins.Append(Math.Abs(iNbDays))
+                            ElseIf iNbDays = 0 Then
                                 lstJoins.Append(" AND trunc(STATUS_VIR.STATUS_DATE) ")
                                 lstJoins.Append(" = trunc(SYSDATE)")
                             End If
                         ElseIf Dsn_FiType = 3 Then
-                            If myint < 0 Then
+                            If iNbDays < 0 Then
                                 lstJoins.Append(" AND cast(STATUS_VIR.STATUS_DATE AS DATE) ")
                                 lstJoins.Append(" <= CURRENT_DATE")
                                 lstJoins.Append(" AND cast(STATUS_VIR.STATUS_DATE AS DATE) ")
                                 lstJoins.Append(" >= CURRENT_DATE - ")
-                                lstJoins.Append(Math.Abs(myint))
-                            ElseIf myint > 0 Then
+                                lstJoins.Append(Math.Abs(iNbDays))
+                            ElseIf iNbDays > 0 Then
                                 lstJoins.Append(" AND cast(STATUS_VIR.STATUS_DATE AS DATE) ")
                                 lstJoins.Append(" >= CURRENT_DATE")
                                 lstJoins.Append(" AND cast(STATUS_VIR.STATUS_DATE AS DATE) ")
                                 lstJoins.Append(" <= CURRENT_DATE + ")
-                                lstJoins.Append(Math.Abs(myint))
-                            ElseIf myint = 0 Then
+                                lstJoins.Append(Math.Abs(iNbDays))
+                            ElseIf iNbDays = 0 Then
                                 lstJoins.Append(" AND cast(STATUS_VIR.STATUS_DATE AS DATE) ")
                                 lstJoins.Append(" = CURRENT_DATE")
                             End If
                         Else
-                            If myint < 0 Then
+                            If iNbDays < 0 Then
                                 lstJoins.Append(" AND CAST(FLOOR(CAST(STATUS_VIR.STATUS_DATE AS float)) AS datetime) ")
                                 lstJoins.Append(" <= CAST(FLOOR(CAST( getdate() AS float)) AS datetime)")
                                 lstJoins.Append(" AND CAST(FLOOR(CAST(STATUS_VIR.STATUS_DATE AS float)) AS datetime) ")
                                 lstJoins.Append(" >= CAST(FLOOR(CAST( getdate() AS float)) AS datetime) - ")
-                                lstJoins.Append(Math.Abs(myint))
-                            ElseIf myint > 0 Then
+                                lstJoins.Append(Math.Abs(iNbDays))
+                            ElseIf iNbDays > 0 Then
                                 lstJoins.Append(" AND CAST(FLOOR(CAST(STATUS_VIR.STATUS_DATE AS float)) AS datetime) ")
                                 lstJoins.Append(" >= CAST(FLOOR(CAST( getdate() AS float)) AS datetime)")
                                 lstJoins.Append(" AND CAST(FLOOR(CAST(STATUS_VIR.STATUS_DATE AS float)) AS datetime) ")
                                 lstJoins.Append(" <= CAST(FLOOR(CAST( getdate() AS float)) AS datetime) + ")
-                                lstJoins.Append(Math.Abs(myint))
-                            ElseIf myint = 0 Then
+                                lstJoins.Append(Math.Abs(iNbDays))
+                            ElseIf iNbDays = 0 Then
                                 lstJoins.Append(" AND CAST(FLOOR(CAST(STATUS_VIR.STATUS_DATE AS float)) AS datetime) ")
                                 lstJoins.Append(" = CAST(FLOOR(CAST( getdate() AS float)) AS datetime)")
                             End If

@@ -36,7 +36,7 @@ Partial Public Class ImplIMP
         Dim blnErr As Boolean = False 'Set to True if the payment is rejected
         ' Holds the nesting level returned by BeginTrans. FreeDbContext receives it on failure to
         ' undo an open transaction.
-        Dim lIDErr As Integer = 0
+        Dim iTransLevel As Integer = 0
         Dim strVirTypeTable As String = ""
 
         Try
@@ -125,7 +125,7 @@ Partial Public Class ImplIMP
 
                 End If
                 If (iIsRejAllInBatch = 1) Then
-                    lIDErr = m_oConn.BeginTrans
+                    iTransLevel = m_oConn.BeginTrans
                 End If
                 ' i is the 1-based row position. It is passed to the controls and the report
                 ' writers.
@@ -134,7 +134,7 @@ Partial Public Class ImplIMP
                     Try
                         ' Start transaction if must not reject all transactions in batch
                         If (iIsRejAllInBatch = 0) Then
-                            lIDErr = m_oConn.BeginTrans
+                            iTransLevel = m_oConn.BeginTrans
                         End If
                         ' Reset before each row, so a row counts as rejected unless a control
                         ' routine sets it. An unmatched p_strVirType rejects every row. Because
@@ -239,7 +239,7 @@ Partial Public Class ImplIMP
             hshValue = Nothing
             hshRecAP = Nothing
             ' Objects are closed here only on the normal path. The outer handler uses
-            ' FreeDbContext instead, passing lIDErr.
+            ' FreeDbContext instead, passing iTransLevel.
             m_oRs.Close()
             m_oRs = Nothing
             m_oCommand = Nothing
@@ -248,7 +248,7 @@ Partial Public Class ImplIMP
         Catch objErr As System.Exception
             hshValue = Nothing
             hshRecAP = Nothing
-            FreeDbContext(m_oRs, m_oCommand, m_oConn, lIDErr)
+            FreeDbContext(m_oRs, m_oCommand, m_oConn, iTransLevel)
             ' The stack trace is embedded only while the flag is unset. Later handlers that check
             ' it add the message only, so at most one trace appears.
             If Not WriteStackTrace Then

@@ -12,7 +12,7 @@ Public Class ImplHISTORY
 		Dim l_oCnxDB As New ADODB.Connection
 		Dim l_oCmdDB As New ADODB.Command
 		Dim l_oRecordset As ADODB.Recordset = Nothing
-		Dim l_iIsolationLevel As Integer = 0
+		Dim l_iTransLevel As Integer = 0
 		Dim oListPaySecJobOk As New List(Of PaySecJob)
 
 		Try
@@ -28,7 +28,7 @@ Public Class ImplHISTORY
 				l_oCnxDB.IsolationLevel = ADODB.IsolationLevelEnum.adXactReadUncommitted
 			End If
 
-			l_iIsolationLevel = l_oCnxDB.BeginTrans
+			l_iTransLevel = l_oCnxDB.BeginTrans
 
 			' Without a filter object no WHERE clause is built, so both queries cover every
 			' row of DTSAFJOB whatever its CTRLTYPE.
@@ -205,7 +205,7 @@ Public Class ImplHISTORY
 			l_oCnxDB = Nothing
 
 		Catch ex As Exception
-			FreeDbContext(l_oRecordset, l_oCmdDB, l_oCnxDB, l_iIsolationLevel)
+			FreeDbContext(l_oRecordset, l_oCmdDB, l_oCnxDB, l_iTransLevel)
 
 			' The stack trace is sent only the first time, inside an HTML comment; later
 			' errors carry the message alone, both under code 17012.

@@ -13,7 +13,7 @@ Public Class ImplHISTORY
         Dim cmd As New ADODB.Command
         Dim rs As Recordset = Nothing
         l_Sql = New System.Text.StringBuilder("", 512)
-        Dim l_numSem As Integer = 0
+        Dim l_nTransLevel As Integer = 0
 
         Try
 
@@ -24,7 +24,7 @@ Public Class ImplHISTORY
             cn.Open(Dsn_Fi)
             InitConnection(cn)
             cmd.ActiveConnection = cn
-            l_numSem = cn.BeginTrans()
+            l_nTransLevel = cn.BeginTrans()
             If Dsn_FiType = eDataBaseType.MSSQL Then
                 l_Sql.Append("SELECT TOP 1 * FROM TAB_SEMAPHORE WITH (TABLOCKX)")
             ElseIf Dsn_FiType = eDataBaseType.MYSQL Then
@@ -187,7 +187,7 @@ Public Class ImplHISTORY
                 End Try
             End If
 
-            FreeDbContext(rs, cmd, cn, l_numSem)
+            FreeDbContext(rs, cmd, cn, l_nTransLevel)
             If WriteStackTrace = False Then
                 WriteStackTrace = True
                 RaiseComException("[17007]" & e.Message & "<!--" & e.StackTrace & "-->")
@@ -202,7 +202,7 @@ Public Class ImplHISTORY
         Dim l_Sql As StringBuilder
         Dim cn As New Connection
         Dim cmd As New Command
-        Dim l_numSem As Integer = 0
+        Dim l_nTransLevel As Integer = 0
         Dim l_value As Object = Nothing
         Dim l_NbRowsUpdated As Integer = 0
         Dim l_nStatus As Long
@@ -220,7 +220,7 @@ Public Class ImplHISTORY
             InitConnection(cn)
             cmd.ActiveConnection = cn
 
-            l_numSem = cn.BeginTrans()
+            l_nTransLevel = cn.BeginTrans()
 
             If String.Compare(p_strType, "7") = 0 Then
                 If Not Long.TryParse(p_strStatus, NumberStyles.Integer, CultureInfo.InvariantCulture, l_nStatus) Then
@@ -259,7 +259,7 @@ Public Class ImplHISTORY
         Catch e As Exception
             l_Sql = Nothing
             Dim rs As Recordset = Nothing
-            FreeDbContext(rs, cmd, cn, l_numSem)
+            FreeDbContext(rs, cmd, cn, l_nTransLevel)
             If WriteStackTrace = False Then
                 WriteStackTrace = True
                 RaiseComException("[17006]" & e.Message & "<!--" & e.StackTrace & "-->")
@@ -358,7 +358,7 @@ Public Class ImplHISTORY
         Dim l_cmd As New Command
         Dim l_rs As Recordset = Nothing
         Dim l_Sql As New StringBuilder("", 512)
-        Dim l_numSem As Integer = 0
+        Dim l_nTransLevel As Integer = 0
         Dim l_RecordDateTime As Date = New Date
         Dim l_Observation As New StringBuilder("", 512)
 
@@ -369,7 +369,7 @@ Public Class ImplHISTORY
             l_cn.Open(Dsn_Fi)
             InitConnection(l_cn)
             l_cmd.ActiveConnection = l_cn
-            l_numSem = l_cn.BeginTrans()
+            l_nTransLevel = l_cn.BeginTrans()
 
             If Dsn_FiType = eDataBaseType.MSSQL Then
                 l_Sql.Append("SELECT TOP 1 * FROM TAB_SEMAPHORE WITH (TABLOCKX)")
@@ -460,7 +460,7 @@ Public Class ImplHISTORY
                 End Try
             End If
 
-            FreeDbContext(l_rs, l_cmd, l_cn, l_numSem)
+            FreeDbContext(l_rs, l_cmd, l_cn, l_nTransLevel)
 
             If WriteStackTrace = False Then
                 WriteStackTrace = True
@@ -495,7 +495,7 @@ Public Class ImplHISTORY
         Dim rs As Recordset = Nothing
         Dim tabRs As Array
         Dim nCount As Integer
-        Dim nNumSem As Integer = 0
+        Dim nTransLevel As Integer = 0
         Dim l_bNoLimit As Boolean
         Dim l_bIsLimite As Boolean
         Dim l_nType As Long
@@ -530,7 +530,7 @@ Public Class ImplHISTORY
                     p_strPageSize = "20"
                 End If
 
-                nNumSem = cn.BeginTrans()
+                nTransLevel = cn.BeginTrans()
 
                 l_sqlWhere.Append(" PAYCORRID.IDTRSVIR IN (select VIR.IDTRSVIR from CAT_TRANS_PAY,CPTE,VIR ")
                 l_sqlWhere.Append(p_strWhereRight)
@@ -593,7 +593,7 @@ Public Class ImplHISTORY
                 ImplLstHstFile = l_sql.ToString()
             End If
         Catch e As Exception
-            FreeDbContext(rs, cmd, cn, nNumSem)
+            FreeDbContext(rs, cmd, cn, nTransLevel)
 
             If WriteStackTrace = False Then
                 WriteStackTrace = True

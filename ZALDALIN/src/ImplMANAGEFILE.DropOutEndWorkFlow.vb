@@ -314,7 +314,7 @@ Partial Public Class ImplMANAGEFILE
                 m_strFormat = If(m_oDBRs.Fields("FMTFORMAT").Value Is DBNull.Value, "", CStr(m_oDBRs.Fields("FMTFORMAT").Value))
                 m_strBaseFolder = If(m_oDBRs.Fields("BASEFOLDER").Value Is DBNull.Value, "", CStr(m_oDBRs.Fields("BASEFOLDER").Value))
                 If (m_oDBRs.Fields("VPNAME").Value IsNot DBNull.Value) Then
-                    Dim foo = CStr(m_oDBRs.Fields("VPNAME").Value).Trim
+                    Dim strVpName = CStr(m_oDBRs.Fields("VPNAME").Value).Trim
                 End If
                 m_arrChunk = m_oDBRs.Fields("FILECONTENT").Value
             End If
@@ -356,10 +356,10 @@ Partial Public Class ImplMANAGEFILE
                 ' BASEFOLDER is appended with no separator of its own. Root "D:\r", group
                 ' "WG", base "\b", format "F" and outbound "O" give
                 ' D:\r\WG\b\F\O\<id>_bankfile.out.
-                Dim textOutboundFolder = p_strRootPath & "\" & p_strWorkGroup & m_strBaseFolder & "\" & m_strFormat & "\" & m_strFolderOutbound
-                Dim strFilename = textOutboundFolder & "\" & p_strFileId & "_bankfile.out"
-                If Not Directory.Exists(textOutboundFolder) Then
-                    Directory.CreateDirectory(textOutboundFolder)
+                Dim strOutboundFolder = p_strRootPath & "\" & p_strWorkGroup & m_strBaseFolder & "\" & m_strFormat & "\" & m_strFolderOutbound
+                Dim strFilename = strOutboundFolder & "\" & p_strFileId & "_bankfile.out"
+                If Not Directory.Exists(strOutboundFolder) Then
+                    Directory.CreateDirectory(strOutboundFolder)
                 End If
                 Decompress(m_arrChunk, strFilename)
             ElseIf (m_iNewFileStatus = 16) Then

@@ -14,7 +14,7 @@ Partial Public Class ImplMANAGEFILE
     ''' Runs the formatter once per split file, producing "&lt;split&gt;.out" and
     ''' "&lt;split&gt;.err" from the parent file.
     ''' </summary>
-    Private Sub m_strGenLinkFile(ByVal p_strSep As String, ByVal p_lstModFile As List(Of String), ByVal p_strParentFilePath As String, ByRef p_oConnClint As ADODB.Connection, ByVal p_strProject As String, ByVal p_strWork As String)
+    Private Sub m_GenLinkFile(ByVal p_strSep As String, ByVal p_lstModFile As List(Of String), ByVal p_strParentFilePath As String, ByRef p_oConnClint As ADODB.Connection, ByVal p_strProject As String, ByVal p_strWork As String)
         Dim m_binUnicode = True ' because for new file, unicode is always used !
         ' The first three bytes are checked for the UTF-8 byte order mark. A file shorter than
         ' three bytes leaves zeros in the array and counts as non-UTF-8.
@@ -90,9 +90,9 @@ Partial Public Class ImplMANAGEFILE
         Finally
             If m_blnFmtConnected Then m_oCFFmtRun.FMTDisconnect(m_iFmtCnx)
         End Try
-    End Sub ' ******************** END OF SUB m_strGenLinkFile ***************************
+    End Sub ' ******************** END OF SUB m_GenLinkFile ***************************
 
-    Private Sub m_strSplitFile(ByVal p_strModFilePath As String, ByVal p_strSep As String, ByRef p_lstModFile As List(Of String), ByVal p_strErrFilePath As String, ByVal p_strSplitType As String)
+    Private Sub m_SplitFile(ByVal p_strModFilePath As String, ByVal p_strSep As String, ByRef p_lstModFile As List(Of String), ByVal p_strErrFilePath As String, ByVal p_strSplitType As String)
         Dim m_oModifTab As New DataTable("ModifTab")
         Dim m_oColumn As DataColumn = Nothing
         Dim m_oRowsFound() As DataRow
@@ -239,7 +239,7 @@ Partial Public Class ImplMANAGEFILE
                 Next
             End If
         End Try
-    End Sub ' ******************** END OF SUB m_strSplitFile ***************************
+    End Sub ' ******************** END OF SUB m_SplitFile ***************************
 
     Public Sub DropOut(ByVal p_strFileId As String, ByVal p_strCause As String)
         Dim m_oDBConn As New ADODB.Connection

@@ -266,8 +266,8 @@ Partial Public Class ImplMANAGEFILE
                         ' listChildFileName is filled by the split. The ".out" file of each entry
                         ' is read below, and the entry itself and its ".err" and ".out" files are
                         ' deleted in Finally.
-                        m_strSplitFile(ModFileName, decimalSep, listChildFileName, ErrFileName, "DATEOP_AND_URGT")
-                        m_strGenLinkFile(decimalSep, listChildFileName, ParentFileName, cnx, ActualAfFmt, ActualAfPrf)
+                        m_SplitFile(ModFileName, decimalSep, listChildFileName, ErrFileName, "DATEOP_AND_URGT")
+                        m_GenLinkFile(decimalSep, listChildFileName, ParentFileName, cnx, ActualAfFmt, ActualAfPrf)
 
                         Dim oFastXmlFile As SERVEROBRLib.FastXmlFile = Nothing
                         Dim oResult As Object = Nothing
@@ -367,8 +367,8 @@ Partial Public Class ImplMANAGEFILE
                     End If
 
                     If iTrnStatus = 2 Then
-                        m_strSplitFile(ModFileName, decimalSep, listChildFileName, ErrFileName, "DATEOP")
-                        m_strGenLinkFile(decimalSep, listChildFileName, ParentFileName, cnx, ActualAfFmt, ActualAfPrf)
+                        m_SplitFile(ModFileName, decimalSep, listChildFileName, ErrFileName, "DATEOP")
+                        m_GenLinkFile(decimalSep, listChildFileName, ParentFileName, cnx, ActualAfFmt, ActualAfPrf)
 
                         Using swChild = New StreamWriter(File.Open(ChildFileName, FileMode.Create))
                             For i As Integer = 0 To listChildFileName.Count - 1

@@ -53,7 +53,7 @@ Partial Public Class ImplMANAGEFILE
             ' REJ_FILE_ID of the reject rows.
             GenLinkFile = MessageId.ToString.ToUpperInvariant
 
-            Dim decimalSep As String = oOdbcSparator.Value
+            Dim fieldSep As String = oOdbcSparator.Value
 
             If p_oListParentFileDataId.Count > 0 Then
                 ' Only the first entry's fileid is read. Every entry in the list is treated as
@@ -171,7 +171,7 @@ Partial Public Class ImplMANAGEFILE
                     For i As Integer = 0 To p_oListParentFileDataId.Count - 1
                         oADODBCommandLCL.CommandText = "INSERT INTO DTSAFBANKFILEREJ(FILE_ID,REJ_FILE_ID,HPNUM,POSITION,NO_ERR,MESS) VALUES (?,?,?,?,'','')"
                         If i = 0 Then
-                            sw.WriteLine("CORPS" & decimalSep & "RECORD" & decimalSep & "NO_ERR" & decimalSep & "MESS")
+                            sw.WriteLine("CORPS" & fieldSep & "RECORD" & fieldSep & "NO_ERR" & fieldSep & "MESS")
                             oADODBCommandLCL.Parameters.Append(oADODBCommandLCL.CreateParameter("FILE_ID", ADODB.DataTypeEnum.adChar, ADODB.ParameterDirectionEnum.adParamInput, 37, parentId))
                             oADODBCommandLCL.Parameters.Append(oADODBCommandLCL.CreateParameter("REJ_FILE_ID", ADODB.DataTypeEnum.adChar, ADODB.ParameterDirectionEnum.adParamInput, 37, GenLinkFile))
                             oADODBCommandLCL.Parameters.Append(oADODBCommandLCL.CreateParameter("HPNUM", ADODB.DataTypeEnum.adVarChar, ADODB.ParameterDirectionEnum.adParamInput, 16, p_oListParentFileDataId(i).hpnum))
@@ -185,7 +185,7 @@ Partial Public Class ImplMANAGEFILE
                             oADODBCommandLCL.Parameters("POSITION").Value = CLng(p_oListParentFileDataId(i).position)
                         End If
                         oADODBCommandLCL.Execute(, , ExecuteOptionEnum.adExecuteNoRecords)
-                        sw.WriteLine("""" & p_oListParentFileDataId(i).hpnum & """" & decimalSep & """" & CStr(p_oListParentFileDataId(i).position) & """" & decimalSep & """""" & decimalSep & """""")
+                        sw.WriteLine("""" & p_oListParentFileDataId(i).hpnum & """" & fieldSep & """" & CStr(p_oListParentFileDataId(i).position) & """" & fieldSep & """""" & fieldSep & """""")
                     Next
                     For j = oADODBCommandLCL.Parameters.Count - 1 To 0 Step -1
                         oADODBCommandLCL.Parameters.Delete(j)
@@ -211,7 +211,7 @@ Partial Public Class ImplMANAGEFILE
                                 "AND MODIFDATE = (SELECT min(MODIFDATE) FROM DTSAFBANKFILECP_MODIF M2 WHERE DTSAFBANKFILECP.FILE_ID = M2.FILE_ID AND DTSAFBANKFILECP.POSITION = M2.POSITION AND DTSAFBANKFILECP.HPNUM = M2.HPNUM)"
 
                         If i = 0 Then
-                            sw.WriteLine("CORPS" & decimalSep & "RECORD" & decimalSep & "DATEOPE" & decimalSep & "FEESIMPUTATION" & decimalSep & "URGENT" & decimalSep & "MOTIFECO" & decimalSep & "MSGID" & decimalSep & "PAYMENT_METHOD" & decimalSep & "BATCHBOOKING" & decimalSep & "SERVICELEVEL" & decimalSep & "LOCALINSTRUMENT" & decimalSep & "CATEGORYPURPOSE")
+                            sw.WriteLine("CORPS" & fieldSep & "RECORD" & fieldSep & "DATEOPE" & fieldSep & "FEESIMPUTATION" & fieldSep & "URGENT" & fieldSep & "MOTIFECO" & fieldSep & "MSGID" & fieldSep & "PAYMENT_METHOD" & fieldSep & "BATCHBOOKING" & fieldSep & "SERVICELEVEL" & fieldSep & "LOCALINSTRUMENT" & fieldSep & "CATEGORYPURPOSE")
                             oADODBCommandLCL.Parameters.Append(oADODBCommandLCL.CreateParameter("FILE_ID", ADODB.DataTypeEnum.adChar, ADODB.ParameterDirectionEnum.adParamInput, 37, parentId))
                             oADODBCommandLCL.Parameters.Append(oADODBCommandLCL.CreateParameter("POSITION", ADODB.DataTypeEnum.adNumeric, ADODB.ParameterDirectionEnum.adParamInput, , CLng(p_oListParentFileDataId(i).position)))
                             oADODBCommandLCL.Parameters(1).NumericScale = 0
@@ -225,13 +225,13 @@ Partial Public Class ImplMANAGEFILE
 
                         oADODBRecordSetLCL = oADODBCommandLCL.Execute()
                         If Not oADODBRecordSetLCL.EOF Then
-                            sw.WriteLine("""" & p_oListParentFileDataId(i).hpnum & """" & decimalSep & """" & CStr(p_oListParentFileDataId(i).position) & """" & _
-                                        decimalSep & """" & _
-                                        If(oADODBRecordSetLCL.Fields("MOD_CTL_EXEC_DATE").Value.ToString = "0", "", If(oADODBRecordSetLCL.Fields("CTL_EXEC_DATE").Value Is DBNull.Value, "", CDate(oADODBRecordSetLCL.Fields("CTL_EXEC_DATE").Value).ToString("ddMMyyyy", CultureInfo.InvariantCulture))) & """" & decimalSep & """" & _
-                                        If(oADODBRecordSetLCL.Fields("MOD_FEES_IMPUTATION").Value.ToString = "0", "", If(oADODBRecordSetLCL.Fields("FEES_IMPUTATION").Value Is DBNull.Value, "", oADODBRecordSetLCL.Fields("FEES_IMPUTATION").Value.ToString)) & """" & decimalSep & """" & _
-                                        If(oADODBRecordSetLCL.Fields("MOD_CTL_URGENT").Value.ToString = "0", "", If(oADODBRecordSetLCL.Fields("CTL_URGENT").Value Is DBNull.Value, "", oADODBRecordSetLCL.Fields("CTL_URGENT").Value.ToString)) & """" & decimalSep & """" & _
-                                        If(oADODBRecordSetLCL.Fields("MOD_MOTIF_ECO").Value.ToString = "0", "", If(oADODBRecordSetLCL.Fields("MOTIF_ECO").Value Is DBNull.Value, "", oADODBRecordSetLCL.Fields("MOTIF_ECO").Value.ToString)) & """" & decimalSep & """" & _
-                                        GenLinkFile.Substring(0, 35) & """" & decimalSep & """""" & decimalSep & """""" & decimalSep & """""" & decimalSep & """""" & decimalSep & """""")
+                            sw.WriteLine("""" & p_oListParentFileDataId(i).hpnum & """" & fieldSep & """" & CStr(p_oListParentFileDataId(i).position) & """" & _
+                                        fieldSep & """" & _
+                                        If(oADODBRecordSetLCL.Fields("MOD_CTL_EXEC_DATE").Value.ToString = "0", "", If(oADODBRecordSetLCL.Fields("CTL_EXEC_DATE").Value Is DBNull.Value, "", CDate(oADODBRecordSetLCL.Fields("CTL_EXEC_DATE").Value).ToString("ddMMyyyy", CultureInfo.InvariantCulture))) & """" & fieldSep & """" & _
+                                        If(oADODBRecordSetLCL.Fields("MOD_FEES_IMPUTATION").Value.ToString = "0", "", If(oADODBRecordSetLCL.Fields("FEES_IMPUTATION").Value Is DBNull.Value, "", oADODBRecordSetLCL.Fields("FEES_IMPUTATION").Value.ToString)) & """" & fieldSep & """" & _
+                                        If(oADODBRecordSetLCL.Fields("MOD_CTL_URGENT").Value.ToString = "0", "", If(oADODBRecordSetLCL.Fields("CTL_URGENT").Value Is DBNull.Value, "", oADODBRecordSetLCL.Fields("CTL_URGENT").Value.ToString)) & """" & fieldSep & """" & _
+                                        If(oADODBRecordSetLCL.Fields("MOD_MOTIF_ECO").Value.ToString = "0", "", If(oADODBRecordSetLCL.Fields("MOTIF_ECO").Value Is DBNull.Value, "", oADODBRecordSetLCL.Fields("MOTIF_ECO").Value.ToString)) & """" & fieldSep & """" & _
+                                        GenLinkFile.Substring(0, 35) & """" & fieldSep & """""" & fieldSep & """""" & fieldSep & """""" & fieldSep & """""" & fieldSep & """""")
                             ' These flags are set when any transaction has a changed date or
                             ' urgency. They are never reset inside the loop.
                             If oADODBRecordSetLCL.Fields("MOD_CTL_EXEC_DATE").Value.ToString = "1" Then bExecDate = True
@@ -239,8 +239,8 @@ Partial Public Class ImplMANAGEFILE
                         Else
                             ' A transaction with no modification row still gets a row, with blank
                             ' change columns and the shortened id as MSGID.
-                            sw.WriteLine("""" & p_oListParentFileDataId(i).hpnum & """" & decimalSep & """" & CStr(p_oListParentFileDataId(i).position) & """" & decimalSep & """""" & decimalSep & """""" & decimalSep & """""" & decimalSep & """""" & decimalSep & """" & _
-                                        GenLinkFile.Substring(0, 35) & """" & decimalSep & """""" & decimalSep & """""" & decimalSep & """""" & decimalSep & """""" & decimalSep & """""")
+                            sw.WriteLine("""" & p_oListParentFileDataId(i).hpnum & """" & fieldSep & """" & CStr(p_oListParentFileDataId(i).position) & """" & fieldSep & """""" & fieldSep & """""" & fieldSep & """""" & fieldSep & """""" & fieldSep & """" & _
+                                        GenLinkFile.Substring(0, 35) & """" & fieldSep & """""" & fieldSep & """""" & fieldSep & """""" & fieldSep & """""" & fieldSep & """""")
                         End If
                         oADODBRecordSetLCL.Close()
                         oADODBRecordSetLCL = Nothing
@@ -266,8 +266,8 @@ Partial Public Class ImplMANAGEFILE
                         ' listChildFileName is filled by the split. The ".out" file of each entry
                         ' is read below, and the entry itself and its ".err" and ".out" files are
                         ' deleted in Finally.
-                        m_SplitFile(ModFileName, decimalSep, listChildFileName, ErrFileName, "DATEOP_AND_URGT")
-                        m_GenLinkFile(decimalSep, listChildFileName, ParentFileName, cnx, ActualAfFmt, ActualAfPrf)
+                        m_SplitFile(ModFileName, fieldSep, listChildFileName, ErrFileName, "DATEOP_AND_URGT")
+                        m_GenLinkFile(fieldSep, listChildFileName, ParentFileName, cnx, ActualAfFmt, ActualAfPrf)
 
                         Dim oFastXmlFile As SERVEROBRLib.FastXmlFile = Nothing
                         Dim oResult As Object = Nothing
@@ -367,8 +367,8 @@ Partial Public Class ImplMANAGEFILE
                     End If
 
                     If iTrnStatus = 2 Then
-                        m_SplitFile(ModFileName, decimalSep, listChildFileName, ErrFileName, "DATEOP")
-                        m_GenLinkFile(decimalSep, listChildFileName, ParentFileName, cnx, ActualAfFmt, ActualAfPrf)
+                        m_SplitFile(ModFileName, fieldSep, listChildFileName, ErrFileName, "DATEOP")
+                        m_GenLinkFile(fieldSep, listChildFileName, ParentFileName, cnx, ActualAfFmt, ActualAfPrf)
 
                         Using swChild = New StreamWriter(File.Open(ChildFileName, FileMode.Create))
                             For i As Integer = 0 To listChildFileName.Count - 1
@@ -413,7 +413,7 @@ Partial Public Class ImplMANAGEFILE
                     strCmd = strCmd & " """ & ChildFileName & """"
                     strCmd = strCmd & " """ & ErrFileName & """"
                     strCmd = strCmd & " Y "
-                    strCmd = strCmd & " " & decimalSep & " "
+                    strCmd = strCmd & " " & fieldSep & " "
                     strCmd = strCmd & " PASDEVISU"
                     strCmd = strCmd & " /AFMODIF:""" & ModFileName & """"
                     strCmd = strCmd & " -transcoconnection:""" & Dsn_Fi & """"

@@ -30,7 +30,7 @@ Public Class ImplMANAGEFILE
         Dim nbRows
         Dim trans As Integer = 0
 
-        Dim iNewStatus As Integer = -1
+        Dim iPostCtrlAct As Integer = -1
         Dim strBaseFolderFrom As String = ""
         Dim strCodSession As String = ""
         Dim strCodConnexion As String = ""
@@ -38,7 +38,7 @@ Public Class ImplMANAGEFILE
         Dim strBaseFolderTo As String = ""
         Dim strVpName As String = ""
 
-        Dim iPsObsFile As Integer = -1
+        Dim iNewFileStatus As Integer = -1
         Dim content() As Byte
         Dim targetFileName As String = ""
 
@@ -54,7 +54,7 @@ Public Class ImplMANAGEFILE
             cmd.Parameters.Delete("WORKGROUP")
             cmd.Parameters.Delete("FILE_ID")
             If Not rsm.EOF Then
-                iNewStatus = If(rsm.Fields("POSTCTRL").Value Is DBNull.Value, -1, rsm.Fields("POSTCTRL").Value)
+                iPostCtrlAct = If(rsm.Fields("POSTCTRL").Value Is DBNull.Value, -1, rsm.Fields("POSTCTRL").Value)
                 strBaseFolderFrom = If(rsm.Fields("DISPOFOLDER").Value Is DBNull.Value, "", rsm.Fields("DISPOFOLDER").Value)
                 strCodSession = If(rsm.Fields("CODSESSION").Value Is DBNull.Value, "", rsm.Fields("CODSESSION").Value.ToString.Trim)
                 strCodConnexion = If(rsm.Fields("CODCONNEXION").Value Is DBNull.Value, "", rsm.Fields("CODCONNEXION").Value.ToString.Trim)
@@ -74,25 +74,25 @@ Public Class ImplMANAGEFILE
             ' POSTCTRL picks the closing action: 0 sends to the signature service (status 105), 1
             ' writes a link file (104), 2 only sets status 106, and 3 sends to the communication
             ' service (107).
-            If iNewStatus <> 0 _
-                AndAlso iNewStatus <> 1 _
-                AndAlso iNewStatus <> 2 _
-                AndAlso iNewStatus <> 3 Then
-                RaiseComException("File [" & p_strFileId & "] post control action unknown [" & iNewStatus & "]")
-            ElseIf iNewStatus = 0 Then
-                iPsObsFile = 105
-            ElseIf iNewStatus = 1 Then
-                iPsObsFile = 104
-            ElseIf iNewStatus = 2 Then
-                iPsObsFile = 106
-            ElseIf iNewStatus = 3 Then
-                iPsObsFile = 107
+            If iPostCtrlAct <> 0 _
+                AndAlso iPostCtrlAct <> 1 _
+                AndAlso iPostCtrlAct <> 2 _
+                AndAlso iPostCtrlAct <> 3 Then
+                RaiseComException("File [" & p_strFileId & "] post control action unknown [" & iPostCtrlAct & "]")
+            ElseIf iPostCtrlAct = 0 Then
+                iNewFileStatus = 105
+            ElseIf iPostCtrlAct = 1 Then
+                iNewFileStatus = 104
+            ElseIf iPostCtrlAct = 2 Then
+                iNewFileStatus = 106
+            ElseIf iPostCtrlAct = 3 Then
+                iNewFileStatus = 107
             End If
 
 
             ' The STATUS = 102 guard makes this update match nothing if the file has already left
             ' that status, and the zero-row check below turns that into an error.
-            cmd.CommandText = "UPDATE DTSAFBANKFILE SET STATUS = " & iPsObsFile & ", STATUS_DATE = {fn now()}, STATUS_USER_CODE = ? WHERE STATUS = 102 AND FILE_ID = ?"
+            cmd.CommandText = "UPDATE DTSAFBANKFILE SET STATUS = " & iNewFileStatus & ", STATUS_DATE = {fn now()}, STATUS_USER_CODE = ? WHERE STATUS = 102 AND FILE_ID = ?"
             ' The size is at least 1 because ADO needs a nonzero size for a variable-width
             ' parameter. A missing user name is sent as an empty string.
             cmd.Parameters.Append(cmd.CreateParameter("STATUS_USER_CODE", DataTypeEnum.adVarWChar, ParameterDirectionEnum.adParamInput, Math.Max(1, Len(User_Name)), If(User_Name, "")))
@@ -105,7 +105,7 @@ Public Class ImplMANAGEFILE
             If CInt(nbRows.ToString) = 0 Then
                 RaiseComException("File [" & p_strFileId & "] cannot set to status 104 or 105 or 106 or 107")
             End If
-            If iPsObsFile = 104 Then
+            If iNewFileStatus = 104 Then
                 Dim strParentFolderTo As String = p_strRootPath & "\" & p_strWorkGroup & strBaseFolderTo & "\" & strFmtFormat & "\" & strBaseFolderFrom
                 Dim strLinkFileName As String = strParentFolderTo & "\" & p_strFileId & "_banklinkfile.out"
 
@@ -113,7 +113,7 @@ Public Class ImplMANAGEFILE
                     Directory.CreateDirectory(strParentFolderTo)
                 End If
                 LZMA.Decompress(content, strLinkFileName)
-            ElseIf iPsObsFile = 105 Then
+            ElseIf iNewFileStatus = 105 Then
                 targetFileName = Get_TempFileName(Path.GetTempPath, p_strFileId, "frp")
                 LZMA.Decompress(content, targetFileName)
 
@@ -133,7 +133,7 @@ Public Class ImplMANAGEFILE
 			                                    }"
                 m_SentToFrpSign(sFrp, cmd, p_strFileId)
 
-            ElseIf iPsObsFile = 107 Then
+            ElseIf iNewFileStatus = 107 Then
                 targetFileName = Get_TempFileName(Path.GetTempPath, p_strFileId, "frp")
                 LZMA.Decompress(content, targetFileName)
 

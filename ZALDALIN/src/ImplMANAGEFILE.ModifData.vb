@@ -181,7 +181,7 @@ Public Class ImplMANAGEFILE
         Dim nbRows As Object
         Dim rsf As New Recordset()
         Dim i As Integer
-        Dim sModif As Boolean = False
+        Dim bModif As Boolean = False
 
         Try
             If String.IsNullOrEmpty(p_strDataUrgt) _
@@ -200,11 +200,11 @@ Public Class ImplMANAGEFILE
             rsf = cmd.Execute()
             cmd.Parameters.Delete("FILE_ID")
             If Not rsf.EOF Then
-                sModif = CInt(rsf.Fields("CNT").Value) > 0
+                bModif = CInt(rsf.Fields("CNT").Value) > 0
             End If
             rsf.Close()
             rsf = Nothing
-            If Not sModif Then
+            If Not bModif Then
                 RaiseComException("YOUR WORKFLOW DOES NOT ALLOW YOU TO MODIFY DATA.")
             End If
             ' The values of the transaction before the change are kept: its earliest row holds the

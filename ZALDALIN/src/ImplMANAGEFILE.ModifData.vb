@@ -492,16 +492,16 @@ Public Class ImplMANAGEFILE
                 Using errorResponse As HttpWebResponse = CType(e2.Response, HttpWebResponse)
                 If errorResponse.StatusCode = HttpStatusCode.BadRequest Then
                     Dim eResponseStream As IO.Stream = errorResponse.GetResponseStream()
-                    Dim str As String
+                    Dim strErrResponse As String
                     Using eReader As New StreamReader(eResponseStream)
-                        str = eReader.ReadToEnd()
+                        strErrResponse = eReader.ReadToEnd()
                     End Using
 
                     If Debug Then
-                        Console.WriteLine("Response Error [{0}]", str)
+                        Console.WriteLine("Response Error [{0}]", strErrResponse)
                     End If
 
-                    RaiseComException(str)
+                    RaiseComException(strErrResponse)
                 Else
                     RaiseComException("[5000] HTTP STATUS CODE : [" & CType(errorResponse.StatusCode, Integer) & "] HTTP STATUS DESC :[" & errorResponse.StatusDescription & "]")
                 End If

@@ -399,7 +399,7 @@ Public Class ImplMANAGEFILE
             System.Net.ServicePointManager.Expect100Continue = True
 
             ' Also process-wide: later requests from this process use TLS 1.2 only.
-            System.Net.ServicePointManager.SecurityProtocol = CType(Net.SecurityProtocolType.Tls12, Net.SecurityProtocolType)
+            System.Net.ServicePointManager.SecurityProtocol = Net.SecurityProtocolType.Tls12
 
             If Debug Then
                 Console.WriteLine("FrpUrl : [" & frpSignUrl & "]")

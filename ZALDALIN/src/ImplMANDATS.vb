@@ -855,7 +855,7 @@ Public Class ImplMANDATS
             p_strSQL.Append("')")
 
             p_objCmd.CommandText = p_strSQL.ToString
-            p_objCmd.Execute(, , 128)
+            p_objCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
             p_strSQL.Remove(0, p_strSQL.Length)
             p_objCxn.CommitTrans()
 
@@ -1197,7 +1197,7 @@ Public Class ImplMANDATS
 
             p_objCmd.CommandText = p_strSQL.ToString
             p_strSQL.Remove(0, p_strSQL.Length)
-            p_objCmd.Execute(, , 128)
+            p_objCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
 
             If blnSetStat2Integ Then
                 p_strSQL.Append("UPDATE MANDAT SET STATUS = 1")
@@ -1217,7 +1217,7 @@ Public Class ImplMANDATS
 
                 p_objCmd.CommandText = p_strSQL.ToString
                 p_strSQL.Remove(0, p_strSQL.Length)
-                p_objCmd.Execute(, , 128)
+                p_objCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
             End If
 
 
@@ -1373,7 +1373,7 @@ Public Class ImplMANDATS
                     End If
 
                     p_objCmd.CommandText = p_strSQL.ToString
-                    p_objCmd.Execute(, , 128)
+                    p_objCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                 End If
 
             Else
@@ -1417,7 +1417,7 @@ Public Class ImplMANDATS
                         p_objCmd.CommandText = p_strSQL.ToString
                         p_strSQL.Remove(0, p_strSQL.Length)
 
-                        p_objCmd.Execute(, , 128)
+                        p_objCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                         p_strValue.Remove(0, p_strValue.Length)
                     End If
                 Next
@@ -1712,7 +1712,7 @@ Public Class ImplMANDATS
                     End If
 
                     p_objCmd.CommandText = p_strSQL.ToString
-                    p_objCmd.Execute(, , 128)
+                    p_objCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
 
                 End If
 
@@ -1741,7 +1741,7 @@ Public Class ImplMANDATS
                         p_objCmd.CommandText = p_strSQL.ToString
                         p_strSQL.Remove(0, p_strSQL.Length)
 
-                        p_objCmd.Execute(, , 128)
+                        p_objCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                         p_strValue.Remove(0, p_strValue.Length)
 
                     End If
@@ -1821,7 +1821,7 @@ Public Class ImplMANDATS
             strSQL.Append(CLng(p_strIdMandat))
 
             p_objCmd.CommandText = strSQL.ToString()
-            p_objCmd.Execute(, , 128)
+            p_objCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
 
             p_objCmd = Nothing
             p_objCxn.Close()
@@ -2541,7 +2541,7 @@ Public Class ImplMANDATS
 
                 p_oCmd.CommandText = p_strSQL.ToString
                 p_strSQL.Remove(0, p_strSQL.Length)
-                p_oCmd.Execute(, , 128)
+                p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
 
                 p_iNbOfMod = p_iNbOfMod + 1
 
@@ -2585,7 +2585,7 @@ Public Class ImplMANDATS
 
                 p_oCmd.CommandText = p_strSQL.ToString
                 p_strSQL.Remove(0, p_strSQL.Length)
-                p_oCmd.Execute(, , 128)
+                p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
 
                 p_iNbOfCrea = p_iNbOfCrea + 1
 

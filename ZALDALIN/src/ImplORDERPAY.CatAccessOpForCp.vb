@@ -280,7 +280,7 @@ Public Class ImplORDERPAY
 
             ' 128 is the ADO option adExecuteNoRecords: the statement runs and no recordset is
             ' built.
-            p_oCmd.Execute(, , 128)
+            p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
             oRs = p_oCmd.Execute
             While Not oRs.EOF
                 ' One update per order, so each status change is paired with its own history
@@ -288,7 +288,7 @@ Public Class ImplORDERPAY
                 strXMLDoc.Append("UPDATE ORDERPAYDATA SET STATUS = 14 WHERE IDTRSVIR = " & oRs.Fields("IDTRSVIR").Value.ToString())
                 p_oCmd.CommandText = strXMLDoc.ToString()
                 strXMLDoc.Remove(0, strXMLDoc.Length)
-                p_oCmd.Execute(, , 128)
+                p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
 
                 UpdateTableStatus(p_oCmd, oRs.Fields("IDTRSVIR").Value.ToString(), "14", "$SYSTEM$", "$SYSTEM$", "", "", "", "", "", "ORDERPAYSTATUS", "")
                 oRs.MoveNext()
@@ -333,7 +333,7 @@ Public Class ImplORDERPAY
             strXMLDoc.Append(" AND VPNAME = '" & Entity_Name & "'")
             p_oCmd.CommandText = strXMLDoc.ToString()
             strXMLDoc.Remove(0, strXMLDoc.Length)
-            p_oCmd.Execute(, , 128)
+            p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
 
             ' Reads every row of the batch now at 14, including rows that were already at 14
             ' before this call, to log and report them.

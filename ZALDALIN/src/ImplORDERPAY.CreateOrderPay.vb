@@ -284,7 +284,7 @@ Partial Public Class ImplORDERPAY
             l_strSQL.Append(p_lngIdVir)
             p_oCmd.CommandText = l_strSQL.ToString
             l_strSQL.Remove(0, l_strSQL.Length)
-            p_oCmd.Execute(, , 128)
+            p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
 
             For i = 1 To p_objValues.Item("NBFACTURE").ToString
                 l_strSQL.Append("insert into ORDERPAYFACT (IDTRSVIR,NUMLIGFACT,VUNAME,VPNAME,TYPE,LIBELLE,SIGNE,REFINTERNE,REFBENEF,DATESAIS,MONTANTPAYE,MONTANTFACTURE,JUSTIFICATION,TYPE_XML,TYPEPAYE_XML,ADD_INFO) values (")
@@ -377,7 +377,7 @@ Partial Public Class ImplORDERPAY
 
                 p_oCmd.CommandText = l_strSQL.ToString
                 l_strSQL.Remove(0, l_strSQL.Length)
-                p_oCmd.Execute(, , 128)
+                p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
             Next
             l_strSQL = Nothing
         Catch ex As Exception

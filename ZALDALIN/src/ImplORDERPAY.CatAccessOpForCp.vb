@@ -318,7 +318,7 @@ Public Class ImplORDERPAY
         Dim oRs As Recordset = Nothing
 
         Dim strOpDate As String
-        Dim rsDtOp As Date
+        Dim dtOpDate As Date
 
         Try
 
@@ -354,11 +354,11 @@ Public Class ImplORDERPAY
                 If (p_lngIdBatch <> 0 AndAlso (Not String.IsNullOrEmpty(p_strRptFileName))) Then
                     'Report date format follows the thread locale
                     If GetThreadLocale() = 1033 Then
-                        rsDtOp = CDate(oRs.Fields("OP_DATE").Value)
-                        strOpDate = rsDtOp.ToString("MM/dd/yyyy")
+                        dtOpDate = CDate(oRs.Fields("OP_DATE").Value)
+                        strOpDate = dtOpDate.ToString("MM/dd/yyyy")
                     Else
-                        rsDtOp = CDate(oRs.Fields("OP_DATE").Value)
-                        strOpDate = rsDtOp.ToString("dd/MM/yyyy")
+                        dtOpDate = CDate(oRs.Fields("OP_DATE").Value)
+                        strOpDate = dtOpDate.ToString("dd/MM/yyyy")
                     End If
                     ' The writer exists only when Gen_Rpt was set, hence the second check. AMOUNT
                     ' is rounded to 3 decimals before formatting; for example, 12.34567 becomes

@@ -174,8 +174,8 @@ Partial Public Class ImplORDERPAY
 
             l_lngCounter = 1
             For Each l_Node As System.Xml.XmlNode In l_lstNodes
-                l_strFieldName = CType(l_Node, System.Xml.XmlNode).SelectSingleNode(".").InnerText
-                l_strTagName = CType(l_Node, System.Xml.XmlNode).SelectSingleNode("@input").InnerText
+                l_strFieldName = l_Node.SelectSingleNode(".").InnerText
+                l_strTagName = l_Node.SelectSingleNode("@input").InnerText
                 l_hshValue.Add(l_strFieldName, l_strTagName)
                 ' Construction de la requete en fonction de la structure
                 l_strListFields.Append(l_strFieldName)
@@ -440,13 +440,13 @@ Partial Public Class ImplORDERPAY
             l_strRandom = ""
 
             For Each l_Node As System.Xml.XmlNode In l_lstNodes
-                l_strRequestType = CType(l_Node, System.Xml.XmlNode).SelectSingleNode("@input").InnerText
-                l_strFieldType = CType(l_Node, System.Xml.XmlNode).SelectSingleNode("@type").InnerText
-                l_strRptField = CType(l_Node, System.Xml.XmlNode).SelectSingleNode("@rpt").InnerText
-                l_strFieldName = CType(l_Node, System.Xml.XmlNode).SelectSingleNode(".").InnerText
-                l_strGroupInput = CType(l_Node, System.Xml.XmlNode).SelectSingleNode("./../@v").InnerText
-                l_strRptGroup = CType(l_Node, System.Xml.XmlNode).SelectSingleNode("./../@rpt").InnerText
-                Dim l_strGroupName As String = CType(l_Node, System.Xml.XmlNode).SelectSingleNode("./../@pk").InnerText
+                l_strRequestType = l_Node.SelectSingleNode("@input").InnerText
+                l_strFieldType = l_Node.SelectSingleNode("@type").InnerText
+                l_strRptField = l_Node.SelectSingleNode("@rpt").InnerText
+                l_strFieldName = l_Node.SelectSingleNode(".").InnerText
+                l_strGroupInput = l_Node.SelectSingleNode("./../@v").InnerText
+                l_strRptGroup = l_Node.SelectSingleNode("./../@rpt").InnerText
+                Dim l_strGroupName As String = l_Node.SelectSingleNode("./../@pk").InnerText
                 l_strValue = ""
 
                 ' Si pas de clé, alors c'est un champ que l'on enregistre pas

@@ -520,10 +520,10 @@ Public Class ImplORDERPAY
     Public Sub ImplDelDefRule(ByRef p_objValues As REQUESTDATA)
 
         Dim l_cmd As StringBuilder
-        Dim l_nbRefTotal As String
         Dim l_nbRef As String
-        Dim l_nbRefInRq As String
-        Dim l_nbRefActions As String
+        Dim l_nbRefRmv As String
+        Dim l_nbRefAll As String
+        Dim l_nbRefRq As String
         Dim l_strIDDEFs As StringBuilder
         Dim l_strIDDEFsArray As String()
         Dim l_oConn As Connection
@@ -533,10 +533,10 @@ Public Class ImplORDERPAY
         Dim l_indexArray As Integer
         Dim l_Pos As Integer
 
-        l_nbRefTotal = ""
         l_nbRef = ""
-        l_nbRefInRq = ""
-        l_nbRefActions = ""
+        l_nbRefRmv = ""
+        l_nbRefAll = ""
+        l_nbRefRq = ""
         l_strIDDEFs = New StringBuilder("", 2048)
         l_strIDDEFsArray = Nothing
         l_cmd = New StringBuilder("", 1024)
@@ -558,27 +558,27 @@ Public Class ImplORDERPAY
             l_lngIdCat = m_GetIdCat(l_oCmd, p_objValues.Item("libcat").ToString)
 
             If Not p_objValues.Item("NB_REF") Is Nothing Then
-                l_nbRefTotal = p_objValues.Item("NB_REF").ToString()
+                l_nbRef = p_objValues.Item("NB_REF").ToString()
             End If
             If Not p_objValues.Item("NB_REF_RMV") Is Nothing Then
-                l_nbRef = p_objValues.Item("NB_REF_RMV").ToString()
+                l_nbRefRmv = p_objValues.Item("NB_REF_RMV").ToString()
             End If
             If Not p_objValues.Item("NB_REF_ALL") Is Nothing Then
-                l_nbRefInRq = p_objValues.Item("NB_REF_ALL").ToString()
+                l_nbRefAll = p_objValues.Item("NB_REF_ALL").ToString()
             End If
             If Not p_objValues.Item("NB_REF_RQ") Is Nothing Then
-                l_nbRefActions = Base64ToTxt(p_objValues.Item("NB_REF_RQ").ToString())
+                l_nbRefRq = Base64ToTxt(p_objValues.Item("NB_REF_RQ").ToString())
             End If
 
-            goAsyncMode(l_nbRefInRq, l_nbRefActions, l_nbRef, l_nbRefTotal, l_strIDDEFs, l_strIDDEFsArray, l_oCmd, "ORDERPAYDEF", "ORDERPAYDEF.IDDEF", "", False)
+            goAsyncMode(l_nbRefAll, l_nbRefRq, l_nbRefRmv, l_nbRef, l_strIDDEFs, l_strIDDEFsArray, l_oCmd, "ORDERPAYDEF", "ORDERPAYDEF.IDDEF", "", False)
 
             l_lngNumTransac = l_oConn.BeginTrans
 
-            If String.Compare(l_nbRefInRq, "ALL") = 0 Then
-                If Not String.IsNullOrEmpty(l_nbRefActions) Then
+            If String.Compare(l_nbRefAll, "ALL") = 0 Then
+                If Not String.IsNullOrEmpty(l_nbRefRq) Then
                     l_cmd.Append("DELETE FROM ORDERPAYDEF ")
                     l_cmd.Append(" WHERE ORDERPAYDEF.IDDEF in (")
-                    l_cmd.Append(l_nbRefActions)
+                    l_cmd.Append(l_nbRefRq)
                     l_cmd.Append(") AND ORDERPAYDEF.TYPE = ")
                     l_cmd.Append(CLng(p_objValues.Item("trule").ToString()).ToString())
                     l_cmd.Append(" AND ORDERPAYDEF.IDCAT = ")

@@ -290,13 +290,13 @@ Partial Public Class ImplORDERPAY
     End Sub
 
     ''' <summary>
-    ''' Copies the invoice lines of order l_strIdTrsOp into FACT_VIRCOM_TMP, re-keyed to
+    ''' Copies the invoice lines of order p_strIdTrsOp into FACT_VIRCOM_TMP, re-keyed to
     ''' p_strIdTrsVir. It then writes their REFINTERNE values, joined by "/", into
     ''' VIR_TMP.INVOICEDETAIL.
     ''' </summary>
     Private Sub m_insertFact(ByVal p_oCmd As ADODB.Command, _
                               ByVal p_strIdTrsVir As String, _
-                              ByVal l_strIdTrsOp As String)
+                              ByVal p_strIdTrsOp As String)
         Dim l_rs As ADODB.Recordset = Nothing
         Dim l_strSql As New System.Text.StringBuilder("", 512)
         Dim l_strValue As String
@@ -311,7 +311,7 @@ Partial Public Class ImplORDERPAY
         Try
 
             l_strSql.Append("SELECT * FROM ORDERPAYFACT WHERE IDTRSVIR = ")
-            l_strSql.Append(m_ToSqlId(l_strIdTrsOp))
+            l_strSql.Append(m_ToSqlId(p_strIdTrsOp))
 
             p_oCmd.CommandText = l_strSql.ToString()
             l_strSql.Remove(0, l_strSql.Length)

@@ -660,7 +660,7 @@ Public Class ImplRECURRENCE
     ''' status 10 and writes a second history row. It uses the caller's command, so it runs inside
     ''' the caller's transaction.
     ''' </summary>
-    Private Sub m_UpdateStatus(ByRef p_oCmd As ADODB.Command, ByVal p_strIdTrsVir As String, ByVal p_strStatus As String, ByVal p_strAcctFrom As String, ByVal p_strAmount As String, ByVal p_strCurrencyAmount As String, ByVal p_strOpDate As String, ByVal p_strBenefName As String, ByVal p_strPayeName As String, ByVal l_strVpName As String)
+    Private Sub m_UpdateStatus(ByRef p_oCmd As ADODB.Command, ByVal p_strIdTrsVir As String, ByVal p_strStatus As String, ByVal p_strAcctFrom As String, ByVal p_strAmount As String, ByVal p_strCurrencyAmount As String, ByVal p_strOpDate As String, ByVal p_strBenefName As String, ByVal p_strPayeName As String, ByVal p_strVpName As String)
         Dim l_oSb As StringBuilder = New StringBuilder("", 512)
         Dim l_oRs As ADODB.Recordset = Nothing
         Dim l_lngValidTiers As Integer
@@ -722,7 +722,7 @@ Public Class ImplRECURRENCE
             l_oSb.Remove(0, l_oSb.Length)
             p_oCmd.Execute(, , ExecuteOptionEnum.adExecuteNoRecords)
             l_oSb.Append("select VALIDTIERS from GESTION_REGLE where VPNAME='")
-            l_oSb.Append(If(l_strVpName, "").Replace("'", "''"))
+            l_oSb.Append(If(p_strVpName, "").Replace("'", "''"))
             l_oSb.Append("'")
             p_oCmd.CommandText = l_oSb.ToString
             l_oSb.Remove(0, l_oSb.Length)
@@ -741,7 +741,7 @@ Public Class ImplRECURRENCE
                 l_oSb.Append("',N'")
                 l_oSb.Append(p_strPayeName.Replace("'", "''"))
                 l_oSb.Append("') AND VALIDTIERS = 0 AND VPNAME='")
-                l_oSb.Append(If(l_strVpName, "").Replace("'", "''"))
+                l_oSb.Append(If(p_strVpName, "").Replace("'", "''"))
                 l_oSb.Append("'")
                 p_oCmd.CommandText = l_oSb.ToString
                 l_oSb.Remove(0, l_oSb.Length)
@@ -752,9 +752,9 @@ Public Class ImplRECURRENCE
                     l_oSb.Append(l_strTableVir)
                     l_oSb.Append(" SET STATUS = 10 WHERE IDTRSVIR = ")
                     l_oSb.Append(p_strIdTrsVir)
-                    ' This update filters on l_strVpName, the same entity as the lookups above.
+                    ' This update filters on p_strVpName, the same entity as the lookups above.
                     l_oSb.Append(" AND VPNAME = '")
-                    l_oSb.Append(If(l_strVpName, "").Replace("'", "''"))
+                    l_oSb.Append(If(p_strVpName, "").Replace("'", "''"))
                     l_oSb.Append("'")
                     p_oCmd.CommandText = l_oSb.ToString
                     l_oSb.Remove(0, l_oSb.Length)

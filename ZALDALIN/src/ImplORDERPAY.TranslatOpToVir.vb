@@ -37,7 +37,7 @@ Partial Public Class ImplORDERPAY
         Dim l_hstType As New Collections.Hashtable(128)
         Dim l_hstIdLabel2 As New Collections.Hashtable(128)
         Dim l_strDateTimeCreat_VIRCP As String = ""
-        Dim l_sbSV_IDTRSVIR As String = ""
+        Dim l_strSV_IDTRSVIR As String = ""
         Dim l_bIsFirstLine As Boolean = True
 
         '******************************************** Cutoff time handler
@@ -315,25 +315,25 @@ Partial Public Class ImplORDERPAY
                     l_oCMD.CommandText = l_sbUpdateSql.ToString()
                     l_sbUpdateSql.Remove(0, l_sbUpdateSql.Length)
                     l_oRs = l_oCMD.Execute()
-                    l_sbSV_IDTRSVIR = l_oRs.Fields("IDTRSVIR").Value.ToString()
+                    l_strSV_IDTRSVIR = l_oRs.Fields("IDTRSVIR").Value.ToString()
                     FreeDbContext(l_oRs, Nothing, Nothing, 0)
                     ' OP_DATE_INIT keeps the shifted operation date. VAL_DATE defaults to that
                     ' date only when it is empty.
-                    l_oCMD.CommandText = "UPDATE VIR_TMP SET OP_DATE_INIT = OP_DATE WHERE IDTRSVIR = " & l_sbSV_IDTRSVIR
+                    l_oCMD.CommandText = "UPDATE VIR_TMP SET OP_DATE_INIT = OP_DATE WHERE IDTRSVIR = " & l_strSV_IDTRSVIR
                     l_oCMD.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
-                    l_oCMD.CommandText = "UPDATE VIR_TMP SET VAL_DATE = OP_DATE WHERE VAL_DATE IS NULL AND IDTRSVIR = " & l_sbSV_IDTRSVIR
+                    l_oCMD.CommandText = "UPDATE VIR_TMP SET VAL_DATE = OP_DATE WHERE VAL_DATE IS NULL AND IDTRSVIR = " & l_strSV_IDTRSVIR
                     l_oCMD.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
 
                     ' The command's connection carries the open transaction, so the uncommitted
                     ' VIR_TMP row is reachable here.
-                    l_oOpCutOffHourManager._CalculDateExecutionVirTmpByWhere(l_oCMD.ActiveConnection, " IDTRSVIR = " & l_sbSV_IDTRSVIR)
-                    l_oOpCutOffHourManager._CalculDateValueFromExecuteDateVirTmpByWhere(l_oCMD.ActiveConnection, " IDTRSVIR = " & l_sbSV_IDTRSVIR)
+                    l_oOpCutOffHourManager._CalculDateExecutionVirTmpByWhere(l_oCMD.ActiveConnection, " IDTRSVIR = " & l_strSV_IDTRSVIR)
+                    l_oOpCutOffHourManager._CalculDateValueFromExecuteDateVirTmpByWhere(l_oCMD.ActiveConnection, " IDTRSVIR = " & l_strSV_IDTRSVIR)
                     '---------------------------Get Cut off time--------------------------
 
                     '****************** update benef from withcp tables
-                    Me.m_insertBenef(l_oCMD, l_sbSV_IDTRSVIR, l_hstOpVals.Item("PAYE").ToString())
+                    Me.m_insertBenef(l_oCMD, l_strSV_IDTRSVIR, l_hstOpVals.Item("PAYE").ToString())
                     '****************** update facture from withcp tables
-                    Me.m_insertFact(l_oCMD, l_sbSV_IDTRSVIR, l_hstOpVals.Item("IDTRSVIR").ToString())
+                    Me.m_insertFact(l_oCMD, l_strSV_IDTRSVIR, l_hstOpVals.Item("IDTRSVIR").ToString())
                     ' Turns the MM/dd/yyyy string into a SQL date literal.
                     l_strTmp = l_hstOpVals.Item("OP_DATE").ToString()
                     'call function to set date format

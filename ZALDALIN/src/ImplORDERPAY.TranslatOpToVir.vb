@@ -35,7 +35,7 @@ Partial Public Class ImplORDERPAY
         Dim l_hstFiledProperty As New System.Collections.Hashtable(128)
         Dim l_hstBatchId As New Collections.Hashtable(128)
         Dim l_hstType As New Collections.Hashtable(128)
-        Dim l_hstIdLabel2 As New Collections.Hashtable(128)
+        Dim l_hstLabelCat As New Collections.Hashtable(128)
         Dim l_strDateTimeCreat_VIRCP As String = ""
         Dim l_strSV_IDTRSVIR As String = ""
         Dim l_bIsFirstLine As Boolean = True
@@ -149,7 +149,7 @@ Partial Public Class ImplORDERPAY
             While Not l_oRsToTrans.EOF
                 MyBase.SetDataToHash(l_hstOpVals, l_hstFiledProperty, l_oRsToTrans, l_iIndex)
                 REM Get id cat from correspondence tables
-                m_GetIdCatCorresp(l_lngNewIdCat, l_hstOpVals.Item("IDTRSVIR").ToString(), l_oCMD, l_hstBatchId, l_hstIdLabel2, l_hstType)
+                m_GetIdCatCorresp(l_lngNewIdCat, l_hstOpVals.Item("IDTRSVIR").ToString(), l_oCMD, l_hstBatchId, l_hstLabelCat, l_hstType)
                 '*****************transform in CSC virement
                 REM [ op_date and delay management]
                 l_dteOp_Date_Initiale = MyBase.CStrToDate(l_hstOpVals.Item("OP_DATE").ToString(), 1033, "-"c)
@@ -357,7 +357,7 @@ Partial Public Class ImplORDERPAY
                     MyBase.UpdateTableStatus(l_oCMD, l_hstOpVals.Item("IDTRSVIR").ToString(), "16", Me.User_Name, Me.FullUser_Name, "", "", "", l_strOp_Date_initiale, "", "ORDERPAYSTATUS", "")
                     '------------write rpt--------------------------------------------------------------
                     If Gen_Rpt AndAlso l_fsRpt IsNot Nothing Then
-                        l_fsRpt.Write(String.Format("<row s=""16"" newidbatch=""{9}"" idbatch=""{0}""><id>{1}</id><ref><![CDATA[{2}]]></ref><opdate>{3}</opdate><acct>{4}</acct><a>{5}</a><cur>{6}</cur><donordre>{7}</donordre><idbatchori>{8}</idbatchori><labelcat><![CDATA[{10}]]></labelcat></row>", p_lngIdBatch, l_hstOpVals.Item("IDTRSVIR").ToString(), l_hstOpVals.Item("REFERENCE").ToString(), l_strOp_Date, System.Security.SecurityElement.Escape(l_hstOpVals.Item("ACCT_FROM").ToString()), MyBase.FormatISOAmount(l_hstOpVals.Item("CURRENCY_AMOUNT").ToString(), Math.Round(MyBase.AmountToDbl(l_hstOpVals.Item("AMOUNT").ToString()), 3)), l_hstOpVals.Item("CURRENCY_AMOUNT").ToString(), System.Security.SecurityElement.Escape(l_hstOpVals.Item("DONORDRE").ToString()), l_hstOpVals.Item("IDBATCH").ToString(), l_hstBatchId.Item(l_lngNewIdCat).ToString(), l_hstIdLabel2.Item(l_lngNewIdCat).ToString()))
+                        l_fsRpt.Write(String.Format("<row s=""16"" newidbatch=""{9}"" idbatch=""{0}""><id>{1}</id><ref><![CDATA[{2}]]></ref><opdate>{3}</opdate><acct>{4}</acct><a>{5}</a><cur>{6}</cur><donordre>{7}</donordre><idbatchori>{8}</idbatchori><labelcat><![CDATA[{10}]]></labelcat></row>", p_lngIdBatch, l_hstOpVals.Item("IDTRSVIR").ToString(), l_hstOpVals.Item("REFERENCE").ToString(), l_strOp_Date, System.Security.SecurityElement.Escape(l_hstOpVals.Item("ACCT_FROM").ToString()), MyBase.FormatISOAmount(l_hstOpVals.Item("CURRENCY_AMOUNT").ToString(), Math.Round(MyBase.AmountToDbl(l_hstOpVals.Item("AMOUNT").ToString()), 3)), l_hstOpVals.Item("CURRENCY_AMOUNT").ToString(), System.Security.SecurityElement.Escape(l_hstOpVals.Item("DONORDRE").ToString()), l_hstOpVals.Item("IDBATCH").ToString(), l_hstBatchId.Item(l_lngNewIdCat).ToString(), l_hstLabelCat.Item(l_lngNewIdCat).ToString()))
                     End If
                 End If
                 '-----------write rpt end...-------------------------------------------------------------
@@ -396,13 +396,13 @@ Partial Public Class ImplORDERPAY
             l_hstFiledProperty = Nothing
             l_hstBatchId = Nothing
             l_hstType = Nothing
-            l_hstIdLabel2 = Nothing
+            l_hstLabelCat = Nothing
         Catch ex As Exception
             l_sbUpdateSql = Nothing
             l_hstOpVals = Nothing
             l_hstFiledProperty = Nothing
             l_hstBatchId = Nothing
-            l_hstIdLabel2 = Nothing
+            l_hstLabelCat = Nothing
             l_sbFieldSql = Nothing
             l_sbValueSql = Nothing
             l_hstType = Nothing

@@ -2662,7 +2662,7 @@ Public Class ImplMANDATS
 
         Dim blnTransErr As Boolean = False
         Dim iTrans As Integer = 0
-        Dim iCtrlIcsKey As Boolean = False
+        Dim blnCtrlIcsKey As Boolean = False
         Dim objStreamXmlFile As MemoryStream = Nothing
         Dim objEncoding As New System.Text.UTF8Encoding
 
@@ -2718,7 +2718,7 @@ Public Class ImplMANDATS
 
             If Not objRs.EOF Then
                 If CInt(objRs.Fields("STATUS").Value) = 1 Then
-                    iCtrlIcsKey = True
+                    blnCtrlIcsKey = True
                 End If
             End If
 
@@ -2754,7 +2754,7 @@ Public Class ImplMANDATS
                 Try
                     m_GetMandatValue(p_oHashMandatValue, m_XMLDoc, p_oHashMandatType)
 
-                    m_RecordMandat(objCmd, p_hwdRptRejectFile, blnSuccess, intI, p_oHashMandatValue, p_oHashMandatType, intJ, p_iNbOfCrea, p_iNbOfRej, p_iNbOfMod, iCtrlIcsKey, p_iMigrate)
+                    m_RecordMandat(objCmd, p_hwdRptRejectFile, blnSuccess, intI, p_oHashMandatValue, p_oHashMandatType, intJ, p_iNbOfCrea, p_iNbOfRej, p_iNbOfMod, blnCtrlIcsKey, p_iMigrate)
 
                     If blnSuccess Then
                         If (iCtrlTrans <> 1) Then
@@ -2879,7 +2879,7 @@ Public Class ImplMANDATS
         Dim objEncoding As New System.Text.UTF8Encoding
 
         Dim objRs As ADODB.Recordset = Nothing
-        Dim iCtrlIcsKey As Boolean = False
+        Dim blnCtrlIcsKey As Boolean = False
 
         ImplImportMandate = True
 
@@ -2897,7 +2897,7 @@ Public Class ImplMANDATS
 
             If Not objRs.EOF Then
                 If CInt(objRs.Fields("STATUS").Value) = 1 Then
-                    iCtrlIcsKey = True
+                    blnCtrlIcsKey = True
                 End If
             End If
 
@@ -2930,7 +2930,7 @@ Public Class ImplMANDATS
                 Try
                     m_GetMandatValue(p_oHashMandatValue, objXmlNode, p_oHashMandatType)
 
-                    m_RecordMandat(p_oCmd, p_hwdRptRejectFile, blnSuccess, intI, p_oHashMandatValue, p_oHashMandatType, intJ, iNbOfCrea, iNbOfRej, iNbOfMod, iCtrlIcsKey, False)
+                    m_RecordMandat(p_oCmd, p_hwdRptRejectFile, blnSuccess, intI, p_oHashMandatValue, p_oHashMandatType, intJ, iNbOfCrea, iNbOfRej, iNbOfMod, blnCtrlIcsKey, False)
 
                     If (blnSuccess) Then
                         Call m_GenXmlRptMandatSuccess(p_oHashMandatValue, p_hwdRptSuccessFile, intI, intJ)

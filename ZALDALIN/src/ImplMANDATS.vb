@@ -1940,7 +1940,7 @@ Public Class ImplMANDATS
         End Try
     End Sub
 
-    Private Function m_CtrlMandat(ByRef p_oHashMandatValue As Hashtable, ByRef p_hwdRptRejectFile As StreamWriter, ByVal p_intI As Integer, ByRef p_oCmd As Command, ByRef p_iMode As Integer, ByRef p_iNbOfRej As Integer, ByVal p_blnCheckIcsKey As Boolean, ByVal p_iMigrate As Boolean) As Boolean
+    Private Function m_CtrlMandat(ByRef p_oHashMandatValue As Hashtable, ByRef p_hwdRptRejectFile As StreamWriter, ByVal p_intI As Integer, ByRef p_oCmd As Command, ByRef p_iMode As Integer, ByRef p_iNbOfRej As Integer, ByVal p_blnCheckIcsKey As Boolean, ByVal p_blnMigrate As Boolean) As Boolean
         '******************************************************************************
         'Procedure:m_CtrlMandant
         '
@@ -2139,7 +2139,7 @@ Public Class ImplMANDATS
                 If String.Compare(p_oHashMandatValue("IDCREAN").ToString().Substring(0, 2), "FR") = 0 AndAlso p_oHashMandatValue("REFERENCE").ToString().Length >= 2 AndAlso String.Compare(p_oHashMandatValue("REFERENCE").ToString().Substring(0, 2), "++") = 0 Then
                     p_oHashMandatValue("DATE_MIGR_FLAG") = "1"
                     p_oHashMandatValue("DATE_MIGR") = p_oHashMandatValue("DATE_SIGN")
-                ElseIf Not p_iMigrate Then
+                ElseIf Not p_blnMigrate Then
                     p_oHashMandatValue("DATE_MIGR_FLAG") = "0"
                 Else
                     ' First required field is mustfill
@@ -2162,7 +2162,7 @@ Public Class ImplMANDATS
                 End Select
             End If
 
-            If p_iMigrate AndAlso String.Compare(p_oHashMandatValue("DATE_MIGR_FLAG").ToString(), "1") <> 0 Then
+            If p_blnMigrate AndAlso String.Compare(p_oHashMandatValue("DATE_MIGR_FLAG").ToString(), "1") <> 0 Then
                 Call m_MandatRptRej(p_oHashMandatValue, p_hwdRptRejectFile, p_intI, "IDS_MDT_NOT_MIGRMDTE", "", p_iNbOfRej)
                 Exit Function
             End If
@@ -2609,7 +2609,7 @@ Public Class ImplMANDATS
         End Try
     End Function
 
-    Private Sub m_RecordMandat(ByRef p_oCmd As ADODB.Command, ByRef p_hwdRptRejectFile As StreamWriter, ByRef p_blnSuccess As Boolean, ByVal p_intI As Integer, ByRef p_oHashMandatValue As Hashtable, ByRef p_oHashMandatType As Hashtable, ByRef p_iMode As Integer, ByRef p_iNbOfCrea As Integer, ByRef p_iNbOfRej As Integer, ByRef p_iNbOfMod As Integer, ByVal p_blnCheckIcsKey As Boolean, ByVal p_iMigrate As Boolean)
+    Private Sub m_RecordMandat(ByRef p_oCmd As ADODB.Command, ByRef p_hwdRptRejectFile As StreamWriter, ByRef p_blnSuccess As Boolean, ByVal p_intI As Integer, ByRef p_oHashMandatValue As Hashtable, ByRef p_oHashMandatType As Hashtable, ByRef p_iMode As Integer, ByRef p_iNbOfCrea As Integer, ByRef p_iNbOfRej As Integer, ByRef p_iNbOfMod As Integer, ByVal p_blnCheckIcsKey As Boolean, ByVal p_blnMigrate As Boolean)
         '******************************************************************************
         'Procedure:m_RecordMandant
         '
@@ -2620,7 +2620,7 @@ Public Class ImplMANDATS
 
 
         Try
-            p_blnSuccess = m_CtrlMandat(p_oHashMandatValue, p_hwdRptRejectFile, p_intI, p_oCmd, p_iMode, p_iNbOfRej, p_blnCheckIcsKey, p_iMigrate)
+            p_blnSuccess = m_CtrlMandat(p_oHashMandatValue, p_hwdRptRejectFile, p_intI, p_oCmd, p_iMode, p_iNbOfRej, p_blnCheckIcsKey, p_blnMigrate)
 
             If p_blnSuccess Then
                 p_blnSuccess = m_ImpMandatInDatabase(p_oHashMandatValue, p_hwdRptRejectFile, p_intI, p_oCmd, p_iMode, p_oHashMandatType, p_iNbOfCrea, p_iNbOfMod)

@@ -126,7 +126,7 @@ Public Class ImplRTRANSACTIONS
 
 				l_sbXmlOut.Append("<lstincfile>")
 
-				For l_intLP1 = 0 To CType(l_vGetRows.GetLength(1) - 1, Integer)
+				For l_intLP1 = 0 To l_vGetRows.GetLength(1) - 1
 					l_sbXmlOut.Append("<row>")
 					l_sbXmlOut.Append("<idfic>")
 					l_sbXmlOut.Append(l_vGetRows.GetValue(0, l_intLP1).ToString)
@@ -294,7 +294,7 @@ Public Class ImplRTRANSACTIONS
 
 				l_sbXmlOut.Append("<lstincrm>")
 
-				For l_intLP1 = 0 To CType(l_vGetRows.GetLength(1) - 1, Integer)
+				For l_intLP1 = 0 To l_vGetRows.GetLength(1) - 1
 					l_sbXmlOut.Append("<row>")
 					l_sbXmlOut.Append("<idremise>")
 					l_sbXmlOut.Append(l_vGetRows.GetValue(0, l_intLP1).ToString)

@@ -20,7 +20,7 @@ Partial Public Class ImplRTRANSACTIONS
         Dim oSDCN As New ADODB.Connection
         Dim oSDCM As New ADODB.Command
         Dim i, ipos As Integer
-        Dim iInsertRecordCount As Integer = 0
+        Dim iTransCount As Integer = 0
         Dim sPage As String = ""
         Dim l_strWhere As String
 
@@ -41,7 +41,7 @@ Partial Public Class ImplRTRANSACTIONS
 
             goAsyncMode(sNB_REF_ALL, sNB_REF_RQ, sNB_REF_RMV, sNB_REF, sQryUpd, asIDTRSVIR, oSDCM, "VIR", "VIR.IDTRSVIR", "", False)
 
-            iInsertRecordCount = oSDCN.BeginTrans()
+            iTransCount = oSDCN.BeginTrans()
 
             If String.Compare(sNB_REF_ALL, "ALL") = 0 Then
                 If Not String.IsNullOrEmpty(sNB_REF_RQ) Then
@@ -69,7 +69,7 @@ Partial Public Class ImplRTRANSACTIONS
 
         Catch ex As Exception
             Dim RSCLOSE As ADODB.Recordset = Nothing
-            FreeDbContext(RSCLOSE, oSDCM, oSDCN, iInsertRecordCount)
+            FreeDbContext(RSCLOSE, oSDCM, oSDCN, iTransCount)
 
             If Not WriteStackTrace Then
                 WriteStackTrace = True

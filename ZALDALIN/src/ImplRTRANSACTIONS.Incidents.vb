@@ -17,7 +17,7 @@ Public Class ImplRTRANSACTIONS
         Dim l_aryDBValues As Array
         Dim l_intCpt As Integer
 
-        Dim l_strTSARID As String
+        Dim l_strOpDate As String
         Dim l_szXmlRq As New StringBuilder("", 256)
 
         ImplLstIncTrs = ""
@@ -225,13 +225,13 @@ Public Class ImplRTRANSACTIONS
                     l_szXmlOut.Append("]]></reference>")
 
                     If (GetThreadLocale() = 1033) Then
-                        l_strTSARID = CDate(l_aryDBValues.GetValue(5, l_intCpt)).ToString("MM/dd/yyyy")
+                        l_strOpDate = CDate(l_aryDBValues.GetValue(5, l_intCpt)).ToString("MM/dd/yyyy")
                     Else
-                        l_strTSARID = CDate(l_aryDBValues.GetValue(5, l_intCpt)).ToString("dd/MM/yyyy")
+                        l_strOpDate = CDate(l_aryDBValues.GetValue(5, l_intCpt)).ToString("dd/MM/yyyy")
                     End If
 
                     l_szXmlOut.Append("<op_date>")
-                    l_szXmlOut.Append(l_strTSARID)
+                    l_szXmlOut.Append(l_strOpDate)
                     l_szXmlOut.Append("</op_date>")
 
                     l_szXmlOut.Append("<amount>")

@@ -15,7 +15,7 @@ Public Class ImplRTRANSACTIONS
         ' outer Catch, so each pair must appear only once.
         Dim htTypAgeInc As New Hashtable(200)
         Dim bDoUpdate As Boolean = False
-        Dim sTransaction As Integer = 0
+        Dim iTransaction As Integer = 0
 
         ImplRunTypageInc = ""
 
@@ -308,7 +308,7 @@ Public Class ImplRTRANSACTIONS
                         End If
                         If bDoUpdate Then
                             ' transaction begin
-                            sTransaction = SQLCnx.BeginTrans
+                            iTransaction = SQLCnx.BeginTrans
 
                             Request.Append("INSERT INTO STATUS_VIR (IDTRSVIR,STATUS,STATUS_DATE,STATUS_VUNAME,STATUS_FULLVUNAME) VALUES (") 'IMPL46
                             Request.Append(aRS.GetValue(0, i))
@@ -357,7 +357,7 @@ Public Class ImplRTRANSACTIONS
                         End If
                     Catch e As Exception
                         'rollback if we are in a transaction
-                        If sTransaction Then SQLCnx.RollbackTrans()
+                        If iTransaction Then SQLCnx.RollbackTrans()
 
                         Call WriteEventLog("PAYMENT", e.Message, 2)
                     End Try
@@ -365,7 +365,7 @@ Public Class ImplRTRANSACTIONS
                     ' therefore neither inherits an approval nor tries to roll back a transaction
                     ' it never opened.
                     bDoUpdate = False
-                    sTransaction = 0
+                    iTransaction = 0
                 Next
             Else
                 oRs = Nothing
@@ -385,7 +385,7 @@ Public Class ImplRTRANSACTIONS
             Exit Function
         Catch e As Exception
             ' free all allocated resources
-            Call FreeDbContext(oRs, SQLCmd, SQLCnx, sTransaction)
+            Call FreeDbContext(oRs, SQLCmd, SQLCnx, iTransaction)
 
             ' Only the first raised error carries the stack trace, inside an HTML comment. While
             ' the flag stays set, later errors carry just the code and message.

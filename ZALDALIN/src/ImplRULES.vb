@@ -311,7 +311,7 @@ Public Class ImplRULES
         Dim oAccount As New SERVEROBRLib.Account
 
         ' variables to build the SERVIBAN
-        Dim strBIC As String = ""
+        Dim strIbanKey As String = ""
         Dim strBankCountry As String = ""
         Dim strBICCode As String = ""
         Dim strBICCode1 As String = ""
@@ -402,18 +402,18 @@ Public Class ImplRULES
                             ' A whitespace-only BIC_CODE1 counts as non-empty and reaches
                             ' GetIBANKeyAccount trimmed to "".
                             If Not String.IsNullOrEmpty(strBICCode1) Then
-                                strBIC = oAccount.GetIBANKeyAccount(strBankAcct, strBankCountry, strBICCode1.TrimEnd())
+                                strIbanKey = oAccount.GetIBANKeyAccount(strBankAcct, strBankCountry, strBICCode1.TrimEnd())
                             Else
-                                strBIC = oAccount.GetIBANKeyAccount(strBankAcct, strBankCountry, strBICCode.TrimEnd())
+                                strIbanKey = oAccount.GetIBANKeyAccount(strBankAcct, strBankCountry, strBICCode.TrimEnd())
                             End If
                         Else
-                            strBIC = oAccount.GetIBANKeyAccount(strBankAcct, strBankCountry, strBICCode.TrimEnd())
+                            strIbanKey = oAccount.GetIBANKeyAccount(strBankAcct, strBankCountry, strBICCode.TrimEnd())
                         End If
 
                         oSelect.Append("""CreditorAcctId"": ")
                         ' The value returned by GetIBANKeyAccount sits between the country code
                         ' and the trimmed RIB.
-                        oSelect.Append("""" & strBankCountry & strBIC & strBankAcct.TrimEnd() & """,")
+                        oSelect.Append("""" & strBankCountry & strIbanKey & strBankAcct.TrimEnd() & """,")
                     Else
                         oSelect.Append("""CreditorAcctId"": ")
                         oSelect.Append("""" & If(oRS.Fields("ACCTTOAG_CODEPAYS") Is DBNull.Value, "", oRS.Fields("ACCTTOAG_CODEPAYS").Value.ToString.TrimEnd()))

@@ -590,7 +590,7 @@ Public Class MyRPRegle
         Dim l_strSQL As String
         Dim l_iIDX As Integer
         Dim l_dt As DateTime = New DateTime
-        Dim l_dt2 As DateTime = New DateTime
+        Dim l_dtEnd As DateTime = New DateTime
         Dim l_strDtStart As String
         Dim l_strDtEnd As String
 
@@ -600,7 +600,7 @@ Public Class MyRPRegle
 
             For l_iIDX = 0 To m_iAffectations
                 l_dt = DateTime.Now
-                l_dt2 = DateTime.Now
+                l_dtEnd = DateTime.Now
                 ' Example: F1 = -7 gives the day a week before today. Only the date part is kept
                 ' by the formats below.
                 l_dt = l_dt.AddDays(m_Affectations(l_iIDX).m_ComF1)
@@ -612,8 +612,8 @@ Public Class MyRPRegle
                 ' For "><" the end is the last second of day F2. For "=" both ends fall on day F1,
                 ' covering that whole day.
                 If m_Affectations(l_iIDX).m_CmpOp = "><" Then
-                    l_dt2 = l_dt2.AddDays(m_Affectations(l_iIDX).m_ComF2)
-                    l_strDtEnd = l_dt2.ToString("{\t\s \'yyyy-MM-dd 23:59:59\'}", System.Globalization.DateTimeFormatInfo.InvariantInfo)
+                    l_dtEnd = l_dtEnd.AddDays(m_Affectations(l_iIDX).m_ComF2)
+                    l_strDtEnd = l_dtEnd.ToString("{\t\s \'yyyy-MM-dd 23:59:59\'}", System.Globalization.DateTimeFormatInfo.InvariantInfo)
                 End If
                 l_strSQL = "update " & VT_TEMP() & " set REPARTI=1,STATUS=666"
                 l_strSQL = l_strSQL & ",ACCT_FROM='" & SqlText(m_Affectations(l_iIDX).m_CpteAff) & "',BANKEMET='" & SqlText(m_Affectations(l_iIDX).m_BanqueAff) & "'"

@@ -99,7 +99,7 @@ Public Class ImplRECURRENCE
                 l_strOut.Append("<dateend>")
                 ' A null end date leaves <dateend> empty and l_datetmp2 at its zero value, which
                 ' the projection below treats as open-ended.
-                If Not CType(l_oRs.Fields("REC_END_DATE").Value, Object) Is System.DBNull.Value Then
+                If Not l_oRs.Fields("REC_END_DATE").Value Is System.DBNull.Value Then
                     l_datetmp2 = CType(l_oRs.Fields("REC_END_DATE").Value, Date)
                     If GetThreadLocale() = 1033 Then
                         l_strOut.Append(CType(l_datetmp2, Date).ToString("MM/dd/yyyy"))
@@ -438,36 +438,36 @@ Public Class ImplRECURRENCE
                 ' VIR. With type 6, only VIR_RECCUR.* is selected, so MANDAT columns are never
                 ' copied.
                 For l_intI As Integer = 0 To l_oRs.Fields.Count - 1
-                    l_enumTmpFieldDataType = l_oRs.Fields(CType(l_intI, Object)).Type
-                    l_strTmpFieldName = String.Copy(l_oRs.Fields(CType(l_intI, Object)).Name.ToUpper)
+                    l_enumTmpFieldDataType = l_oRs.Fields(l_intI).Type
+                    l_strTmpFieldName = String.Copy(l_oRs.Fields(l_intI).Name.ToUpper)
                     If Not String.Compare(l_strTmpFieldName, "IDTRSVIRRECCUR") = 0 AndAlso Not String.Compare(l_strTmpFieldName, "REC_TYPE") = 0 AndAlso Not String.Compare(l_strTmpFieldName, "REC_INTERVAL") = 0 AndAlso Not String.Compare(l_strTmpFieldName, "REC_START_DATE") = 0 AndAlso Not String.Compare(l_strTmpFieldName, "REC_END_DATE") = 0 AndAlso Not String.Compare(l_strTmpFieldName, "STOPVIR") = 0 AndAlso Not String.Compare(l_strTmpFieldName, "OP_DATE") = 0 AndAlso Not String.Compare(l_strTmpFieldName, "OP_DATE_INIT") = 0 AndAlso Not String.Compare(l_strTmpFieldName, "DATE_TIME_CREAT") = 0 AndAlso Not String.Compare(l_strTmpFieldName, "RANDOM") = 0 AndAlso Not String.Compare(l_strTmpFieldName, "REC_DATE") = 0 Then
                         ' Null or empty values are left out of both lists, so the column takes its
                         ' database default rather than an explicit value.
-                        If Not String.IsNullOrEmpty(l_oRs.Fields(CType(l_intI, Object)).Value.ToString) Then
+                        If Not String.IsNullOrEmpty(l_oRs.Fields(l_intI).Value.ToString) Then
                             If l_enumTmpFieldDataType = DataTypeEnum.adDBTimeStamp Then
                                 l_strField.Append(",")
                                 l_strField.Append(l_strTmpFieldName)
                                 l_strValues.Append(",")
                                 l_strValues.Append("{ts '")
-                                l_strValues.Append(CType(l_oRs.Fields(CType(l_intI, Object)).Value, Date).ToString("yyyy-MM-dd"))
+                                l_strValues.Append(CType(l_oRs.Fields(l_intI).Value, Date).ToString("yyyy-MM-dd"))
                                 l_strValues.Append(" 00:00:00'}")
                             ElseIf l_enumTmpFieldDataType = DataTypeEnum.adChar OrElse l_enumTmpFieldDataType = DataTypeEnum.adVarChar OrElse l_enumTmpFieldDataType = DataTypeEnum.adVarWChar OrElse l_enumTmpFieldDataType = DataTypeEnum.adWChar Then 'charactère
                                 l_strField.Append(",")
                                 l_strField.Append(l_strTmpFieldName)
                                 l_strValues.Append(",N'")
-                                l_strValues.Append(l_oRs.Fields(CType(l_intI, Object)).Value.ToString.Replace("'", "''"))
+                                l_strValues.Append(l_oRs.Fields(l_intI).Value.ToString.Replace("'", "''"))
                                 l_strValues.Append("'")
                             ElseIf l_enumTmpFieldDataType = DataTypeEnum.adBoolean Then 'boolean
                                 l_strField.Append(",")
                                 l_strField.Append(l_strTmpFieldName)
                                 l_strValues.Append(",")
                                 ' ADO reports True as -1, so multiplying by -1 stores 1 or 0.
-                                l_strValues.Append((CType(l_oRs.Fields(CType(l_intI, Object)).Value, Integer) * -1).ToString())
+                                l_strValues.Append((CType(l_oRs.Fields(l_intI).Value, Integer) * -1).ToString())
                             Else 'tout le reste
                                 l_strField.Append(",")
                                 l_strField.Append(l_strTmpFieldName)
                                 l_strValues.Append(",")
-                                l_strValues.Append(AmountToSql(l_oRs.Fields(CType(l_intI, Object)).Value.ToString))
+                                l_strValues.Append(AmountToSql(l_oRs.Fields(l_intI).Value.ToString))
                             End If
                         End If
                     Else
@@ -496,7 +496,7 @@ Public Class ImplRECURRENCE
                             l_strValues.Append(l_strTmpRandom)
                         End If
                         If l_strTmpFieldName = "IDTRSVIRRECCUR" Then
-                            l_strTmpIdRecurrence = l_oRs.Fields(CType(l_intI, Object)).Value.ToString
+                            l_strTmpIdRecurrence = l_oRs.Fields(l_intI).Value.ToString
                         End If
                     End If
                 Next

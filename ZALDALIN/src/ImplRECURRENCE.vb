@@ -102,9 +102,9 @@ Public Class ImplRECURRENCE
                 If Not l_oRs.Fields("REC_END_DATE").Value Is System.DBNull.Value Then
                     l_datetmp2 = CType(l_oRs.Fields("REC_END_DATE").Value, Date)
                     If GetThreadLocale() = 1033 Then
-                        l_strOut.Append(CType(l_datetmp2, Date).ToString("MM/dd/yyyy"))
+                        l_strOut.Append(l_datetmp2.ToString("MM/dd/yyyy"))
                     Else
-                        l_strOut.Append(CType(l_datetmp2, Date).ToString("dd/MM/yyyy"))
+                        l_strOut.Append(l_datetmp2.ToString("dd/MM/yyyy"))
                     End If
                 End If
                 l_strOut.Append("</dateend>")
@@ -142,9 +142,9 @@ Public Class ImplRECURRENCE
                         l_strOut.Append("<d>")
                         l_dateTmp = CType(l_oArRet.GetValue(1, l_intI), Date)
                         If GetThreadLocale() = 1033 Then
-                            l_strOut.Append(CType(l_dateTmp, Date).ToString("MM/dd/yyyy"))
+                            l_strOut.Append(l_dateTmp.ToString("MM/dd/yyyy"))
                         Else
-                            l_strOut.Append(CType(l_dateTmp, Date).ToString("dd/MM/yyyy"))
+                            l_strOut.Append(l_dateTmp.ToString("dd/MM/yyyy"))
                         End If
                         l_strOut.Append("</d>")
                         l_strOut.Append("<vir>")
@@ -192,9 +192,9 @@ Public Class ImplRECURRENCE
                             l_strOut.Append("<d>")
                             l_dateTmp = NextDateEcheance(l_dateTmp, l_strDayInterRec, l_strTypeRec)
                             If GetThreadLocale() = 1033 Then
-                                l_strOut.Append(CType(l_dateTmp, Date).ToString("MM/dd/yyyy"))
+                                l_strOut.Append(l_dateTmp.ToString("MM/dd/yyyy"))
                             Else
-                                l_strOut.Append(CType(l_dateTmp, Date).ToString("dd/MM/yyyy"))
+                                l_strOut.Append(l_dateTmp.ToString("dd/MM/yyyy"))
                             End If
                             l_strOut.Append("</d>")
                             l_strOut.Append("<s>0</s></row>")
@@ -208,9 +208,9 @@ Public Class ImplRECURRENCE
                             l_strOut.Append("</r>")
                             l_strOut.Append("<d>")
                             If GetThreadLocale() = 1033 Then
-                                l_strOut.Append(CType(l_dateTmp, Date).ToString("MM/dd/yyyy"))
+                                l_strOut.Append(l_dateTmp.ToString("MM/dd/yyyy"))
                             Else
-                                l_strOut.Append(CType(l_dateTmp, Date).ToString("dd/MM/yyyy"))
+                                l_strOut.Append(l_dateTmp.ToString("dd/MM/yyyy"))
                             End If
                             l_strOut.Append("</d>")
                             l_strOut.Append("<s>0</s></row>")

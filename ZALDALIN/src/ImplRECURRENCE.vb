@@ -22,7 +22,7 @@ Public Class ImplRECURRENCE
         Dim l_oSb As StringBuilder = New StringBuilder("", 4096)
         Dim l_strRank As String = Nothing
         Dim l_dateTmp As Date = Nothing
-        Dim l_datetmp2 As Date = Nothing
+        Dim l_dateEnd As Date = Nothing
         Dim l_strTypeRec As String = Nothing
         Dim l_strDayInterRec As String = Nothing
         Dim l_intI As Integer
@@ -97,14 +97,14 @@ Public Class ImplRECURRENCE
                 End If
                 l_strOut.Append("</datedeb>")
                 l_strOut.Append("<dateend>")
-                ' A null end date leaves <dateend> empty and l_datetmp2 at its zero value, which
+                ' A null end date leaves <dateend> empty and l_dateEnd at its zero value, which
                 ' the projection below treats as open-ended.
                 If Not l_oRs.Fields("REC_END_DATE").Value Is System.DBNull.Value Then
-                    l_datetmp2 = CType(l_oRs.Fields("REC_END_DATE").Value, Date)
+                    l_dateEnd = CType(l_oRs.Fields("REC_END_DATE").Value, Date)
                     If GetThreadLocale() = 1033 Then
-                        l_strOut.Append(l_datetmp2.ToString("MM/dd/yyyy"))
+                        l_strOut.Append(l_dateEnd.ToString("MM/dd/yyyy"))
                     Else
-                        l_strOut.Append(l_datetmp2.ToString("dd/MM/yyyy"))
+                        l_strOut.Append(l_dateEnd.ToString("dd/MM/yyyy"))
                     End If
                 End If
                 l_strOut.Append("</dateend>")
@@ -183,7 +183,7 @@ Public Class ImplRECURRENCE
                 If l_strTypeRec = "2" OrElse l_strTypeRec = "3" OrElse l_strTypeRec = "4" Then
                     ' With no end date, 50 further due dates are projected. Ranks continue after
                     ' the last stored rank and start at 1 when none is stored.
-                    If l_datetmp2 = CDate(Nothing) Then
+                    If l_dateEnd = CDate(Nothing) Then
                         For l_intI = 1 To 50
                             l_strRank = CType(l_strRank, Integer) + 1
                             l_strOut.Append("<row><r>")
@@ -201,7 +201,7 @@ Public Class ImplRECURRENCE
                         Next
                     ElseIf l_dateTmp <> CDate(Nothing) Then
                         l_dateTmp = NextDateEcheance(l_dateTmp, l_strDayInterRec, l_strTypeRec)
-                        While l_dateTmp < l_datetmp2
+                        While l_dateTmp < l_dateEnd
                             l_strRank = CType(l_strRank, Integer) + 1
                             l_strOut.Append("<row><r>")
                             l_strOut.Append(l_strRank)
@@ -246,7 +246,7 @@ Public Class ImplRECURRENCE
             l_strDayInterRec = Nothing
             l_strRank = Nothing
             l_dateTmp = CDate(Nothing)
-            l_datetmp2 = CDate(Nothing)
+            l_dateEnd = CDate(Nothing)
         End Try
     End Function
     ''' <summary>

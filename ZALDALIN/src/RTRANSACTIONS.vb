@@ -35,14 +35,14 @@ Public Class RTRANSACTIONS
     Public Sub DelTypeIncUnit(ByRef p_oValues As ZALDALIN.REQUESTDATA) Implements _RTRANSACTIONS.DelTypeIncUnit
         ' The parameter is already REQUESTDATA, so this CType changes nothing. COM callers must
         ' pass that type directly, unlike CreaTypeInc.
-        ImplDelTypeIncUnit(CType(p_oValues, ZALDALIN.REQUESTDATA))
+        ImplDelTypeIncUnit(p_oValues)
     End Sub
 
     ' Purpose   : modification instructions
     Public Function ModTypeInc(ByRef p_oValues As ZALDALIN.REQUESTDATA) As Boolean Implements _RTRANSACTIONS.ModTypeInc
         ' Same typed parameter as DelTypeIncUnit. The Boolean result comes straight from
         ' ImplModTypeInc.
-        Return ImplModTypeInc(CType(p_oValues, ZALDALIN.REQUESTDATA))
+        Return ImplModTypeInc(p_oValues)
     End Function
 
     ' Purpose     : Lister RegRetrait
@@ -66,7 +66,7 @@ Public Class RTRANSACTIONS
 
     ' Purpose   : supression RegRetrait
     Public Sub DelRegRetraitUnit(ByRef p_oValues As ZALDALIN.REQUESTDATA) Implements _RTRANSACTIONS.DelRegRetraitUnit
-        ImplDelRegRetraitUnit(CType(p_oValues, ZALDALIN.REQUESTDATA))
+        ImplDelRegRetraitUnit(p_oValues)
     End Sub
 
     ' Purpose     : Lister regle reponse
@@ -89,7 +89,7 @@ Public Class RTRANSACTIONS
 
     ' Purpose   : REGLE REP SUPPRESSION D'une ligne
     Public Sub DelRegleRepUnit(ByRef p_oValues As ZALDALIN.REQUESTDATA) Implements _RTRANSACTIONS.DelRegleRepUnit
-        ImplDelRegleRepUnit(CType(p_oValues, ZALDALIN.REQUESTDATA))
+        ImplDelRegleRepUnit(p_oValues)
     End Sub
 
     ' Purpose   : VIEW TRS INCIDENTS

@@ -14,7 +14,7 @@ Partial Public Class ImplMANAGEFILE
     ''' Runs the formatter once per split file, producing "&lt;split&gt;.out" and
     ''' "&lt;split&gt;.err" from the parent file.
     ''' </summary>
-    Private Sub m_strGenLinkFile(ByVal p_strSep As String, ByVal p_lstModFile As List(Of String), ByVal p_strParentFilePath As String, ByRef p_oConnClint As ADODB.Connection, ByVal p_strProject As String, ByVal p_strWork As String)
+    Private Sub m_GenLinkFile(ByVal p_strSep As String, ByVal p_lstModFile As List(Of String), ByVal p_strParentFilePath As String, ByRef p_oConnClint As ADODB.Connection, ByVal p_strProject As String, ByVal p_strWork As String)
         Dim m_binUnicode = True ' because for new file, unicode is always used !
         ' The first three bytes are checked for the UTF-8 byte order mark. A file shorter than
         ' three bytes leaves zeros in the array and counts as non-UTF-8.
@@ -90,9 +90,9 @@ Partial Public Class ImplMANAGEFILE
         Finally
             If m_blnFmtConnected Then m_oCFFmtRun.FMTDisconnect(m_iFmtCnx)
         End Try
-    End Sub ' ******************** END OF SUB m_strGenLinkFile ***************************
+    End Sub ' ******************** END OF SUB m_GenLinkFile ***************************
 
-    Private Sub m_strSplitFile(ByVal p_strModFilePath As String, ByVal p_strSep As String, ByRef p_lstModFile As List(Of String), ByVal p_strErrFilePath As String, ByVal p_strSplitType As String)
+    Private Sub m_SplitFile(ByVal p_strModFilePath As String, ByVal p_strSep As String, ByRef p_lstModFile As List(Of String), ByVal p_strErrFilePath As String, ByVal p_strSplitType As String)
         Dim m_oModifTab As New DataTable("ModifTab")
         Dim m_oColumn As DataColumn = Nothing
         Dim m_oRowsFound() As DataRow
@@ -239,7 +239,7 @@ Partial Public Class ImplMANAGEFILE
                 Next
             End If
         End Try
-    End Sub ' ******************** END OF SUB m_strSplitFile ***************************
+    End Sub ' ******************** END OF SUB m_SplitFile ***************************
 
     Public Sub DropOut(ByVal p_strFileId As String, ByVal p_strCause As String)
         Dim m_oDBConn As New ADODB.Connection
@@ -314,7 +314,7 @@ Partial Public Class ImplMANAGEFILE
                 m_strFormat = If(m_oDBRs.Fields("FMTFORMAT").Value Is DBNull.Value, "", CStr(m_oDBRs.Fields("FMTFORMAT").Value))
                 m_strBaseFolder = If(m_oDBRs.Fields("BASEFOLDER").Value Is DBNull.Value, "", CStr(m_oDBRs.Fields("BASEFOLDER").Value))
                 If (m_oDBRs.Fields("VPNAME").Value IsNot DBNull.Value) Then
-                    Dim foo = CStr(m_oDBRs.Fields("VPNAME").Value).Trim
+                    Dim strVpName = CStr(m_oDBRs.Fields("VPNAME").Value).Trim
                 End If
                 m_arrChunk = m_oDBRs.Fields("FILECONTENT").Value
             End If
@@ -356,10 +356,10 @@ Partial Public Class ImplMANAGEFILE
                 ' BASEFOLDER is appended with no separator of its own. Root "D:\r", group
                 ' "WG", base "\b", format "F" and outbound "O" give
                 ' D:\r\WG\b\F\O\<id>_bankfile.out.
-                Dim textOutboundFolder = p_strRootPath & "\" & p_strWorkGroup & m_strBaseFolder & "\" & m_strFormat & "\" & m_strFolderOutbound
-                Dim strFilename = textOutboundFolder & "\" & p_strFileId & "_bankfile.out"
-                If Not Directory.Exists(textOutboundFolder) Then
-                    Directory.CreateDirectory(textOutboundFolder)
+                Dim strOutboundFolder = p_strRootPath & "\" & p_strWorkGroup & m_strBaseFolder & "\" & m_strFormat & "\" & m_strFolderOutbound
+                Dim strFilename = strOutboundFolder & "\" & p_strFileId & "_bankfile.out"
+                If Not Directory.Exists(strOutboundFolder) Then
+                    Directory.CreateDirectory(strOutboundFolder)
                 End If
                 Decompress(m_arrChunk, strFilename)
             ElseIf (m_iNewFileStatus = 16) Then

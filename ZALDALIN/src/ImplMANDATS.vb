@@ -855,7 +855,7 @@ Public Class ImplMANDATS
             p_strSQL.Append("')")
 
             p_objCmd.CommandText = p_strSQL.ToString
-            p_objCmd.Execute(, , 128)
+            p_objCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
             p_strSQL.Remove(0, p_strSQL.Length)
             p_objCxn.CommitTrans()
 
@@ -1197,7 +1197,7 @@ Public Class ImplMANDATS
 
             p_objCmd.CommandText = p_strSQL.ToString
             p_strSQL.Remove(0, p_strSQL.Length)
-            p_objCmd.Execute(, , 128)
+            p_objCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
 
             If blnSetStat2Integ Then
                 p_strSQL.Append("UPDATE MANDAT SET STATUS = 1")
@@ -1217,7 +1217,7 @@ Public Class ImplMANDATS
 
                 p_objCmd.CommandText = p_strSQL.ToString
                 p_strSQL.Remove(0, p_strSQL.Length)
-                p_objCmd.Execute(, , 128)
+                p_objCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
             End If
 
 
@@ -1373,7 +1373,7 @@ Public Class ImplMANDATS
                     End If
 
                     p_objCmd.CommandText = p_strSQL.ToString
-                    p_objCmd.Execute(, , 128)
+                    p_objCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                 End If
 
             Else
@@ -1417,7 +1417,7 @@ Public Class ImplMANDATS
                         p_objCmd.CommandText = p_strSQL.ToString
                         p_strSQL.Remove(0, p_strSQL.Length)
 
-                        p_objCmd.Execute(, , 128)
+                        p_objCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                         p_strValue.Remove(0, p_strValue.Length)
                     End If
                 Next
@@ -1712,7 +1712,7 @@ Public Class ImplMANDATS
                     End If
 
                     p_objCmd.CommandText = p_strSQL.ToString
-                    p_objCmd.Execute(, , 128)
+                    p_objCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
 
                 End If
 
@@ -1741,7 +1741,7 @@ Public Class ImplMANDATS
                         p_objCmd.CommandText = p_strSQL.ToString
                         p_strSQL.Remove(0, p_strSQL.Length)
 
-                        p_objCmd.Execute(, , 128)
+                        p_objCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                         p_strValue.Remove(0, p_strValue.Length)
 
                     End If
@@ -1821,7 +1821,7 @@ Public Class ImplMANDATS
             strSQL.Append(CLng(p_strIdMandat))
 
             p_objCmd.CommandText = strSQL.ToString()
-            p_objCmd.Execute(, , 128)
+            p_objCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
 
             p_objCmd = Nothing
             p_objCxn.Close()
@@ -1940,7 +1940,7 @@ Public Class ImplMANDATS
         End Try
     End Sub
 
-    Private Function m_CtrlMandat(ByRef p_oHashMandatValue As Hashtable, ByRef p_hwdRptRejectFile As StreamWriter, ByVal p_intI As Integer, ByRef p_oCmd As Command, ByRef p_iMode As Integer, ByRef p_iNbOfRej As Integer, ByVal p_blnCheckIcsKey As Boolean, ByVal p_iMigrate As Boolean) As Boolean
+    Private Function m_CtrlMandat(ByRef p_oHashMandatValue As Hashtable, ByRef p_hwdRptRejectFile As StreamWriter, ByVal p_intI As Integer, ByRef p_oCmd As Command, ByRef p_iMode As Integer, ByRef p_iNbOfRej As Integer, ByVal p_blnCheckIcsKey As Boolean, ByVal p_blnMigrate As Boolean) As Boolean
         '******************************************************************************
         'Procedure:m_CtrlMandant
         '
@@ -2139,7 +2139,7 @@ Public Class ImplMANDATS
                 If String.Compare(p_oHashMandatValue("IDCREAN").ToString().Substring(0, 2), "FR") = 0 AndAlso p_oHashMandatValue("REFERENCE").ToString().Length >= 2 AndAlso String.Compare(p_oHashMandatValue("REFERENCE").ToString().Substring(0, 2), "++") = 0 Then
                     p_oHashMandatValue("DATE_MIGR_FLAG") = "1"
                     p_oHashMandatValue("DATE_MIGR") = p_oHashMandatValue("DATE_SIGN")
-                ElseIf Not p_iMigrate Then
+                ElseIf Not p_blnMigrate Then
                     p_oHashMandatValue("DATE_MIGR_FLAG") = "0"
                 Else
                     ' First required field is mustfill
@@ -2162,7 +2162,7 @@ Public Class ImplMANDATS
                 End Select
             End If
 
-            If p_iMigrate AndAlso String.Compare(p_oHashMandatValue("DATE_MIGR_FLAG").ToString(), "1") <> 0 Then
+            If p_blnMigrate AndAlso String.Compare(p_oHashMandatValue("DATE_MIGR_FLAG").ToString(), "1") <> 0 Then
                 Call m_MandatRptRej(p_oHashMandatValue, p_hwdRptRejectFile, p_intI, "IDS_MDT_NOT_MIGRMDTE", "", p_iNbOfRej)
                 Exit Function
             End If
@@ -2541,7 +2541,7 @@ Public Class ImplMANDATS
 
                 p_oCmd.CommandText = p_strSQL.ToString
                 p_strSQL.Remove(0, p_strSQL.Length)
-                p_oCmd.Execute(, , 128)
+                p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
 
                 p_iNbOfMod = p_iNbOfMod + 1
 
@@ -2585,7 +2585,7 @@ Public Class ImplMANDATS
 
                 p_oCmd.CommandText = p_strSQL.ToString
                 p_strSQL.Remove(0, p_strSQL.Length)
-                p_oCmd.Execute(, , 128)
+                p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
 
                 p_iNbOfCrea = p_iNbOfCrea + 1
 
@@ -2609,7 +2609,7 @@ Public Class ImplMANDATS
         End Try
     End Function
 
-    Private Sub m_RecordMandat(ByRef p_oCmd As ADODB.Command, ByRef p_hwdRptRejectFile As StreamWriter, ByRef p_blnSuccess As Boolean, ByVal p_intI As Integer, ByRef p_oHashMandatValue As Hashtable, ByRef p_oHashMandatType As Hashtable, ByRef p_iMode As Integer, ByRef p_iNbOfCrea As Integer, ByRef p_iNbOfRej As Integer, ByRef p_iNbOfMod As Integer, ByVal p_blnCheckIcsKey As Boolean, ByVal p_iMigrate As Boolean)
+    Private Sub m_RecordMandat(ByRef p_oCmd As ADODB.Command, ByRef p_hwdRptRejectFile As StreamWriter, ByRef p_blnSuccess As Boolean, ByVal p_intI As Integer, ByRef p_oHashMandatValue As Hashtable, ByRef p_oHashMandatType As Hashtable, ByRef p_iMode As Integer, ByRef p_iNbOfCrea As Integer, ByRef p_iNbOfRej As Integer, ByRef p_iNbOfMod As Integer, ByVal p_blnCheckIcsKey As Boolean, ByVal p_blnMigrate As Boolean)
         '******************************************************************************
         'Procedure:m_RecordMandant
         '
@@ -2620,7 +2620,7 @@ Public Class ImplMANDATS
 
 
         Try
-            p_blnSuccess = m_CtrlMandat(p_oHashMandatValue, p_hwdRptRejectFile, p_intI, p_oCmd, p_iMode, p_iNbOfRej, p_blnCheckIcsKey, p_iMigrate)
+            p_blnSuccess = m_CtrlMandat(p_oHashMandatValue, p_hwdRptRejectFile, p_intI, p_oCmd, p_iMode, p_iNbOfRej, p_blnCheckIcsKey, p_blnMigrate)
 
             If p_blnSuccess Then
                 p_blnSuccess = m_ImpMandatInDatabase(p_oHashMandatValue, p_hwdRptRejectFile, p_intI, p_oCmd, p_iMode, p_oHashMandatType, p_iNbOfCrea, p_iNbOfMod)
@@ -2662,7 +2662,7 @@ Public Class ImplMANDATS
 
         Dim blnTransErr As Boolean = False
         Dim iTrans As Integer = 0
-        Dim iCtrlIcsKey As Boolean = False
+        Dim blnCtrlIcsKey As Boolean = False
         Dim objStreamXmlFile As MemoryStream = Nothing
         Dim objEncoding As New System.Text.UTF8Encoding
 
@@ -2718,7 +2718,7 @@ Public Class ImplMANDATS
 
             If Not objRs.EOF Then
                 If CInt(objRs.Fields("STATUS").Value) = 1 Then
-                    iCtrlIcsKey = True
+                    blnCtrlIcsKey = True
                 End If
             End If
 
@@ -2754,7 +2754,7 @@ Public Class ImplMANDATS
                 Try
                     m_GetMandatValue(p_oHashMandatValue, m_XMLDoc, p_oHashMandatType)
 
-                    m_RecordMandat(objCmd, p_hwdRptRejectFile, blnSuccess, intI, p_oHashMandatValue, p_oHashMandatType, intJ, p_iNbOfCrea, p_iNbOfRej, p_iNbOfMod, iCtrlIcsKey, p_iMigrate)
+                    m_RecordMandat(objCmd, p_hwdRptRejectFile, blnSuccess, intI, p_oHashMandatValue, p_oHashMandatType, intJ, p_iNbOfCrea, p_iNbOfRej, p_iNbOfMod, blnCtrlIcsKey, p_iMigrate)
 
                     If blnSuccess Then
                         If (iCtrlTrans <> 1) Then
@@ -2879,7 +2879,7 @@ Public Class ImplMANDATS
         Dim objEncoding As New System.Text.UTF8Encoding
 
         Dim objRs As ADODB.Recordset = Nothing
-        Dim iCtrlIcsKey As Boolean = False
+        Dim blnCtrlIcsKey As Boolean = False
 
         ImplImportMandate = True
 
@@ -2897,7 +2897,7 @@ Public Class ImplMANDATS
 
             If Not objRs.EOF Then
                 If CInt(objRs.Fields("STATUS").Value) = 1 Then
-                    iCtrlIcsKey = True
+                    blnCtrlIcsKey = True
                 End If
             End If
 
@@ -2930,7 +2930,7 @@ Public Class ImplMANDATS
                 Try
                     m_GetMandatValue(p_oHashMandatValue, objXmlNode, p_oHashMandatType)
 
-                    m_RecordMandat(p_oCmd, p_hwdRptRejectFile, blnSuccess, intI, p_oHashMandatValue, p_oHashMandatType, intJ, iNbOfCrea, iNbOfRej, iNbOfMod, iCtrlIcsKey, False)
+                    m_RecordMandat(p_oCmd, p_hwdRptRejectFile, blnSuccess, intI, p_oHashMandatValue, p_oHashMandatType, intJ, iNbOfCrea, iNbOfRej, iNbOfMod, blnCtrlIcsKey, False)
 
                     If (blnSuccess) Then
                         Call m_GenXmlRptMandatSuccess(p_oHashMandatValue, p_hwdRptSuccessFile, intI, intJ)

@@ -22,7 +22,7 @@ Public Class ImplRECURRENCE
         Dim l_oSb As StringBuilder = New StringBuilder("", 4096)
         Dim l_strRank As String = Nothing
         Dim l_dateTmp As Date = Nothing
-        Dim l_datetmp2 As Date = Nothing
+        Dim l_dateEnd As Date = Nothing
         Dim l_strTypeRec As String = Nothing
         Dim l_strDayInterRec As String = Nothing
         Dim l_intI As Integer
@@ -97,14 +97,14 @@ Public Class ImplRECURRENCE
                 End If
                 l_strOut.Append("</datedeb>")
                 l_strOut.Append("<dateend>")
-                ' A null end date leaves <dateend> empty and l_datetmp2 at its zero value, which
+                ' A null end date leaves <dateend> empty and l_dateEnd at its zero value, which
                 ' the projection below treats as open-ended.
-                If Not CType(l_oRs.Fields("REC_END_DATE").Value, Object) Is System.DBNull.Value Then
-                    l_datetmp2 = CType(l_oRs.Fields("REC_END_DATE").Value, Date)
+                If Not l_oRs.Fields("REC_END_DATE").Value Is System.DBNull.Value Then
+                    l_dateEnd = CType(l_oRs.Fields("REC_END_DATE").Value, Date)
                     If GetThreadLocale() = 1033 Then
-                        l_strOut.Append(CType(l_datetmp2, Date).ToString("MM/dd/yyyy"))
+                        l_strOut.Append(l_dateEnd.ToString("MM/dd/yyyy"))
                     Else
-                        l_strOut.Append(CType(l_datetmp2, Date).ToString("dd/MM/yyyy"))
+                        l_strOut.Append(l_dateEnd.ToString("dd/MM/yyyy"))
                     End If
                 End If
                 l_strOut.Append("</dateend>")
@@ -142,9 +142,9 @@ Public Class ImplRECURRENCE
                         l_strOut.Append("<d>")
                         l_dateTmp = CType(l_oArRet.GetValue(1, l_intI), Date)
                         If GetThreadLocale() = 1033 Then
-                            l_strOut.Append(CType(l_dateTmp, Date).ToString("MM/dd/yyyy"))
+                            l_strOut.Append(l_dateTmp.ToString("MM/dd/yyyy"))
                         Else
-                            l_strOut.Append(CType(l_dateTmp, Date).ToString("dd/MM/yyyy"))
+                            l_strOut.Append(l_dateTmp.ToString("dd/MM/yyyy"))
                         End If
                         l_strOut.Append("</d>")
                         l_strOut.Append("<vir>")
@@ -183,7 +183,7 @@ Public Class ImplRECURRENCE
                 If l_strTypeRec = "2" OrElse l_strTypeRec = "3" OrElse l_strTypeRec = "4" Then
                     ' With no end date, 50 further due dates are projected. Ranks continue after
                     ' the last stored rank and start at 1 when none is stored.
-                    If l_datetmp2 = CDate(Nothing) Then
+                    If l_dateEnd = CDate(Nothing) Then
                         For l_intI = 1 To 50
                             l_strRank = CType(l_strRank, Integer) + 1
                             l_strOut.Append("<row><r>")
@@ -192,25 +192,25 @@ Public Class ImplRECURRENCE
                             l_strOut.Append("<d>")
                             l_dateTmp = NextDateEcheance(l_dateTmp, l_strDayInterRec, l_strTypeRec)
                             If GetThreadLocale() = 1033 Then
-                                l_strOut.Append(CType(l_dateTmp, Date).ToString("MM/dd/yyyy"))
+                                l_strOut.Append(l_dateTmp.ToString("MM/dd/yyyy"))
                             Else
-                                l_strOut.Append(CType(l_dateTmp, Date).ToString("dd/MM/yyyy"))
+                                l_strOut.Append(l_dateTmp.ToString("dd/MM/yyyy"))
                             End If
                             l_strOut.Append("</d>")
                             l_strOut.Append("<s>0</s></row>")
                         Next
                     ElseIf l_dateTmp <> CDate(Nothing) Then
                         l_dateTmp = NextDateEcheance(l_dateTmp, l_strDayInterRec, l_strTypeRec)
-                        While l_dateTmp < l_datetmp2
+                        While l_dateTmp < l_dateEnd
                             l_strRank = CType(l_strRank, Integer) + 1
                             l_strOut.Append("<row><r>")
                             l_strOut.Append(l_strRank)
                             l_strOut.Append("</r>")
                             l_strOut.Append("<d>")
                             If GetThreadLocale() = 1033 Then
-                                l_strOut.Append(CType(l_dateTmp, Date).ToString("MM/dd/yyyy"))
+                                l_strOut.Append(l_dateTmp.ToString("MM/dd/yyyy"))
                             Else
-                                l_strOut.Append(CType(l_dateTmp, Date).ToString("dd/MM/yyyy"))
+                                l_strOut.Append(l_dateTmp.ToString("dd/MM/yyyy"))
                             End If
                             l_strOut.Append("</d>")
                             l_strOut.Append("<s>0</s></row>")
@@ -246,7 +246,7 @@ Public Class ImplRECURRENCE
             l_strDayInterRec = Nothing
             l_strRank = Nothing
             l_dateTmp = CDate(Nothing)
-            l_datetmp2 = CDate(Nothing)
+            l_dateEnd = CDate(Nothing)
         End Try
     End Function
     ''' <summary>
@@ -438,36 +438,36 @@ Public Class ImplRECURRENCE
                 ' VIR. With type 6, only VIR_RECCUR.* is selected, so MANDAT columns are never
                 ' copied.
                 For l_intI As Integer = 0 To l_oRs.Fields.Count - 1
-                    l_enumTmpFieldDataType = l_oRs.Fields(CType(l_intI, Object)).Type
-                    l_strTmpFieldName = String.Copy(l_oRs.Fields(CType(l_intI, Object)).Name.ToUpper)
+                    l_enumTmpFieldDataType = l_oRs.Fields(l_intI).Type
+                    l_strTmpFieldName = String.Copy(l_oRs.Fields(l_intI).Name.ToUpper)
                     If Not String.Compare(l_strTmpFieldName, "IDTRSVIRRECCUR") = 0 AndAlso Not String.Compare(l_strTmpFieldName, "REC_TYPE") = 0 AndAlso Not String.Compare(l_strTmpFieldName, "REC_INTERVAL") = 0 AndAlso Not String.Compare(l_strTmpFieldName, "REC_START_DATE") = 0 AndAlso Not String.Compare(l_strTmpFieldName, "REC_END_DATE") = 0 AndAlso Not String.Compare(l_strTmpFieldName, "STOPVIR") = 0 AndAlso Not String.Compare(l_strTmpFieldName, "OP_DATE") = 0 AndAlso Not String.Compare(l_strTmpFieldName, "OP_DATE_INIT") = 0 AndAlso Not String.Compare(l_strTmpFieldName, "DATE_TIME_CREAT") = 0 AndAlso Not String.Compare(l_strTmpFieldName, "RANDOM") = 0 AndAlso Not String.Compare(l_strTmpFieldName, "REC_DATE") = 0 Then
                         ' Null or empty values are left out of both lists, so the column takes its
                         ' database default rather than an explicit value.
-                        If Not String.IsNullOrEmpty(l_oRs.Fields(CType(l_intI, Object)).Value.ToString) Then
+                        If Not String.IsNullOrEmpty(l_oRs.Fields(l_intI).Value.ToString) Then
                             If l_enumTmpFieldDataType = DataTypeEnum.adDBTimeStamp Then
                                 l_strField.Append(",")
                                 l_strField.Append(l_strTmpFieldName)
                                 l_strValues.Append(",")
                                 l_strValues.Append("{ts '")
-                                l_strValues.Append(CType(l_oRs.Fields(CType(l_intI, Object)).Value, Date).ToString("yyyy-MM-dd"))
+                                l_strValues.Append(CType(l_oRs.Fields(l_intI).Value, Date).ToString("yyyy-MM-dd"))
                                 l_strValues.Append(" 00:00:00'}")
                             ElseIf l_enumTmpFieldDataType = DataTypeEnum.adChar OrElse l_enumTmpFieldDataType = DataTypeEnum.adVarChar OrElse l_enumTmpFieldDataType = DataTypeEnum.adVarWChar OrElse l_enumTmpFieldDataType = DataTypeEnum.adWChar Then 'charactère
                                 l_strField.Append(",")
                                 l_strField.Append(l_strTmpFieldName)
                                 l_strValues.Append(",N'")
-                                l_strValues.Append(l_oRs.Fields(CType(l_intI, Object)).Value.ToString.Replace("'", "''"))
+                                l_strValues.Append(l_oRs.Fields(l_intI).Value.ToString.Replace("'", "''"))
                                 l_strValues.Append("'")
                             ElseIf l_enumTmpFieldDataType = DataTypeEnum.adBoolean Then 'boolean
                                 l_strField.Append(",")
                                 l_strField.Append(l_strTmpFieldName)
                                 l_strValues.Append(",")
                                 ' ADO reports True as -1, so multiplying by -1 stores 1 or 0.
-                                l_strValues.Append((CType(l_oRs.Fields(CType(l_intI, Object)).Value, Integer) * -1).ToString())
+                                l_strValues.Append((CType(l_oRs.Fields(l_intI).Value, Integer) * -1).ToString())
                             Else 'tout le reste
                                 l_strField.Append(",")
                                 l_strField.Append(l_strTmpFieldName)
                                 l_strValues.Append(",")
-                                l_strValues.Append(AmountToSql(l_oRs.Fields(CType(l_intI, Object)).Value.ToString))
+                                l_strValues.Append(AmountToSql(l_oRs.Fields(l_intI).Value.ToString))
                             End If
                         End If
                     Else
@@ -496,7 +496,7 @@ Public Class ImplRECURRENCE
                             l_strValues.Append(l_strTmpRandom)
                         End If
                         If l_strTmpFieldName = "IDTRSVIRRECCUR" Then
-                            l_strTmpIdRecurrence = l_oRs.Fields(CType(l_intI, Object)).Value.ToString
+                            l_strTmpIdRecurrence = l_oRs.Fields(l_intI).Value.ToString
                         End If
                     End If
                 Next
@@ -660,7 +660,7 @@ Public Class ImplRECURRENCE
     ''' status 10 and writes a second history row. It uses the caller's command, so it runs inside
     ''' the caller's transaction.
     ''' </summary>
-    Private Sub m_UpdateStatus(ByRef p_oCmd As ADODB.Command, ByVal p_strIdTrsVir As String, ByVal p_strStatus As String, ByVal p_strAcctFrom As String, ByVal p_strAmount As String, ByVal p_strCurrencyAmount As String, ByVal p_strOpDate As String, ByVal p_strBenefName As String, ByVal p_strPayeName As String, ByVal l_strVpName As String)
+    Private Sub m_UpdateStatus(ByRef p_oCmd As ADODB.Command, ByVal p_strIdTrsVir As String, ByVal p_strStatus As String, ByVal p_strAcctFrom As String, ByVal p_strAmount As String, ByVal p_strCurrencyAmount As String, ByVal p_strOpDate As String, ByVal p_strBenefName As String, ByVal p_strPayeName As String, ByVal p_strVpName As String)
         Dim l_oSb As StringBuilder = New StringBuilder("", 512)
         Dim l_oRs As ADODB.Recordset = Nothing
         Dim l_lngValidTiers As Integer
@@ -722,7 +722,7 @@ Public Class ImplRECURRENCE
             l_oSb.Remove(0, l_oSb.Length)
             p_oCmd.Execute(, , ExecuteOptionEnum.adExecuteNoRecords)
             l_oSb.Append("select VALIDTIERS from GESTION_REGLE where VPNAME='")
-            l_oSb.Append(If(l_strVpName, "").Replace("'", "''"))
+            l_oSb.Append(If(p_strVpName, "").Replace("'", "''"))
             l_oSb.Append("'")
             p_oCmd.CommandText = l_oSb.ToString
             l_oSb.Remove(0, l_oSb.Length)
@@ -741,7 +741,7 @@ Public Class ImplRECURRENCE
                 l_oSb.Append("',N'")
                 l_oSb.Append(p_strPayeName.Replace("'", "''"))
                 l_oSb.Append("') AND VALIDTIERS = 0 AND VPNAME='")
-                l_oSb.Append(If(l_strVpName, "").Replace("'", "''"))
+                l_oSb.Append(If(p_strVpName, "").Replace("'", "''"))
                 l_oSb.Append("'")
                 p_oCmd.CommandText = l_oSb.ToString
                 l_oSb.Remove(0, l_oSb.Length)
@@ -752,9 +752,9 @@ Public Class ImplRECURRENCE
                     l_oSb.Append(l_strTableVir)
                     l_oSb.Append(" SET STATUS = 10 WHERE IDTRSVIR = ")
                     l_oSb.Append(p_strIdTrsVir)
-                    ' This update filters on l_strVpName, the same entity as the lookups above.
+                    ' This update filters on p_strVpName, the same entity as the lookups above.
                     l_oSb.Append(" AND VPNAME = '")
-                    l_oSb.Append(If(l_strVpName, "").Replace("'", "''"))
+                    l_oSb.Append(If(p_strVpName, "").Replace("'", "''"))
                     l_oSb.Append("'")
                     p_oCmd.CommandText = l_oSb.ToString
                     l_oSb.Remove(0, l_oSb.Length)

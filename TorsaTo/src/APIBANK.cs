@@ -180,8 +180,8 @@ namespace TorsaTo
 
                 //
                 // Init DTS Context
-                remoteclient.CDComXDLO obj = new remoteclient.CDComXDLO();
-                remoteclient.IXDLOCOM DTSContext = obj.GetRemoteXDLO();
+                remoteclient.CDComXDLO objXDLO = new remoteclient.CDComXDLO();
+                remoteclient.IXDLOCOM DTSContext = objXDLO.GetRemoteXDLO();
                 remoteclient.IDataLinks dataLinks = DTSContext.GetDLGroups().Find(m_strWebWorkgroup).GetDataLinks();
 
                 if (dataLinks.Count > 2 || dataLinks.Count == 1)

@@ -367,7 +367,7 @@ namespace TorsaTo
         {
             short l_iDsnFiType = (short)DALLEMEX.IMPSTMT.BASETYPE.ORACLE;
             UMAPILib.UMAPIUser l_objUMAPIUser = null;
-            bool l_objSemaphore = false;
+            bool l_bGotMutex = false;
             Tuple<string, string>[] invalidFiles = new Tuple<string, string>[0];
             try
             {
@@ -378,7 +378,7 @@ namespace TorsaTo
 
                 // Held for the whole run, file reading included, so two threads never queue the
                 // same intraday files for one workgroup.
-                l_objSemaphore = ((System.Threading.Mutex)m_mutexHndTaskIntraday[p_strWorkGroup]).WaitOne();//Manage multithread
+                l_bGotMutex = ((System.Threading.Mutex)m_mutexHndTaskIntraday[p_strWorkGroup]).WaitOne();//Manage multithread
 
                 XPathNavigator l_objPNav = null;
                 string l_strFilePath = Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData) + @"\XRT\xrtintraday.xml";
@@ -512,15 +512,15 @@ namespace TorsaTo
 
                 // The flag is cleared after release so the catch never releases twice. Releasing a
                 // mutex the thread does not own would throw.
-                if (l_objSemaphore)
+                if (l_bGotMutex)
                 {
                     ((System.Threading.Mutex)m_mutexHndTaskIntraday[p_strWorkGroup]).ReleaseMutex();
                 }
-                l_objSemaphore = false;
+                l_bGotMutex = false;
             }
             catch (Exception e)
             {
-                if (l_objSemaphore)
+                if (l_bGotMutex)
                 {
                     ((System.Threading.Mutex)m_mutexHndTaskIntraday[p_strWorkGroup]).ReleaseMutex();
                 }
@@ -574,7 +574,7 @@ namespace TorsaTo
 
             UMAPILib.UMAPIUser l_objUMAPIUser = null;
             string l_strJobProfile = "";
-            bool l_objSemaphore = false;
+            bool l_bGotMutex = false;
 
             try
             {
@@ -589,7 +589,7 @@ namespace TorsaTo
 
                 // The select and the switch to status 1 happen under this mutex, so two threads
                 // never take the same job. The long import that follows runs after release.
-                l_objSemaphore = ((System.Threading.Mutex)m_mutexHndTaskI[p_strWorkGroup]).WaitOne();//Manage multithread
+                l_bGotMutex = ((System.Threading.Mutex)m_mutexHndTaskI[p_strWorkGroup]).WaitOne();//Manage multithread
 
                 l_objStmtConn.Open(l_objUMAPIUser.ActiveConnection, "", "", -1);
                 // Any DBMS whose name starts with "Microsoft" counts as SQL Server, and every
@@ -647,12 +647,12 @@ namespace TorsaTo
                     throw new Exception(l_strErrorMessage);
                 }
 
-                if (l_objSemaphore)
+                if (l_bGotMutex)
                 {
                     ((System.Threading.Mutex)m_mutexHndTaskI[p_strWorkGroup]).ReleaseMutex();
                 }
 
-                l_objSemaphore = false;
+                l_bGotMutex = false;
 
                 if (!string.IsNullOrEmpty(l_strJobId) && l_objUMAPIUser != null)
                 {
@@ -787,7 +787,7 @@ namespace TorsaTo
             {
                 // The flag is only still true when the failure happened before the mutex was
                 // released.
-                if (l_objSemaphore)
+                if (l_bGotMutex)
                 {
                     ((System.Threading.Mutex)m_mutexHndTaskI[p_strWorkGroup]).ReleaseMutex();
                 }
@@ -832,7 +832,7 @@ namespace TorsaTo
             Object l_objRowAffected = Type.Missing;
 
             UMAPILib.UMAPIUser l_objUMAPIUser = null;
-            bool l_objSemaphore = false;
+            bool l_bGotMutex = false;
 
             int l_iTransacitonCount = 0;
 
@@ -847,7 +847,7 @@ namespace TorsaTo
                 l_objUMAPIUser.Workgroup = p_strWorkGroup;
                 l_objUMAPIUser.Code = StmtAsyncUser;
 
-                l_objSemaphore = ((System.Threading.Mutex)m_mutexHndTaskV[p_strWorkGroup]).WaitOne();//Manage multithread
+                l_bGotMutex = ((System.Threading.Mutex)m_mutexHndTaskV[p_strWorkGroup]).WaitOne();//Manage multithread
 
                 l_objStmtConn.Open(l_objUMAPIUser.ActiveConnection, "", "", -1);
 
@@ -911,11 +911,11 @@ namespace TorsaTo
                 // transaction.
                 l_iTransacitonCount = 0;
 
-                if (l_objSemaphore)
+                if (l_bGotMutex)
                 {
                     ((System.Threading.Mutex)m_mutexHndTaskV[p_strWorkGroup]).ReleaseMutex();
                 }
-                l_objSemaphore = false;
+                l_bGotMutex = false;
 
                 if (Debug)
                 {
@@ -924,7 +924,7 @@ namespace TorsaTo
             }
             catch (Exception e)
             {
-                if (l_objSemaphore)
+                if (l_bGotMutex)
                 {
                     ((System.Threading.Mutex)m_mutexHndTaskV[p_strWorkGroup]).ReleaseMutex();
                 }
@@ -974,7 +974,7 @@ namespace TorsaTo
             int l_iStmtContinuity = 0;
 
             UMAPILib.UMAPIUser l_objUMAPIUser = null;
-            bool l_objSemaphore = false;
+            bool l_bGotMutex = false;
 
             try
             {
@@ -988,7 +988,7 @@ namespace TorsaTo
                 l_objUMAPIUser.Code = StmtAsyncUser;
 
                 // The in-process claim list is only read and changed under this mutex.
-                l_objSemaphore = ((System.Threading.Mutex)m_mutexHndTaskIV[p_strWorkGroup]).WaitOne();//Manage multithread
+                l_bGotMutex = ((System.Threading.Mutex)m_mutexHndTaskIV[p_strWorkGroup]).WaitOne();//Manage multithread
 
                 l_objStmtConn.Open(l_objUMAPIUser.ActiveConnection, "", "", -1);
                 if (((string)l_objStmtConn.Properties["DBMS Name"].Value).StartsWith("Microsoft", true, null))
@@ -1048,11 +1048,11 @@ namespace TorsaTo
                 l_objRecordSet.Close();
                 l_objRecordSet = null;
 
-                if (l_objSemaphore)
+                if (l_bGotMutex)
                 {
                     ((System.Threading.Mutex)m_mutexHndTaskIV[p_strWorkGroup]).ReleaseMutex();
                 }
-                l_objSemaphore = false;
+                l_bGotMutex = false;
 
                 try
                 {
@@ -1091,7 +1091,7 @@ namespace TorsaTo
             }
             catch (Exception e)
             {
-                if (l_objSemaphore)
+                if (l_bGotMutex)
                 {
                     ((System.Threading.Mutex)m_mutexHndTaskIV[p_strWorkGroup]).ReleaseMutex();
                 }
@@ -1128,7 +1128,7 @@ namespace TorsaTo
             string l_strVpName = "";
             
             UMAPILib.UMAPIUser l_objUMAPIUser = null;
-            bool l_objSemaphore = false;
+            bool l_bGotMutex = false;
             try
             {
                 if (Debug)
@@ -1142,7 +1142,7 @@ namespace TorsaTo
 
                 // The select and the insert run under this mutex, so two threads never queue the
                 // same report twice.
-                l_objSemaphore = ((System.Threading.Mutex)m_mutexHndTaskIII[p_strWorkGroup]).WaitOne();//Manage multithread
+                l_bGotMutex = ((System.Threading.Mutex)m_mutexHndTaskIII[p_strWorkGroup]).WaitOne();//Manage multithread
 
                 l_objStmtConn.Open(l_objUMAPIUser.ActiveConnection, "", "", -1);
                 if (((string)l_objStmtConn.Properties["DBMS Name"].Value).StartsWith("Microsoft", true, null))
@@ -1189,15 +1189,15 @@ namespace TorsaTo
                     l_objStmtCommand.Execute(out l_objRowAffected, Missing.Value, (int)(ADODB.ExecuteOptionEnum.adExecuteNoRecords));
                 }
 
-                if (l_objSemaphore)
+                if (l_bGotMutex)
                 {
                     ((System.Threading.Mutex)m_mutexHndTaskIII[p_strWorkGroup]).ReleaseMutex();
                 }
-                l_objSemaphore = false;
+                l_bGotMutex = false;
             }
             catch (Exception e)
             {
-                if (l_objSemaphore)
+                if (l_bGotMutex)
                 {
                     ((System.Threading.Mutex)m_mutexHndTaskIII[p_strWorkGroup]).ReleaseMutex();
                 }
@@ -1236,7 +1236,7 @@ namespace TorsaTo
             string l_strVpName = "";
            
             UMAPILib.UMAPIUser l_objUMAPIUser = null;
-            bool l_objSemaphore = false;
+            bool l_bGotMutex = false;
 
             try
             {
@@ -1249,7 +1249,7 @@ namespace TorsaTo
                 l_objUMAPIUser.Workgroup = p_strWorkGroup;
                 l_objUMAPIUser.Code = StmtAsyncUser;
 
-                l_objSemaphore = ((System.Threading.Mutex)m_mutexHndTaskII[p_strWorkGroup]).WaitOne();//Manage multithread
+                l_bGotMutex = ((System.Threading.Mutex)m_mutexHndTaskII[p_strWorkGroup]).WaitOne();//Manage multithread
 
                 l_objStmtConn.Open(l_objUMAPIUser.ActiveConnection, "", "", -1);
                 if (((string)l_objStmtConn.Properties["DBMS Name"].Value).StartsWith("Microsoft", true, null))
@@ -1299,11 +1299,11 @@ namespace TorsaTo
                     throw new Exception(l_strErrorMessage);
                 }
 
-                if (l_objSemaphore)
+                if (l_bGotMutex)
                 {
                     ((System.Threading.Mutex)m_mutexHndTaskII[p_strWorkGroup]).ReleaseMutex();
                 }
-                l_objSemaphore = false;
+                l_bGotMutex = false;
 
                 if (!string.IsNullOrEmpty(l_strJobId) && l_objUMAPIUser != null)
                 {
@@ -1461,7 +1461,7 @@ namespace TorsaTo
             }
             catch (Exception e)
             {
-                if (l_objSemaphore)
+                if (l_bGotMutex)
                 {
                     ((System.Threading.Mutex)m_mutexHndTaskII[p_strWorkGroup]).ReleaseMutex();
                 }

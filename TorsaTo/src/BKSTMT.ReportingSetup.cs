@@ -131,7 +131,7 @@ namespace TorsaTo
                 report.name = p_oReq.name;
                 report.title = p_oReq.title;
                 report.format = p_oReq.format;
-                bool nParamError = false;
+                bool bParamError = false;
 
                 // Allowed type and subtype pairs: type "1" takes subtype 5, 6 or 7. Types "2" and
                 // "3" take 1, 2, 3, 4 or 8. Type "4" takes only 0. Any other type value, null
@@ -141,26 +141,26 @@ namespace TorsaTo
                     case "1":
                         if (report.subtype != "5" && report.subtype != "6" && report.subtype != "7")
                         {
-                            nParamError = true;
+                            bParamError = true;
                         }
                         break;
                     case "2":
                     case "3":
                         if (report.subtype != "1" && report.subtype != "2" && report.subtype != "3" && report.subtype != "4" && report.subtype != "8")
                         {
-                            nParamError = true;
+                            bParamError = true;
                         }
                         break;
                     case "4":
                         if (report.subtype != "0")
                         {
-                            nParamError = true;
+                            bParamError = true;
                         }
                         break;
                     default: break;
                 }
 
-                if (nParamError)
+                if (bParamError)
                 {
                     m_oLoggedUser.StmtRptAudit.AddStmtrptErrorLog(string.Format("{0} : {1}", strAudit, "Bad subtype"));
 
@@ -185,12 +185,12 @@ namespace TorsaTo
 
                         if (reportData.imppertyp == "0")
                         {
-                            if (p_oReq.curimpperval == null) nParamError = true;
+                            if (p_oReq.curimpperval == null) bParamError = true;
                             else reportData.curimpperval = p_oReq.curimpperval;
                         }
                         else if (reportData.imppertyp == "1")
                         {
-                            if (p_oReq.fiximpdatefrom == null || p_oReq.fiximpdateto == null) nParamError = true;
+                            if (p_oReq.fiximpdatefrom == null || p_oReq.fiximpdateto == null) bParamError = true;
                             else
                             {
                                 reportData.fiximpdatefrom = p_oReq.fiximpdatefrom;
@@ -200,13 +200,13 @@ namespace TorsaTo
                     }
                     else
                     {
-                        nParamError = true;
+                        bParamError = true;
                     }
 
-                    // Returning here keeps nParamError false when the schedule checks start. The
+                    // Returning here keeps bParamError false when the schedule checks start. The
                     // same flag is reused for them, so a perimeter fault can never surface as
                     // error 3.
-                    if (nParamError)
+                    if (bParamError)
                     {
                         m_oLoggedUser.StmtRptAudit.AddStmtrptErrorLog(string.Format("{0} : {1}", strAudit, "Bad perimeter period value"));
 
@@ -272,12 +272,12 @@ namespace TorsaTo
 
                 if (reportData.execdateto == "1")
                 {
-                    if (p_oReq.execdatetodate == null) nParamError = true;
+                    if (p_oReq.execdatetodate == null) bParamError = true;
                     else reportData.execdatetodate = p_oReq.execdatetodate;
                 }
                 else if (reportData.execdateto == "2")
                 {
-                    if (p_oReq.execdatetonb == null) nParamError = true;
+                    if (p_oReq.execdatetonb == null) bParamError = true;
                     else reportData.execdatetonb = p_oReq.execdatetonb;
                 }
 
@@ -290,7 +290,7 @@ namespace TorsaTo
 
                     if (reportData.periodday == "0")
                     {
-                        if (p_oReq.perioddaynb == null) nParamError = true;
+                        if (p_oReq.perioddaynb == null) bParamError = true;
                         else reportData.perioddaynb = p_oReq.perioddaynb;
                     }
                 }
@@ -300,7 +300,7 @@ namespace TorsaTo
                     // included.
                     if (p_oReq.periodweeknb == null)
                     {
-                        nParamError = true;
+                        bParamError = true;
                     }
                     else
                     {
@@ -318,7 +318,7 @@ namespace TorsaTo
                 {
                     if (p_oReq.periodmonth == null)
                     {
-                        nParamError = true;
+                        bParamError = true;
                     }
                     else
                     {
@@ -330,7 +330,7 @@ namespace TorsaTo
                         {
                             if (p_oReq.periodmonthnumday == null || p_oReq.periodmonthnumnb == null)
                             {
-                                nParamError = true;
+                                bParamError = true;
                             }
                             else
                             {
@@ -342,7 +342,7 @@ namespace TorsaTo
                         {
                             if (p_oReq.periodmonthrankpos == null || p_oReq.periodmonthrankday == null || p_oReq.periodmonthranknb == null)
                             {
-                                nParamError = true;
+                                bParamError = true;
                             }
                             else
                             {
@@ -354,7 +354,7 @@ namespace TorsaTo
                     }
                 }
 
-                if (nParamError)
+                if (bParamError)
                 {
                     m_oLoggedUser.StmtRptAudit.AddStmtrptErrorLog(string.Format("{0} : {1}", strAudit, "Bad generation period value"));
 
@@ -534,7 +534,7 @@ namespace TorsaTo
                 newReport.language = p_oReq.language;
                 newReport.title = p_oReq.title;
                 newReport.format = p_oReq.format;
-                bool nParamError = false;
+                bool bParamError = false;
 
                 DALLEMEX.REPORTSTMT.ReportData reportData = new DALLEMEX.REPORTSTMT.ReportData();
 
@@ -547,12 +547,12 @@ namespace TorsaTo
 
                     if (reportData.imppertyp == "0")
                     {
-                        if (p_oReq.curimpperval == null) nParamError = true;
+                        if (p_oReq.curimpperval == null) bParamError = true;
                         else reportData.curimpperval = p_oReq.curimpperval;
                     }
                     else if (reportData.imppertyp == "1")
                     {
-                        if (p_oReq.fiximpdatefrom == null || p_oReq.fiximpdateto == null) nParamError = true;
+                        if (p_oReq.fiximpdatefrom == null || p_oReq.fiximpdateto == null) bParamError = true;
                         else
                         {
                             reportData.fiximpdatefrom = p_oReq.fiximpdatefrom;
@@ -560,7 +560,7 @@ namespace TorsaTo
                         }
                     }
 
-                    if (nParamError)
+                    if (bParamError)
                     {
                         m_oLoggedUser.StmtRptAudit.AddStmtrptErrorLog(string.Format("{0} : {1}", strAudit, "Bad perimeter period value"));
 
@@ -623,12 +623,12 @@ namespace TorsaTo
 
                     if (reportData.execdateto == "1")
                     {
-                        if (p_oReq.execdatetodate == null) nParamError = true;
+                        if (p_oReq.execdatetodate == null) bParamError = true;
                         else reportData.execdatetodate = p_oReq.execdatetodate;
                     }
                     else if (reportData.execdateto == "2")
                     {
-                        if (p_oReq.execdatetonb == null) nParamError = true;
+                        if (p_oReq.execdatetonb == null) bParamError = true;
                         else reportData.execdatetonb = p_oReq.execdatetonb;
                     }
                 }
@@ -643,7 +643,7 @@ namespace TorsaTo
 
                         if (reportData.periodday == "0")
                         {
-                            if (p_oReq.perioddaynb == null) nParamError = true;
+                            if (p_oReq.perioddaynb == null) bParamError = true;
                             else reportData.perioddaynb = p_oReq.perioddaynb;
                         }
                     }
@@ -651,7 +651,7 @@ namespace TorsaTo
                     {
                         if (p_oReq.periodweeknb == null)
                         {
-                            nParamError = true;
+                            bParamError = true;
                         }
                         else
                         {
@@ -669,7 +669,7 @@ namespace TorsaTo
                     {
                         if (p_oReq.periodmonth == null)
                         {
-                            nParamError = true;
+                            bParamError = true;
                         }
                         else
                         {
@@ -679,7 +679,7 @@ namespace TorsaTo
                             {
                                 if (p_oReq.periodmonthnumday == null || p_oReq.periodmonthnumnb == null)
                                 {
-                                    nParamError = true;
+                                    bParamError = true;
                                 }
                                 else
                                 {
@@ -691,7 +691,7 @@ namespace TorsaTo
                             {
                                 if (p_oReq.periodmonthrankpos == null || p_oReq.periodmonthrankday == null || p_oReq.periodmonthranknb == null)
                                 {
-                                    nParamError = true;
+                                    bParamError = true;
                                 }
                                 else
                                 {
@@ -704,7 +704,7 @@ namespace TorsaTo
                     }
                 }
 
-                if (nParamError)
+                if (bParamError)
                 {
                     m_oLoggedUser.StmtRptAudit.AddStmtrptErrorLog(string.Format("{0} : {1}", strAudit, "Bad generation period value"));
 

@@ -470,10 +470,10 @@ namespace TorsaTo
 
                 oFmtRun.ActiveConnection = oADODBConnection;
 
-                int oFmtConnection = oFmtRun.FMTConnect(m_strFmtApiADMIN);
+                int iFmtConnection = oFmtRun.FMTConnect(m_strFmtApiADMIN);
 
                 Dictionary<String, List<WorkList>> dicWorkLists = new Dictionary<string, List<WorkList>>();
-                m_GetApifmtWork(ref dicWorkLists, oFmtConnection, ref oFmtRun, p_oReq.product, p_oReq.project);
+                m_GetApifmtWork(ref dicWorkLists, iFmtConnection, ref oFmtRun, p_oReq.product, p_oReq.project);
 
                 // This key has no workgroup, unlike the cache key used by the write methods. It
                 // has to match the key that m_GetApifmtWork fills in.
@@ -484,7 +484,7 @@ namespace TorsaTo
                     response.work = dicWorkLists[key].Find(w => w.code == p_oReq.work);
                 }
 
-                oFmtRun.FMTDisconnect(oFmtConnection);
+                oFmtRun.FMTDisconnect(iFmtConnection);
                 oADODBConnection.Close();
             }
             catch (System.Exception err)

@@ -232,10 +232,10 @@ namespace TorsaTo
                 {
                     // When both data and result are present, data wins because it is checked
                     // first.
-                    string s1 = HttpUtility.ParseQueryString(WebOperationContext.Current.IncomingRequest.UriTemplateMatch.RequestUri.Query).Get("data");
-                    string s2 = HttpUtility.ParseQueryString(WebOperationContext.Current.IncomingRequest.UriTemplateMatch.RequestUri.Query).Get("result");
+                    string strData = HttpUtility.ParseQueryString(WebOperationContext.Current.IncomingRequest.UriTemplateMatch.RequestUri.Query).Get("data");
+                    string strResult = HttpUtility.ParseQueryString(WebOperationContext.Current.IncomingRequest.UriTemplateMatch.RequestUri.Query).Get("result");
 
-                    if (!string.IsNullOrWhiteSpace(s1))
+                    if (!string.IsNullOrWhiteSpace(strData))
                     {
                         ZALDALIN.BANKAPI oBank = new ZALDALIN.BANKAPI();
                         ZALDALIN.REQUESTDATA oHeader = new ZALDALIN.REQUESTDATA();
@@ -246,14 +246,14 @@ namespace TorsaTo
                         string strLocationUrl = "";
 
                         oBank.Debug = PAY.Debug;
-                        oBank.GetOtpInfo("BBVAES", s1, ref strLocationUrl, ref oHeaderRef, strShowHome);
+                        oBank.GetOtpInfo("BBVAES", strData, ref strLocationUrl, ref oHeaderRef, strShowHome);
 
                         WebOperationContext.Current.OutgoingResponse.StatusCode = HttpStatusCode.Found;
                         // The bank header travels with the redirect, prefixed with "jwt ".
                         WebOperationContext.Current.OutgoingResponse.Headers.Add("Authorization", "jwt " + oHeader["Authorization"]);
                         WebOperationContext.Current.OutgoingResponse.Headers.Add("Location", strLocationUrl);
                     }
-                    else if (!string.IsNullOrWhiteSpace(s2))
+                    else if (!string.IsNullOrWhiteSpace(strResult))
                     {
                         WebOperationContext.Current.OutgoingResponse.StatusCode = HttpStatusCode.Found;
                         WebOperationContext.Current.OutgoingResponse.Headers.Add("Location", m_strWebsitehost + "/WIDGETS/PAYINSTANT/#/" +

@@ -755,7 +755,7 @@ namespace TorsaTo
                 ZALDALIN.REQUESTDATA rqd = new ZALDALIN.REQUESTDATA();
                 rqd.Add("CORRECT_DATE_OF_REM", "0");
                 rqd.Add("ANNULBATCH", "0");
-                object o2 = rqd;
+                object oOption = rqd;
                 cst.EntityName = strVpName;
                 cst.DsnFiType = iConnectionType;
                 cst.DsnFi = oUser.ActiveConnection;
@@ -763,9 +763,9 @@ namespace TorsaTo
                 ((ZALDALIN.BASE)cst).FullUser_Name = oUser.Code;
                 cst.GenRpt = false;
                 cst.CreateRemise(de.Value.ToString(), System.Convert.ToInt64(de.Key.ToString()), null, ref iResultCode);
-                cst.AvailableRmForGen(de.Value.ToString(), System.Convert.ToInt64(de.Key.ToString()), null, ref o2);
+                cst.AvailableRmForGen(de.Value.ToString(), System.Convert.ToInt64(de.Key.ToString()), null, ref oOption);
                 
-                o2 = null;
+                oOption = null;
               }
 
               try

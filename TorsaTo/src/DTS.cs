@@ -380,7 +380,7 @@ namespace TorsaTo
 				ProjectDescr projectDescr = new ProjectDescr();
 				projectDescr.Name = p_oReq.project.code;
 				projectDescr.Comment = p_oReq.project.name;
-				projectDescr.Type = (int)p_oReq.project.type;
+				projectDescr.Type = p_oReq.project.type;
 				projectDescr.FamilyID = p_oReq.project.familyid;
 				projectDescr.FormatID = p_oReq.project.formatid;
 				// New projects always get the default origin; the request carries no origin of its
@@ -574,7 +574,7 @@ namespace TorsaTo
 					projectDescr.FormatID = p_oReq.project.formatid;
 
 				if (p_oReq.project.type != -1)
-					projectDescr.Type = (int)p_oReq.project.type;
+					projectDescr.Type = p_oReq.project.type;
 
 				formatRun.FMTUpdateProject(formatCon, projectDescr);
 

@@ -55,18 +55,18 @@ namespace TorsaTo
             ADODB.Connection conx = new ADODB.Connection();
             ADODB.Command cmd = new ADODB.Command();
             ADODB.Recordset rs = new ADODB.Recordset();
-            CDComXDLO m_CDCOMXDLO;
-            IXDLOCOM m_IXDLOCOM;
-            IXDLODBs m_oXDLOGroups;
-            IXDLODBLinks m_oDBOLinks;
+            CDComXDLO l_oXDLOCom;
+            IXDLOCOM l_oXDLOCli;
+            IXDLODBs l_oXDLOGroups;
+            IXDLODBLinks l_oDBOLinks;
             try
             {
-                m_CDCOMXDLO = new CDComXDLO();
-                m_IXDLOCOM = m_CDCOMXDLO.GetRemoteXDLO();
-                m_oXDLOGroups = m_IXDLOCOM.GetDLGroups();
-                m_oDBOLinks = (IXDLODBLinks)(m_oXDLOGroups.Find(m_oFederatedUser.Workgroup)).GetDataLinks();
-                string connstr = m_oDBOLinks.Find("BCP").GetConnStrDBO();
-                m_IXDLOCOM.CloseSession();
+                l_oXDLOCom = new CDComXDLO();
+                l_oXDLOCli = l_oXDLOCom.GetRemoteXDLO();
+                l_oXDLOGroups = l_oXDLOCli.GetDLGroups();
+                l_oDBOLinks = (IXDLODBLinks)(l_oXDLOGroups.Find(m_oFederatedUser.Workgroup)).GetDataLinks();
+                string connstr = l_oDBOLinks.Find("BCP").GetConnStrDBO();
+                l_oXDLOCli.CloseSession();
                 string l_strUser = m_oFederatedUser.Code ?? "";
                 string l_strProfiles = "''";
                 UMAPIProfiles l_oProfiles = (UMAPIProfiles)m_oFederatedUser.Profiles;

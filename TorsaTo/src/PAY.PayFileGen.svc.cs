@@ -21,9 +21,9 @@ namespace TorsaTo
             if (Debug)
                 Console.WriteLine("PayFileGen method has been called");
 
-            ADODB.Connection m_conn = new ADODB.Connection();
-            ADODB.Command m_command = new ADODB.Command();
-            ADODB.Recordset m_rs = new ADODB.Recordset();
+            ADODB.Connection oConn = new ADODB.Connection();
+            ADODB.Command oCmd = new ADODB.Command();
+            ADODB.Recordset oRs = new ADODB.Recordset();
             object rcdAffec = Type.Missing;
             PayFileGenRep oRespData = new PayFileGenRep();
             oRespData.error = new Erreur();
@@ -44,34 +44,34 @@ namespace TorsaTo
                 }
 
 
-                m_conn.Open(m_oLoggedUser.ActiveConnection, "", "", -1);
+                oConn.Open(m_oLoggedUser.ActiveConnection, "", "", -1);
 
                 // The NOLOCK table hint is SQL Server syntax, so it is added only when the
                 // provider's DBMS name starts with "Microsoft", in any case.
-                if (((String)m_conn.Properties["DBMS Name"].Value).StartsWith("Microsoft", true, null))
+                if (((String)oConn.Properties["DBMS Name"].Value).StartsWith("Microsoft", true, null))
                 {
                     sQryFooter = "WITH (NOLOCK)";
                 }
 
-                m_command.ActiveConnection = m_conn;
+                oCmd.ActiveConnection = oConn;
 
                 sQuery = "";
 
                 sQuery = "SELECT FILEDATA FROM DTSPAYGENFILE " + sQryFooter + "  WHERE DTSPAYGENFILE.IDFIC = ?";
 
-                m_command.CommandText = sQuery;
-                m_command.Parameters.Append(m_command.CreateParameter("IDFIC", DataTypeEnum.adNumeric, ParameterDirectionEnum.adParamInput, 50, p_oDataReq.payidfile));
-                m_command.Parameters[0].NumericScale = 0;
-                m_command.Parameters[0].Precision = 16;
+                oCmd.CommandText = sQuery;
+                oCmd.Parameters.Append(oCmd.CreateParameter("IDFIC", DataTypeEnum.adNumeric, ParameterDirectionEnum.adParamInput, 50, p_oDataReq.payidfile));
+                oCmd.Parameters[0].NumericScale = 0;
+                oCmd.Parameters[0].Precision = 16;
 
-                m_rs = m_command.Execute(out rcdAffec, Type.Missing, -1);
+                oRs = oCmd.Execute(out rcdAffec, Type.Missing, -1);
 
-                m_command.Parameters.Delete("IDFIC");
+                oCmd.Parameters.Delete("IDFIC");
 
                 // Only the first matching row is read.
-                if (!m_rs.EOF)
+                if (!oRs.EOF)
                 {
-                    if (System.DBNull.Value.Equals(m_rs["FILEDATA"]))
+                    if (System.DBNull.Value.Equals(oRs["FILEDATA"]))
                     {
                         oRespData.error.number = 28;
                         oRespData.error.description = "NO FILEDATA FOR THIS ID FILE.";
@@ -80,7 +80,7 @@ namespace TorsaTo
                     {
                         // If the conversion below throws, idfile stays set alongside error 25.
                         oRespData.idfile = p_oDataReq.payidfile;
-                        oRespData.paygenfile = Convert.ToBase64String(m_rs["FILEDATA"]);
+                        oRespData.paygenfile = Convert.ToBase64String(oRs["FILEDATA"]);
                     }
 
 
@@ -91,8 +91,8 @@ namespace TorsaTo
                     oRespData.error.number = 26;
                     oRespData.error.description = "IDFILE IS UNKNOWN.";
                 }
-                m_rs.Close();
-                m_rs = null;
+                oRs.Close();
+                oRs = null;
 
             }
             catch (Exception e)
@@ -107,9 +107,9 @@ namespace TorsaTo
             {
                 // The state check skips closing a connection that never opened, such as when Open
                 // itself threw.
-                if ((m_conn != null) && (m_conn.State == (int)ObjectStateEnum.adStateOpen))
+                if ((oConn != null) && (oConn.State == (int)ObjectStateEnum.adStateOpen))
                 {
-                    m_conn.Close();
+                    oConn.Close();
                 }
             }
 

@@ -413,22 +413,22 @@ namespace TorsaTo.Service
             // trustpairmode.
             if (!string.IsNullOrWhiteSpace(p_strTrustPairBearerToken))
             {
-                string[] l_oMode = p_strTrustPairBearerToken.Split(',');
+                string[] l_oTokens = p_strTrustPairBearerToken.Split(',');
                 string l_strWkGrp = "";
-                string l_strMode = "";
+                string l_strToken = "";
 
-                for (int i = 0; i < l_oMode.Length; i++)
+                for (int i = 0; i < l_oTokens.Length; i++)
                 {
-                    int l_iIndex = l_oMode[i].IndexOf(':');
+                    int l_iIndex = l_oTokens[i].IndexOf(':');
                     if (l_iIndex != -1)
                     {
-                        l_strWkGrp = l_oMode[i].Substring(1, l_iIndex - 1);
-                        l_strMode = l_oMode[i].Substring(l_iIndex + 1, l_oMode[i].Length - l_iIndex - 2);
+                        l_strWkGrp = l_oTokens[i].Substring(1, l_iIndex - 1);
+                        l_strToken = l_oTokens[i].Substring(l_iIndex + 1, l_oTokens[i].Length - l_iIndex - 2);
 
                         if (!PAY.HashTrustpairBearerToken.ContainsKey(l_strWkGrp))
-                            PAY.HashTrustpairBearerToken.Add(l_strWkGrp, l_strMode);
+                            PAY.HashTrustpairBearerToken.Add(l_strWkGrp, l_strToken);
                         if (!PayTasks.HashTrustpairBearerToken.ContainsKey(l_strWkGrp))
-                            PayTasks.HashTrustpairBearerToken.Add(l_strWkGrp, l_strMode);
+                            PayTasks.HashTrustpairBearerToken.Add(l_strWkGrp, l_strToken);
                     }
 
                 }

@@ -53,12 +53,12 @@ namespace TorsaTo
                     }
                     else
                     {
-                        XPathNavigator temp = m_objNavXmlWidget.SelectSingleNode("/widgets/widget[@n = 'BKEXPORT']/model[@m = '" + widProfile + "']");
-                        if (temp != null && temp.SelectSingleNode("display/copyrights").ToString() == "false")
+                        XPathNavigator modelNavigator = m_objNavXmlWidget.SelectSingleNode("/widgets/widget[@n = 'BKEXPORT']/model[@m = '" + widProfile + "']");
+                        if (modelNavigator != null && modelNavigator.SelectSingleNode("display/copyrights").ToString() == "false")
                         {
                             oReturn.copyrights = false;
                         }
-                        if (temp != null && temp.SelectSingleNode("display/origin").ToString() == "false")
+                        if (modelNavigator != null && modelNavigator.SelectSingleNode("display/origin").ToString() == "false")
                         {
                             oReturn.originlist = null;
                         }
@@ -107,8 +107,8 @@ namespace TorsaTo
                 }
                 else
                 {
-                    XPathNavigator temp = m_objNavXmlWidget.SelectSingleNode("/widgets/widget[@n = 'BKEXPORT']/model[@m = '" + widProfile + "']");
-                    if (temp != null && temp.SelectSingleNode("display/origin").ToString() == "false")
+                    XPathNavigator modelNavigator = m_objNavXmlWidget.SelectSingleNode("/widgets/widget[@n = 'BKEXPORT']/model[@m = '" + widProfile + "']");
+                    if (modelNavigator != null && modelNavigator.SelectSingleNode("display/origin").ToString() == "false")
                     {
                         oReturn.originlist = null;
                     }
@@ -175,8 +175,8 @@ namespace TorsaTo
                 }
                 else
                 {
-                    XPathNavigator temp = m_objNavXmlWidget.SelectSingleNode("/widgets/widget[@n = 'BKEXPORT']/model[@m = '" + widProfile + "']");
-                    if (temp != null && temp.SelectSingleNode("display/origin").ToString() == "false")
+                    XPathNavigator modelNavigator = m_objNavXmlWidget.SelectSingleNode("/widgets/widget[@n = 'BKEXPORT']/model[@m = '" + widProfile + "']");
+                    if (modelNavigator != null && modelNavigator.SelectSingleNode("display/origin").ToString() == "false")
                     {
                         oReturn.originlist = null;
                     }

@@ -119,10 +119,10 @@ namespace TorsaTo
         key = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(subKeyPath, false);
         if (key != null)
         {
-          object tmp = key.GetValue("Workgroup");
-          if (tmp != null)
+          object oTransportWorkGroup = key.GetValue("Workgroup");
+          if (oTransportWorkGroup != null)
           {
-            workgroupTransport = tmp.ToString();
+            workgroupTransport = oTransportWorkGroup.ToString();
           }
           key.Close();
           key.Dispose();

@@ -740,14 +740,14 @@ namespace TorsaTo
                     // The install folder is read from the local machine registry under the XRT
                     // common key. If the key is absent, xrtInstallPath stays empty, and the suffix
                     // check below then fails.
-                    RegistryKey xkey2 = Registry.LocalMachine.OpenSubKey(@"SOFTWARE\XRT\Common");
-                    if (xkey2 != null)
+                    RegistryKey objRegKey = Registry.LocalMachine.OpenSubKey(@"SOFTWARE\XRT\Common");
+                    if (objRegKey != null)
                     {
                         // If INSTALLPATH is not set, GetValue returns null and ToString throws a
                         // NullReferenceException before Close runs. The catch turns it into an
                         // error reply, and the key stays open until it is collected.
-                        xrtInstallPath = xkey2.GetValue("INSTALLPATH").ToString();
-                        xkey2.Close();
+                        xrtInstallPath = objRegKey.GetValue("INSTALLPATH").ToString();
+                        objRegKey.Close();
                     }
                     // Makes sure the install path ends in a backslash. An empty path (key or value
                     // missing) makes Substring get a start index of -1, which throws

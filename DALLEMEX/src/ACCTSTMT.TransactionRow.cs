@@ -36,10 +36,10 @@ namespace DALLEMEX
             p_oAccountTransaction.reference = (p_oRs["REFERENCE"].Equals(DBNull.Value) ? null : ((string)p_oRs["REFERENCE"]));
             p_oAccountTransaction.description = (p_oRs["DESCRIPTION"].Equals(DBNull.Value) ? null : ((string)p_oRs["DESCRIPTION"]));
             p_oAccountTransaction.currency = (string)p_oRs["CURRENCY"];
-            short num = m_GetCurrencynbDec(l_lstCcy, p_oAccountTransaction.currency);
+            short nbDec = m_GetCurrencynbDec(l_lstCcy, p_oAccountTransaction.currency);
             // The currency's decimal count sets the precision: with 2 decimals, 1234.5 shows as
             // "1,234.50" under en-US.
-            p_oAccountTransaction.amount = ((decimal)p_oRs["AMOUNT"]).ToString("N" + num, culture);
+            p_oAccountTransaction.amount = ((decimal)p_oRs["AMOUNT"]).ToString("N" + nbDec, culture);
             p_oAccountTransaction.bookingdate = ((!p_oRs["BOOKINGDATETIME"].Equals(DBNull.Value)) ? ((DateTime)p_oRs["BOOKINGDATETIME"]).ToString("d", culture) : null);
             p_oAccountTransaction.valuedate = ((!p_oRs["VALUEDATETIME"].Equals(DBNull.Value)) ? ((DateTime)p_oRs["VALUEDATETIME"]).ToString("d", culture) : null);
             p_oAccountTransaction.nbdetails = (int)p_oRs["NBDETAILS"];

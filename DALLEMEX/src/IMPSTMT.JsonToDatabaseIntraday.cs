@@ -606,15 +606,15 @@ namespace DALLEMEX
                                         StringBuilder sbCurrentEntryCharges = new StringBuilder(2048);
                                         StringBuilder sbCurrentEntryInterest = new StringBuilder(2048);
 
-                                        using (StreamReader sr1 = new StreamReader(p_strReportFileSql))
+                                        using (StreamReader oReaderSql = new StreamReader(p_strReportFileSql))
                                         {
-                                            while (!sr1.EndOfStream)
+                                            while (!oReaderSql.EndOfStream)
                                             {
-                                                var tmp = sr1.ReadLine();
-                                                if (tmp.StartsWith("INSERT INTO DTSACCTRPT_BALANCE "))
+                                                var strSqlLine = oReaderSql.ReadLine();
+                                                if (strSqlLine.StartsWith("INSERT INTO DTSACCTRPT_BALANCE "))
                                                 {
                                                     //BALANCE
-                                                    adoCmd.CommandText = tmp.Replace("$$IDRPT$$", iRptId.ToString());
+                                                    adoCmd.CommandText = strSqlLine.Replace("$$IDRPT$$", iRptId.ToString());
                                                     adoCmd.Execute(out l_oMissing, Missing.Value, (int)ExecuteOptionEnum.adExecuteNoRecords);
 
                                                     //ENTRY
@@ -643,7 +643,7 @@ namespace DALLEMEX
                                                     }
 
                                                 }
-                                                else if (tmp.StartsWith("INSERT INTO DTSACCTRPT_ENTRY "))
+                                                else if (strSqlLine.StartsWith("INSERT INTO DTSACCTRPT_ENTRY "))
                                                 {
                                                     //ENTRY
                                                     if (sbCurrentEntry.Length > 0)
@@ -672,13 +672,13 @@ namespace DALLEMEX
 
                                                     if (DsnFiType == 1)
                                                     {
-                                                        adoCmd.CommandText = tmp.Replace("$$IDRPT$$", iRptId.ToString());
+                                                        adoCmd.CommandText = strSqlLine.Replace("$$IDRPT$$", iRptId.ToString());
                                                         adoRst = adoCmd.Execute(out l_oMissing, Missing.Value, -1);
                                                         iIDEntryTemp = (int)adoRst["IDENTRY"];
                                                     }
                                                     else
                                                     {
-                                                        adoCmd.CommandText = tmp.Replace("$$IDRPT$$", iRptId.ToString());
+                                                        adoCmd.CommandText = strSqlLine.Replace("$$IDRPT$$", iRptId.ToString());
                                                         adoCmd.Parameters.Append(adoCmd.CreateParameter("IDENTRY", DataTypeEnum.adNumeric, ParameterDirectionEnum.adParamOutput, 0, Missing.Value));
                                                         adoCmd.Execute(out l_oMissing, Missing.Value, (int)ExecuteOptionEnum.adExecuteNoRecords);
                                                         iIDEntryTemp = (int)adoCmd.Parameters["IDENTRY"].Value;
@@ -688,23 +688,23 @@ namespace DALLEMEX
                                                 }
                                                 else
                                                 {
-                                                    if (tmp.Contains("DTSACCTRPT_E_CHRGS"))
+                                                    if (strSqlLine.Contains("DTSACCTRPT_E_CHRGS"))
                                                     {
-                                                        sbCurrentEntryCharges.Append(tmp.Replace("$$IDENTRY$$", iIDEntryTemp.ToString()));
+                                                        sbCurrentEntryCharges.Append(strSqlLine.Replace("$$IDENTRY$$", iIDEntryTemp.ToString()));
                                                         sbCurrentEntryCharges.Append(";");
                                                     }
-                                                    else if (tmp.Contains("DTSACCTRPT_E_INTEREST"))
+                                                    else if (strSqlLine.Contains("DTSACCTRPT_E_INTEREST"))
                                                     {
-                                                        sbCurrentEntryInterest.Append(tmp.Replace("$$IDENTRY$$", iIDEntryTemp.ToString()));
+                                                        sbCurrentEntryInterest.Append(strSqlLine.Replace("$$IDENTRY$$", iIDEntryTemp.ToString()));
                                                         sbCurrentEntryInterest.Append(";");
                                                     }
                                                     else
                                                     {
-                                                        sbCurrentEntry.Append(tmp.Replace("$$IDENTRY$$", iIDEntryTemp.ToString()));
+                                                        sbCurrentEntry.Append(strSqlLine.Replace("$$IDENTRY$$", iIDEntryTemp.ToString()));
                                                         sbCurrentEntry.Append(";");
                                                     }
 
-                                                    if (sr1.EndOfStream)
+                                                    if (oReaderSql.EndOfStream)
                                                     {
                                                         //ENTRY
                                                         if (sbCurrentEntry.Length > 0)

@@ -198,8 +198,8 @@ namespace CYVOVO
                 t_Records = t_oCommand.Execute(out t_oMissing, Type.Missing, (int)ADODB.CommandTypeEnum.adCmdUnspecified);
                 while (!t_Records.EOF)
                 {
-                    int G = 0;
-                    int U = 0;
+                    int t_iNbReports = 0;
+                    int t_iNbEntries = 0;
                     Dictionary<string, string> t_dicProductIban = new Dictionary<string, string>();
                     string t_strSubscriptionName = t_Records["CONFIGDATANAME"];
                     string t_strVpName = t_Records["VPNAME"];
@@ -236,11 +236,11 @@ namespace CYVOVO
                             t_oReport.ReportBICAccount = "$TRANSCO$";
                             t_oReport.ReportId = p + 1;
                             t_oReport.CreationDateTime = DateTime.Now;
-                            // G counts only the reports kept so far, so SourcePosition runs 1..n
+                            // t_iNbReports counts only the reports kept so far, so SourcePosition runs 1..n
                             // with no gaps. ReportId uses the product index and can have gaps. For
                             // example, with products 0, 1 and 2 where product 1 is skipped, the
                             // ReportIds are 1 and 3 and the SourcePositions are 1 and 2.
-                            t_oReport.SourcePosition = G + 1;
+                            t_oReport.SourcePosition = t_iNbReports + 1;
                             t_oReport.AdditionnalInformation = t_oProductList.productwithtrnlist[p].description;
                             // The id is the upper-cased subscription name followed by the current
                             // time as year, day, month, hour, minute and second, in that order.
@@ -270,18 +270,18 @@ namespace CYVOVO
                                 }
                                 t_oEntry.ReportEntryId = te + 1;
                                 t_oReport.Entry.Add(t_oEntry);
-                                U++;
+                                t_iNbEntries++;
                             }
 
                             t_oJsonFile.Report.Add(t_oReport);
-                            G++;
+                            t_iNbReports++;
                         }
                     }
 
                     // These totals cover only the reports and entries actually kept, not
                     // everything the service returned.
-                    t_oJsonFile.NbofReports = G;
-                    t_oJsonFile.NbofEntries = U;
+                    t_oJsonFile.NbofReports = t_iNbReports;
+                    t_oJsonFile.NbofEntries = t_iNbEntries;
 
                     JsonSerializerSettings t_oJSonSerializerSettings = new JsonSerializerSettings();
                     // "HH" is the hour on a 24-hour clock. This pattern applies to every

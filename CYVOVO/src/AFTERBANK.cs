@@ -208,11 +208,11 @@ namespace CYVOVO
                     // The GUID prefix keeps files unique when the same subscription is exported
                     // more than once. The subscription name is embedded between brackets in the
                     // file name.
-                    string p_strSPath = Path.GetTempPath() + Guid.NewGuid().ToString().ToUpper() + "[" + t_strSubscriptionName + "]_intrdayfile.json";
+                    string t_strPath = Path.GetTempPath() + Guid.NewGuid().ToString().ToUpper() + "[" + t_strSubscriptionName + "]_intrdayfile.json";
                     Intraday t_oJsonFile = new Intraday();
                     t_oJsonFile.SourceType = "AFTERBANKS";
                     t_oJsonFile.GenericType = "INTDAY";
-                    t_oJsonFile.SourceAddress = p_strSPath;
+                    t_oJsonFile.SourceAddress = t_strPath;
                     t_oJsonFile.Report = new List<IntradayReport>();
 
                     for (int p = 0; p < t_oProductList.productwithtrnlist.Count; p++)
@@ -288,12 +288,12 @@ namespace CYVOVO
                     // DateTime in the file, including CreationDateTime.
                     t_oJSonSerializerSettings.DateFormatString = "yyyy-MM-dd HH:mm:ss";
                     string t_strData = JsonConvert.SerializeObject(t_oJsonFile, t_oJSonSerializerSettings);
-                    File.WriteAllText(p_strSPath, t_strData);
+                    File.WriteAllText(t_strPath, t_strData);
 
                     // The array grows by one slot per subscription row. Each tuple pairs the
                     // written file path with the VPNAME of that row.
                     Array.Resize(ref t_arrFile, t_arrFile.Length + 1);
-                    t_arrFile[t_arrFile.Length - 1] = new Tuple<string, string>(p_strSPath, t_strVpName);
+                    t_arrFile[t_arrFile.Length - 1] = new Tuple<string, string>(t_strPath, t_strVpName);
                     t_Records.MoveNext();
                 }
                 t_Records.Close();

@@ -1044,7 +1044,7 @@ namespace CYVOVO
             Recordset t_Records = new Recordset();
             Object t_oMissing = Type.Missing;
 
-            LISTDATASRVC lstLoanFilesResponse = new LISTDATASRVC();
+            LISTDATASRVC t_oListDataSrvc = new LISTDATASRVC();
 
             String t_strOrderBy = "";
             String t_strWhere = "";
@@ -1052,7 +1052,7 @@ namespace CYVOVO
 
             try
             {
-                lstLoanFilesResponse.srvcs = new List<DATASRVC>();
+                t_oListDataSrvc.srvcs = new List<DATASRVC>();
                 p_itotalRecords = 0;
 
                 // Any sortOrder other than DESC, in any case, sorts ascending. Every sortedColumn
@@ -1083,10 +1083,10 @@ namespace CYVOVO
                 t_Records = t_oCommand.Execute(out t_oMissing, Type.Missing, (int)ADODB.CommandTypeEnum.adCmdUnspecified);
                 while (!t_Records.EOF)
                 {
-                    DATASRVC t_oDataLoanFiles = new DATASRVC();
+                    DATASRVC t_oDataSrvc = new DATASRVC();
 
-                    t_oDataLoanFiles.srvcname = t_Records["CONFIGDATANAME"];
-                    t_oDataLoanFiles.products = new List<string>();
+                    t_oDataSrvc.srvcname = t_Records["CONFIGDATANAME"];
+                    t_oDataSrvc.products = new List<string>();
                     if (!DBNull.Value.Equals(t_Records["TVARCHAR"]) && !String.IsNullOrEmpty(t_Records["TVARCHAR"]))
                     {
                         String[] t_arrProducts = ((string)t_Records["TVARCHAR"]).Split(new string[] { ";" }, StringSplitOptions.None);
@@ -1094,11 +1094,11 @@ namespace CYVOVO
                         {
                             // Keeps only the product code before the '$'. An entry without '$'
                             // makes Substring throw.
-                            t_oDataLoanFiles.products.Add(t_arrProducts[i].Substring(0, t_arrProducts[i].IndexOf("$")));
+                            t_oDataSrvc.products.Add(t_arrProducts[i].Substring(0, t_arrProducts[i].IndexOf("$")));
                         }
                     }
 
-                    lstLoanFilesResponse.srvcs.Add(t_oDataLoanFiles);
+                    t_oListDataSrvc.srvcs.Add(t_oDataSrvc);
                     t_Records.MoveNext();
                 }
 
@@ -1116,7 +1116,7 @@ namespace CYVOVO
             }
             finally { if (t_oConnection != null && t_oConnection.State == 1) t_oConnection.Close(); }
 
-            return lstLoanFilesResponse;
+            return t_oListDataSrvc;
         }
     }
 }

@@ -770,7 +770,7 @@ namespace CYVOVO
         /// <returns></returns>
         public List<String> ConfiguretedBanks()
         {
-            List<String> t_oSupportedBanks = new List<string>();
+            List<String> t_oConfiguredBanks = new List<string>();
             String t_strUrl = "";
             String t_strKey = "";
             List<AfterBankId> t_oListId = new List<AfterBankId>();
@@ -789,7 +789,7 @@ namespace CYVOVO
 
                 for (int i = 0; i < t_oListId.Count; i++)
                 {
-                    t_oSupportedBanks.Add(t_oListId[i].srvc);
+                    t_oConfiguredBanks.Add(t_oListId[i].srvc);
                 }
             }
             catch (Exception e)
@@ -797,7 +797,7 @@ namespace CYVOVO
                 if (Debug) Console.WriteLine("SupportedBanks error : HResult = [" + e.HResult + "] ,Message = [" + e.Message + "], StackTrace = [" + e.StackTrace + "]");
                 throw new Exception(e.Message);
             }
-            return t_oSupportedBanks;
+            return t_oConfiguredBanks;
         }
 
         /// <summary>

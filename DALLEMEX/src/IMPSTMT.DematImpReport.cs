@@ -45,7 +45,7 @@ namespace DALLEMEX
 
                 // BeginTrans returns the nesting level. A non-zero value tells the catch block
                 // that a transaction is open and must be rolled back.
-                t_Opentrans = (int)t_Cnnx.BeginTrans();
+                t_Opentrans = t_Cnnx.BeginTrans();
 
                 var serializer = new JsonSerializer();
                 // The file is opened in the default share mode. It is closed by these using blocks

@@ -19,7 +19,7 @@ namespace DALLEMEX
             p_oReport.title = p_oRs["RPTTITLE"];
             p_oReport.format = ((int)p_oRs["RPTFORMAT"]).ToString();
             // Only status 1 counts as active.
-            p_oReport.active = (int)p_oRs["RPTSTATUS"] == 1;
+            p_oReport.active = (int)p_oRs["RPTSTATUS"] == _STATUS_ACTIF_;
             if (bGetLastGenDate)
             {
                 // Parsed in the current culture, written as invariant yyyy-MM-dd; DBNull gives

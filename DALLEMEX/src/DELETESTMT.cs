@@ -261,7 +261,7 @@ namespace DALLEMEX
 		{
 			if (p_pp.FourEyesBankdelete && p_oLoggedUser.Code == p_oDelete.lastactionuser)
 			{
-				throw new Exception("4 eyes error");
+				throw new Exception(_4EYES_ERROR_MSG_);
 			}
 		}
 
@@ -1063,7 +1063,7 @@ namespace DALLEMEX
 				UMAPILib.PasswordPolicyWeb pp = new UMAPILib.PasswordPolicyWeb(p_oLoggedUser);
 				if (!pp.ActivateBankdelete)
 				{
-					throw new Exception("Activation is disabled");
+					throw new Exception(_NO_ACTIVATION_MSG_);
 				}
 				connection.Open(p_oLoggedUser.ActiveConnection);
 				Delete storedDelete = m_GetStoredDelete(connection, p_oDelete.elmntid);
@@ -1096,7 +1096,7 @@ namespace DALLEMEX
 				UMAPILib.PasswordPolicyWeb pp = new UMAPILib.PasswordPolicyWeb(p_oLoggedUser);
 				if (!pp.ActivateBankdelete)
 				{
-					throw new Exception("Activation is disabled");
+					throw new Exception(_NO_ACTIVATION_MSG_);
 				}
 				connection.Open(p_oLoggedUser.ActiveConnection);
 				Delete storedDelete = m_GetStoredDelete(connection, p_oDelete.elmntid);

@@ -198,8 +198,8 @@ namespace CYVOVO
                 t_Records = t_oCommand.Execute(out t_oMissing, Type.Missing, (int)ADODB.CommandTypeEnum.adCmdUnspecified);
                 while (!t_Records.EOF)
                 {
-                    int G = 0;
-                    int U = 0;
+                    int t_iNbReports = 0;
+                    int t_iNbEntries = 0;
                     Dictionary<string, string> t_dicProductIban = new Dictionary<string, string>();
                     string t_strSubscriptionName = t_Records["CONFIGDATANAME"];
                     string t_strVpName = t_Records["VPNAME"];
@@ -208,11 +208,11 @@ namespace CYVOVO
                     // The GUID prefix keeps files unique when the same subscription is exported
                     // more than once. The subscription name is embedded between brackets in the
                     // file name.
-                    string p_strSPath = Path.GetTempPath() + Guid.NewGuid().ToString().ToUpper() + "[" + t_strSubscriptionName + "]_intrdayfile.json";
+                    string t_strPath = Path.GetTempPath() + Guid.NewGuid().ToString().ToUpper() + "[" + t_strSubscriptionName + "]_intrdayfile.json";
                     Intraday t_oJsonFile = new Intraday();
                     t_oJsonFile.SourceType = "AFTERBANKS";
                     t_oJsonFile.GenericType = "INTDAY";
-                    t_oJsonFile.SourceAddress = p_strSPath;
+                    t_oJsonFile.SourceAddress = t_strPath;
                     t_oJsonFile.Report = new List<IntradayReport>();
 
                     for (int p = 0; p < t_oProductList.productwithtrnlist.Count; p++)
@@ -236,11 +236,11 @@ namespace CYVOVO
                             t_oReport.ReportBICAccount = "$TRANSCO$";
                             t_oReport.ReportId = p + 1;
                             t_oReport.CreationDateTime = DateTime.Now;
-                            // G counts only the reports kept so far, so SourcePosition runs 1..n
+                            // t_iNbReports counts only the reports kept so far, so SourcePosition runs 1..n
                             // with no gaps. ReportId uses the product index and can have gaps. For
                             // example, with products 0, 1 and 2 where product 1 is skipped, the
                             // ReportIds are 1 and 3 and the SourcePositions are 1 and 2.
-                            t_oReport.SourcePosition = G + 1;
+                            t_oReport.SourcePosition = t_iNbReports + 1;
                             t_oReport.AdditionnalInformation = t_oProductList.productwithtrnlist[p].description;
                             // The id is the upper-cased subscription name followed by the current
                             // time as year, day, month, hour, minute and second, in that order.
@@ -270,30 +270,30 @@ namespace CYVOVO
                                 }
                                 t_oEntry.ReportEntryId = te + 1;
                                 t_oReport.Entry.Add(t_oEntry);
-                                U++;
+                                t_iNbEntries++;
                             }
 
                             t_oJsonFile.Report.Add(t_oReport);
-                            G++;
+                            t_iNbReports++;
                         }
                     }
 
                     // These totals cover only the reports and entries actually kept, not
                     // everything the service returned.
-                    t_oJsonFile.NbofReports = G;
-                    t_oJsonFile.NbofEntries = U;
+                    t_oJsonFile.NbofReports = t_iNbReports;
+                    t_oJsonFile.NbofEntries = t_iNbEntries;
 
                     JsonSerializerSettings t_oJSonSerializerSettings = new JsonSerializerSettings();
                     // "HH" is the hour on a 24-hour clock. This pattern applies to every
                     // DateTime in the file, including CreationDateTime.
                     t_oJSonSerializerSettings.DateFormatString = "yyyy-MM-dd HH:mm:ss";
                     string t_strData = JsonConvert.SerializeObject(t_oJsonFile, t_oJSonSerializerSettings);
-                    File.WriteAllText(p_strSPath, t_strData);
+                    File.WriteAllText(t_strPath, t_strData);
 
                     // The array grows by one slot per subscription row. Each tuple pairs the
                     // written file path with the VPNAME of that row.
                     Array.Resize(ref t_arrFile, t_arrFile.Length + 1);
-                    t_arrFile[t_arrFile.Length - 1] = new Tuple<string, string>(p_strSPath, t_strVpName);
+                    t_arrFile[t_arrFile.Length - 1] = new Tuple<string, string>(t_strPath, t_strVpName);
                     t_Records.MoveNext();
                 }
                 t_Records.Close();
@@ -770,7 +770,7 @@ namespace CYVOVO
         /// <returns></returns>
         public List<String> ConfiguretedBanks()
         {
-            List<String> t_oSupportedBanks = new List<string>();
+            List<String> t_oConfiguredBanks = new List<string>();
             String t_strUrl = "";
             String t_strKey = "";
             List<AfterBankId> t_oListId = new List<AfterBankId>();
@@ -789,7 +789,7 @@ namespace CYVOVO
 
                 for (int i = 0; i < t_oListId.Count; i++)
                 {
-                    t_oSupportedBanks.Add(t_oListId[i].srvc);
+                    t_oConfiguredBanks.Add(t_oListId[i].srvc);
                 }
             }
             catch (Exception e)
@@ -797,7 +797,7 @@ namespace CYVOVO
                 if (Debug) Console.WriteLine("SupportedBanks error : HResult = [" + e.HResult + "] ,Message = [" + e.Message + "], StackTrace = [" + e.StackTrace + "]");
                 throw new Exception(e.Message);
             }
-            return t_oSupportedBanks;
+            return t_oConfiguredBanks;
         }
 
         /// <summary>
@@ -1044,7 +1044,7 @@ namespace CYVOVO
             Recordset t_Records = new Recordset();
             Object t_oMissing = Type.Missing;
 
-            LISTDATASRVC lstLoanFilesResponse = new LISTDATASRVC();
+            LISTDATASRVC t_oListDataSrvc = new LISTDATASRVC();
 
             String t_strOrderBy = "";
             String t_strWhere = "";
@@ -1052,7 +1052,7 @@ namespace CYVOVO
 
             try
             {
-                lstLoanFilesResponse.srvcs = new List<DATASRVC>();
+                t_oListDataSrvc.srvcs = new List<DATASRVC>();
                 p_itotalRecords = 0;
 
                 // Any sortOrder other than DESC, in any case, sorts ascending. Every sortedColumn
@@ -1083,10 +1083,10 @@ namespace CYVOVO
                 t_Records = t_oCommand.Execute(out t_oMissing, Type.Missing, (int)ADODB.CommandTypeEnum.adCmdUnspecified);
                 while (!t_Records.EOF)
                 {
-                    DATASRVC t_oDataLoanFiles = new DATASRVC();
+                    DATASRVC t_oDataSrvc = new DATASRVC();
 
-                    t_oDataLoanFiles.srvcname = t_Records["CONFIGDATANAME"];
-                    t_oDataLoanFiles.products = new List<string>();
+                    t_oDataSrvc.srvcname = t_Records["CONFIGDATANAME"];
+                    t_oDataSrvc.products = new List<string>();
                     if (!DBNull.Value.Equals(t_Records["TVARCHAR"]) && !String.IsNullOrEmpty(t_Records["TVARCHAR"]))
                     {
                         String[] t_arrProducts = ((string)t_Records["TVARCHAR"]).Split(new string[] { ";" }, StringSplitOptions.None);
@@ -1094,11 +1094,11 @@ namespace CYVOVO
                         {
                             // Keeps only the product code before the '$'. An entry without '$'
                             // makes Substring throw.
-                            t_oDataLoanFiles.products.Add(t_arrProducts[i].Substring(0, t_arrProducts[i].IndexOf("$")));
+                            t_oDataSrvc.products.Add(t_arrProducts[i].Substring(0, t_arrProducts[i].IndexOf("$")));
                         }
                     }
 
-                    lstLoanFilesResponse.srvcs.Add(t_oDataLoanFiles);
+                    t_oListDataSrvc.srvcs.Add(t_oDataSrvc);
                     t_Records.MoveNext();
                 }
 
@@ -1116,7 +1116,7 @@ namespace CYVOVO
             }
             finally { if (t_oConnection != null && t_oConnection.State == 1) t_oConnection.Close(); }
 
-            return lstLoanFilesResponse;
+            return t_oListDataSrvc;
         }
     }
 }

@@ -524,22 +524,22 @@ namespace Sage.SCPSServer.Service
             base.OnBeforeInstall(savedState);
             // Values are trimmed, so a user or password made only of spaces counts as not
             // supplied.
-            string parameter = GetContextParameter("user").Trim();
-            string value = GetContextParameter("password").Trim();
+            string user = GetContextParameter("user").Trim();
+            string password = GetContextParameter("password").Trim();
 
-            if (parameter != "")
+            if (user != "")
             {
-                this.process.Username = parameter;
+                this.process.Username = user;
 
             }
-            if (value != "")
+            if (password != "")
             {
-                this.process.Password = value;
+                this.process.Password = password;
             }
 
             // Without a user name the service runs as LocalSystem, and any supplied password is
             // then not used.
-            if (parameter == "")
+            if (user == "")
             {
                 this.process.Account = ServiceAccount.LocalSystem;
             }

@@ -7,9 +7,7 @@ namespace ADODB
         adCmdUnspecified = -1,
         adCmdText = 1,
         adCmdStoredProc = 4,
-        adCmdUnknown = 8,
-        // The payment part adds it to adCmdText as an execute option (ImplAPRUN.MigrData.vb:392).
-        adExecuteNoRecords = 128
+        adCmdUnknown = 8
     }
     #endregion
 
@@ -17,12 +15,6 @@ namespace ADODB
     public enum ExecuteOptionEnum
     {
         adOptionUnspecified = -1,
-        adExecuteNoRecords = 128
-    }
-
-    // Name the payment part gives the execute option (ImplCONSTITUTE.PayFileVintChq.vb:264).
-    public enum CommandExecuteOptionsEnum
-    {
         adExecuteNoRecords = 128
     }
     #endregion

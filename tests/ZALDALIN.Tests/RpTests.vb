@@ -24,11 +24,11 @@ Public Class RpTests
             TestEnv.Sql("INSERT INTO VIR (VPNAME, VIR_TYPE, IDCAT, PAYEUR, BANKEMET, ACCT_FROM, AMOUNT, CURRENCY_AMOUNT, STATUS, REC_DATE) SELECT 'ZTOBJ', 1, IDCAT, 'PAYER1', ?, ?, ?, 'EUR', ?, SYSDATE FROM CAT_TRANS_PAY WHERE VPNAME = 'ZTOBJ'",
                         l_arrVir(0), l_arrVir(1), l_arrVir(2), l_arrVir(3))
         Next
-        Dim l_oObj As Object = Facades.Facade("ZALDALIN.RPObjectif", "ZTOBJ")
+        Dim l_oObjectif As Object = Facades.Facade("ZALDALIN.RPObjectif", "ZTOBJ")
 
-        Assert.True(l_oObj.RunObjectifTask())
-        Assert.True(l_oObj.RunAllPools())
-        Assert.True(l_oObj.RunAllQuotas())
+        Assert.True(l_oObjectif.RunObjectifTask())
+        Assert.True(l_oObjectif.RunAllPools())
+        Assert.True(l_oObjectif.RunAllQuotas())
 
         ' per account: share, target, assigned (final), then the same counting the transfers not yet final
         Const POOLS As String = "ACC1 75 240 300 78 270 350|ACC2 25 160 100 22 180 100"

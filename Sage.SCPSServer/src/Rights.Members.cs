@@ -27,7 +27,7 @@ namespace Sage.SCPSServer
         private string m_strWebUser = "";
         private string m_strWebWorkgroup = "";
         private string m_strWebsession = "";
-        private CultureInfo m_iAuditLang = CultureInfo.CurrentCulture;
+        private CultureInfo m_oAuditLang = CultureInfo.CurrentCulture;
 
         #region Cache
         public static class CacheInfos
@@ -72,7 +72,7 @@ namespace Sage.SCPSServer
 
                     m_oLoggedUser = (UMAPIUser)p_oUsers[0];
                     m_oLoggedUser.CopyWorkgroupInfos(p_oUsers);
-                    m_iAuditLang = m_oLoggedUser.GetAuditLanguageCulture();
+                    m_oAuditLang = m_oLoggedUser.GetAuditLanguageCulture();
 
                     m_oLoggedUser.VerifyWebSessionConn(m_strWebUser, m_strWebWorkgroup, m_strWebsession, "CS", "FCS Web");
                 }

@@ -593,7 +593,7 @@ namespace Sage.SCPSServer
         const string cszXmlOut = "out";
         const string cszXmlNumber = "number";
 
-        System.Globalization.CultureInfo m_iAuditLang = System.Globalization.CultureInfo.CurrentCulture;
+        System.Globalization.CultureInfo m_oAuditLang = System.Globalization.CultureInfo.CurrentCulture;
 
         /// <summary>
         /// One instance is built per request, and authentication happens here, before any operation
@@ -644,7 +644,7 @@ namespace Sage.SCPSServer
 
                     // Audit messages are localised in the user's audit language. If the lookup
                     // fails, the field keeps CurrentCulture.
-                    m_iAuditLang = m_oLoggedUser.GetAuditLanguageCulture();
+                    m_oAuditLang = m_oLoggedUser.GetAuditLanguageCulture();
 
                     // The session token is verified last, after the user and workgroup are loaded.
                     // Any failure in this block ends in 403 with the exception HResult placed in a
@@ -1245,7 +1245,7 @@ namespace Sage.SCPSServer
             if (Debug) Console.WriteLine("FileImport method has been called");
 
             // The audit text is read before the permission check so that refusals are logged too.
-            string strAuditMessage = UMAPIException.resourceManager.GetString("UMAPIImportTransco", m_iAuditLang);
+            string strAuditMessage = UMAPIException.resourceManager.GetString("UMAPIImportTransco", m_oAuditLang);
 
             RetourFileImport ret = new RetourFileImport();
             ret.error = new Erreur();
@@ -1450,7 +1450,7 @@ namespace Sage.SCPSServer
         {
             if (Debug) Console.WriteLine("FileExport method has been called");
 
-            string strAuditMessage = UMAPIException.resourceManager.GetString("UMAPIExportTransco", m_iAuditLang);
+            string strAuditMessage = UMAPIException.resourceManager.GetString("UMAPIExportTransco", m_oAuditLang);
 
             try
             {

@@ -177,14 +177,14 @@ namespace TorsaTo
             DTSCOMMONPAY.SERVEROBRLib.Ccy ccy = ccylib.GetCcyList(m_oLoggedUser.Lang == "0C" ? 1036 : m_oLoggedUser.Lang == "0A" ? 1034 : 1033).Find(c => c.Code == p_oReq.accountcurr);
             // A balance type of "0" selects the balance-correction label. Any other value selects
             // the available-balance label, matching the right chosen below.
-            var updatelabel = UMAPILib.UMAPIException.resourceManager.GetString(p_oReq.balancetype == "0" ? "Audit.Bkstmt.Stmtacc.BalanceCorrect" : "Audit.Bkstmt.Stmtacc.AvailableBalanceCorrect", m_iAuditLang);
+            var updatelabel = UMAPILib.UMAPIException.resourceManager.GetString(p_oReq.balancetype == "0" ? "Audit.Bkstmt.Stmtacc.BalanceCorrect" : "Audit.Bkstmt.Stmtacc.AvailableBalanceCorrect", m_oAuditLang);
             // The audit message is built before the try block, so the permission-denied entries
             // and the success entry all carry the same text. The date must be in "yyyy-MM-dd"
             // form, and the amount is formatted with the currency's number of decimals. For
             // example, with NbDec 3 the format is "N3" and 1234.5 is shown as 1,234.500. If the
             // currency is not found, 2 decimals are used.
-            string strOpeMsg = string.Format(updatelabel, System.DateTime.ParseExact(p_oReq.trndate, "yyyy-MM-dd", System.Globalization.CultureInfo.InvariantCulture).ToString("d", m_iAuditLang),
-                p_oReq.trnamount.ToString(string.Format("N{0}", ccy != null ? ccy.NbDec : 2), m_iAuditLang), p_oReq.accountcurr);
+            string strOpeMsg = string.Format(updatelabel, System.DateTime.ParseExact(p_oReq.trndate, "yyyy-MM-dd", System.Globalization.CultureInfo.InvariantCulture).ToString("d", m_oAuditLang),
+                p_oReq.trnamount.ToString(string.Format("N{0}", ccy != null ? ccy.NbDec : 2), m_oAuditLang), p_oReq.accountcurr);
 
             try
             {
@@ -564,7 +564,7 @@ namespace TorsaTo
             oRep.error = new Erreur();
             // The audit label is resolved before the try block, so both the refusal entry and the
             // success entry use it.
-            var updatelabel = UMAPILib.UMAPIException.resourceManager.GetString("Audit.Bkstmt.Stmtacc.OptionsSave", m_iAuditLang);
+            var updatelabel = UMAPILib.UMAPIException.resourceManager.GetString("Audit.Bkstmt.Stmtacc.OptionsSave", m_oAuditLang);
 
             try
             {

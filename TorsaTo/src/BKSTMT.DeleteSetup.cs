@@ -96,7 +96,7 @@ namespace TorsaTo
 			}
 			// The audit text is built before the rights check so a refused creation is still
 			// audited with the request's name and origin.
-			string strAuditMsg = String.Format(UMAPIException.resourceManager.GetString("Audit.Bkstmt.Stmtdel.Create",m_iAuditLang),p_oReq.name,p_oReq.origin) ;
+			string strAuditMsg = String.Format(UMAPIException.resourceManager.GetString("Audit.Bkstmt.Stmtdel.Create",m_oAuditLang),p_oReq.name,p_oReq.origin) ;
 
 			DeleteCreateRep oRep = new DeleteCreateRep();
 			oRep.error = new Erreur();
@@ -251,7 +251,7 @@ namespace TorsaTo
 
 			// This is the fallback audit text built from the raw id, used if parsing or loading
 			// fails. It is replaced with name and origin once the rule is read.
-			string strAuditMsg = String.Format(UMAPIException.resourceManager.GetString("Audit.Bkstmt.Stmtdel.Update.Id",m_iAuditLang),p_oReq.elmntid) ;
+			string strAuditMsg = String.Format(UMAPIException.resourceManager.GetString("Audit.Bkstmt.Stmtdel.Update.Id",m_oAuditLang),p_oReq.elmntid) ;
 			try {
 				string strProfile = m_dicWidgetInfo[m_strWebWorkgroup].DicoWidgetInfos["BKDELETE"].Profile;
 				DELETESTMT oDelete = new DELETESTMT(m_objNavXmlWidget,strProfile,m_dicWidgetInfo[m_strWebWorkgroup].DicoWidgetInfos["BKDELETE"].InitCatalog,m_oLoggedUser,p_oReq.foruser);
@@ -260,7 +260,7 @@ namespace TorsaTo
 				// Int64.Parse throws on a non-numeric or out-of-range id. The exception is caught
 				// below and returned as an in-band error carrying its HResult.
 				oDelete.GetDeleteFromElmntid(m_oLoggedUser,Int64.Parse(p_oReq.elmntid),ref oDel) ;
-				strAuditMsg = String.Format(UMAPIException.resourceManager.GetString("Audit.Bkstmt.Stmtdel.Update",m_iAuditLang),oDel.name,oDel.origin) ;
+				strAuditMsg = String.Format(UMAPIException.resourceManager.GetString("Audit.Bkstmt.Stmtdel.Update",m_oAuditLang),oDel.name,oDel.origin) ;
 
 				// Rights are checked after the rule is loaded so the refusal can be audited by
 				// name. As a result, the lookup runs even for users without the update right.
@@ -499,7 +499,7 @@ namespace TorsaTo
 			// The audit text starts with the first raw id so that a parse or lookup failure is
 			// still audited with something. It is rebuilt with name and origin once a rule has
 			// been read.
-			string strAuditMsg = String.Format(UMAPIException.resourceManager.GetString("Audit.Bkstmt.Stmtdel.Delete.Id",m_iAuditLang),p_oReq.deleteslist[0]) ;
+			string strAuditMsg = String.Format(UMAPIException.resourceManager.GetString("Audit.Bkstmt.Stmtdel.Delete.Id",m_oAuditLang),p_oReq.deleteslist[0]) ;
 			oRep.successlist = new List<string>();
 			string strDelElmntid = null;
 			try {
@@ -510,7 +510,7 @@ namespace TorsaTo
 				// Only the first rule is read before the rights check, so a refusal is audited
 				// under that rule's name. The loop reads it again.
 				oDelete.GetDeleteFromElmntid(m_oLoggedUser,Int64.Parse(p_oReq.deleteslist[0]),ref oDel) ;
-				strAuditMsg = String.Format(UMAPIException.resourceManager.GetString("Audit.Bkstmt.Stmtdel.Delete",m_iAuditLang),oDel.name,oDel.origin) ;
+				strAuditMsg = String.Format(UMAPIException.resourceManager.GetString("Audit.Bkstmt.Stmtdel.Delete",m_oAuditLang),oDel.name,oDel.origin) ;
 				if(! m_oLoggedUser.IsAllowedTo((UmapiEnums.UmapiFunctionsEnum)_RIGHT_DELETE_SETUP_DELETE_)) { m_oLoggedUser.StmtDelAudit.AddStmtdelErrorLog(String.Format("{0} : {1}",strAuditMsg,_PERMISSION_ERROR_MSG_)); oRep.error.number=_RIGHT_DELETE_SETUP_DELETE_; oRep.error.description=_PERMISSION_ERROR_MSG_; return oRep; }
 				
 				PasswordPolicyWeb oPasswordPolicy = new PasswordPolicyWeb(m_oLoggedUser);
@@ -526,7 +526,7 @@ namespace TorsaTo
 					// A bad type ends the batch at once. Rules already deleted earlier in the loop
 					// stay deleted and remain in successlist.
 					if((oDel.type != "201")&&(oDel.type != "202")&&(oDel.type != "203")&&(oDel.type != "204")) { oRep.error.number=1; oRep.error.description="Bad type [" + oDel.type + "]"; return oRep; }
-					strAuditMsg = String.Format(UMAPIException.resourceManager.GetString("Audit.Bkstmt.Stmtdel.Delete",m_iAuditLang),oDel.name,oDel.origin) ;
+					strAuditMsg = String.Format(UMAPIException.resourceManager.GetString("Audit.Bkstmt.Stmtdel.Delete",m_oAuditLang),oDel.name,oDel.origin) ;
 					// This is kept for the catch below, which reports it in itemerror. An
 					// exception raised before the loop reaches this line leaves itemerror unset.
 					strDelElmntid = p_oReq.deleteslist[i] ;

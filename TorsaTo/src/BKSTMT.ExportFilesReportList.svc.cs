@@ -31,7 +31,7 @@ namespace TorsaTo
             if (p_oReq.exportslist == null || p_oReq.exportslist.Length == 0)
                 return oRep;
 
-            string s_audit_id_event = String.Format(UMAPIException.resourceManager.GetString("Audit.Bkstmt.Stmtexp.Activate.Id", m_iAuditLang), p_oReq.exportslist[0]);
+            string s_audit_id_event = String.Format(UMAPIException.resourceManager.GetString("Audit.Bkstmt.Stmtexp.Activate.Id", m_oAuditLang), p_oReq.exportslist[0]);
             oRep.successlist = new List<string>();
             string exportsCode = null;
             try
@@ -48,7 +48,7 @@ namespace TorsaTo
                 EXPORTSTMT.Export export = new EXPORTSTMT.Export();
                 oExportStmt.GetExportFromElmntid(m_oLoggedUser, Int64.Parse(p_oReq.exportslist[0]), ref export);
 
-                s_audit_id_event = String.Format(UMAPIException.resourceManager.GetString("Audit.Bkstmt.Stmtexp.Activate", m_iAuditLang), export.name, export.origin);
+                s_audit_id_event = String.Format(UMAPIException.resourceManager.GetString("Audit.Bkstmt.Stmtexp.Activate", m_oAuditLang), export.name, export.origin);
 
                 if (!m_oLoggedUser.IsAllowedTo((UmapiFunctionsEnum)_RIGHT_EXPORT_SETUP_ACTIVATE_))
                 {
@@ -65,7 +65,7 @@ namespace TorsaTo
                 {
 
                     oExportStmt.GetExportFromElmntid(m_oLoggedUser, Int64.Parse(p_oReq.exportslist[i]), ref export);
-                    s_audit_id_event = String.Format(UMAPIException.resourceManager.GetString("Audit.Bkstmt.Stmtexp.Activate", m_iAuditLang), export.name, export.origin);
+                    s_audit_id_event = String.Format(UMAPIException.resourceManager.GetString("Audit.Bkstmt.Stmtexp.Activate", m_oAuditLang), export.name, export.origin);
 
                     exportsCode = p_oReq.exportslist[i];
 
@@ -121,7 +121,7 @@ namespace TorsaTo
             if (p_oReq.exportslist == null || p_oReq.exportslist.Length == 0)
                 return oRep;
 
-            string s_audit_id_event = String.Format(UMAPIException.resourceManager.GetString("Audit.Bkstmt.Stmtexp.Deactivate.Id", m_iAuditLang), p_oReq.exportslist[0]);
+            string s_audit_id_event = String.Format(UMAPIException.resourceManager.GetString("Audit.Bkstmt.Stmtexp.Deactivate.Id", m_oAuditLang), p_oReq.exportslist[0]);
             oRep.successlist = new List<string>();
             string exportsCode = null;
             try
@@ -138,7 +138,7 @@ namespace TorsaTo
                 EXPORTSTMT.Export export = new EXPORTSTMT.Export();
                 oExportStmt.GetExportFromElmntid(m_oLoggedUser, Int64.Parse(p_oReq.exportslist[0]), ref export);
 
-                s_audit_id_event = String.Format(UMAPIException.resourceManager.GetString("Audit.Bkstmt.Stmtexp.Deactivate", m_iAuditLang), export.name, export.origin);
+                s_audit_id_event = String.Format(UMAPIException.resourceManager.GetString("Audit.Bkstmt.Stmtexp.Deactivate", m_oAuditLang), export.name, export.origin);
 
                 if (!m_oLoggedUser.IsAllowedTo((UmapiFunctionsEnum)_RIGHT_EXPORT_SETUP_DEACTIVATE_))
                 {
@@ -154,7 +154,7 @@ namespace TorsaTo
                 for (int i = 0; i < p_oReq.exportslist.Length; i++)
                 {
                     oExportStmt.GetExportFromElmntid(m_oLoggedUser, Int64.Parse(p_oReq.exportslist[i]), ref export);
-                    s_audit_id_event = String.Format(UMAPIException.resourceManager.GetString("Audit.Bkstmt.Stmtexp.Deactivate", m_iAuditLang), export.name, export.origin);
+                    s_audit_id_event = String.Format(UMAPIException.resourceManager.GetString("Audit.Bkstmt.Stmtexp.Deactivate", m_oAuditLang), export.name, export.origin);
 
                     exportsCode = p_oReq.exportslist[i];
 

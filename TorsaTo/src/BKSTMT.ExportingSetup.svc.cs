@@ -204,7 +204,7 @@ namespace TorsaTo
         {
             if (Debug) Console.WriteLine("ExportingExportCreate method has been called");
 
-            string auditmsg = String.Format(UMAPIException.resourceManager.GetString("Audit.Bkstmt.Stmtexp.Create", m_iAuditLang), p_oReq.name, p_oReq.origin);
+            string auditmsg = String.Format(UMAPIException.resourceManager.GetString("Audit.Bkstmt.Stmtexp.Create", m_oAuditLang), p_oReq.name, p_oReq.origin);
             //Res serveur
             ExportingExportCreateRep oReturn = new ExportingExportCreateRep();
             oReturn.error = new Erreur();
@@ -482,7 +482,7 @@ namespace TorsaTo
             ExportingExportUpdateRep oReturn = new ExportingExportUpdateRep();
             oReturn.error = new Erreur();
 
-            string auditmsg = String.Format(UMAPIException.resourceManager.GetString("Audit.Bkstmt.Stmtexp.Update.Id", m_iAuditLang), p_oReq.elmntid);
+            string auditmsg = String.Format(UMAPIException.resourceManager.GetString("Audit.Bkstmt.Stmtexp.Update.Id", m_oAuditLang), p_oReq.elmntid);
             try
             {
                 string widProfile = m_dicWidgetInfo[m_strWebWorkgroup].DicoWidgetInfos["BKEXPORT"].Profile;
@@ -492,7 +492,7 @@ namespace TorsaTo
                 //Get Info Export
                 EXPORTSTMT.Export oExportInfo = new EXPORTSTMT.Export();
                 oExportStmt.GetExportFromElmntid(m_oLoggedUser, long.Parse(p_oReq.elmntid), ref oExportInfo);
-                auditmsg = String.Format(UMAPIException.resourceManager.GetString("Audit.Bkstmt.Stmtexp.Update", m_iAuditLang), oExportInfo.name, oExportInfo.origin);
+                auditmsg = String.Format(UMAPIException.resourceManager.GetString("Audit.Bkstmt.Stmtexp.Update", m_oAuditLang), oExportInfo.name, oExportInfo.origin);
 
                 if (!m_oLoggedUser.IsAllowedTo((UmapiEnums.UmapiFunctionsEnum)_RIGHT_EXPORT_SETUP_UPDATE_))
                 {
@@ -753,7 +753,7 @@ namespace TorsaTo
                 return oReturn;
             }
 
-            string auditmsg = String.Format(UMAPIException.resourceManager.GetString("Audit.Bkstmt.Stmtexp.Delete.Id", m_iAuditLang), p_oReq.exportslist[0]);
+            string auditmsg = String.Format(UMAPIException.resourceManager.GetString("Audit.Bkstmt.Stmtexp.Delete.Id", m_oAuditLang), p_oReq.exportslist[0]);
 
             oReturn.successlist = new List<string>();
 
@@ -768,7 +768,7 @@ namespace TorsaTo
                 //Get Info Export
                 EXPORTSTMT.Export oExportInfo = new EXPORTSTMT.Export();
                 oExportStmt.GetExportFromElmntid(m_oLoggedUser, long.Parse(p_oReq.exportslist[0]), ref oExportInfo);
-                auditmsg = String.Format(UMAPIException.resourceManager.GetString("Audit.Bkstmt.Stmtexp.Delete", m_iAuditLang), oExportInfo.name, oExportInfo.origin);
+                auditmsg = String.Format(UMAPIException.resourceManager.GetString("Audit.Bkstmt.Stmtexp.Delete", m_oAuditLang), oExportInfo.name, oExportInfo.origin);
 
                 if (!m_oLoggedUser.IsAllowedTo((UmapiEnums.UmapiFunctionsEnum)_RIGHT_EXPORT_SETUP_DELETE_))
                 {
@@ -787,7 +787,7 @@ namespace TorsaTo
                 for (int i = 0; i < p_oReq.exportslist.Length; i++)
                 {
                     oExportStmt.GetExportFromElmntid(m_oLoggedUser, long.Parse(p_oReq.exportslist[i]), ref oExportInfo);
-                    auditmsg = String.Format(UMAPIException.resourceManager.GetString("Audit.Bkstmt.Stmtexp.Delete", m_iAuditLang), oExportInfo.name, oExportInfo.origin);
+                    auditmsg = String.Format(UMAPIException.resourceManager.GetString("Audit.Bkstmt.Stmtexp.Delete", m_oAuditLang), oExportInfo.name, oExportInfo.origin);
                     itemerr = p_oReq.exportslist[i];
 
                     if (PwdPolicy4Eyes && oExportInfo.lastactionuser == m_strWebUser)

@@ -255,7 +255,7 @@ namespace TorsaTo
             // The audit label is resolved before the try block, so a failure here leaves the
             // method without an error reply or an audit entry. The same label also prefixes the
             // permission-denied audit message.
-            string strHistoStep = UMAPIException.resourceManager.GetString("Audit.Bkstmt.Stmtacc.OptionsSave", m_iAuditLang);
+            string strHistoStep = UMAPIException.resourceManager.GetString("Audit.Bkstmt.Stmtacc.OptionsSave", m_oAuditLang);
             try
             {
                 if (!m_oLoggedUser.IsAllowedTo((UmapiEnums.UmapiFunctionsEnum)_RIGHT_OPERATION_OPTIONS_))
@@ -682,7 +682,7 @@ namespace TorsaTo
 
             // This uses the same resource key as OperationOptionsSave, so both saves write the
             // same audit label. Only the audit log that receives the entry tells them apart.
-            string strHistoStep = UMAPIException.resourceManager.GetString("Audit.Bkstmt.Stmtacc.OptionsSave", m_iAuditLang);
+            string strHistoStep = UMAPIException.resourceManager.GetString("Audit.Bkstmt.Stmtacc.OptionsSave", m_oAuditLang);
             try
             {
                 if (!m_oLoggedUser.IsAllowedTo((UmapiEnums.UmapiFunctionsEnum)_RIGHT_STATUS_OPTIONS_))

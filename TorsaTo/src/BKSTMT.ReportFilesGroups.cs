@@ -436,7 +436,7 @@ namespace TorsaTo
             // The audit text is built before the try so the permission-denied path can reuse it.
             // An exception raised while building it is therefore not turned into oRep.error. The
             // success entry is this same text, written only after GroupCreate returns.
-            string strAudit = String.Format(UMAPIException.resourceManager.GetString("Audit.Bkstmt.Stmtgrp.Create", m_iAuditLang), p_oReq.grpname);
+            string strAudit = String.Format(UMAPIException.resourceManager.GetString("Audit.Bkstmt.Stmtgrp.Create", m_oAuditLang), p_oReq.grpname);
 
             // INITIALISATION
             GroupCreateRep oRep = new GroupCreateRep()
@@ -522,7 +522,7 @@ namespace TorsaTo
 
             // Same pattern as GroupCreate: built outside the try and shared by the
             // permission-denied and success entries.
-            string strAudit = String.Format(UMAPIException.resourceManager.GetString("Audit.Bkstmt.Stmtgrp.Update", m_iAuditLang), p_oReq.grpname);
+            string strAudit = String.Format(UMAPIException.resourceManager.GetString("Audit.Bkstmt.Stmtgrp.Update", m_oAuditLang), p_oReq.grpname);
 
             // INITIALISATION
             GroupUpdateRep oRep = new GroupUpdateRep()
@@ -704,7 +704,7 @@ namespace TorsaTo
 
             // Built before the try from the first name only. It is used only for the
             // permission-denied entry; success entries are rebuilt per name after the delete.
-            string strAudit = String.Format(UMAPIException.resourceManager.GetString("Audit.Bkstmt.Stmtgrp.Delete", m_iAuditLang), p_oReq.listgrpname[0]);
+            string strAudit = String.Format(UMAPIException.resourceManager.GetString("Audit.Bkstmt.Stmtgrp.Delete", m_oAuditLang), p_oReq.listgrpname[0]);
 
             try
             {
@@ -753,7 +753,7 @@ namespace TorsaTo
                 for (int i = 0; i < p_oReq.listgrpname.Length; i++)
                 {
                     // AUDIT
-                    strAudit = String.Format(UMAPIException.resourceManager.GetString("Audit.Bkstmt.Stmtgrp.Delete", m_iAuditLang), p_oReq.listgrpname[i]);
+                    strAudit = String.Format(UMAPIException.resourceManager.GetString("Audit.Bkstmt.Stmtgrp.Delete", m_oAuditLang), p_oReq.listgrpname[i]);
                     // Reached only when GroupDelete returned without throwing, so either every
                     // requested name gets an info entry or none does. Duplicate names in the
                     // request give duplicate entries.
@@ -787,7 +787,7 @@ namespace TorsaTo
 
             // The import text names no group, so it is used without String.Format. It is also
             // built outside the try.
-            string strAudit = UMAPIException.resourceManager.GetString("Audit.Bkstmt.Stmtgrp.Import", m_iAuditLang);
+            string strAudit = UMAPIException.resourceManager.GetString("Audit.Bkstmt.Stmtgrp.Import", m_oAuditLang);
 
             // INITIALISATION
             GroupImportBatchRep oRep = new GroupImportBatchRep()

@@ -94,7 +94,7 @@ namespace TorsaTo
 
             // Built from the request, because nothing is stored yet that could supply the name and
             // origin.
-            string strAudit = string.Format(UMAPILib.UMAPIException.resourceManager.GetString("Audit.Bkstmt.Stmtrpt.Create", m_iAuditLang), p_oReq.name, p_oReq.origin);
+            string strAudit = string.Format(UMAPILib.UMAPIException.resourceManager.GetString("Audit.Bkstmt.Stmtrpt.Create", m_oAuditLang), p_oReq.name, p_oReq.origin);
 
             ReportingReportCreateRep oRep = new ReportingReportCreateRep();
             // Every response carries an error object, the early returns included.
@@ -469,7 +469,7 @@ namespace TorsaTo
 
             // Provisional audit text holding the raw id, used if loading the report throws before
             // it can be named.
-            string strAudit = string.Format(UMAPILib.UMAPIException.resourceManager.GetString("Audit.Bkstmt.Stmtrpt.Update.Id", m_iAuditLang), p_oReq.elmntid);
+            string strAudit = string.Format(UMAPILib.UMAPIException.resourceManager.GetString("Audit.Bkstmt.Stmtrpt.Update.Id", m_oAuditLang), p_oReq.elmntid);
 
             try
             {
@@ -486,7 +486,7 @@ namespace TorsaTo
                 reportStmt.GetReportFromElmntid(m_oLoggedUser, Int64.Parse(p_oReq.elmntid), ref report);
                 
                 // From here on the audit names the report by name and origin.
-                strAudit = string.Format(UMAPILib.UMAPIException.resourceManager.GetString("Audit.Bkstmt.Stmtrpt.Update", m_iAuditLang), report.name, report.origin);
+                strAudit = string.Format(UMAPILib.UMAPIException.resourceManager.GetString("Audit.Bkstmt.Stmtrpt.Update", m_oAuditLang), report.name, report.origin);
 
                 // User right check
                 if (!m_oLoggedUser.IsAllowedTo((UmapiEnums.UmapiFunctionsEnum)_RIGHT_REPORT_SETUP_UPDATE_))
@@ -786,7 +786,7 @@ namespace TorsaTo
 
             // Provisional audit text holding the raw first id, used if loading the first report
             // throws.
-            string strAudit = string.Format(UMAPILib.UMAPIException.resourceManager.GetString("Audit.Bkstmt.Stmtrpt.Delete.Id", m_iAuditLang), p_oReq.reportslist[0]);
+            string strAudit = string.Format(UMAPILib.UMAPIException.resourceManager.GetString("Audit.Bkstmt.Stmtrpt.Delete.Id", m_oAuditLang), p_oReq.reportslist[0]);
             oRep.successlist = new List<string>();
             string oldElmntid = null;
             try
@@ -804,7 +804,7 @@ namespace TorsaTo
                 // the right is checked.
                 reportStmt.GetReportFromElmntid(m_oLoggedUser, Int64.Parse(p_oReq.reportslist[0]), ref report);
                 
-                strAudit = string.Format(UMAPILib.UMAPIException.resourceManager.GetString("Audit.Bkstmt.Stmtrpt.Delete", m_iAuditLang), report.name, report.origin);
+                strAudit = string.Format(UMAPILib.UMAPIException.resourceManager.GetString("Audit.Bkstmt.Stmtrpt.Delete", m_oAuditLang), report.name, report.origin);
 
                 // User right check
                 if (!m_oLoggedUser.IsAllowedTo((UmapiEnums.UmapiFunctionsEnum)_RIGHT_REPORT_SETUP_DELETE_))
@@ -835,7 +835,7 @@ namespace TorsaTo
 
                     // The audit text follows the current item, so each log line names the report
                     // it concerns.
-                    strAudit = string.Format(UMAPILib.UMAPIException.resourceManager.GetString("Audit.Bkstmt.Stmtrpt.Delete", m_iAuditLang), report.name, report.origin);
+                    strAudit = string.Format(UMAPILib.UMAPIException.resourceManager.GetString("Audit.Bkstmt.Stmtrpt.Delete", m_oAuditLang), report.name, report.origin);
 
                     oldElmntid = p_oReq.reportslist[i];
 
@@ -950,7 +950,7 @@ namespace TorsaTo
 
             // Provisional audit text holding the raw first id, used if loading the first report
             // throws.
-            string strAudit = string.Format(UMAPILib.UMAPIException.resourceManager.GetString("Audit.Bkstmt.Stmtrpt.Activate.Id", m_iAuditLang), p_oReq.reportslist[0]);
+            string strAudit = string.Format(UMAPILib.UMAPIException.resourceManager.GetString("Audit.Bkstmt.Stmtrpt.Activate.Id", m_oAuditLang), p_oReq.reportslist[0]);
             oRep.successlist = new List<string>();
             string oldElmntid = null;
             try
@@ -967,7 +967,7 @@ namespace TorsaTo
                 // check. The loop loads it again at index 0.
                 reportStmt.GetReportFromElmntid(m_oLoggedUser, Int64.Parse(p_oReq.reportslist[0]), ref report);
                 
-                strAudit = string.Format(UMAPILib.UMAPIException.resourceManager.GetString("Audit.Bkstmt.Stmtrpt.Activate", m_iAuditLang), report.name, report.origin);
+                strAudit = string.Format(UMAPILib.UMAPIException.resourceManager.GetString("Audit.Bkstmt.Stmtrpt.Activate", m_oAuditLang), report.name, report.origin);
 
                 // User right check
                 if (!m_oLoggedUser.IsAllowedTo((UmapiEnums.UmapiFunctionsEnum)_RIGHT_REPORT_SETUP_ACTIVATE_))
@@ -990,7 +990,7 @@ namespace TorsaTo
                 {
                     reportStmt.GetReportFromElmntid(m_oLoggedUser, Int64.Parse(p_oReq.reportslist[i]), ref report);
 
-                    strAudit = string.Format(UMAPILib.UMAPIException.resourceManager.GetString("Audit.Bkstmt.Stmtrpt.Activate", m_iAuditLang), report.name, report.origin);
+                    strAudit = string.Format(UMAPILib.UMAPIException.resourceManager.GetString("Audit.Bkstmt.Stmtrpt.Activate", m_oAuditLang), report.name, report.origin);
 
                     oldElmntid = p_oReq.reportslist[i];
 
@@ -1089,7 +1089,7 @@ namespace TorsaTo
 
             // Provisional audit text holding the raw first id, used if loading the first report
             // throws.
-            string strAudit = string.Format(UMAPILib.UMAPIException.resourceManager.GetString("Audit.Bkstmt.Stmtrpt.Deactivate.Id", m_iAuditLang), p_oReq.reportslist[0]);
+            string strAudit = string.Format(UMAPILib.UMAPIException.resourceManager.GetString("Audit.Bkstmt.Stmtrpt.Deactivate.Id", m_oAuditLang), p_oReq.reportslist[0]);
             oRep.successlist = new List<string>();
             string oldElmntid = null;
             try
@@ -1106,7 +1106,7 @@ namespace TorsaTo
                 // check. The loop loads it again at index 0.
                 reportStmt.GetReportFromElmntid(m_oLoggedUser, Int64.Parse(p_oReq.reportslist[0]), ref report);
                 
-                strAudit = string.Format(UMAPILib.UMAPIException.resourceManager.GetString("Audit.Bkstmt.Stmtrpt.Deactivate", m_iAuditLang), report.name, report.origin);
+                strAudit = string.Format(UMAPILib.UMAPIException.resourceManager.GetString("Audit.Bkstmt.Stmtrpt.Deactivate", m_oAuditLang), report.name, report.origin);
 
                 // User right check
                 if (!m_oLoggedUser.IsAllowedTo((UmapiEnums.UmapiFunctionsEnum)_RIGHT_REPORT_SETUP_DEACTIVATE_))
@@ -1129,7 +1129,7 @@ namespace TorsaTo
                 {
                     reportStmt.GetReportFromElmntid(m_oLoggedUser, Int64.Parse(p_oReq.reportslist[i]), ref report);
 
-                    strAudit = string.Format(UMAPILib.UMAPIException.resourceManager.GetString("Audit.Bkstmt.Stmtrpt.Deactivate", m_iAuditLang), report.name, report.origin);
+                    strAudit = string.Format(UMAPILib.UMAPIException.resourceManager.GetString("Audit.Bkstmt.Stmtrpt.Deactivate", m_oAuditLang), report.name, report.origin);
 
                     oldElmntid = p_oReq.reportslist[i];
 

@@ -290,7 +290,7 @@ namespace TorsaTo
             }
             // Fallback audit text built from the raw id only. It is kept if the lookup below
             // throws, so the error log still names what was requested.
-            string auditstrcode = string.Format(UMAPIException.resourceManager.GetString("Audit.Bkstmt.Stmtdel.Activate.Id", m_iAuditLang), p_oReq.deleteslist[0]);
+            string auditstrcode = string.Format(UMAPIException.resourceManager.GetString("Audit.Bkstmt.Stmtdel.Activate.Id", m_oAuditLang), p_oReq.deleteslist[0]);
 
             response.successlist = new List<string>();
             string itemerror = null;
@@ -305,7 +305,7 @@ namespace TorsaTo
                 // Int64.Parse throw here, while itemerror is still null, so no itemerror is
                 // returned.
                 dbdelete.GetDeleteFromElmntid(m_oLoggedUser, Int64.Parse(p_oReq.deleteslist[0]), ref finddelete);
-                auditstrcode = string.Format(UMAPIException.resourceManager.GetString("Audit.Bkstmt.Stmtdel.Activate", m_iAuditLang), finddelete.name, finddelete.origin);
+                auditstrcode = string.Format(UMAPIException.resourceManager.GetString("Audit.Bkstmt.Stmtdel.Activate", m_oAuditLang), finddelete.name, finddelete.origin);
 
                 if (!m_oLoggedUser.IsAllowedTo((UmapiEnums.UmapiFunctionsEnum)_RIGHT_DELETE_SETUP_ACTIVATE_))
                 {
@@ -323,7 +323,7 @@ namespace TorsaTo
                 for (int i = 0; i < p_oReq.deleteslist.Length; i++)
                 {
                     dbdelete.GetDeleteFromElmntid(m_oLoggedUser, Int64.Parse(p_oReq.deleteslist[i]), ref finddelete);
-                    auditstrcode = string.Format(UMAPIException.resourceManager.GetString("Audit.Bkstmt.Stmtdel.Activate", m_iAuditLang), finddelete.name, finddelete.origin);
+                    auditstrcode = string.Format(UMAPIException.resourceManager.GetString("Audit.Bkstmt.Stmtdel.Activate", m_oAuditLang), finddelete.name, finddelete.origin);
 
                     // Recorded before the item is processed so that, if it throws, the catch
                     // reports this id in itemerror. Ids already in successlist stay applied, since
@@ -400,7 +400,7 @@ namespace TorsaTo
             {
                 return response;
             }
-            string auditstrcode = string.Format(UMAPIException.resourceManager.GetString("Audit.Bkstmt.Stmtdel.Deactivate.Id", m_iAuditLang), p_oReq.deleteslist[0]);
+            string auditstrcode = string.Format(UMAPIException.resourceManager.GetString("Audit.Bkstmt.Stmtdel.Deactivate.Id", m_oAuditLang), p_oReq.deleteslist[0]);
 
             response.successlist = new List<string>();
             string itemerror = null;
@@ -413,7 +413,7 @@ namespace TorsaTo
                 // Looked up before the permission check so the denial audit carries the rule name
                 // and origin.
                 dbdelete.GetDeleteFromElmntid(m_oLoggedUser, Int64.Parse(p_oReq.deleteslist[0]), ref finddelete);
-                auditstrcode = string.Format(UMAPIException.resourceManager.GetString("Audit.Bkstmt.Stmtdel.Deactivate", m_iAuditLang), finddelete.name, finddelete.origin);
+                auditstrcode = string.Format(UMAPIException.resourceManager.GetString("Audit.Bkstmt.Stmtdel.Deactivate", m_oAuditLang), finddelete.name, finddelete.origin);
 
                 if (!m_oLoggedUser.IsAllowedTo((UmapiEnums.UmapiFunctionsEnum)_RIGHT_DELETE_SETUP_DEACTIVATE_))
                 {
@@ -430,7 +430,7 @@ namespace TorsaTo
                 for (int i = 0; i < p_oReq.deleteslist.Length; i++)
                 {
                     dbdelete.GetDeleteFromElmntid(m_oLoggedUser, Int64.Parse(p_oReq.deleteslist[i]), ref finddelete);
-                    auditstrcode = string.Format(UMAPIException.resourceManager.GetString("Audit.Bkstmt.Stmtdel.Deactivate", m_iAuditLang), finddelete.name, finddelete.origin);
+                    auditstrcode = string.Format(UMAPIException.resourceManager.GetString("Audit.Bkstmt.Stmtdel.Deactivate", m_oAuditLang), finddelete.name, finddelete.origin);
 
                     itemerror = p_oReq.deleteslist[i];
 

@@ -624,9 +624,9 @@ namespace TorsaTo
             oRep.error = new Erreur();
 
             // The audit label is resolved before the try so that both the permission-denied log
-            // and the exception log can use it, and it is written in m_iAuditLang rather than the
+            // and the exception log can use it, and it is written in m_oAuditLang rather than the
             // user's language.
-            string strActionType = UMAPIException.resourceManager.GetString("Audit.Bkstmt.Stmtacc.OptionsSave", m_iAuditLang);
+            string strActionType = UMAPIException.resourceManager.GetString("Audit.Bkstmt.Stmtacc.OptionsSave", m_oAuditLang);
             try
             {
                 if (!m_oLoggedUser.IsAllowedTo((UmapiFunctionsEnum)_RIGHT_INTRADAY_OPTIONS_))

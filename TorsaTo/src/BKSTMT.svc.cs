@@ -77,7 +77,7 @@ namespace TorsaTo
                 
                     m_oLoggedUser.CopyWorkgroupInfos(oUmsers);
 
-                    m_iAuditLang = m_oLoggedUser.GetAuditLanguageCulture();
+                    m_oAuditLang = m_oLoggedUser.GetAuditLanguageCulture();
                 
                     // Session verification runs last, after the user has been loaded. Any failure
                     // anywhere in this try block gives 403, and the HResult header carries the
@@ -225,7 +225,7 @@ namespace TorsaTo
         private String m_strWebUser = "";
         private String m_strWebWorkgroup = "";
         private String m_strWebsession = "";
-        private CultureInfo m_iAuditLang = CultureInfo.CurrentCulture;
+        private CultureInfo m_oAuditLang = CultureInfo.CurrentCulture;
 
         #endregion
 
@@ -327,12 +327,12 @@ namespace TorsaTo
                         ShutdownStmtEventTask1[m_oLoggedUser.Workgroup].Set();
 
                     // Log Activity of Post Import
-                    string strSubJnlTypeLabel = UMAPIException.resourceManager.GetString("Audit.Bkstmt.Stmtimp.type" + p_oDataReq.type, m_iAuditLang);
+                    string strSubJnlTypeLabel = UMAPIException.resourceManager.GetString("Audit.Bkstmt.Stmtimp.type" + p_oDataReq.type, m_oAuditLang);
                     // The audit text is "<job id> - <type label> - <format>", inserted into a
                     // localized template. Both template and label are taken in the user's audit
                     // language, and the label key is built from the request type, e.g.
                     // "Audit.Bkstmt.Stmtimp.type1".
-                    string strLogEntry = string.Format(UMAPIException.resourceManager.GetString("Audit.Bkstmt.Stmtimp.AddJob", m_iAuditLang), rep.idjob + " - " + strSubJnlTypeLabel + " - " + p_oDataReq.format);
+                    string strLogEntry = string.Format(UMAPIException.resourceManager.GetString("Audit.Bkstmt.Stmtimp.AddJob", m_oAuditLang), rep.idjob + " - " + strSubJnlTypeLabel + " - " + p_oDataReq.format);
                     m_oLoggedUser.StmtImpAudit.AddStmtimpInfoLog(strLogEntry);
                 }
                 return rep;

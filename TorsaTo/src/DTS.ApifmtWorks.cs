@@ -31,7 +31,7 @@ namespace TorsaTo
             // runs before the connection is opened.
             if (Debug) Console.WriteLine("ApifmtWorkAdd method has been called");
 
-            string msgAudit = String.Format(UMAPIException.resourceManager.GetString("Audit.Apifmt.AddWork", m_iAuditLang), p_oReq.work.code, p_oReq.project, p_oReq.product);
+            string msgAudit = String.Format(UMAPIException.resourceManager.GetString("Audit.Apifmt.AddWork", m_oAuditLang), p_oReq.work.code, p_oReq.project, p_oReq.product);
             ApifmtWorkAddRep response = new ApifmtWorkAddRep();
             response.error = new Erreur();
 
@@ -216,7 +216,7 @@ namespace TorsaTo
             }
 
             // Récupération des paramètres
-            string msgAudit = String.Format(UMAPIException.resourceManager.GetString("Audit.Apifmt.DeleteWork", m_iAuditLang), p_oReq.worklist[0], p_oReq.project, p_oReq.product);
+            string msgAudit = String.Format(UMAPIException.resourceManager.GetString("Audit.Apifmt.DeleteWork", m_oAuditLang), p_oReq.worklist[0], p_oReq.project, p_oReq.product);
 
             // Est ce que l'utilisateur dispose du droit de suppression
             if (m_oLoggedUser.IsAllowedTo(((UmapiFunctionsEnum)_RIGHT_FORMATS_WORKS_DELETE_)) == false)
@@ -262,7 +262,7 @@ namespace TorsaTo
                 // Traitement du tableau en entrée, arrêt à la première erreur
                 for (int i = 0; i < p_oReq.worklist.Length; i++)
                 {
-                    msgAudit = String.Format(UMAPIException.resourceManager.GetString("Audit.Apifmt.DeleteWork", m_iAuditLang), p_oReq.worklist[i], p_oReq.project, p_oReq.product);
+                    msgAudit = String.Format(UMAPIException.resourceManager.GetString("Audit.Apifmt.DeleteWork", m_oAuditLang), p_oReq.worklist[i], p_oReq.project, p_oReq.product);
 
                     workInError = p_oReq.worklist[i];
                     CFFMTMODLib.WorkDescr oWorkCurr = new CFFMTMODLib.WorkDescr();
@@ -313,7 +313,7 @@ namespace TorsaTo
         {
             if (Debug) Console.WriteLine("ApifmtWorkUpdate method has been called");
 
-            string msgAudit = String.Format(UMAPIException.resourceManager.GetString("Audit.Apifmt.UpdateWork", m_iAuditLang), p_oReq.work.code, p_oReq.project, p_oReq.product);
+            string msgAudit = String.Format(UMAPIException.resourceManager.GetString("Audit.Apifmt.UpdateWork", m_oAuditLang), p_oReq.work.code, p_oReq.project, p_oReq.product);
             ApifmtWorkUpdateRep response = new ApifmtWorkUpdateRep();
             response.error = new Erreur();
 

@@ -334,7 +334,7 @@ namespace TorsaTo
 			if (Debug)
 				Console.WriteLine("ApifmtProjectAdd method has been called");
 
-			String auditStr = string.Format(UMAPIException.resourceManager.GetString("Audit.Apifmt.AddProject", m_iAuditLang), p_oReq.project.code, p_oReq.product);
+			String auditStr = string.Format(UMAPIException.resourceManager.GetString("Audit.Apifmt.AddProject", m_oAuditLang), p_oReq.project.code, p_oReq.product);
 			ApifmtProjectAddRep response = new ApifmtProjectAddRep();
 			response.error = new Erreur();
 
@@ -431,7 +431,7 @@ namespace TorsaTo
 
 			// This first audit text names only the first project; it is used for the permission
 			// failure entry and is replaced per project inside the loop.
-			string auditStr = string.Format(UMAPIException.resourceManager.GetString("Audit.Apifmt.DeleteProject", m_iAuditLang), p_oReq.projectlist[0], p_oReq.product);
+			string auditStr = string.Format(UMAPIException.resourceManager.GetString("Audit.Apifmt.DeleteProject", m_oAuditLang), p_oReq.projectlist[0], p_oReq.product);
 
 			if (!m_oLoggedUser.IsAllowedTo((UMAPILib.UmapiEnums.UmapiFunctionsEnum)_RIGHT_FORMATS_PROJECTS_DELETE_))
 			{
@@ -470,7 +470,7 @@ namespace TorsaTo
 
 				for (int i = 0; i < p_oReq.projectlist.Length; i++)
 				{
-					auditStr = string.Format(UMAPIException.resourceManager.GetString("Audit.Apifmt.DeleteProject", m_iAuditLang), p_oReq.projectlist[i], p_oReq.product);
+					auditStr = string.Format(UMAPIException.resourceManager.GetString("Audit.Apifmt.DeleteProject", m_oAuditLang), p_oReq.projectlist[i], p_oReq.product);
 
 					prjSElected = p_oReq.projectlist[i];
 					// Get Project descr
@@ -528,7 +528,7 @@ namespace TorsaTo
 			if (Debug)
 				Console.WriteLine("ApifmtProjectUpdate method has been called");
 
-			String auditStr = string.Format(UMAPIException.resourceManager.GetString("Audit.Apifmt.UpdateProject", m_iAuditLang), p_oReq.project.code, p_oReq.product);
+			String auditStr = string.Format(UMAPIException.resourceManager.GetString("Audit.Apifmt.UpdateProject", m_oAuditLang), p_oReq.project.code, p_oReq.product);
 			ApifmtProjectUpdateRep response = new ApifmtProjectUpdateRep();
 			response.error = new Erreur();
 

@@ -94,7 +94,7 @@ namespace TorsaTo
                     m_oLoggedUser = (UMAPIUser)oUmsers[0];
                     m_oLoggedUser.CopyWorkgroupInfos(oUmsers);
 
-                    m_iAuditLang = m_oLoggedUser.GetAuditLanguageCulture();
+                    m_oAuditLang = m_oLoggedUser.GetAuditLanguageCulture();
 
                     m_oLoggedUser.VerifyWebSessionConn(m_strWebUser, m_strWebWorkgroup, m_strWebsession, "CS", "FCS Web");
                 }
@@ -123,7 +123,7 @@ namespace TorsaTo
         private String m_strWebUser = "";
         private String m_strWebWorkgroup = "";
         private String m_strWebsession = "";
-        private CultureInfo m_iAuditLang = CultureInfo.CurrentCulture;
+        private CultureInfo m_oAuditLang = CultureInfo.CurrentCulture;
 
         #endregion
 

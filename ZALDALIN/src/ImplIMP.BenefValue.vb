@@ -282,25 +282,25 @@ Partial Public Class ImplIMP
             l_strRib = p_oHashBenefValue("BENEF_RIB").ToString()
             'RIB européens : Belgique (BE), Suisse (CH), ...
             If (l_strRib.Length = 16 _
-                    AndAlso [String].Compare(l_strRib.Substring(0, 2), "BE") = 0) _
+                    AndAlso String.Compare(l_strRib.Substring(0, 2), "BE") = 0) _
             OrElse (l_strRib.Length = 21 _
-                    AndAlso [String].Compare(l_strRib.Substring(0, 2), "CH") = 0) _
+                    AndAlso String.Compare(l_strRib.Substring(0, 2), "CH") = 0) _
             OrElse (l_strRib.Length = 24 _
-                    AndAlso [String].Compare(l_strRib.Substring(0, 2), "CZ") = 0) _
+                    AndAlso String.Compare(l_strRib.Substring(0, 2), "CZ") = 0) _
             OrElse (l_strRib.Length = 22 _
-                    AndAlso [String].Compare(l_strRib.Substring(0, 2), "DE") = 0) _
+                    AndAlso String.Compare(l_strRib.Substring(0, 2), "DE") = 0) _
             OrElse (l_strRib.Length = 24 _
-                    AndAlso [String].Compare(l_strRib.Substring(0, 2), "ES") = 0) _
+                    AndAlso String.Compare(l_strRib.Substring(0, 2), "ES") = 0) _
             OrElse (l_strRib.Length = 27 _
-                    AndAlso [String].Compare(l_strRib.Substring(0, 2), "FR") = 0) _
+                    AndAlso String.Compare(l_strRib.Substring(0, 2), "FR") = 0) _
             OrElse (l_strRib.Length = 22 _
-                    AndAlso [String].Compare(l_strRib.Substring(0, 2), "GB") = 0) _
+                    AndAlso String.Compare(l_strRib.Substring(0, 2), "GB") = 0) _
             OrElse (l_strRib.Length = 22 _
-                    AndAlso [String].Compare(l_strRib.Substring(0, 2), "IE") = 0) _
+                    AndAlso String.Compare(l_strRib.Substring(0, 2), "IE") = 0) _
             OrElse (l_strRib.Length = 27 _
-                    AndAlso [String].Compare(l_strRib.Substring(0, 2), "IT") = 0) _
+                    AndAlso String.Compare(l_strRib.Substring(0, 2), "IT") = 0) _
             OrElse (l_strRib.Length = 18 _
-                    AndAlso [String].Compare(l_strRib.Substring(0, 2), "NL") = 0) Then
+                    AndAlso String.Compare(l_strRib.Substring(0, 2), "NL") = 0) Then
                 'Allocate pointer for converted IBAN
                 l_ConvertedRibPtr = Marshal.AllocHGlobal(l_strRib.Length)
                 ' Only an exact prefix-and-length pair from the list above reaches this point,

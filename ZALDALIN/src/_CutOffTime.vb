@@ -17,8 +17,7 @@ Imports System.Data.OleDb
     <DispId(6)> WriteOnly Property DbTO() As Integer
     <DispId(7)> WriteOnly Property DbSessionInstructions() As String
     ''' <summary>
-    ''' [Object] is the Object type escaped with brackets. Every argument is ByRef, so the
-    ''' callee may write back into any of them.
+    ''' Every argument is ByRef, so the callee may write back into any of them.
     ''' </summary>
     <DispId(100)> Function CalculDateExecutionBatch(ByRef p_IDBATCH As Object) As Boolean
     <DispId(101)> Function CalculDateExecutionVir(ByRef p_IDVIR As Object) As Boolean

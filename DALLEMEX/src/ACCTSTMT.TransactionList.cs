@@ -120,7 +120,7 @@ namespace DALLEMEX
                     object objEmpty = Missing.Value;
                     // Option 128 is adExecuteNoRecords, because the ALTER SESSION statement
                     // returns no rows.
-                    l_oCommand2.Execute(out objOptional, ref objEmpty, 128);
+                    l_oCommand2.Execute(out objOptional, ref objEmpty, (int)ADODB.ExecuteOptionEnum.adExecuteNoRecords);
                 }
                 // Booking and value timestamps are reduced to their day. The date filters and the
                 // intraday day-overlap check therefore compare whole days, not times.

@@ -298,7 +298,7 @@ namespace DALLEMEX
                                             {
                                                 objCommand.CommandText = m_GetSqlForMsg(oMsr, ref objCommand, p_hashParams["STMTFORMAT"].ToString());
                                                 objCommand.Parameters.Append(objCommand.CreateParameter("IDMES", ADODB.DataTypeEnum.adNumeric, ADODB.ParameterDirectionEnum.adParamOutput, 0, System.Type.Missing));
-                                                objCommand.Execute(out objNothing, System.Type.Missing, 128);
+                                                objCommand.Execute(out objNothing, System.Type.Missing, (int)ExecuteOptionEnum.adExecuteNoRecords);
                                                 idmes = (int)objCommand.Parameters["IDMES"].Value;
                                             }
 
@@ -319,14 +319,14 @@ namespace DALLEMEX
                                                         if(bufReleaseNbr.Length>0)
                                                         {
                                                             objCommand.CommandText = "BEGIN\r\n" + bufReleaseNbr.ToString() + "\r\nEND;";
-                                                            objCommand.Execute(out objNothing, System.Type.Missing, 128);
+                                                            objCommand.Execute(out objNothing, System.Type.Missing, (int)ExecuteOptionEnum.adExecuteNoRecords);
                                                             bufReleaseNbr.Clear();
                                                         }
 
                                                         if(bufreleaseTrn.Length>0)
                                                         {
                                                             objCommand.CommandText = "BEGIN\r\n" + bufreleaseTrn.ToString() + "\r\nEND;";
-                                                            objCommand.Execute(out objNothing, System.Type.Missing, 128);
+                                                            objCommand.Execute(out objNothing, System.Type.Missing, (int)ExecuteOptionEnum.adExecuteNoRecords);
                                                             bufreleaseTrn.Clear();
                                                         }
                                                         if (DsnFiType == 1)
@@ -341,7 +341,7 @@ namespace DALLEMEX
                                                         {
                                                             objCommand.CommandText = line.Replace("$$IDMES$$", idmes.ToString());
                                                             objCommand.Parameters.Append(objCommand.CreateParameter("IDRM", ADODB.DataTypeEnum.adNumeric, ADODB.ParameterDirectionEnum.adParamOutput, 0, System.Type.Missing));
-                                                            objCommand.Execute(out objNothing, System.Type.Missing, 128);
+                                                            objCommand.Execute(out objNothing, System.Type.Missing, (int)ExecuteOptionEnum.adExecuteNoRecords);
                                                             idrm = (int)objCommand.Parameters["IDRM"].Value;
                                                         }
 
@@ -365,14 +365,14 @@ namespace DALLEMEX
                                                             if (bufReleaseNbr.Length > 0)
                                                             {
                                                                 objCommand.CommandText = "BEGIN\r\n" + bufReleaseNbr.ToString() + "\r\nEND;";
-                                                                objCommand.Execute(out objNothing, System.Type.Missing, 128);
+                                                                objCommand.Execute(out objNothing, System.Type.Missing, (int)ExecuteOptionEnum.adExecuteNoRecords);
                                                                 bufReleaseNbr.Clear();
                                                             }
 
                                                             if (bufreleaseTrn.Length > 0)
                                                             {
                                                                 objCommand.CommandText = "BEGIN\r\n" + bufreleaseTrn.ToString() + "\r\nEND;";
-                                                                objCommand.Execute(out objNothing, System.Type.Missing, 128);
+                                                                objCommand.Execute(out objNothing, System.Type.Missing, (int)ExecuteOptionEnum.adExecuteNoRecords);
                                                                 bufreleaseTrn.Clear();
                                                             }
                                                         }

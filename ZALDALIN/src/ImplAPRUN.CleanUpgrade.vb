@@ -78,7 +78,7 @@ Public Class ImplAPRUN
                         oCmd.CommandText = strCom.ToString()
                         strCom.Remove(0, strCom.Length)
                         ' 128 is adExecuteNoRecords, so ADO builds no recordset for the DDL.
-                        oCmd.Execute(, , 128)
+                        oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
 
 
                         strCom.AppendLine("if exists (select 1 from sysobjects where id = object_id('UP_" + arrTables.GetValue(0, nIndex).ToString() + "_UPDATE') and type = 'TR')")
@@ -87,7 +87,7 @@ Public Class ImplAPRUN
                         strCom.AppendLine("END")
                         oCmd.CommandText = strCom.ToString()
                         strCom.Remove(0, strCom.Length)
-                        oCmd.Execute(, , 128)
+                        oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
 
                         strCom.AppendLine("if exists (select 1 from sysobjects where id = object_id('UP_" + arrTables.GetValue(0, nIndex).ToString() + "_DELETE') and type = 'TR')")
                         strCom.AppendLine("BEGIN")
@@ -95,7 +95,7 @@ Public Class ImplAPRUN
                         strCom.AppendLine("END")
                         oCmd.CommandText = strCom.ToString()
                         strCom.Remove(0, strCom.Length)
-                        oCmd.Execute(, , 128)
+                        oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                     End If
                 Next
             End If
@@ -117,7 +117,7 @@ Public Class ImplAPRUN
 
                     oCmd.CommandText = strCom.ToString()
                     strCom.Remove(0, strCom.Length)
-                    oCmd.Execute(, , 128)
+                    oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                 End If
 
                 For nIndex = 0 To arrTables.GetLength(1) - 1
@@ -128,7 +128,7 @@ Public Class ImplAPRUN
                     strCom.AppendLine("END")
                     oCmd.CommandText = strCom.ToString()
                     strCom.Remove(0, strCom.Length)
-                    oCmd.Execute(, , 128)
+                    oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
 
                     strCom.AppendLine("if exists (select 1 from sysobjects where id = object_id('UP_" + arrTables.GetValue(0, nIndex).ToString() + "_UPDATE') and type = 'TR')")
                     strCom.AppendLine("BEGIN")
@@ -136,7 +136,7 @@ Public Class ImplAPRUN
                     strCom.AppendLine("END")
                     oCmd.CommandText = strCom.ToString()
                     strCom.Remove(0, strCom.Length)
-                    oCmd.Execute(, , 128)
+                    oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
 
                     strCom.AppendLine("if exists (select 1 from sysobjects where id = object_id('UP_" + arrTables.GetValue(0, nIndex).ToString() + "_DELETE') and type = 'TR')")
                     strCom.AppendLine(" BEGIN")
@@ -144,7 +144,7 @@ Public Class ImplAPRUN
                     strCom.AppendLine(" END")
                     oCmd.CommandText = strCom.ToString()
                     strCom.Remove(0, strCom.Length)
-                    oCmd.Execute(, , 128)
+                    oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
 
                 Next
 
@@ -222,7 +222,7 @@ Public Class ImplAPRUN
                     strCom.AppendLine("END")
                     oCmd.CommandText = strCom.ToString()
                     strCom.Remove(0, strCom.Length)
-                    oCmd.Execute(, , 128)
+                    oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
 
                 Next
 
@@ -247,7 +247,7 @@ Public Class ImplAPRUN
 
                     oCmd.CommandText = strCom.ToString()
                     strCom.Remove(0, strCom.Length)
-                    oCmd.Execute(, , 128)
+                    oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                 End If
 
                 For nIndex = 0 To arrTables.GetLength(1) - 1
@@ -258,7 +258,7 @@ Public Class ImplAPRUN
                     strCom.AppendLine("END")
                     oCmd.CommandText = strCom.ToString()
                     strCom.Remove(0, strCom.Length)
-                    oCmd.Execute(, , 128)
+                    oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
 
                 Next
 
@@ -331,7 +331,7 @@ Public Class ImplAPRUN
                     strCom.AppendLine("END")
                     oCmd.CommandText = strCom.ToString()
                     strCom.Remove(0, strCom.Length)
-                    oCmd.Execute(, , 128)
+                    oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
 
                 Next
 
@@ -354,7 +354,7 @@ Public Class ImplAPRUN
 
                     oCmd.CommandText = strCom.ToString()
                     strCom.Remove(0, strCom.Length)
-                    oCmd.Execute(, , 128)
+                    oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                 End If
 
                 For nIndex = 0 To arrTables.GetLength(1) - 1
@@ -365,7 +365,7 @@ Public Class ImplAPRUN
                     strCom.AppendLine("END")
                     oCmd.CommandText = strCom.ToString()
                     strCom.Remove(0, strCom.Length)
-                    oCmd.Execute(, , 128)
+                    oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
 
                 Next
 

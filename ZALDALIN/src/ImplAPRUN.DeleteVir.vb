@@ -390,7 +390,7 @@ Public Class ImplAPRUN
                         p_oCmd.CommandText = l_strSql.ToString()
                         l_strSql.Remove(0, l_strSql.Length)
                         ' 128 is adExecuteNoRecords, so no recordset is built for the DELETE.
-                        p_oCmd.Execute(, , 128)
+                        p_oCmd.Execute(, , ExecuteOptionEnum.adExecuteNoRecords)
                     Else
                         ' With a remittance, every transfer in it goes, and the remittance row
                         ' is deleted after its transfers. Later loop items from the same
@@ -400,13 +400,13 @@ Public Class ImplAPRUN
                         'on soumet la requete
                         p_oCmd.CommandText = l_strSql.ToString()
                         l_strSql.Remove(0, l_strSql.Length)
-                        p_oCmd.Execute(, , 128)
+                        p_oCmd.Execute(, , ExecuteOptionEnum.adExecuteNoRecords)
                         l_strSql.Append("DELETE FROM REMISE WHERE IDREMISE = ")
                         l_strSql.Append(p_strIdRemise)
                         'on soumet la requete
                         p_oCmd.CommandText = l_strSql.ToString()
                         l_strSql.Remove(0, l_strSql.Length)
-                        p_oCmd.Execute(, , 128)
+                        p_oCmd.Execute(, , ExecuteOptionEnum.adExecuteNoRecords)
                     End If
                 End If
             Else
@@ -417,7 +417,7 @@ Public Class ImplAPRUN
                 'on soumet la requete
                 p_oCmd.CommandText = l_strSql.ToString()
                 l_strSql.Remove(0, l_strSql.Length)
-                p_oCmd.Execute(, , 128)
+                p_oCmd.Execute(, , ExecuteOptionEnum.adExecuteNoRecords)
                 'supression de la remise
                 If (String.IsNullOrEmpty(p_strIdRemise) = False) Then
                     l_strSql.Append("DELETE FROM REMISE WHERE IDREMISE = ")
@@ -425,7 +425,7 @@ Public Class ImplAPRUN
                     'on soumet la requete
                     p_oCmd.CommandText = l_strSql.ToString()
                     l_strSql.Remove(0, l_strSql.Length)
-                    p_oCmd.Execute(, , 128)
+                    p_oCmd.Execute(, , ExecuteOptionEnum.adExecuteNoRecords)
                 End If
             End If
         Catch ex As Exception
@@ -476,7 +476,7 @@ Public Class ImplAPRUN
             'on soumet la requete
             p_oCmd.CommandText = l_strSql.ToString()
             l_strSql.Remove(0, l_strSql.Length)
-            p_oCmd.Execute(, , 128)
+            p_oCmd.Execute(, , ExecuteOptionEnum.adExecuteNoRecords)
 
             ' The generated id is recovered by matching RANDOM and DATE_TIME_CREAT. That pair
             ' is the only link back to the inserted row.
@@ -510,7 +510,7 @@ Public Class ImplAPRUN
             'on soumet la requete
             p_oCmd.CommandText = l_strSql.ToString()
             l_strSql.Remove(0, l_strSql.Length)
-            p_oCmd.Execute(, , 128)
+            p_oCmd.Execute(, , ExecuteOptionEnum.adExecuteNoRecords)
 
             ' p_strApId is appended unquoted, so it must be numeric text.
             l_strSql.Append("INSERT INTO AP_EXEC (IDAP,IDBATCH,STATUS,ISNOTIFSENT,ISLOCKBY) VALUES (")
@@ -521,7 +521,7 @@ Public Class ImplAPRUN
             'on soumet la requete
             p_oCmd.CommandText = l_strSql.ToString()
             l_strSql.Remove(0, l_strSql.Length)
-            p_oCmd.Execute(, , 128)
+            p_oCmd.Execute(, , ExecuteOptionEnum.adExecuteNoRecords)
             l_objRandom = Nothing
             l_dt = Nothing
             l_strRamdom = Nothing

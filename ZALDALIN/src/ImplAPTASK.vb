@@ -35,7 +35,7 @@ Public Class ImplAPTASK
                 strSQL.Append(p_strPos)
                 strSQL.Append("-1)")
                 cmCmd.CommandText = strSQL.ToString()
-                cmCmd.Execute(, , 128)
+                cmCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
             ElseIf String.Compare(p_strUpOrDown, "DOWN") = 0 Then
                 strSQL.Append("UPDATE AP_TASK SET TASKPOS = CASE WHEN TASKPOS = ")
                 strSQL.Append(p_strPos)
@@ -47,7 +47,7 @@ Public Class ImplAPTASK
                 strSQL.Append(p_strPos)
                 strSQL.Append("+1)")
                 cmCmd.CommandText = strSQL.ToString()
-                cmCmd.Execute(, , 128)
+                cmCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
             End If
 
             cmCmd = Nothing
@@ -624,7 +624,7 @@ Public Class ImplAPTASK
             strSQL.Append(p_lngIdTask.ToString())
 
             p_oCmd.CommandText = strSQL.ToString()
-            p_oCmd.Execute(, , 128)
+            p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
             strSQL.Remove(0, strSQL.Length)
 
 
@@ -636,7 +636,7 @@ Public Class ImplAPTASK
                 strSQL.Append(")")
 
                 p_oCmd.CommandText = strSQL.ToString()
-                p_oCmd.Execute(, , 128)
+                p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                 strSQL.Remove(0, strSQL.Length)
             End If
 
@@ -648,7 +648,7 @@ Public Class ImplAPTASK
                 strSQL.Append(")")
 
                 p_oCmd.CommandText = strSQL.ToString()
-                p_oCmd.Execute(, , 128)
+                p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                 strSQL.Remove(0, strSQL.Length)
             End If
 
@@ -661,7 +661,7 @@ Public Class ImplAPTASK
 
 
                 p_oCmd.CommandText = strSQL.ToString()
-                p_oCmd.Execute(, , 128)
+                p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                 strSQL.Remove(0, strSQL.Length)
             End If
 
@@ -673,7 +673,7 @@ Public Class ImplAPTASK
                 strSQL.Append(")")
 
                 p_oCmd.CommandText = strSQL.ToString()
-                p_oCmd.Execute(, , 128)
+                p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                 strSQL.Remove(0, strSQL.Length)
             End If
 
@@ -687,7 +687,7 @@ Public Class ImplAPTASK
 
 
                 p_oCmd.CommandText = strSQL.ToString()
-                p_oCmd.Execute(, , 128)
+                p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                 strSQL.Remove(0, strSQL.Length)
             End If
 
@@ -716,7 +716,7 @@ Public Class ImplAPTASK
             strSQL.Append(p_lngIdTask.ToString())
 
             p_oCmd.CommandText = strSQL.ToString()
-            p_oCmd.Execute(, , 128)
+            p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
             strSQL.Remove(0, strSQL.Length)
 
             If Not p_arrValues.Item("ctrlsendrpt") Is Nothing Then
@@ -727,7 +727,7 @@ Public Class ImplAPTASK
                 strSQL.Append(")")
 
                 p_oCmd.CommandText = strSQL.ToString()
-                p_oCmd.Execute(, , 128)
+                p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                 strSQL.Remove(0, strSQL.Length)
             End If
 
@@ -739,7 +739,7 @@ Public Class ImplAPTASK
                 strSQL.Append("')")
 
                 p_oCmd.CommandText = strSQL.ToString()
-                p_oCmd.Execute(, , 128)
+                p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                 strSQL.Remove(0, strSQL.Length)
             End If
 
@@ -751,7 +751,7 @@ Public Class ImplAPTASK
                 strSQL.Append("')")
 
                 p_oCmd.CommandText = strSQL.ToString()
-                p_oCmd.Execute(, , 128)
+                p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                 strSQL.Remove(0, strSQL.Length)
             End If
 
@@ -764,7 +764,7 @@ Public Class ImplAPTASK
                 strSQL.Append(")")
 
                 p_oCmd.CommandText = strSQL.ToString()
-                p_oCmd.Execute(, , 128)
+                p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                 strSQL.Remove(0, strSQL.Length)
             End If
 
@@ -776,7 +776,7 @@ Public Class ImplAPTASK
                 strSQL.Append(")")
 
                 p_oCmd.CommandText = strSQL.ToString()
-                p_oCmd.Execute(, , 128)
+                p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                 strSQL.Remove(0, strSQL.Length)
 
                 If Not p_arrValues.Item("ctrlrptlevel") Is Nothing AndAlso Not String.IsNullOrEmpty(p_arrValues.Item("ctrlrptlevel").ToString()) Then
@@ -787,7 +787,7 @@ Public Class ImplAPTASK
                     strSQL.Append("')")
 
                     p_oCmd.CommandText = strSQL.ToString()
-                    p_oCmd.Execute(, , 128)
+                    p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                     strSQL.Remove(0, strSQL.Length)
                 End If
             End If
@@ -801,7 +801,7 @@ Public Class ImplAPTASK
                 strSQL.Append(")")
 
                 p_oCmd.CommandText = strSQL.ToString()
-                p_oCmd.Execute(, , 128)
+                p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                 strSQL.Remove(0, strSQL.Length)
             End If
 
@@ -834,7 +834,7 @@ Public Class ImplAPTASK
             Dim arrValues() As String
 
 
-            p_oCmd.Execute(, , 128)
+            p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
             strSQL.Remove(0, strSQL.Length)
 
 
@@ -846,7 +846,7 @@ Public Class ImplAPTASK
                 strSQL.Append(")")
 
                 p_oCmd.CommandText = strSQL.ToString()
-                p_oCmd.Execute(, , 128)
+                p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                 strSQL.Remove(0, strSQL.Length)
             End If
 
@@ -859,7 +859,7 @@ Public Class ImplAPTASK
                 strSQL.Append(")")
 
                 p_oCmd.CommandText = strSQL.ToString()
-                p_oCmd.Execute(, , 128)
+                p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                 strSQL.Remove(0, strSQL.Length)
             End If
 
@@ -872,7 +872,7 @@ Public Class ImplAPTASK
                 strSQL.Append(")")
 
                 p_oCmd.CommandText = strSQL.ToString()
-                p_oCmd.Execute(, , 128)
+                p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                 strSQL.Remove(0, strSQL.Length)
             End If
 
@@ -912,7 +912,7 @@ Public Class ImplAPTASK
                 strSQL.Append(" 00:00:00'})")
 
                 p_oCmd.CommandText = strSQL.ToString()
-                p_oCmd.Execute(, , 128)
+                p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                 strSQL.Remove(0, strSQL.Length)
             End If
 
@@ -925,7 +925,7 @@ Public Class ImplAPTASK
                 strSQL.Append(")")
 
                 p_oCmd.CommandText = strSQL.ToString()
-                p_oCmd.Execute(, , 128)
+                p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                 strSQL.Remove(0, strSQL.Length)
             End If
 
@@ -937,7 +937,7 @@ Public Class ImplAPTASK
                 strSQL.Append(")")
 
                 p_oCmd.CommandText = strSQL.ToString()
-                p_oCmd.Execute(, , 128)
+                p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                 strSQL.Remove(0, strSQL.Length)
             End If
 
@@ -949,7 +949,7 @@ Public Class ImplAPTASK
                 strSQL.Append(")")
 
                 p_oCmd.CommandText = strSQL.ToString()
-                p_oCmd.Execute(, , 128)
+                p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                 strSQL.Remove(0, strSQL.Length)
             End If
 
@@ -989,7 +989,7 @@ Public Class ImplAPTASK
                 strSQL.Append(" 00:00:00'})")
 
                 p_oCmd.CommandText = strSQL.ToString()
-                p_oCmd.Execute(, , 128)
+                p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                 strSQL.Remove(0, strSQL.Length)
             End If
 
@@ -1001,7 +1001,7 @@ Public Class ImplAPTASK
                 strSQL.Append(")")
 
                 p_oCmd.CommandText = strSQL.ToString()
-                p_oCmd.Execute(, , 128)
+                p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                 strSQL.Remove(0, strSQL.Length)
             End If
 
@@ -1014,7 +1014,7 @@ Public Class ImplAPTASK
                 strSQL.Append(")")
 
                 p_oCmd.CommandText = strSQL.ToString()
-                p_oCmd.Execute(, , 128)
+                p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                 strSQL.Remove(0, strSQL.Length)
             End If
 
@@ -1026,7 +1026,7 @@ Public Class ImplAPTASK
                 strSQL.Append("')")
 
                 p_oCmd.CommandText = strSQL.ToString()
-                p_oCmd.Execute(, , 128)
+                p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                 strSQL.Remove(0, strSQL.Length)
             End If
 
@@ -1038,7 +1038,7 @@ Public Class ImplAPTASK
                 strSQL.Append("')")
 
                 p_oCmd.CommandText = strSQL.ToString()
-                p_oCmd.Execute(, , 128)
+                p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                 strSQL.Remove(0, strSQL.Length)
             End If
 
@@ -1050,7 +1050,7 @@ Public Class ImplAPTASK
                 strSQL.Append("')")
 
                 p_oCmd.CommandText = strSQL.ToString()
-                p_oCmd.Execute(, , 128)
+                p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                 strSQL.Remove(0, strSQL.Length)
             End If
 
@@ -1062,7 +1062,7 @@ Public Class ImplAPTASK
                 strSQL.Append("')")
 
                 p_oCmd.CommandText = strSQL.ToString()
-                p_oCmd.Execute(, , 128)
+                p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                 strSQL.Remove(0, strSQL.Length)
             End If
 
@@ -1074,7 +1074,7 @@ Public Class ImplAPTASK
                 strSQL.Append("')")
 
                 p_oCmd.CommandText = strSQL.ToString()
-                p_oCmd.Execute(, , 128)
+                p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                 strSQL.Remove(0, strSQL.Length)
             End If
 
@@ -1086,7 +1086,7 @@ Public Class ImplAPTASK
                 strSQL.Append("')")
 
                 p_oCmd.CommandText = strSQL.ToString()
-                p_oCmd.Execute(, , 128)
+                p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                 strSQL.Remove(0, strSQL.Length)
             End If
 
@@ -1098,7 +1098,7 @@ Public Class ImplAPTASK
                 strSQL.Append("')")
 
                 p_oCmd.CommandText = strSQL.ToString()
-                p_oCmd.Execute(, , 128)
+                p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                 strSQL.Remove(0, strSQL.Length)
             End If
 
@@ -1110,7 +1110,7 @@ Public Class ImplAPTASK
                 strSQL.Append("')")
 
                 p_oCmd.CommandText = strSQL.ToString()
-                p_oCmd.Execute(, , 128)
+                p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                 strSQL.Remove(0, strSQL.Length)
             End If
 
@@ -1122,7 +1122,7 @@ Public Class ImplAPTASK
                 strSQL.Append("')")
 
                 p_oCmd.CommandText = strSQL.ToString()
-                p_oCmd.Execute(, , 128)
+                p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                 strSQL.Remove(0, strSQL.Length)
             End If
 
@@ -1132,7 +1132,7 @@ Public Class ImplAPTASK
                 strSQL.Append(",1)")
 
                 p_oCmd.CommandText = strSQL.ToString()
-                p_oCmd.Execute(, , 128)
+                p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                 strSQL.Remove(0, strSQL.Length)
             End If
 
@@ -1144,7 +1144,7 @@ Public Class ImplAPTASK
                 strSQL.Append("')")
 
                 p_oCmd.CommandText = strSQL.ToString()
-                p_oCmd.Execute(, , 128)
+                p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                 strSQL.Remove(0, strSQL.Length)
             End If
 
@@ -1156,7 +1156,7 @@ Public Class ImplAPTASK
                 strSQL.Append("')")
 
                 p_oCmd.CommandText = strSQL.ToString()
-                p_oCmd.Execute(, , 128)
+                p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                 strSQL.Remove(0, strSQL.Length)
             End If
 
@@ -1168,7 +1168,7 @@ Public Class ImplAPTASK
                 strSQL.Append("')")
 
                 p_oCmd.CommandText = strSQL.ToString()
-                p_oCmd.Execute(, , 128)
+                p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                 strSQL.Remove(0, strSQL.Length)
             End If
 
@@ -1180,7 +1180,7 @@ Public Class ImplAPTASK
                 strSQL.Append(")")
 
                 p_oCmd.CommandText = strSQL.ToString()
-                p_oCmd.Execute(, , 128)
+                p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                 strSQL.Remove(0, strSQL.Length)
             End If
 
@@ -1213,7 +1213,7 @@ Public Class ImplAPTASK
             Dim arrValues() As String
 
 
-            p_oCmd.Execute(, , 128)
+            p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
             strSQL.Remove(0, strSQL.Length)
 
             If Not p_arrValues.Item("modmassfilterrm") Is Nothing Then
@@ -1224,7 +1224,7 @@ Public Class ImplAPTASK
                 strSQL.Append(")")
 
                 p_oCmd.CommandText = strSQL.ToString()
-                p_oCmd.Execute(, , 128)
+                p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                 strSQL.Remove(0, strSQL.Length)
             End If
 
@@ -1236,7 +1236,7 @@ Public Class ImplAPTASK
                 strSQL.Append(")")
 
                 p_oCmd.CommandText = strSQL.ToString()
-                p_oCmd.Execute(, , 128)
+                p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                 strSQL.Remove(0, strSQL.Length)
             End If
 
@@ -1248,7 +1248,7 @@ Public Class ImplAPTASK
                 strSQL.Append(")")
 
                 p_oCmd.CommandText = strSQL.ToString()
-                p_oCmd.Execute(, , 128)
+                p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                 strSQL.Remove(0, strSQL.Length)
             End If
 
@@ -1287,7 +1287,7 @@ Public Class ImplAPTASK
                 strSQL.Append(" 00:00:00'})")
 
                 p_oCmd.CommandText = strSQL.ToString()
-                p_oCmd.Execute(, , 128)
+                p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                 strSQL.Remove(0, strSQL.Length)
             End If
 
@@ -1299,7 +1299,7 @@ Public Class ImplAPTASK
                 strSQL.Append(")")
 
                 p_oCmd.CommandText = strSQL.ToString()
-                p_oCmd.Execute(, , 128)
+                p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                 strSQL.Remove(0, strSQL.Length)
             End If
 
@@ -1311,7 +1311,7 @@ Public Class ImplAPTASK
                 strSQL.Append(")")
 
                 p_oCmd.CommandText = strSQL.ToString()
-                p_oCmd.Execute(, , 128)
+                p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                 strSQL.Remove(0, strSQL.Length)
             End If
 
@@ -1323,7 +1323,7 @@ Public Class ImplAPTASK
                 strSQL.Append(")")
 
                 p_oCmd.CommandText = strSQL.ToString()
-                p_oCmd.Execute(, , 128)
+                p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                 strSQL.Remove(0, strSQL.Length)
             End If
 
@@ -1363,7 +1363,7 @@ Public Class ImplAPTASK
                 strSQL.Append(" 00:00:00'})")
 
                 p_oCmd.CommandText = strSQL.ToString()
-                p_oCmd.Execute(, , 128)
+                p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                 strSQL.Remove(0, strSQL.Length)
             End If
 
@@ -1375,7 +1375,7 @@ Public Class ImplAPTASK
                 strSQL.Append(")")
 
                 p_oCmd.CommandText = strSQL.ToString()
-                p_oCmd.Execute(, , 128)
+                p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                 strSQL.Remove(0, strSQL.Length)
             End If
 
@@ -1387,7 +1387,7 @@ Public Class ImplAPTASK
                 strSQL.Append(")")
 
                 p_oCmd.CommandText = strSQL.ToString()
-                p_oCmd.Execute(, , 128)
+                p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                 strSQL.Remove(0, strSQL.Length)
             End If
 
@@ -1399,7 +1399,7 @@ Public Class ImplAPTASK
                 strSQL.Append("')")
 
                 p_oCmd.CommandText = strSQL.ToString()
-                p_oCmd.Execute(, , 128)
+                p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                 strSQL.Remove(0, strSQL.Length)
             End If
 
@@ -1411,7 +1411,7 @@ Public Class ImplAPTASK
                 strSQL.Append("')")
 
                 p_oCmd.CommandText = strSQL.ToString()
-                p_oCmd.Execute(, , 128)
+                p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                 strSQL.Remove(0, strSQL.Length)
             End If
 
@@ -1423,7 +1423,7 @@ Public Class ImplAPTASK
                 strSQL.Append(")")
 
                 p_oCmd.CommandText = strSQL.ToString()
-                p_oCmd.Execute(, , 128)
+                p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                 strSQL.Remove(0, strSQL.Length)
             End If
 
@@ -1451,7 +1451,7 @@ Public Class ImplAPTASK
             strSQL.Append(p_lngIdTask.ToString())
 
             p_oCmd.CommandText = strSQL.ToString()
-            p_oCmd.Execute(, , 128)
+            p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
             strSQL.Remove(0, strSQL.Length)
 
 
@@ -1463,7 +1463,7 @@ Public Class ImplAPTASK
                 strSQL.Append(")")
 
                 p_oCmd.CommandText = strSQL.ToString()
-                p_oCmd.Execute(, , 128)
+                p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                 strSQL.Remove(0, strSQL.Length)
             End If
 
@@ -1491,7 +1491,7 @@ Public Class ImplAPTASK
             strSQL.Append(p_lngIdTask.ToString())
 
             p_oCmd.CommandText = strSQL.ToString()
-            p_oCmd.Execute(, , 128)
+            p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
             strSQL.Remove(0, strSQL.Length)
 
 
@@ -1503,7 +1503,7 @@ Public Class ImplAPTASK
                 strSQL.Append(")")
 
                 p_oCmd.CommandText = strSQL.ToString()
-                p_oCmd.Execute(, , 128)
+                p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                 strSQL.Remove(0, strSQL.Length)
             End If
 
@@ -1531,7 +1531,7 @@ Public Class ImplAPTASK
             strSQL.Append(p_lngIdTask.ToString())
 
             p_oCmd.CommandText = strSQL.ToString()
-            p_oCmd.Execute(, , 128)
+            p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
             strSQL.Remove(0, strSQL.Length)
 
 
@@ -1544,7 +1544,7 @@ Public Class ImplAPTASK
 
 
                 p_oCmd.CommandText = strSQL.ToString()
-                p_oCmd.Execute(, , 128)
+                p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                 strSQL.Remove(0, strSQL.Length)
             End If
 
@@ -1572,7 +1572,7 @@ Public Class ImplAPTASK
             strSQL.Append(p_lngIdTask.ToString())
 
             p_oCmd.CommandText = strSQL.ToString()
-            p_oCmd.Execute(, , 128)
+            p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
             strSQL.Remove(0, strSQL.Length)
 
 
@@ -1585,7 +1585,7 @@ Public Class ImplAPTASK
 
 
                 p_oCmd.CommandText = strSQL.ToString()
-                p_oCmd.Execute(, , 128)
+                p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                 strSQL.Remove(0, strSQL.Length)
             End If
 
@@ -1613,7 +1613,7 @@ Public Class ImplAPTASK
             strSQL.Append(p_lngIdTask.ToString())
 
             p_oCmd.CommandText = strSQL.ToString()
-            p_oCmd.Execute(, , 128)
+            p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
             strSQL.Remove(0, strSQL.Length)
 
             If Not p_arrValues.Item("actioncplmntii") Is Nothing AndAlso Not String.IsNullOrEmpty(p_arrValues.Item("actioncplmntii").ToString()) Then
@@ -1625,7 +1625,7 @@ Public Class ImplAPTASK
 
 
                 p_oCmd.CommandText = strSQL.ToString()
-                p_oCmd.Execute(, , 128)
+                p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                 strSQL.Remove(0, strSQL.Length)
             End If
 
@@ -1639,7 +1639,7 @@ Public Class ImplAPTASK
 
 
                 p_oCmd.CommandText = strSQL.ToString()
-                p_oCmd.Execute(, , 128)
+                p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                 strSQL.Remove(0, strSQL.Length)
             End If
 
@@ -1667,7 +1667,7 @@ Public Class ImplAPTASK
             strSQL.Append(p_lngIdTask.ToString())
 
             p_oCmd.CommandText = strSQL.ToString()
-            p_oCmd.Execute(, , 128)
+            p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
             strSQL.Remove(0, strSQL.Length)
 
 
@@ -1680,7 +1680,7 @@ Public Class ImplAPTASK
 
 
                 p_oCmd.CommandText = strSQL.ToString()
-                p_oCmd.Execute(, , 128)
+                p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                 strSQL.Remove(0, strSQL.Length)
             End If
 
@@ -1693,7 +1693,7 @@ Public Class ImplAPTASK
 
 
                 p_oCmd.CommandText = strSQL.ToString()
-                p_oCmd.Execute(, , 128)
+                p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                 strSQL.Remove(0, strSQL.Length)
             End If
 
@@ -1722,7 +1722,7 @@ Public Class ImplAPTASK
             strSQL.Append(p_lngIdTask.ToString())
 
             p_oCmd.CommandText = strSQL.ToString()
-            p_oCmd.Execute(, , 128)
+            p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
             strSQL.Remove(0, strSQL.Length)
 
             If Not p_arrValues.Item("schema") Is Nothing Then
@@ -1733,7 +1733,7 @@ Public Class ImplAPTASK
                 strSQL.Append(")")
 
                 p_oCmd.CommandText = strSQL.ToString()
-                p_oCmd.Execute(, , 128)
+                p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                 strSQL.Remove(0, strSQL.Length)
             End If
 
@@ -1746,7 +1746,7 @@ Public Class ImplAPTASK
                 strSQL.Append(")")
 
                 p_oCmd.CommandText = strSQL.ToString()
-                p_oCmd.Execute(, , 128)
+                p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                 strSQL.Remove(0, strSQL.Length)
             End If
 
@@ -1782,7 +1782,7 @@ Public Class ImplAPTASK
             strSQL.Append("DELETE FROM AP_TASK_CAL WHERE IDTASK = ")
             strSQL.Append(p_lngIdTask.ToString())
             p_oCmd.CommandText = strSQL.ToString()
-            p_oCmd.Execute(, , 128)
+            p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
             strSQL.Remove(0, strSQL.Length)
 
             dtNow = DateTime.Now
@@ -1838,7 +1838,7 @@ Public Class ImplAPTASK
                 strSQL.Append(")")
 
                 p_oCmd.CommandText = strSQL.ToString()
-                p_oCmd.Execute(, , 128)
+                p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                 strSQL.Remove(0, strSQL.Length)
 
                 strSQL.Append("SELECT IDCAL FROM AP_TASK_CAL WHERE RECDATE = ")
@@ -1873,7 +1873,7 @@ Public Class ImplAPTASK
                                 strSQL.Append(")")
 
                                 p_oCmd.CommandText = strSQL.ToString()
-                                p_oCmd.Execute(, , 128)
+                                p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                                 strSQL.Remove(0, strSQL.Length)
                             End If
                         End If
@@ -1888,7 +1888,7 @@ Public Class ImplAPTASK
                         strSQL.Append(")")
 
                         p_oCmd.CommandText = strSQL.ToString()
-                        p_oCmd.Execute(, , 128)
+                        p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                         strSQL.Remove(0, strSQL.Length)
                     End If
 
@@ -1900,7 +1900,7 @@ Public Class ImplAPTASK
                         strSQL.Append(")")
 
                         p_oCmd.CommandText = strSQL.ToString()
-                        p_oCmd.Execute(, , 128)
+                        p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                         strSQL.Remove(0, strSQL.Length)
                     End If
 
@@ -1912,7 +1912,7 @@ Public Class ImplAPTASK
                         strSQL.Append(")")
 
                         p_oCmd.CommandText = strSQL.ToString()
-                        p_oCmd.Execute(, , 128)
+                        p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                         strSQL.Remove(0, strSQL.Length)
                     End If
 
@@ -1924,7 +1924,7 @@ Public Class ImplAPTASK
                         strSQL.Append(")")
 
                         p_oCmd.CommandText = strSQL.ToString()
-                        p_oCmd.Execute(, , 128)
+                        p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                         strSQL.Remove(0, strSQL.Length)
                     End If
 
@@ -1936,7 +1936,7 @@ Public Class ImplAPTASK
                         strSQL.Append(")")
 
                         p_oCmd.CommandText = strSQL.ToString()
-                        p_oCmd.Execute(, , 128)
+                        p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                         strSQL.Remove(0, strSQL.Length)
                     End If
 
@@ -1948,7 +1948,7 @@ Public Class ImplAPTASK
                         strSQL.Append(")")
 
                         p_oCmd.CommandText = strSQL.ToString()
-                        p_oCmd.Execute(, , 128)
+                        p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                         strSQL.Remove(0, strSQL.Length)
                     End If
 
@@ -1960,7 +1960,7 @@ Public Class ImplAPTASK
                         strSQL.Append(")")
 
                         p_oCmd.CommandText = strSQL.ToString()
-                        p_oCmd.Execute(, , 128)
+                        p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                         strSQL.Remove(0, strSQL.Length)
                     End If
 
@@ -1972,7 +1972,7 @@ Public Class ImplAPTASK
                         strSQL.Append(")")
 
                         p_oCmd.CommandText = strSQL.ToString()
-                        p_oCmd.Execute(, , 128)
+                        p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                         strSQL.Remove(0, strSQL.Length)
                     End If
 
@@ -1985,7 +1985,7 @@ Public Class ImplAPTASK
                         strSQL.Append(")")
 
                         p_oCmd.CommandText = strSQL.ToString()
-                        p_oCmd.Execute(, , 128)
+                        p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                         strSQL.Remove(0, strSQL.Length)
 
                         If String.Compare(p_arrValues.Item("P2_MONTH").ToString(), "0") = 0 Then
@@ -1997,7 +1997,7 @@ Public Class ImplAPTASK
                                 strSQL.Append(")")
 
                                 p_oCmd.CommandText = strSQL.ToString()
-                                p_oCmd.Execute(, , 128)
+                                p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                                 strSQL.Remove(0, strSQL.Length)
                             End If
 
@@ -2010,7 +2010,7 @@ Public Class ImplAPTASK
                                 strSQL.Append(")")
 
                                 p_oCmd.CommandText = strSQL.ToString()
-                                p_oCmd.Execute(, , 128)
+                                p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                                 strSQL.Remove(0, strSQL.Length)
                             End If
                         ElseIf String.Compare(p_arrValues.Item("P2_MONTH").ToString(), "1") = 0 Then
@@ -2022,7 +2022,7 @@ Public Class ImplAPTASK
                                 strSQL.Append(")")
 
                                 p_oCmd.CommandText = strSQL.ToString()
-                                p_oCmd.Execute(, , 128)
+                                p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                                 strSQL.Remove(0, strSQL.Length)
                             End If
 
@@ -2034,7 +2034,7 @@ Public Class ImplAPTASK
                                 strSQL.Append(")")
 
                                 p_oCmd.CommandText = strSQL.ToString()
-                                p_oCmd.Execute(, , 128)
+                                p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                                 strSQL.Remove(0, strSQL.Length)
                             End If
 
@@ -2046,7 +2046,7 @@ Public Class ImplAPTASK
                                 strSQL.Append(")")
 
                                 p_oCmd.CommandText = strSQL.ToString()
-                                p_oCmd.Execute(, , 128)
+                                p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                                 strSQL.Remove(0, strSQL.Length)
                             End If
 
@@ -2074,7 +2074,7 @@ Public Class ImplAPTASK
                                 strSQL.Append(")")
 
                                 p_oCmd.CommandText = strSQL.ToString()
-                                p_oCmd.Execute(, , 128)
+                                p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                                 strSQL.Remove(0, strSQL.Length)
                             End If
 
@@ -2086,7 +2086,7 @@ Public Class ImplAPTASK
                                 strSQL.Append(")")
 
                                 p_oCmd.CommandText = strSQL.ToString()
-                                p_oCmd.Execute(, , 128)
+                                p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                                 strSQL.Remove(0, strSQL.Length)
                             End If
                         ElseIf String.Compare(p_arrValues.Item("P3_YEAR").ToString(), "1") = 0 Then
@@ -2098,7 +2098,7 @@ Public Class ImplAPTASK
                                 strSQL.Append(")")
 
                                 p_oCmd.CommandText = strSQL.ToString()
-                                p_oCmd.Execute(, , 128)
+                                p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                                 strSQL.Remove(0, strSQL.Length)
                             End If
 
@@ -2110,7 +2110,7 @@ Public Class ImplAPTASK
                                 strSQL.Append(")")
 
                                 p_oCmd.CommandText = strSQL.ToString()
-                                p_oCmd.Execute(, , 128)
+                                p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                                 strSQL.Remove(0, strSQL.Length)
                             End If
 
@@ -2122,7 +2122,7 @@ Public Class ImplAPTASK
                                 strSQL.Append(")")
 
                                 p_oCmd.CommandText = strSQL.ToString()
-                                p_oCmd.Execute(, , 128)
+                                p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                                 strSQL.Remove(0, strSQL.Length)
                             End If
                         End If
@@ -2178,7 +2178,7 @@ Public Class ImplAPTASK
                             strSQL.Append(" 00:00:00'})")
 
                             p_oCmd.CommandText = strSQL.ToString()
-                            p_oCmd.Execute(, , 128)
+                            p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                             strSQL.Remove(0, strSQL.Length)
                         End If
                     End If
@@ -2193,7 +2193,7 @@ Public Class ImplAPTASK
                     strSQL.Append(")")
 
                     p_oCmd.CommandText = strSQL.ToString()
-                    p_oCmd.Execute(, , 128)
+                    p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                     strSQL.Remove(0, strSQL.Length)
                 End If
             End If
@@ -2226,7 +2226,7 @@ Public Class ImplAPTASK
             strSQL.Append(p_lngIdTask.ToString())
 
             p_oCmd.CommandText = strSQL.ToString()
-            p_oCmd.Execute(, , 128)
+            p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
             strSQL.Remove(0, strSQL.Length)
 
             If Not p_arrValues.Item("expfilter") Is Nothing Then
@@ -2237,7 +2237,7 @@ Public Class ImplAPTASK
                 strSQL.Append(")")
 
                 p_oCmd.CommandText = strSQL.ToString()
-                p_oCmd.Execute(, , 128)
+                p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                 strSQL.Remove(0, strSQL.Length)
             End If
 
@@ -2249,7 +2249,7 @@ Public Class ImplAPTASK
                 strSQL.Append(")")
 
                 p_oCmd.CommandText = strSQL.ToString()
-                p_oCmd.Execute(, , 128)
+                p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                 strSQL.Remove(0, strSQL.Length)
             End If
 
@@ -2261,7 +2261,7 @@ Public Class ImplAPTASK
                 strSQL.Append(")")
 
                 p_oCmd.CommandText = strSQL.ToString()
-                p_oCmd.Execute(, , 128)
+                p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                 strSQL.Remove(0, strSQL.Length)
             End If
 
@@ -2273,7 +2273,7 @@ Public Class ImplAPTASK
                 strSQL.Append(")")
 
                 p_oCmd.CommandText = strSQL.ToString()
-                p_oCmd.Execute(, , 128)
+                p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                 strSQL.Remove(0, strSQL.Length)
             End If
 
@@ -2286,7 +2286,7 @@ Public Class ImplAPTASK
                 strSQL.Append("')")
 
                 p_oCmd.CommandText = strSQL.ToString()
-                p_oCmd.Execute(, , 128)
+                p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                 strSQL.Remove(0, strSQL.Length)
             End If
 
@@ -2299,7 +2299,7 @@ Public Class ImplAPTASK
                 strSQL.Append("')")
 
                 p_oCmd.CommandText = strSQL.ToString()
-                p_oCmd.Execute(, , 128)
+                p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                 strSQL.Remove(0, strSQL.Length)
             End If
 
@@ -2329,7 +2329,7 @@ Public Class ImplAPTASK
             strSQL.Append(p_lngIdTask.ToString())
 
             p_oCmd.CommandText = strSQL.ToString()
-            p_oCmd.Execute(, , 128)
+            p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
             strSQL.Remove(0, strSQL.Length)
 
             If Not p_arrValues.Item("levelxu") Is Nothing Then
@@ -2340,7 +2340,7 @@ Public Class ImplAPTASK
                 strSQL.Append(")")
 
                 p_oCmd.CommandText = strSQL.ToString()
-                p_oCmd.Execute(, , 128)
+                p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                 strSQL.Remove(0, strSQL.Length)
             End If
 
@@ -2419,7 +2419,7 @@ Public Class ImplAPTASK
 
 
                     cmCmd.CommandText = strSQL.ToString()
-                    cmCmd.Execute(, , 128)
+                    cmCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                 End If
             Else
                 'delete selected tasks
@@ -2441,7 +2441,7 @@ Public Class ImplAPTASK
                         cmCmd.CommandText = strSQL.ToString()
                         strSQL.Remove(0, strSQL.Length)
 
-                        cmCmd.Execute(, , 128)
+                        cmCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
 
                         strMassCmd.Remove(0, strMassCmd.Length)
                     End If
@@ -2478,7 +2478,7 @@ Public Class ImplAPTASK
 
                         cmCmd.CommandText = strSQL.ToString()
                         strSQL.Remove(0, strSQL.Length)
-                        cmCmd.Execute(, , 128)
+                        cmCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                     Next
 
                 End If
@@ -2564,7 +2564,7 @@ Public Class ImplAPTASK
             strSQL.Append(")")
 
             cmCmd.CommandText = strSQL.ToString()
-            cmCmd.Execute(, , 128)
+            cmCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
             strSQL.Remove(0, strSQL.Length)
 
             strSQL.Append("SELECT IDTASK FROM AP_TASK WHERE RECDATE = ")
@@ -2666,7 +2666,7 @@ Public Class ImplAPTASK
             strSQL.Append(CLng(p_arrValues.Item("IDAP").ToString()).ToString())
 
             cmCmd.CommandText = strSQL.ToString()
-            cmCmd.Execute(, , 128)
+            cmCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
 
             strSQL.Remove(0, strSQL.Length)
 

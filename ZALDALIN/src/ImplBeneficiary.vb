@@ -1030,7 +1030,7 @@ Public Class ImplBeneficiary
 
                 l_oCmd.Parameters.Append(l_oCmd.CreateParameter("BENEF_NAME", DataTypeEnum.adVarWChar, ParameterDirectionEnum.adParamInput, 35, l_xmlInput.Current.SelectSingleNode("code").Value))
                 l_oCmd.Parameters.Append(l_oCmd.CreateParameter("VPNAME", DataTypeEnum.adWChar, ParameterDirectionEnum.adParamInput, 128, l_xmlInput.Current.SelectSingleNode("product").Value))
-                l_oCmd.Execute(, , 128)
+                l_oCmd.Execute(, , ExecuteOptionEnum.adExecuteNoRecords)
                 For l_iIdx = l_oCmd.Parameters.Count - 1 To 0 Step -1
                     l_oCmd.Parameters.Delete(l_iIdx)
                 Next
@@ -1293,7 +1293,7 @@ Public Class ImplBeneficiary
                 l_oCmd.Parameters.Append(l_oCmd.CreateParameter("BENEF_NAME", DataTypeEnum.adVarWChar, ParameterDirectionEnum.adParamInput, 35, l_xmlInput.Current.SelectSingleNode("code").Value))
                 l_oCmd.Parameters.Append(l_oCmd.CreateParameter("VPNAME", DataTypeEnum.adWChar, ParameterDirectionEnum.adParamInput, 128, l_xmlInput.Current.SelectSingleNode("product").Value))
 
-                l_oCmd.Execute(, , 128)
+                l_oCmd.Execute(, , ExecuteOptionEnum.adExecuteNoRecords)
 
                 For l_iIdx = l_oCmd.Parameters.Count - 1 To 0 Step -1
                     l_oCmd.Parameters.Delete(l_iIdx)
@@ -1343,7 +1343,7 @@ Public Class ImplBeneficiary
 
             l_oCmd.Parameters.Append(l_oCmd.CreateParameter("BENEF_NAME", DataTypeEnum.adVarWChar, ParameterDirectionEnum.adParamInput, 35, p_strBenefCode))
             l_oCmd.Parameters.Append(l_oCmd.CreateParameter("VPNAME", DataTypeEnum.adWChar, ParameterDirectionEnum.adParamInput, 128, Entity_Name))
-            l_oCmd.Execute(, , 128)
+            l_oCmd.Execute(, , ExecuteOptionEnum.adExecuteNoRecords)
             l_oCmd = Nothing
             l_oConn.Close()
             l_oConn = Nothing

@@ -162,14 +162,14 @@ Public Class ImplCHANGE
                     l_strUpdateStatusRq.Append(l_strIDBATCH)
                     l_oCmd.CommandText = l_strUpdateStatusRq.ToString
                     l_strUpdateStatusRq.Remove(0, l_strUpdateStatusRq.Length)
-                    l_oCmd.Execute(l_objCnt, , 128)
+                    l_oCmd.Execute(l_objCnt, , ExecuteOptionEnum.adExecuteNoRecords)
                     p_lngNbTrnAnnu = CLng(l_objCnt)
                     If p_lngNbTrnAnnu <> 0 Then
                         l_strUpdateStatusRq.Append("UPDATE PAYBATCH SET PAYBATCH.STATUS = 7 WHERE PAYBATCH.IDBATCH = ")
                         l_strUpdateStatusRq.Append(l_strIDBATCH)
                         l_oCmd.CommandText = l_strUpdateStatusRq.ToString
                         l_strUpdateStatusRq.Remove(0, l_strUpdateStatusRq.Length)
-                        l_oCmd.Execute(, , 128)
+                        l_oCmd.Execute(, , ExecuteOptionEnum.adExecuteNoRecords)
                         l_strUpdateStatusRq.Append("INSERT INTO STATUS_PAYBATCH (IDBATCH,STATUS,STATUS_DATE,STATUS_VUNAME,STATUS_FULLVUNAME) values (")
                         l_strUpdateStatusRq.Append(l_strIDBATCH)
                         l_strUpdateStatusRq.Append(",7,{fn now()},'")
@@ -179,7 +179,7 @@ Public Class ImplCHANGE
                         l_strUpdateStatusRq.Append("')")
                         l_oCmd.CommandText = l_strUpdateStatusRq.ToString
                         l_strUpdateStatusRq.Remove(0, l_strUpdateStatusRq.Length)
-                        l_oCmd.Execute(, , 128)
+                        l_oCmd.Execute(, , ExecuteOptionEnum.adExecuteNoRecords)
 
                         l_strUpdateStatusRq.Append(" SELECT IDTRSVIR,REFERENCE,AMOUNT,CURRENCY_AMOUNT FROM ")
                         l_strUpdateStatusRq.Append(l_strOrderPayData)
@@ -250,7 +250,7 @@ Public Class ImplCHANGE
                             End If
                             l_oCmd.CommandText = l_strUpdateStatusRq.ToString
                             l_strUpdateStatusRq.Remove(0, l_strUpdateStatusRq.Length)
-                            l_oCmd.Execute(l_objCnt, , 128)
+                            l_oCmd.Execute(l_objCnt, , ExecuteOptionEnum.adExecuteNoRecords)
                             p_lngNbTrnAnnu = CLng(l_objCnt)
                         End If
                     Else
@@ -286,7 +286,7 @@ Public Class ImplCHANGE
                                     l_strUpdateStatusRq.Append(l_strFilter)
                                     l_oCmd.CommandText = l_strUpdateStatusRq.ToString
                                     l_strUpdateStatusRq.Remove(0, l_strUpdateStatusRq.Length)
-                                    l_oCmd.Execute(l_objCnt, , 128)
+                                    l_oCmd.Execute(l_objCnt, , ExecuteOptionEnum.adExecuteNoRecords)
                                     p_lngNbTrnAnnu = p_lngNbTrnAnnu + CLng(l_objCnt)
 
                                     If CLng(l_objCnt) <> 0 Then
@@ -597,7 +597,7 @@ Public Class ImplCHANGE
                             l_strSQL.Append(l_arrValues.GetValue(0, i).ToString)
                             p_oCmd.CommandText = l_strSQL.ToString
                             l_strSQL.Remove(0, l_strSQL.Length)
-                            p_oCmd.Execute(, , 128)
+                            p_oCmd.Execute(, , ExecuteOptionEnum.adExecuteNoRecords)
                             'historique etats  remise
                             l_strSQL.Append("INSERT INTO STATUS_REMISE (IDREMISE,STATUS,STATUS_DATE,STATUS_VUNAME,STATUS_FULLVUNAME) VALUES (")
                             l_strSQL.Append(l_arrValues.GetValue(0, i).ToString)
@@ -610,7 +610,7 @@ Public Class ImplCHANGE
                             l_strSQL.Append("')")
                             p_oCmd.CommandText = l_strSQL.ToString
                             l_strSQL.Remove(0, l_strSQL.Length)
-                            p_oCmd.Execute(, , 128)
+                            p_oCmd.Execute(, , ExecuteOptionEnum.adExecuteNoRecords)
                         End If
                     End If
                 Next i
@@ -990,27 +990,27 @@ Public Class ImplCHANGE
                                         l_strTempSQL = "CREATE TABLE " & VT_TEMP() & " ( IDTRSVIR numeric(16) not null, IDBATCH numeric(16) null, VPNAME char(8) COLLATE " & lesAlgoDeComparaison & " null " & _
                                             " , STATUS smallint null, REPARTI smallint null, OP_DATE datetime null, VIR_TYPE smallint null, AMOUNT numeric(19,5) null, CURRENCY_AMOUNT char(3) COLLATE " & lesAlgoDeComparaison & " null, IDCAT NUMERIC(16) null, BANKEMET VARCHAR(8) COLLATE " & lesAlgoDeComparaison & " null, PAYEUR CHAR(8) COLLATE " & lesAlgoDeComparaison & " null, ACCT_FROM VARCHAR(50) COLLATE " & lesAlgoDeComparaison & " null, PAYE VARCHAR(35) COLLATE " & lesAlgoDeComparaison & " null, BENEF_NAME VARCHAR(35) COLLATE " & lesAlgoDeComparaison & " null )"
                                         l_oCmd.CommandText = l_strTempSQL
-                                        l_oCmd.Execute(, , 128)
+                                        l_oCmd.Execute(, , ExecuteOptionEnum.adExecuteNoRecords)
 
                                         l_strTempSQL = "create index FT_VTT_PAYEUR_ACCT on " & VT_TEMP() & " (PAYEUR,ACCT_FROM)"
                                         l_oCmd.CommandText = l_strTempSQL
-                                        l_oCmd.Execute(, , 128)
+                                        l_oCmd.Execute(, , ExecuteOptionEnum.adExecuteNoRecords)
 
                                         l_strTempSQL = "create index FT_VTT_PAYE_ACCT on " & VT_TEMP() & " (PAYE,ACCT_FROM)"
                                         l_oCmd.CommandText = l_strTempSQL
-                                        l_oCmd.Execute(, , 128)
+                                        l_oCmd.Execute(, , ExecuteOptionEnum.adExecuteNoRecords)
 
                                         l_strTempSQL = "create index FT_VTT_CURRENCY on " & VT_TEMP() & " (VPNAME,CURRENCY_AMOUNT)"
                                         l_oCmd.CommandText = l_strTempSQL
-                                        l_oCmd.Execute(, , 128)
+                                        l_oCmd.Execute(, , ExecuteOptionEnum.adExecuteNoRecords)
 
                                         l_strTempSQL = "create index FT_VTT_IDTRSVIR_STATUS on " & VT_TEMP() & " (IDTRSVIR,STATUS)"
                                         l_oCmd.CommandText = l_strTempSQL
-                                        l_oCmd.Execute(, , 128)
+                                        l_oCmd.Execute(, , ExecuteOptionEnum.adExecuteNoRecords)
 
                                         l_strTempSQL = "create index FT_VTT_IDBATCH_IDTRSVIR on " & VT_TEMP() & " (IDBATCH,IDTRSVIR)"
                                         l_oCmd.CommandText = l_strTempSQL
-                                        l_oCmd.Execute(, , 128)
+                                        l_oCmd.Execute(, , ExecuteOptionEnum.adExecuteNoRecords)
                                     Catch exx As Exception
                                     End Try
                                 ElseIf Dsn_FiType = 3 Then
@@ -1030,7 +1030,7 @@ Public Class ImplCHANGE
                                         "PAYE VARCHAR(35) null," & _
                                         "BENEF_NAME VARCHAR(35) null)"
                                     l_oCmd.CommandText = l_strTempSQL
-                                    l_oCmd.Execute(, , 128)
+                                    l_oCmd.Execute(, , ExecuteOptionEnum.adExecuteNoRecords)
                                 End If
                                 l_strRndNumber = r.Next(r.GetHashCode() And Integer.MaxValue).ToString
                                 l_strSQL.Append("insert into ")
@@ -1038,7 +1038,7 @@ Public Class ImplCHANGE
                                 l_strSQL.Append(" (IDTRSVIR, IDBATCH) SELECT VIR.IDTRSVIR," & l_strRndNumber & " FROM VIR WHERE ")
                                 l_strSQL.Append(l_strCutOffTimeWhere)
                                 l_oCmd.CommandText = l_strSQL.ToString
-                                l_oCmd.Execute(, , 128)
+                                l_oCmd.Execute(, , ExecuteOptionEnum.adExecuteNoRecords)
                                 l_strSQL.Remove(0, l_strSQL.Length)
                             End If
 
@@ -1055,7 +1055,7 @@ Public Class ImplCHANGE
                             l_strSQL.Append(" WHERE ")
                             l_strSQL.Append(l_strCutOffTimeWhere)
                             l_oCmd.CommandText = l_strSQL.ToString
-                            l_oCmd.Execute(l_objCnt, , 128)
+                            l_oCmd.Execute(l_objCnt, , ExecuteOptionEnum.adExecuteNoRecords)
                             l_strSQL.Remove(0, l_strSQL.Length)
 
                             l_lngNbTrnMdfDate = CLng(l_objCnt)
@@ -1103,7 +1103,7 @@ Public Class ImplCHANGE
                             End If
 
                             l_oCmd.CommandText = l_strSQL.ToString
-                            l_oCmd.Execute(l_objCnt, , 128)
+                            l_oCmd.Execute(l_objCnt, , ExecuteOptionEnum.adExecuteNoRecords)
                             l_strSQL.Remove(0, l_strSQL.Length)
                             l_lngNbTrnMdfCpte = CLng(l_objCnt)
                         End If
@@ -1192,7 +1192,7 @@ Public Class ImplCHANGE
                                 l_strSQL.Append(" WHERE ")
                                 l_strSQL.Append(l_strCutOffTimeWhere)
                                 l_oCmd.CommandText = l_strSQL.ToString
-                                l_oCmd.Execute(l_objCnt, , 128)
+                                l_oCmd.Execute(l_objCnt, , ExecuteOptionEnum.adExecuteNoRecords)
                                 l_strSQL.Remove(0, l_strSQL.Length)
 
                                 l_lngNbTrnMdfDate = l_lngNbTrnMdfDate + CLng(l_objCnt)
@@ -1233,7 +1233,7 @@ Public Class ImplCHANGE
                                 l_strSQL.Append(l_strFilterRepart)
                                 l_strSQL.Append(l_strFilterAdd)
                                 l_oCmd.CommandText = l_strSQL.ToString
-                                l_oCmd.Execute(l_objCnt, , 128)
+                                l_oCmd.Execute(l_objCnt, , ExecuteOptionEnum.adExecuteNoRecords)
                                 l_strSQL.Remove(0, l_strSQL.Length)
                                 l_lngNbTrnMdfCpte = l_lngNbTrnMdfCpte + CLng(l_objCnt)
                             End If
@@ -1590,7 +1590,7 @@ Public Class ImplCHANGE
                 l_strSQL.Append(" WHERE ")
                 l_strSQL.Append(l_strCutOffTimeWhere)
                 l_oCmd.CommandText = l_strSQL.ToString
-                l_oCmd.Execute(l_objCnt, , 128)
+                l_oCmd.Execute(l_objCnt, , ExecuteOptionEnum.adExecuteNoRecords)
                 l_strSQL.Remove(0, l_strSQL.Length)
 
                 l_lngNbTrnMdfDate = CLng(l_objCnt)
@@ -1613,7 +1613,7 @@ Public Class ImplCHANGE
                 l_strSQL.Append(" and VIR.IDBATCH = ")
                 l_strSQL.Append(p_lngIdBatch.ToString)
                 l_oCmd.CommandText = l_strSQL.ToString
-                l_oCmd.Execute(l_objCnt, , 128)
+                l_oCmd.Execute(l_objCnt, , ExecuteOptionEnum.adExecuteNoRecords)
                 l_strSQL.Remove(0, l_strSQL.Length)
                 l_lngNbTrnMdfMotif = CLng(l_objCnt)
             End If
@@ -1764,7 +1764,7 @@ Public Class ImplCHANGE
             l_strSQL.Append(p_lngIdVir.ToString)
             l_strSQL.Append(l_strWhere.ToString)
             l_oCmd.CommandText = l_strSQL.ToString
-            l_oCmd.Execute(l_lngNbVir, , 128)
+            l_oCmd.Execute(l_lngNbVir, , ExecuteOptionEnum.adExecuteNoRecords)
             l_strSQL.Remove(0, l_strSQL.Length)
 
             If CLng(l_lngNbVir) > 0 Then
@@ -1800,7 +1800,7 @@ Public Class ImplCHANGE
                 End If
                 l_oRsTmp = Nothing
                 l_oCmd.CommandText = l_strSQL.ToString
-                l_oCmd.Execute(, , 128)
+                l_oCmd.Execute(, , ExecuteOptionEnum.adExecuteNoRecords)
             End If
 
             l_oCnx.CommitTrans()
@@ -2430,7 +2430,7 @@ Public Class ImplCHANGE
                         End If
                         l_oCmd.CommandText = l_strUpdateStatusRq.ToString
                         l_strUpdateStatusRq.Remove(0, l_strUpdateStatusRq.Length)
-                        l_oCmd.Execute(l_objCnt, , 128)
+                        l_oCmd.Execute(l_objCnt, , ExecuteOptionEnum.adExecuteNoRecords)
                         p_lngNbTrn = CLng(l_objCnt)
                         ' END TREATMENT PVSI
 
@@ -2471,7 +2471,7 @@ Public Class ImplCHANGE
                             l_strUpdateStatusRq.Append(l_strFilterIdBatch)
                             l_oCmd.CommandText = l_strUpdateStatusRq.ToString
                             l_strUpdateStatusRq.Remove(0, l_strUpdateStatusRq.Length)
-                            l_oCmd.Execute(l_objCnt, , 128)
+                            l_oCmd.Execute(l_objCnt, , ExecuteOptionEnum.adExecuteNoRecords)
                             p_lngNbTrn = p_lngNbTrn + CLng(l_objCnt)
 
                             ' BEGIN TREATMENT PVSI
@@ -2977,7 +2977,7 @@ Public Class ImplCHANGE
                         End If
                         l_oCmd.CommandText = l_strUpdateStatusRq.ToString
                         l_strUpdateStatusRq.Remove(0, l_strUpdateStatusRq.Length)
-                        l_oCmd.Execute(l_objCnt, , 128)
+                        l_oCmd.Execute(l_objCnt, , ExecuteOptionEnum.adExecuteNoRecords)
                         p_lngNbTrn = CLng(l_objCnt)
                         ' END TREATMENT PVSI
 
@@ -3018,7 +3018,7 @@ Public Class ImplCHANGE
                             l_strUpdateStatusRq.Append(l_strFilterIdBatch)
                             l_oCmd.CommandText = l_strUpdateStatusRq.ToString
                             l_strUpdateStatusRq.Remove(0, l_strUpdateStatusRq.Length)
-                            l_oCmd.Execute(l_objCnt, , 128)
+                            l_oCmd.Execute(l_objCnt, , ExecuteOptionEnum.adExecuteNoRecords)
                             p_lngNbTrn = p_lngNbTrn + CLng(l_objCnt)
 
                             ' BEGIN TREATMENT PVSI

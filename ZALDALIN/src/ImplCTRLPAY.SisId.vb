@@ -220,7 +220,7 @@ Partial Public Class ImplCTRLPAY
                 s_objCmd.Parameters.Append(s_objCmd.CreateParameter("ELMNTDATA", ADODB.DataTypeEnum.adLongVarChar, ADODB.ParameterDirectionEnum.adParamInput, Integer.MaxValue, ConvertObjectToJson("SISID_PAYMENT_CHECKS_CREA_REQ", item)))
                 s_objCmd.Parameters.Append(s_objCmd.CreateParameter("ELMNTSTATUS", ADODB.DataTypeEnum.adChar, ADODB.ParameterDirectionEnum.adParamInput, 50, strStatus))
                 s_objCmd.Parameters.Append(s_objCmd.CreateParameter("ELMNTSTATUSMOTIF", ADODB.DataTypeEnum.adVarWChar, ADODB.ParameterDirectionEnum.adParamInput, 2000, strMotif))
-                s_objCmd.Execute(, , 128) 'ADODB.ExecuteOptionEnum.adExecuteNoRecords
+                s_objCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords) 'ADODB.ExecuteOptionEnum.adExecuteNoRecords
                 ' The builder is emptied after each statement; otherwise the next Append would
                 ' concatenate two INSERTs into one command text.
                 s_strSql.Remove(0, s_strSql.Length)
@@ -238,7 +238,7 @@ Partial Public Class ImplCTRLPAY
                 s_objCmd.Parameters.Append(s_objCmd.CreateParameter("ELMNTSTATUS", ADODB.DataTypeEnum.adChar, ADODB.ParameterDirectionEnum.adParamInput, 50, strStatus))
                 s_objCmd.Parameters.Append(s_objCmd.CreateParameter("ELMNTMOTIF", ADODB.DataTypeEnum.adVarWChar, ADODB.ParameterDirectionEnum.adParamInput, 2000, strMotif))
 
-                s_objCmd.Execute(, , 128)
+                s_objCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                 s_strSql.Remove(0, s_strSql.Length)
                 For k = s_objCmd.Parameters.Count - 1 To 0 Step -1
                     s_objCmd.Parameters.Delete(k)
@@ -314,7 +314,7 @@ Partial Public Class ImplCTRLPAY
         p_oCmd.Parameters.Append(p_oCmd.CreateParameter("FILE_ID", ADODB.DataTypeEnum.adChar, ADODB.ParameterDirectionEnum.adParamInput, 37, p_strFileId))
         ' The first Execute argument receives the number of rows updated; any match sets
         ' p_blnFindAno.
-        p_oCmd.Execute(l_objResult, , 128)
+        p_oCmd.Execute(l_objResult, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
         ' p_blnFindAno is only ever set to True here, so the caller has to reset it before the
         ' checks.
         If CInt(l_objResult.ToString()) > 0 Then
@@ -328,7 +328,7 @@ Partial Public Class ImplCTRLPAY
             & "CONCAT(AFANODESC,N';301') END WHERE EXISTS(SELECT DTSAFOFACSDNSEARCH.RS FROM DTSAFOFACSDNSEARCH WHERE " _
             & "DTSAFBANKFILECP.CREDITOR_BANK_NAME = DTSAFOFACSDNSEARCH.RS) AND DTSAFBANKFILECP.FILE_ID = ?"
         p_oCmd.Parameters.Append(p_oCmd.CreateParameter("FILE_ID", ADODB.DataTypeEnum.adChar, ADODB.ParameterDirectionEnum.adParamInput, 37, p_strFileId))
-        p_oCmd.Execute(l_objResult, , 128)
+        p_oCmd.Execute(l_objResult, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
         If CInt(l_objResult.ToString()) > 0 Then
             p_blnFindAno = True
         End If
@@ -343,7 +343,7 @@ Partial Public Class ImplCTRLPAY
                     & "CONCAT(AFANODESC,N';400') END WHERE EXISTS(SELECT DTSAFEUSEARCH.RS FROM DTSAFEUSEARCH WHERE DTSAFBANKFILECP.CREDITOR_NAME = " _
                     & "DTSAFEUSEARCH.RS) AND DTSAFBANKFILECP.FILE_ID = ?"
         p_oCmd.Parameters.Append(p_oCmd.CreateParameter("FILE_ID", ADODB.DataTypeEnum.adChar, ADODB.ParameterDirectionEnum.adParamInput, 37, p_strFileId))
-        p_oCmd.Execute(l_objResult, , 128)
+        p_oCmd.Execute(l_objResult, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
         If CInt(l_objResult.ToString()) > 0 Then
             p_blnFindAno = True
         End If
@@ -357,7 +357,7 @@ Partial Public Class ImplCTRLPAY
                     & "CONCAT(AFANODESC,N';500') END WHERE EXISTS(SELECT DTSAFUNSEARCH.RS FROM DTSAFUNSEARCH WHERE DTSAFBANKFILECP.CREDITOR_NAME = " _
                     & "DTSAFUNSEARCH.RS) AND DTSAFBANKFILECP.FILE_ID = ?"
         p_oCmd.Parameters.Append(p_oCmd.CreateParameter("FILE_ID", ADODB.DataTypeEnum.adChar, ADODB.ParameterDirectionEnum.adParamInput, 37, p_strFileId))
-        p_oCmd.Execute(l_objResult, , 128)
+        p_oCmd.Execute(l_objResult, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
         If CInt(l_objResult.ToString()) > 0 Then
             p_blnFindAno = True
         End If
@@ -413,7 +413,7 @@ Partial Public Class ImplCTRLPAY
                                       & "                                      AND DTSAFBANKFILECP.FILE_ID = ?"
             End If
             p_oCmd.Parameters.Append(p_oCmd.CreateParameter("FILE_ID", ADODB.DataTypeEnum.adChar, ADODB.ParameterDirectionEnum.adParamInput, 37, p_strFileId))
-            p_oCmd.Execute(l_objResult, , 128)
+            p_oCmd.Execute(l_objResult, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
             If CInt(l_objResult.ToString()) > 0 Then
                 p_blnFindAno = True
             End If

@@ -169,7 +169,7 @@ Partial Public Class ImplCTRLPAY
                     objDbCmd.Parameters.Append(objDbCmd.CreateParameter("IDJOB", DataTypeEnum.adChar, ParameterDirectionEnum.adParamInput, 50, p_strIdJob))
                     objDbCmd.Parameters.Append(objDbCmd.CreateParameter("ELMNTID", DataTypeEnum.adVarWChar, ParameterDirectionEnum.adParamInput, 128, p_objPayItem.attributes.payment_id))
                     ' 128 is adExecuteNoRecords: no recordset is built for the update.
-                    objDbCmd.Execute(, , 128)
+                    objDbCmd.Execute(, , ExecuteOptionEnum.adExecuteNoRecords)
 
                     objStrBuild.Remove(0, objStrBuild.Length)
                     For lngLoop = objDbCmd.Parameters.Count - 1 To 0 Step -1
@@ -184,7 +184,7 @@ Partial Public Class ImplCTRLPAY
                     objDbCmd.Parameters.Append(objDbCmd.CreateParameter("ELMNTID", DataTypeEnum.adChar, ParameterDirectionEnum.adParamInput, 128, p_objPayItem.attributes.payment_id))
                     objDbCmd.Parameters.Append(objDbCmd.CreateParameter("ELMNTSTATUS", DataTypeEnum.adChar, ParameterDirectionEnum.adParamInput, 50, p_objPayItem.attributes.state))
                     objDbCmd.Parameters.Append(objDbCmd.CreateParameter("ELMNTMOTIF", DataTypeEnum.adVarWChar, ParameterDirectionEnum.adParamInput, 2000, strMotif))
-                    objDbCmd.Execute(, , 128)
+                    objDbCmd.Execute(, , ExecuteOptionEnum.adExecuteNoRecords)
 
                     objStrBuild.Remove(0, objStrBuild.Length)
                     For lngLoop = objDbCmd.Parameters.Count - 1 To 0 Step -1
@@ -211,7 +211,7 @@ Partial Public Class ImplCTRLPAY
                         objDbCmd.Parameters(1).NumericScale = 0
                         objDbCmd.Parameters(1).Precision = 16
                         objDbCmd.Parameters.Append(objDbCmd.CreateParameter("HPNUM", DataTypeEnum.adVarChar, ParameterDirectionEnum.adParamInput, 16, strSplit(1)))
-                        objDbCmd.Execute(, , 128)
+                        objDbCmd.Execute(, , ExecuteOptionEnum.adExecuteNoRecords)
 
                         objStrBuild.Remove(0, objStrBuild.Length)
                         For lngLoop = objDbCmd.Parameters.Count - 1 To 0 Step -1
@@ -231,7 +231,7 @@ Partial Public Class ImplCTRLPAY
                                 objDbCmd.Parameters(1).NumericScale = 0
                                 objDbCmd.Parameters(1).Precision = 16
                                 objDbCmd.Parameters.Append(objDbCmd.CreateParameter("HPNUM", DataTypeEnum.adVarChar, ParameterDirectionEnum.adParamInput, 16, strSplit(1)))
-                                objDbCmd.Execute(, , 128)
+                                objDbCmd.Execute(, , ExecuteOptionEnum.adExecuteNoRecords)
 
                                 objStrBuild.Remove(0, objStrBuild.Length)
                                 For lngLoop = objDbCmd.Parameters.Count - 1 To 0 Step -1
@@ -388,7 +388,7 @@ Partial Public Class ImplCTRLPAY
                 objDbCmd.Parameters.Append(objDbCmd.CreateParameter("ELMNTSTATUSMOTIF", DataTypeEnum.adVarWChar, ParameterDirectionEnum.adParamInput, 2000, strMotif))
                 objDbCmd.Parameters.Append(objDbCmd.CreateParameter("IDJOB", DataTypeEnum.adChar, ParameterDirectionEnum.adParamInput, 50, p_strIdJob))
                 objDbCmd.Parameters.Append(objDbCmd.CreateParameter("ELMNTID", DataTypeEnum.adVarWChar, ParameterDirectionEnum.adParamInput, 128, p_objPayItem.attributes.payment_id))
-                objDbCmd.Execute(, , 128)
+                objDbCmd.Execute(, , ExecuteOptionEnum.adExecuteNoRecords)
 
                 objStrBuild.Remove(0, objStrBuild.Length)
                 For lngLoop = objDbCmd.Parameters.Count - 1 To 0 Step -1
@@ -401,7 +401,7 @@ Partial Public Class ImplCTRLPAY
                 objDbCmd.Parameters.Append(objDbCmd.CreateParameter("ELMNTID", DataTypeEnum.adChar, ParameterDirectionEnum.adParamInput, 128, p_objPayItem.attributes.payment_id))
                 objDbCmd.Parameters.Append(objDbCmd.CreateParameter("ELMNTSTATUS", DataTypeEnum.adChar, ParameterDirectionEnum.adParamInput, 50, p_objPayItem.attributes.state))
                 objDbCmd.Parameters.Append(objDbCmd.CreateParameter("ELMNTMOTIF", DataTypeEnum.adVarWChar, ParameterDirectionEnum.adParamInput, 2000, strMotif))
-                objDbCmd.Execute(, , 128)
+                objDbCmd.Execute(, , ExecuteOptionEnum.adExecuteNoRecords)
 
                 objStrBuild.Remove(0, objStrBuild.Length)
                 For lngLoop = objDbCmd.Parameters.Count - 1 To 0 Step -1

@@ -305,7 +305,7 @@ Public Class ImplCTRLPAY
                     oCommand.Parameters.Append(oCommand.CreateParameter("IDJOB", ADODB.DataTypeEnum.adChar, ADODB.ParameterDirectionEnum.adParamInput, 50, p_strIdJob))
                     oCommand.Parameters.Append(oCommand.CreateParameter("ELMNTID", ADODB.DataTypeEnum.adVarWChar, ADODB.ParameterDirectionEnum.adParamInput, 128, item.input.reference))
                     ' 128 is adExecuteNoRecords: no recordset is built for the update.
-                    oCommand.Execute(Value, Type.Missing, 128)
+                    oCommand.Execute(Value, Type.Missing, ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                     strTemp.Remove(0, strTemp.Length)
 
                     'Suppression des parametres
@@ -321,7 +321,7 @@ Public Class ImplCTRLPAY
                         oCommand.Parameters.Append(oCommand.CreateParameter("ELMNTID", ADODB.DataTypeEnum.adVarWChar, ADODB.ParameterDirectionEnum.adParamInput, 128, item.input.reference))
                         oCommand.Parameters.Append(oCommand.CreateParameter("ELMNTSTATUS", ADODB.DataTypeEnum.adChar, ADODB.ParameterDirectionEnum.adParamInput, 50, elmntstatus))
                         oCommand.Parameters.Append(oCommand.CreateParameter("ELMNTMOTIF", ADODB.DataTypeEnum.adVarWChar, ADODB.ParameterDirectionEnum.adParamInput, 2000, reasonLabels))
-                        oCommand.Execute(Type.Missing, Type.Missing, 128)
+                        oCommand.Execute(Type.Missing, Type.Missing, ADODB.ExecuteOptionEnum.adExecuteNoRecords)
 
                         strTemp.Remove(0, strTemp.Length)
                         'Suppression des parametres
@@ -347,7 +347,7 @@ Public Class ImplCTRLPAY
                         oCommand.Parameters(1).NumericScale = 0
                         oCommand.Parameters(1).Precision = 16
                         oCommand.Parameters.Append(oCommand.CreateParameter("HPNUM", ADODB.DataTypeEnum.adVarChar, ADODB.ParameterDirectionEnum.adParamInput, 16, arrIdComp(1)))
-                        oCommand.Execute(Type.Missing, Type.Missing, 128)
+                        oCommand.Execute(Type.Missing, Type.Missing, ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                         strTemp.Remove(0, strTemp.Length)
 
                         'Suppression des parametres
@@ -430,7 +430,7 @@ Public Class ImplCTRLPAY
                             oCommand.Parameters(1).NumericScale = 0
                             oCommand.Parameters(1).Precision = 16
                             oCommand.Parameters.Append(oCommand.CreateParameter("HPNUM", ADODB.DataTypeEnum.adVarChar, ADODB.ParameterDirectionEnum.adParamInput, 16, arrIdComp(1)))
-                            oCommand.Execute(Type.Missing, Type.Missing, 128)
+                            oCommand.Execute(Type.Missing, Type.Missing, ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                             strTemp.Remove(0, strTemp.Length)
 
                             'Suppression des parametres

@@ -601,7 +601,7 @@ Partial Public Class ImplIMP
             ' Execute an INSERT
             p_oCmd.CommandText = sbSql.ToString()
             ' 128 is adExecuteNoRecords, so ADO builds no recordset for the INSERT.
-            p_oCmd.Execute(Type.Missing, Type.Missing, 128)
+            p_oCmd.Execute(Type.Missing, Type.Missing, ExecuteOptionEnum.adExecuteNoRecords)
             sbSql.Remove(0, sbSql.Length)
 
             ' récuperer l'IDTRSVIR grâce au RANDOM ET L'IDBATCH

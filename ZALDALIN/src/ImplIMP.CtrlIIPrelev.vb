@@ -727,7 +727,7 @@ Partial Public Class ImplIMP
 
                     Try
                         p_oCmd.CommandText = l_sbSqlCmd.ToString
-                        p_oCmd.Execute(, , 128)
+                        p_oCmd.Execute(, , ExecuteOptionEnum.adExecuteNoRecords)
                         l_sbSqlCmd.Remove(0, l_sbSqlCmd.Length)
                     Catch ex As Exception
                         l_sbSqlCmd.Remove(0, l_sbSqlCmd.Length)
@@ -1411,7 +1411,7 @@ Partial Public Class ImplIMP
             l_sbSqlCmd.Append(l_sbValues)
             l_sbSqlCmd.Append(")")
             p_oCmd.CommandText = l_sbSqlCmd.ToString
-            p_oCmd.Execute(, , 128)
+            p_oCmd.Execute(, , ExecuteOptionEnum.adExecuteNoRecords)
             l_sbSqlCmd.Remove(0, l_sbSqlCmd.Length)
 
             ''''''''''''''''''''''''''''''''''''''''''RECUPERER LE DERNIER IDTRSVIR INSERER'''''''''''''''''''''''''''''
@@ -1444,12 +1444,12 @@ Partial Public Class ImplIMP
             l_sbSqlCmd.Append(p_hashVal("IDTRSVIR").ToString)
             p_oCmd.CommandText = l_sbSqlCmd.ToString
             l_sbSqlCmd.Remove(0, l_sbSqlCmd.Length)
-            p_oCmd.Execute(, , 128)
+            p_oCmd.Execute(, , ExecuteOptionEnum.adExecuteNoRecords)
 
             l_sbSqlCmd.Append("DELETE FROM DTSPAYVIR_TMP WHERE IDTRSVIR = ")
             l_sbSqlCmd.Append(p_hashVal("IDTRSVIR").ToString)
             p_oCmd.CommandText = l_sbSqlCmd.ToString
-            p_oCmd.Execute(, , 128)
+            p_oCmd.Execute(, , ExecuteOptionEnum.adExecuteNoRecords)
 
             p_blnSuccess = True
         Catch ex As Exception

@@ -2132,7 +2132,7 @@ Partial Public Class ImplIMP
             ostrInsert.Append(")")
             p_oCmd.CommandText = ostrInsert.ToString()
             ' 128 is adExecuteNoRecords: the statement runs without building a recordset.
-            p_oCmd.Execute(, , 128)
+            p_oCmd.Execute(, , ExecuteOptionEnum.adExecuteNoRecords)
             ostrInsert.Remove(0, ostrInsert.Length)
 
             'get IDTRSVIR
@@ -2196,12 +2196,12 @@ Partial Public Class ImplIMP
             ostrInsert.Append(m_SqlNumericLiteral(p_hashVal.Item("IDTRSVIR")))
             p_oCmd.CommandText = ostrInsert.ToString()
             ostrInsert.Remove(0, ostrInsert.Length)
-            p_oCmd.Execute(, , 128)
+            p_oCmd.Execute(, , ExecuteOptionEnum.adExecuteNoRecords)
 
             ostrInsert.Append("DELETE FROM DTSPAYVIR_TMP WHERE IDTRSVIR = ")
             ostrInsert.Append(m_SqlNumericLiteral(p_hashVal.Item("IDTRSVIR")))
             p_oCmd.CommandText = ostrInsert.ToString()
-            p_oCmd.Execute(, , 128)
+            p_oCmd.Execute(, , ExecuteOptionEnum.adExecuteNoRecords)
 
             p_blnSuccess = True
         Catch ex As Exception

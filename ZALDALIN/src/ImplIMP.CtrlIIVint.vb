@@ -2753,7 +2753,7 @@ Partial Public Class ImplIMP
             p_oCmd.CommandText = l_strSQL1.ToString
             ' 128 is ADO's adExecuteNoRecords: the statement returns no recordset, and nothing
             ' here checks how many rows were affected.
-            p_oCmd.Execute(, , 128)
+            p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
             l_strSQL1.Remove(0, l_strSQL1.Length)
 
             ' The new row's IDTRSVIR is found again through three values just inserted: RANDOM,
@@ -2829,14 +2829,14 @@ Partial Public Class ImplIMP
             l_strSQL1.Append(m_SqlNumericLiteral(p_hashVal("IDTRSVIR")))
             p_oCmd.CommandText = l_strSQL1.ToString
             l_strSQL1.Remove(0, l_strSQL1.Length)
-            p_oCmd.Execute(, , 128)
+            p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
 
             l_strSQL1.Append("DELETE FROM DTSPAYVIR_TMP WHERE IDTRSVIR = ")
             l_strSQL1.Append(m_SqlNumericLiteral(p_hashVal("IDTRSVIR")))
 
             p_oCmd.CommandText = l_strSQL1.ToString
 
-            p_oCmd.Execute(, , 128)
+            p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
 
             ' Apart from the reset before the invoice step, this is the only place where
             ' p_blnSuccess becomes True.

@@ -310,7 +310,7 @@ namespace CYVOVO
                 // and stack are visible only through the Debug console line.
                 throw new Exception(e.Message);
             }
-            finally { if (t_oConnection != null && t_oConnection.State == 1) t_oConnection.Close(); }
+            finally { if (t_oConnection != null && t_oConnection.State == (int)ObjectStateEnum.adStateOpen) t_oConnection.Close(); }
 
             return t_arrFile;
         }
@@ -471,7 +471,7 @@ namespace CYVOVO
                 if (Debug) Console.WriteLine("Afterbanks GetConfig error : HResult = [" + e.HResult + "] ,Message = [" + e.Message + "], StackTrace = [" + e.StackTrace + "]");
                 throw new Exception(e.Message);
             }
-            finally { if (t_oConnection != null && t_oConnection.State == 1) t_oConnection.Close(); }
+            finally { if (t_oConnection != null && t_oConnection.State == (int)ObjectStateEnum.adStateOpen) t_oConnection.Close(); }
         }
 
         /// <summary>
@@ -610,14 +610,14 @@ namespace CYVOVO
             catch (Exception e)
             {
                 if (Debug) Console.WriteLine("Afterbanks SetConfig error : HResult = [" + e.HResult + "] ,Message = [" + e.Message + "], StackTrace = [" + e.StackTrace + "]");
-                if (t_oConnection != null && t_oConnection.State == 1)
+                if (t_oConnection != null && t_oConnection.State == (int)ObjectStateEnum.adStateOpen)
                 {
                     if (t_iBeginTrans != 0) t_oConnection.RollbackTrans();
                     t_oConnection.Close();
                 }
                 throw new Exception(e.Message);
             }
-            finally { if (t_oConnection != null && t_oConnection.State == 1) t_oConnection.Close(); }
+            finally { if (t_oConnection != null && t_oConnection.State == (int)ObjectStateEnum.adStateOpen) t_oConnection.Close(); }
         }
 
         /// <summary>
@@ -840,14 +840,14 @@ namespace CYVOVO
             catch (Exception e)
             {
                 if (Debug) Console.WriteLine("Afterbanks SetConfig error : HResult = [" + e.HResult + "] ,Message = [" + e.Message + "], StackTrace = [" + e.StackTrace + "]");
-                if (t_oConnection != null && t_oConnection.State == 1)
+                if (t_oConnection != null && t_oConnection.State == (int)ObjectStateEnum.adStateOpen)
                 {
                     if (t_iBeginTrans != 0) t_oConnection.RollbackTrans();
                     t_oConnection.Close();
                 }
                 throw new Exception(e.Message);
             }
-            finally { if (t_oConnection != null && t_oConnection.State == 1) t_oConnection.Close(); }
+            finally { if (t_oConnection != null && t_oConnection.State == (int)ObjectStateEnum.adStateOpen) t_oConnection.Close(); }
         }
 
         /// <summary>
@@ -905,7 +905,7 @@ namespace CYVOVO
                 if (Debug) Console.WriteLine("Afterbanks m_GetProductList error : HResult = [" + e.HResult + "] ,Message = [" + e.Message + "], StackTrace = [" + e.StackTrace + "]");
                 throw new Exception(e.Message);
             }
-            finally { if (t_oConnection != null && t_oConnection.State == 1) t_oConnection.Close(); }
+            finally { if (t_oConnection != null && t_oConnection.State == (int)ObjectStateEnum.adStateOpen) t_oConnection.Close(); }
         }
 
         /// <summary>
@@ -1021,14 +1021,14 @@ namespace CYVOVO
             catch (Exception e)
             {
                 if (Debug) Console.WriteLine("Afterbanks ManageSrvcInfo error : HResult = [" + e.HResult + "] ,Message = [" + e.Message + "], StackTrace = [" + e.StackTrace + "]");
-                if (t_oConnection != null && t_oConnection.State == 1)
+                if (t_oConnection != null && t_oConnection.State == (int)ObjectStateEnum.adStateOpen)
                 {
                     if (t_iBeginTrans != 0) t_oConnection.RollbackTrans();
                     t_oConnection.Close();
                 }
                 throw new Exception(e.Message);
             }
-            finally { if (t_oConnection != null && t_oConnection.State == 1) t_oConnection.Close(); }
+            finally { if (t_oConnection != null && t_oConnection.State == (int)ObjectStateEnum.adStateOpen) t_oConnection.Close(); }
         }
 
         /// <summary>
@@ -1114,7 +1114,7 @@ namespace CYVOVO
                 if (Debug) Console.WriteLine("SrvcList error : HResult = [" + e.HResult + "] ,Message = [" + e.Message + "], StackTrace = [" + e.StackTrace + "]");
                 throw new Exception(e.Message);
             }
-            finally { if (t_oConnection != null && t_oConnection.State == 1) t_oConnection.Close(); }
+            finally { if (t_oConnection != null && t_oConnection.State == (int)ObjectStateEnum.adStateOpen) t_oConnection.Close(); }
 
             return t_oListDataSrvc;
         }

@@ -132,7 +132,7 @@ namespace DALLEMEX
 			}
 			catch (Exception ex)
 			{
-				if (connection != null && connection.State == 1)
+				if (connection != null && connection.State == (int)ADODB.ObjectStateEnum.adStateOpen)
 				{
 					connection.Close();
 				}
@@ -170,7 +170,7 @@ namespace DALLEMEX
 			}
 			catch (Exception ex)
 			{
-				if (connection != null && connection.State == 1)
+				if (connection != null && connection.State == (int)ADODB.ObjectStateEnum.adStateOpen)
 				{
 					connection.Close();
 				}
@@ -208,7 +208,7 @@ namespace DALLEMEX
 			}
 			catch (Exception ex)
 			{
-				if (connection != null && connection.State == 1)
+				if (connection != null && connection.State == (int)ADODB.ObjectStateEnum.adStateOpen)
 				{
 					connection.Close();
 				}
@@ -249,7 +249,7 @@ namespace DALLEMEX
 			}
 			catch (Exception ex)
 			{
-				if (oConn != null && oConn.State == 1)
+				if (oConn != null && oConn.State == (int)ADODB.ObjectStateEnum.adStateOpen)
 				{
 					oConn.Close();
 				}
@@ -483,7 +483,7 @@ namespace DALLEMEX
 			}
 			catch (Exception ex)
 			{
-				if (connection != null && connection.State == 1)
+				if (connection != null && connection.State == (int)ADODB.ObjectStateEnum.adStateOpen)
 				{
 					connection.Close();
 				}
@@ -518,7 +518,7 @@ namespace DALLEMEX
 			}
 			catch (Exception ex)
 			{
-				if (connection != null && connection.State == 1)
+				if (connection != null && connection.State == (int)ADODB.ObjectStateEnum.adStateOpen)
 				{
 					connection.Close();
 				}
@@ -573,7 +573,7 @@ namespace DALLEMEX
 			}
 			catch (Exception ex)
 			{
-				if (connection != null && connection.State == 1)
+				if (connection != null && connection.State == (int)ADODB.ObjectStateEnum.adStateOpen)
 				{
 					connection.Close();
 				}
@@ -925,7 +925,7 @@ namespace DALLEMEX
 			}
 			catch (Exception ex)
 			{
-				if (connection != null && connection.State == 1)
+				if (connection != null && connection.State == (int)ADODB.ObjectStateEnum.adStateOpen)
 				{
 					connection.RollbackTrans();
 					connection.Close();
@@ -1014,7 +1014,7 @@ namespace DALLEMEX
 			}
 			catch (Exception ex)
 			{
-				if (connection != null && connection.State == 1)
+				if (connection != null && connection.State == (int)ADODB.ObjectStateEnum.adStateOpen)
 				{
 					connection.RollbackTrans();
 					connection.Close();
@@ -1045,7 +1045,7 @@ namespace DALLEMEX
 			}
 			catch (Exception ex)
 			{
-				if (connection != null && connection.State == 1)
+				if (connection != null && connection.State == (int)ADODB.ObjectStateEnum.adStateOpen)
 				{
 					connection.Close();
 				}
@@ -1078,7 +1078,7 @@ namespace DALLEMEX
 			}
 			catch (Exception ex)
 			{
-				if (connection != null && connection.State == 1)
+				if (connection != null && connection.State == (int)ADODB.ObjectStateEnum.adStateOpen)
 				{
 					connection.Close();
 				}
@@ -1111,7 +1111,7 @@ namespace DALLEMEX
 			}
 			catch (Exception ex)
 			{
-				if (connection != null && connection.State == 1)
+				if (connection != null && connection.State == (int)ADODB.ObjectStateEnum.adStateOpen)
 				{
 					connection.Close();
 				}

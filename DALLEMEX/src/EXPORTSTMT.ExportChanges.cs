@@ -152,7 +152,7 @@ namespace DALLEMEX
             {
                 // State 1 is adStateOpen. The transaction is only rolled back if the connection
                 // actually opened.
-                if (oConn != null && oConn.State == 1)
+                if (oConn != null && oConn.State == (int)ObjectStateEnum.adStateOpen)
                 {
                     oConn.RollbackTrans();
                     oConn.Close();
@@ -185,7 +185,7 @@ namespace DALLEMEX
             }
             catch (Exception e)
             {
-                if (oConn != null && oConn.State == 1)
+                if (oConn != null && oConn.State == (int)ObjectStateEnum.adStateOpen)
                     oConn.Close();
                 throw (e);
             }
@@ -221,7 +221,7 @@ namespace DALLEMEX
             }
             catch (Exception e)
             {
-                if (oConn != null && oConn.State == 1)
+                if (oConn != null && oConn.State == (int)ObjectStateEnum.adStateOpen)
                     oConn.Close();
                 throw (e);
             }
@@ -253,7 +253,7 @@ namespace DALLEMEX
             }
             catch (Exception e)
             {
-                if (oConn != null && oConn.State == 1)
+                if (oConn != null && oConn.State == (int)ObjectStateEnum.adStateOpen)
                     oConn.Close();
                 throw (e);
             }
@@ -308,12 +308,12 @@ namespace DALLEMEX
                 if (Debug)
                     System.Console.WriteLine("ExpGeneratedGetFile error : HResult = [" + e.HResult.ToString() + "] ,Message = [" + e.Message + "], StackTrace = [" + e.StackTrace + "]");
 
-                if (oRec != null && oRec.State == 1)
+                if (oRec != null && oRec.State == (int)ObjectStateEnum.adStateOpen)
                 {
                     oRec.Close();
                     oRec = null;
                 }
-                if (oConnDecaissement != null && oConnDecaissement.State == 1)
+                if (oConnDecaissement != null && oConnDecaissement.State == (int)ObjectStateEnum.adStateOpen)
                     oConnDecaissement.Close();
 
                 // Only the message is passed on. The original exception type and stack trace are
@@ -367,7 +367,7 @@ namespace DALLEMEX
                 if (Debug)
                     System.Console.WriteLine("ExpGeneratedDelete error : HResult = [" + e.HResult.ToString() + "] ,Message = [" + e.Message + "], StackTrace = [" + e.StackTrace + "]");
 
-                if (oConnDecaissement != null && oConnDecaissement.State == 1)
+                if (oConnDecaissement != null && oConnDecaissement.State == (int)ObjectStateEnum.adStateOpen)
                 {
                     if (intErr != 0)
                         oConnDecaissement.RollbackTrans();

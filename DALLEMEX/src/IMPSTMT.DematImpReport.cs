@@ -472,7 +472,7 @@ namespace DALLEMEX
 
                 // State 1 means the connection is open. The close here and the one in finally are
                 // both guarded, so closing twice does not happen.
-                if ((t_Cnnx != null) && (t_Cnnx.State == 1))
+                if ((t_Cnnx != null) && (t_Cnnx.State == (int)ObjectStateEnum.adStateOpen))
                 {
                     // The rollback is skipped when BeginTrans never ran, for example if Open
                     // failed, since there is nothing to undo.
@@ -493,7 +493,7 @@ namespace DALLEMEX
                 }
 
                 // Fermeture des ressources
-                if ((t_Cnnx != null) && (t_Cnnx.State == 1)) t_Cnnx.Close();
+                if ((t_Cnnx != null) && (t_Cnnx.State == (int)ObjectStateEnum.adStateOpen)) t_Cnnx.Close();
 
 
             }

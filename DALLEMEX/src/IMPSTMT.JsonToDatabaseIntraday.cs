@@ -892,7 +892,7 @@ namespace DALLEMEX
 
                 if (adoCnx != null)
                 {
-                    if (adoCnx.State == 1)
+                    if (adoCnx.State == (int)ObjectStateEnum.adStateOpen)
                     {
                         if (iTranId != 0) adoCnx.RollbackTrans();
                         adoCnx.Close();

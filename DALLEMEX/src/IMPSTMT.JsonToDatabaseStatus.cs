@@ -509,7 +509,7 @@ namespace DALLEMEX
                     Console.WriteLine("RecordJob error : HResult = [" + e.HResult.ToString() + "] ,Message = [" + e.Message + "], StackTrace = [" + e.StackTrace + "]");
 
 
-                if (objConnection != null && objConnection.State == 1)
+                if (objConnection != null && objConnection.State == (int)ObjectStateEnum.adStateOpen)
                 {
                     if (IdTrans != 0)
                         objConnection.RollbackTrans();

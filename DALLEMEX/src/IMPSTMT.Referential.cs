@@ -309,7 +309,7 @@ namespace DALLEMEX
                 }
                 // State 1 means open. Open itself may have thrown, so the connection is closed
                 // only if it actually opened.
-                if (oCon != null && oCon.State == 1)
+                if (oCon != null && oCon.State == (int)ADODB.ObjectStateEnum.adStateOpen)
                     oCon.Close();
                 // Only the message is kept. The exception type and stack trace reach the console
                 // only when Debug is set.

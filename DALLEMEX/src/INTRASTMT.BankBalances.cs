@@ -138,7 +138,7 @@ namespace DALLEMEX
 			{
 				// Closes the connection only while it is still open, then rethrows.
 				if (l_oConnection != null)
-						if (l_oConnection.State == 1)
+						if (l_oConnection.State == (int)ObjectStateEnum.adStateOpen)
 							l_oConnection.Close();
 				throw ex;
 			}

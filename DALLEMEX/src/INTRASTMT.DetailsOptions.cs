@@ -247,7 +247,7 @@ namespace DALLEMEX
             {
                 // State 1 is an open connection; it is closed here so a failed query does not
                 // leave it open.
-                if(oConn != null && oConn.State == 1)
+                if(oConn != null && oConn.State == (int)ObjectStateEnum.adStateOpen)
                     oConn.Close();
                 throw e;
             }
@@ -290,7 +290,7 @@ namespace DALLEMEX
             }
             catch (Exception e)
             {
-                if (oConn != null && oConn.State == 1)
+                if (oConn != null && oConn.State == (int)ObjectStateEnum.adStateOpen)
                     oConn.Close();
                 throw e;
             }
@@ -332,7 +332,7 @@ namespace DALLEMEX
             {
                 // The rollback runs only while the connection is open, the same state in which
                 // BeginTrans could have been called.
-                if (oConn != null && oConn.State == 1)
+                if (oConn != null && oConn.State == (int)ObjectStateEnum.adStateOpen)
                 {
                     oConn.RollbackTrans();
                     oConn.Close();

@@ -156,7 +156,7 @@ namespace DALLEMEX
             {
                 // Closing only when State is 1 (open) avoids an error when the failure came from
                 // Open itself.
-                if (oCnx != null && (oCnx.State == 1)) oCnx.Close();
+                if (oCnx != null && (oCnx.State == (int)ObjectStateEnum.adStateOpen)) oCnx.Close();
                 throw e;
             }
             return list;
@@ -196,7 +196,7 @@ namespace DALLEMEX
             }
             catch (System.Exception e)
             {
-                if (oCnx != null && (oCnx.State == 1)) oCnx.Close();
+                if (oCnx != null && (oCnx.State == (int)ObjectStateEnum.adStateOpen)) oCnx.Close();
                 throw e;
             }
         }
@@ -238,7 +238,7 @@ namespace DALLEMEX
             {
                 // Rollback is attempted only on an open connection; if Open failed no transaction
                 // was begun.
-                if (oCnx != null && (oCnx.State == 1))
+                if (oCnx != null && (oCnx.State == (int)ObjectStateEnum.adStateOpen))
                 {
                     oCnx.RollbackTrans();
                     oCnx.Close();
@@ -393,7 +393,7 @@ namespace DALLEMEX
             }
             finally
             {
-                if (oCnx.State == 1) oCnx.Close();
+                if (oCnx.State == (int)ObjectStateEnum.adStateOpen) oCnx.Close();
             }
         }
     }

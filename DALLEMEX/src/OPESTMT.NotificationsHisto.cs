@@ -104,7 +104,7 @@ namespace DALLEMEX
             }
             catch (Exception ex)
             {
-                if (oRSConn != null && oRSConn.State == 1) oRSConn.Close();
+                if (oRSConn != null && oRSConn.State == (int)ObjectStateEnum.adStateOpen) oRSConn.Close();
                 throw ex;
             }
             return opeList;

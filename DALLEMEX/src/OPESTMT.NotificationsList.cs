@@ -209,7 +209,7 @@ namespace DALLEMEX
             }
             catch (Exception ex)
             {
-                if (l_ADOConn != null && l_ADOConn.State == 1)
+                if (l_ADOConn != null && l_ADOConn.State == (int)ObjectStateEnum.adStateOpen)
                     l_ADOConn.Close();
                 throw ex;
             }
@@ -298,7 +298,7 @@ namespace DALLEMEX
             }
             catch (Exception ex)
             {
-                if (l_ADOConn != null && l_ADOConn.State == 1)
+                if (l_ADOConn != null && l_ADOConn.State == (int)ObjectStateEnum.adStateOpen)
                     l_ADOConn.Close();
                 throw ex;
             }

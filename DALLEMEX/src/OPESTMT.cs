@@ -183,7 +183,7 @@ namespace DALLEMEX
             {
                 // State 1 is adOpenState. The connection is closed only if Open succeeded, and the
                 // original exception is then rethrown.
-                if (con != null && con.State == 1) con.Close();
+                if (con != null && con.State == (int)ObjectStateEnum.adStateOpen) con.Close();
                 throw error;
             }
             return l_oLst;
@@ -217,7 +217,7 @@ namespace DALLEMEX
             }
             catch (Exception error)
             {
-                if (con != null && con.State == 1) con.Close();
+                if (con != null && con.State == (int)ObjectStateEnum.adStateOpen) con.Close();
                 throw error;
             }
             return l_oLst;

@@ -191,7 +191,7 @@ namespace DALLEMEX
             {
                 // State 1 means the connection is open. BeginTrans is called right after Open, so
                 // an open connection here always has a transaction to roll back.
-                if (cn != null && cn.State == 1)
+                if (cn != null && cn.State == (int)ObjectStateEnum.adStateOpen)
                 {
  
                     cn.RollbackTrans();
@@ -251,7 +251,7 @@ namespace DALLEMEX
             }
             catch (Exception exc)
             {
-                if (cn != null && cn.State ==1 ) cn.Close();
+                if (cn != null && cn.State ==(int)ObjectStateEnum.adStateOpen ) cn.Close();
                 throw (exc);
             }
         }
@@ -292,7 +292,7 @@ namespace DALLEMEX
             }
             catch (Exception exc)
             {
-                if (cn != null && cn.State == 1) cn.Close();
+                if (cn != null && cn.State == (int)ObjectStateEnum.adStateOpen) cn.Close();
                 throw (exc);
             }
         }
@@ -330,7 +330,7 @@ namespace DALLEMEX
             }
             catch (Exception exc)
             {
-                if (cn != null && cn.State == 1) cn.Close();
+                if (cn != null && cn.State == (int)ObjectStateEnum.adStateOpen) cn.Close();
                 throw (exc);
             }
         }
@@ -374,12 +374,12 @@ namespace DALLEMEX
             {
                 // Diagnostics go to the console only when Debug is set.
                 if (Debug) System.Console.WriteLine("RptGeneratedGetFile error : HResult = [" + exc.HResult + "] ,Message = [" + exc.Message + "], StackTrace = [" + exc.StackTrace + "]");
-                if (rs != null && rs.State == 1)
+                if (rs != null && rs.State == (int)ObjectStateEnum.adStateOpen)
                 {
                     rs.Close();
                     rs = null;
                 }
-                if (cn != null && cn.State == 1) cn.Close();
+                if (cn != null && cn.State == (int)ObjectStateEnum.adStateOpen) cn.Close();
                 // The rethrown exception keeps only the message; the original type, HResult and
                 // stack trace are lost to callers.
                 throw new Exception(exc.Message);
@@ -427,7 +427,7 @@ namespace DALLEMEX
             {
                 if (Debug) System.Console.WriteLine("RptGeneratedDelete error : HResult = [" + exc.HResult + "] ,Message = [" + exc.Message + "], StackTrace = [" + exc.StackTrace + "]");
        
-                if (cn != null && cn.State == 1)
+                if (cn != null && cn.State == (int)ObjectStateEnum.adStateOpen)
                 {
                     // Rollback is attempted only when BeginTrans has returned a nonzero level, so
                     // an error in Open or BeginTrans never calls RollbackTrans.

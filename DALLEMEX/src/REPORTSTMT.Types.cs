@@ -153,7 +153,7 @@ namespace DALLEMEX
             {
                 // State 1 is ADO's open state, so Close is called only when Open succeeded; the
                 // error is then thrown again to the caller.
-                if (oADOConnection != null) { if (oADOConnection.State == 1) { oADOConnection.Close(); } }
+                if (oADOConnection != null) { if (oADOConnection.State == (int)ObjectStateEnum.adStateOpen) { oADOConnection.Close(); } }
                 throw e;
             }
 

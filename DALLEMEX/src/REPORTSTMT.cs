@@ -162,7 +162,7 @@ namespace DALLEMEX
 			{
 				// State 1 is the open state; closing here keeps a failed query from leaving the
 				// connection open before rethrowing.
-				if (oConn != null && oConn.State == 1) oConn.Close();
+				if (oConn != null && oConn.State == (int)ADODB.ObjectStateEnum.adStateOpen) oConn.Close();
 				throw e;
 			}
 
@@ -200,7 +200,7 @@ namespace DALLEMEX
 			}
 			catch (Exception e)
 			{
-				if (oConn != null && oConn.State == 1) oConn.Close();
+				if (oConn != null && oConn.State == (int)ADODB.ObjectStateEnum.adStateOpen) oConn.Close();
 				throw e;
 			}
 			return listOfUsers;
@@ -237,7 +237,7 @@ namespace DALLEMEX
 			}
 			catch (Exception e)
 			{
-				if (oConn != null && oConn.State == 1) oConn.Close();
+				if (oConn != null && oConn.State == (int)ADODB.ObjectStateEnum.adStateOpen) oConn.Close();
 				throw e;
 			}
 
@@ -273,7 +273,7 @@ namespace DALLEMEX
 			}
 			catch (Exception e)
 			{
-				if (oConn != null && oConn.State == 1) oConn.Close();
+				if (oConn != null && oConn.State == (int)ADODB.ObjectStateEnum.adStateOpen) oConn.Close();
 				throw e;
 			}
 
@@ -318,7 +318,7 @@ namespace DALLEMEX
 			}
 			catch (Exception e)
 			{
-				if (oConn != null && oConn.State == 1) oConn.Close();
+				if (oConn != null && oConn.State == (int)ADODB.ObjectStateEnum.adStateOpen) oConn.Close();
 				throw e;
 			}
 		}

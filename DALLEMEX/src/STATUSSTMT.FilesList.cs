@@ -182,7 +182,7 @@ namespace DALLEMEX
             {
                 // State 1 means the connection is open; it is closed here before the exception is
                 // rethrown to the caller.
-                if (dataBaseConnection != null && dataBaseConnection.State == 1)
+                if (dataBaseConnection != null && dataBaseConnection.State == (int)ObjectStateEnum.adStateOpen)
                 {
                     dataBaseConnection.Close();
                 }

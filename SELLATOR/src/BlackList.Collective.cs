@@ -48,7 +48,7 @@ namespace SELLATOR
             {
                 // A State of 1 means the connection is open. The check keeps a connection that
                 // failed to open from being closed a second time.
-                if ((oConn is object) && oConn.State == 1) oConn.Close();
+                if ((oConn is object) && oConn.State == (int)ObjectStateEnum.adStateOpen) oConn.Close();
                 throw ex;
             }
         }
@@ -215,7 +215,7 @@ namespace SELLATOR
             }
             catch (Exception ex)
             {
-                if ((oConn is object) && oConn.State == 1) oConn.Close();
+                if ((oConn is object) && oConn.State == (int)ObjectStateEnum.adStateOpen) oConn.Close();
                 throw ex;
             }
         }
@@ -319,7 +319,7 @@ namespace SELLATOR
             }
             catch (Exception ex)
             {
-                if ((oConn is object) && oConn.State == 1) oConn.Close();
+                if ((oConn is object) && oConn.State == (int)ObjectStateEnum.adStateOpen) oConn.Close();
                 throw ex;
             }
         }
@@ -353,7 +353,7 @@ namespace SELLATOR
             }
             catch (Exception ex)
             {
-                if ((oConn is object) && oConn.State == 1) oConn.Close();
+                if ((oConn is object) && oConn.State == (int)ObjectStateEnum.adStateOpen) oConn.Close();
                 throw ex;
             }
         }
@@ -394,7 +394,7 @@ namespace SELLATOR
             }
             catch (Exception ex)
             {
-                if ((oConn is object) && oConn.State == 1) oConn.Close();
+                if ((oConn is object) && oConn.State == (int)ObjectStateEnum.adStateOpen) oConn.Close();
                 throw ex;
             }
         }
@@ -432,7 +432,7 @@ namespace SELLATOR
             }
             catch (Exception ex)
             {
-                if ((oConn is object) && oConn.State == 1) oConn.Close();
+                if ((oConn is object) && oConn.State == (int)ObjectStateEnum.adStateOpen) oConn.Close();
                 throw ex;
             }
         }
@@ -452,7 +452,7 @@ namespace SELLATOR
             }
             catch (Exception ex)
             {
-                if ((oConn is object) && oConn.State == 1) oConn.Close();
+                if ((oConn is object) && oConn.State == (int)ObjectStateEnum.adStateOpen) oConn.Close();
                 throw ex;
             }
         }

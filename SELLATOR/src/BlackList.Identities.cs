@@ -59,7 +59,7 @@ namespace SELLATOR
                 // The connection is closed only when State is 1 (open); a connection that failed
                 // to open is left as it is.
                 if (oConnection != null)
-                   if (oConnection.State == 1)
+                   if (oConnection.State == (int)ObjectStateEnum.adStateOpen)
                       oConnection.Close();
                 // Rethrowing with "throw err" resets the exception's stack trace to this line.
                 throw err;
@@ -124,7 +124,7 @@ namespace SELLATOR
             catch (Exception err)
             {
                 if (oConnection != null)
-                   if (oConnection.State == 1)
+                   if (oConnection.State == (int)ObjectStateEnum.adStateOpen)
                       oConnection.Close();
                 throw err;
             }

@@ -218,7 +218,7 @@ namespace SELLATOR
                 {
                     // A State of 1 means the connection is open. If Open itself failed, there is
                     // no transaction to roll back, so nothing is undone.
-                    if ((v_oConn != null) && (v_oConn.State == 1))
+                    if ((v_oConn != null) && (v_oConn.State == (int)ObjectStateEnum.adStateOpen))
                     {
                         v_oConn.RollbackTrans();
                         v_oConn.Close();
@@ -289,7 +289,7 @@ namespace SELLATOR
                 }
                 catch (Exception ex)
                 {
-                    if ((v_oConn != null) && (v_oConn.State == 1))
+                    if ((v_oConn != null) && (v_oConn.State == (int)ObjectStateEnum.adStateOpen))
                     {
                         v_oConn.RollbackTrans();
                         v_oConn.Close();
@@ -354,7 +354,7 @@ namespace SELLATOR
                 {
                     // With no transaction opened, there is nothing to roll back on failure; only
                     // the connection is closed.
-                    if ((v_oConn != null) && (v_oConn.State == 1)) v_oConn.Close();
+                    if ((v_oConn != null) && (v_oConn.State == (int)ObjectStateEnum.adStateOpen)) v_oConn.Close();
                     throw ex;
                 }
             }
@@ -407,7 +407,7 @@ namespace SELLATOR
                 }
                 catch (Exception ex)
                 {
-                    if ((v_oConn != null) && (v_oConn.State == 1)) v_oConn.Close();
+                    if ((v_oConn != null) && (v_oConn.State == (int)ObjectStateEnum.adStateOpen)) v_oConn.Close();
                     throw ex;
                 }
             }
@@ -447,7 +447,7 @@ namespace SELLATOR
                 {
                     // The connection is closed only if it was opened, and the original exception
                     // is then passed on to the caller.
-                    if ((v_oConn != null) && (v_oConn.State == 1)) v_oConn.Close();
+                    if ((v_oConn != null) && (v_oConn.State == (int)ObjectStateEnum.adStateOpen)) v_oConn.Close();
 
                     throw ex;
                 }

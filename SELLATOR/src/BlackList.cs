@@ -54,7 +54,7 @@ namespace SELLATOR
             {
                 // State 1 means the connection is open; closing only then keeps Close from failing
                 // on a connection that never opened.
-                if (connection != null && connection.State == 1) connection.Close();
+                if (connection != null && connection.State == (int)ObjectStateEnum.adStateOpen) connection.Close();
                 throw ex;
             }
 

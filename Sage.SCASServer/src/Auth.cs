@@ -510,7 +510,7 @@ namespace Sage.SCASServer
                 {
                     if (Debug) { Console.WriteLine("TestCSVersion error : HResult = [" + p_oEx.HResult.ToString() + "] ,Message = [" + p_oEx.Message + "], StackTrace = [" + p_oEx.StackTrace + "]"); }
 
-                    if (l_oConn != null && l_oConn.State == 1)
+                    if (l_oConn != null && l_oConn.State == (int)ADODB.ObjectStateEnum.adStateOpen)
                     {
                         l_oConn.Close();
                     }

@@ -109,7 +109,7 @@ namespace TorsaTo
             }
             finally
             {
-                if (conn != null && conn.State == 1)
+                if (conn != null && conn.State == (int)ObjectStateEnum.adStateOpen)
                 {
                     conn.RollbackTrans();
                     conn.Close();
@@ -208,7 +208,7 @@ namespace TorsaTo
             }
             finally
             {
-                if (conn != null && conn.State == 1)
+                if (conn != null && conn.State == (int)ObjectStateEnum.adStateOpen)
                 {
                     conn.RollbackTrans();
                     conn.Close();
@@ -286,7 +286,7 @@ namespace TorsaTo
             }
             finally
             {
-                if (conn != null && conn.State == 1)
+                if (conn != null && conn.State == (int)ObjectStateEnum.adStateOpen)
                 {
                     conn.Close();
                 }
@@ -369,7 +369,7 @@ namespace TorsaTo
             }
             finally
             {
-                if (conn != null && conn.State == 1)
+                if (conn != null && conn.State == (int)ObjectStateEnum.adStateOpen)
                 {
                     conn.Close();
                 }
@@ -452,7 +452,7 @@ namespace TorsaTo
             }
             finally
             {
-                if (conn != null && conn.State == 1)
+                if (conn != null && conn.State == (int)ObjectStateEnum.adStateOpen)
                 {
                     conn.Close();
                 }

@@ -70,7 +70,7 @@ namespace TorsaTo
             }
             finally
             {
-                if (oConn != null && oConn.State == 1)
+                if (oConn != null && oConn.State == (int)ObjectStateEnum.adStateOpen)
                 {
                     oConn.Close();
                 }
@@ -168,7 +168,7 @@ namespace TorsaTo
             }
             finally
             {
-                if (oConn != null && oConn.State == 1)
+                if (oConn != null && oConn.State == (int)ObjectStateEnum.adStateOpen)
                 {
                     if (iIsolLevel != 0) oConn.RollbackTrans();
                     oConn.Close();
@@ -326,7 +326,7 @@ namespace TorsaTo
                 if (p_oDataReq.send == "AF" && !string.IsNullOrWhiteSpace(oDataRep.sessioncode) && !string.IsNullOrWhiteSpace(oDataRep.connectioncode))
                 {
                     string l_strAFBaseFolder = "";
-                    if (oConn != null && oConn.State == 1)
+                    if (oConn != null && oConn.State == (int)ObjectStateEnum.adStateOpen)
                     {
                         oConn.Close();
                     }
@@ -407,7 +407,7 @@ namespace TorsaTo
             {
                 if (!Debug && l_strPathTmpUnzip != "" && File.Exists(l_strPathTmpUnzip)) File.Delete(l_strPathTmpUnzip);
 
-                if (oConn != null && oConn.State == 1)
+                if (oConn != null && oConn.State == (int)ObjectStateEnum.adStateOpen)
                 {
                     oConn.Close();
                 }

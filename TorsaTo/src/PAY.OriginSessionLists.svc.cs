@@ -40,7 +40,7 @@ namespace TorsaTo
             }
             catch (Exception ex)
             {
-                if (conx != null && conx.State == 1)
+                if (conx != null && conx.State == (int)ObjectStateEnum.adStateOpen)
                 {
                     conx.Close();
                 }
@@ -106,7 +106,7 @@ namespace TorsaTo
             }
             catch (Exception ex)
             {
-                if (conx != null && conx.State == 1)
+                if (conx != null && conx.State == (int)ObjectStateEnum.adStateOpen)
                 {
                     conx.Close();
                 }

@@ -192,7 +192,7 @@ namespace TorsaTo
             finally
             {
                 // State 1 is adStateOpen. The check skips Close when Open itself is what threw.
-                if (oSqlConnection != null && oSqlConnection.State == 1)
+                if (oSqlConnection != null && oSqlConnection.State == (int)ObjectStateEnum.adStateOpen)
                 {
                     oSqlConnection.Close();
                 }
@@ -298,7 +298,7 @@ namespace TorsaTo
             }
             finally
             {
-                if (oSqlConnection != null && oSqlConnection.State == 1)
+                if (oSqlConnection != null && oSqlConnection.State == (int)ObjectStateEnum.adStateOpen)
                 {
                     oSqlConnection.Close();
                 }
@@ -361,7 +361,7 @@ namespace TorsaTo
             }
             finally
             {
-                if (oSqlConnection != null && oSqlConnection.State == 1)
+                if (oSqlConnection != null && oSqlConnection.State == (int)ObjectStateEnum.adStateOpen)
                 {
                     oSqlConnection.Close();
                 }
@@ -555,7 +555,7 @@ namespace TorsaTo
             }
             finally
             {
-                if (oSqlConnection != null && oSqlConnection.State == 1)
+                if (oSqlConnection != null && oSqlConnection.State == (int)ObjectStateEnum.adStateOpen)
                 {
                     oSqlConnection.Close();
                 }

@@ -103,7 +103,7 @@ namespace TorsaTo
                 // State 1 means open. This closes the connection when an exception is thrown after
                 // Open. On success the connection is already null, and on a refused right it was
                 // never opened.
-                if (objConnection != null && objConnection.State == 1)
+                if (objConnection != null && objConnection.State == (int)ObjectStateEnum.adStateOpen)
                     objConnection.Close();
             }
         }

@@ -471,7 +471,7 @@ Partial Public Class ImplCONSTITUTE
         Catch ex As Exception
             ' Rolls back only when the connection is open (state 1) and BeginTrans returned a
             ' nonzero level, meaning a transaction was begun here.
-            If Not p_oConnTrans Is Nothing AndAlso p_oConnTrans.State = 1 AndAlso intTransTmp <> 0 Then p_oConnTrans.RollbackTrans()
+            If Not p_oConnTrans Is Nothing AndAlso p_oConnTrans.State = ObjectStateEnum.adStateOpen AndAlso intTransTmp <> 0 Then p_oConnTrans.RollbackTrans()
             If WriteStackTrace = False Then
                 WriteStackTrace = True
                 RaiseComException("[11030]" + ex.Message + "<!--" + ex.StackTrace + "-->")

@@ -22,7 +22,7 @@ namespace CFFMTMODLib
     public class CFFmtRun : ICFFmtRun
     {
         #region Constants
-        // The product named in a call is not in the catalogue (TorsaTo DTS.cs:259 tests this value).
+        // The product named in a call is not in the catalogue (TorsaTo DTS.cs tests this value).
         internal const int _E_PRODUCT_NOT_FOUND_ = unchecked((int)0xC0000007);
         internal const int _E_FAIL_ = unchecked((int)0x80004005);
         #endregion

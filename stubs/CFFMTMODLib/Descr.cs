@@ -8,7 +8,7 @@ namespace CFFMTMODLib
     #region FMTWKWorkTypeConstant
     /// <summary>
     /// Bit numbers of the work type flags handed to FMTWorkExecute (callers clear them with their UpdateWorkType
-    /// helper: ZALDALIN ImplCONSTITUTE.FileGeneration.vb:152 uses these names where ImplAPRUN.JsonToXml.vb:396 uses the bits 1 and 3).
+    /// helper; ZALDALIN names the same bits WorkType.ERROROUT and WorkType.TRACE).
     /// </summary>
     public enum FMTWKWorkTypeConstant
     {

@@ -6,6 +6,8 @@ Imports System.Text
 Imports System.Threading
 Imports Microsoft.Win32
 
+<Assembly: Xunit.CollectionBehavior(DisableTestParallelization:=True)>
+
 ''' <summary>
 ''' Shared by the ZALDALIN tests: the test database that tests/run starts (FCS_ODBC), the INSTALLPATH
 ''' of the Mono file registry, and a loopback HTTP answer for the outside services.

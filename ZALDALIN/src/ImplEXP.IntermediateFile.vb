@@ -37,45 +37,45 @@ Partial Public Class ImplEXP
         Dim myhtJoins As New Hashtable(2)
 
         'Ecriture du fichier
-        Dim RetCode As System.IO.StreamWriter = Nothing
+        Dim hwdXmlFile As System.IO.StreamWriter = Nothing
 
         Dim lTrans As Integer
 
         Try
 
             ' Creation et ouverture du fichier intermediaire XML
-            RetCode = File.CreateText(p_strXmlFile)
+            hwdXmlFile = File.CreateText(p_strXmlFile)
             ' File.CreateText replaces any existing file and writes UTF-8, which matches the
             ' encoding stated in the declaration.
-            RetCode.Write("<?xml version=""1.0"" encoding=""UTF-8"" standalone=""yes""?>")
-            RetCode.Write("<data><conf>")
+            hwdXmlFile.Write("<?xml version=""1.0"" encoding=""UTF-8"" standalone=""yes""?>")
+            hwdXmlFile.Write("<data><conf>")
             '' Ecriture des Text [5/6/7]
-            RetCode.Write("<text i=""5""><![CDATA[")
+            hwdXmlFile.Write("<text i=""5""><![CDATA[")
             ' In a .NET custom format string "/" is replaced by the current culture's date
             ' separator, not kept as a literal slash. On a culture whose separator is "." the text
             ' comes out as four-digit year, dot, month, dot, day.
-            RetCode.Write(System.DateTime.Now.ToString("yyyy/MM/dd"))
-            RetCode.Write("]]></text>")
-            RetCode.Write("<text i=""6""><![CDATA[")
+            hwdXmlFile.Write(System.DateTime.Now.ToString("yyyy/MM/dd"))
+            hwdXmlFile.Write("]]></text>")
+            hwdXmlFile.Write("<text i=""6""><![CDATA[")
             ' FullUser_Name and FILTERNAME are written raw inside CDATA, so they must not contain
             ' the sequence ]]>.
-            RetCode.Write(FullUser_Name)
-            RetCode.Write("]]></text>")
+            hwdXmlFile.Write(FullUser_Name)
+            hwdXmlFile.Write("]]></text>")
             ' A missing FILTERNAME still writes text 7 as an empty element, so the conf block
             ' always carries texts 5, 6 and 7.
             If p_oValues("FILTERNAME") Is Nothing Then
-                RetCode.Write("<text i=""7""><![CDATA[]]></text>")
+                hwdXmlFile.Write("<text i=""7""><![CDATA[]]></text>")
             Else
-                RetCode.Write("<text i=""7""><![CDATA[")
-                RetCode.Write(p_oValues("FILTERNAME").ToString)
-                RetCode.Write("]]></text>")
+                hwdXmlFile.Write("<text i=""7""><![CDATA[")
+                hwdXmlFile.Write(p_oValues("FILTERNAME").ToString)
+                hwdXmlFile.Write("]]></text>")
             End If
             If p_oValues("TYPETRANS") Is Nothing Then
-                RetCode.Write("<transtype><![CDATA[]]></transtype>")
+                hwdXmlFile.Write("<transtype><![CDATA[]]></transtype>")
             Else
-                RetCode.Write("<transtype><![CDATA[")
-                RetCode.Write(p_oValues("TYPETRANS").ToString)
-                RetCode.Write("]]></transtype>")
+                hwdXmlFile.Write("<transtype><![CDATA[")
+                hwdXmlFile.Write(p_oValues("TYPETRANS").ToString)
+                hwdXmlFile.Write("]]></transtype>")
                 ' m_strVirTab and m_strStatusTab are instance fields. They must be set before
                 ' m_GetExpField and before the status-date subquery, which read them.
                 If String.Compare(p_oValues("TYPETRANS").ToString, "7") = 0 Then
@@ -85,12 +85,12 @@ Partial Public Class ImplEXP
             End If
             ''  Choix de l'export
             If String.Compare(p_oValues("TYPETRANS").ToString, "20") = 0 Then
-                RetCode.Write("<mandat/>")
+                hwdXmlFile.Write("<mandat/>")
             ElseIf Not p_oValues("typetransact") Is Nothing AndAlso Not String.IsNullOrEmpty(p_oValues("typetransact").ToString.Trim) Then
-                RetCode.Write("<remise/>")
+                hwdXmlFile.Write("<remise/>")
             End If
             ' Fin de l'ecriture de la balise conf
-            RetCode.Write("</conf>")
+            hwdXmlFile.Write("</conf>")
             'redéfini le commandtamp command
             InitCommand(MyCmd, True)
             ' Ouverture de la connection BD-F
@@ -687,7 +687,7 @@ Partial Public Class ImplEXP
             End If
 
             ' Construction des champs
-            m_RunRequest(RetCode, lstJoins.ToString(), lstFields.ToString(), lstOrderFields.ToString(), MyHashTable, MyCmd, p_oValues)
+            m_RunRequest(hwdXmlFile, lstJoins.ToString(), lstFields.ToString(), lstOrderFields.ToString(), MyHashTable, MyCmd, p_oValues)
 
             ' The transaction is rolled back, never committed, so any change made on this
             ' connection while the export ran is undone. The rows have already been written to the
@@ -695,23 +695,23 @@ Partial Public Class ImplEXP
             Cnn.RollbackTrans()
 
             ' Fin du fichier intermédiaire 
-            RetCode.Write("</data>")
+            hwdXmlFile.Write("</data>")
             MyCmd = Nothing
 
             Cnn.Close()
             Cnn = Nothing
 
-            RetCode.Close()
-            RetCode.Dispose()
-            RetCode = Nothing
+            hwdXmlFile.Close()
+            hwdXmlFile.Dispose()
+            hwdXmlFile = Nothing
         Catch exc As Exception
             Dim myRs As ADODB.Recordset = Nothing
             ' No recordset is open in this method, so Nothing is passed for it.
             FreeDbContext(myRs, MyCmd, Cnn, lTrans)
-            If Not RetCode Is Nothing Then
-                RetCode.Close()
-                RetCode.Dispose()
-                RetCode = Nothing
+            If Not hwdXmlFile Is Nothing Then
+                hwdXmlFile.Close()
+                hwdXmlFile.Dispose()
+                hwdXmlFile = Nothing
             End If
             ' Only the first failure, while WriteStackTrace is still False, puts the stack trace
             ' in an XML comment after the message. The flag is not reset here, so later failures

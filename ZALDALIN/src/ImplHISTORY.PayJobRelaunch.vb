@@ -25,7 +25,7 @@ Public Class ImplHISTORY
         Dim o_Conn As ADODB.Connection = New ADODB.Connection
         Dim o_Command As ADODB.Command = New ADODB.Command
         Dim rs As ADODB.Recordset = Nothing
-        Dim oTrans As Integer = 0
+        Dim iTransLevel As Integer = 0
         Dim lngJobStatus As Integer = 0
         Dim dateRelaunch As Date
         Dim dateJobCreation As Date
@@ -47,7 +47,7 @@ Public Class ImplHISTORY
             If (Dsn_FiType = 1) Then
                 o_Conn.IsolationLevel = IsolationLevelEnum.adXactReadUncommitted
             End If
-            oTrans = o_Conn.BeginTrans
+            iTransLevel = o_Conn.BeginTrans
             o_Command.CommandText = "SELECT DTSPAYGENFILE.FILEDATA," & _
                                     "DTSPAYJOB.PAYMODE," & _
                                     "DTSPAYGENFILE.FILESTATUS," & _
@@ -284,14 +284,14 @@ Public Class ImplHISTORY
             End If
             o_Command = Nothing
             o_Conn.CommitTrans()
-            ' oTrans is cleared after the commit so that a failure past this point does not hand
+            ' iTransLevel is cleared after the commit so that a failure past this point does not hand
             ' an open-transaction level to FreeDbContext.
-            oTrans = 0
+            iTransLevel = 0
             o_Conn.Close()
             o_Conn = Nothing
 
         Catch ex As Exception
-            FreeDbContext(rs, o_Command, o_Conn, oTrans)
+            FreeDbContext(rs, o_Command, o_Conn, iTransLevel)
             ' The stack trace is appended, inside an HTML comment, only while WriteStackTrace is
             ' still False. The flag is then set so that later errors carry only the message.
             If WriteStackTrace = False Then
@@ -315,7 +315,7 @@ Public Class ImplHISTORY
         Dim o_Conn As ADODB.Connection = New ADODB.Connection
         Dim o_Command As ADODB.Command = New ADODB.Command
         Dim rs As ADODB.Recordset = Nothing
-        Dim oTrans As Integer = 0
+        Dim iTransLevel As Integer = 0
         Dim oLst As List(Of PayTrn) = New List(Of PayTrn)
 
         Try
@@ -327,7 +327,7 @@ Public Class ImplHISTORY
             If (Dsn_FiType = 1) Then
                 o_Conn.IsolationLevel = IsolationLevelEnum.adXactReadUncommitted
             End If
-            oTrans = o_Conn.BeginTrans
+            iTransLevel = o_Conn.BeginTrans
             ' Every filter is ignored unless trntype is set. trntype "1" selects VIR_TYPE 6, and
             ' any other value selects types 1, 2 and 3.
             If Not p_oPayJobListParams.filter Is Nothing AndAlso _
@@ -563,7 +563,7 @@ Public Class ImplHISTORY
             o_Conn = Nothing
 
         Catch ex As Exception
-            FreeDbContext(rs, o_Command, o_Conn, oTrans)
+            FreeDbContext(rs, o_Command, o_Conn, iTransLevel)
             If WriteStackTrace = False Then
                 WriteStackTrace = True
                 RaiseComException("[17011]" + ex.Message + "<!--" + ex.StackTrace + "-->")

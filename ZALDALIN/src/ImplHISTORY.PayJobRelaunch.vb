@@ -89,9 +89,9 @@ Public Class ImplHISTORY
                 ' DTSPAYGENFILE row is deleted further down. The file stays on disk even if the
                 ' transaction is later rolled back or the relaunch is refused.
                 If rs.Fields("FILEDATA").Value Is DBNull.Value = False Then
-                    Dim strLocalDir As String = Get_TempFileName(System.IO.Path.GetTempPath(), "relaunch[" + p_strPayidjob + "]", "data")
+                    Dim strLocalFile As String = Get_TempFileName(System.IO.Path.GetTempPath(), "relaunch[" + p_strPayidjob + "]", "data")
                     FileData = CType(rs.Fields("FILEDATA").Value, Byte())
-                    System.IO.File.WriteAllText(strLocalDir, Convert.ToBase64String(FileData))
+                    System.IO.File.WriteAllText(strLocalFile, Convert.ToBase64String(FileData))
                     Array.Clear(FileData, 0, FileData.Length)
                 End If
             End If

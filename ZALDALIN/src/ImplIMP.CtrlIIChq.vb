@@ -7,7 +7,7 @@ Partial Public Class ImplIMP
     Inherits BASE
 
     Private Sub m_CtrlII_chq(ByRef p_hashType As Hashtable, ByRef p_hashVal As Hashtable, ByRef p_oCmd As Command, ByRef p_blnSuccess As Boolean, ByRef p_hwdRjFile As System.IO.StreamWriter, ByRef p_hwdRptFile As System.IO.StreamWriter, ByVal p_i As Integer, ByVal p_lngIdBatch As Long)
-        Dim sSQL1, sSQL2, sSQL3 As New System.Text.StringBuilder("", 4096)
+        Dim sSQL1, sSQLKeys, sSQLValues As New System.Text.StringBuilder("", 4096)
         Dim sTmp As String = ""
         Dim sBenefCtryCode As String = Nothing
         Dim sAgencyCtryCode As String = Nothing
@@ -619,11 +619,11 @@ Partial Public Class ImplIMP
             While hashEnum.MoveNext
                 If String.Compare(hashEnum.Key.ToString, "IDTRSVIR") <> 0 And String.Compare(hashEnum.Key.ToString, "PAYEE_GROUP") <> 0 And String.Compare(hashEnum.Key.ToString, "NUMTRN") <> 0 And String.Compare(hashEnum.Key.ToString, "LIB_REMISE") <> 0 Then
                     sTmp = ""
-                    If sSQL2.Length = 0 Then
-                        sSQL2.Append(hashEnum.Key.ToString)
+                    If sSQLKeys.Length = 0 Then
+                        sSQLKeys.Append(hashEnum.Key.ToString)
                     Else
-                        sSQL2.Append(",")
-                        sSQL2.Append(hashEnum.Key.ToString)
+                        sSQLKeys.Append(",")
+                        sSQLKeys.Append(hashEnum.Key.ToString)
                     End If
 
                     If String.Compare(hashEnum.Key.ToString, "REC_DATE") = 0 Then
@@ -637,19 +637,19 @@ Partial Public Class ImplIMP
                         End If
                     End If
 
-                    If sSQL3.Length = 0 Then
-                        sSQL3.Append(sTmp.ToString)
+                    If sSQLValues.Length = 0 Then
+                        sSQLValues.Append(sTmp.ToString)
                     Else
-                        sSQL3.Append(",")
-                        sSQL3.Append(sTmp.ToString)
+                        sSQLValues.Append(",")
+                        sSQLValues.Append(sTmp.ToString)
                     End If
                 End If
             End While
 
             sSQL1.Append(" INSERT INTO VIR (")
-            sSQL1.Append(sSQL2.ToString)
+            sSQL1.Append(sSQLKeys.ToString)
             sSQL1.Append(") VALUES (")
-            sSQL1.Append(sSQL3)
+            sSQL1.Append(sSQLValues)
             sSQL1.Append(")")
             p_oCmd.CommandText = sSQL1.ToString
             p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
@@ -888,8 +888,8 @@ Partial Public Class ImplIMP
                 oRs = Nothing
             End If
             hashEnum = Nothing
-            sSQL2 = Nothing
-            sSQL3 = Nothing
+            sSQLKeys = Nothing
+            sSQLValues = Nothing
             sTmp = Nothing
             sProfil = Nothing
             sBIC = Nothing

@@ -1043,15 +1043,15 @@ Partial Public Class ImplCutOffTime
         Dim strSQL As String
         Dim gestiondate As New GestionDate
         Dim CutOffTime As New CutOffTimeRef
-        Dim CatCondition2 As New CategorieCondition
-        Dim bankCalendrier2 As New Calendrier
+        Dim CatCondition As New CategorieCondition
+        Dim bankCalendrier As New Calendrier
         Dim bForceValueInit As Boolean = p_bForceValue
 
         Dim iVirId As Integer
         Dim iVirType As Integer
         Dim dVirDate As Date
-        Dim dVirDate2 As Date
-        Dim dVirDateOld2 As Date
+        Dim dVirDateOld As Date
+        Dim dVirValDate As Date
         Dim iIdCat As Integer
         Dim strBank As String
         Dim strDevise As String
@@ -1085,8 +1085,8 @@ Partial Public Class ImplCutOffTime
                 iVirId = MyRecordset.Fields("IDTRSVIR").Value
                 iIdCat = MyRecordset.Fields("IDCAT").Value
                 dVirDate = MyRecordset.Fields("OP_DATE").Value
-                dVirDate2 = dVirDate
-                dVirDateOld2 = dVirDate
+                dVirDateOld = dVirDate
+                dVirValDate = dVirDate
                 p_bForceValue = bForceValueInit
                 iVirType = MyRecordset.Fields("VIR_TYPE").Value
                 strBank = MyRecordset.Fields("BANKEMET").Value
@@ -1110,20 +1110,20 @@ Partial Public Class ImplCutOffTime
                 ' Calcul de la date d'effet asynchrone
                 If _DoCalculCutOffTime(pConnection, iVirType, dVirDate, strBank, strBankCal, strDevise, strDeviseCal, gestiondate, CutOffTime) Then
                     _UpdateVirOpDate(pConnection, iVirId, dVirDate)
-                    _InsertStatusVirOpDateChange(pConnection, iVirId, dVirDate, dVirDate2)
-                    dVirDateOld2 = dVirDate
+                    _InsertStatusVirOpDateChange(pConnection, iVirId, dVirDate, dVirDateOld)
+                    dVirValDate = dVirDate
                     p_bForceValue = True
                 End If
 
                 ' Calcul de la date de valeur
                 If p_bForceValue Then
                     'Get Bank calendar
-                    LoadCalendrier(pConnection, strBankCal, bankCalendrier2)
+                    LoadCalendrier(pConnection, strBankCal, bankCalendrier)
                     'Get VIR Category parameters
-                    CatCondition2.Load(pConnection, Entity_Name, iIdCat, strBank)
+                    CatCondition.Load(pConnection, Entity_Name, iIdCat, strBank)
 
-                    _DoCalculDateValeur(pConnection, dVirDateOld2, CatCondition2, bankCalendrier2, gestiondate)
-                    strSQL = "update VIR set VAL_DATE =" & dVirDateOld2.ToString("{\t\s \'yyyy-MM-dd 00:00:00\'}", DateTimeFormatInfo.InvariantInfo) & " where IDTRSVIR=" & iVirId
+                    _DoCalculDateValeur(pConnection, dVirValDate, CatCondition, bankCalendrier, gestiondate)
+                    strSQL = "update VIR set VAL_DATE =" & dVirValDate.ToString("{\t\s \'yyyy-MM-dd 00:00:00\'}", DateTimeFormatInfo.InvariantInfo) & " where IDTRSVIR=" & iVirId
                     MyCommand.CommandText = strSQL
                     MyCommand.Execute()
                 End If

@@ -96,94 +96,94 @@ Public Class ImplHISTORY
                     ElseIf (p_oPayJobListParams.filter.periodjob = "2") Then
 
                         ' 7 derniers jours
-                        Dim l_dateString1 As String = System.DateTime.Now.AddDays(-7).ToString("yyyy-MM-dd", System.Globalization.CultureInfo.InvariantCulture)
-                        Dim l_dateString2 As String = System.DateTime.Now.ToString("yyyy-MM-dd", System.Globalization.CultureInfo.InvariantCulture)
+                        Dim l_dateStringStart As String = System.DateTime.Now.AddDays(-7).ToString("yyyy-MM-dd", System.Globalization.CultureInfo.InvariantCulture)
+                        Dim l_dateStringEnd As String = System.DateTime.Now.ToString("yyyy-MM-dd", System.Globalization.CultureInfo.InvariantCulture)
 
                         If (oSQLWhere.Length = 0) Then
                             oSQLWhere.Append(" WHERE ")
                         Else
                             oSQLWhere.Append(" AND ")
                         End If
-                        oSQLWhere.Append(" DTSPAYJOB.DATECREA >= {ts '" & l_dateString1 & " 00:00:00'} ")
-                        oSQLWhere.Append(" AND DTSPAYJOB.DATECREA <= {ts '" & l_dateString2 & " 23:59:59'} ")
+                        oSQLWhere.Append(" DTSPAYJOB.DATECREA >= {ts '" & l_dateStringStart & " 00:00:00'} ")
+                        oSQLWhere.Append(" AND DTSPAYJOB.DATECREA <= {ts '" & l_dateStringEnd & " 23:59:59'} ")
 
                     ElseIf (p_oPayJobListParams.filter.periodjob = "3") Then
 
                         ' 30 derniers jours
-                        Dim l_dateString1 As String = System.DateTime.Now.AddDays(-30).ToString("yyyy-MM-dd", System.Globalization.CultureInfo.InvariantCulture)
-                        Dim l_dateString2 As String = System.DateTime.Now.ToString("yyyy-MM-dd", System.Globalization.CultureInfo.InvariantCulture)
+                        Dim l_dateStringStart As String = System.DateTime.Now.AddDays(-30).ToString("yyyy-MM-dd", System.Globalization.CultureInfo.InvariantCulture)
+                        Dim l_dateStringEnd As String = System.DateTime.Now.ToString("yyyy-MM-dd", System.Globalization.CultureInfo.InvariantCulture)
 
                         If (oSQLWhere.Length = 0) Then
                             oSQLWhere.Append(" WHERE ")
                         Else
                             oSQLWhere.Append(" AND ")
                         End If
-                        oSQLWhere.Append(" DTSPAYJOB.DATECREA >= {ts '" & l_dateString1 & " 00:00:00'} ")
-                        oSQLWhere.Append(" AND DTSPAYJOB.DATECREA <= {ts '" & l_dateString2 & " 23:59:59'} ")
+                        oSQLWhere.Append(" DTSPAYJOB.DATECREA >= {ts '" & l_dateStringStart & " 00:00:00'} ")
+                        oSQLWhere.Append(" AND DTSPAYJOB.DATECREA <= {ts '" & l_dateStringEnd & " 23:59:59'} ")
 
                     ElseIf (p_oPayJobListParams.filter.periodjob = "4") Then
 
 
                         ' Goes back twelve calendar months from today.
-                        Dim l_dateString1 As String = System.DateTime.Now.AddMonths(-12).ToString("yyyy-MM-dd", System.Globalization.CultureInfo.InvariantCulture)
-                        Dim l_dateString2 As String = System.DateTime.Now.ToString("yyyy-MM-dd", System.Globalization.CultureInfo.InvariantCulture)
+                        Dim l_dateStringStart As String = System.DateTime.Now.AddMonths(-12).ToString("yyyy-MM-dd", System.Globalization.CultureInfo.InvariantCulture)
+                        Dim l_dateStringEnd As String = System.DateTime.Now.ToString("yyyy-MM-dd", System.Globalization.CultureInfo.InvariantCulture)
 
                         If (oSQLWhere.Length = 0) Then
                             oSQLWhere.Append(" WHERE ")
                         Else
                             oSQLWhere.Append(" AND ")
                         End If
-                        oSQLWhere.Append(" DTSPAYJOB.DATECREA >= {ts '" & l_dateString1 & " 00:00:00'} ")
-                        oSQLWhere.Append(" AND DTSPAYJOB.DATECREA <= {ts '" & l_dateString2 & " 23:59:59'} ")
+                        oSQLWhere.Append(" DTSPAYJOB.DATECREA >= {ts '" & l_dateStringStart & " 00:00:00'} ")
+                        oSQLWhere.Append(" AND DTSPAYJOB.DATECREA <= {ts '" & l_dateStringEnd & " 23:59:59'} ")
 
                     ElseIf (p_oPayJobListParams.filter.periodjob = "5") Then
 
                         ' DayOfWeek counts Sunday as 0, so the range starts on the most recent
                         ' Sunday. On a Wednesday it goes back 3 days, and on a Sunday it starts
                         ' today.
-                        Dim l_dateString1 As String = System.DateTime.Now.Date.AddDays(-1 * System.DateTime.Now.DayOfWeek).ToString("yyyy-MM-dd", System.Globalization.CultureInfo.InvariantCulture)
-                        Dim l_dateString2 As String = System.DateTime.Now.ToString("yyyy-MM-dd", System.Globalization.CultureInfo.InvariantCulture)
+                        Dim l_dateStringStart As String = System.DateTime.Now.Date.AddDays(-1 * System.DateTime.Now.DayOfWeek).ToString("yyyy-MM-dd", System.Globalization.CultureInfo.InvariantCulture)
+                        Dim l_dateStringEnd As String = System.DateTime.Now.ToString("yyyy-MM-dd", System.Globalization.CultureInfo.InvariantCulture)
 
                         If (oSQLWhere.Length = 0) Then
                             oSQLWhere.Append(" WHERE ")
                         Else
                             oSQLWhere.Append(" AND ")
                         End If
-                        oSQLWhere.Append(" DTSPAYJOB.DATECREA >= {ts '" & l_dateString1 & " 00:00:00'} ")
-                        oSQLWhere.Append(" AND DTSPAYJOB.DATECREA <= {ts '" & l_dateString2 & " 23:59:59'} ")
+                        oSQLWhere.Append(" DTSPAYJOB.DATECREA >= {ts '" & l_dateStringStart & " 00:00:00'} ")
+                        oSQLWhere.Append(" AND DTSPAYJOB.DATECREA <= {ts '" & l_dateStringEnd & " 23:59:59'} ")
 
                     ElseIf (p_oPayJobListParams.filter.periodjob = "6") Then
 
                         Dim l_dateDebutDuMoisEnCours As New Date(System.DateTime.Now.Year, System.DateTime.Now.Month, 1)
 
-                        Dim l_dateString1 As String = System.DateTime.Now.Date.ToString("yyyy-MM-01", System.Globalization.CultureInfo.InvariantCulture)
+                        Dim l_dateStringStart As String = System.DateTime.Now.Date.ToString("yyyy-MM-01", System.Globalization.CultureInfo.InvariantCulture)
                         ' The first day of next month minus one day is the last day of this month,
                         ' for example May 1 gives April 30. This holds whatever the month's
                         ' length.
-                        Dim l_dateString2 As String = l_dateDebutDuMoisEnCours.AddMonths(1).AddDays(-1).ToString("yyyy-MM-dd", System.Globalization.CultureInfo.InvariantCulture)
+                        Dim l_dateStringEnd As String = l_dateDebutDuMoisEnCours.AddMonths(1).AddDays(-1).ToString("yyyy-MM-dd", System.Globalization.CultureInfo.InvariantCulture)
 
                         If (oSQLWhere.Length = 0) Then
                             oSQLWhere.Append(" WHERE ")
                         Else
                             oSQLWhere.Append(" AND ")
                         End If
-                        oSQLWhere.Append(" DTSPAYJOB.DATECREA >= {ts '" & l_dateString1 & " 00:00:00'} ")
-                        oSQLWhere.Append(" AND DTSPAYJOB.DATECREA <= {ts '" & l_dateString2 & " 23:59:59'} ")
+                        oSQLWhere.Append(" DTSPAYJOB.DATECREA >= {ts '" & l_dateStringStart & " 00:00:00'} ")
+                        oSQLWhere.Append(" AND DTSPAYJOB.DATECREA <= {ts '" & l_dateStringEnd & " 23:59:59'} ")
 
                     ElseIf (p_oPayJobListParams.filter.periodjob = "7") Then
 
                         ' The literal parts of the format keep only the year, so the range covers
                         ' the whole calendar year, including dates not reached yet.
-                        Dim l_dateString1 As String = System.DateTime.Now.Date.ToString("yyyy-01-01", System.Globalization.CultureInfo.InvariantCulture)
-                        Dim l_dateString2 As String = System.DateTime.Now.ToString("yyyy-12-31", System.Globalization.CultureInfo.InvariantCulture)
+                        Dim l_dateStringStart As String = System.DateTime.Now.Date.ToString("yyyy-01-01", System.Globalization.CultureInfo.InvariantCulture)
+                        Dim l_dateStringEnd As String = System.DateTime.Now.ToString("yyyy-12-31", System.Globalization.CultureInfo.InvariantCulture)
 
                         If (oSQLWhere.Length = 0) Then
                             oSQLWhere.Append(" WHERE ")
                         Else
                             oSQLWhere.Append(" AND ")
                         End If
-                        oSQLWhere.Append(" DTSPAYJOB.DATECREA >= {ts '" & l_dateString1 & " 00:00:00'} ")
-                        oSQLWhere.Append(" AND DTSPAYJOB.DATECREA <= {ts '" & l_dateString2 & " 23:59:59'} ")
+                        oSQLWhere.Append(" DTSPAYJOB.DATECREA >= {ts '" & l_dateStringStart & " 00:00:00'} ")
+                        oSQLWhere.Append(" AND DTSPAYJOB.DATECREA <= {ts '" & l_dateStringEnd & " 23:59:59'} ")
 
                     End If
 

@@ -575,28 +575,28 @@ Partial Public Class ImplHISTORY
 				'Get the date 
 				xCrDtTm = nIterator.Current.SelectSingleNode("GrpHdr/Msgreturn/CreDtTm").Value.Trim()
 
-				Dim xpSts2 As String
-				Dim xpRjctRsn2 As String
+				Dim xpSts As String
+				Dim xpRjctRsn As String
 
 				' The original-file block is optional, and so is its Rsn. Once ID is non-empty,
 				' Sts must be present.
 				If nIterator.Current.SelectSingleNode("GrpHdr/OrnglFile/ID") Is Nothing Then
 					xpRefInt = ""
-					xpRjctRsn2 = ""
-					xpSts2 = ""
+					xpRjctRsn = ""
+					xpSts = ""
 				Else
 					xpRefInt = nIterator.Current.SelectSingleNode("GrpHdr/OrnglFile/ID").Value.Trim()
 					' An empty id means there is nothing to update.
 					If xpRefInt <> "" Then
 
-						xpSts2 = nIterator.Current.SelectSingleNode("GrpHdr/OrnglFile/Sts").Value.Trim()
+						xpSts = nIterator.Current.SelectSingleNode("GrpHdr/OrnglFile/Sts").Value.Trim()
 						If nIterator.Current.SelectSingleNode("GrpHdr/OrnglFile/Rsn") Is Nothing Then
-							xpRjctRsn2 = ""
+							xpRjctRsn = ""
 						Else
-							xpRjctRsn2 = nIterator.Current.SelectSingleNode("GrpHdr/OrnglFile/Rsn").Value.Trim()
+							xpRjctRsn = nIterator.Current.SelectSingleNode("GrpHdr/OrnglFile/Rsn").Value.Trim()
 						End If
 
-						Me.m_UpdateStatus("IDFIC", xpMsgTp, xpRef, xCrDtTm, xpRefInt, xpSts2, xpRjctRsn2)
+						Me.m_UpdateStatus("IDFIC", xpMsgTp, xpRef, xCrDtTm, xpRefInt, xpSts, xpRjctRsn)
 
 						' xpRefInt is reused by every section below, so it is cleared after each
 						' update.
@@ -606,18 +606,18 @@ Partial Public Class ImplHISTORY
 
 				If nIterator.Current.SelectSingleNode("GrpHdr/ItgInformation/ItgOrgnlId") Is Nothing Then
 					xpRefInt = ""
-					xpRjctRsn2 = ""
-					xpSts2 = ""
+					xpRjctRsn = ""
+					xpSts = ""
 				Else
 					xpRefInt = nIterator.Current.SelectSingleNode("GrpHdr/ItgInformation/ItgOrgnlId").Value.Trim()
 					If xpRefInt <> "" Then
 
-						xpSts2 = nIterator.Current.SelectSingleNode("GrpHdr/ItgInformation/ItgSts").Value.Trim()
+						xpSts = nIterator.Current.SelectSingleNode("GrpHdr/ItgInformation/ItgSts").Value.Trim()
 						' Unlike the file block, an interchange with an id must carry both a
 						' status and a reason code.
-						xpRjctRsn2 = nIterator.Current.SelectSingleNode("GrpHdr/ItgInformation/StsRsnInf/StsRsn/Cd").Value.Trim()
+						xpRjctRsn = nIterator.Current.SelectSingleNode("GrpHdr/ItgInformation/StsRsnInf/StsRsn/Cd").Value.Trim()
 
-						Me.m_UpdateStatus("IDINTERCHANGE", xpMsgTp, xpRef, xCrDtTm, xpRefInt, xpSts2, xpRjctRsn2)
+						Me.m_UpdateStatus("IDINTERCHANGE", xpMsgTp, xpRef, xCrDtTm, xpRefInt, xpSts, xpRjctRsn)
 
 						xpRefInt = ""
 					End If
@@ -629,17 +629,17 @@ Partial Public Class ImplHISTORY
 					While (nInnerIterator.MoveNext())
 						If nInnerIterator.Current.SelectSingleNode("MsgOrgnlId") Is Nothing Then
 							xpRefInt = ""
-							xpRjctRsn2 = ""
-							xpSts2 = ""
+							xpRjctRsn = ""
+							xpSts = ""
 						Else
 
 							xpRefInt = nInnerIterator.Current.SelectSingleNode("MsgOrgnlId").Value.Trim()
 							If xpRefInt <> "" Then
 
-								xpSts2 = nInnerIterator.Current.SelectSingleNode("MsgSts").Value.Trim()
-								xpRjctRsn2 = nInnerIterator.Current.SelectSingleNode("StsRsnInf/StsRsn/Cd").Value.Trim()
+								xpSts = nInnerIterator.Current.SelectSingleNode("MsgSts").Value.Trim()
+								xpRjctRsn = nInnerIterator.Current.SelectSingleNode("StsRsnInf/StsRsn/Cd").Value.Trim()
 
-								Me.m_UpdateStatus("IDMESSAGE", xpMsgTp, xpRef, xCrDtTm, xpRefInt, xpSts2, xpRjctRsn2)
+								Me.m_UpdateStatus("IDMESSAGE", xpMsgTp, xpRef, xCrDtTm, xpRefInt, xpSts, xpRjctRsn)
 
 								xpRefInt = ""
 							End If
@@ -658,21 +658,21 @@ Partial Public Class ImplHISTORY
 
 						If nInnerIterator.Current.SelectSingleNode("OrgnlMsgId") Is Nothing Then
 							xpRefInt = ""
-							xpRjctRsn2 = ""
-							xpSts2 = ""
+							xpRjctRsn = ""
+							xpSts = ""
 						Else
 							xpRefInt = nInnerIterator.Current.SelectSingleNode("OrgnlMsgId").Value.Trim()
 
 							If xpRefInt <> "" Then
 
-								xpSts2 = nInnerIterator.Current.SelectSingleNode("GrpSts").Value.Trim()
+								xpSts = nInnerIterator.Current.SelectSingleNode("GrpSts").Value.Trim()
 
-								xpRjctRsn2 = nInnerIterator.Current.SelectSingleNode("StsRsnInf/StsRsn/Cd").Value.Trim()
+								xpRjctRsn = nInnerIterator.Current.SelectSingleNode("StsRsnInf/StsRsn/Cd").Value.Trim()
 
 								' NARR means the reason is narrative, so the free-text Rsn
 								' replaces the code.
-								If xpRjctRsn2 = "NARR" Then
-									xpRjctRsn2 = nInnerIterator.Current.SelectSingleNode("StsRsnInf/StsRsn/Rsn").Value.Trim()
+								If xpRjctRsn = "NARR" Then
+									xpRjctRsn = nInnerIterator.Current.SelectSingleNode("StsRsnInf/StsRsn/Rsn").Value.Trim()
 								End If
 
 								' A non-numeric original message id is an external file reference.
@@ -683,9 +683,9 @@ Partial Public Class ImplHISTORY
 									xpRefInt = xpRefInt & ":"
 									xpRefInt = xpRefInt & Entity_Name
 
-									Me.m_UpdateStatus("IDFICEXT", xpMsgTp, xpRef, xCrDtTm, xpRefInt, xpSts2, xpRjctRsn2)
+									Me.m_UpdateStatus("IDFICEXT", xpMsgTp, xpRef, xCrDtTm, xpRefInt, xpSts, xpRjctRsn)
 								Else
-									Me.m_UpdateStatus("IDREMISE", xpMsgTp, xpRef, xCrDtTm, xpRefInt, xpSts2, xpRjctRsn2)
+									Me.m_UpdateStatus("IDREMISE", xpMsgTp, xpRef, xCrDtTm, xpRefInt, xpSts, xpRjctRsn)
 								End If
 								xpRefInt = ""
 							End If
@@ -705,32 +705,32 @@ Partial Public Class ImplHISTORY
 						If (String.Compare(xpMsgTp, "CAMT054") = 0) Then
 							If nInnerIterator.Current.SelectSingleNode("OrgnlEndToEndId") Is Nothing Then
 								xpRefInt = ""
-								xpRjctRsn2 = ""
-								xpSts2 = ""
+								xpRjctRsn = ""
+								xpSts = ""
 							Else
 								xpRefInt = nInnerIterator.Current.SelectSingleNode("OrgnlEndToEndId").Value.Trim()
 
 								If xpRefInt <> "" Then
-									xpSts2 = nInnerIterator.Current.SelectSingleNode("TxSts").Value.Trim()
-									xpRjctRsn2 = nInnerIterator.Current.SelectSingleNode("StsRsnInf/StsRsn/Cd").Value.Trim()
+									xpSts = nInnerIterator.Current.SelectSingleNode("TxSts").Value.Trim()
+									xpRjctRsn = nInnerIterator.Current.SelectSingleNode("StsRsnInf/StsRsn/Cd").Value.Trim()
 
-									Me.m_UpdateStatus("IDTRSVIR", xpMsgTp, xpRef, xCrDtTm, xpRefInt, xpSts2, xpRjctRsn2)
+									Me.m_UpdateStatus("IDTRSVIR", xpMsgTp, xpRef, xCrDtTm, xpRefInt, xpSts, xpRjctRsn)
 									xpRefInt = ""
 								End If
 							End If
 						Else
 							If nInnerIterator.Current.SelectSingleNode("OrgnlInstrId") Is Nothing Then
 								xpRefInt = ""
-								xpRjctRsn2 = ""
-								xpSts2 = ""
+								xpRjctRsn = ""
+								xpSts = ""
 							Else
 								xpRefInt = nInnerIterator.Current.SelectSingleNode("OrgnlInstrId").Value.Trim()
 
 								If xpRefInt <> "" Then
-									xpSts2 = nInnerIterator.Current.SelectSingleNode("TxSts").Value.Trim()
-									xpRjctRsn2 = nInnerIterator.Current.SelectSingleNode("StsRsnInf/StsRsn/Cd").Value.Trim()
+									xpSts = nInnerIterator.Current.SelectSingleNode("TxSts").Value.Trim()
+									xpRjctRsn = nInnerIterator.Current.SelectSingleNode("StsRsnInf/StsRsn/Cd").Value.Trim()
 
-									Me.m_UpdateStatus("IDTRSVIR", xpMsgTp, xpRef, xCrDtTm, xpRefInt, xpSts2, xpRjctRsn2)
+									Me.m_UpdateStatus("IDTRSVIR", xpMsgTp, xpRef, xCrDtTm, xpRefInt, xpSts, xpRjctRsn)
 									xpRefInt = ""
 								End If
 							End If

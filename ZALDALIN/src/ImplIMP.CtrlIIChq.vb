@@ -11,7 +11,7 @@ Partial Public Class ImplIMP
         Dim sTmp As String = ""
         Dim sBenefCtryCode As String = Nothing
         Dim sAgencyCtryCode As String = Nothing
-        Dim sBIC As String = Nothing
+        Dim sBenefNonResident As String = Nothing
         Dim oRs As Recordset = Nothing
         Dim nMajAutBenef As Integer
         Dim bIsComptaLine As Boolean = False
@@ -263,9 +263,9 @@ Partial Public Class ImplIMP
                     Exit Sub
                 End If
 
-                sBIC = oRs.Fields("BENEF_NON_RESIDENT").Value.ToString
-                If String.IsNullOrEmpty(sBIC) Then
-                    sBIC = "0"
+                sBenefNonResident = oRs.Fields("BENEF_NON_RESIDENT").Value.ToString
+                If String.IsNullOrEmpty(sBenefNonResident) Then
+                    sBenefNonResident = "0"
                 End If
 
                 sBenefCtryCode = oRs.Fields("BENEF_BANK_COUNTRY").Value.ToString
@@ -282,7 +282,7 @@ Partial Public Class ImplIMP
                 ' ***********************************************
                 '       Control of the field 'BENEFICIARY' 
                 '       ************************************ 
-                m_CtrlIIBenefFromVirImp(p_hashVal, bIsComptaLine, p_oCmd, p_i, lConvRibTiers, lDeductCodeBic, p_hwdRjFile, "chq", sBIC, p_hwdRptFile, sBenefCtryCode, iTXTBENEFMAXLENGTH)
+                m_CtrlIIBenefFromVirImp(p_hashVal, bIsComptaLine, p_oCmd, p_i, lConvRibTiers, lDeductCodeBic, p_hwdRjFile, "chq", sBenefNonResident, p_hwdRptFile, sBenefCtryCode, iTXTBENEFMAXLENGTH)
                 If bIsComptaLine Then
                     p_blnSuccess = False
                     Exit Sub
@@ -892,7 +892,7 @@ Partial Public Class ImplIMP
             sSQLValues = Nothing
             sTmp = Nothing
             sProfil = Nothing
-            sBIC = Nothing
+            sBenefNonResident = Nothing
             sBenefCtryCode = Nothing
             sAgencyCtryCode = Nothing
             sLibbankPayDeb = Nothing

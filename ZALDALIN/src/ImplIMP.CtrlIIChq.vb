@@ -15,7 +15,7 @@ Partial Public Class ImplIMP
         Dim oRs As Recordset = Nothing
         Dim nMajAutBenef As Integer
         Dim bIsComptaLine As Boolean = False
-        Dim lPayIntRef As Integer
+        Dim lMaxLength As Integer
         Dim sProfil As String = Nothing
         Dim lIdTrsVir As Long
         Dim iTXTBENEFMAXLENGTH As Integer = 0
@@ -433,34 +433,34 @@ Partial Public Class ImplIMP
 
             '        Control of the field 'CUSTOMER REFERENCE' 
             '        **************************************** 
-            lPayIntRef = GetValueProfilEx(Service_Name, Dsn_App, sProfil, "chqreference", 128)
+            lMaxLength = GetValueProfilEx(Service_Name, Dsn_App, sProfil, "chqreference", 128)
             sTmp = p_hashVal.Item("USER_REFERENCE").ToString
 
-            If lPayIntRef > 0 And String.IsNullOrEmpty(sTmp) Then
+            If lMaxLength > 0 And String.IsNullOrEmpty(sTmp) Then
                 m_GenXmlRptRejet(p_i, p_hashVal, "IDS_USERREFERENCE_N", "", p_hwdRjFile, "chq")
                 p_blnSuccess = False
                 Exit Sub
-            ElseIf sTmp.Length > lPayIntRef Then
-                m_GenXmlRptRejet(p_i, p_hashVal, "IDS_LONGUEUR_RE", lPayIntRef.ToString, p_hwdRjFile, "chq")
+            ElseIf sTmp.Length > lMaxLength Then
+                m_GenXmlRptRejet(p_i, p_hashVal, "IDS_LONGUEUR_RE", lMaxLength.ToString, p_hwdRjFile, "chq")
                 p_blnSuccess = False
                 Exit Sub
             End If
 
             '        Control of the field 'REFERENCE' 
             '        ******************************** 
-            lPayIntRef = GetValueProfilEx(Service_Name, Dsn_App, sProfil, "chqreference", 12)
+            lMaxLength = GetValueProfilEx(Service_Name, Dsn_App, sProfil, "chqreference", 12)
             sTmp = p_hashVal.Item("REFERENCE").ToString
-            If lPayIntRef > 0 And String.IsNullOrEmpty(sTmp) Then
+            If lMaxLength > 0 And String.IsNullOrEmpty(sTmp) Then
                 m_GenXmlRptRejet(p_i, p_hashVal, "IDS_REFERENCE_N", "", p_hwdRjFile, "chq")
                 p_blnSuccess = False
                 Exit Sub
-            ElseIf sTmp.Length > lPayIntRef Then
-                m_GenXmlRptRejet(p_i, p_hashVal, "IDS_LONGUEUR_RE", lPayIntRef.ToString, p_hwdRjFile, "chq")
+            ElseIf sTmp.Length > lMaxLength Then
+                m_GenXmlRptRejet(p_i, p_hashVal, "IDS_LONGUEUR_RE", lMaxLength.ToString, p_hwdRjFile, "chq")
                 p_blnSuccess = False
                 Exit Sub
             End If
 
-            lPayIntRef = GetValueProfilEx(Service_Name, Dsn_App, sProfil, "chqamount", 0)
+            lMaxLength = GetValueProfilEx(Service_Name, Dsn_App, sProfil, "chqamount", 0)
 
             sTmp = p_hashVal.Item("AMOUNT").ToString
             If String.IsNullOrEmpty(sTmp) Then
@@ -475,8 +475,8 @@ Partial Public Class ImplIMP
                 Exit Sub
             End If
             sTmp = CType(sTmp, Double).ToString
-            If sTmp.Length > lPayIntRef Then
-                m_GenXmlRptRejet(p_i, p_hashVal, "IDS_LONGUEUR_MO", lPayIntRef.ToString, p_hwdRjFile, "chq")
+            If sTmp.Length > lMaxLength Then
+                m_GenXmlRptRejet(p_i, p_hashVal, "IDS_LONGUEUR_MO", lMaxLength.ToString, p_hwdRjFile, "chq")
                 p_blnSuccess = False
                 Exit Sub
             End If
@@ -567,11 +567,11 @@ Partial Public Class ImplIMP
 
             '        Control of the field 'REASON' 
             '        ***************************** 
-            lPayIntRef = GetValueProfilEx(Service_Name, Dsn_App, sProfil, "chqreason", 0)
+            lMaxLength = GetValueProfilEx(Service_Name, Dsn_App, sProfil, "chqreason", 0)
 
             sTmp = p_hashVal.Item("MOTIF").ToString
-            If Not String.IsNullOrEmpty(sTmp) AndAlso sTmp.Length > lPayIntRef Then
-                m_GenXmlRptRejet(p_i, p_hashVal, "IDS_LONGUEUR_MOT", lPayIntRef.ToString, p_hwdRjFile, "chq")
+            If Not String.IsNullOrEmpty(sTmp) AndAlso sTmp.Length > lMaxLength Then
+                m_GenXmlRptRejet(p_i, p_hashVal, "IDS_LONGUEUR_MOT", lMaxLength.ToString, p_hwdRjFile, "chq")
                 p_blnSuccess = False
                 Exit Sub
             End If
@@ -602,10 +602,10 @@ Partial Public Class ImplIMP
 
             '        Control of the field 'FREE TEXT' 
             '        ******************************** 
-            lPayIntRef = GetValueProfilEx(Service_Name, Dsn_App, sProfil, "chqfreetext", 0)
+            lMaxLength = GetValueProfilEx(Service_Name, Dsn_App, sProfil, "chqfreetext", 0)
             sTmp = p_hashVal.Item("TEXTELIBRE").ToString
-            If Not String.IsNullOrEmpty(sTmp) AndAlso sTmp.Length > lPayIntRef Then
-                m_GenXmlRptRejet(p_i, p_hashVal, "IDS_LONGUEUR_TEX", lPayIntRef.ToString, p_hwdRjFile, "chq")
+            If Not String.IsNullOrEmpty(sTmp) AndAlso sTmp.Length > lMaxLength Then
+                m_GenXmlRptRejet(p_i, p_hashVal, "IDS_LONGUEUR_TEX", lMaxLength.ToString, p_hwdRjFile, "chq")
                 p_blnSuccess = False
                 Exit Sub
             End If

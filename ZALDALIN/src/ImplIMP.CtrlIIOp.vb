@@ -23,7 +23,7 @@ Partial Public Class ImplIMP
         Dim strBenefNonRes As String = Nothing
         Dim strBenefInfo As String = Nothing
         Dim rs As Recordset = Nothing
-        Dim intMajAutBenef As Integer, intIndex As Integer
+        Dim intMajAutBenef As Integer, intMaxLength As Integer
         Dim intConvRibTiers As Integer, intDeductCodeBic As Integer
         Dim m_blnIsAeMotif As Boolean = False
         Dim ienum As IDictionaryEnumerator = Nothing
@@ -442,17 +442,17 @@ Partial Public Class ImplIMP
 
             ' verifier que le userreference n'est pas null ou vide
             ' alors qu'il est mandatory
-            intIndex = 128
+            intMaxLength = 128
             strTemp = p_hashVal("USER_REFERENCE").ToString()
 
-            If intIndex > 0 And String.IsNullOrEmpty(strTemp) Then
+            If intMaxLength > 0 And String.IsNullOrEmpty(strTemp) Then
                 m_GenXmlRptRejet(p_i, p_hashVal, "IDS_USERREFERENCE_N", "", p_hwdRjFile, "op")
                 p_blnSuccess = False
                 Exit Sub
             End If
 
-            If strTemp.Length > intIndex Then
-                m_GenXmlRptRejet(p_i, p_hashVal, "IDS_LONGUEUR_RE", intIndex.ToString(), p_hwdRjFile, "op")
+            If strTemp.Length > intMaxLength Then
+                m_GenXmlRptRejet(p_i, p_hashVal, "IDS_LONGUEUR_RE", intMaxLength.ToString(), p_hwdRjFile, "op")
                 p_blnSuccess = False
                 Exit Sub
             End If
@@ -460,24 +460,24 @@ Partial Public Class ImplIMP
 
             ' verifier que le reference n'est pas null ou vide
             ' alors qu'il est mandatory
-            intIndex = 35
+            intMaxLength = 35
             strTemp = p_hashVal("REFERENCE").ToString()
 
-            If intIndex > 0 And String.IsNullOrEmpty(strTemp) Then
+            If intMaxLength > 0 And String.IsNullOrEmpty(strTemp) Then
                 m_GenXmlRptRejet(p_i, p_hashVal, "IDS_REFERENCE_N", "", p_hwdRjFile, "op")
                 p_blnSuccess = False
                 Exit Sub
             End If
 
-            If strTemp.Length > intIndex Then
-                m_GenXmlRptRejet(p_i, p_hashVal, "IDS_LONGUEUR_RE", intIndex.ToString(), p_hwdRjFile, "op")
+            If strTemp.Length > intMaxLength Then
+                m_GenXmlRptRejet(p_i, p_hashVal, "IDS_LONGUEUR_RE", intMaxLength.ToString(), p_hwdRjFile, "op")
                 p_blnSuccess = False
                 Exit Sub
             End If
 
             ' verifier que le montant n'est pas null ou vide et qu'il est valide
 
-            intIndex = 18
+            intMaxLength = 18
             strTemp = p_hashVal("AMOUNT").ToString()
 
             If String.IsNullOrEmpty(strTemp) Then
@@ -497,8 +497,8 @@ Partial Public Class ImplIMP
                 Exit Sub
             End Try
 
-            If strTemp.Length > intIndex Then
-                m_GenXmlRptRejet(p_i, p_hashVal, "IDS_LONGUEUR_MO", intIndex.ToString(), p_hwdRjFile, "op")
+            If strTemp.Length > intMaxLength Then
+                m_GenXmlRptRejet(p_i, p_hashVal, "IDS_LONGUEUR_MO", intMaxLength.ToString(), p_hwdRjFile, "op")
                 p_blnSuccess = False
                 Exit Sub
             End If
@@ -540,9 +540,9 @@ Partial Public Class ImplIMP
             End If
 
 
-            intIndex = 140
-            If strTemp.Length > intIndex Then
-                m_GenXmlRptRejet(p_i, p_hashVal, "IDS_LONGUEUR_MOT", intIndex.ToString(), p_hwdRjFile, "vdom")
+            intMaxLength = 140
+            If strTemp.Length > intMaxLength Then
+                m_GenXmlRptRejet(p_i, p_hashVal, "IDS_LONGUEUR_MOT", intMaxLength.ToString(), p_hwdRjFile, "vdom")
                 p_blnSuccess = False
                 Exit Sub
             End If

@@ -114,7 +114,7 @@ Partial Public Class ImplIMP
         Dim l_objXmltDoc As SERVEROBRLib.FastXmlFile = Nothing
 
         ' 20170201 : add a variable inside insert header message for dt28523
-        Dim l_ce_type As Integer = 0
+        Dim l_iIbanMod As Integer = 0
         'Error handling
         Dim l_oBatchError As ADODB.Connection = New ADODB.Connection
         Dim l_oBatchCmd As ADODB.Command = New ADODB.Command
@@ -270,10 +270,10 @@ Partial Public Class ImplIMP
                 Try
                     'check benef data and record data in db
                     GetBenefValue(l_oHashBenefValue, l_objNavXml, l_oHashBenefType)
-                    ' l_iNewRank goes into the p_iMode slot and l_ce_type into p_iIbanMod. Both
+                    ' l_iNewRank goes into the p_iMode slot and l_iIbanMod into p_iIbanMod. Both
                     ' are ByRef, so whatever the check and import steps leave there is what
                     ' m_GenXmlRptBenefSuccess receives below. l_iNewRank is reset to 0 for each
-                    ' record; l_ce_type is not, so it keeps the previous record's value until it
+                    ' record; l_iIbanMod is not, so it keeps the previous record's value until it
                     ' is changed.
                     RecordBenef(l_oBatchCmd, _
                             l_hwdRptRejectFile, _
@@ -285,14 +285,14 @@ Partial Public Class ImplIMP
                             l_iNewRank, _
                             p_iNbOfCrea, _
                             p_iNbOfRej, _
-                            p_iNbOfMod, l_ce_type)
+                            p_iNbOfMod, l_iIbanMod)
 
                     If l_blnBeneficSuccess Then
                         If l_iImpBenefReplaceMode <> 1 Then
                             l_oBatchError.CommitTrans()
                         End If
                         'Record in SuccessfulFile
-                        m_GenXmlRptBenefSuccess(l_oHashBenefValue, l_hwdRptSuccessFile, l_iRank, "", l_ce_type, l_iNewRank)
+                        m_GenXmlRptBenefSuccess(l_oHashBenefValue, l_hwdRptSuccessFile, l_iRank, "", l_iIbanMod, l_iNewRank)
                         ' Clears the replacement flag taken from p_strReplace once a record
                         ' succeeds; nothing in this loop sets it back to 1.
                         m_iImpBenefReplaceMode = 0

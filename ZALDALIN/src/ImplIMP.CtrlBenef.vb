@@ -818,8 +818,8 @@ Partial Public Class ImplIMP
             End If
 
             'Contrôles de l'objet BenefOtherAccount
-            For Each executeBenefOtherAccount As BenefOtherAccount In CType(p_oHashBenefValue.Item("OTHERACCTLIST"), List(Of BenefOtherAccount))
-                With executeBenefOtherAccount
+            For Each l_oOtherAccount As BenefOtherAccount In CType(p_oHashBenefValue.Item("OTHERACCTLIST"), List(Of BenefOtherAccount))
+                With l_oOtherAccount
                     'Contrôle du type de RIB
                     If Not String.IsNullOrEmpty(.type) Then
                         Select Case .type

@@ -742,13 +742,13 @@ Partial Public Class ImplEXP
     Private Function m_ToNumericList(ByVal p_oValue As Object) As String
         Dim items As New List(Of String)
         For Each part As String In p_oValue.ToString().Split(","c)
-            Dim num As Long
+            Dim lngValue As Long
             ' InvariantCulture keeps the parse from depending on the thread culture's sign
             ' symbols.
-            If Not Long.TryParse(part.Trim(), System.Globalization.NumberStyles.AllowLeadingSign, System.Globalization.CultureInfo.InvariantCulture, num) Then
+            If Not Long.TryParse(part.Trim(), System.Globalization.NumberStyles.AllowLeadingSign, System.Globalization.CultureInfo.InvariantCulture, lngValue) Then
                 Throw New ArgumentException("Invalid numeric value in request: " & part)
             End If
-            items.Add(num.ToString(System.Globalization.CultureInfo.InvariantCulture))
+            items.Add(lngValue.ToString(System.Globalization.CultureInfo.InvariantCulture))
         Next
         Return String.Join(",", items)
     End Function

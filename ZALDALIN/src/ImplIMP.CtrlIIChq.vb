@@ -7,15 +7,15 @@ Partial Public Class ImplIMP
     Inherits BASE
 
     Private Sub m_CtrlII_chq(ByRef p_hashType As Hashtable, ByRef p_hashVal As Hashtable, ByRef p_oCmd As Command, ByRef p_blnSuccess As Boolean, ByRef p_hwdRjFile As System.IO.StreamWriter, ByRef p_hwdRptFile As System.IO.StreamWriter, ByVal p_i As Integer, ByVal p_lngIdBatch As Long)
-        Dim sSQL1, sSQL2, sSQL3 As New System.Text.StringBuilder("", 4096)
+        Dim sSQL1, sSQLKeys, sSQLValues As New System.Text.StringBuilder("", 4096)
         Dim sTmp As String = ""
         Dim sBenefCtryCode As String = Nothing
         Dim sAgencyCtryCode As String = Nothing
-        Dim sBIC As String = Nothing
+        Dim sBenefNonResident As String = Nothing
         Dim oRs As Recordset = Nothing
         Dim nMajAutBenef As Integer
         Dim bIsComptaLine As Boolean = False
-        Dim lPayIntRef As Integer
+        Dim lMaxLength As Integer
         Dim sProfil As String = Nothing
         Dim lIdTrsVir As Long
         Dim iTXTBENEFMAXLENGTH As Integer = 0
@@ -263,9 +263,9 @@ Partial Public Class ImplIMP
                     Exit Sub
                 End If
 
-                sBIC = oRs.Fields("BENEF_NON_RESIDENT").Value.ToString
-                If String.IsNullOrEmpty(sBIC) Then
-                    sBIC = "0"
+                sBenefNonResident = oRs.Fields("BENEF_NON_RESIDENT").Value.ToString
+                If String.IsNullOrEmpty(sBenefNonResident) Then
+                    sBenefNonResident = "0"
                 End If
 
                 sBenefCtryCode = oRs.Fields("BENEF_BANK_COUNTRY").Value.ToString
@@ -282,7 +282,7 @@ Partial Public Class ImplIMP
                 ' ***********************************************
                 '       Control of the field 'BENEFICIARY' 
                 '       ************************************ 
-                m_CtrlIIBenefFromVirImp(p_hashVal, bIsComptaLine, p_oCmd, p_i, lConvRibTiers, lDeductCodeBic, p_hwdRjFile, "chq", sBIC, p_hwdRptFile, sBenefCtryCode, iTXTBENEFMAXLENGTH)
+                m_CtrlIIBenefFromVirImp(p_hashVal, bIsComptaLine, p_oCmd, p_i, lConvRibTiers, lDeductCodeBic, p_hwdRjFile, "chq", sBenefNonResident, p_hwdRptFile, sBenefCtryCode, iTXTBENEFMAXLENGTH)
                 If bIsComptaLine Then
                     p_blnSuccess = False
                     Exit Sub
@@ -433,34 +433,34 @@ Partial Public Class ImplIMP
 
             '        Control of the field 'CUSTOMER REFERENCE' 
             '        **************************************** 
-            lPayIntRef = GetValueProfilEx(Service_Name, Dsn_App, sProfil, "chqreference", 128)
+            lMaxLength = GetValueProfilEx(Service_Name, Dsn_App, sProfil, "chqreference", 128)
             sTmp = p_hashVal.Item("USER_REFERENCE").ToString
 
-            If lPayIntRef > 0 And String.IsNullOrEmpty(sTmp) Then
+            If lMaxLength > 0 And String.IsNullOrEmpty(sTmp) Then
                 m_GenXmlRptRejet(p_i, p_hashVal, "IDS_USERREFERENCE_N", "", p_hwdRjFile, "chq")
                 p_blnSuccess = False
                 Exit Sub
-            ElseIf sTmp.Length > lPayIntRef Then
-                m_GenXmlRptRejet(p_i, p_hashVal, "IDS_LONGUEUR_RE", lPayIntRef.ToString, p_hwdRjFile, "chq")
+            ElseIf sTmp.Length > lMaxLength Then
+                m_GenXmlRptRejet(p_i, p_hashVal, "IDS_LONGUEUR_RE", lMaxLength.ToString, p_hwdRjFile, "chq")
                 p_blnSuccess = False
                 Exit Sub
             End If
 
             '        Control of the field 'REFERENCE' 
             '        ******************************** 
-            lPayIntRef = GetValueProfilEx(Service_Name, Dsn_App, sProfil, "chqreference", 12)
+            lMaxLength = GetValueProfilEx(Service_Name, Dsn_App, sProfil, "chqreference", 12)
             sTmp = p_hashVal.Item("REFERENCE").ToString
-            If lPayIntRef > 0 And String.IsNullOrEmpty(sTmp) Then
+            If lMaxLength > 0 And String.IsNullOrEmpty(sTmp) Then
                 m_GenXmlRptRejet(p_i, p_hashVal, "IDS_REFERENCE_N", "", p_hwdRjFile, "chq")
                 p_blnSuccess = False
                 Exit Sub
-            ElseIf sTmp.Length > lPayIntRef Then
-                m_GenXmlRptRejet(p_i, p_hashVal, "IDS_LONGUEUR_RE", lPayIntRef.ToString, p_hwdRjFile, "chq")
+            ElseIf sTmp.Length > lMaxLength Then
+                m_GenXmlRptRejet(p_i, p_hashVal, "IDS_LONGUEUR_RE", lMaxLength.ToString, p_hwdRjFile, "chq")
                 p_blnSuccess = False
                 Exit Sub
             End If
 
-            lPayIntRef = GetValueProfilEx(Service_Name, Dsn_App, sProfil, "chqamount", 0)
+            lMaxLength = GetValueProfilEx(Service_Name, Dsn_App, sProfil, "chqamount", 0)
 
             sTmp = p_hashVal.Item("AMOUNT").ToString
             If String.IsNullOrEmpty(sTmp) Then
@@ -475,8 +475,8 @@ Partial Public Class ImplIMP
                 Exit Sub
             End If
             sTmp = CType(sTmp, Double).ToString
-            If sTmp.Length > lPayIntRef Then
-                m_GenXmlRptRejet(p_i, p_hashVal, "IDS_LONGUEUR_MO", lPayIntRef.ToString, p_hwdRjFile, "chq")
+            If sTmp.Length > lMaxLength Then
+                m_GenXmlRptRejet(p_i, p_hashVal, "IDS_LONGUEUR_MO", lMaxLength.ToString, p_hwdRjFile, "chq")
                 p_blnSuccess = False
                 Exit Sub
             End If
@@ -567,11 +567,11 @@ Partial Public Class ImplIMP
 
             '        Control of the field 'REASON' 
             '        ***************************** 
-            lPayIntRef = GetValueProfilEx(Service_Name, Dsn_App, sProfil, "chqreason", 0)
+            lMaxLength = GetValueProfilEx(Service_Name, Dsn_App, sProfil, "chqreason", 0)
 
             sTmp = p_hashVal.Item("MOTIF").ToString
-            If Not String.IsNullOrEmpty(sTmp) AndAlso sTmp.Length > lPayIntRef Then
-                m_GenXmlRptRejet(p_i, p_hashVal, "IDS_LONGUEUR_MOT", lPayIntRef.ToString, p_hwdRjFile, "chq")
+            If Not String.IsNullOrEmpty(sTmp) AndAlso sTmp.Length > lMaxLength Then
+                m_GenXmlRptRejet(p_i, p_hashVal, "IDS_LONGUEUR_MOT", lMaxLength.ToString, p_hwdRjFile, "chq")
                 p_blnSuccess = False
                 Exit Sub
             End If
@@ -602,10 +602,10 @@ Partial Public Class ImplIMP
 
             '        Control of the field 'FREE TEXT' 
             '        ******************************** 
-            lPayIntRef = GetValueProfilEx(Service_Name, Dsn_App, sProfil, "chqfreetext", 0)
+            lMaxLength = GetValueProfilEx(Service_Name, Dsn_App, sProfil, "chqfreetext", 0)
             sTmp = p_hashVal.Item("TEXTELIBRE").ToString
-            If Not String.IsNullOrEmpty(sTmp) AndAlso sTmp.Length > lPayIntRef Then
-                m_GenXmlRptRejet(p_i, p_hashVal, "IDS_LONGUEUR_TEX", lPayIntRef.ToString, p_hwdRjFile, "chq")
+            If Not String.IsNullOrEmpty(sTmp) AndAlso sTmp.Length > lMaxLength Then
+                m_GenXmlRptRejet(p_i, p_hashVal, "IDS_LONGUEUR_TEX", lMaxLength.ToString, p_hwdRjFile, "chq")
                 p_blnSuccess = False
                 Exit Sub
             End If
@@ -619,11 +619,11 @@ Partial Public Class ImplIMP
             While hashEnum.MoveNext
                 If String.Compare(hashEnum.Key.ToString, "IDTRSVIR") <> 0 And String.Compare(hashEnum.Key.ToString, "PAYEE_GROUP") <> 0 And String.Compare(hashEnum.Key.ToString, "NUMTRN") <> 0 And String.Compare(hashEnum.Key.ToString, "LIB_REMISE") <> 0 Then
                     sTmp = ""
-                    If sSQL2.Length = 0 Then
-                        sSQL2.Append(hashEnum.Key.ToString)
+                    If sSQLKeys.Length = 0 Then
+                        sSQLKeys.Append(hashEnum.Key.ToString)
                     Else
-                        sSQL2.Append(",")
-                        sSQL2.Append(hashEnum.Key.ToString)
+                        sSQLKeys.Append(",")
+                        sSQLKeys.Append(hashEnum.Key.ToString)
                     End If
 
                     If String.Compare(hashEnum.Key.ToString, "REC_DATE") = 0 Then
@@ -637,19 +637,19 @@ Partial Public Class ImplIMP
                         End If
                     End If
 
-                    If sSQL3.Length = 0 Then
-                        sSQL3.Append(sTmp.ToString)
+                    If sSQLValues.Length = 0 Then
+                        sSQLValues.Append(sTmp.ToString)
                     Else
-                        sSQL3.Append(",")
-                        sSQL3.Append(sTmp.ToString)
+                        sSQLValues.Append(",")
+                        sSQLValues.Append(sTmp.ToString)
                     End If
                 End If
             End While
 
             sSQL1.Append(" INSERT INTO VIR (")
-            sSQL1.Append(sSQL2.ToString)
+            sSQL1.Append(sSQLKeys.ToString)
             sSQL1.Append(") VALUES (")
-            sSQL1.Append(sSQL3)
+            sSQL1.Append(sSQLValues)
             sSQL1.Append(")")
             p_oCmd.CommandText = sSQL1.ToString
             p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
@@ -888,11 +888,11 @@ Partial Public Class ImplIMP
                 oRs = Nothing
             End If
             hashEnum = Nothing
-            sSQL2 = Nothing
-            sSQL3 = Nothing
+            sSQLKeys = Nothing
+            sSQLValues = Nothing
             sTmp = Nothing
             sProfil = Nothing
-            sBIC = Nothing
+            sBenefNonResident = Nothing
             sBenefCtryCode = Nothing
             sAgencyCtryCode = Nothing
             sLibbankPayDeb = Nothing

@@ -119,11 +119,9 @@ Partial Public Class ImplIMP
             oRs = Nothing
         Catch oExcep As Exception
             m_Sql = Nothing
-            Dim n_oCmd As ADODB.Command = Nothing
-            Dim n_oConn As ADODB.Connection = Nothing
             ' No command or connection is passed here, so the caller's p_oCmd and its connection
             ' are not handed to the cleanup.
-            FreeDbContext(oRs, n_oCmd, n_oConn, 0)
+            FreeDbContext(oRs, Nothing, Nothing, 0)
             ' The stack trace is appended, inside an HTML comment marker, only for the first error
             ' while WriteStackTrace is unset; later errors carry only the message.
             If (Not WriteStackTrace) Then

@@ -73,7 +73,7 @@ Partial Public Class ImplIMP
                 Else
                     m_IsAskedBenefModeStrict = MUCORESPONSE_NO
                 End If
-            ElseIf (m_IsAskedBenefModeStrict = 1) Then
+            ElseIf (m_IsAskedBenefModeStrict = MUCORESPONSE_YES) Then
                 m_GetModeStrict = True
             End If
         Catch ex As Exception

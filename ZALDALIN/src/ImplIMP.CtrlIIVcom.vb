@@ -37,8 +37,8 @@ Partial Public Class ImplIMP
 		Dim blnArray(12) As Boolean
 		Dim intCptCalc As Integer
 		Dim i As Integer
-		Dim intCptCalc2 As Integer
-		Dim intCptCalc3 As Integer
+		Dim intNbFacture As Integer
+		Dim intVcType As Integer
 		Dim lngIdTrsVir As Long
 		Dim strURL As String = Nothing
 		Dim arrSqlAutrRel() As String = Nothing
@@ -197,7 +197,7 @@ Partial Public Class ImplIMP
 			p_hashVal.Item("IDPROFIL") = oRs.Fields.Item("IDPROFIL").Value.ToString()
 			oRs.Close()
 			oRs = Nothing
-			intCptCalc3 = GetValueProfilEx(Service_Name, Dsn_App, strProfil, "vctype", 0)
+			intVcType = GetValueProfilEx(Service_Name, Dsn_App, strProfil, "vctype", 0)
 			intVarLen = GetValueProfilEx(Service_Name, Dsn_App, strProfil, "Vcthpnamemaxlength", 35)
 
 			sqlQuery.Append("SELECT MAJAUTBENEF,CONVRIBTIERS,DEDUCTCODEBIC,CODEBENEFONLY from OPT_IMPORT2 where VPNAME = '")
@@ -627,7 +627,7 @@ Partial Public Class ImplIMP
 				p_blnSuccess = False
 				Exit Sub
 			End If
-			If intCptCalc3 = 0 AndAlso String.Compare(strCountryEmetteur.Trim(), strCountryCodeBank.Trim()) <> 0 AndAlso
+			If intVcType = 0 AndAlso String.Compare(strCountryEmetteur.Trim(), strCountryCodeBank.Trim()) <> 0 AndAlso
 			   Not IsDomesticPayment(strCountryEmetteur, strCountryCodeBank,
 												GetValueProfilEx(Service_Name, Dsn_App, strProfil,
 																 "VcDebitedCreditedAccountCountryRules", "")) Then
@@ -945,7 +945,7 @@ Partial Public Class ImplIMP
 			' ---------------------------------------------------------------------------------
 			p_oCmd.CommandText = "SELECT count(*) AS CN FROM DTSPAYFACT_VIRCOM_TMP WHERE IDTRSVIR = " & p_hashVal.Item("IDTRSVIR").ToString()
 			oRs = p_oCmd.Execute
-			intCptCalc2 = CInt(oRs.Fields.Item("CN").Value)
+			intNbFacture = CInt(oRs.Fields.Item("CN").Value)
 			oRs.Close()
 			oRs = Nothing
 
@@ -963,7 +963,7 @@ Partial Public Class ImplIMP
 					p_blnSuccess = False
 					Exit Sub
 				Else
-					If CInt(strVal) <> intCptCalc2 Then
+					If CInt(strVal) <> intNbFacture Then
 						m_GenXmlRptRejet(p_i, p_hashVal, "IDS_NOMBRE_DE_FACTU", "", p_hwdRjFile, "vcom")
 						p_blnSuccess = False
 						Exit Sub
@@ -1530,7 +1530,7 @@ Partial Public Class ImplIMP
 				' --------------------------------------------------------------------------------------------------------------------------------------------------------------------------------
 				' Controle du champs feuille de route (Devise facture)
 				' --------------------------------------------------------------------------------------------------------------------------------------------------------------------------------
-				If intCptCalc3 = 1 Then
+				If intVcType = 1 Then
 					strVal = oRs.Fields.Item("CURRENCY_AMOUNT").Value.ToString()
 					If String.IsNullOrEmpty(strVal) = True Then
 						m_GenXmlRptRejet(p_i, p_hashVal, "IDS_DEVISE_NON_", "", p_hwdRjFile, "vcom")
@@ -1606,7 +1606,7 @@ Partial Public Class ImplIMP
 				sqlQuery.Append("',")
 				sqlQuery.Append(strDateCheance)
 				sqlQuery.Append(",")
-				If intCptCalc3 = 1 Then
+				If intVcType = 1 Then
 					sqlQuery.Append("'")
 					sqlQuery.Append(strCurrencyFact)
 					sqlQuery.Append("'")

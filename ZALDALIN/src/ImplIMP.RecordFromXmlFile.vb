@@ -325,7 +325,7 @@ Partial Public Class ImplIMP
                         Dim l_objCommandPartner As New ADODB.Command
                         Dim l_objRecordSetPartner As ADODB.Recordset = Nothing
                         Dim CPData As List(Of CloudPartnerData) = New List(Of CloudPartnerData)
-                        Dim l_objTransPartner As Integer = 0
+                        Dim l_lngTransPartner As Integer = 0
 
                         Try
 
@@ -335,7 +335,7 @@ Partial Public Class ImplIMP
                             ' database, with its own transaction. A failure there does not
                             ' touch the main transaction until it is rethrown.
                             l_objConnectionPartner.Open(l_SchemaClient)
-                            l_objTransPartner = l_objConnectionPartner.BeginTrans
+                            l_lngTransPartner = l_objConnectionPartner.BeginTrans
                             l_objCommandPartner.ActiveConnection = l_objConnectionPartner
 
                             ' The query gives one row per applicant, bank, service and
@@ -425,7 +425,7 @@ Partial Public Class ImplIMP
                             l_objRecordSetPartner.Close()
                             l_objRecordSetPartner = Nothing
 
-                            If (l_objTransPartner > 0) Then l_objConnectionPartner.CommitTrans
+                            If (l_lngTransPartner > 0) Then l_objConnectionPartner.CommitTrans
 
                             l_objConnectionPartner.Close()
 
@@ -434,7 +434,7 @@ Partial Public Class ImplIMP
                             ' The partner context is freed here and the error rethrown. The
                             ' outer handler then releases the semaphore, and the last handler
                             ' frees the main connection with its transaction level.
-                            FreeDbContext(l_objRecordSetPartner, l_objCommandPartner, l_objConnectionPartner, l_objTransPartner)
+                            FreeDbContext(l_objRecordSetPartner, l_objCommandPartner, l_objConnectionPartner, l_lngTransPartner)
                             RaiseComException("CloudPartner Connection Error :" & ex.Message)
 
                         End Try

@@ -268,7 +268,7 @@ Partial Public Class ImplIMP
 
         Dim l_objXmlReader As XmlReader
         Dim l_objNavigator As XPathNavigator = Nothing
-        Dim l_intPointPosition As Integer
+        Dim l_intSeparatorPosition As Integer
         Dim l_strType As String
         Dim l_strFromXml As String = Nothing
         Dim l_strField As String = Nothing
@@ -309,11 +309,11 @@ Partial Public Class ImplIMP
 
 
                         'search the position of '/' or '\' caracter
-                        l_intPointPosition = l_strFromXml.LastIndexOf("/"c)
+                        l_intSeparatorPosition = l_strFromXml.LastIndexOf("/"c)
                         ' The backslash is tried when there is no '/' or when '/' is the first
                         ' character.
-                        If l_intPointPosition <= 0 Then
-                            l_intPointPosition = l_strFromXml.LastIndexOf("\"c)
+                        If l_intSeparatorPosition <= 0 Then
+                            l_intSeparatorPosition = l_strFromXml.LastIndexOf("\"c)
 
                         End If
                         ' Only values with a separator after the first character are inserted,
@@ -321,9 +321,9 @@ Partial Public Class ImplIMP
                         ' literals, folder and file name, with single quotes doubled. For
                         ' example, "in/a.pdf" becomes 'in','a.pdf'. The field text from the
                         ' mapping therefore has to list two columns.
-                        If l_intPointPosition > 0 Then
+                        If l_intSeparatorPosition > 0 Then
                             'cut the path
-                            l_strFromXml = "'" & l_strFromXml.Substring(0, l_intPointPosition).Replace("'", "''") & "','" & l_strFromXml.Substring(l_intPointPosition + 1).Replace("'", "''") & "'"
+                            l_strFromXml = "'" & l_strFromXml.Substring(0, l_intSeparatorPosition).Replace("'", "''") & "','" & l_strFromXml.Substring(l_intSeparatorPosition + 1).Replace("'", "''") & "'"
 
                             'Set value to insert command text
                             'Insert fields

@@ -598,7 +598,6 @@ Partial Public Class ImplIMP
             'Read XML
             While l_objXmlReader.Read = True
                 If String.Compare(l_objXmlReader.Name, "name") = 0 Then
-                    Dim l_strType1 As String = l_objXmlReader.GetAttribute("t", "")
                     Dim l_strFromConfigFile As String = l_objXmlReader.GetAttribute("v", "")
                     l_strType = l_objXmlReader.GetAttribute("type", "")
                     l_strXmlPath = l_objXmlReader.GetAttribute("p", "")

@@ -34,7 +34,6 @@ Partial Public Class ImplIMP
 		Dim strCountryEmetteur As String = Nothing
 		Dim strAgenceNameEmetteur As String = Nothing
 		Dim intVarLen As Integer = 0
-		Dim blnArray(12) As Boolean
 		Dim intCptCalc As Integer
 		Dim i As Integer
 		Dim intNbFacture As Integer

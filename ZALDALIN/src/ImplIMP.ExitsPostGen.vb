@@ -157,7 +157,6 @@ Partial Public Class ImplIMP
                                         , ByVal p_lngIdTrsVir As Long)
 
 
-        Dim strMessage As New StringBuilder("", 4096)
         Dim oRs As Recordset = Nothing
 
         Try

@@ -135,11 +135,11 @@ Partial Public Class ImplIMP
                               ByRef p_hwdRptRejectFile As System.IO.StreamWriter, _
                               ByVal p_lngNumTrs As Long, _
                               ByRef p_objRs As ADODB.Recordset)
-        Dim strVcunit As String
+        Dim strChqunit As String
         Try
             '----- Vérification de la profil --------
-            strVcunit = GetValueProfilEx(Service_Name, Dsn_App, p_strProfilName, "Chqunitremittance", "NO")
-            If String.Compare(strVcunit, "YES") = 0 Then
+            strChqunit = GetValueProfilEx(Service_Name, Dsn_App, p_strProfilName, "Chqunitremittance", "NO")
+            If String.Compare(strChqunit, "YES") = 0 Then
                 'ajouter le test uniquement pour la phase duplication
                 'vrm ne tolère qu'un seul ligne chq
                 If p_lngNumTrs > 1 Then

@@ -23,13 +23,13 @@ Partial Public Class ImplIMP
         Dim objRs As ADODB.Recordset = Nothing
         Dim objSql As New System.Text.StringBuilder("", 512)
         Dim strViunit As String
-        Dim strNumTrsUrgent As String
+        Dim strMakeUnitRemiteIfUrgent As String
         Try
             '----- Vérification de la profil --------
             strViunit = GetValueProfilEx(Service_Name, Dsn_App, p_strProfilName, "Viunitremittance", "NO")
             ' This flag is only consulted when Viunitremittance is not YES and the remittance
             ' holds more than one order.
-            strNumTrsUrgent = GetValueProfilEx(Service_Name, Dsn_App, p_strProfilName, "Vimakeunitremittanceifurgentpayment", "NO")
+            strMakeUnitRemiteIfUrgent = GetValueProfilEx(Service_Name, Dsn_App, p_strProfilName, "Vimakeunitremittanceifurgentpayment", "NO")
             If String.Compare(strViunit, "YES") = 0 Then
                 'ajouter le test uniquement pour la phase duplication
                 'vrm ne tolère qu'un seul ligne vint
@@ -45,7 +45,7 @@ Partial Public Class ImplIMP
                 If p_lngNumTrs = 1 Then
                     p_blnSuccess = True
                 Else
-                    If String.Compare(strNumTrsUrgent, "YES") = 0 Then
+                    If String.Compare(strMakeUnitRemiteIfUrgent, "YES") = 0 Then
                         'conserver la remise lorsqu’elle contient une ordre vint urgent et plusieurs autres ordres virefs
                         objSql.Append("SELECT count(*) AS NUM FROM VIR_TMP WHERE VIR_TMP.EXECPRIORIT = 1 and VIR_TMP.VIR_TYPE = 1 and VIR_TMP.IDREMISE = ")
                         objSql.Append(p_lngIdRemise.ToString)

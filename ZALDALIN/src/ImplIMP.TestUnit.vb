@@ -171,7 +171,7 @@ Partial Public Class ImplIMP
         ' Each remittance in the batch goes through these checks in order: profile, type-specific
         ' information, single-order rule, then the type's own control. Every row ends in either
         ' the success report or the reject report.
-        Dim ly_IDREMISE As Long
+        Dim lngIdRemise As Long
         Dim objConnect As New ADODB.Connection
         Dim objCmd As New ADODB.Command
         Dim objRs As ADODB.Recordset = Nothing
@@ -329,9 +329,9 @@ Partial Public Class ImplIMP
                         ' NUMTRN has the same value on every row of a remittance. The unit checks
                         ' compare it with 1 to decide whether the remittance holds a single order.
                         lngNumTrs = CType(objRs.Fields("NUMTRN").Value, Long)
-                        ly_IDREMISE = CType(objRs.Fields("IDREMISE").Value, Long)
+                        lngIdRemise = CType(objRs.Fields("IDREMISE").Value, Long)
                         'Créer les Rpt Global pour chaque remise----------
-                        If lngIdRemisePrevious <> ly_IDREMISE Then
+                        If lngIdRemisePrevious <> lngIdRemise Then
                             ' A new IDREMISE closes the previous remittance's elements, except on
                             ' the very first row of the batch.
                             If iTr > 1 Then
@@ -343,14 +343,14 @@ Partial Public Class ImplIMP
                             End If
                             If Gen_Rpt Then
                                 p_hwdRptRejectFile.WriteLine("<rejrm i=" _
-                                & Chr(34) & ly_IDREMISE.ToString & Chr(34) _
+                                & Chr(34) & lngIdRemise.ToString & Chr(34) _
                                 & " r=" _
                                 & Chr(34) & objRs.Fields("LIB_REMISE").Value.ToString & Chr(34) _
                                 & " n=" _
                                 & Chr(34) & objRs.Fields("NUMTRN").Value.ToString & Chr(34) & ">")
 
                                 p_hwdRptSuccessFile.WriteLine("<sucrm i=" _
-                                & Chr(34) & ly_IDREMISE.ToString & Chr(34) _
+                                & Chr(34) & lngIdRemise.ToString & Chr(34) _
                                 & " r=" _
                                 & Chr(34) & objRs.Fields("LIB_REMISE").Value.ToString & Chr(34) _
                                 & " n=" _
@@ -367,13 +367,13 @@ Partial Public Class ImplIMP
                                 ' changes, but only if its last row succeeded. The check against
                                 ' zero skips the first row, when no transaction has been opened
                                 ' yet.
-                                If lngIdRemisePrevious <> ly_IDREMISE AndAlso lngIdRemisePrevious <> 0 Then
+                                If lngIdRemisePrevious <> lngIdRemise AndAlso lngIdRemisePrevious <> 0 Then
                                     objConnect.CommitTrans()
                                 End If
                             End If
-                            If lngIdRemisePrevious <> ly_IDREMISE Then
+                            If lngIdRemisePrevious <> lngIdRemise Then
                                 iTrans = objConnect.BeginTrans()
-                                lngIdRemisePrevious = ly_IDREMISE
+                                lngIdRemisePrevious = lngIdRemise
                             End If
                         End If
 
@@ -387,39 +387,39 @@ Partial Public Class ImplIMP
 
                         'Cadrage des formats des champs----------------------------
                         p_blnSuccess = False
-                        m_SameProfil(objCmd, objRs, p_strVirType, p_blnSuccess, lngNumTrs, ly_IDREMISE, strProfilName, iTr, p_hwdRptRejectFile)
+                        m_SameProfil(objCmd, objRs, p_strVirType, p_blnSuccess, lngNumTrs, lngIdRemise, strProfilName, iTr, p_hwdRptRejectFile)
 
                         If p_blnSuccess = True Then
                             p_blnSuccess = False
                             ' If the type matches none of these branches, p_blnSuccess stays False
                             ' and the row goes down the error path.
                             If String.Compare(p_strVirType, "vts") = 0 Then
-                                m_SameInfoVts(objCmd, objRs, p_blnSuccess, ly_IDREMISE, strProfilName, iTr, p_hwdRptRejectFile, lngNumTrs)
+                                m_SameInfoVts(objCmd, objRs, p_blnSuccess, lngIdRemise, strProfilName, iTr, p_hwdRptRejectFile, lngNumTrs)
                             ElseIf String.Compare(p_strVirType, "vdom") = 0 Then
-                                m_SameInfoVdom(objCmd, objRs, p_blnSuccess, ly_IDREMISE, strProfilName, iTr, p_hwdRptRejectFile, lngNumTrs)
+                                m_SameInfoVdom(objCmd, objRs, p_blnSuccess, lngIdRemise, strProfilName, iTr, p_hwdRptRejectFile, lngNumTrs)
                             ElseIf String.Compare(p_strVirType, "vint") = 0 Then
-                                m_SameInfoVint(objCmd, objRs, p_blnSuccess, ly_IDREMISE, strProfilName, iTr, p_hwdRptRejectFile, lngNumTrs)
+                                m_SameInfoVint(objCmd, objRs, p_blnSuccess, lngIdRemise, strProfilName, iTr, p_hwdRptRejectFile, lngNumTrs)
                             ElseIf String.Compare(p_strVirType, "vcom") = 0 Then
-                                m_SameInfoVcom(objCmd, objRs, p_blnSuccess, ly_IDREMISE, strProfilName, iTr, p_hwdRptRejectFile, lngNumTrs)
+                                m_SameInfoVcom(objCmd, objRs, p_blnSuccess, lngIdRemise, strProfilName, iTr, p_hwdRptRejectFile, lngNumTrs)
                             ElseIf String.Compare(p_strVirType, "chq") = 0 Then
-                                m_SameInfoChq(objCmd, objRs, p_blnSuccess, ly_IDREMISE, strProfilName, iTr, p_hwdRptRejectFile, lngNumTrs)
+                                m_SameInfoChq(objCmd, objRs, p_blnSuccess, lngIdRemise, strProfilName, iTr, p_hwdRptRejectFile, lngNumTrs)
                             ElseIf String.Compare(p_strVirType, "prelev") = 0 Then
-                                m_SameInfoPrelev(objCmd, objRs, p_blnSuccess, ly_IDREMISE, strProfilName, iTr, p_hwdRptRejectFile, lngNumTrs)
+                                m_SameInfoPrelev(objCmd, objRs, p_blnSuccess, lngIdRemise, strProfilName, iTr, p_hwdRptRejectFile, lngNumTrs)
                             End If
 
                             '-------------22/07/2013-----------38
                             If p_blnSuccess = True Then
                                 p_blnSuccess = False
                                 If String.Compare(p_strVirType, "vts") = 0 Then
-                                    m_TestUnitVts(objCmd, ly_IDREMISE, p_blnSuccess, strProfilName, iTr, p_hwdRptRejectFile, lngNumTrs, objRs)
+                                    m_TestUnitVts(objCmd, lngIdRemise, p_blnSuccess, strProfilName, iTr, p_hwdRptRejectFile, lngNumTrs, objRs)
                                 ElseIf String.Compare(p_strVirType, "vdom") = 0 Then
-                                    m_TestUnitVdom(objCmd, ly_IDREMISE, p_blnSuccess, strProfilName, iTr, p_hwdRptRejectFile, lngNumTrs, objRs)
+                                    m_TestUnitVdom(objCmd, lngIdRemise, p_blnSuccess, strProfilName, iTr, p_hwdRptRejectFile, lngNumTrs, objRs)
                                 ElseIf String.Compare(p_strVirType, "vint") = 0 Then
-                                    m_TestUnitVint(objCmd, ly_IDREMISE, p_blnSuccess, strProfilName, iTr, p_hwdRptRejectFile, lngNumTrs, objRs)
+                                    m_TestUnitVint(objCmd, lngIdRemise, p_blnSuccess, strProfilName, iTr, p_hwdRptRejectFile, lngNumTrs, objRs)
                                 ElseIf String.Compare(p_strVirType, "vcom") = 0 Then
-                                    m_TestUnitVcom(objCmd, ly_IDREMISE, p_blnSuccess, strProfilName, iTr, p_hwdRptRejectFile, lngNumTrs, objRs)
+                                    m_TestUnitVcom(objCmd, lngIdRemise, p_blnSuccess, strProfilName, iTr, p_hwdRptRejectFile, lngNumTrs, objRs)
                                 ElseIf String.Compare(p_strVirType, "chq") = 0 Then
-                                    m_TestUnitChq(objCmd, ly_IDREMISE, p_blnSuccess, strProfilName, iTr, p_hwdRptRejectFile, lngNumTrs, objRs)
+                                    m_TestUnitChq(objCmd, lngIdRemise, p_blnSuccess, strProfilName, iTr, p_hwdRptRejectFile, lngNumTrs, objRs)
                                 ElseIf String.Compare(p_strVirType, "prelev") = 0 Then
                                     ' Direct debits have no single-order check, so they always
                                     ' pass this stage.
@@ -458,15 +458,15 @@ Partial Public Class ImplIMP
                                         If iModereject = 0 Then
                                             objConnect.CommitTrans()
                                         End If
-                                        lngIdRemisePrevious = ly_IDREMISE
+                                        lngIdRemisePrevious = lngIdRemise
                                         objRs.MoveNext()
                                     Else
-                                        lngIdRemisePrevious = ly_IDREMISE
+                                        lngIdRemisePrevious = lngIdRemise
                                         ' This path never calls MoveNext, and neither do the other
                                         ' failure paths below. The loop only moves past a failed
                                         ' row if m_CheckRmErr advances objRs or returns True;
                                         ' otherwise the same row would be checked again.
-                                        If m_CheckRmErr(iModereject, hsColumn, objCmd, p_hwdXmlRejectFile, p_lngIdBatch, iTr, ly_IDREMISE, objConnect, objRs, bCheck, p_strVirType) Then
+                                        If m_CheckRmErr(iModereject, hsColumn, objCmd, p_hwdXmlRejectFile, p_lngIdBatch, iTr, lngIdRemise, objConnect, objRs, bCheck, p_strVirType) Then
                                             If Gen_Rpt Then
                                                 p_hwdRptRejectFile.WriteLine("</rejrm>")
                                                 p_hwdRptSuccessFile.WriteLine("</sucrm>")
@@ -480,8 +480,8 @@ Partial Public Class ImplIMP
 
                                     End If
                                 Else
-                                    lngIdRemisePrevious = ly_IDREMISE
-                                    If m_CheckRmErr(iModereject, hsColumn, objCmd, p_hwdXmlRejectFile, p_lngIdBatch, iTr, ly_IDREMISE, objConnect, objRs, bCheck, p_strVirType) Then
+                                    lngIdRemisePrevious = lngIdRemise
+                                    If m_CheckRmErr(iModereject, hsColumn, objCmd, p_hwdXmlRejectFile, p_lngIdBatch, iTr, lngIdRemise, objConnect, objRs, bCheck, p_strVirType) Then
                                         If Gen_Rpt Then
                                             p_hwdRptRejectFile.WriteLine("</rejrm>")
                                             p_hwdRptSuccessFile.WriteLine("</sucrm>")
@@ -490,8 +490,8 @@ Partial Public Class ImplIMP
                                     End If
                                 End If
                             Else
-                                lngIdRemisePrevious = ly_IDREMISE
-                                If m_CheckRmErr(iModereject, hsColumn, objCmd, p_hwdXmlRejectFile, p_lngIdBatch, iTr, ly_IDREMISE, objConnect, objRs, bCheck, p_strVirType) Then
+                                lngIdRemisePrevious = lngIdRemise
+                                If m_CheckRmErr(iModereject, hsColumn, objCmd, p_hwdXmlRejectFile, p_lngIdBatch, iTr, lngIdRemise, objConnect, objRs, bCheck, p_strVirType) Then
                                     '============================================================
                                     ' - completer la rapport pour indiquer la fermeture de la remise
                                     '============================================================
@@ -503,8 +503,8 @@ Partial Public Class ImplIMP
                                 End If
                             End If
                         Else
-                            lngIdRemisePrevious = ly_IDREMISE
-                            If m_CheckRmErr(iModereject, hsColumn, objCmd, p_hwdXmlRejectFile, p_lngIdBatch, iTr, ly_IDREMISE, objConnect, objRs, bCheck, p_strVirType) Then
+                            lngIdRemisePrevious = lngIdRemise
+                            If m_CheckRmErr(iModereject, hsColumn, objCmd, p_hwdXmlRejectFile, p_lngIdBatch, iTr, lngIdRemise, objConnect, objRs, bCheck, p_strVirType) Then
                                 '============================================================
                                 ' - completer la rapport pour indiquer la fermeture de la remise
                                 '============================================================
@@ -517,7 +517,7 @@ Partial Public Class ImplIMP
                         End If
                         '22/07/2013 fin
                     Catch ex As Exception
-                        lngIdRemisePrevious = ly_IDREMISE
+                        lngIdRemisePrevious = lngIdRemise
                         ' ok_rpt_create is False only when the exception happened before this
                         ' remittance's opening elements were written. Bare elements are opened
                         ' here so that the closing tags written later still balance.
@@ -528,7 +528,7 @@ Partial Public Class ImplIMP
                             End If
                         End If
                         m_GenXmlRptRejet(iTr, objRs, "IDS_FIL_ERROR", ex.Message, p_hwdRptRejectFile, p_strVirType)
-                        If m_CheckRmErr(iModereject, hsColumn, objCmd, p_hwdXmlRejectFile, p_lngIdBatch, iTr, ly_IDREMISE, objConnect, objRs, bCheck, p_strVirType) Then
+                        If m_CheckRmErr(iModereject, hsColumn, objCmd, p_hwdXmlRejectFile, p_lngIdBatch, iTr, lngIdRemise, objConnect, objRs, bCheck, p_strVirType) Then
                             If Gen_Rpt Then
                                 p_hwdRptRejectFile.WriteLine("</rejrm>")
                                 p_hwdRptSuccessFile.WriteLine("</sucrm>")

@@ -286,9 +286,9 @@ Partial Public Class ImplIMP
             ElseIf (String.Compare(p_strTypeRef, "BENEFICIARY") = 0 AndAlso String.Compare(p_strVirType, "vts") <> 0) _
                    OrElse (String.Compare(p_strTypeRef, "PAYEE") = 0 AndAlso String.Compare(p_strVirType, "vts") <> 0) Then
                 ' BENEFICIARY and PAYEE RIBs
-                Dim iCnt As Integer = 0
-                Dim iCnt2 As Integer = 0
-                Dim bBeneforBankExist As Boolean
+                Dim iMode As Integer = 0
+                Dim iNbOfCrea As Integer = 0
+                Dim bSuccess As Boolean
 
 
                 ' The outer test already excludes vts, so the Else part handles only a non-vts
@@ -311,7 +311,7 @@ Partial Public Class ImplIMP
                     'Added test to ameliorate performance
                     'Take care of Names beneficiaries if not in DB for just one time
                     If CInt(orstTmp.Fields("CNT").Value) <= 0 Then
-                        RecordBenef(p_oCmd, Nothing, bBeneforBankExist, 0, 0, p_oHashValue, p_oHashType, iCnt, iCnt2, 0, 0, 0)
+                        RecordBenef(p_oCmd, Nothing, bSuccess, 0, 0, p_oHashValue, p_oHashType, iMode, iNbOfCrea, 0, 0, 0)
                     End If
 
                     orstTmp.Close()
@@ -452,7 +452,7 @@ Partial Public Class ImplIMP
                     'Otherwise, a resulting RIB in case of type RIB for non IBAN, BBAN countries,
                     'LOCAL RIBs will not be set to values "0", "1" or "2" which are correct
                     'retrieved from DTSPAYBENEF
-                    RecordBenef(p_oCmd, Nothing, bBeneforBankExist, 0, 0, p_oHashValue, p_oHashType, iCnt, iCnt2, 0, 0, 0)
+                    RecordBenef(p_oCmd, Nothing, bSuccess, 0, 0, p_oHashValue, p_oHashType, iMode, iNbOfCrea, 0, 0, 0)
                 End If
 
             ElseIf String.Compare(p_strTypeRef, "SUFFIXPAYOR") = 0 OrElse String.Compare(p_strTypeRef, "SUFFIXORDERING") = 0 Then

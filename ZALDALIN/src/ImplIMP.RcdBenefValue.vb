@@ -304,7 +304,7 @@ Partial Public Class ImplIMP
         Dim strIbanRib As String = ""
         Dim iNbRec As Integer = 0
         Dim iCol As Integer = 0
-        Dim A_strBenefName As New StringBuilder("", 256)
+        Dim oSbBenefNames As New StringBuilder("", 256)
         ' False means a reject was passed to m_BenefRptRej. True is returned only for exactly one
         ' match, or when the original IBAN has none of the listed formats, in which case no lookup
         ' is done and the caller inserts an empty BENEF_NAME.
@@ -348,7 +348,7 @@ Partial Public Class ImplIMP
                         objRs = Nothing
                         ' The name list is still empty here, so this reject carries no beneficiary
                         ' name.
-                        Call m_BenefRptRej(p_oHashBenefValue, p_hwdRptRejectFile, p_intI, "IDS_RCD_DEJ_MAJ_TIERS", A_strBenefName.ToString(), p_iNbOfRej)
+                        Call m_BenefRptRej(p_oHashBenefValue, p_hwdRptRejectFile, p_intI, "IDS_RCD_DEJ_MAJ_TIERS", oSbBenefNames.ToString(), p_iNbOfRej)
                         Return m_FindRcdBenefCode
                     End If
                     objRs.Close()
@@ -400,11 +400,11 @@ Partial Public Class ImplIMP
                         End If
                         ' The names are collected comma-separated, so two matches "A" and "B" give
                         ' "A,B" for the several-beneficiaries reject.
-                        If String.IsNullOrEmpty(A_strBenefName.ToString()) Then
-                            A_strBenefName.Append(p_strBenefName)
+                        If String.IsNullOrEmpty(oSbBenefNames.ToString()) Then
+                            oSbBenefNames.Append(p_strBenefName)
                         Else
-                            A_strBenefName.Append(",")
-                            A_strBenefName.Append(p_strBenefName)
+                            oSbBenefNames.Append(",")
+                            oSbBenefNames.Append(p_strBenefName)
                         End If
                         iNbRec += 1
                         objRs.MoveNext()
@@ -418,7 +418,7 @@ Partial Public Class ImplIMP
                         Return m_FindRcdBenefCode
                     ElseIf (iNbRec > 1) Then
                         ' Case D
-                        Call m_BenefRptRej(p_oHashBenefValue, p_hwdRptRejectFile, p_intI, "IDS_RCD_PLUS_TIERS", A_strBenefName.ToString(), p_iNbOfRej)
+                        Call m_BenefRptRej(p_oHashBenefValue, p_hwdRptRejectFile, p_intI, "IDS_RCD_PLUS_TIERS", oSbBenefNames.ToString(), p_iNbOfRej)
                         Return m_FindRcdBenefCode
                     End If
                 Else
@@ -440,7 +440,7 @@ Partial Public Class ImplIMP
                 Marshal.FreeHGlobal(clsStringRib)
             End If
             strIbanRib = Nothing
-            A_strBenefName = Nothing
+            oSbBenefNames = Nothing
         End Try
     End Function
 

@@ -23,8 +23,8 @@ Partial Public Class ImplIMP
 
         Dim l_strProfilName As String = Nothing
 
-        Dim l_strAuthCountryFrom As String = Nothing
-        Dim l_strAuthCountryTo As String = Nothing
+        Dim l_strNonResidentFrom As String = Nothing
+        Dim l_strNonResidentTo As String = Nothing
 
         Dim l_strCodePaysFrom As String = Nothing
         Dim l_strBankCodeFrom As String = Nothing
@@ -214,10 +214,10 @@ Partial Public Class ImplIMP
                     Exit Sub
                 Else
                     If String.IsNullOrEmpty(l_oRs.Fields("NONRESIDENT").Value.ToString()) Then
-                        l_strAuthCountryFrom = "0"
+                        l_strNonResidentFrom = "0"
                     Else
                         Dim l_value As Integer = CInt(l_oRs.Fields("NONRESIDENT").Value)
-                        l_strAuthCountryFrom = l_value.ToString
+                        l_strNonResidentFrom = l_value.ToString
                     End If
                     l_oRs.Close()
                     l_oRs = Nothing
@@ -258,7 +258,7 @@ Partial Public Class ImplIMP
                 p_blnSuccess = False
                 Exit Sub
             Else
-                l_strAuthCountryTo = String.Copy(l_oRs.Fields("NONRESIDENT").Value.ToString())
+                l_strNonResidentTo = String.Copy(l_oRs.Fields("NONRESIDENT").Value.ToString())
 
                 If l_oRs.Fields("NOM").Value IsNot DBNull.Value Then
                     l_strAML_Name = l_oRs.Fields("NOM").Value.ToString()
@@ -306,10 +306,10 @@ Partial Public Class ImplIMP
                             Exit Sub
                         Else
                             If String.IsNullOrEmpty(l_oRs.Fields("NONRESIDENT").Value.ToString()) Then
-                                l_strAuthCountryFrom = "0"
+                                l_strNonResidentFrom = "0"
                             Else
                                 Dim l_value As Integer = CInt(l_oRs.Fields("NONRESIDENT").Value)
-                                l_strAuthCountryFrom = l_value.ToString
+                                l_strNonResidentFrom = l_value.ToString
                             End If
                             l_oRs.Close()
                             l_oRs = Nothing
@@ -1063,7 +1063,7 @@ Partial Public Class ImplIMP
 
                 Select Case GetValueProfilEx(Service_Name, Dsn_App, l_strProfilName, "Vtecoreason", "NO")
                     Case "YES"
-                        If String.Compare(l_strAuthCountryFrom, l_strAuthCountryTo) <> 0 Then
+                        If String.Compare(l_strNonResidentFrom, l_strNonResidentTo) <> 0 Then
                             If Not String.IsNullOrEmpty(l_strChamp) Then
                                 If (String.Compare(l_strCodePaysFrom, "ES") = 0) Then
                                     If Not IsEcomotifES(l_strChamp, GetValueProfilEx(Service_Name, Dsn_App, l_strProfilName, "vtopenecoreason", "NO")) Then
@@ -1093,7 +1093,7 @@ Partial Public Class ImplIMP
                 Select Case GetValueProfilEx(Service_Name, Dsn_App, l_strProfilName, "Vtcountry", "NO")
                     Case "YES"
                         If Not String.IsNullOrEmpty(l_strChamp) Then
-                            If (String.Compare(l_strAuthCountryFrom, l_strAuthCountryTo) <> 0) _
+                            If (String.Compare(l_strNonResidentFrom, l_strNonResidentTo) <> 0) _
                             AndAlso _
                             Not IsCountryCode(l_strChamp) Then
                                 m_GenXmlRptRejet(p_i, p_hashVal, "IDS_PAYS_DECLAR", "", p_hwdRjFile, "vts")
@@ -1171,7 +1171,7 @@ Partial Public Class ImplIMP
                         'Economic Reason
                         Select Case GetValueProfilEx(Service_Name, Dsn_App, l_strProfilName, "Vtecoreason", "NO")
                             Case "YES"
-                                If String.Compare(l_strAuthCountryFrom, l_strAuthCountryTo) <> 0 Then
+                                If String.Compare(l_strNonResidentFrom, l_strNonResidentTo) <> 0 Then
                                     If Not String.IsNullOrEmpty(p_hashVal("MOTIF_ECO1").ToString()) Then
                                         If Not IsEcomotif(p_hashVal("MOTIF_ECO1").ToString(), GetValueProfilEx(Service_Name, Dsn_App, l_strProfilName, "vtopenecoreason", "NO")) Then
                                             m_GenXmlRptRejet(p_i, p_hashVal, "IDS_MOTIF_ECONOM", "", p_hwdRjFile, "vts")
@@ -1192,7 +1192,7 @@ Partial Public Class ImplIMP
                         Select Case GetValueProfilEx(Service_Name, Dsn_App, l_strProfilName, "Vtcountry", "NO")
                             Case "YES"
                                 If Not String.IsNullOrEmpty(p_hashVal("COUNTRY").ToString()) Then
-                                    If String.Compare(l_strAuthCountryFrom, l_strAuthCountryTo) <> 0 Then
+                                    If String.Compare(l_strNonResidentFrom, l_strNonResidentTo) <> 0 Then
                                         If Not IsCountryCode(p_hashVal("COUNTRY").ToString()) Then
                                             m_GenXmlRptRejet(p_i, p_hashVal, "IDS_PAYS_DECLAR", "", p_hwdRjFile, "vts")
                                             p_blnSuccess = False
@@ -1236,7 +1236,7 @@ Partial Public Class ImplIMP
                         'Economic Reason
                         Select Case GetValueProfilEx(Service_Name, Dsn_App, l_strProfilName, "Vtecoreason", "NO")
                             Case "YES"
-                                If String.Compare(l_strAuthCountryFrom, l_strAuthCountryTo) <> 0 Then
+                                If String.Compare(l_strNonResidentFrom, l_strNonResidentTo) <> 0 Then
                                     If Not String.IsNullOrEmpty(p_hashVal("MOTIF_ECO1").ToString()) Then
                                         If Not IsEcomotifES(p_hashVal("MOTIF_ECO1").ToString(), GetValueProfilEx(Service_Name, Dsn_App, l_strProfilName, "vtopenecoreason", "NO")) Then
                                             m_GenXmlRptRejet(p_i, p_hashVal, "IDS_MOTIF_ECONOM", "", p_hwdRjFile, "vts")
@@ -1295,7 +1295,7 @@ Partial Public Class ImplIMP
                                 If l_blnBE_amount_parameter(i) Then
                                     Select Case GetValueProfilEx(Service_Name, Dsn_App, l_strProfilName, "Vtecoreason", "NO")
                                         Case "YES"
-                                            If String.Compare(l_strAuthCountryFrom, l_strAuthCountryTo) <> 0 Then
+                                            If String.Compare(l_strNonResidentFrom, l_strNonResidentTo) <> 0 Then
                                                 l_strChamp = p_hashVal("MOTIF_ECO" & i.ToString() & "").ToString()
                                                 If Not String.IsNullOrEmpty(l_strChamp) Then
                                                     If Not IsEcomotifBLIC(l_strChamp) Then
@@ -1387,7 +1387,7 @@ Partial Public Class ImplIMP
                                 'Economic Reason
                                 Select Case GetValueProfilEx(Service_Name, Dsn_App, l_strProfilName, "Vtecoreason", "NO")
                                     Case "YES"
-                                        If String.Compare(l_strAuthCountryFrom, l_strAuthCountryTo) <> 0 Then
+                                        If String.Compare(l_strNonResidentFrom, l_strNonResidentTo) <> 0 Then
                                             l_strChamp = p_hashVal("MOTIF_ECO1").ToString()
                                             If Not String.IsNullOrEmpty(l_strChamp) _
                                             AndAlso Not IsEcomotifDE(l_strChamp) Then
@@ -1411,7 +1411,7 @@ Partial Public Class ImplIMP
                                         Case "YES"
                                             l_strChamp = p_hashVal("COUNTRY").ToString()
                                             If Not String.IsNullOrEmpty(l_strChamp) Then
-                                                If String.Compare(l_strAuthCountryFrom, l_strAuthCountryTo) <> 0 AndAlso Not IsCountryCode(l_strChamp) Then
+                                                If String.Compare(l_strNonResidentFrom, l_strNonResidentTo) <> 0 AndAlso Not IsCountryCode(l_strChamp) Then
                                                     m_GenXmlRptRejet(p_i, p_hashVal, "IDS_PAYS_DECLAR", "", p_hwdRjFile, "vts")
                                                     p_blnSuccess = False
                                                     Exit Sub
@@ -1688,7 +1688,7 @@ Partial Public Class ImplIMP
                                     'Reason
                                     Select Case GetValueProfilEx(Service_Name, Dsn_App, l_strProfilName, "Vtecoreason", "NO")
                                         Case "YES"
-                                            If String.Compare(l_strAuthCountryFrom, l_strAuthCountryTo) <> 0 Then
+                                            If String.Compare(l_strNonResidentFrom, l_strNonResidentTo) <> 0 Then
                                                 l_strChamp = p_hashVal("MOTIF_ECO1").ToString()
                                                 If Not String.IsNullOrEmpty(l_strChamp) Then
                                                     If Not IsEcomotifNL(l_strChamp) Then
@@ -2016,8 +2016,8 @@ Partial Public Class ImplIMP
             l_strChamp = Nothing
 
             l_strProfilName = Nothing
-            l_strAuthCountryFrom = Nothing
-            l_strAuthCountryTo = Nothing
+            l_strNonResidentFrom = Nothing
+            l_strNonResidentTo = Nothing
 
             l_strCodePaysFrom = Nothing
             l_strBankCodeFrom = Nothing

@@ -216,8 +216,7 @@ Partial Public Class ImplIMP
                     If String.IsNullOrEmpty(l_oRs.Fields("NONRESIDENT").Value.ToString()) Then
                         l_strNonResidentFrom = "0"
                     Else
-                        Dim l_value As Integer = CInt(l_oRs.Fields("NONRESIDENT").Value)
-                        l_strNonResidentFrom = l_value.ToString
+                        l_strNonResidentFrom = CInt(l_oRs.Fields("NONRESIDENT").Value).ToString
                     End If
                     l_oRs.Close()
                     l_oRs = Nothing
@@ -308,8 +307,7 @@ Partial Public Class ImplIMP
                             If String.IsNullOrEmpty(l_oRs.Fields("NONRESIDENT").Value.ToString()) Then
                                 l_strNonResidentFrom = "0"
                             Else
-                                Dim l_value As Integer = CInt(l_oRs.Fields("NONRESIDENT").Value)
-                                l_strNonResidentFrom = l_value.ToString
+                                l_strNonResidentFrom = CInt(l_oRs.Fields("NONRESIDENT").Value).ToString
                             End If
                             l_oRs.Close()
                             l_oRs = Nothing

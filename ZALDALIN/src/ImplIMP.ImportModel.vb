@@ -441,22 +441,18 @@ Public Class ImplIMP
                 p_blnFind = True
             End If
 
-            ' Only rs is handed to FreeDbContext. Empty locals are passed for command and
+            ' Only rs is handed to FreeDbContext. Nothing is passed for command and
             ' connection instead of p_oCmd.
-            Dim _Command As Command = Nothing
-            Dim _Connection As Connection = Nothing
             'close des recordsets 
-            FreeDbContext(rs, _Command, _Connection, 0)
+            FreeDbContext(rs, Nothing, Nothing, 0)
             'init
             strSQL = Nothing
 
         Catch ex As Exception
             strSQL = Nothing
             ' rs may still be Nothing here if the failure came before Execute.
-            Dim _Command As Command = Nothing
-            Dim _Connection As Connection = Nothing
             'close des recordsets 
-            FreeDbContext(rs, _Command, _Connection, 0)
+            FreeDbContext(rs, Nothing, Nothing, 0)
             ' The first error reported carries the stack trace inside an HTML comment marker. Once
             ' WriteStackTrace is set, later errors carry only the message.
             If Not WriteStackTrace Then

@@ -13,9 +13,9 @@ Partial Public Class ImplIMP
         ' stay visible to the caller. p_blnSuccess ends True only when the order was written. Some
         ' rejection paths set it False and others leave the caller's value, so its value after a
         ' rejection depends on the path taken.
-        Dim l_strSQL1 As New Text.StringBuilder("", 4096)         'chaine sql
-        Dim l_strSQL2 As New Text.StringBuilder("", 4096)    'liste des colonnes
-        Dim l_strSQL3 As New Text.StringBuilder("", 4096) 'liste des valeurs
+        Dim l_strSql As New Text.StringBuilder("", 4096)         'chaine sql
+        Dim l_strSqlFieldsList As New Text.StringBuilder("", 4096)    'liste des colonnes
+        Dim l_strSqlValuesList As New Text.StringBuilder("", 4096) 'liste des valeurs
         Dim l_strTmp As String = ""         'Valeur en cours de controle
         Dim l_strPROF As String = Nothing             'Profil d'echange
 
@@ -65,13 +65,13 @@ Partial Public Class ImplIMP
                 ' BANKEMET must be a DTSPAYPARTIES entry with TYPE_PARTENAIRE 1. Quotes are
                 ' doubled so that a name containing an apostrophe still forms a single SQL string
                 ' literal.
-                l_strSQL1.Append("SELECT VPNAME from DTSPAYPARTIES where VPNAME = '")
-                l_strSQL1.Append(l_strTmp.Trim.Replace("'", "''"))
-                l_strSQL1.Append("' and TYPE_PARTENAIRE = 1")
+                l_strSql.Append("SELECT VPNAME from DTSPAYPARTIES where VPNAME = '")
+                l_strSql.Append(l_strTmp.Trim.Replace("'", "''"))
+                l_strSql.Append("' and TYPE_PARTENAIRE = 1")
                 Try
-                    p_oCmd.CommandText = l_strSQL1.ToString
+                    p_oCmd.CommandText = l_strSql.ToString
                     l_rdsCOM = p_oCmd.Execute
-                    l_strSQL1.Remove(0, l_strSQL1.Length)
+                    l_strSql.Remove(0, l_strSql.Length)
                 Catch ex As Exception
                     l_rdsCOM = Nothing
                     m_GenXmlRptRejet(p_i, p_hashVal, "IDS_ERREUR_DE_R", ex.Message, p_hwdRjFile, "vint")
@@ -95,29 +95,29 @@ Partial Public Class ImplIMP
 
             'Test existence profil et categorie
             '-----------------------------------
-            l_strSQL1.Append("SELECT	DTSPAYCAT_TRANS_PAY.IDCAT,DTSPAYPROFIL_PAY.IDPROFIL,DTSPAYPROFIL_PAY.PROFORMNAME,DTSPAYOPT_IMPORT2.MAJAUTBENEF,DTSPAYOPT_IMPORT2.CONVRIBTIERS,DTSPAYOPT_IMPORT2.DEDUCTCODEBIC,DTSPAYOPT_IMPORT2.CODEBENEFONLY,DTSPAYBENEF.BENEF_NON_RESIDENT,DTSPAYBENEF.BENEF_RIB FROM DTSPAYPARTIES LEFT OUTER JOIN DTSPAYCAT_TRANS_PAY ON (DTSPAYPARTIES.VPNAME=DTSPAYCAT_TRANS_PAY.VPNAME AND TYPETRANS=3 and IDCAT=")
+            l_strSql.Append("SELECT	DTSPAYCAT_TRANS_PAY.IDCAT,DTSPAYPROFIL_PAY.IDPROFIL,DTSPAYPROFIL_PAY.PROFORMNAME,DTSPAYOPT_IMPORT2.MAJAUTBENEF,DTSPAYOPT_IMPORT2.CONVRIBTIERS,DTSPAYOPT_IMPORT2.DEDUCTCODEBIC,DTSPAYOPT_IMPORT2.CODEBENEFONLY,DTSPAYBENEF.BENEF_NON_RESIDENT,DTSPAYBENEF.BENEF_RIB FROM DTSPAYPARTIES LEFT OUTER JOIN DTSPAYCAT_TRANS_PAY ON (DTSPAYPARTIES.VPNAME=DTSPAYCAT_TRANS_PAY.VPNAME AND TYPETRANS=3 and IDCAT=")
             ' IDCAT goes through m_SqlNumericLiteral, so an empty or non-numeric category becomes
             ' NULL. IDCAT=NULL is never true under standard null comparison, so the category join
             ' finds nothing and the order is rejected on the category.
-            l_strSQL1.Append(m_SqlNumericLiteral(p_hashVal("IDCAT")))
+            l_strSql.Append(m_SqlNumericLiteral(p_hashVal("IDCAT")))
             ' Profiles match either the issuing bank's own agency code or the wildcard agency '*'.
-            l_strSQL1.Append(") LEFT OUTER JOIN DTSPAYPROFIL_PAY ON (DTSPAYPROFIL_PAY.TYPETRANS=3 and DTSPAYPARTIES.VPNAME=DTSPAYPROFIL_PAY.VPNAME AND CODEAGENCE=N'")
-            l_strSQL1.Append(p_hashVal("BANKEMET").ToString.Trim.Replace("'", "''"))
-            l_strSQL1.Append("'  OR CODEAGENCE=N'*') ")
-            l_strSQL1.Append("LEFT OUTER JOIN DTSPAYOPT_IMPORT2 ON (DTSPAYPARTIES.VPNAME=DTSPAYOPT_IMPORT2.VPNAME AND DTSPAYOPT_IMPORT2.IDCAT=DTSPAYCAT_TRANS_PAY.IDCAT) LEFT OUTER JOIN DTSPAYBENEF ON (DTSPAYPARTIES.VPNAME=DTSPAYBENEF.VPNAME and DTSPAYBENEF.BENEF_NAME=N'")
-            l_strSQL1.Append(p_hashVal("PAYE").ToString.Replace("'", "''").Trim)
-            l_strSQL1.Append("') WHERE DTSPAYPARTIES.VPNAME='")
-            l_strSQL1.Append(Entity_Name)
+            l_strSql.Append(") LEFT OUTER JOIN DTSPAYPROFIL_PAY ON (DTSPAYPROFIL_PAY.TYPETRANS=3 and DTSPAYPARTIES.VPNAME=DTSPAYPROFIL_PAY.VPNAME AND CODEAGENCE=N'")
+            l_strSql.Append(p_hashVal("BANKEMET").ToString.Trim.Replace("'", "''"))
+            l_strSql.Append("'  OR CODEAGENCE=N'*') ")
+            l_strSql.Append("LEFT OUTER JOIN DTSPAYOPT_IMPORT2 ON (DTSPAYPARTIES.VPNAME=DTSPAYOPT_IMPORT2.VPNAME AND DTSPAYOPT_IMPORT2.IDCAT=DTSPAYCAT_TRANS_PAY.IDCAT) LEFT OUTER JOIN DTSPAYBENEF ON (DTSPAYPARTIES.VPNAME=DTSPAYBENEF.VPNAME and DTSPAYBENEF.BENEF_NAME=N'")
+            l_strSql.Append(p_hashVal("PAYE").ToString.Replace("'", "''").Trim)
+            l_strSql.Append("') WHERE DTSPAYPARTIES.VPNAME='")
+            l_strSql.Append(Entity_Name)
             ' This condition compares two columns that come from LEFT OUTER JOINs, so a NULL on
             ' either side drops the row. The query therefore returns nothing unless both the
             ' category and a profile for that category exist, and that empty result is reported as
             ' IDS_CATEGORIE_DE_TRA. When a profile for the issuing bank's agency and a '*' profile
             ' both match, several rows come back and only the first is read below.
-            l_strSQL1.Append("'AND DTSPAYPROFIL_PAY.CATEGORIE=DTSPAYCAT_TRANS_PAY.IDCAT")
+            l_strSql.Append("'AND DTSPAYPROFIL_PAY.CATEGORIE=DTSPAYCAT_TRANS_PAY.IDCAT")
             Try
-                p_oCmd.CommandText = l_strSQL1.ToString
+                p_oCmd.CommandText = l_strSql.ToString
                 l_rdsCOM = p_oCmd.Execute
-                l_strSQL1.Remove(0, l_strSQL1.Length)
+                l_strSql.Remove(0, l_strSql.Length)
             Catch ex As Exception
                 l_rdsCOM = Nothing
                 m_GenXmlRptRejet(p_i, p_hashVal, "IDS_ERREUR_DE_R", ex.Message, p_hwdRjFile, "vint")
@@ -176,18 +176,18 @@ Partial Public Class ImplIMP
             '----------------------------------------------------------------------------------------------------------------------------
             If String.Compare(l_strBenefIBAN, p_hashVal("ACCT_TO").ToString) <> 0 Then
 
-                l_strSQL1.Append(" SELECT BENEF_RIB FROM DTSPAYBENEFCPTE WHERE BENEF_NAME=N'")
-                l_strSQL1.Append(p_hashVal("PAYE").ToString.Replace("'", "''").Trim)
-                l_strSQL1.Append("' AND VPNAME='")
-                l_strSQL1.Append(Entity_Name)
-                l_strSQL1.Append("' AND BENEF_RIB='")
-                l_strSQL1.Append(p_hashVal("ACCT_TO").ToString.Replace("'", "''"))
-                l_strSQL1.Append("'")
+                l_strSql.Append(" SELECT BENEF_RIB FROM DTSPAYBENEFCPTE WHERE BENEF_NAME=N'")
+                l_strSql.Append(p_hashVal("PAYE").ToString.Replace("'", "''").Trim)
+                l_strSql.Append("' AND VPNAME='")
+                l_strSql.Append(Entity_Name)
+                l_strSql.Append("' AND BENEF_RIB='")
+                l_strSql.Append(p_hashVal("ACCT_TO").ToString.Replace("'", "''"))
+                l_strSql.Append("'")
 
                 Try
-                    p_oCmd.CommandText = l_strSQL1.ToString
+                    p_oCmd.CommandText = l_strSql.ToString
                     l_rdsCOM = p_oCmd.Execute
-                    l_strSQL1.Remove(0, l_strSQL1.Length)
+                    l_strSql.Remove(0, l_strSql.Length)
                 Catch ex As Exception
                     l_rdsCOM = Nothing
                     m_GenXmlRptRejet(p_i, p_hashVal, "IDS_ERREUR_DE_R", ex.Message, p_hwdRjFile, "vint")
@@ -224,13 +224,13 @@ Partial Public Class ImplIMP
             ' replaces it below.
             l_strTmp = p_hashVal("DONORDRE").ToString
             If Not String.IsNullOrEmpty(l_strTmp) Then
-                l_strSQL1.Append("SELECT NONRESIDENT from DTSPAYPARTIES where VPNAME = '")
-                l_strSQL1.Append(l_strTmp.Trim.Replace("'", "''"))
-                l_strSQL1.Append("'")
+                l_strSql.Append("SELECT NONRESIDENT from DTSPAYPARTIES where VPNAME = '")
+                l_strSql.Append(l_strTmp.Trim.Replace("'", "''"))
+                l_strSql.Append("'")
                 Try
-                    p_oCmd.CommandText = l_strSQL1.ToString
+                    p_oCmd.CommandText = l_strSql.ToString
                     l_rdsCOM = p_oCmd.Execute
-                    l_strSQL1.Remove(0, l_strSQL1.Length)
+                    l_strSql.Remove(0, l_strSql.Length)
                 Catch ex As Exception
                     l_rdsCOM = Nothing
                     m_GenXmlRptRejet(p_i, p_hashVal, "IDS_ERREUR_DE_R", ex.Message, p_hwdRjFile, "vint")
@@ -268,20 +268,20 @@ Partial Public Class ImplIMP
                     ' DTSPAYBENEF record of PAYE. A non-numeric IDTRSVIR becomes NULL, finds no
                     ' row and ends in IDS_IDENTIFIANT_BA.
                     If l_lngCODEBENEFONLY = 0 Then
-                        l_strSQL1.Append("SELECT BENEF_LABEL,BENEF_ADDRESS,BENEF_TOWN,BENEF_BIC_CODE,BENEF_RIB,BENEF_RIB_TYPE,BENEF_BANK_COUNTRY FROM DTSPAYBENEF_TMP WHERE IDTRSVIR = ")
-                        l_strSQL1.Append(m_SqlNumericLiteral(p_hashVal("IDTRSVIR")))
+                        l_strSql.Append("SELECT BENEF_LABEL,BENEF_ADDRESS,BENEF_TOWN,BENEF_BIC_CODE,BENEF_RIB,BENEF_RIB_TYPE,BENEF_BANK_COUNTRY FROM DTSPAYBENEF_TMP WHERE IDTRSVIR = ")
+                        l_strSql.Append(m_SqlNumericLiteral(p_hashVal("IDTRSVIR")))
                     Else
-                        l_strSQL1.Append("SELECT BENEF_LABEL,BENEF_ADDRESS,BENEF_TOWN,BENEF_BIC_CODE,BENEF_RIB,BENEF_RIB_TYPE,BENEF_BANK_COUNTRY FROM DTSPAYBENEF WHERE BENEF_NAME = N'")
-                        l_strSQL1.Append(p_hashVal("PAYE").ToString.Replace("'", "''"))
-                        l_strSQL1.Append("' AND VPNAME = '")
-                        l_strSQL1.Append(Entity_Name)
-                        l_strSQL1.Append("'")
+                        l_strSql.Append("SELECT BENEF_LABEL,BENEF_ADDRESS,BENEF_TOWN,BENEF_BIC_CODE,BENEF_RIB,BENEF_RIB_TYPE,BENEF_BANK_COUNTRY FROM DTSPAYBENEF WHERE BENEF_NAME = N'")
+                        l_strSql.Append(p_hashVal("PAYE").ToString.Replace("'", "''"))
+                        l_strSql.Append("' AND VPNAME = '")
+                        l_strSql.Append(Entity_Name)
+                        l_strSql.Append("'")
                     End If
 
                     Try
-                        p_oCmd.CommandText = l_strSQL1.ToString
+                        p_oCmd.CommandText = l_strSql.ToString
                         l_rdsCOM = p_oCmd.Execute
-                        l_strSQL1.Remove(0, l_strSQL1.Length)
+                        l_strSql.Remove(0, l_strSql.Length)
                     Catch ex As Exception
                         l_rdsCOM = Nothing
                         m_GenXmlRptRejet(p_i, p_hashVal, "IDS_ERREUR_DE_R", ex.Message, p_hwdRjFile, "vint")
@@ -387,15 +387,15 @@ Partial Public Class ImplIMP
                 ' empty.
                 If String.Compare(GetValueProfilEx(Me.Service_Name, Me.Dsn_App, l_strPROF, "ViPAYMULmode", ""), "SEPA") = 0 OrElse GetValueProfilEx(Me.Service_Name, Me.Dsn_App, l_strPROF, "VicontrolUSthp", 0) = 1 Then
                     'Récupération des données du bénéficiaire
-                    l_strSQL1.Append("SELECT BENEF_LABEL,BENEF_ADDRESS,BENEF_TOWN,BENEF_BANK_COUNTRY,BENEF_RIB_TYPE,BENEF_BIC_CODE,BENEF_RIB FROM DTSPAYBENEF WHERE BENEF_NAME = N'")
-                    l_strSQL1.Append(p_hashVal("PAYE").ToString.Replace("'", "''"))
-                    l_strSQL1.Append("' AND VPNAME = '")
-                    l_strSQL1.Append(Entity_Name)
-                    l_strSQL1.Append("'")
+                    l_strSql.Append("SELECT BENEF_LABEL,BENEF_ADDRESS,BENEF_TOWN,BENEF_BANK_COUNTRY,BENEF_RIB_TYPE,BENEF_BIC_CODE,BENEF_RIB FROM DTSPAYBENEF WHERE BENEF_NAME = N'")
+                    l_strSql.Append(p_hashVal("PAYE").ToString.Replace("'", "''"))
+                    l_strSql.Append("' AND VPNAME = '")
+                    l_strSql.Append(Entity_Name)
+                    l_strSql.Append("'")
                     Try
-                        p_oCmd.CommandText = l_strSQL1.ToString
+                        p_oCmd.CommandText = l_strSql.ToString
                         l_rdsCOM = p_oCmd.Execute
-                        l_strSQL1.Remove(0, l_strSQL1.Length)
+                        l_strSql.Remove(0, l_strSql.Length)
                     Catch ex As Exception
                         l_rdsCOM = Nothing
                         m_GenXmlRptRejet(p_i, p_hashVal, "IDS_ERREUR_DE_R", ex.Message, p_hwdRjFile, "vint")
@@ -468,14 +468,14 @@ Partial Public Class ImplIMP
                     ' Both names are trimmed for this comparison; the query below also uses the
                     ' trimmed payer, while PAYEUR itself stays in p_hashVal as imported.
                     If (String.Compare(l_strTmp.Trim, p_hashVal("DONORDRE").ToString.Trim) <> 0) Then
-                        l_strSQL1.Append("SELECT NONRESIDENT from DTSPAYPARTIES where VPNAME = '")
-                        l_strSQL1.Append(l_strTmp.Trim.Replace("'", "''"))
-                        l_strSQL1.Append("'")
+                        l_strSql.Append("SELECT NONRESIDENT from DTSPAYPARTIES where VPNAME = '")
+                        l_strSql.Append(l_strTmp.Trim.Replace("'", "''"))
+                        l_strSql.Append("'")
 
                         Try
-                            p_oCmd.CommandText = l_strSQL1.ToString
+                            p_oCmd.CommandText = l_strSql.ToString
                             l_rdsCOM = p_oCmd.Execute
-                            l_strSQL1.Remove(0, l_strSQL1.Length)
+                            l_strSql.Remove(0, l_strSql.Length)
                         Catch ex As Exception
                             l_rdsCOM = Nothing
                             m_GenXmlRptRejet(p_i, p_hashVal, "IDS_ERREUR_DE_R", ex.Message, p_hwdRjFile, "vint")
@@ -505,18 +505,18 @@ Partial Public Class ImplIMP
             'Verif validite du champ
             'Verif appartenance du compte au payeur
             '--------------------------------------
-            l_strSQL1.Append("SELECT DTSPAYAGENCE.IDBIC,CODEPAYS,LIBBANK,DTSPAYCPTE.FORMAT_COMPTE,DTSPAYCPTE.COMPTE from DTSPAYCPTE,DTSPAYAGENCE where DTSPAYCPTE.CODEAGENCE=DTSPAYAGENCE.CODEAGENCE and VPNAME = '")
-            l_strSQL1.Append(p_hashVal("PAYEUR").ToString.Replace("'", "''"))
-            l_strSQL1.Append("' and (COMPTE=N'")
-            l_strSQL1.Append(p_hashVal("ACCT_FROM").ToString.Replace("'", "''"))
-            l_strSQL1.Append("' OR CRITERE_ECLATEMENT=N'")
-            l_strSQL1.Append(p_hashVal("ACCT_FROM").ToString.Trim.Replace("'", "''"))
-            l_strSQL1.Append("')")
+            l_strSql.Append("SELECT DTSPAYAGENCE.IDBIC,CODEPAYS,LIBBANK,DTSPAYCPTE.FORMAT_COMPTE,DTSPAYCPTE.COMPTE from DTSPAYCPTE,DTSPAYAGENCE where DTSPAYCPTE.CODEAGENCE=DTSPAYAGENCE.CODEAGENCE and VPNAME = '")
+            l_strSql.Append(p_hashVal("PAYEUR").ToString.Replace("'", "''"))
+            l_strSql.Append("' and (COMPTE=N'")
+            l_strSql.Append(p_hashVal("ACCT_FROM").ToString.Replace("'", "''"))
+            l_strSql.Append("' OR CRITERE_ECLATEMENT=N'")
+            l_strSql.Append(p_hashVal("ACCT_FROM").ToString.Trim.Replace("'", "''"))
+            l_strSql.Append("')")
 
             Try
-                p_oCmd.CommandText = l_strSQL1.ToString
+                p_oCmd.CommandText = l_strSql.ToString
                 l_rdsCOM = p_oCmd.Execute
-                l_strSQL1.Remove(0, l_strSQL1.Length)
+                l_strSql.Remove(0, l_strSql.Length)
             Catch ex As Exception
                 l_rdsCOM = Nothing
                 m_GenXmlRptRejet(p_i, p_hashVal, "IDS_ERREUR_DE_R", ex.Message, p_hwdRjFile, "vint")
@@ -603,16 +603,16 @@ Partial Public Class ImplIMP
                     ' entity, and its label must fit l_iMaxLengthPayeeName. The name is trimmed
                     ' for the comparison and the query; PAYE is not.
                     If (String.Compare(l_strTmp.Trim, p_hashVal("PAYE").ToString) <> 0) Then
-                        l_strSQL1.Append("SELECT BENEF_NON_RESIDENT,BENEF_LABEL from DTSPAYBENEF where BENEF_NAME = N'")
-                        l_strSQL1.Append(l_strTmp.Replace("'", "''").Trim)
-                        l_strSQL1.Append("' and VPNAME = '")
-                        l_strSQL1.Append(Entity_Name)
-                        l_strSQL1.Append("'")
+                        l_strSql.Append("SELECT BENEF_NON_RESIDENT,BENEF_LABEL from DTSPAYBENEF where BENEF_NAME = N'")
+                        l_strSql.Append(l_strTmp.Replace("'", "''").Trim)
+                        l_strSql.Append("' and VPNAME = '")
+                        l_strSql.Append(Entity_Name)
+                        l_strSql.Append("'")
 
                         Try
-                            p_oCmd.CommandText = l_strSQL1.ToString
+                            p_oCmd.CommandText = l_strSql.ToString
                             l_rdsCOM = p_oCmd.Execute
-                            l_strSQL1.Remove(0, l_strSQL1.Length)
+                            l_strSql.Remove(0, l_strSql.Length)
                         Catch ex As Exception
                             l_rdsCOM = Nothing
                             m_GenXmlRptRejet(p_i, p_hashVal, "IDS_ERREUR_DE_R", ex.Message, p_hwdRjFile, "vint")
@@ -2702,11 +2702,11 @@ Partial Public Class ImplIMP
 
                                     l_strTmp = ""
 
-                                    If l_strSQL2.Length = 0 Then
-                                        l_strSQL2.Append(l_rcdResult.Key.ToString)
+                                    If l_strSqlFieldsList.Length = 0 Then
+                                        l_strSqlFieldsList.Append(l_rcdResult.Key.ToString)
                                     Else
-                                        l_strSQL2.Append(",")
-                                        l_strSQL2.Append(l_rcdResult.Key.ToString)
+                                        l_strSqlFieldsList.Append(",")
+                                        l_strSqlFieldsList.Append(l_rcdResult.Key.ToString)
                                     End If
 
                                     If String.Compare(l_rcdResult.Key.ToString, "REC_DATE") = 0 Then
@@ -2728,11 +2728,11 @@ Partial Public Class ImplIMP
 
                                     End If
 
-                                    If l_strSQL3.Length = 0 Then
-                                        l_strSQL3.Append(l_strTmp.ToString)
+                                    If l_strSqlValuesList.Length = 0 Then
+                                        l_strSqlValuesList.Append(l_strTmp.ToString)
                                     Else
-                                        l_strSQL3.Append(",")
-                                        l_strSQL3.Append(l_strTmp.ToString)
+                                        l_strSqlValuesList.Append(",")
+                                        l_strSqlValuesList.Append(l_strTmp.ToString)
                                     End If
 
                                 End If
@@ -2744,34 +2744,34 @@ Partial Public Class ImplIMP
 
             ' Every rejection above exits before this statement, so a rejected order never reaches
             ' this insert.
-            l_strSQL1.Append(" INSERT INTO DTSPAYVIR (")
-            l_strSQL1.Append(l_strSQL2.ToString)
-            l_strSQL1.Append(") VALUES (")
-            l_strSQL1.Append(l_strSQL3)
-            l_strSQL1.Append(")")
+            l_strSql.Append(" INSERT INTO DTSPAYVIR (")
+            l_strSql.Append(l_strSqlFieldsList.ToString)
+            l_strSql.Append(") VALUES (")
+            l_strSql.Append(l_strSqlValuesList)
+            l_strSql.Append(")")
 
-            p_oCmd.CommandText = l_strSQL1.ToString
+            p_oCmd.CommandText = l_strSql.ToString
             ' 128 is ADO's adExecuteNoRecords: the statement returns no recordset, and nothing
             ' here checks how many rows were affected.
             p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
-            l_strSQL1.Remove(0, l_strSQL1.Length)
+            l_strSql.Remove(0, l_strSql.Length)
 
             ' The new row's IDTRSVIR is found again through three values just inserted: RANDOM,
             ' IDBATCH and DATE_TIME_CREAT. A non-numeric RANDOM becomes NULL and matches no row.
             ' When no row comes back, the Fields read below throws into the outer Catch after the
             ' insert has already run.
-            l_strSQL1.Append("select IDTRSVIR from DTSPAYVIR where RANDOM = ")
-            l_strSQL1.Append(m_SqlNumericLiteral(p_hashVal("RANDOM")))
-            l_strSQL1.Append(" AND IDBATCH = ")
-            l_strSQL1.Append(p_lngIdBatch.ToString)
-            l_strSQL1.Append(" AND DATE_TIME_CREAT = ")
-            l_strSQL1.Append(p_hashVal("DATE_TIME_CREAT").ToString)
+            l_strSql.Append("select IDTRSVIR from DTSPAYVIR where RANDOM = ")
+            l_strSql.Append(m_SqlNumericLiteral(p_hashVal("RANDOM")))
+            l_strSql.Append(" AND IDBATCH = ")
+            l_strSql.Append(p_lngIdBatch.ToString)
+            l_strSql.Append(" AND DATE_TIME_CREAT = ")
+            l_strSql.Append(p_hashVal("DATE_TIME_CREAT").ToString)
 
-            p_oCmd.CommandText = l_strSQL1.ToString
+            p_oCmd.CommandText = l_strSql.ToString
 
             l_rdsCOM = p_oCmd.Execute
 
-            l_strSQL1.Remove(0, l_strSQL1.Length)
+            l_strSql.Remove(0, l_strSql.Length)
 
             lngIdTrans = CType(l_rdsCOM.Fields("IDTRSVIR").Value, Long)
 
@@ -2825,16 +2825,16 @@ Partial Public Class ImplIMP
             ' after the order, its status and any invoices have been written.
             ' The staging payee row stays as the stored order's payee row.
             m_KeepBenefTmp(p_oCmd, p_hashVal("IDTRSVIR").ToString, lngIdTrans, "IS_PAYE_TIERS_OCC")
-            l_strSQL1.Append("DELETE FROM DTSPAYBENEF_TMP WHERE IDTRSVIR = ")
-            l_strSQL1.Append(m_SqlNumericLiteral(p_hashVal("IDTRSVIR")))
-            p_oCmd.CommandText = l_strSQL1.ToString
-            l_strSQL1.Remove(0, l_strSQL1.Length)
+            l_strSql.Append("DELETE FROM DTSPAYBENEF_TMP WHERE IDTRSVIR = ")
+            l_strSql.Append(m_SqlNumericLiteral(p_hashVal("IDTRSVIR")))
+            p_oCmd.CommandText = l_strSql.ToString
+            l_strSql.Remove(0, l_strSql.Length)
             p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
 
-            l_strSQL1.Append("DELETE FROM DTSPAYVIR_TMP WHERE IDTRSVIR = ")
-            l_strSQL1.Append(m_SqlNumericLiteral(p_hashVal("IDTRSVIR")))
+            l_strSql.Append("DELETE FROM DTSPAYVIR_TMP WHERE IDTRSVIR = ")
+            l_strSql.Append(m_SqlNumericLiteral(p_hashVal("IDTRSVIR")))
 
-            p_oCmd.CommandText = l_strSQL1.ToString
+            p_oCmd.CommandText = l_strSql.ToString
 
             p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
 
@@ -2860,8 +2860,8 @@ Partial Public Class ImplIMP
             l_rdsCOM = Nothing
             l_rcdResult = Nothing
 
-            l_strSQL2 = Nothing
-            l_strSQL3 = Nothing
+            l_strSqlFieldsList = Nothing
+            l_strSqlValuesList = Nothing
 
             l_strTmp = Nothing
             l_strPROF = Nothing

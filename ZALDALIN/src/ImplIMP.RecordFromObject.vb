@@ -83,23 +83,23 @@ Partial Public Class ImplIMP
             ' approval check below, so the two mappings must stay in step. If no type matches,
             ' l_iVirType stays 0.
             If String.Compare(p_strVirType, "vts") = 0 Then
-                l_iVirType = 1
+                l_iVirType = TypeTransaction.VTS
                 l_sql.Append("1,'")
             ElseIf String.Compare(p_strVirType, "vdom") = 0 Then
                 l_sql.Append("2,'")
-                l_iVirType = 2
+                l_iVirType = TypeTransaction.VIRDOM
             ElseIf String.Compare(p_strVirType, "vint") = 0 Then
                 l_sql.Append("3,'")
-                l_iVirType = 3
+                l_iVirType = TypeTransaction.VIRINTERNAL
             ElseIf String.Compare(p_strVirType, "vcom") = 0 Then
                 l_sql.Append("4,'")
-                l_iVirType = 4
+                l_iVirType = TypeTransaction.VIRCOMMERCE
             ElseIf String.Compare(p_strVirType, "chq") = 0 Then
                 l_sql.Append("5,'")
-                l_iVirType = 5
+                l_iVirType = TypeTransaction.CHK
             ElseIf String.Compare(p_strVirType, "prelev") = 0 Then
                 l_sql.Append("6,'")
-                l_iVirType = 6
+                l_iVirType = TypeTransaction.COR
             End If
 
             l_sql.Append(Entity_Name.Replace("'", "''"))

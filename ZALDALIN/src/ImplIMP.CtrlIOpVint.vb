@@ -11,7 +11,6 @@ Partial Public Class ImplIMP
             ' in this method sees a non-RM level.
             If String.Compare(p_strLevel, "RM") = 0 Then RaiseComException(ERROR3)
 
-            Dim l_strValue As String = p_strValue
             ' Paths are matched by substring and the first matching branch wins, so a shorter path
             ' placed earlier would capture longer ones.
             If p_strXmlPath.Contains("general/type") Then
@@ -75,7 +74,6 @@ Partial Public Class ImplIMP
     ''' </summary>
     Private Function m_CtrlI_vint(ByVal p_strXmlPath As String, ByRef p_strValue As String, ByRef p_oCmd As ADODB.Command, ByVal p_strLevel As String) As Boolean
         Try
-            Dim l_strValue As String = p_strValue
             If p_strXmlPath.Contains("general/type") Then
                 If String.Compare(p_strValue, "IN") <> 0 Then
                     p_strValue = "0"

@@ -19,7 +19,7 @@ Public Class ImplAPRUN
   ''' not reached. p_iNbOfBatchAsso receives the number of AP_EXEC rows inserted.
   ''' </summary>
   Function ImplAssoBatchWithAp(ByRef p_iNbOfBatchAsso As Integer) As Boolean
-    Dim s As New StringBuilder("", 512)
+    Dim oSQL As New StringBuilder("", 512)
     Dim oObjResult As Object = Nothing
     Dim oConnection As New ADODB.Connection
     Dim oCommand As New ADODB.Command
@@ -56,13 +56,13 @@ Public Class ImplAPRUN
       'Diagnostic
       'Nominal VirType/UserType : exécuter les formulaires de saisie
       'S'il existe des bordereaux dont l'idBatch est NULL
-      s.Append("SELECT COUNT(*) AS CNT ")
-      s.Append("FROM VIR_TMP ")
-      s.Append("WHERE IDBATCH IS NULL")
-      oCommand.CommandText = s.ToString()
+      oSQL.Append("SELECT COUNT(*) AS CNT ")
+      oSQL.Append("FROM VIR_TMP ")
+      oSQL.Append("WHERE IDBATCH IS NULL")
+      oCommand.CommandText = oSQL.ToString()
       ' The builder is reused for each statement, so it must be empty before the next query. The
       ' AP_EXEC insert relies on this.
-      s.Remove(0, s.Length)
+      oSQL.Remove(0, oSQL.Length)
       oRs = oCommand.Execute()
       lCount = CType(oRs.Fields("CNT").Value, Long)
       oRs.Close()
@@ -70,31 +70,31 @@ Public Class ImplAPRUN
 
       If lCount > 0 Then
         'Ventiler les bordereaux d'apres le categ.. venant du formulaire de saisie
-        s.Append("SELECT VIR_TMP.VPNAME, VIR_TMP.IDCAT, ")
-        s.Append("CASE WHEN VIR_TMP.VIR_TYPE = 1 THEN 'vts' ")
-        s.Append("WHEN VIR_TMP.VIR_TYPE = 2 THEN 'vdom' ")
-        s.Append("WHEN VIR_TMP.VIR_TYPE = 3 THEN 'vint' ")
-        s.Append("WHEN VIR_TMP.VIR_TYPE = 4 THEN 'vcom' ")
-        s.Append("WHEN VIR_TMP.VIR_TYPE = 5 THEN 'chq' ")
-        s.Append("WHEN VIR_TMP.VIR_TYPE = 6 THEN 'prelev' END AS VIRTYPE, ")
-        s.Append("VIR_TMP.VUNAME ")
-        s.Append("FROM VIR_TMP,AP_CAT ")
+        oSQL.Append("SELECT VIR_TMP.VPNAME, VIR_TMP.IDCAT, ")
+        oSQL.Append("CASE WHEN VIR_TMP.VIR_TYPE = 1 THEN 'vts' ")
+        oSQL.Append("WHEN VIR_TMP.VIR_TYPE = 2 THEN 'vdom' ")
+        oSQL.Append("WHEN VIR_TMP.VIR_TYPE = 3 THEN 'vint' ")
+        oSQL.Append("WHEN VIR_TMP.VIR_TYPE = 4 THEN 'vcom' ")
+        oSQL.Append("WHEN VIR_TMP.VIR_TYPE = 5 THEN 'chq' ")
+        oSQL.Append("WHEN VIR_TMP.VIR_TYPE = 6 THEN 'prelev' END AS VIRTYPE, ")
+        oSQL.Append("VIR_TMP.VUNAME ")
+        oSQL.Append("FROM VIR_TMP,AP_CAT ")
         ' Only categories linked to an active level-0 AP of type 0 for the same entity get batch
         ' numbers. Other rows keep a NULL IDBATCH.
-        s.Append("WHERE VIR_TMP.IDCAT = AP_CAT.IDCAT AND AP_CAT.IDAP IN ")
-        s.Append("(SELECT IDAP FROM AP WHERE AP.APLEVEL = 0 AND AP.STATUS = 1 AND AP.APTYPE = 0 AND AP.VPNAME = VIR_TMP.VPNAME)")
-        s.Append(" GROUP BY VIR_TMP.VPNAME, VIR_TMP.IDCAT, ")
+        oSQL.Append("WHERE VIR_TMP.IDCAT = AP_CAT.IDCAT AND AP_CAT.IDAP IN ")
+        oSQL.Append("(SELECT IDAP FROM AP WHERE AP.APLEVEL = 0 AND AP.STATUS = 1 AND AP.APTYPE = 0 AND AP.VPNAME = VIR_TMP.VPNAME)")
+        oSQL.Append(" GROUP BY VIR_TMP.VPNAME, VIR_TMP.IDCAT, ")
         ' GROUP BY repeats the CASE expression from the SELECT list. Keep both copies identical.
-        s.Append("CASE WHEN VIR_TMP.VIR_TYPE = 1 THEN 'vts' ")
-        s.Append("WHEN VIR_TMP.VIR_TYPE = 2 THEN 'vdom' ")
-        s.Append("WHEN VIR_TMP.VIR_TYPE = 3 THEN 'vint' ")
-        s.Append("WHEN VIR_TMP.VIR_TYPE = 4 THEN 'vcom' ")
-        s.Append("WHEN VIR_TMP.VIR_TYPE = 5 THEN 'chq' ")
-        s.Append("WHEN VIR_TMP.VIR_TYPE = 6 THEN 'prelev' END, ")
-        s.Append("VIR_TMP.VUNAME")
+        oSQL.Append("CASE WHEN VIR_TMP.VIR_TYPE = 1 THEN 'vts' ")
+        oSQL.Append("WHEN VIR_TMP.VIR_TYPE = 2 THEN 'vdom' ")
+        oSQL.Append("WHEN VIR_TMP.VIR_TYPE = 3 THEN 'vint' ")
+        oSQL.Append("WHEN VIR_TMP.VIR_TYPE = 4 THEN 'vcom' ")
+        oSQL.Append("WHEN VIR_TMP.VIR_TYPE = 5 THEN 'chq' ")
+        oSQL.Append("WHEN VIR_TMP.VIR_TYPE = 6 THEN 'prelev' END, ")
+        oSQL.Append("VIR_TMP.VUNAME")
 
-        oCommand.CommandText = s.ToString()
-        s.Remove(0, s.Length)
+        oCommand.CommandText = oSQL.ToString()
+        oSQL.Remove(0, oSQL.Length)
 
         oRs = oCommand.Execute
         If Not oRs.EOF Then
@@ -119,65 +119,65 @@ Public Class ImplAPRUN
 
       'Ajouter dans AP_EXEC les bordereaux qui ont les AP niveau 0 qui leur correspondent
       If Entity_Name Is Nothing Then
-        s.Append("INSERT INTO AP_EXEC (IDAP,IDBATCH,STATUS,ISNOTIFSENT,ISLOCKBY)")
-        s.Append(" SELECT distinct AP.IDAP,VIR_TMP.IDBATCH,0,0,0 FROM AP,AP_CAT,VIR_TMP,PAYBATCH  WHERE ")
+        oSQL.Append("INSERT INTO AP_EXEC (IDAP,IDBATCH,STATUS,ISNOTIFSENT,ISLOCKBY)")
+        oSQL.Append(" SELECT distinct AP.IDAP,VIR_TMP.IDBATCH,0,0,0 FROM AP,AP_CAT,VIR_TMP,PAYBATCH  WHERE ")
         ' The NOT IN on AP_EXEC keeps a batch from being queued twice, and UNION drops pairs
         ' matched by more than one branch.
-        s.Append(" AP.APLEVEL = 0 AND AP.STATUS = 1 AND VIR_TMP.IDBATCH IS NOT NULL AND AP.APTYPE = 0 AND AP.IDAP = AP_CAT.IDAP AND VIR_TMP.IDCAT = AP_CAT.IDCAT AND AP.VPNAME = VIR_TMP.VPNAME AND VIR_TMP.VIR_TYPE = AP.DATATYPE AND VIR_TMP.IDBATCH NOT IN (SELECT AP_EXEC.IDBATCH FROM AP_EXEC)")
-        s.Append(" AND VIR_TMP.IDBATCH = PAYBATCH.IDBATCH AND PAYBATCH.STATUS = 0 AND PAYBATCH.IMPLEVEL = 0")
+        oSQL.Append(" AP.APLEVEL = 0 AND AP.STATUS = 1 AND VIR_TMP.IDBATCH IS NOT NULL AND AP.APTYPE = 0 AND AP.IDAP = AP_CAT.IDAP AND VIR_TMP.IDCAT = AP_CAT.IDCAT AND AP.VPNAME = VIR_TMP.VPNAME AND VIR_TMP.VIR_TYPE = AP.DATATYPE AND VIR_TMP.IDBATCH NOT IN (SELECT AP_EXEC.IDBATCH FROM AP_EXEC)")
+        oSQL.Append(" AND VIR_TMP.IDBATCH = PAYBATCH.IDBATCH AND PAYBATCH.STATUS = 0 AND PAYBATCH.IMPLEVEL = 0")
 
-        s.Append(" UNION ")
+        oSQL.Append(" UNION ")
         ' Batches with status 6 are queued only for level-0 APs that have a task of type 7.
-        s.Append(" SELECT distinct AP.IDAP,VIR_TMP.IDBATCH,0,0,0 FROM AP,AP_TASK,AP_CAT,VIR_TMP,PAYBATCH  WHERE ")
-        s.Append(" AP.IDAP = AP_TASK.IDAP AND AP_TASK.TASKTYPE = 7 AND AP.APLEVEL = 0 AND AP.STATUS = 1 AND VIR_TMP.IDBATCH IS NOT NULL AND AP.APTYPE = 0 AND AP.IDAP = AP_CAT.IDAP AND VIR_TMP.IDCAT = AP_CAT.IDCAT AND AP.VPNAME = VIR_TMP.VPNAME AND VIR_TMP.VIR_TYPE = AP.DATATYPE AND VIR_TMP.IDBATCH NOT IN (SELECT AP_EXEC.IDBATCH FROM AP_EXEC)")
-        s.Append(" AND VIR_TMP.IDBATCH = PAYBATCH.IDBATCH AND PAYBATCH.STATUS = 6 AND PAYBATCH.IMPLEVEL = 0")
+        oSQL.Append(" SELECT distinct AP.IDAP,VIR_TMP.IDBATCH,0,0,0 FROM AP,AP_TASK,AP_CAT,VIR_TMP,PAYBATCH  WHERE ")
+        oSQL.Append(" AP.IDAP = AP_TASK.IDAP AND AP_TASK.TASKTYPE = 7 AND AP.APLEVEL = 0 AND AP.STATUS = 1 AND VIR_TMP.IDBATCH IS NOT NULL AND AP.APTYPE = 0 AND AP.IDAP = AP_CAT.IDAP AND VIR_TMP.IDCAT = AP_CAT.IDCAT AND AP.VPNAME = VIR_TMP.VPNAME AND VIR_TMP.VIR_TYPE = AP.DATATYPE AND VIR_TMP.IDBATCH NOT IN (SELECT AP_EXEC.IDBATCH FROM AP_EXEC)")
+        oSQL.Append(" AND VIR_TMP.IDBATCH = PAYBATCH.IDBATCH AND PAYBATCH.STATUS = 6 AND PAYBATCH.IMPLEVEL = 0")
 
-        s.Append(" UNION ")
+        oSQL.Append(" UNION ")
         ' ORDERPAYDATA is aliased as VIR_TMP so the same predicates apply. Its batches are
         ' skipped while any of their rows remain in ORDERPAYDATA_TMP.
-        s.Append(" SELECT distinct AP.IDAP,VIR_TMP.IDBATCH,0,0,0 FROM AP,AP_CAT,ORDERPAYDATA VIR_TMP,PAYBATCH  WHERE ")
-        s.Append(" AP.APLEVEL = 0 AND VIR_TMP.IDBATCH NOT IN (SELECT ORDERPAYDATA_TMP.IDBATCH FROM ORDERPAYDATA_TMP GROUP BY ORDERPAYDATA_TMP.IDBATCH) AND AP.STATUS = 1 AND VIR_TMP.IDBATCH IS NOT NULL AND AP.APTYPE = 0 AND AP.IDAP = AP_CAT.IDAP AND VIR_TMP.IDCAT = AP_CAT.IDCAT AND AP.VPNAME = VIR_TMP.VPNAME AND VIR_TMP.VIR_TYPE = AP.DATATYPE AND VIR_TMP.IDBATCH NOT IN (SELECT AP_EXEC.IDBATCH FROM AP_EXEC)")
-        s.Append(" AND VIR_TMP.IDBATCH = PAYBATCH.IDBATCH AND PAYBATCH.STATUS = 0 AND PAYBATCH.IMPLEVEL = 0")
+        oSQL.Append(" SELECT distinct AP.IDAP,VIR_TMP.IDBATCH,0,0,0 FROM AP,AP_CAT,ORDERPAYDATA VIR_TMP,PAYBATCH  WHERE ")
+        oSQL.Append(" AP.APLEVEL = 0 AND VIR_TMP.IDBATCH NOT IN (SELECT ORDERPAYDATA_TMP.IDBATCH FROM ORDERPAYDATA_TMP GROUP BY ORDERPAYDATA_TMP.IDBATCH) AND AP.STATUS = 1 AND VIR_TMP.IDBATCH IS NOT NULL AND AP.APTYPE = 0 AND AP.IDAP = AP_CAT.IDAP AND VIR_TMP.IDCAT = AP_CAT.IDCAT AND AP.VPNAME = VIR_TMP.VPNAME AND VIR_TMP.VIR_TYPE = AP.DATATYPE AND VIR_TMP.IDBATCH NOT IN (SELECT AP_EXEC.IDBATCH FROM AP_EXEC)")
+        oSQL.Append(" AND VIR_TMP.IDBATCH = PAYBATCH.IDBATCH AND PAYBATCH.STATUS = 0 AND PAYBATCH.IMPLEVEL = 0")
 
-        s.Append(" UNION ")
+        oSQL.Append(" UNION ")
         ' Level-1 APs match on entity and data type only, with no category, and only for batches
         ' at IMPLEVEL 1.
-        s.Append("SELECT distinct AP.IDAP,VIR_TMP.IDBATCH,0,0,0 FROM AP,VIR_TMP,PAYBATCH  WHERE ")
-        s.Append(" AP.APLEVEL = 1 And AP.STATUS = 1 And VIR_TMP.IDBATCH Is Not NULL And AP.APTYPE = 0")
-        s.Append(" AND AP.VPNAME = VIR_TMP.VPNAME AND VIR_TMP.VIR_TYPE = AP.DATATYPE AND VIR_TMP.IDBATCH NOT IN (SELECT AP_EXEC.IDBATCH FROM AP_EXEC)")
-        s.Append(" AND VIR_TMP.IDBATCH = PAYBATCH.IDBATCH AND PAYBATCH.STATUS = 0 AND PAYBATCH.IMPLEVEL = 1 AND VIR_TMP.VIR_TYPE = AP.DATATYPE")
+        oSQL.Append("SELECT distinct AP.IDAP,VIR_TMP.IDBATCH,0,0,0 FROM AP,VIR_TMP,PAYBATCH  WHERE ")
+        oSQL.Append(" AP.APLEVEL = 1 And AP.STATUS = 1 And VIR_TMP.IDBATCH Is Not NULL And AP.APTYPE = 0")
+        oSQL.Append(" AND AP.VPNAME = VIR_TMP.VPNAME AND VIR_TMP.VIR_TYPE = AP.DATATYPE AND VIR_TMP.IDBATCH NOT IN (SELECT AP_EXEC.IDBATCH FROM AP_EXEC)")
+        oSQL.Append(" AND VIR_TMP.IDBATCH = PAYBATCH.IDBATCH AND PAYBATCH.STATUS = 0 AND PAYBATCH.IMPLEVEL = 1 AND VIR_TMP.VIR_TYPE = AP.DATATYPE")
 
       Else
-        s.Append("INSERT INTO AP_EXEC (IDAP,IDBATCH,STATUS,ISNOTIFSENT,ISLOCKBY)")
-        s.Append(" SELECT distinct AP.IDAP,VIR_TMP.IDBATCH,0,0,0 FROM AP,AP_CAT,VIR_TMP,PAYBATCH WHERE AP.VPNAME = '")
+        oSQL.Append("INSERT INTO AP_EXEC (IDAP,IDBATCH,STATUS,ISNOTIFSENT,ISLOCKBY)")
+        oSQL.Append(" SELECT distinct AP.IDAP,VIR_TMP.IDBATCH,0,0,0 FROM AP,AP_CAT,VIR_TMP,PAYBATCH WHERE AP.VPNAME = '")
         ' Quotes are doubled because the entity name is embedded in a SQL string literal.
-        s.Append(Replace(Entity_Name, "'", "''"))
-        s.Append("' AND AP.APLEVEL = 0 AND AP.STATUS = 1 AND VIR_TMP.IDBATCH IS NOT NULL AND AP.APTYPE = 0 AND AP.IDAP = AP_CAT.IDAP AND VIR_TMP.IDCAT = AP_CAT.IDCAT AND AP.VPNAME = VIR_TMP.VPNAME AND VIR_TMP.VIR_TYPE = AP.DATATYPE AND VIR_TMP.IDBATCH NOT IN (SELECT AP_EXEC.IDBATCH FROM AP_EXEC)")
-        s.Append(" AND VIR_TMP.IDBATCH = PAYBATCH.IDBATCH AND PAYBATCH.STATUS = 0 AND PAYBATCH.IMPLEVEL = 0")
+        oSQL.Append(Replace(Entity_Name, "'", "''"))
+        oSQL.Append("' AND AP.APLEVEL = 0 AND AP.STATUS = 1 AND VIR_TMP.IDBATCH IS NOT NULL AND AP.APTYPE = 0 AND AP.IDAP = AP_CAT.IDAP AND VIR_TMP.IDCAT = AP_CAT.IDCAT AND AP.VPNAME = VIR_TMP.VPNAME AND VIR_TMP.VIR_TYPE = AP.DATATYPE AND VIR_TMP.IDBATCH NOT IN (SELECT AP_EXEC.IDBATCH FROM AP_EXEC)")
+        oSQL.Append(" AND VIR_TMP.IDBATCH = PAYBATCH.IDBATCH AND PAYBATCH.STATUS = 0 AND PAYBATCH.IMPLEVEL = 0")
 
-        s.Append(" UNION ")
-        s.Append(" SELECT distinct AP.IDAP,VIR_TMP.IDBATCH,0,0,0 FROM AP,AP_TASK,AP_CAT,VIR_TMP,PAYBATCH WHERE AP.IDAP = AP_TASK.IDAP AND AP_TASK.TASKTYPE = 7 AND AP.VPNAME = '")
-        s.Append(Replace(Entity_Name, "'", "''"))
-        s.Append("' AND AP.APLEVEL = 0 AND AP.STATUS = 1 AND VIR_TMP.IDBATCH IS NOT NULL AND AP.APTYPE = 0 AND AP.IDAP = AP_CAT.IDAP AND VIR_TMP.IDCAT = AP_CAT.IDCAT AND AP.VPNAME = VIR_TMP.VPNAME AND VIR_TMP.VIR_TYPE = AP.DATATYPE AND VIR_TMP.IDBATCH NOT IN (SELECT AP_EXEC.IDBATCH FROM AP_EXEC)")
-        s.Append(" AND VIR_TMP.IDBATCH = PAYBATCH.IDBATCH AND PAYBATCH.STATUS = 6 AND PAYBATCH.IMPLEVEL = 0")
+        oSQL.Append(" UNION ")
+        oSQL.Append(" SELECT distinct AP.IDAP,VIR_TMP.IDBATCH,0,0,0 FROM AP,AP_TASK,AP_CAT,VIR_TMP,PAYBATCH WHERE AP.IDAP = AP_TASK.IDAP AND AP_TASK.TASKTYPE = 7 AND AP.VPNAME = '")
+        oSQL.Append(Replace(Entity_Name, "'", "''"))
+        oSQL.Append("' AND AP.APLEVEL = 0 AND AP.STATUS = 1 AND VIR_TMP.IDBATCH IS NOT NULL AND AP.APTYPE = 0 AND AP.IDAP = AP_CAT.IDAP AND VIR_TMP.IDCAT = AP_CAT.IDCAT AND AP.VPNAME = VIR_TMP.VPNAME AND VIR_TMP.VIR_TYPE = AP.DATATYPE AND VIR_TMP.IDBATCH NOT IN (SELECT AP_EXEC.IDBATCH FROM AP_EXEC)")
+        oSQL.Append(" AND VIR_TMP.IDBATCH = PAYBATCH.IDBATCH AND PAYBATCH.STATUS = 6 AND PAYBATCH.IMPLEVEL = 0")
 
-        s.Append(" UNION ")
-        s.Append(" SELECT distinct AP.IDAP,VIR_TMP.IDBATCH,0,0,0 FROM AP,AP_CAT,ORDERPAYDATA VIR_TMP,PAYBATCH WHERE AP.VPNAME = '")
-        s.Append(Replace(Entity_Name, "'", "''"))
-        s.Append("' AND AP.APLEVEL = 0 AND VIR_TMP.IDBATCH NOT IN (SELECT ORDERPAYDATA_TMP.IDBATCH FROM ORDERPAYDATA_TMP GROUP BY ORDERPAYDATA_TMP.IDBATCH) AND AP.STATUS = 1 AND VIR_TMP.IDBATCH IS NOT NULL AND AP.APTYPE = 0 AND AP.IDAP = AP_CAT.IDAP AND VIR_TMP.IDCAT = AP_CAT.IDCAT AND AP.VPNAME = VIR_TMP.VPNAME AND VIR_TMP.VIR_TYPE = AP.DATATYPE AND VIR_TMP.IDBATCH NOT IN (SELECT AP_EXEC.IDBATCH FROM AP_EXEC)")
-        s.Append(" AND VIR_TMP.IDBATCH = PAYBATCH.IDBATCH AND PAYBATCH.STATUS = 0 AND PAYBATCH.IMPLEVEL = 0")
-        s.Append(" UNION ")
+        oSQL.Append(" UNION ")
+        oSQL.Append(" SELECT distinct AP.IDAP,VIR_TMP.IDBATCH,0,0,0 FROM AP,AP_CAT,ORDERPAYDATA VIR_TMP,PAYBATCH WHERE AP.VPNAME = '")
+        oSQL.Append(Replace(Entity_Name, "'", "''"))
+        oSQL.Append("' AND AP.APLEVEL = 0 AND VIR_TMP.IDBATCH NOT IN (SELECT ORDERPAYDATA_TMP.IDBATCH FROM ORDERPAYDATA_TMP GROUP BY ORDERPAYDATA_TMP.IDBATCH) AND AP.STATUS = 1 AND VIR_TMP.IDBATCH IS NOT NULL AND AP.APTYPE = 0 AND AP.IDAP = AP_CAT.IDAP AND VIR_TMP.IDCAT = AP_CAT.IDCAT AND AP.VPNAME = VIR_TMP.VPNAME AND VIR_TMP.VIR_TYPE = AP.DATATYPE AND VIR_TMP.IDBATCH NOT IN (SELECT AP_EXEC.IDBATCH FROM AP_EXEC)")
+        oSQL.Append(" AND VIR_TMP.IDBATCH = PAYBATCH.IDBATCH AND PAYBATCH.STATUS = 0 AND PAYBATCH.IMPLEVEL = 0")
+        oSQL.Append(" UNION ")
 
-        s.Append("SELECT distinct AP.IDAP,VIR_TMP.IDBATCH,0,0,0 FROM AP,VIR_TMP,PAYBATCH  WHERE AP.VPNAME = '")
-        s.Append(Replace(Entity_Name, "'", "''"))
-        s.Append("' AND AP.APLEVEL = 1 And AP.STATUS = 1 And VIR_TMP.IDBATCH Is Not NULL And AP.APTYPE = 0")
-        s.Append(" AND AP.VPNAME = VIR_TMP.VPNAME AND VIR_TMP.VIR_TYPE = AP.DATATYPE AND VIR_TMP.IDBATCH NOT IN (SELECT AP_EXEC.IDBATCH FROM AP_EXEC)")
-        s.Append(" AND VIR_TMP.IDBATCH = PAYBATCH.IDBATCH AND PAYBATCH.STATUS = 0 AND PAYBATCH.IMPLEVEL = 1 AND VIR_TMP.VIR_TYPE = AP.DATATYPE")
+        oSQL.Append("SELECT distinct AP.IDAP,VIR_TMP.IDBATCH,0,0,0 FROM AP,VIR_TMP,PAYBATCH  WHERE AP.VPNAME = '")
+        oSQL.Append(Replace(Entity_Name, "'", "''"))
+        oSQL.Append("' AND AP.APLEVEL = 1 And AP.STATUS = 1 And VIR_TMP.IDBATCH Is Not NULL And AP.APTYPE = 0")
+        oSQL.Append(" AND AP.VPNAME = VIR_TMP.VPNAME AND VIR_TMP.VIR_TYPE = AP.DATATYPE AND VIR_TMP.IDBATCH NOT IN (SELECT AP_EXEC.IDBATCH FROM AP_EXEC)")
+        oSQL.Append(" AND VIR_TMP.IDBATCH = PAYBATCH.IDBATCH AND PAYBATCH.STATUS = 0 AND PAYBATCH.IMPLEVEL = 1 AND VIR_TMP.VIR_TYPE = AP.DATATYPE")
       End If
 
       lTrans = oConnection.BeginTrans()
 
-      oCommand.CommandText = s.ToString()
+      oCommand.CommandText = oSQL.ToString()
       ' The affected-row count counts AP and batch pairs, so one batch matched by two APs adds
       ' 2.
       oCommand.Execute(oObjResult, CType(Missing.Value, Object), ExecuteOptionEnum.adExecuteNoRecords)
@@ -199,12 +199,12 @@ Public Class ImplAPRUN
       oCommand = Nothing
       oConnection.Close()
       oConnection = Nothing
-      s = Nothing
+      oSQL = Nothing
       ImplAssoBatchWithAp = False
 
     Catch e As COMException
       FreeDbContext(oRs, oCommand, oConnection, lTrans)
-      s = Nothing
+      oSQL = Nothing
       ' This one COM error code is not raised. It is reported as a failure (True) and the count
       ' is reset to zero because the work was rolled back.
       If e.ErrorCode = -2147217871 Then
@@ -224,7 +224,7 @@ Public Class ImplAPRUN
       End If
     Catch e As Exception
       FreeDbContext(oRs, oCommand, oConnection, lTrans)
-      s = Nothing
+      oSQL = Nothing
       If WriteStackTrace = False Then
         'StackTrace 1st use
         WriteStackTrace = True

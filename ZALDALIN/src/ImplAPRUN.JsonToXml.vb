@@ -386,7 +386,7 @@ Public Class ImplAPRUN
             End If
 
             'Realizamos el procesamiento mediante DataTransformation
-            Dim idCon1 As Integer = oFmt.FMTConnect("RALMEDEX")
+            Dim idCon As Integer = oFmt.FMTConnect("RALMEDEX")
             Dim cmd As String
             ' Parameters to DT Execute:
             cmd = """" & p_strJsonFile & """ """ & p_strXmlFile & """ " & "-transcoconnection:" & """" & Dsn_Fi & """"
@@ -405,7 +405,7 @@ Public Class ImplAPRUN
 
             ' The trace is read whether or not the run failed, and is used only in the error text.
             strTraza = oFmt.FMTReadTraceEx()
-            oFmt.FMTDisconnect(idCon1)
+            oFmt.FMTDisconnect(idCon)
 
             ' The run counts as failed when the engine reports an error or produces no output
             ' file, even if the return code was zero.

@@ -424,11 +424,11 @@ Public Class ImplAPRUN
         Finally
             oFmt = Nothing
 
-            Dim odb As ADODB.Recordset = Nothing
+            Dim rs As ADODB.Recordset = Nothing
             Dim ocmd As ADODB.Command = Nothing
             ' Placed in Finally so the connection opened above is handed over on success and on
             ' failure alike.
-            FreeDbContext(odb, ocmd, oFiCon, 0)
+            FreeDbContext(rs, ocmd, oFiCon, 0)
 
         End Try
     End Sub

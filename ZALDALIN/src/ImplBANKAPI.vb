@@ -200,13 +200,13 @@ Public Class ImplBANKAPI
             If ex.Status = WebExceptionStatus.ProtocolError AndAlso Not ex.Response Is Nothing Then
                 Dim resp As HttpWebResponse = DirectCast(ex.Response, HttpWebResponse)
                 If resp.StatusCode = HttpStatusCode.BadRequest Then
-                    Dim str As Stream = resp.GetResponseStream()
-                    Dim sr As String = New StreamReader(str).ReadToEnd()
+                    Dim respStream As Stream = resp.GetResponseStream()
+                    Dim strResp As String = New StreamReader(respStream).ReadToEnd()
                     If (Me.Debug = True) Then
-                        Console.WriteLine("Response Error [{0}]", sr)
+                        Console.WriteLine("Response Error [{0}]", strResp)
                     End If
 
-                    RaiseComException("[100003]" & sr)
+                    RaiseComException("[100003]" & strResp)
                 Else
                     RaiseComException("[100002] HTTP STATUS CODE : [" & resp.StatusCode & "] HTTP STATUS DESC :[" & resp.StatusDescription & "]")
                 End If
@@ -318,8 +318,8 @@ Public Class ImplBANKAPI
                         Else
                             Dim _resp As HttpWebResponse = ex.Response
                             If (_resp.StatusCode = CType(428, HttpStatusCode)) Then
-                                Dim str = _resp.GetResponseStream()
-                                strTmpResp = New StreamReader(str).ReadToEnd()
+                                Dim respStream = _resp.GetResponseStream()
+                                strTmpResp = New StreamReader(respStream).ReadToEnd()
 
                                 If (Me.Debug = True) Then
                                     Console.WriteLine("Response [{0}]", strTmpResp)
@@ -485,13 +485,13 @@ Public Class ImplBANKAPI
             If ex.Status = WebExceptionStatus.ProtocolError AndAlso Not ex.Response Is Nothing Then
                 Dim resp As HttpWebResponse = DirectCast(ex.Response, HttpWebResponse)
                 If resp.StatusCode = HttpStatusCode.BadRequest Then
-                    Dim str As Stream = resp.GetResponseStream()
-                    Dim sr As String = New StreamReader(str).ReadToEnd()
+                    Dim respStream As Stream = resp.GetResponseStream()
+                    Dim strResp As String = New StreamReader(respStream).ReadToEnd()
                     If (Me.Debug = True) Then
-                        Console.WriteLine("Response Error [{0}]", sr)
+                        Console.WriteLine("Response Error [{0}]", strResp)
                     End If
 
-                    RaiseComException("[100003]" & sr)
+                    RaiseComException("[100003]" & strResp)
                 Else
                     RaiseComException("[100002] HTTP STATUS CODE : [" & resp.StatusCode & "] HTTP STATUS DESC :[" & resp.StatusDescription & "]")
                 End If
@@ -612,14 +612,14 @@ Public Class ImplBANKAPI
                             ' Any HTTP status code other than 201 is an error.
                             Dim resp As HttpWebResponse = DirectCast(ex.Response, HttpWebResponse)
                             If resp.StatusCode <> HttpStatusCode.Created Then
-                                Dim str As Stream = resp.GetResponseStream()
-                                Dim sr As String = New StreamReader(str).ReadToEnd()
+                                Dim respStream As Stream = resp.GetResponseStream()
+                                Dim strResp As String = New StreamReader(respStream).ReadToEnd()
                                 If (Me.Debug = True) Then
-                                    Console.WriteLine("Response [{0}]", sr)
+                                    Console.WriteLine("Response [{0}]", strResp)
                                 End If
 
                                 Dim bbvaes_payment_valid_response As BBVAES_RESPONSE
-                                bbvaes_payment_valid_response = ConvertJsonToObject(sr, "BBVAES_RESPONSE")
+                                bbvaes_payment_valid_response = ConvertJsonToObject(strResp, "BBVAES_RESPONSE")
 
                                 strRet = "{""created"": false, ""desc"":""" & bbvaes_payment_valid_response.result.info & """,""opeid"":""""}"
                             Else

@@ -923,7 +923,7 @@ Public Class ImplBANKAPI
     ''' </summary>
     Private Function m_GetCert(ByVal p_strSerialNumber As String, ByVal p_strStoreLocation As String) As X509Certificate2
         Dim store As X509Store = New X509Store(StoreName.AddressBook, If(String.Compare(p_strStoreLocation, "LocalMachine") = 0, StoreLocation.LocalMachine, StoreLocation.CurrentUser))
-        Dim store2 As X509Store = New X509Store(StoreName.My, If(String.Compare(p_strStoreLocation, "LocalMachine") = 0, StoreLocation.LocalMachine, StoreLocation.CurrentUser))
+        Dim storeMy As X509Store = New X509Store(StoreName.My, If(String.Compare(p_strStoreLocation, "LocalMachine") = 0, StoreLocation.LocalMachine, StoreLocation.CurrentUser))
         Dim cert As X509Certificate2 = Nothing
 
 
@@ -940,14 +940,14 @@ Public Class ImplBANKAPI
         store.Close()
 
         If (cert Is Nothing) Then
-            store2.Open(OpenFlags.ReadOnly)
-            For i As Integer = 0 To store2.Certificates.Count - 1
-                If (String.Compare(store2.Certificates(i).SerialNumber, p_strSerialNumber, True) = 0) Then
-                    cert = store2.Certificates(i)
+            storeMy.Open(OpenFlags.ReadOnly)
+            For i As Integer = 0 To storeMy.Certificates.Count - 1
+                If (String.Compare(storeMy.Certificates(i).SerialNumber, p_strSerialNumber, True) = 0) Then
+                    cert = storeMy.Certificates(i)
                     Exit For
                 End If
             Next
-            store2.Close()
+            storeMy.Close()
         End If
 
         Return cert

@@ -1457,12 +1457,12 @@ Public Class ImplAPPURGE
     ''' </commdesc>
     ''' <param name="p_arrValues">REQUESTDATA : parameters for creating the task</param>
     ''' <param name="p_oCmd">cmd for DB</param>
-    ''' <param name="l_lngIdAp">IDAP, parent keys</param>
+    ''' <param name="p_lngIdAp">IDAP, parent keys</param>
     ''' <returns>idTask</returns>
     ''' <remarks>
     ''' </remarks>
     ''' ****************************************************************
-    Private Function m_CreateTask(ByRef p_arrValues As REQUESTDATA, ByRef p_oCmd As ADODB.Command, ByVal l_lngIdAp As Long) As Long
+    Private Function m_CreateTask(ByRef p_arrValues As REQUESTDATA, ByRef p_oCmd As ADODB.Command, ByVal p_lngIdAp As Long) As Long
 
         'Variables
         'Store the SQL request
@@ -1500,13 +1500,13 @@ Public Class ImplAPPURGE
             ' TASKPOS, TASKTYPE and RUNTASK are fixed at 1, 10 and 0. The label is "TASK PURGE
             ' " followed by the IDAP.
             l_strSQLStringBuilder.Append("INSERT INTO AP_TASK (IDAP,RECDATE,RANDOM,TASKPOS,LABEL,TASKTYPE,RUNTASK) VALUES (")
-            l_strSQLStringBuilder.Append(l_lngIdAp.ToString)
+            l_strSQLStringBuilder.Append(p_lngIdAp.ToString)
             l_strSQLStringBuilder.Append(",")
             l_strSQLStringBuilder.Append(l_strDate)
             l_strSQLStringBuilder.Append(",")
             l_strSQLStringBuilder.Append(l_strRandom)
             l_strSQLStringBuilder.Append(",1,'TASK PURGE ")
-            l_strSQLStringBuilder.Append(l_lngIdAp.ToString)
+            l_strSQLStringBuilder.Append(p_lngIdAp.ToString)
 
             l_strSQLStringBuilder.Append("',10,0)")
 

@@ -25,9 +25,9 @@ Public Class ImplAPRUN
         Dim l_sSqlBkList As String
         Dim l_arRes_1_1_VIR As Array
         Dim l_arRes_1_1_VIR_Item As Integer
+        Dim l_idRemise As String
         Dim l_idTrsVir As String
         Dim l_idBatch As String
-        Dim l_idRemise As String
         Dim l_trnbkstlst As String
         Dim l_CurNum As Integer = 0
         Try
@@ -325,16 +325,16 @@ Public Class ImplAPRUN
                                     ' FreeDbContext receives so it can handle the open
                                     ' transaction.
                                     l_CurNum = l_odb.BeginTrans
-                                    ' Arguments are positional. l_idTrsVir holds column 0
-                                    ' (IDREMISE) and lands in p_strIdRemise, l_idBatch holds
+                                    ' Arguments are positional. l_idRemise holds column 0
+                                    ' (IDREMISE) and lands in p_strIdRemise, l_idTrsVir holds
                                     ' column 1 (IDTRSVIR) and lands in p_strIdTrsVir, and
-                                    ' l_idRemise holds column 2 (IDBATCH) and lands in
+                                    ' l_idBatch holds column 2 (IDBATCH) and lands in
                                     ' p_strIdBatch. Changing the SELECT column order or the
                                     ' call order breaks the mapping.
-                                    l_idTrsVir = l_arRes_1_1_VIR.GetValue(0, l_arRes_1_1_VIR_Item).ToString()
-                                    l_idBatch = l_arRes_1_1_VIR.GetValue(1, l_arRes_1_1_VIR_Item).ToString()
-                                    l_idRemise = l_arRes_1_1_VIR.GetValue(2, l_arRes_1_1_VIR_Item).ToString()
-                                    m_RunSqlDelVir(l_oDBCmd, l_idTrsVir, l_idRemise, l_idBatch)
+                                    l_idRemise = l_arRes_1_1_VIR.GetValue(0, l_arRes_1_1_VIR_Item).ToString()
+                                    l_idTrsVir = l_arRes_1_1_VIR.GetValue(1, l_arRes_1_1_VIR_Item).ToString()
+                                    l_idBatch = l_arRes_1_1_VIR.GetValue(2, l_arRes_1_1_VIR_Item).ToString()
+                                    m_RunSqlDelVir(l_oDBCmd, l_idRemise, l_idBatch, l_idTrsVir)
                                     l_odb.CommitTrans()
                                 Next
                             Else

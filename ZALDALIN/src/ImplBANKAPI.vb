@@ -200,13 +200,13 @@ Public Class ImplBANKAPI
             If ex.Status = WebExceptionStatus.ProtocolError AndAlso Not ex.Response Is Nothing Then
                 Dim resp As HttpWebResponse = DirectCast(ex.Response, HttpWebResponse)
                 If resp.StatusCode = HttpStatusCode.BadRequest Then
-                    Dim str As Stream = resp.GetResponseStream()
-                    Dim sr As String = New StreamReader(str).ReadToEnd()
+                    Dim respStream As Stream = resp.GetResponseStream()
+                    Dim strResp As String = New StreamReader(respStream).ReadToEnd()
                     If (Me.Debug = True) Then
-                        Console.WriteLine("Response Error [{0}]", sr)
+                        Console.WriteLine("Response Error [{0}]", strResp)
                     End If
 
-                    RaiseComException("[100003]" & sr)
+                    RaiseComException("[100003]" & strResp)
                 Else
                     RaiseComException("[100002] HTTP STATUS CODE : [" & resp.StatusCode & "] HTTP STATUS DESC :[" & resp.StatusDescription & "]")
                 End If
@@ -318,8 +318,8 @@ Public Class ImplBANKAPI
                         Else
                             Dim _resp As HttpWebResponse = ex.Response
                             If (_resp.StatusCode = CType(428, HttpStatusCode)) Then
-                                Dim str = _resp.GetResponseStream()
-                                strTmpResp = New StreamReader(str).ReadToEnd()
+                                Dim respStream = _resp.GetResponseStream()
+                                strTmpResp = New StreamReader(respStream).ReadToEnd()
 
                                 If (Me.Debug = True) Then
                                     Console.WriteLine("Response [{0}]", strTmpResp)
@@ -485,13 +485,13 @@ Public Class ImplBANKAPI
             If ex.Status = WebExceptionStatus.ProtocolError AndAlso Not ex.Response Is Nothing Then
                 Dim resp As HttpWebResponse = DirectCast(ex.Response, HttpWebResponse)
                 If resp.StatusCode = HttpStatusCode.BadRequest Then
-                    Dim str As Stream = resp.GetResponseStream()
-                    Dim sr As String = New StreamReader(str).ReadToEnd()
+                    Dim respStream As Stream = resp.GetResponseStream()
+                    Dim strResp As String = New StreamReader(respStream).ReadToEnd()
                     If (Me.Debug = True) Then
-                        Console.WriteLine("Response Error [{0}]", sr)
+                        Console.WriteLine("Response Error [{0}]", strResp)
                     End If
 
-                    RaiseComException("[100003]" & sr)
+                    RaiseComException("[100003]" & strResp)
                 Else
                     RaiseComException("[100002] HTTP STATUS CODE : [" & resp.StatusCode & "] HTTP STATUS DESC :[" & resp.StatusDescription & "]")
                 End If
@@ -612,14 +612,14 @@ Public Class ImplBANKAPI
                             ' Any HTTP status code other than 201 is an error.
                             Dim resp As HttpWebResponse = DirectCast(ex.Response, HttpWebResponse)
                             If resp.StatusCode <> HttpStatusCode.Created Then
-                                Dim str As Stream = resp.GetResponseStream()
-                                Dim sr As String = New StreamReader(str).ReadToEnd()
+                                Dim respStream As Stream = resp.GetResponseStream()
+                                Dim strResp As String = New StreamReader(respStream).ReadToEnd()
                                 If (Me.Debug = True) Then
-                                    Console.WriteLine("Response [{0}]", sr)
+                                    Console.WriteLine("Response [{0}]", strResp)
                                 End If
 
                                 Dim bbvaes_payment_valid_response As BBVAES_RESPONSE
-                                bbvaes_payment_valid_response = ConvertJsonToObject(sr, "BBVAES_RESPONSE")
+                                bbvaes_payment_valid_response = ConvertJsonToObject(strResp, "BBVAES_RESPONSE")
 
                                 strRet = "{""created"": false, ""desc"":""" & bbvaes_payment_valid_response.result.info & """,""opeid"":""""}"
                             Else
@@ -923,7 +923,7 @@ Public Class ImplBANKAPI
     ''' </summary>
     Private Function m_GetCert(ByVal p_strSerialNumber As String, ByVal p_strStoreLocation As String) As X509Certificate2
         Dim store As X509Store = New X509Store(StoreName.AddressBook, If(String.Compare(p_strStoreLocation, "LocalMachine") = 0, StoreLocation.LocalMachine, StoreLocation.CurrentUser))
-        Dim store2 As X509Store = New X509Store(StoreName.My, If(String.Compare(p_strStoreLocation, "LocalMachine") = 0, StoreLocation.LocalMachine, StoreLocation.CurrentUser))
+        Dim storeMy As X509Store = New X509Store(StoreName.My, If(String.Compare(p_strStoreLocation, "LocalMachine") = 0, StoreLocation.LocalMachine, StoreLocation.CurrentUser))
         Dim cert As X509Certificate2 = Nothing
 
 
@@ -940,14 +940,14 @@ Public Class ImplBANKAPI
         store.Close()
 
         If (cert Is Nothing) Then
-            store2.Open(OpenFlags.ReadOnly)
-            For i As Integer = 0 To store2.Certificates.Count - 1
-                If (String.Compare(store2.Certificates(i).SerialNumber, p_strSerialNumber, True) = 0) Then
-                    cert = store2.Certificates(i)
+            storeMy.Open(OpenFlags.ReadOnly)
+            For i As Integer = 0 To storeMy.Certificates.Count - 1
+                If (String.Compare(storeMy.Certificates(i).SerialNumber, p_strSerialNumber, True) = 0) Then
+                    cert = storeMy.Certificates(i)
                     Exit For
                 End If
             Next
-            store2.Close()
+            storeMy.Close()
         End If
 
         Return cert

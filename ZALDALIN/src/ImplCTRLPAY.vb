@@ -234,19 +234,19 @@ Public Class ImplCTRLPAY
 
                 ' "{id}" in the configured resource is replaced by the pending response id, and
                 ' "?size=1000" is appended.
-                Dim respHttp As HttpWebRequest = CType(WebRequest.Create((strEndpoint & strResource & "?size=1000").Replace("{id}", strResponseId)), HttpWebRequest)
+                Dim reqHttp As HttpWebRequest = CType(WebRequest.Create((strEndpoint & strResource & "?size=1000").Replace("{id}", strResponseId)), HttpWebRequest)
                 ' The token must be "clientId|secret" with exactly one "|". For example, "a|b"
                 ' sends a as the client id and b as the secret.
                 Dim strTokens() As String = p_strToken.Split("|"c)
                 If strTokens.Length <> 2 Then
                     Me.RaiseComException("[105109] Wrong Token.")
                 End If
-                respHttp.Headers.Add("X-IBM-Client-Id", strTokens(0))
-                respHttp.Headers.Add("X-IBM-Client-Secret", strTokens(1))
-                respHttp.ContentType = "application/json"
-                respHttp.Method = strMethod
+                reqHttp.Headers.Add("X-IBM-Client-Id", strTokens(0))
+                reqHttp.Headers.Add("X-IBM-Client-Secret", strTokens(1))
+                reqHttp.ContentType = "application/json"
+                reqHttp.Method = strMethod
 
-                Dim response As HttpWebResponse = CType(respHttp.GetResponse(), HttpWebResponse)
+                Dim response As HttpWebResponse = CType(reqHttp.GetResponse(), HttpWebResponse)
                 Dim strCharSet As String = response.CharacterSet
                 Dim objEncoding As Encoding = Nothing
                 If Not String.IsNullOrEmpty(strCharSet) Then

@@ -269,15 +269,15 @@ Partial Public Class ImplCTRLPAY
                                                             OrElse r.StatusCode = HttpStatusCode.RequestTimeout _
                                                             OrElse r.StatusCode = CType(429, HttpStatusCode) Then
                     Dim body As Stream = r.GetResponseStream()
-                    Dim text As String
+                    Dim strError As String
                     Using sr As New StreamReader(body)
-                        text = sr.ReadToEnd()
+                        strError = sr.ReadToEnd()
                     End Using
                     r.Close()
                     If Debug Then
-                        Console.WriteLine("Response Error [{0}]", text)
+                        Console.WriteLine("Response Error [{0}]", strError)
                     End If
-                    RaiseComException("[105103]" + text)
+                    RaiseComException("[105103]" + strError)
                 Else
                     RaiseComException("[105102] HTTP STATUS CODE : [" & r.StatusCode & "] " & "HTTP STATUS DESC :[" & r.StatusDescription & "]")
                 End If

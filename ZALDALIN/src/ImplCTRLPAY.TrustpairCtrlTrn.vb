@@ -29,7 +29,7 @@ Partial Public Class ImplCTRLPAY
         Dim l_lngErr As Integer
         Dim lErr As Integer
         Dim l_strMethod As String
-        Dim l_strResponse As String
+        Dim l_strResource As String
         Dim l_strTruestDir As String
         Dim l_strPath As String
         Dim l_strFileReq As String
@@ -175,7 +175,7 @@ Partial Public Class ImplCTRLPAY
                         Dim l_strEndpoint = l_objNavMode.SelectSingleNode("endpoint").Value
 
                         ' resource
-                        l_strResponse = l_objNavMode.SelectSingleNode("resource").Value
+                        l_strResource = l_objNavMode.SelectSingleNode("resource").Value
 
                         ' This callback and the TLS setting below apply to ServicePointManager for
                         ' the whole process, not only to this request. Certificates are accepted
@@ -195,7 +195,7 @@ Partial Public Class ImplCTRLPAY
                         ServicePointManager.Expect100Continue = True
                         ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
 
-                        Dim request As HttpWebRequest = DirectCast(HttpWebRequest.Create(l_strEndpoint & l_strResponse), HttpWebRequest)
+                        Dim request As HttpWebRequest = DirectCast(HttpWebRequest.Create(l_strEndpoint & l_strResource), HttpWebRequest)
 
                         request.Headers.Add("Authorization", "Bearer " & p_strToken)
                         request.ContentType = "application/json"

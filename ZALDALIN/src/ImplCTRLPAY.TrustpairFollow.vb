@@ -258,8 +258,8 @@ Partial Public Class ImplCTRLPAY
                 Using objHttpResp As HttpWebResponse = CType(objEx1.Response, HttpWebResponse)
                 If objHttpResp.StatusCode = HttpStatusCode.BadRequest OrElse objHttpResp.StatusCode = HttpStatusCode.Unauthorized OrElse objHttpResp.StatusCode = HttpStatusCode.Forbidden Then
                     Dim objReceiveStream As IO.Stream = objHttpResp.GetResponseStream()
-                    Dim strReader As New StreamReader(objReceiveStream)
-                    Dim strTmp As String = strReader.ReadToEnd
+                    Dim objReader As New StreamReader(objReceiveStream)
+                    Dim strTmp As String = objReader.ReadToEnd
                     If Debug Then Console.WriteLine("Trustpair Response Error [{0}]", strTmp)
                     Me.RaiseComException("[106013] HTTP Trustpair STATUS CODE [" + CStr(objHttpResp.StatusCode) + "] HTTP Trustpair STATUS DESC : [" + strTmp + "]")
                 Else

@@ -26,7 +26,7 @@ Partial Public Class ImplCTRLPAY
         Dim l_objCommand As New ADODB.Command
         Dim l_strSQL As New System.Text.StringBuilder("", 1024)
         Dim l_objTmpRdst As Recordset = Nothing
-        Dim l_lngErr As Integer
+        Dim l_lngTransLevel As Integer
         Dim lErr As Integer
         Dim l_strMethod As String
         Dim l_strResource As String
@@ -268,7 +268,7 @@ Partial Public Class ImplCTRLPAY
             l_LIST_PAYMENT_CHECKS_CREA_REP = DirectCast(ConvertJsonToObject(l_strResponses_JSON, "LIST_PAYMENT_CHECKS_CREA_REP"), LIST_PAYMENT_CHECKS_CREA_REP)
 
             ' All inserts and anomaly updates for this file are committed together at the end.
-            l_lngErr = l_objConnection.BeginTrans
+            l_lngTransLevel = l_objConnection.BeginTrans
             For Each l_objErrElmt As PAYMENT_CHECKS_CREA_ERROR_REP In l_LIST_PAYMENT_CHECKS_CREA_REP.errors
                 ' Hashtable.Add throws on a duplicate key. Two errors for the same payment_id end
                 ' the run before CommitTrans.
@@ -400,7 +400,7 @@ Partial Public Class ImplCTRLPAY
                 RaiseComException("[105001]" & e.Message)
             End If
         Finally
-            FreeDbContext(l_objTmpRdst, l_objCommand, l_objConnection, l_lngErr)
+            FreeDbContext(l_objTmpRdst, l_objCommand, l_objConnection, l_lngTransLevel)
             l_objNavMode = Nothing
         End Try
     End Sub

@@ -27,7 +27,7 @@ Partial Public Class ImplCTRLPAY
         Dim l_strSQL As New System.Text.StringBuilder("", 1024)
         Dim l_objTmpRdst As Recordset = Nothing
         Dim l_lngTransLevel As Integer
-        Dim lErr As Integer
+        Dim l_lngNbRows As Integer
         Dim l_strMethod As String
         Dim l_strResource As String
         Dim l_strTruestDir As String
@@ -299,7 +299,7 @@ Partial Public Class ImplCTRLPAY
                 l_objCommand.Parameters.Append(l_objCommand.CreateParameter("ELMNTSTATUS", ADODB.DataTypeEnum.adChar, ADODB.ParameterDirectionEnum.adParamInput, 50, status))
                 l_objCommand.Parameters.Append(l_objCommand.CreateParameter("ELMNTSTATUSMOTIF", ADODB.DataTypeEnum.adVarWChar, ADODB.ParameterDirectionEnum.adParamInput, 2000, motif))
 
-                l_objCommand.Execute(lErr, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
+                l_objCommand.Execute(l_lngNbRows, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                 ' The builder is cleared after each statement; otherwise the next statement would
                 ' be appended to this one.
                 l_strSQL.Remove(0, l_strSQL.Length)
@@ -315,7 +315,7 @@ Partial Public Class ImplCTRLPAY
                 l_objCommand.Parameters.Append(l_objCommand.CreateParameter("ELMNTID", ADODB.DataTypeEnum.adChar, ADODB.ParameterDirectionEnum.adParamInput, 128, dataelmt.attributes.payment_id))
                 l_objCommand.Parameters.Append(l_objCommand.CreateParameter("ELMNTSTATUS", ADODB.DataTypeEnum.adChar, ADODB.ParameterDirectionEnum.adParamInput, 50, status))
                 l_objCommand.Parameters.Append(l_objCommand.CreateParameter("ELMNTMOTIF", ADODB.DataTypeEnum.adVarWChar, ADODB.ParameterDirectionEnum.adParamInput, 2000, motif))
-                l_objCommand.Execute(lErr, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
+                l_objCommand.Execute(l_lngNbRows, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                 l_strSQL.Remove(0, l_strSQL.Length)
 
                 'RemoveParameters
@@ -340,7 +340,7 @@ Partial Public Class ImplCTRLPAY
                     l_objCommand.Parameters(1).NumericScale = 0
                     l_objCommand.Parameters(1).Precision = 16
                     l_objCommand.Parameters.Append(l_objCommand.CreateParameter("HPNUM", ADODB.DataTypeEnum.adVarChar, ADODB.ParameterDirectionEnum.adParamInput, 16, arrElmntId(1)))
-                    l_objCommand.Execute(lErr, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
+                    l_objCommand.Execute(l_lngNbRows, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                     l_strSQL.Remove(0, l_strSQL.Length)
 
                     'RemoveParameters

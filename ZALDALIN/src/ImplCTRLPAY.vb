@@ -278,7 +278,7 @@ Public Class ImplCTRLPAY
                 For Each item As DTSCOMMONPAY.SISID.FOLLOW_LIST_PAYMENT_CHECKS_CREA_REP_CONTENT In objFollowCheckResp.content
                     'On recupère le "reasonLabels"
                     Dim reasonLabels As String = ""
-                    Dim Value As Object = Nothing
+                    Dim objRecordsAffected As Object = Nothing
                     ' Any status other than SUCCEEDED, CANCELLED or FAILED leaves the element
                     ' pending, so it is retried on the next follow.
                     Dim elmntstatus As String = "pending"
@@ -305,7 +305,7 @@ Public Class ImplCTRLPAY
                     oCommand.Parameters.Append(oCommand.CreateParameter("IDJOB", ADODB.DataTypeEnum.adChar, ADODB.ParameterDirectionEnum.adParamInput, 50, p_strIdJob))
                     oCommand.Parameters.Append(oCommand.CreateParameter("ELMNTID", ADODB.DataTypeEnum.adVarWChar, ADODB.ParameterDirectionEnum.adParamInput, 128, item.input.reference))
                     ' 128 is adExecuteNoRecords: no recordset is built for the update.
-                    oCommand.Execute(Value, Type.Missing, ADODB.ExecuteOptionEnum.adExecuteNoRecords)
+                    oCommand.Execute(objRecordsAffected, Type.Missing, ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                     strTemp.Remove(0, strTemp.Length)
 
                     'Suppression des parametres
@@ -314,7 +314,7 @@ Public Class ImplCTRLPAY
                     Next
 
                     'INSERT DTSAFDATA_STATUS
-                    If CInt(Value.ToString()) > 0 Then
+                    If CInt(objRecordsAffected.ToString()) > 0 Then
                         strTemp.Append("INSERT INTO DTSAFDATA_STATUS(IDJOB,ELMNTID,ELMNTSTATUS,ELMNTMOTIF,DATECREA) VALUES (?,?,?,?,{fn now()})")
                         oCommand.CommandText = strTemp.ToString()
                         oCommand.Parameters.Append(oCommand.CreateParameter("IDJOB", ADODB.DataTypeEnum.adChar, ADODB.ParameterDirectionEnum.adParamInput, 50, p_strIdJob))
@@ -333,7 +333,7 @@ Public Class ImplCTRLPAY
 
                     ' Only elements newly resolved to unfavorable or anomaly mark their payment
                     ' line, with code 1002.
-                    If elmntstatus <> "favorable" AndAlso elmntstatus <> "pending" AndAlso CInt(Value.ToString()) > 0 Then
+                    If elmntstatus <> "favorable" AndAlso elmntstatus <> "pending" AndAlso CInt(objRecordsAffected.ToString()) > 0 Then
                         'CP
                         Dim arrIdComp() As String = item.input.reference.Split(":"c)
                         ' Codes are appended with ";" as separator: NULL becomes "1002", and

@@ -195,7 +195,7 @@ Partial Public Class ImplCTRLPAY
                     If (p_objPayItem.attributes.state <> "favorable") AndAlso (p_objPayItem.attributes.state <> "pending") Then
                         ' payment_id must have the form "position:hpnum". For example "12:HP001"
                         ' gives POSITION 12 and HPNUM "HP001". A missing colon or a non-numeric
-                        ' position raises error 106011, and the commit at 209 is not reached.
+                        ' position raises error 106011, and the commit below is not reached.
                         Dim strSplit() As String = p_objPayItem.attributes.payment_id.Split(":")
                         ' AFANODESC accumulates codes separated by ';'. NULL becomes '1001', and
                         ' '1003' becomes '1003;1001'. Each follow-up that sees an unfavourable

@@ -80,7 +80,7 @@ Partial Public Class ImplCONSTITUTE
                         osqlWhere.Append("' and c1.COMPTE=VIR.ACCT_FROM AND VIR.IDTRSVIR = TABENV.IDTRSVIR")
 
                         ' With urgent unit remittances enabled, grouped remittances keep only
-                        ' EXECPRIORIT=0 and the EXECPRIORIT=1 rows go to the unit query at 148. A
+                        ' EXECPRIORIT=0 and the EXECPRIORIT=1 rows go to the urgent unit query below. A
                         ' row with any other priority value is then picked by neither query.
                         If String.Compare(stmakeunitremittanceifurgentpayment, "YES") = 0 Then
                             osqlWhere.Append(" and VIR.EXECPRIORIT=0")
@@ -136,7 +136,7 @@ Partial Public Class ImplCONSTITUTE
                         osqlWhere.Append(vidprofil)
                         osqlWhere.Append(" and VIR.BANKEMET=N'")
                         osqlWhere.Append(vbankemet)
-                        ' This is the negation of the test at 97. Under SQL null logic, a row with
+                        ' This is the negation of the metropole test above. Under SQL null logic, a row with
                         ' a NULL CODEPAYS or currency satisfies neither the test nor its negation,
                         ' so it lands in neither remittance. Both queries inner-join the
                         ' destination account and its branch, so a transfer whose ACCT_TO has no
@@ -294,7 +294,7 @@ Partial Public Class ImplCONSTITUTE
                         osqlWhere.Append(vbankemet)
                         osqlWhere.Append("' and DTSPAYCPTE.COMPTE = DTSPAYVIR.ACCT_FROM AND DTSPAYVIR.IDTRSVIR = TABENV.IDTRSVIR ")
                         ' This is the same urgent split as in the VTS pass: grouped queries keep
-                        ' EXECPRIORIT=0 and the EXECPRIORIT=1 rows go to the unit query at 328.
+                        ' EXECPRIORIT=0 and the EXECPRIORIT=1 rows go to the urgent unit query below.
                         ' Other priority values are picked by neither.
                         If String.Compare(stmakeunitremittanceifurgentpayment, "YES") = 0 Then
                             osqlWhere.Append(" and DTSPAYVIR.EXECPRIORIT=0")
@@ -343,7 +343,7 @@ Partial Public Class ImplCONSTITUTE
                         osqlWhere.Append(vidprofil)
                         osqlWhere.Append(" and DTSPAYVIR.BANKEMET=N'")
                         osqlWhere.Append(vbankemet)
-                        ' This is the negation of the test at 283. A NULL beneficiary bank country
+                        ' This is the negation of the metropole test above. A NULL beneficiary bank country
                         ' counts as FR in both; a row with a NULL in another tested column satisfies
                         ' neither. DTSPAYBENEF is joined on BENEF_NAME=PAYE, so a
                         ' transfer with no matching beneficiary is left out of both queries. One

@@ -316,7 +316,7 @@ Partial Public Class ImplCONSTITUTE
                     ' The variables checked here are mandatory. A missing one aborts the whole
                     ' run through the outer catch with [11025]. The others fall back to "NO",
                     ' "NO" and 0 without any check.
-                    If [l_intVttype] = -1 Then
+                    If l_intVttype = -1 Then
                         RaiseComException("Variable 'Vttype' of profile '" & l_strProforme & "' is invalid; Cannot generate the payments pending.")
                     End If
 

@@ -29,10 +29,10 @@ Partial Public Class ImplCONSTITUTE
         Dim objRandom As Random = New Random()
         Dim strRandom As String = ""
 
-        Dim strIdProfil, strProfName, strVPName, strBanqueEmet, strPayeur, strTabRecipientIdGenerated, strIdBatch, strPayFileGenerated, objCorrFileId, tmpDir, strPrformatCode, strPrformatRegime, strPrformatWork, strProjPrformat As String
+        Dim strIdProfil, strProfName, strVPName, strBanqueEmet, strPayeur, strTabRecipientIdGenerated, strIdBatch, strPayFileGenerated, strCorrFileID, tmpDir, strPrformatCode, strPrformatRegime, strPrformatWork, strProjPrformat As String
         Dim strFinalFileGenerated As String = ""
         Dim strTabRecipientIdGeneratedBase64Encoded As String = ""
-        Dim strCorrFileID As String = Nothing
+        Dim strFinalFileBase64Zip As String = Nothing
 
         Dim lstPostGen As New List(Of ExistPostGenData)
         Dim objPostGen As ExistPostGenData = Nothing
@@ -45,7 +45,7 @@ Partial Public Class ImplCONSTITUTE
             End If
             objCmd.ActiveConnection = p_objConn
             strPayeur = ""
-            objCorrFileId = ""
+            strCorrFileID = ""
             strSQL = m_GetSqlFirstRegroupment(6, p_strPayMode, p_blnCossBatch, p_strIdJob)
             objCmd.CommandText = strSQL
             objRs = objCmd.Execute()
@@ -123,10 +123,10 @@ Partial Public Class ImplCONSTITUTE
                         strTabRecipientIdGenerated = m_IntermediateFileGeneration(strBanqueEmet, strVPName, strPayeur, strIdProfil, strPrformatCode, strPrformatRegime, "", "", "", "DB_TO_PAYFILE_PREL", 0, strRandom, strPayFileGenerated, IFmtRun, p_strPayMode)
                         If (Not String.IsNullOrWhiteSpace(strTabRecipientIdGenerated)) Then
                             m_FinalFileGeneration(strBanqueEmet, strProjPrformat, strPrformatWork, strProfName, strTabRecipientIdGenerated, strFinalFileGenerated, strTabRecipientIdGeneratedBase64Encoded, MyBase.GetValueProfilEx(Service_Name, Dsn_App, strProfName, "Prcset", ""), IFmtRun)
-                            m_UpdatePayment(p_objConn, strRandom, strVPName, strBanqueEmet, strProfName, strTabRecipientIdGeneratedBase64Encoded, strFinalFileGenerated, p_strIdJob, strCorrFileID, objCorrFileId)
+                            m_UpdatePayment(p_objConn, strRandom, strVPName, strBanqueEmet, strProfName, strTabRecipientIdGeneratedBase64Encoded, strFinalFileGenerated, p_strIdJob, strFinalFileBase64Zip, strCorrFileID)
 
                             ' Ajout d'un objet ExistPostGenData aux données à traiter
-                            lstPostGen.Add(New ExistPostGenData(strBanqueEmet, strPayeur, strProfName, p_strIdJob, p_strPayMode, strCorrFileID, objCorrFileId))
+                            lstPostGen.Add(New ExistPostGenData(strBanqueEmet, strPayeur, strProfName, p_strIdJob, p_strPayMode, strFinalFileBase64Zip, strCorrFileID))
                         End If
                         ' In debug mode the work files are kept on disk for inspection. Otherwise
                         ' they are removed after each group.
@@ -169,10 +169,10 @@ Partial Public Class ImplCONSTITUTE
                             strTabRecipientIdGenerated = m_IntermediateFileGeneration(strBanqueEmet, strVPName, strPayeur, strIdProfil, strPrformatCode, strPrformatRegime, "", "", strIdRemise, "DB_TO_PAYFILE_PREL", 0, strLocalRandom, strPayFileGenerated, IFmtRun, p_strPayMode)
                             If (Not String.IsNullOrWhiteSpace(strTabRecipientIdGenerated)) Then
                                 m_FinalFileGeneration(strBanqueEmet, strProjPrformat, strPrformatWork, strProfName, strTabRecipientIdGenerated, strFinalFileGenerated, strTabRecipientIdGeneratedBase64Encoded, MyBase.GetValueProfilEx(Service_Name, Dsn_App, strProfName, "Prcset", ""), IFmtRun)
-                                m_UpdatePayment(p_objConn, strLocalRandom, strVPName, strBanqueEmet, strProfName, strTabRecipientIdGeneratedBase64Encoded, strFinalFileGenerated, p_strIdJob, strCorrFileID, objCorrFileId)
+                                m_UpdatePayment(p_objConn, strLocalRandom, strVPName, strBanqueEmet, strProfName, strTabRecipientIdGeneratedBase64Encoded, strFinalFileGenerated, p_strIdJob, strFinalFileBase64Zip, strCorrFileID)
 
                                 ' Ajout d'un objet ExistPostGenData aux données à traiter
-                                lstPostGen.Add(New ExistPostGenData(strBanqueEmet, strPayeur, strProfName, p_strIdJob, p_strPayMode, strCorrFileID, objCorrFileId))
+                                lstPostGen.Add(New ExistPostGenData(strBanqueEmet, strPayeur, strProfName, p_strIdJob, p_strPayMode, strFinalFileBase64Zip, strCorrFileID))
                             End If
                             If Not Debug Then
                                 If (Not String.IsNullOrWhiteSpace(strTabRecipientIdGenerated)) AndAlso (File.Exists(strTabRecipientIdGenerated)) Then
@@ -308,7 +308,7 @@ Partial Public Class ImplCONSTITUTE
             If (objCmd IsNot Nothing) Then
                 objCmd = Nothing
             End If
-            strCorrFileID = Nothing
+            strFinalFileBase64Zip = Nothing
             lstPostGen = Nothing
             tmpDir = Nothing
         End Try

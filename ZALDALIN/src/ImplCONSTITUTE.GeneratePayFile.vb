@@ -29,9 +29,9 @@ Partial Public Class ImplCONSTITUTE
         Dim objRandom As Random = New Random()
         Dim strRandom As String = ""
 
-        Dim strIdProfil, strProfName, strVPName, strBanqueEmet, strPayeur, strTabRecipientIdGenerated, strIdBatch, strPayFileGenerated, strCorrFileID, tmpDir, strPrformatCode, strPrformatRegime, strPrformatWork, strProjPrformat As String
+        Dim strIdProfil, strProfName, strVPName, strBanqueEmet, strPayeur, strIntermediateFileGenerated, strIdBatch, strPayFileGenerated, strCorrFileID, tmpDir, strPrformatCode, strPrformatRegime, strPrformatWork, strProjPrformat As String
         Dim strFinalFileGenerated As String = ""
-        Dim strTabRecipientIdGeneratedBase64Encoded As String = ""
+        Dim strLinkFileGenerated As String = ""
         Dim strFinalFileBase64Zip As String = Nothing
 
         Dim lstPostGen As New List(Of ExistPostGenData)
@@ -120,10 +120,10 @@ Partial Public Class ImplCONSTITUTE
                     If (strPrMakeMultiRemittanceFile = "YES") Then
                         ' A blank result means nothing was generated for this group. No final file
                         ' is built, no payment is updated and no exit is queued.
-                        strTabRecipientIdGenerated = m_IntermediateFileGeneration(strBanqueEmet, strVPName, strPayeur, strIdProfil, strPrformatCode, strPrformatRegime, "", "", "", "DB_TO_PAYFILE_PREL", 0, strRandom, strPayFileGenerated, IFmtRun, p_strPayMode)
-                        If (Not String.IsNullOrWhiteSpace(strTabRecipientIdGenerated)) Then
-                            m_FinalFileGeneration(strBanqueEmet, strProjPrformat, strPrformatWork, strProfName, strTabRecipientIdGenerated, strFinalFileGenerated, strTabRecipientIdGeneratedBase64Encoded, MyBase.GetValueProfilEx(Service_Name, Dsn_App, strProfName, "Prcset", ""), IFmtRun)
-                            m_UpdatePayment(p_objConn, strRandom, strVPName, strBanqueEmet, strProfName, strTabRecipientIdGeneratedBase64Encoded, strFinalFileGenerated, p_strIdJob, strFinalFileBase64Zip, strCorrFileID)
+                        strIntermediateFileGenerated = m_IntermediateFileGeneration(strBanqueEmet, strVPName, strPayeur, strIdProfil, strPrformatCode, strPrformatRegime, "", "", "", "DB_TO_PAYFILE_PREL", 0, strRandom, strPayFileGenerated, IFmtRun, p_strPayMode)
+                        If (Not String.IsNullOrWhiteSpace(strIntermediateFileGenerated)) Then
+                            m_FinalFileGeneration(strBanqueEmet, strProjPrformat, strPrformatWork, strProfName, strIntermediateFileGenerated, strFinalFileGenerated, strLinkFileGenerated, MyBase.GetValueProfilEx(Service_Name, Dsn_App, strProfName, "Prcset", ""), IFmtRun)
+                            m_UpdatePayment(p_objConn, strRandom, strVPName, strBanqueEmet, strProfName, strLinkFileGenerated, strFinalFileGenerated, p_strIdJob, strFinalFileBase64Zip, strCorrFileID)
 
                             ' Ajout d'un objet ExistPostGenData aux données à traiter
                             lstPostGen.Add(New ExistPostGenData(strBanqueEmet, strPayeur, strProfName, p_strIdJob, p_strPayMode, strFinalFileBase64Zip, strCorrFileID))
@@ -131,14 +131,14 @@ Partial Public Class ImplCONSTITUTE
                         ' In debug mode the work files are kept on disk for inspection. Otherwise
                         ' they are removed after each group.
                         If Not Debug Then
-                            If (Not String.IsNullOrWhiteSpace(strTabRecipientIdGenerated)) AndAlso (File.Exists(strTabRecipientIdGenerated)) Then
-                                File.Delete(strTabRecipientIdGenerated)
+                            If (Not String.IsNullOrWhiteSpace(strIntermediateFileGenerated)) AndAlso (File.Exists(strIntermediateFileGenerated)) Then
+                                File.Delete(strIntermediateFileGenerated)
                             End If
                             If (Not String.IsNullOrWhiteSpace(strFinalFileGenerated)) AndAlso (File.Exists(strFinalFileGenerated)) Then
                                 File.Delete(strFinalFileGenerated)
                             End If
-                            If (Not String.IsNullOrWhiteSpace(strTabRecipientIdGeneratedBase64Encoded)) AndAlso (File.Exists(strTabRecipientIdGeneratedBase64Encoded)) Then
-                                File.Delete(strTabRecipientIdGeneratedBase64Encoded)
+                            If (Not String.IsNullOrWhiteSpace(strLinkFileGenerated)) AndAlso (File.Exists(strLinkFileGenerated)) Then
+                                File.Delete(strLinkFileGenerated)
                             End If
                         End If
                     Else
@@ -166,23 +166,23 @@ Partial Public Class ImplCONSTITUTE
                             strLocalRandom = rnd.ToString
                             strIdRemise = objRsLC.Fields("IDREMISE").Value.ToString()
                             m_SetStatusById(p_objConn, strVPName, strIdRemise, strBanqueEmet, strLocalRandom, strProfName)
-                            strTabRecipientIdGenerated = m_IntermediateFileGeneration(strBanqueEmet, strVPName, strPayeur, strIdProfil, strPrformatCode, strPrformatRegime, "", "", strIdRemise, "DB_TO_PAYFILE_PREL", 0, strLocalRandom, strPayFileGenerated, IFmtRun, p_strPayMode)
-                            If (Not String.IsNullOrWhiteSpace(strTabRecipientIdGenerated)) Then
-                                m_FinalFileGeneration(strBanqueEmet, strProjPrformat, strPrformatWork, strProfName, strTabRecipientIdGenerated, strFinalFileGenerated, strTabRecipientIdGeneratedBase64Encoded, MyBase.GetValueProfilEx(Service_Name, Dsn_App, strProfName, "Prcset", ""), IFmtRun)
-                                m_UpdatePayment(p_objConn, strLocalRandom, strVPName, strBanqueEmet, strProfName, strTabRecipientIdGeneratedBase64Encoded, strFinalFileGenerated, p_strIdJob, strFinalFileBase64Zip, strCorrFileID)
+                            strIntermediateFileGenerated = m_IntermediateFileGeneration(strBanqueEmet, strVPName, strPayeur, strIdProfil, strPrformatCode, strPrformatRegime, "", "", strIdRemise, "DB_TO_PAYFILE_PREL", 0, strLocalRandom, strPayFileGenerated, IFmtRun, p_strPayMode)
+                            If (Not String.IsNullOrWhiteSpace(strIntermediateFileGenerated)) Then
+                                m_FinalFileGeneration(strBanqueEmet, strProjPrformat, strPrformatWork, strProfName, strIntermediateFileGenerated, strFinalFileGenerated, strLinkFileGenerated, MyBase.GetValueProfilEx(Service_Name, Dsn_App, strProfName, "Prcset", ""), IFmtRun)
+                                m_UpdatePayment(p_objConn, strLocalRandom, strVPName, strBanqueEmet, strProfName, strLinkFileGenerated, strFinalFileGenerated, p_strIdJob, strFinalFileBase64Zip, strCorrFileID)
 
                                 ' Ajout d'un objet ExistPostGenData aux données à traiter
                                 lstPostGen.Add(New ExistPostGenData(strBanqueEmet, strPayeur, strProfName, p_strIdJob, p_strPayMode, strFinalFileBase64Zip, strCorrFileID))
                             End If
                             If Not Debug Then
-                                If (Not String.IsNullOrWhiteSpace(strTabRecipientIdGenerated)) AndAlso (File.Exists(strTabRecipientIdGenerated)) Then
-                                    File.Delete(strTabRecipientIdGenerated)
+                                If (Not String.IsNullOrWhiteSpace(strIntermediateFileGenerated)) AndAlso (File.Exists(strIntermediateFileGenerated)) Then
+                                    File.Delete(strIntermediateFileGenerated)
                                 End If
                                 If (Not String.IsNullOrWhiteSpace(strFinalFileGenerated)) AndAlso (File.Exists(strFinalFileGenerated)) Then
                                     File.Delete(strFinalFileGenerated)
                                 End If
-                                If (Not String.IsNullOrWhiteSpace(strTabRecipientIdGeneratedBase64Encoded)) AndAlso (File.Exists(strTabRecipientIdGeneratedBase64Encoded)) Then
-                                    File.Delete(strTabRecipientIdGeneratedBase64Encoded)
+                                If (Not String.IsNullOrWhiteSpace(strLinkFileGenerated)) AndAlso (File.Exists(strLinkFileGenerated)) Then
+                                    File.Delete(strLinkFileGenerated)
                                 End If
                             End If
                             objRsLC.MoveNext()

@@ -29,7 +29,7 @@ Partial Public Class ImplCONSTITUTE
         Dim objRandom As Random = New Random()
         Dim strRandom As String = ""
 
-        Dim strIdProfil, strProfName, strVPName, strBanqueEmet, strPayeur, strIntermediateFileGenerated, strIdBatch, strPayFileGenerated, strCorrFileID, tmpDir, strPrformatCode, strPrformatRegime, strPrformatWork, strProjPrformat As String
+        Dim strIdProfil, strProfName, strVPName, strBanqueEmet, strPayeur, strIntermediateFileGenerated, strIdBatch, strPayFileGenerated, strCorrFileID, strExitPostGenPath, strPrformatCode, strPrformatRegime, strPrformatWork, strProjPrformat As String
         Dim strFinalFileGenerated As String = ""
         Dim strLinkFileGenerated As String = ""
         Dim strFinalFileBase64Zip As String = Nothing
@@ -201,14 +201,14 @@ Partial Public Class ImplCONSTITUTE
                 ' Maintenant on pousse (séquentiellement) si ils existent les postgénération pour chaque enregistrement de la liste
                 For Each objPostGen In lstPostGen
                     Try
-                        tmpDir = m_RunExitsPostGeneration(objPostGen.BankEmet, objPostGen.Parties, objPostGen.ProfilName, objPostGen.IdJob, objPostGen.PayMode, objPostGen.FinalFileBase64Zip, objPostGen.CorrFileID)
+                        strExitPostGenPath = m_RunExitsPostGeneration(objPostGen.BankEmet, objPostGen.Parties, objPostGen.ProfilName, objPostGen.IdJob, objPostGen.PayMode, objPostGen.FinalFileBase64Zip, objPostGen.CorrFileID)
                         ' The exit returns "NO_EXITPOSTGEN_EXIST" when the profile has no
                         ' post-generation exit; the file row is then left as it is. Any other
                         ' value is stored as the external reference with status 50008.
-                        If String.Compare(tmpDir, "NO_EXITPOSTGEN_EXIST") <> 0 Then
+                        If String.Compare(strExitPostGenPath, "NO_EXITPOSTGEN_EXIST") <> 0 Then
                             Try
                                 objCmd.CommandText = "UPDATE DTSPAYGENFILE SET FILESTATUS = 50008, FILEREFEXT = ? WHERE IDJOB = ? AND IDFIC = ?"
-                                objCmd.Parameters.Append(objCmd.CreateParameter("FILEREFEXT", DataTypeEnum.adVarWChar, ParameterDirectionEnum.adParamInput, 256, tmpDir))
+                                objCmd.Parameters.Append(objCmd.CreateParameter("FILEREFEXT", DataTypeEnum.adVarWChar, ParameterDirectionEnum.adParamInput, 256, strExitPostGenPath))
                                 objCmd.Parameters.Append(objCmd.CreateParameter("IDJOB", DataTypeEnum.adChar, ParameterDirectionEnum.adParamInput, 50, objPostGen.IdJob))
                                 ' Long.Parse throws if CorrFileID is not numeric. The inner catch
                                 ' then clears the parameters and logs it.
@@ -310,7 +310,7 @@ Partial Public Class ImplCONSTITUTE
             End If
             strFinalFileBase64Zip = Nothing
             lstPostGen = Nothing
-            tmpDir = Nothing
+            strExitPostGenPath = Nothing
         End Try
     End Sub
 

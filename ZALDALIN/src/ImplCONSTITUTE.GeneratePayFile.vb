@@ -264,7 +264,7 @@ Partial Public Class ImplCONSTITUTE
                 objRs = Nothing
 
                 Try
-                    Dim maxId As String = "0"
+                    Dim strIdFicMin As String = "0"
 
                     ' A job with nothing to send still gets a DTSPAYGENFILE row, keyed one below
                     ' the smallest non-positive IDFIC so it never collides with real file ids. If
@@ -273,11 +273,11 @@ Partial Public Class ImplCONSTITUTE
                     objCmd.CommandText = "SELECT MIN(IDFIC) AS IDFICMIN FROM DTSPAYGENFILE WHERE IDFIC <= 0"
                     objRs = objCmd.Execute
                     If (Not objRs.EOF) AndAlso (objRs.Fields("IDFICMIN").Value IsNot DBNull.Value) Then
-                        maxId = (CLng(objRs.Fields("IDFICMIN").Value) - 1).ToString()
+                        strIdFicMin = (CLng(objRs.Fields("IDFICMIN").Value) - 1).ToString()
                     End If
                     objRs.Close()
                     objRs = Nothing
-                    objCmd.CommandText = "INSERT INTO DTSPAYGENFILE (RECDATE,FILEDATA,FILESTATUS,FILEERROR,IDJOB,IDFIC) VALUES ({fn now()},?,50009,?,?," + maxId + ")"
+                    objCmd.CommandText = "INSERT INTO DTSPAYGENFILE (RECDATE,FILEDATA,FILESTATUS,FILEERROR,IDJOB,IDFIC) VALUES ({fn now()},?,50009,?,?," + strIdFicMin + ")"
                     objCmd.Parameters.Append(objCmd.CreateParameter("FILEDATA", DataTypeEnum.adLongVarBinary, ParameterDirectionEnum.adParamInput, Integer.MaxValue, "NO DATA"))
                     objCmd.Parameters.Append(objCmd.CreateParameter("FILEERROR", DataTypeEnum.adLongVarChar, ParameterDirectionEnum.adParamInput, Integer.MaxValue, "No direct debit pending process found in the database."))
                     objCmd.Parameters.Append(objCmd.CreateParameter("IDJOB", DataTypeEnum.adChar, ParameterDirectionEnum.adParamInput, 50, p_strIdJob))

@@ -32,8 +32,8 @@ Partial Public Class ImplCONSTITUTE
         Dim strWorkFormatCode As String
         Dim nDebitType As Integer
         Dim strInitFileName As String
-        Dim strInitFileBase64 As String = ""
-        Dim strFinalFileBase64 As String = ""
+        Dim strFinalFileName As String = ""
+        Dim strLinkFileName As String = ""
         Dim strFinalFileBase64Zip As String = Nothing
         Dim m_objExitsExistPostGen As List(Of ExistPostGenData) = New List(Of ExistPostGenData)()
         Dim itemExistPostGenData As ExistPostGenData = Nothing
@@ -137,8 +137,8 @@ Partial Public Class ImplCONSTITUTE
                         ' A blank intermediate name means nothing was produced. The final file,
                         ' payment update and exit are then all skipped for this group.
                         If Not String.IsNullOrWhiteSpace(strIntermediateFileName) Then
-                            m_FinalFileGeneration(strBankEmet, strWorkFormatProject, strWorkFormat, strProfilName, strIntermediateFileName, strInitFileBase64, strFinalFileBase64, GetValueProfilEx(Service_Name, Dsn_App, strProfilName, "Vdcset", ""), IFmtRun)
-                            m_UpdatePayment(p_objConn, m_strRnd, strVpName, strBankEmet, strProfilName, strFinalFileBase64, strInitFileBase64, p_strIdJob, strFinalFileBase64Zip, strCorrFileId)
+                            m_FinalFileGeneration(strBankEmet, strWorkFormatProject, strWorkFormat, strProfilName, strIntermediateFileName, strFinalFileName, strLinkFileName, GetValueProfilEx(Service_Name, Dsn_App, strProfilName, "Vdcset", ""), IFmtRun)
+                            m_UpdatePayment(p_objConn, m_strRnd, strVpName, strBankEmet, strProfilName, strLinkFileName, strFinalFileName, p_strIdJob, strFinalFileBase64Zip, strCorrFileId)
                             ' Run exit post generation.
                             m_objExitsExistPostGen.Add(New ExistPostGenData(strBankEmet, strDebitAgencyI, strProfilName, p_strIdJob, p_strPayMode, strFinalFileBase64Zip, strCorrFileId))
                         End If
@@ -150,14 +150,14 @@ Partial Public Class ImplCONSTITUTE
                                     File.Delete(strIntermediateFileName)
                                 End If
                             End If
-                            If Not String.IsNullOrWhiteSpace(strInitFileBase64) Then
-                                If File.Exists(strInitFileBase64) Then
-                                    File.Delete(strInitFileBase64)
+                            If Not String.IsNullOrWhiteSpace(strFinalFileName) Then
+                                If File.Exists(strFinalFileName) Then
+                                    File.Delete(strFinalFileName)
                                 End If
                             End If
-                            If Not String.IsNullOrWhiteSpace(strFinalFileBase64) Then
-                                If File.Exists(strFinalFileBase64) Then
-                                    File.Delete(strFinalFileBase64)
+                            If Not String.IsNullOrWhiteSpace(strLinkFileName) Then
+                                If File.Exists(strLinkFileName) Then
+                                    File.Delete(strLinkFileName)
                                 End If
                             End If
                         End If
@@ -182,8 +182,8 @@ Partial Public Class ImplCONSTITUTE
                             ' one-file-per-group path.
                             strIntermediateFileName = m_IntermediateFileGeneration(strBankEmet, strVpName, strDebitAgencyI, strProfilId, strWorkFormatCode, strWorkFormatRegime, "", "", strIdRemiseById, "DB_TO_PAYFILE_VDOM", nDebitType, strRndById, strInitFileName, IFmtRun, p_strPayMode)
                             If Not String.IsNullOrWhiteSpace(strIntermediateFileName) Then
-                                m_FinalFileGeneration(strBankEmet, strWorkFormatProject, strWorkFormat, strProfilName, strIntermediateFileName, strInitFileBase64, strFinalFileBase64, GetValueProfilEx(Service_Name, Dsn_App, strProfilName, "Vdcset", ""), IFmtRun)
-                                m_UpdatePayment(p_objConn, strRndById, strVpName, strBankEmet, strProfilName, strFinalFileBase64, strInitFileBase64, p_strIdJob, strFinalFileBase64Zip, strCorrFileId)
+                                m_FinalFileGeneration(strBankEmet, strWorkFormatProject, strWorkFormat, strProfilName, strIntermediateFileName, strFinalFileName, strLinkFileName, GetValueProfilEx(Service_Name, Dsn_App, strProfilName, "Vdcset", ""), IFmtRun)
+                                m_UpdatePayment(p_objConn, strRndById, strVpName, strBankEmet, strProfilName, strLinkFileName, strFinalFileName, p_strIdJob, strFinalFileBase64Zip, strCorrFileId)
                                 ' Run exit post generation.
                                 m_objExitsExistPostGen.Add(New ExistPostGenData(strBankEmet, strDebitAgencyI, strProfilName, p_strIdJob, p_strPayMode, strFinalFileBase64Zip, strCorrFileId))
                             End If
@@ -193,14 +193,14 @@ Partial Public Class ImplCONSTITUTE
                                         File.Delete(strIntermediateFileName)
                                     End If
                                 End If
-                                If Not String.IsNullOrWhiteSpace(strInitFileBase64) Then
-                                    If File.Exists(strInitFileBase64) Then
-                                        File.Delete(strInitFileBase64)
+                                If Not String.IsNullOrWhiteSpace(strFinalFileName) Then
+                                    If File.Exists(strFinalFileName) Then
+                                        File.Delete(strFinalFileName)
                                     End If
                                 End If
-                                If Not String.IsNullOrWhiteSpace(strFinalFileBase64) Then
-                                    If File.Exists(strFinalFileBase64) Then
-                                        File.Delete(strFinalFileBase64)
+                                If Not String.IsNullOrWhiteSpace(strLinkFileName) Then
+                                    If File.Exists(strLinkFileName) Then
+                                        File.Delete(strLinkFileName)
                                     End If
                                 End If
                             End If

@@ -25,7 +25,7 @@ Partial Public Class ImplCONSTITUTE
         Dim strIdBatch As String
         Dim strCorrFileId As String
         Dim strIntermediateFileName As String
-        Dim strWorkFormatTitle As String
+        Dim strExitPostGenPath As String
         Dim strWorkFormat As String
         Dim strWorkFormatProject As String
         Dim strWorkFormatRegime As String
@@ -227,18 +227,18 @@ Partial Public Class ImplCONSTITUTE
 
                     Try
 
-                        strWorkFormatTitle = m_RunExitsPostGeneration(itemExistPostGenData.BankEmet, itemExistPostGenData.Parties, itemExistPostGenData.ProfilName, itemExistPostGenData.IdJob, itemExistPostGenData.PayMode, itemExistPostGenData.FinalFileBase64Zip, itemExistPostGenData.CorrFileID)
+                        strExitPostGenPath = m_RunExitsPostGeneration(itemExistPostGenData.BankEmet, itemExistPostGenData.Parties, itemExistPostGenData.ProfilName, itemExistPostGenData.IdJob, itemExistPostGenData.PayMode, itemExistPostGenData.FinalFileBase64Zip, itemExistPostGenData.CorrFileID)
 
                         ' "NO_EXITPOSTGEN_EXIST" means there is nothing to run, so the file status
                         ' is left as generation set it. Any other result is stored as the external
                         ' file reference with status 50008.
-                        If String.Compare(strWorkFormatTitle, "NO_EXITPOSTGEN_EXIST") <> 0 Then
+                        If String.Compare(strExitPostGenPath, "NO_EXITPOSTGEN_EXIST") <> 0 Then
 
                             Try
                                 m_ObjSavedCmd.CommandText = "UPDATE DTSPAYGENFILE SET FILESTATUS = 50008, FILEREFEXT = ? WHERE IDJOB = ? AND IDFIC = ?"
                                 ' ADO binds "?" markers by position, so parameters must be
                                 ' appended in placeholder order.
-                                m_ObjSavedCmd.Parameters.Append(m_ObjSavedCmd.CreateParameter("FILEREFEXT", DataTypeEnum.adVarWChar, ParameterDirectionEnum.adParamInput, 256, strWorkFormatTitle))
+                                m_ObjSavedCmd.Parameters.Append(m_ObjSavedCmd.CreateParameter("FILEREFEXT", DataTypeEnum.adVarWChar, ParameterDirectionEnum.adParamInput, 256, strExitPostGenPath))
                                 m_ObjSavedCmd.Parameters.Append(m_ObjSavedCmd.CreateParameter("IDJOB", DataTypeEnum.adChar, ParameterDirectionEnum.adParamInput, 50, itemExistPostGenData.IdJob))
                                 ' CorrFileID must parse as a Long. Otherwise this throws and is
                                 ' only logged as a warning.
@@ -363,7 +363,7 @@ Partial Public Class ImplCONSTITUTE
             End If
             strFinalFileBase64Zip = Nothing
             m_objExitsExistPostGen = Nothing
-            strWorkFormatTitle = Nothing
+            strExitPostGenPath = Nothing
         End Try
 
     End Sub

@@ -32,9 +32,9 @@ Partial Public Class ImplCONSTITUTE
         Dim strCorrFileID As String
         Dim strResult As String
         Dim strVimakefinalfile As String
-        Dim strSummaryAttachmentName As String = ""
-        Dim strFinalFileBase64Zip As String = ""
-        Dim strPostGenFileZip As String = Nothing
+        Dim strFinalFileName As String = ""
+        Dim strLinkFileName As String = ""
+        Dim strFinalFileBase64Zip As String = Nothing
 
         Dim strVimakefile As String
         Dim strVideditfilename As String
@@ -152,14 +152,14 @@ Partial Public Class ImplCONSTITUTE
                         ' An empty path means no file was produced. The payments are not updated
                         ' and no exit is queued, so the status set above stays.
                         If Not String.IsNullOrWhiteSpace(strIntermediateFile) Then
-                            Me.m_FinalFileGeneration(strIssuingBank, strVimakefile, strVimakefinalfile, strProformeName, strIntermediateFile, strSummaryAttachmentName, _
-                                                 strFinalFileBase64Zip, Me.GetValueProfilEx(Service_Name, Dsn_App, strProformeName, "Vicset", ""), IFmtRun)
-                            Me.m_UpdatePayment(p_objConn, strRandom, strVpName, strIssuingBank, strProformeName, strFinalFileBase64Zip, strSummaryAttachmentName, p_strIdJob, _
-                                               strPostGenFileZip, strCorrFileID)
+                            Me.m_FinalFileGeneration(strIssuingBank, strVimakefile, strVimakefinalfile, strProformeName, strIntermediateFile, strFinalFileName, _
+                                                 strLinkFileName, Me.GetValueProfilEx(Service_Name, Dsn_App, strProformeName, "Vicset", ""), IFmtRun)
+                            Me.m_UpdatePayment(p_objConn, strRandom, strVpName, strIssuingBank, strProformeName, strLinkFileName, strFinalFileName, p_strIdJob, _
+                                               strFinalFileBase64Zip, strCorrFileID)
 
                             ' Keeps the values returned for this file so its exit can run after
                             ' the loop.
-                            myFinalFilePostGeneration.Add(New ExistPostGenData(strIssuingBank, strAttachmentid, strProformeName, p_strIdJob, p_strPayMode, strPostGenFileZip, strCorrFileID))
+                            myFinalFilePostGeneration.Add(New ExistPostGenData(strIssuingBank, strAttachmentid, strProformeName, p_strIdJob, p_strPayMode, strFinalFileBase64Zip, strCorrFileID))
                         End If
 
                         'Delete temporary files
@@ -167,8 +167,8 @@ Partial Public Class ImplCONSTITUTE
                             ' Temporary files are removed after each group unless Debug is on.
                             ' Each one is checked for existence first.
                             If Not String.IsNullOrWhiteSpace(strIntermediateFile) AndAlso File.Exists(strIntermediateFile) Then File.Delete(strIntermediateFile)
-                            If Not String.IsNullOrWhiteSpace(strSummaryAttachmentName) AndAlso File.Exists(strSummaryAttachmentName) Then File.Delete(strSummaryAttachmentName)
-                            If Not String.IsNullOrWhiteSpace(strFinalFileBase64Zip) AndAlso File.Exists(strFinalFileBase64Zip) Then File.Delete(strFinalFileBase64Zip)
+                            If Not String.IsNullOrWhiteSpace(strFinalFileName) AndAlso File.Exists(strFinalFileName) Then File.Delete(strFinalFileName)
+                            If Not String.IsNullOrWhiteSpace(strLinkFileName) AndAlso File.Exists(strLinkFileName) Then File.Delete(strLinkFileName)
                         End If
 
                     Else
@@ -208,21 +208,21 @@ Partial Public Class ImplCONSTITUTE
                             ' Same rule as the single-file path, applied to each remittance
                             ' separately.
                             If Not String.IsNullOrWhiteSpace(strIntermediateFile) Then
-                                Me.m_FinalFileGeneration(strIssuingBank, strVimakefile, strVimakefinalfile, strProformeName, strIntermediateFile, strSummaryAttachmentName, _
-                                                     strFinalFileBase64Zip, Me.GetValueProfilEx(Service_Name, Dsn_App, strProformeName, "Vicset", ""), IFmtRun)
+                                Me.m_FinalFileGeneration(strIssuingBank, strVimakefile, strVimakefinalfile, strProformeName, strIntermediateFile, strFinalFileName, _
+                                                     strLinkFileName, Me.GetValueProfilEx(Service_Name, Dsn_App, strProformeName, "Vicset", ""), IFmtRun)
 
-                                Me.m_UpdatePayment(p_objConn, strTmpRandom, strVpName, strIssuingBank, strProformeName, strFinalFileBase64Zip, strSummaryAttachmentName, p_strIdJob, _
-                                                   strPostGenFileZip, strCorrFileID)
+                                Me.m_UpdatePayment(p_objConn, strTmpRandom, strVpName, strIssuingBank, strProformeName, strLinkFileName, strFinalFileName, p_strIdJob, _
+                                                   strFinalFileBase64Zip, strCorrFileID)
 
-                                myFinalFilePostGeneration.Add(New ExistPostGenData(strIssuingBank, strAttachmentid, strProformeName, p_strIdJob, p_strPayMode, strPostGenFileZip, strCorrFileID))
+                                myFinalFilePostGeneration.Add(New ExistPostGenData(strIssuingBank, strAttachmentid, strProformeName, p_strIdJob, p_strPayMode, strFinalFileBase64Zip, strCorrFileID))
                             End If
 
 
                             'Delete temporary files
                             If Not Debug Then
                                 If Not String.IsNullOrWhiteSpace(strIntermediateFile) AndAlso File.Exists(strIntermediateFile) Then File.Delete(strIntermediateFile)
-                                If Not String.IsNullOrWhiteSpace(strSummaryAttachmentName) AndAlso File.Exists(strSummaryAttachmentName) Then File.Delete(strSummaryAttachmentName)
-                                If Not String.IsNullOrWhiteSpace(strFinalFileBase64Zip) AndAlso File.Exists(strFinalFileBase64Zip) Then File.Delete(strFinalFileBase64Zip)
+                                If Not String.IsNullOrWhiteSpace(strFinalFileName) AndAlso File.Exists(strFinalFileName) Then File.Delete(strFinalFileName)
+                                If Not String.IsNullOrWhiteSpace(strLinkFileName) AndAlso File.Exists(strLinkFileName) Then File.Delete(strLinkFileName)
                             End If
 
                             objTmpRecordset.MoveNext()
@@ -368,7 +368,7 @@ Partial Public Class ImplCONSTITUTE
             If Not objCommand Is Nothing Then
                 objCommand = Nothing
             End If
-            strPostGenFileZip = Nothing
+            strFinalFileBase64Zip = Nothing
             myFinalFilePostGeneration = Nothing
             strResult = Nothing
 

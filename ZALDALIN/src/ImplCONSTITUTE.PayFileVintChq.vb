@@ -31,14 +31,14 @@ Partial Public Class ImplCONSTITUTE
         Dim strAttachmentname As String
         Dim strCorrFileID As String
         Dim strResult As String
-        Dim strVimakefinalfile As String
+        Dim strViformatwork As String
         Dim strFinalFileName As String = ""
         Dim strLinkFileName As String = ""
         Dim strFinalFileBase64Zip As String = Nothing
 
-        Dim strVimakefile As String
-        Dim strVideditfilename As String
-        Dim strVideditfileregime As String
+        Dim strViformatproject As String
+        Dim strViformatcode As String
+        Dim strViformatregime As String
         Dim strVisameexecutiondate As String
         Dim strVisamecurrency As String
         Dim iVidebittype As Integer
@@ -103,23 +103,23 @@ Partial Public Class ImplCONSTITUTE
 
                     ' Each required variable that is empty or whitespace goes to RaiseComException
                     ' with the profile name.
-                    strVimakefinalfile = Me.GetValueProfilEx(Service_Name, Dsn_App, strProformeName, "Viformatwork", "")
-                    If String.IsNullOrWhiteSpace(strVimakefinalfile) Then
+                    strViformatwork = Me.GetValueProfilEx(Service_Name, Dsn_App, strProformeName, "Viformatwork", "")
+                    If String.IsNullOrWhiteSpace(strViformatwork) Then
                         RaiseComException("Variable 'Viformatwork' of profile '" + strProformeName + "' is invalid; Cannot generate the payments pending.")
                     End If
 
-                    strVimakefile = Me.GetValueProfilEx(Service_Name, Dsn_App, strProformeName, "Viformatproject", "")
-                    If String.IsNullOrWhiteSpace(strVimakefile) Then
+                    strViformatproject = Me.GetValueProfilEx(Service_Name, Dsn_App, strProformeName, "Viformatproject", "")
+                    If String.IsNullOrWhiteSpace(strViformatproject) Then
                         RaiseComException("Variable 'Viformatproject' of profile '" + strProformeName + "' is invalid; Cannot generate the payments pending.")
                     End If
 
-                    strVideditfilename = Me.GetValueProfilEx(Service_Name, Dsn_App, strProformeName, "Viformatcode", "")
-                    If String.IsNullOrWhiteSpace(strVideditfilename) Then
+                    strViformatcode = Me.GetValueProfilEx(Service_Name, Dsn_App, strProformeName, "Viformatcode", "")
+                    If String.IsNullOrWhiteSpace(strViformatcode) Then
                         RaiseComException("Variable 'Viformatcode' of profile '" + strProformeName + "' is invalid; Cannot generate the payments pending.")
                     End If
 
-                    strVideditfileregime = Me.GetValueProfilEx(Service_Name, Dsn_App, strProformeName, "Viformatregime", "")
-                    If String.IsNullOrWhiteSpace(strVideditfileregime) Then
+                    strViformatregime = Me.GetValueProfilEx(Service_Name, Dsn_App, strProformeName, "Viformatregime", "")
+                    If String.IsNullOrWhiteSpace(strViformatregime) Then
                         RaiseComException("Variable 'Viformatregime' of profile '" + strProformeName + "' is invalid; Cannot generate the payments pending.")
                     End If
 
@@ -146,13 +146,13 @@ Partial Public Class ImplCONSTITUTE
 
                         Dim strIntermediateFile As String
                         strIntermediateFile = Me.m_IntermediateFileGeneration(strIssuingBank, strVpName, strAttachmentid, _
-                        strProfilId, strVideditfilename, strVideditfileregime, strVisameexecutiondate, strVisamecurrency, "", "DB_TO_PAYFILE_VINT", _
+                        strProfilId, strViformatcode, strViformatregime, strVisameexecutiondate, strVisamecurrency, "", "DB_TO_PAYFILE_VINT", _
                         iVidebittype, strRandom, strAttachmentname, IFmtRun, p_strPayMode)
 
                         ' An empty path means no file was produced. The payments are not updated
                         ' and no exit is queued, so the status set above stays.
                         If Not String.IsNullOrWhiteSpace(strIntermediateFile) Then
-                            Me.m_FinalFileGeneration(strIssuingBank, strVimakefile, strVimakefinalfile, strProformeName, strIntermediateFile, strFinalFileName, _
+                            Me.m_FinalFileGeneration(strIssuingBank, strViformatproject, strViformatwork, strProformeName, strIntermediateFile, strFinalFileName, _
                                                  strLinkFileName, Me.GetValueProfilEx(Service_Name, Dsn_App, strProformeName, "Vicset", ""), IFmtRun)
                             Me.m_UpdatePayment(p_objConn, strRandom, strVpName, strIssuingBank, strProformeName, strLinkFileName, strFinalFileName, p_strIdJob, _
                                                strFinalFileBase64Zip, strCorrFileID)
@@ -202,13 +202,13 @@ Partial Public Class ImplCONSTITUTE
 
                             Dim strIntermediateFile As String
                             strIntermediateFile = Me.m_IntermediateFileGeneration(strIssuingBank, strVpName, strAttachmentid, _
-                            strProfilId, strVideditfilename, strVideditfileregime, strVisameexecutiondate, strVisamecurrency, strTmpRemiseBatch, "DB_TO_PAYFILE_VINT", _
+                            strProfilId, strViformatcode, strViformatregime, strVisameexecutiondate, strVisamecurrency, strTmpRemiseBatch, "DB_TO_PAYFILE_VINT", _
                             iVidebittype, strTmpRandom, strAttachmentname, IFmtRun, p_strPayMode)
 
                             ' Same rule as the single-file path, applied to each remittance
                             ' separately.
                             If Not String.IsNullOrWhiteSpace(strIntermediateFile) Then
-                                Me.m_FinalFileGeneration(strIssuingBank, strVimakefile, strVimakefinalfile, strProformeName, strIntermediateFile, strFinalFileName, _
+                                Me.m_FinalFileGeneration(strIssuingBank, strViformatproject, strViformatwork, strProformeName, strIntermediateFile, strFinalFileName, _
                                                      strLinkFileName, Me.GetValueProfilEx(Service_Name, Dsn_App, strProformeName, "Vicset", ""), IFmtRun)
 
                                 Me.m_UpdatePayment(p_objConn, strTmpRandom, strVpName, strIssuingBank, strProformeName, strLinkFileName, strFinalFileName, p_strIdJob, _

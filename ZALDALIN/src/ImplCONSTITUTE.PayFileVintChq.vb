@@ -27,8 +27,8 @@ Partial Public Class ImplCONSTITUTE
         Dim strVpName As String
         Dim strIssuingBank As String
         Dim strIDBatch As String
-        Dim strAttachmentid As String
-        Dim strAttachmentname As String
+        Dim strParties As String
+        Dim strFilePrefix As String
         Dim strCorrFileID As String
         Dim strResult As String
         Dim strViformatwork As String
@@ -53,7 +53,7 @@ Partial Public Class ImplCONSTITUTE
             If objCommand.CommandTimeout <= 300 Then objCommand.CommandTimeout = 300
 
             objCommand.ActiveConnection = p_objConn
-            strAttachmentid = ""
+            strParties = ""
             strCorrFileID = ""
 
             strSQL = Me.m_GetSqlFirstRegroupment(3, p_strPayMode, p_blnCossBatch, p_strIdJob)
@@ -75,11 +75,11 @@ Partial Public Class ImplCONSTITUTE
                     strVpName = objRecordset.Fields("VPNAME").Value.ToString.Trim
 
                     If String.Compare(p_strPayMode, "PAYOR") = 0 Then
-                        strAttachmentid = objRecordset.Fields("PAYEUR").Value.ToString.Trim
+                        strParties = objRecordset.Fields("PAYEUR").Value.ToString.Trim
                     ElseIf String.Compare(p_strPayMode, "PAYEE") = 0 Then
-                        strAttachmentid = objRecordset.Fields("PAYE").Value.ToString.Trim
+                        strParties = objRecordset.Fields("PAYE").Value.ToString.Trim
                     ElseIf String.Compare(p_strPayMode, "APPLICANT") = 0 Then
-                        strAttachmentid = objRecordset.Fields("DONORDRE").Value.ToString.Trim
+                        strParties = objRecordset.Fields("DONORDRE").Value.ToString.Trim
                     End If
 
                     ' In batch mode the group has no IDBATCH and an empty string is passed on.
@@ -96,9 +96,9 @@ Partial Public Class ImplCONSTITUTE
                     ' With a job id the name is unique per profile. Without one it falls back to
                     ' bank and entity.
                     If Not String.IsNullOrWhiteSpace(p_strIdJob) Then
-                        strAttachmentname = "vint_" + p_strIdJob + "_" + strProfilId
+                        strFilePrefix = "vint_" + p_strIdJob + "_" + strProfilId
                     Else
-                        strAttachmentname = "vint_" + strIssuingBank + "_" + strVpName
+                        strFilePrefix = "vint_" + strIssuingBank + "_" + strVpName
                     End If
 
                     ' Each required variable that is empty or whitespace goes to RaiseComException
@@ -138,16 +138,16 @@ Partial Public Class ImplCONSTITUTE
                     End If
 
                     'Set the file as in progress
-                    Me.m_SetStatus(3, p_objConn, strVpName, strProfilId, strIssuingBank, strProformeName, strRandom, strIDBatch, p_strIdJob, strAttachmentid, p_strPayMode)
+                    Me.m_SetStatus(3, p_objConn, strVpName, strProfilId, strIssuingBank, strProformeName, strRandom, strIDBatch, p_strIdJob, strParties, p_strPayMode)
 
                     ' Only the exact, case-sensitive "YES" builds one file for the whole group.
                     ' Any other non-empty value builds one file per distinct IDREMISE.
                     If strVimakemultiremittancefile = "YES" Then
 
                         Dim strIntermediateFile As String
-                        strIntermediateFile = Me.m_IntermediateFileGeneration(strIssuingBank, strVpName, strAttachmentid, _
+                        strIntermediateFile = Me.m_IntermediateFileGeneration(strIssuingBank, strVpName, strParties, _
                         strProfilId, strViformatcode, strViformatregime, strVisameexecutiondate, strVisamecurrency, "", "DB_TO_PAYFILE_VINT", _
-                        iVidebittype, strRandom, strAttachmentname, IFmtRun, p_strPayMode)
+                        iVidebittype, strRandom, strFilePrefix, IFmtRun, p_strPayMode)
 
                         ' An empty path means no file was produced. The payments are not updated
                         ' and no exit is queued, so the status set above stays.
@@ -159,7 +159,7 @@ Partial Public Class ImplCONSTITUTE
 
                             ' Keeps the values returned for this file so its exit can run after
                             ' the loop.
-                            myFinalFilePostGeneration.Add(New ExistPostGenData(strIssuingBank, strAttachmentid, strProformeName, p_strIdJob, p_strPayMode, strFinalFileBase64Zip, strCorrFileID))
+                            myFinalFilePostGeneration.Add(New ExistPostGenData(strIssuingBank, strParties, strProformeName, p_strIdJob, p_strPayMode, strFinalFileBase64Zip, strCorrFileID))
                         End If
 
                         'Delete temporary files
@@ -174,7 +174,7 @@ Partial Public Class ImplCONSTITUTE
                     Else
 
                         Dim strTmpRandom As String = ""
-                        Dim strTmpRemiseBatch As String = ""
+                        Dim strIdRemise As String = ""
 
                         ' This runs after m_SetStatus, so it only finds rows already tagged with
                         ' strRandom. strProfilId and strRandom are joined into the text, while
@@ -195,15 +195,15 @@ Partial Public Class ImplCONSTITUTE
                             ' Each remittance gets its own tag, so m_SetStatusById and the
                             ' generation below work on that remittance's rows only.
                             strTmpRandom = objRandom.Next(objRandom.GetHashCode() And Integer.MaxValue).ToString
-                            strTmpRemiseBatch = objTmpRecordset.Fields("IDREMISE").Value.ToString
+                            strIdRemise = objTmpRecordset.Fields("IDREMISE").Value.ToString
 
                             'Set the file as in progress
-                            Me.m_SetStatusById(p_objConn, strVpName, strTmpRemiseBatch, strIssuingBank, strTmpRandom, strProformeName)
+                            Me.m_SetStatusById(p_objConn, strVpName, strIdRemise, strIssuingBank, strTmpRandom, strProformeName)
 
                             Dim strIntermediateFile As String
-                            strIntermediateFile = Me.m_IntermediateFileGeneration(strIssuingBank, strVpName, strAttachmentid, _
-                            strProfilId, strViformatcode, strViformatregime, strVisameexecutiondate, strVisamecurrency, strTmpRemiseBatch, "DB_TO_PAYFILE_VINT", _
-                            iVidebittype, strTmpRandom, strAttachmentname, IFmtRun, p_strPayMode)
+                            strIntermediateFile = Me.m_IntermediateFileGeneration(strIssuingBank, strVpName, strParties, _
+                            strProfilId, strViformatcode, strViformatregime, strVisameexecutiondate, strVisamecurrency, strIdRemise, "DB_TO_PAYFILE_VINT", _
+                            iVidebittype, strTmpRandom, strFilePrefix, IFmtRun, p_strPayMode)
 
                             ' Same rule as the single-file path, applied to each remittance
                             ' separately.
@@ -214,7 +214,7 @@ Partial Public Class ImplCONSTITUTE
                                 Me.m_UpdatePayment(p_objConn, strTmpRandom, strVpName, strIssuingBank, strProformeName, strLinkFileName, strFinalFileName, p_strIdJob, _
                                                    strFinalFileBase64Zip, strCorrFileID)
 
-                                myFinalFilePostGeneration.Add(New ExistPostGenData(strIssuingBank, strAttachmentid, strProformeName, p_strIdJob, p_strPayMode, strFinalFileBase64Zip, strCorrFileID))
+                                myFinalFilePostGeneration.Add(New ExistPostGenData(strIssuingBank, strParties, strProformeName, p_strIdJob, p_strPayMode, strFinalFileBase64Zip, strCorrFileID))
                             End If
 
 

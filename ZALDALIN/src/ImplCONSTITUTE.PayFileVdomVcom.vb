@@ -21,7 +21,7 @@ Partial Public Class ImplCONSTITUTE
         Dim strProfilName As String
         Dim strVpName As String
         Dim strBankEmet As String
-        Dim strDebitAgencyI As String
+        Dim strParties As String
         Dim strIdBatch As String
         Dim strCorrFileId As String
         Dim strIntermediateFileName As String
@@ -31,7 +31,7 @@ Partial Public Class ImplCONSTITUTE
         Dim strWorkFormatRegime As String
         Dim strWorkFormatCode As String
         Dim nDebitType As Integer
-        Dim strInitFileName As String
+        Dim strFilePrefix As String
         Dim strFinalFileName As String = ""
         Dim strLinkFileName As String = ""
         Dim strFinalFileBase64Zip As String = Nothing
@@ -51,7 +51,7 @@ Partial Public Class ImplCONSTITUTE
             m_ObjSavedCmd.ActiveConnection = p_objConn
 
             'Set remittance debit account to empty string.
-            strDebitAgencyI = ""
+            strParties = ""
 
             'not define initially.
             strCorrFileId = ""
@@ -75,11 +75,11 @@ Partial Public Class ImplCONSTITUTE
                     ' pay mode keeps the value from the previous group, or the empty string on the
                     ' first group.
                     If (String.Compare(p_strPayMode, "PAYOR") = 0) Then
-                        strDebitAgencyI = m_ObjRs.Fields("PAYEUR").Value.ToString().Trim()
+                        strParties = m_ObjRs.Fields("PAYEUR").Value.ToString().Trim()
                     ElseIf (String.Compare(p_strPayMode, "PAYEE") = 0) Then
-                        strDebitAgencyI = m_ObjRs.Fields("PAYE").Value.ToString().Trim()
+                        strParties = m_ObjRs.Fields("PAYE").Value.ToString().Trim()
                     ElseIf (String.Compare(p_strPayMode, "APPLICANT") = 0) Then
-                        strDebitAgencyI = m_ObjRs.Fields("DONORDRE").Value.ToString().Trim()
+                        strParties = m_ObjRs.Fields("DONORDRE").Value.ToString().Trim()
                     End If
                     ' In cross-batch mode the batch id is left blank, so groups are not split by
                     ' batch.
@@ -96,9 +96,9 @@ Partial Public Class ImplCONSTITUTE
                     ' Example: job "J1" and profile 7 give "vdom_J1_7". Without a job id the bank
                     ' and entity names are used instead.
                     If Not String.IsNullOrWhiteSpace(p_strIdJob) Then
-                        strInitFileName = "vdom_" + p_strIdJob + "_" + strProfilId
+                        strFilePrefix = "vdom_" + p_strIdJob + "_" + strProfilId
                     Else
-                        strInitFileName = "vdom_" + strBankEmet + "_" + strVpName
+                        strFilePrefix = "vdom_" + strBankEmet + "_" + strVpName
                     End If
 
                     ' Each required profile variable must be non-blank. A blank one aborts the
@@ -129,18 +129,18 @@ Partial Public Class ImplCONSTITUTE
                     End If
 
                     'process status.
-                    m_SetStatus(2, p_objConn, strVpName, strProfilId, strBankEmet, strProfilName, m_strRnd, strIdBatch, p_strIdJob, strDebitAgencyI, p_strPayMode)
+                    m_SetStatus(2, p_objConn, strVpName, strProfilId, strBankEmet, strProfilName, m_strRnd, strIdBatch, p_strIdJob, strParties, p_strPayMode)
                     ' Only the exact, case-sensitive "YES" builds one file for the whole group.
                     ' Any other non-blank value builds one file per remittance below.
                     If sVdmakemultiremittancefile = "YES" Then
-                        strIntermediateFileName = m_IntermediateFileGeneration(strBankEmet, strVpName, strDebitAgencyI, strProfilId, strWorkFormatCode, strWorkFormatRegime, "", "", "", "DB_TO_PAYFILE_VDOM", nDebitType, m_strRnd, strInitFileName, IFmtRun, p_strPayMode)
+                        strIntermediateFileName = m_IntermediateFileGeneration(strBankEmet, strVpName, strParties, strProfilId, strWorkFormatCode, strWorkFormatRegime, "", "", "", "DB_TO_PAYFILE_VDOM", nDebitType, m_strRnd, strFilePrefix, IFmtRun, p_strPayMode)
                         ' A blank intermediate name means nothing was produced. The final file,
                         ' payment update and exit are then all skipped for this group.
                         If Not String.IsNullOrWhiteSpace(strIntermediateFileName) Then
                             m_FinalFileGeneration(strBankEmet, strWorkFormatProject, strWorkFormat, strProfilName, strIntermediateFileName, strFinalFileName, strLinkFileName, GetValueProfilEx(Service_Name, Dsn_App, strProfilName, "Vdcset", ""), IFmtRun)
                             m_UpdatePayment(p_objConn, m_strRnd, strVpName, strBankEmet, strProfilName, strLinkFileName, strFinalFileName, p_strIdJob, strFinalFileBase64Zip, strCorrFileId)
                             ' Run exit post generation.
-                            m_objExitsExistPostGen.Add(New ExistPostGenData(strBankEmet, strDebitAgencyI, strProfilName, p_strIdJob, p_strPayMode, strFinalFileBase64Zip, strCorrFileId))
+                            m_objExitsExistPostGen.Add(New ExistPostGenData(strBankEmet, strParties, strProfilName, p_strIdJob, p_strPayMode, strFinalFileBase64Zip, strCorrFileId))
                         End If
                         ' Temporary files are kept in Debug for inspection. The zip is not deleted
                         ' here, because the queued exit still needs it.
@@ -180,12 +180,12 @@ Partial Public Class ImplCONSTITUTE
                             m_SetStatusById(p_objConn, strVpName, strIdRemiseById, strBankEmet, strRndById, strProfilName)
                             ' The remittance id goes in the argument that stays blank in the
                             ' one-file-per-group path.
-                            strIntermediateFileName = m_IntermediateFileGeneration(strBankEmet, strVpName, strDebitAgencyI, strProfilId, strWorkFormatCode, strWorkFormatRegime, "", "", strIdRemiseById, "DB_TO_PAYFILE_VDOM", nDebitType, strRndById, strInitFileName, IFmtRun, p_strPayMode)
+                            strIntermediateFileName = m_IntermediateFileGeneration(strBankEmet, strVpName, strParties, strProfilId, strWorkFormatCode, strWorkFormatRegime, "", "", strIdRemiseById, "DB_TO_PAYFILE_VDOM", nDebitType, strRndById, strFilePrefix, IFmtRun, p_strPayMode)
                             If Not String.IsNullOrWhiteSpace(strIntermediateFileName) Then
                                 m_FinalFileGeneration(strBankEmet, strWorkFormatProject, strWorkFormat, strProfilName, strIntermediateFileName, strFinalFileName, strLinkFileName, GetValueProfilEx(Service_Name, Dsn_App, strProfilName, "Vdcset", ""), IFmtRun)
                                 m_UpdatePayment(p_objConn, strRndById, strVpName, strBankEmet, strProfilName, strLinkFileName, strFinalFileName, p_strIdJob, strFinalFileBase64Zip, strCorrFileId)
                                 ' Run exit post generation.
-                                m_objExitsExistPostGen.Add(New ExistPostGenData(strBankEmet, strDebitAgencyI, strProfilName, p_strIdJob, p_strPayMode, strFinalFileBase64Zip, strCorrFileId))
+                                m_objExitsExistPostGen.Add(New ExistPostGenData(strBankEmet, strParties, strProfilName, p_strIdJob, p_strPayMode, strFinalFileBase64Zip, strCorrFileId))
                             End If
                             If Not Debug Then
                                 If Not String.IsNullOrWhiteSpace(strIntermediateFileName) Then

@@ -1679,7 +1679,7 @@ Public Class ImplCHANGE
         Dim valueSplit() As String
         Dim l_lngCnt As Integer = 0
         Dim l_oRsTmp As ADODB.Recordset = Nothing
-        Dim l_lngNbVir As Object = Nothing
+        Dim l_objNbVir As Object = Nothing
 
         ImplMdfValTrn = False
         Try
@@ -1764,10 +1764,10 @@ Public Class ImplCHANGE
             l_strSQL.Append(p_lngIdVir.ToString)
             l_strSQL.Append(l_strWhere.ToString)
             l_oCmd.CommandText = l_strSQL.ToString
-            l_oCmd.Execute(l_lngNbVir, , ExecuteOptionEnum.adExecuteNoRecords)
+            l_oCmd.Execute(l_objNbVir, , ExecuteOptionEnum.adExecuteNoRecords)
             l_strSQL.Remove(0, l_strSQL.Length)
 
-            If CLng(l_lngNbVir) > 0 Then
+            If CLng(l_objNbVir) > 0 Then
                 l_strSQL.Append("select OP_DATE,STATUS,ACCT_FROM,AMOUNT,CURRENCY_AMOUNT FROM VIR ")
                 l_strSQL.Append(" WHERE VPNAME = '")
                 l_strSQL.Append(Entity_Name)

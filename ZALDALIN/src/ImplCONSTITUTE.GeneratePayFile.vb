@@ -29,10 +29,10 @@ Partial Public Class ImplCONSTITUTE
         Dim objRandom As Random = New Random()
         Dim strRandom As String = ""
 
-        Dim strIdProfil, strProfName, strVPName, strBanqueEmet, strPayeur, strTabRecipientIdGenerated, strIdBatch, strPayFileGenerated, objCorrFileId, tmpDir, strPrformatCode, strPrformatRegime, strPrformatWork, strProjPrformat As String
+        Dim strIdProfil, strProfName, strVPName, strBanqueEmet, strPayeur, strIntermediateFileGenerated, strIdBatch, strPayFileGenerated, strCorrFileID, strExitPostGenPath, strPrformatCode, strPrformatRegime, strPrformatWork, strProjPrformat As String
         Dim strFinalFileGenerated As String = ""
-        Dim strTabRecipientIdGeneratedBase64Encoded As String = ""
-        Dim strCorrFileID As String = Nothing
+        Dim strLinkFileGenerated As String = ""
+        Dim strFinalFileBase64Zip As String = Nothing
 
         Dim lstPostGen As New List(Of ExistPostGenData)
         Dim objPostGen As ExistPostGenData = Nothing
@@ -45,7 +45,7 @@ Partial Public Class ImplCONSTITUTE
             End If
             objCmd.ActiveConnection = p_objConn
             strPayeur = ""
-            objCorrFileId = ""
+            strCorrFileID = ""
             strSQL = m_GetSqlFirstRegroupment(6, p_strPayMode, p_blnCossBatch, p_strIdJob)
             objCmd.CommandText = strSQL
             objRs = objCmd.Execute()
@@ -120,25 +120,25 @@ Partial Public Class ImplCONSTITUTE
                     If (strPrMakeMultiRemittanceFile = "YES") Then
                         ' A blank result means nothing was generated for this group. No final file
                         ' is built, no payment is updated and no exit is queued.
-                        strTabRecipientIdGenerated = m_IntermediateFileGeneration(strBanqueEmet, strVPName, strPayeur, strIdProfil, strPrformatCode, strPrformatRegime, "", "", "", "DB_TO_PAYFILE_PREL", 0, strRandom, strPayFileGenerated, IFmtRun, p_strPayMode)
-                        If (Not String.IsNullOrWhiteSpace(strTabRecipientIdGenerated)) Then
-                            m_FinalFileGeneration(strBanqueEmet, strProjPrformat, strPrformatWork, strProfName, strTabRecipientIdGenerated, strFinalFileGenerated, strTabRecipientIdGeneratedBase64Encoded, MyBase.GetValueProfilEx(Service_Name, Dsn_App, strProfName, "Prcset", ""), IFmtRun)
-                            m_UpdatePayment(p_objConn, strRandom, strVPName, strBanqueEmet, strProfName, strTabRecipientIdGeneratedBase64Encoded, strFinalFileGenerated, p_strIdJob, strCorrFileID, objCorrFileId)
+                        strIntermediateFileGenerated = m_IntermediateFileGeneration(strBanqueEmet, strVPName, strPayeur, strIdProfil, strPrformatCode, strPrformatRegime, "", "", "", "DB_TO_PAYFILE_PREL", 0, strRandom, strPayFileGenerated, IFmtRun, p_strPayMode)
+                        If (Not String.IsNullOrWhiteSpace(strIntermediateFileGenerated)) Then
+                            m_FinalFileGeneration(strBanqueEmet, strProjPrformat, strPrformatWork, strProfName, strIntermediateFileGenerated, strFinalFileGenerated, strLinkFileGenerated, MyBase.GetValueProfilEx(Service_Name, Dsn_App, strProfName, "Prcset", ""), IFmtRun)
+                            m_UpdatePayment(p_objConn, strRandom, strVPName, strBanqueEmet, strProfName, strLinkFileGenerated, strFinalFileGenerated, p_strIdJob, strFinalFileBase64Zip, strCorrFileID)
 
                             ' Ajout d'un objet ExistPostGenData aux données à traiter
-                            lstPostGen.Add(New ExistPostGenData(strBanqueEmet, strPayeur, strProfName, p_strIdJob, p_strPayMode, strCorrFileID, objCorrFileId))
+                            lstPostGen.Add(New ExistPostGenData(strBanqueEmet, strPayeur, strProfName, p_strIdJob, p_strPayMode, strFinalFileBase64Zip, strCorrFileID))
                         End If
                         ' In debug mode the work files are kept on disk for inspection. Otherwise
                         ' they are removed after each group.
                         If Not Debug Then
-                            If (Not String.IsNullOrWhiteSpace(strTabRecipientIdGenerated)) AndAlso (File.Exists(strTabRecipientIdGenerated)) Then
-                                File.Delete(strTabRecipientIdGenerated)
+                            If (Not String.IsNullOrWhiteSpace(strIntermediateFileGenerated)) AndAlso (File.Exists(strIntermediateFileGenerated)) Then
+                                File.Delete(strIntermediateFileGenerated)
                             End If
                             If (Not String.IsNullOrWhiteSpace(strFinalFileGenerated)) AndAlso (File.Exists(strFinalFileGenerated)) Then
                                 File.Delete(strFinalFileGenerated)
                             End If
-                            If (Not String.IsNullOrWhiteSpace(strTabRecipientIdGeneratedBase64Encoded)) AndAlso (File.Exists(strTabRecipientIdGeneratedBase64Encoded)) Then
-                                File.Delete(strTabRecipientIdGeneratedBase64Encoded)
+                            If (Not String.IsNullOrWhiteSpace(strLinkFileGenerated)) AndAlso (File.Exists(strLinkFileGenerated)) Then
+                                File.Delete(strLinkFileGenerated)
                             End If
                         End If
                     Else
@@ -166,23 +166,23 @@ Partial Public Class ImplCONSTITUTE
                             strLocalRandom = rnd.ToString
                             strIdRemise = objRsLC.Fields("IDREMISE").Value.ToString()
                             m_SetStatusById(p_objConn, strVPName, strIdRemise, strBanqueEmet, strLocalRandom, strProfName)
-                            strTabRecipientIdGenerated = m_IntermediateFileGeneration(strBanqueEmet, strVPName, strPayeur, strIdProfil, strPrformatCode, strPrformatRegime, "", "", strIdRemise, "DB_TO_PAYFILE_PREL", 0, strLocalRandom, strPayFileGenerated, IFmtRun, p_strPayMode)
-                            If (Not String.IsNullOrWhiteSpace(strTabRecipientIdGenerated)) Then
-                                m_FinalFileGeneration(strBanqueEmet, strProjPrformat, strPrformatWork, strProfName, strTabRecipientIdGenerated, strFinalFileGenerated, strTabRecipientIdGeneratedBase64Encoded, MyBase.GetValueProfilEx(Service_Name, Dsn_App, strProfName, "Prcset", ""), IFmtRun)
-                                m_UpdatePayment(p_objConn, strLocalRandom, strVPName, strBanqueEmet, strProfName, strTabRecipientIdGeneratedBase64Encoded, strFinalFileGenerated, p_strIdJob, strCorrFileID, objCorrFileId)
+                            strIntermediateFileGenerated = m_IntermediateFileGeneration(strBanqueEmet, strVPName, strPayeur, strIdProfil, strPrformatCode, strPrformatRegime, "", "", strIdRemise, "DB_TO_PAYFILE_PREL", 0, strLocalRandom, strPayFileGenerated, IFmtRun, p_strPayMode)
+                            If (Not String.IsNullOrWhiteSpace(strIntermediateFileGenerated)) Then
+                                m_FinalFileGeneration(strBanqueEmet, strProjPrformat, strPrformatWork, strProfName, strIntermediateFileGenerated, strFinalFileGenerated, strLinkFileGenerated, MyBase.GetValueProfilEx(Service_Name, Dsn_App, strProfName, "Prcset", ""), IFmtRun)
+                                m_UpdatePayment(p_objConn, strLocalRandom, strVPName, strBanqueEmet, strProfName, strLinkFileGenerated, strFinalFileGenerated, p_strIdJob, strFinalFileBase64Zip, strCorrFileID)
 
                                 ' Ajout d'un objet ExistPostGenData aux données à traiter
-                                lstPostGen.Add(New ExistPostGenData(strBanqueEmet, strPayeur, strProfName, p_strIdJob, p_strPayMode, strCorrFileID, objCorrFileId))
+                                lstPostGen.Add(New ExistPostGenData(strBanqueEmet, strPayeur, strProfName, p_strIdJob, p_strPayMode, strFinalFileBase64Zip, strCorrFileID))
                             End If
                             If Not Debug Then
-                                If (Not String.IsNullOrWhiteSpace(strTabRecipientIdGenerated)) AndAlso (File.Exists(strTabRecipientIdGenerated)) Then
-                                    File.Delete(strTabRecipientIdGenerated)
+                                If (Not String.IsNullOrWhiteSpace(strIntermediateFileGenerated)) AndAlso (File.Exists(strIntermediateFileGenerated)) Then
+                                    File.Delete(strIntermediateFileGenerated)
                                 End If
                                 If (Not String.IsNullOrWhiteSpace(strFinalFileGenerated)) AndAlso (File.Exists(strFinalFileGenerated)) Then
                                     File.Delete(strFinalFileGenerated)
                                 End If
-                                If (Not String.IsNullOrWhiteSpace(strTabRecipientIdGeneratedBase64Encoded)) AndAlso (File.Exists(strTabRecipientIdGeneratedBase64Encoded)) Then
-                                    File.Delete(strTabRecipientIdGeneratedBase64Encoded)
+                                If (Not String.IsNullOrWhiteSpace(strLinkFileGenerated)) AndAlso (File.Exists(strLinkFileGenerated)) Then
+                                    File.Delete(strLinkFileGenerated)
                                 End If
                             End If
                             objRsLC.MoveNext()
@@ -201,14 +201,14 @@ Partial Public Class ImplCONSTITUTE
                 ' Maintenant on pousse (séquentiellement) si ils existent les postgénération pour chaque enregistrement de la liste
                 For Each objPostGen In lstPostGen
                     Try
-                        tmpDir = m_RunExitsPostGeneration(objPostGen.BankEmet, objPostGen.Parties, objPostGen.ProfilName, objPostGen.IdJob, objPostGen.PayMode, objPostGen.FinalFileBase64Zip, objPostGen.CorrFileID)
+                        strExitPostGenPath = m_RunExitsPostGeneration(objPostGen.BankEmet, objPostGen.Parties, objPostGen.ProfilName, objPostGen.IdJob, objPostGen.PayMode, objPostGen.FinalFileBase64Zip, objPostGen.CorrFileID)
                         ' The exit returns "NO_EXITPOSTGEN_EXIST" when the profile has no
                         ' post-generation exit; the file row is then left as it is. Any other
                         ' value is stored as the external reference with status 50008.
-                        If String.Compare(tmpDir, "NO_EXITPOSTGEN_EXIST") <> 0 Then
+                        If String.Compare(strExitPostGenPath, "NO_EXITPOSTGEN_EXIST") <> 0 Then
                             Try
                                 objCmd.CommandText = "UPDATE DTSPAYGENFILE SET FILESTATUS = 50008, FILEREFEXT = ? WHERE IDJOB = ? AND IDFIC = ?"
-                                objCmd.Parameters.Append(objCmd.CreateParameter("FILEREFEXT", DataTypeEnum.adVarWChar, ParameterDirectionEnum.adParamInput, 256, tmpDir))
+                                objCmd.Parameters.Append(objCmd.CreateParameter("FILEREFEXT", DataTypeEnum.adVarWChar, ParameterDirectionEnum.adParamInput, 256, strExitPostGenPath))
                                 objCmd.Parameters.Append(objCmd.CreateParameter("IDJOB", DataTypeEnum.adChar, ParameterDirectionEnum.adParamInput, 50, objPostGen.IdJob))
                                 ' Long.Parse throws if CorrFileID is not numeric. The inner catch
                                 ' then clears the parameters and logs it.
@@ -264,7 +264,7 @@ Partial Public Class ImplCONSTITUTE
                 objRs = Nothing
 
                 Try
-                    Dim maxId As String = "0"
+                    Dim strIdFicMin As String = "0"
 
                     ' A job with nothing to send still gets a DTSPAYGENFILE row, keyed one below
                     ' the smallest non-positive IDFIC so it never collides with real file ids. If
@@ -273,11 +273,11 @@ Partial Public Class ImplCONSTITUTE
                     objCmd.CommandText = "SELECT MIN(IDFIC) AS IDFICMIN FROM DTSPAYGENFILE WHERE IDFIC <= 0"
                     objRs = objCmd.Execute
                     If (Not objRs.EOF) AndAlso (objRs.Fields("IDFICMIN").Value IsNot DBNull.Value) Then
-                        maxId = (CLng(objRs.Fields("IDFICMIN").Value) - 1).ToString()
+                        strIdFicMin = (CLng(objRs.Fields("IDFICMIN").Value) - 1).ToString()
                     End If
                     objRs.Close()
                     objRs = Nothing
-                    objCmd.CommandText = "INSERT INTO DTSPAYGENFILE (RECDATE,FILEDATA,FILESTATUS,FILEERROR,IDJOB,IDFIC) VALUES ({fn now()},?,50009,?,?," + maxId + ")"
+                    objCmd.CommandText = "INSERT INTO DTSPAYGENFILE (RECDATE,FILEDATA,FILESTATUS,FILEERROR,IDJOB,IDFIC) VALUES ({fn now()},?,50009,?,?," + strIdFicMin + ")"
                     objCmd.Parameters.Append(objCmd.CreateParameter("FILEDATA", DataTypeEnum.adLongVarBinary, ParameterDirectionEnum.adParamInput, Integer.MaxValue, "NO DATA"))
                     objCmd.Parameters.Append(objCmd.CreateParameter("FILEERROR", DataTypeEnum.adLongVarChar, ParameterDirectionEnum.adParamInput, Integer.MaxValue, "No direct debit pending process found in the database."))
                     objCmd.Parameters.Append(objCmd.CreateParameter("IDJOB", DataTypeEnum.adChar, ParameterDirectionEnum.adParamInput, 50, p_strIdJob))
@@ -308,9 +308,9 @@ Partial Public Class ImplCONSTITUTE
             If (objCmd IsNot Nothing) Then
                 objCmd = Nothing
             End If
-            strCorrFileID = Nothing
+            strFinalFileBase64Zip = Nothing
             lstPostGen = Nothing
-            tmpDir = Nothing
+            strExitPostGenPath = Nothing
         End Try
     End Sub
 

@@ -27,18 +27,18 @@ Partial Public Class ImplCONSTITUTE
         Dim strVpName As String
         Dim strIssuingBank As String
         Dim strIDBatch As String
-        Dim strAttachmentid As String
-        Dim strAttachmentname As String
+        Dim strParties As String
+        Dim strFilePrefix As String
         Dim strCorrFileID As String
         Dim strResult As String
-        Dim strVimakefinalfile As String
-        Dim strSummaryAttachmentName As String = ""
-        Dim strFinalFileBase64Zip As String = ""
-        Dim strPostGenFileZip As String = Nothing
+        Dim strViformatwork As String
+        Dim strFinalFileName As String = ""
+        Dim strLinkFileName As String = ""
+        Dim strFinalFileBase64Zip As String = Nothing
 
-        Dim strVimakefile As String
-        Dim strVideditfilename As String
-        Dim strVideditfileregime As String
+        Dim strViformatproject As String
+        Dim strViformatcode As String
+        Dim strViformatregime As String
         Dim strVisameexecutiondate As String
         Dim strVisamecurrency As String
         Dim iVidebittype As Integer
@@ -53,7 +53,7 @@ Partial Public Class ImplCONSTITUTE
             If objCommand.CommandTimeout <= 300 Then objCommand.CommandTimeout = 300
 
             objCommand.ActiveConnection = p_objConn
-            strAttachmentid = ""
+            strParties = ""
             strCorrFileID = ""
 
             strSQL = Me.m_GetSqlFirstRegroupment(3, p_strPayMode, p_blnCossBatch, p_strIdJob)
@@ -75,11 +75,11 @@ Partial Public Class ImplCONSTITUTE
                     strVpName = objRecordset.Fields("VPNAME").Value.ToString.Trim
 
                     If String.Compare(p_strPayMode, "PAYOR") = 0 Then
-                        strAttachmentid = objRecordset.Fields("PAYEUR").Value.ToString.Trim
+                        strParties = objRecordset.Fields("PAYEUR").Value.ToString.Trim
                     ElseIf String.Compare(p_strPayMode, "PAYEE") = 0 Then
-                        strAttachmentid = objRecordset.Fields("PAYE").Value.ToString.Trim
+                        strParties = objRecordset.Fields("PAYE").Value.ToString.Trim
                     ElseIf String.Compare(p_strPayMode, "APPLICANT") = 0 Then
-                        strAttachmentid = objRecordset.Fields("DONORDRE").Value.ToString.Trim
+                        strParties = objRecordset.Fields("DONORDRE").Value.ToString.Trim
                     End If
 
                     ' In batch mode the group has no IDBATCH and an empty string is passed on.
@@ -96,30 +96,30 @@ Partial Public Class ImplCONSTITUTE
                     ' With a job id the name is unique per profile. Without one it falls back to
                     ' bank and entity.
                     If Not String.IsNullOrWhiteSpace(p_strIdJob) Then
-                        strAttachmentname = "vint_" + p_strIdJob + "_" + strProfilId
+                        strFilePrefix = "vint_" + p_strIdJob + "_" + strProfilId
                     Else
-                        strAttachmentname = "vint_" + strIssuingBank + "_" + strVpName
+                        strFilePrefix = "vint_" + strIssuingBank + "_" + strVpName
                     End If
 
                     ' Each required variable that is empty or whitespace goes to RaiseComException
                     ' with the profile name.
-                    strVimakefinalfile = Me.GetValueProfilEx(Service_Name, Dsn_App, strProformeName, "Viformatwork", "")
-                    If String.IsNullOrWhiteSpace(strVimakefinalfile) Then
+                    strViformatwork = Me.GetValueProfilEx(Service_Name, Dsn_App, strProformeName, "Viformatwork", "")
+                    If String.IsNullOrWhiteSpace(strViformatwork) Then
                         RaiseComException("Variable 'Viformatwork' of profile '" + strProformeName + "' is invalid; Cannot generate the payments pending.")
                     End If
 
-                    strVimakefile = Me.GetValueProfilEx(Service_Name, Dsn_App, strProformeName, "Viformatproject", "")
-                    If String.IsNullOrWhiteSpace(strVimakefile) Then
+                    strViformatproject = Me.GetValueProfilEx(Service_Name, Dsn_App, strProformeName, "Viformatproject", "")
+                    If String.IsNullOrWhiteSpace(strViformatproject) Then
                         RaiseComException("Variable 'Viformatproject' of profile '" + strProformeName + "' is invalid; Cannot generate the payments pending.")
                     End If
 
-                    strVideditfilename = Me.GetValueProfilEx(Service_Name, Dsn_App, strProformeName, "Viformatcode", "")
-                    If String.IsNullOrWhiteSpace(strVideditfilename) Then
+                    strViformatcode = Me.GetValueProfilEx(Service_Name, Dsn_App, strProformeName, "Viformatcode", "")
+                    If String.IsNullOrWhiteSpace(strViformatcode) Then
                         RaiseComException("Variable 'Viformatcode' of profile '" + strProformeName + "' is invalid; Cannot generate the payments pending.")
                     End If
 
-                    strVideditfileregime = Me.GetValueProfilEx(Service_Name, Dsn_App, strProformeName, "Viformatregime", "")
-                    If String.IsNullOrWhiteSpace(strVideditfileregime) Then
+                    strViformatregime = Me.GetValueProfilEx(Service_Name, Dsn_App, strProformeName, "Viformatregime", "")
+                    If String.IsNullOrWhiteSpace(strViformatregime) Then
                         RaiseComException("Variable 'Viformatregime' of profile '" + strProformeName + "' is invalid; Cannot generate the payments pending.")
                     End If
 
@@ -138,28 +138,28 @@ Partial Public Class ImplCONSTITUTE
                     End If
 
                     'Set the file as in progress
-                    Me.m_SetStatus(3, p_objConn, strVpName, strProfilId, strIssuingBank, strProformeName, strRandom, strIDBatch, p_strIdJob, strAttachmentid, p_strPayMode)
+                    Me.m_SetStatus(3, p_objConn, strVpName, strProfilId, strIssuingBank, strProformeName, strRandom, strIDBatch, p_strIdJob, strParties, p_strPayMode)
 
                     ' Only the exact, case-sensitive "YES" builds one file for the whole group.
                     ' Any other non-empty value builds one file per distinct IDREMISE.
                     If strVimakemultiremittancefile = "YES" Then
 
                         Dim strIntermediateFile As String
-                        strIntermediateFile = Me.m_IntermediateFileGeneration(strIssuingBank, strVpName, strAttachmentid, _
-                        strProfilId, strVideditfilename, strVideditfileregime, strVisameexecutiondate, strVisamecurrency, "", "DB_TO_PAYFILE_VINT", _
-                        iVidebittype, strRandom, strAttachmentname, IFmtRun, p_strPayMode)
+                        strIntermediateFile = Me.m_IntermediateFileGeneration(strIssuingBank, strVpName, strParties, _
+                        strProfilId, strViformatcode, strViformatregime, strVisameexecutiondate, strVisamecurrency, "", "DB_TO_PAYFILE_VINT", _
+                        iVidebittype, strRandom, strFilePrefix, IFmtRun, p_strPayMode)
 
                         ' An empty path means no file was produced. The payments are not updated
                         ' and no exit is queued, so the status set above stays.
                         If Not String.IsNullOrWhiteSpace(strIntermediateFile) Then
-                            Me.m_FinalFileGeneration(strIssuingBank, strVimakefile, strVimakefinalfile, strProformeName, strIntermediateFile, strSummaryAttachmentName, _
-                                                 strFinalFileBase64Zip, Me.GetValueProfilEx(Service_Name, Dsn_App, strProformeName, "Vicset", ""), IFmtRun)
-                            Me.m_UpdatePayment(p_objConn, strRandom, strVpName, strIssuingBank, strProformeName, strFinalFileBase64Zip, strSummaryAttachmentName, p_strIdJob, _
-                                               strPostGenFileZip, strCorrFileID)
+                            Me.m_FinalFileGeneration(strIssuingBank, strViformatproject, strViformatwork, strProformeName, strIntermediateFile, strFinalFileName, _
+                                                 strLinkFileName, Me.GetValueProfilEx(Service_Name, Dsn_App, strProformeName, "Vicset", ""), IFmtRun)
+                            Me.m_UpdatePayment(p_objConn, strRandom, strVpName, strIssuingBank, strProformeName, strLinkFileName, strFinalFileName, p_strIdJob, _
+                                               strFinalFileBase64Zip, strCorrFileID)
 
                             ' Keeps the values returned for this file so its exit can run after
                             ' the loop.
-                            myFinalFilePostGeneration.Add(New ExistPostGenData(strIssuingBank, strAttachmentid, strProformeName, p_strIdJob, p_strPayMode, strPostGenFileZip, strCorrFileID))
+                            myFinalFilePostGeneration.Add(New ExistPostGenData(strIssuingBank, strParties, strProformeName, p_strIdJob, p_strPayMode, strFinalFileBase64Zip, strCorrFileID))
                         End If
 
                         'Delete temporary files
@@ -167,14 +167,14 @@ Partial Public Class ImplCONSTITUTE
                             ' Temporary files are removed after each group unless Debug is on.
                             ' Each one is checked for existence first.
                             If Not String.IsNullOrWhiteSpace(strIntermediateFile) AndAlso File.Exists(strIntermediateFile) Then File.Delete(strIntermediateFile)
-                            If Not String.IsNullOrWhiteSpace(strSummaryAttachmentName) AndAlso File.Exists(strSummaryAttachmentName) Then File.Delete(strSummaryAttachmentName)
-                            If Not String.IsNullOrWhiteSpace(strFinalFileBase64Zip) AndAlso File.Exists(strFinalFileBase64Zip) Then File.Delete(strFinalFileBase64Zip)
+                            If Not String.IsNullOrWhiteSpace(strFinalFileName) AndAlso File.Exists(strFinalFileName) Then File.Delete(strFinalFileName)
+                            If Not String.IsNullOrWhiteSpace(strLinkFileName) AndAlso File.Exists(strLinkFileName) Then File.Delete(strLinkFileName)
                         End If
 
                     Else
 
                         Dim strTmpRandom As String = ""
-                        Dim strTmpRemiseBatch As String = ""
+                        Dim strIdRemise As String = ""
 
                         ' This runs after m_SetStatus, so it only finds rows already tagged with
                         ' strRandom. strProfilId and strRandom are joined into the text, while
@@ -195,34 +195,34 @@ Partial Public Class ImplCONSTITUTE
                             ' Each remittance gets its own tag, so m_SetStatusById and the
                             ' generation below work on that remittance's rows only.
                             strTmpRandom = objRandom.Next(objRandom.GetHashCode() And Integer.MaxValue).ToString
-                            strTmpRemiseBatch = objTmpRecordset.Fields("IDREMISE").Value.ToString
+                            strIdRemise = objTmpRecordset.Fields("IDREMISE").Value.ToString
 
                             'Set the file as in progress
-                            Me.m_SetStatusById(p_objConn, strVpName, strTmpRemiseBatch, strIssuingBank, strTmpRandom, strProformeName)
+                            Me.m_SetStatusById(p_objConn, strVpName, strIdRemise, strIssuingBank, strTmpRandom, strProformeName)
 
                             Dim strIntermediateFile As String
-                            strIntermediateFile = Me.m_IntermediateFileGeneration(strIssuingBank, strVpName, strAttachmentid, _
-                            strProfilId, strVideditfilename, strVideditfileregime, strVisameexecutiondate, strVisamecurrency, strTmpRemiseBatch, "DB_TO_PAYFILE_VINT", _
-                            iVidebittype, strTmpRandom, strAttachmentname, IFmtRun, p_strPayMode)
+                            strIntermediateFile = Me.m_IntermediateFileGeneration(strIssuingBank, strVpName, strParties, _
+                            strProfilId, strViformatcode, strViformatregime, strVisameexecutiondate, strVisamecurrency, strIdRemise, "DB_TO_PAYFILE_VINT", _
+                            iVidebittype, strTmpRandom, strFilePrefix, IFmtRun, p_strPayMode)
 
                             ' Same rule as the single-file path, applied to each remittance
                             ' separately.
                             If Not String.IsNullOrWhiteSpace(strIntermediateFile) Then
-                                Me.m_FinalFileGeneration(strIssuingBank, strVimakefile, strVimakefinalfile, strProformeName, strIntermediateFile, strSummaryAttachmentName, _
-                                                     strFinalFileBase64Zip, Me.GetValueProfilEx(Service_Name, Dsn_App, strProformeName, "Vicset", ""), IFmtRun)
+                                Me.m_FinalFileGeneration(strIssuingBank, strViformatproject, strViformatwork, strProformeName, strIntermediateFile, strFinalFileName, _
+                                                     strLinkFileName, Me.GetValueProfilEx(Service_Name, Dsn_App, strProformeName, "Vicset", ""), IFmtRun)
 
-                                Me.m_UpdatePayment(p_objConn, strTmpRandom, strVpName, strIssuingBank, strProformeName, strFinalFileBase64Zip, strSummaryAttachmentName, p_strIdJob, _
-                                                   strPostGenFileZip, strCorrFileID)
+                                Me.m_UpdatePayment(p_objConn, strTmpRandom, strVpName, strIssuingBank, strProformeName, strLinkFileName, strFinalFileName, p_strIdJob, _
+                                                   strFinalFileBase64Zip, strCorrFileID)
 
-                                myFinalFilePostGeneration.Add(New ExistPostGenData(strIssuingBank, strAttachmentid, strProformeName, p_strIdJob, p_strPayMode, strPostGenFileZip, strCorrFileID))
+                                myFinalFilePostGeneration.Add(New ExistPostGenData(strIssuingBank, strParties, strProformeName, p_strIdJob, p_strPayMode, strFinalFileBase64Zip, strCorrFileID))
                             End If
 
 
                             'Delete temporary files
                             If Not Debug Then
                                 If Not String.IsNullOrWhiteSpace(strIntermediateFile) AndAlso File.Exists(strIntermediateFile) Then File.Delete(strIntermediateFile)
-                                If Not String.IsNullOrWhiteSpace(strSummaryAttachmentName) AndAlso File.Exists(strSummaryAttachmentName) Then File.Delete(strSummaryAttachmentName)
-                                If Not String.IsNullOrWhiteSpace(strFinalFileBase64Zip) AndAlso File.Exists(strFinalFileBase64Zip) Then File.Delete(strFinalFileBase64Zip)
+                                If Not String.IsNullOrWhiteSpace(strFinalFileName) AndAlso File.Exists(strFinalFileName) Then File.Delete(strFinalFileName)
+                                If Not String.IsNullOrWhiteSpace(strLinkFileName) AndAlso File.Exists(strLinkFileName) Then File.Delete(strLinkFileName)
                             End If
 
                             objTmpRecordset.MoveNext()
@@ -368,7 +368,7 @@ Partial Public Class ImplCONSTITUTE
             If Not objCommand Is Nothing Then
                 objCommand = Nothing
             End If
-            strPostGenFileZip = Nothing
+            strFinalFileBase64Zip = Nothing
             myFinalFilePostGeneration = Nothing
             strResult = Nothing
 

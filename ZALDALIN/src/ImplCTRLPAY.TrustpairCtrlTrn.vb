@@ -26,10 +26,10 @@ Partial Public Class ImplCTRLPAY
         Dim l_objCommand As New ADODB.Command
         Dim l_strSQL As New System.Text.StringBuilder("", 1024)
         Dim l_objTmpRdst As Recordset = Nothing
-        Dim l_lngErr As Integer
-        Dim lErr As Integer
+        Dim l_lngTransLevel As Integer
+        Dim l_lngNbRows As Integer
         Dim l_strMethod As String
-        Dim l_strResponse As String
+        Dim l_strResource As String
         Dim l_strTruestDir As String
         Dim l_strPath As String
         Dim l_strFileReq As String
@@ -175,7 +175,7 @@ Partial Public Class ImplCTRLPAY
                         Dim l_strEndpoint = l_objNavMode.SelectSingleNode("endpoint").Value
 
                         ' resource
-                        l_strResponse = l_objNavMode.SelectSingleNode("resource").Value
+                        l_strResource = l_objNavMode.SelectSingleNode("resource").Value
 
                         ' This callback and the TLS setting below apply to ServicePointManager for
                         ' the whole process, not only to this request. Certificates are accepted
@@ -195,7 +195,7 @@ Partial Public Class ImplCTRLPAY
                         ServicePointManager.Expect100Continue = True
                         ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
 
-                        Dim request As HttpWebRequest = DirectCast(HttpWebRequest.Create(l_strEndpoint & l_strResponse), HttpWebRequest)
+                        Dim request As HttpWebRequest = DirectCast(HttpWebRequest.Create(l_strEndpoint & l_strResource), HttpWebRequest)
 
                         request.Headers.Add("Authorization", "Bearer " & p_strToken)
                         request.ContentType = "application/json"
@@ -268,7 +268,7 @@ Partial Public Class ImplCTRLPAY
             l_LIST_PAYMENT_CHECKS_CREA_REP = DirectCast(ConvertJsonToObject(l_strResponses_JSON, "LIST_PAYMENT_CHECKS_CREA_REP"), LIST_PAYMENT_CHECKS_CREA_REP)
 
             ' All inserts and anomaly updates for this file are committed together at the end.
-            l_lngErr = l_objConnection.BeginTrans
+            l_lngTransLevel = l_objConnection.BeginTrans
             For Each l_objErrElmt As PAYMENT_CHECKS_CREA_ERROR_REP In l_LIST_PAYMENT_CHECKS_CREA_REP.errors
                 ' Hashtable.Add throws on a duplicate key. Two errors for the same payment_id end
                 ' the run before CommitTrans.
@@ -299,7 +299,7 @@ Partial Public Class ImplCTRLPAY
                 l_objCommand.Parameters.Append(l_objCommand.CreateParameter("ELMNTSTATUS", ADODB.DataTypeEnum.adChar, ADODB.ParameterDirectionEnum.adParamInput, 50, status))
                 l_objCommand.Parameters.Append(l_objCommand.CreateParameter("ELMNTSTATUSMOTIF", ADODB.DataTypeEnum.adVarWChar, ADODB.ParameterDirectionEnum.adParamInput, 2000, motif))
 
-                l_objCommand.Execute(lErr, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
+                l_objCommand.Execute(l_lngNbRows, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                 ' The builder is cleared after each statement; otherwise the next statement would
                 ' be appended to this one.
                 l_strSQL.Remove(0, l_strSQL.Length)
@@ -315,7 +315,7 @@ Partial Public Class ImplCTRLPAY
                 l_objCommand.Parameters.Append(l_objCommand.CreateParameter("ELMNTID", ADODB.DataTypeEnum.adChar, ADODB.ParameterDirectionEnum.adParamInput, 128, dataelmt.attributes.payment_id))
                 l_objCommand.Parameters.Append(l_objCommand.CreateParameter("ELMNTSTATUS", ADODB.DataTypeEnum.adChar, ADODB.ParameterDirectionEnum.adParamInput, 50, status))
                 l_objCommand.Parameters.Append(l_objCommand.CreateParameter("ELMNTMOTIF", ADODB.DataTypeEnum.adVarWChar, ADODB.ParameterDirectionEnum.adParamInput, 2000, motif))
-                l_objCommand.Execute(lErr, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
+                l_objCommand.Execute(l_lngNbRows, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                 l_strSQL.Remove(0, l_strSQL.Length)
 
                 'RemoveParameters
@@ -340,7 +340,7 @@ Partial Public Class ImplCTRLPAY
                     l_objCommand.Parameters(1).NumericScale = 0
                     l_objCommand.Parameters(1).Precision = 16
                     l_objCommand.Parameters.Append(l_objCommand.CreateParameter("HPNUM", ADODB.DataTypeEnum.adVarChar, ADODB.ParameterDirectionEnum.adParamInput, 16, arrElmntId(1)))
-                    l_objCommand.Execute(lErr, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
+                    l_objCommand.Execute(l_lngNbRows, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                     l_strSQL.Remove(0, l_strSQL.Length)
 
                     'RemoveParameters
@@ -400,7 +400,7 @@ Partial Public Class ImplCTRLPAY
                 RaiseComException("[105001]" & e.Message)
             End If
         Finally
-            FreeDbContext(l_objTmpRdst, l_objCommand, l_objConnection, l_lngErr)
+            FreeDbContext(l_objTmpRdst, l_objCommand, l_objConnection, l_lngTransLevel)
             l_objNavMode = Nothing
         End Try
     End Sub

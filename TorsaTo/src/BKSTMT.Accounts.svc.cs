@@ -586,10 +586,10 @@ namespace TorsaTo
                 List<AccountSts.AccountOption> options = new List<AccountSts.AccountOption>();
                 p_oReq.options.ForEach(opt =>
                 {
-                    AccountSts.AccountOption myoption = new AccountSts.AccountOption();
-                    myoption.name = opt.name;
-                    myoption.value = opt.value;
-                    options.Add(myoption);
+                    AccountSts.AccountOption oOption = new AccountSts.AccountOption();
+                    oOption.name = opt.name;
+                    oOption.value = opt.value;
+                    options.Add(oOption);
                 });
 
                 oAccount.AccountOptionsSave(m_oLoggedUser, options);

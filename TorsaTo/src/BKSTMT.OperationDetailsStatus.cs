@@ -278,10 +278,10 @@ namespace TorsaTo
                 // copied into the data layer's own type, keeping only name and value.
                 p_oReq.options.ForEach(opt =>
                 {
-                    DALLEMEX.OPESTMT.OperationOption objTmp = new DALLEMEX.OPESTMT.OperationOption();
-                    objTmp.name = opt.name;
-                    objTmp.value = opt.value;
-                    optionsList.Add(objTmp);
+                    DALLEMEX.OPESTMT.OperationOption objOption = new DALLEMEX.OPESTMT.OperationOption();
+                    objOption.name = opt.name;
+                    objOption.value = opt.value;
+                    optionsList.Add(objOption);
                 });
 
                 objBKOPE.OperationOptionsSave(m_oLoggedUser, optionsList);
@@ -700,10 +700,10 @@ namespace TorsaTo
                 List<DALLEMEX.STATUSSTMT.StatusOption> optionsList = new List<DALLEMEX.STATUSSTMT.StatusOption>();
                 p_oReq.options.ForEach(opt =>
                 {
-                    DALLEMEX.STATUSSTMT.StatusOption objTmp = new DALLEMEX.STATUSSTMT.StatusOption();
-                    objTmp.name = opt.name;
-                    objTmp.value = opt.value;
-                    optionsList.Add(objTmp);
+                    DALLEMEX.STATUSSTMT.StatusOption objOption = new DALLEMEX.STATUSSTMT.StatusOption();
+                    objOption.name = opt.name;
+                    objOption.value = opt.value;
+                    optionsList.Add(objOption);
                 });
 
                 objBKSTATUS.StatusOptionsSave(m_oLoggedUser, optionsList);

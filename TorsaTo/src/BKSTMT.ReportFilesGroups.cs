@@ -830,14 +830,14 @@ namespace TorsaTo
                 // One upper-case GUID tags both the unzipped file and the report, so the two files
                 // of one import can be matched. Example report path: the temp folder, then a fresh
                 // lower-case GUID, "_", the upper-case tag and "_rptgrp.json".
-                string filecontenttemp = System.Guid.NewGuid().ToString().ToUpper();               
+                string fileguid = System.Guid.NewGuid().ToString().ToUpper();               
 
-                string reportpath = System.IO.Path.GetTempPath() + System.Guid.NewGuid().ToString() + "_" + filecontenttemp + "_rptgrp.json";
+                string reportpath = System.IO.Path.GetTempPath() + System.Guid.NewGuid().ToString() + "_" + fileguid + "_rptgrp.json";
 
                 // p_oReq.file must be Base64 of a zipped payload. Invalid Base64 throws
                 // FormatException from Convert.FromBase64String, which is returned in oRep.error.
                 // UnzipInFile returns the path that GroupImportBatch reads.
-                filepath = JsonHelpers.UnzipInFile(Convert.FromBase64String(p_oReq.file), filecontenttemp, "grp", false);
+                filepath = JsonHelpers.UnzipInFile(Convert.FromBase64String(p_oReq.file), fileguid, "grp", false);
                                
                 // The next line reads reportpath, so the import must leave a file there. Otherwise
                 // ReadAllText throws, and the call reports an error with no success audit.

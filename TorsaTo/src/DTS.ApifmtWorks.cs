@@ -48,7 +48,7 @@ namespace TorsaTo
             // This flag starts as true and becomes false only when the work lookup fails with a
             // COMException. If it is still true after the lookup, the work code is already in use
             // in this project.
-            bool TryGetProject = true;
+            bool bWorkExists = true;
 
             #endregion
 
@@ -107,10 +107,10 @@ namespace TorsaTo
                 {
                     if (Debug) Console.WriteLine("ApifmtWorkAdd error : {0} ", err.Message);
 
-                    TryGetProject = false;
+                    bWorkExists = false;
                 }
 
-                if (TryGetProject)
+                if (bWorkExists)
                 {
                     // The FMT session is released here because the outer catch closes only the
                     // ADODB connection.

@@ -48,17 +48,17 @@ namespace TorsaTo
                 {
                     // The value is expected to be a string array, and the attribute is only placed
                     // on string[] properties.
-                    string[] test = (value as string[]);
-                    if (test.Length > m_iMaxElmnt)
+                    string[] arrElmnt = (value as string[]);
+                    if (arrElmnt.Length > m_iMaxElmnt)
                     {
                         return false;
                     }
-                    for (int i = 0; i < test.Length; i++)
+                    for (int i = 0; i < arrElmnt.Length; i++)
                     {
                         // IsMatch accepts an element when the pattern matches any part of it, so
                         // only anchors written inside the pattern force a match on the whole
                         // element.
-                        if (m_oRegExp.IsMatch(test[i]) == false)
+                        if (m_oRegExp.IsMatch(arrElmnt[i]) == false)
                         {
                             return false;
                         }

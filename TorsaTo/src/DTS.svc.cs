@@ -379,14 +379,14 @@ namespace TorsaTo
             {
                 if (value != null)
                 {
-                    string[] test = (value as string[]);
-                    if (test.Length > m_iMaxElmnt)
+                    string[] arrElmnt = (value as string[]);
+                    if (arrElmnt.Length > m_iMaxElmnt)
                     {
                         return false;
                     }
-                    for (int i = 0; i < test.Length; i++)
+                    for (int i = 0; i < arrElmnt.Length; i++)
                     {
-                        if (m_oRegExp.IsMatch(test[i]) == false)
+                        if (m_oRegExp.IsMatch(arrElmnt[i]) == false)
                         {
                             return false;
                         }

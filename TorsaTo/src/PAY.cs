@@ -118,11 +118,11 @@ namespace TorsaTo
             if (m_strInstallPath == null)
             {
                 string strInstallPath = "";
-                RegistryKey objRegKey1 = Registry.LocalMachine.OpenSubKey("SOFTWARE\\XRT\\Common");
-                if (objRegKey1 != null)
+                RegistryKey objRegKey = Registry.LocalMachine.OpenSubKey("SOFTWARE\\XRT\\Common");
+                if (objRegKey != null)
                 {
-                    strInstallPath = (string)objRegKey1.GetValue("INSTALLPATH");
-                    objRegKey1.Close();
+                    strInstallPath = (string)objRegKey.GetValue("INSTALLPATH");
+                    objRegKey.Close();
                 }
 
                 // Guarantees a trailing backslash so file names can be appended directly. If the
@@ -227,16 +227,16 @@ namespace TorsaTo
 
 				string subkey = @"SOFTWARE\XRT\BCP\Setting";
 				string strTransportWorkgroup = "";
-				RegistryKey objRegKey2 = Registry.LocalMachine.OpenSubKey(subkey, false);
-				if (objRegKey2 != null)
+				RegistryKey objRegKey = Registry.LocalMachine.OpenSubKey(subkey, false);
+				if (objRegKey != null)
 				{
-					Object oTransportWorkGroup = objRegKey2.GetValue("Workgroup");
+					Object oTransportWorkGroup = objRegKey.GetValue("Workgroup");
 					if (oTransportWorkGroup != null)
 					{
 						strTransportWorkgroup = oTransportWorkGroup.ToString();
 					}
-					objRegKey2.Close();
-					objRegKey2.Dispose();
+					objRegKey.Close();
+					objRegKey.Dispose();
 				}
 
 				Dictionary<string, WidgetInfos> dicoWidgetInfos = new Dictionary<string, WidgetInfos>();
@@ -257,11 +257,11 @@ namespace TorsaTo
 			if (m_objNavXmlWidget == null)
 			{
 				string strInstallPath = "";
-				RegistryKey objRegKey1 = Registry.LocalMachine.OpenSubKey("SOFTWARE\\XRT\\Common");
-				if (objRegKey1 != null)
+				RegistryKey objRegKey = Registry.LocalMachine.OpenSubKey("SOFTWARE\\XRT\\Common");
+				if (objRegKey != null)
 				{
-					strInstallPath = objRegKey1.GetValue("INSTALLPATH").ToString();
-					objRegKey1.Close();
+					strInstallPath = objRegKey.GetValue("INSTALLPATH").ToString();
+					objRegKey.Close();
 				}
 				if (String.Compare(strInstallPath.Substring(strInstallPath.Length - 1, 1), @"\") != 0)
 				{

@@ -377,33 +377,33 @@ namespace TorsaTo
 
 		private void m_GetClintPay(string p_strClintExe, string p_strArgs)
 		{
-			Process process1 = new Process();
-			process1.StartInfo.FileName = p_strClintExe;
-			process1.StartInfo.Arguments = p_strArgs;
-			process1.StartInfo.UseShellExecute = false;
-			process1.StartInfo.RedirectStandardOutput = true;
-			process1.Start();
-			process1.StandardOutput.ReadToEnd();
-			process1.WaitForExit();
-			process1.Close();
+			Process oProcess = new Process();
+			oProcess.StartInfo.FileName = p_strClintExe;
+			oProcess.StartInfo.Arguments = p_strArgs;
+			oProcess.StartInfo.UseShellExecute = false;
+			oProcess.StartInfo.RedirectStandardOutput = true;
+			oProcess.Start();
+			oProcess.StandardOutput.ReadToEnd();
+			oProcess.WaitForExit();
+			oProcess.Close();
 		}
 
 		private string m_GetClintName(string p_strClintExe, string p_strArgs)
 		{
-			Process process1 = new Process();
-			process1.StartInfo.FileName = p_strClintExe;
-			process1.StartInfo.Arguments = p_strArgs;
-			process1.StartInfo.UseShellExecute = false;
-			process1.StartInfo.RedirectStandardOutput = true;
-			process1.Start();
-			string strProcessResult = process1.StandardOutput.ReadToEnd();
+			Process oProcess = new Process();
+			oProcess.StartInfo.FileName = p_strClintExe;
+			oProcess.StartInfo.Arguments = p_strArgs;
+			oProcess.StartInfo.UseShellExecute = false;
+			oProcess.StartInfo.RedirectStandardOutput = true;
+			oProcess.Start();
+			string strProcessResult = oProcess.StandardOutput.ReadToEnd();
 
 			if (!String.IsNullOrEmpty(strProcessResult))
 			{
 				strProcessResult = strProcessResult.Trim();
 			}
-			process1.WaitForExit();
-			process1.Close();
+			oProcess.WaitForExit();
+			oProcess.Close();
 			return strProcessResult;
 		}
 

@@ -538,8 +538,8 @@ namespace TorsaTo
 			PayPostTrnRep oRet = new PayPostTrnRep();
 			oRet.error = new Erreur();
 
-			Connection oConn = (Connection)new Connection();
-			ADODB.Command oCmd = (ADODB.Command)new ADODB.Command();
+			Connection oConn = new Connection();
+			ADODB.Command oCmd = new ADODB.Command();
 			Object oRA = Type.Missing;
 
 			try

@@ -604,7 +604,7 @@ namespace TorsaTo
         /// <param name="p_origin">The origin.</param>
         public void m_CheckOrigin(string p_sWidgetprofile, ADODB.Connection p_oConn, string p_origin)
         {
-            ADODB._Command oCommandWS = (ADODB._Command)new ADODB.Command();
+            ADODB._Command oCommandWS = new ADODB.Command();
             ADODB._Recordset oResultSet = new ADODB.Recordset();
 
             oCommandWS.ActiveConnection = p_oConn;

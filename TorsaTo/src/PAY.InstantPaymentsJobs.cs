@@ -496,11 +496,11 @@ namespace TorsaTo
             ADODB.Command oAdoCmd = new ADODB.Command();
             ADODB.Recordset oAdoRs = new ADODB.Recordset();
             object ra = Type.Missing;
-            String strQuery, flgWith;
+            String strQuery, strWith;
 
             PayJsonFlowOriRep oRep = new PayJsonFlowOriRep();
             oRep.error = new Erreur();
-            flgWith = "";
+            strWith = "";
 
             try
             {
@@ -520,13 +520,13 @@ namespace TorsaTo
                 // read does not wait on locks and may see uncommitted data.
                 if (((String)oAdoConn.Properties["DBMS Name"].Value).StartsWith("Microsoft", StringComparison.CurrentCultureIgnoreCase))
                 {
-                    flgWith = "WITH (NOLOCK)";
+                    strWith = "WITH (NOLOCK)";
                 }
 
                 oAdoCmd.ActiveConnection = oAdoConn;
 
                 // Mettere le resultat
-                strQuery = "SELECT REQUEST FROM DTSPAYJOB " + flgWith + "  WHERE DTSPAYJOB.IDJOB = ?";
+                strQuery = "SELECT REQUEST FROM DTSPAYJOB " + strWith + "  WHERE DTSPAYJOB.IDJOB = ?";
                 oAdoCmd.CommandText = strQuery;
 
                 // The IDJOB value is bound to the "?" placeholder as a 50-character fixed char

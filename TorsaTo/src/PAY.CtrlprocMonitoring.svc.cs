@@ -157,14 +157,14 @@ namespace TorsaTo
                     {
                         // Splitting relies on the 'µ' and '~' separators built into the task
                         // query, and every entry must hold a '~'.
-                        foreach (string tabTask in ((string)oRs["TASKS"]).Split('µ'))
+                        foreach (string strTask in ((string)oRs["TASKS"]).Split('µ'))
                         {
-                            string[] tabTask2 = tabTask.Split('~');
+                            string[] arrTask = strTask.Split('~');
                             
                             Ctrltask oTask = new Ctrltask();
-                            oTask.type = tabTask2[0].Trim();
+                            oTask.type = arrTask[0].Trim();
                             // A task with no history row for this file is reported as status "0".
-                            oTask.status = tabTask2[1] == _NULL_ ? "0" : tabTask2[1].Trim(); //0 means not executed 
+                            oTask.status = arrTask[1] == _NULL_ ? "0" : arrTask[1].Trim(); //0 means not executed 
                             oCtrlproc.ctrltasks.Add(oTask);
                         }
                     }

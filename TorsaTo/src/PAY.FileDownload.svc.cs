@@ -92,7 +92,7 @@ namespace TorsaTo
             Recordset oRs = new ADODB.Recordset();
             object recordsAffected = Type.Missing;
             string strSQL;
-            int iIsolLevel = 0;
+            int iTransLevel = 0;
 
             try
             {
@@ -129,7 +129,7 @@ namespace TorsaTo
                 if (!m_oLoggedUser.IsOracleConnection()) oConn.IsolationLevel = ADODB.IsolationLevelEnum.adXactReadUncommitted;
                 oConn.Open(l_strBCPConnect, "", "", -1);
                 oCmd.ActiveConnection = oConn;
-                iIsolLevel = oConn.BeginTrans();
+                iTransLevel = oConn.BeginTrans();
                 
 
                 strSQL = "select CS_TRNTP.CODE,CS_BLTF_SETUP.ISSUINGAGENTBIC from CS_PAYTBASE,CS_BNKBATCH,CS_TRNTP,CS_BLTF_SETUP where CS_PAYTBASE.GNRLTRNNUMBER IN (select REFERENCE from " + l_strPrefixSCDB + ".DTSPAYVIR," + l_strPrefixSCDB + ".DTSPAYORIFILE," + l_strPrefixSCDB + ".DTSPAYBATCH WHERE DTSPAYVIR.IDBATCH = DTSPAYBATCH.IDBATCH AND DTSPAYORIFILE.IDFILE = DTSPAYBATCH.IDFILE AND DTSPAYORIFILE.IDJOB = ? AND IDPROFIL IN (select IDPROFIL from " + l_strPrefixSCDB + ".DTSPAYPROFIL_PAY where PROFORMNAME = ?)) AND CS_PAYTBASE.BNKBATCH_ID = CS_BNKBATCH.BNKBATCH_ID AND CS_PAYTBASE.TRNTP_ID_GNRLTYPE = CS_TRNTP.TRNTP_ID AND CS_PAYTBASE.BLTF_SETUP_ID = CS_BLTF_SETUP.BLTF_SETUP_ID AND CS_BNKBATCH.IDSERVICEJOB = ? " + ((p_oDataReq.profilpay == "AFB320RFT")? "": "AND CS_BLTF_SETUP.ISSUINGAGENTBIC like ?") + " GROUP BY CS_TRNTP.CODE,CS_BLTF_SETUP.ISSUINGAGENTBIC";
@@ -170,7 +170,7 @@ namespace TorsaTo
             {
                 if (oConn != null && oConn.State == (int)ObjectStateEnum.adStateOpen)
                 {
-                    if (iIsolLevel != 0) oConn.RollbackTrans();
+                    if (iTransLevel != 0) oConn.RollbackTrans();
                     oConn.Close();
 
                 }

@@ -210,8 +210,8 @@ namespace TorsaTo
                 if (p_oDataReq.codetrn == "NOT_USED" && p_oDataReq.issuingagentbic == "NOT_USED" && p_oDataReq.send == "AF")
                 {
                     oDataRep.sessioncode = p_oDataReq.parties.Substring(1, p_oDataReq.parties.IndexOf("]") - 1);
-                    int tmpPos = p_oDataReq.parties.LastIndexOf("[");
-                    oDataRep.connectioncode = p_oDataReq.parties.Substring(tmpPos + 1, p_oDataReq.parties.Length - tmpPos - 2);
+                    int iLastBracketPos = p_oDataReq.parties.LastIndexOf("[");
+                    oDataRep.connectioncode = p_oDataReq.parties.Substring(iLastBracketPos + 1, p_oDataReq.parties.Length - iLastBracketPos - 2);
                 }
                 else if (String.Compare(PayFindingMode, "MANUAL") == 0)
                 {

@@ -198,7 +198,7 @@ namespace TorsaTo
                                         #region TRUSTPAIR
                                         case "TRUSTPAIR":
                                             {
-                                                string Url = "";
+                                                string Mode = "";
                                                 string BearerToken = "";
 
                                                 // The workgroup-specific key wins over the DEFAULT
@@ -206,18 +206,18 @@ namespace TorsaTo
                                                 // then "X_DEFAULT".
                                                 if (HashTrustpairMode.ContainsKey(p_oDataReq.origin + "_" + m_oLoggedUser.Workgroup))
                                                 {
-                                                    Url = HashTrustpairMode[p_oDataReq.origin + "_" + m_oLoggedUser.Workgroup].ToString();
+                                                    Mode = HashTrustpairMode[p_oDataReq.origin + "_" + m_oLoggedUser.Workgroup].ToString();
                                                 }
                                                 else if (HashTrustpairMode.ContainsKey(p_oDataReq.origin + "_DEFAULT"))
                                                 {
-                                                    Url = HashTrustpairMode[p_oDataReq.origin + "_DEFAULT"].ToString();
+                                                    Mode = HashTrustpairMode[p_oDataReq.origin + "_DEFAULT"].ToString();
                                                 }
                                                 else
                                                 {
                                                     throw new Exception("Mode not found [" + p_oDataReq.origin + "_DEFAULT] or [" + p_oDataReq.origin + "_" + m_oLoggedUser.Workgroup + "]");
                                                 }
 
-                                                // Looked up the same way as the URL, independently
+                                                // Looked up the same way as the mode, independently
                                                 // of it, so the two values may come from different
                                                 // keys.
                                                 if (HashTrustpairBearerToken.ContainsKey(p_oDataReq.origin + "_" + m_oLoggedUser.Workgroup))
@@ -232,7 +232,7 @@ namespace TorsaTo
                                                 {
                                                     throw new Exception("Bearer Token not found [" + p_oDataReq.origin + "_DEFAULT] or [" + p_oDataReq.origin + "_" + m_oLoggedUser.Workgroup + "]");
                                                 }
-                                                _oCtrlPayOnLine.FollowValidPayByTrustpair(Url, BearerToken, _sResponseId, _sIdJob.Trim());
+                                                _oCtrlPayOnLine.FollowValidPayByTrustpair(Mode, BearerToken, _sResponseId, _sIdJob.Trim());
                                             }
                                             break;
                                         #endregion

@@ -138,7 +138,7 @@ namespace TorsaTo
                                     _oRst = _oCmd.Execute(out _oRecordsAffected, Missing.Value, (int)ADODB.CommandTypeEnum.adCmdUnspecified);
                                     _oCmd.Parameters.Delete("VPNAME");
                                     _oCmd.Parameters.Delete("IDJOB");
-                                    bool _bFlag = true;
+                                    bool _bFirstTrn = true;
                                     bool _bFirstId = true;
                                     while (!_oRst.EOF)
                                     {
@@ -160,17 +160,17 @@ namespace TorsaTo
                                                 _sResponseId += "," + ((string)_oRst["RESPONSEID"]).Trim();
                                             _bFirstId = false;
                                         }
-                                        // _bFlag puts a comma before every element except the
+                                        // _bFirstTrn puts a comma before every element except the
                                         // first, so the array stays valid JSON, including when it
                                         // is empty.
-                                        _oTmp.Write((_bFlag ? "" : ",") + "{");
+                                        _oTmp.Write((_bFirstTrn ? "" : ",") + "{");
                                         _oTmp.Write("\"reftrn\":\"{0}\",\"statustrn\":\"{1}\",\"status_datetrn\":\"{2}\",\"status_motiftrn\":\"{3}\"",
                                                         _oRst["ELMNTID"],
                                                         ((string)_oRst["ELMNTSTATUS"]).Trim(),
                                                         _oRst["ELMNTSTATUSDATE"],
                                                         _oRst["ELMNTSTATUSMOTIF"] is DBNull ? "" : HttpUtility.JavaScriptStringEncode(_oRst["ELMNTSTATUSMOTIF"]));
                                         _oTmp.Write("}");
-                                        _bFlag = false;
+                                        _bFirstTrn = false;
                                         _oRst.MoveNext();
                                     }
                                     _oRst.Close();
@@ -273,20 +273,20 @@ namespace TorsaTo
                                     _oCmd.Parameters.Append(_oCmd.CreateParameter("FILE_ID", DataTypeEnum.adVarChar, ParameterDirectionEnum.adParamInput, Math.Max(1, _sFileId.Length), _sFileId));
                                     _oRst = _oCmd.Execute(out _oRecordsAffected, Missing.Value, (int)ADODB.CommandTypeEnum.adCmdUnspecified);
                                     _oCmd.Parameters.Delete("FILE_ID");
-                                    bool _bFlag = true;
+                                    bool _bFirstTrn = true;
                                     while (!_oRst.EOF)
                                     {
                                         // Appended to reftrn so each anomaly can be traced, e.g.
                                         // "REF1 [42,3,7]" for file 42, position 3, HPNUM 7.
                                         string _sMsg = " [" + _oPayPostTrnToCtrlReq.fileid + "," + _oRst["POSITION"] + "," + _oRst["HPNUM"] + "]";
-                                        _oTmp.Write((_bFlag ? "" : ",") + "{");
+                                        _oTmp.Write((_bFirstTrn ? "" : ",") + "{");
                                         // Anomaly entries always carry status "anomaly" and an
                                         // empty date.
                                         _oTmp.Write("\"reftrn\":\"{0}\",\"statustrn\":\"anomaly\",\"status_datetrn\":\"\",\"status_motiftrn\":\"{1}\"",
                                                         (_oRst["CTL_REF_TRANS"] is DBNull ? "" : HttpUtility.JavaScriptStringEncode(_oRst["CTL_REF_TRANS"])) + _sMsg,
                                                         _oRst["AFANODESC"] is DBNull ? "" : HttpUtility.JavaScriptStringEncode(_oRst["AFANODESC"]));
                                         _oTmp.Write("}");
-                                        _bFlag = false;
+                                        _bFirstTrn = false;
                                         _oRst.MoveNext();
                                     }
                                     _oRst.Close();

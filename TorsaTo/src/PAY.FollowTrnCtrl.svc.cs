@@ -35,9 +35,9 @@ namespace TorsaTo
         {
             if (Debug)
                 Console.WriteLine("FollowTrnCrtl method has been called");
-            FollowTrnCrtlRep _oXML = new FollowTrnCrtlRep();
-            _oXML.error = new Erreur();
-            _oXML.idjob = p_oDataReq.idjob;
+            FollowTrnCrtlRep _oRep = new FollowTrnCrtlRep();
+            _oRep.error = new Erreur();
+            _oRep.idjob = p_oDataReq.idjob;
             Connection _oConn = new Connection();
             ADODB.Command _oCmd = new ADODB.Command();
             ADODB.Recordset _oRst = new Recordset();
@@ -52,9 +52,9 @@ namespace TorsaTo
                 // connection and no temp file to clean up.
                 if (!m_oLoggedUser.IsAllowedTo((UmapiEnums.UmapiFunctionsEnum)_RIGHT_SEC_FOLLOWJOB_))
                 {
-                    _oXML.error.number = _RIGHT_SEC_FOLLOWJOB_;
-                    _oXML.error.description = _PERMISSION_ERROR_MSG_;
-                    return _oXML;
+                    _oRep.error.number = _RIGHT_SEC_FOLLOWJOB_;
+                    _oRep.error.description = _PERMISSION_ERROR_MSG_;
+                    return _oRep;
                 }
                 _oConn.Open(m_oLoggedUser.ActiveConnection, "", "", (int)ConnectOptionEnum.adConnectUnspecified);
                 // A DBMS name starting with "Microsoft" (case-insensitive) gets the NOLOCK hint on
@@ -92,8 +92,8 @@ namespace TorsaTo
                     // the description.
                     if (_nJobStatus == 3)
                     {
-                        _oXML.error.number = 64;
-                        _oXML.error.description = _sError;
+                        _oRep.error.number = 64;
+                        _oRep.error.description = _sError;
                     }
                     else
                     {
@@ -112,10 +112,10 @@ namespace TorsaTo
                             _oRst = _oCmd.Execute(out _oRecordsAffected, Missing.Value, (int)ADODB.CommandTypeEnum.adCmdUnspecified);
                             _oCmd.Parameters.Delete("IDJOB");
                             if (_oRst["CNT"] == 0)
-                                _oXML.message = "IN PROGRESS";
+                                _oRep.message = "IN PROGRESS";
                             _oRst.Close();
                             _oRst = null;
-                            if (String.Compare(_oXML.message, "IN PROGRESS") != 0)
+                            if (String.Compare(_oRep.message, "IN PROGRESS") != 0)
                             {
                                 bool _bIsPendingTrn = false;
                                 string _sProvider = "";
@@ -179,9 +179,9 @@ namespace TorsaTo
                                 }
                                 // This reads the file after the using block has flushed and closed
                                 // it. Reading it earlier could miss the closing "]}".
-                                _oXML.file = System.Convert.ToBase64String(JsonHelpers.Zip(System.IO.File.ReadAllText(_sTempFile)));
+                                _oRep.file = System.Convert.ToBase64String(JsonHelpers.Zip(System.IO.File.ReadAllText(_sTempFile)));
 
-                                _oXML.message = "";
+                                _oRep.message = "";
                                 // The follow-up runs after file is set. If it throws, the catch
                                 // reports error 62 while file keeps the list already built.
                                 if (_bIsPendingTrn)
@@ -256,7 +256,7 @@ namespace TorsaTo
                             // the anomalies stored for the request's file id.
                             if (_nJobStatus == 0 || _nJobStatus == 1)
                             {
-                                _oXML.message = "IN PROGRESS";
+                                _oRep.message = "IN PROGRESS";
                                 if (ShutdownPayEventTask3.ContainsKey(m_oLoggedUser.Workgroup)) ShutdownPayEventTask3[m_oLoggedUser.Workgroup].Set();
                             }
                             else
@@ -293,9 +293,9 @@ namespace TorsaTo
                                     _oRst = null;
                                     _oTmp.Write("]}");
                                 }
-                                _oXML.file = System.Convert.ToBase64String(JsonHelpers.Zip(System.IO.File.ReadAllText(_sTempFile)));
+                                _oRep.file = System.Convert.ToBase64String(JsonHelpers.Zip(System.IO.File.ReadAllText(_sTempFile)));
 
-                                _oXML.message = "";
+                                _oRep.message = "";
                             }
                         }
                     }
@@ -304,16 +304,16 @@ namespace TorsaTo
                 {
                     // An unknown job id is reported as error 63.
                     _oRst.Close(); _oRst = null;
-                    _oXML.error.number = 63;
-                    _oXML.error.description = "IDJOB IS UNKNOWN.";
+                    _oRep.error.number = 63;
+                    _oRep.error.description = "IDJOB IS UNKNOWN.";
                 }
                 _oCmd = null;
                 _oConn.Close(); _oConn = null;
             }
             catch (Exception _e) //Unknown Error
             {
-                _oXML.error.number = 62;
-                _oXML.error.description = _e.Message;
+                _oRep.error.number = 62;
+                _oRep.error.description = _e.Message;
                 if (Debug)
                     Console.WriteLine("FollowTrnCrtl error : HResult = [" + _e.HResult + "] ,Message = [" + _e.Message + "], StackTrace = ["
                                         + _e.StackTrace + "]");
@@ -329,7 +329,7 @@ namespace TorsaTo
                 if (!Debug && !KeepTmpFile)
                     File.Delete(_sTempFile);
             }
-            return _oXML;
+            return _oRep;
         }
         #endregion
 

@@ -28,10 +28,10 @@ namespace TorsaTo
                 Console.WriteLine("PayPostTrnToCtrl method has been called");
             }
 
-            Guid myguid = Guid.NewGuid();
+            Guid guidIDJob = Guid.NewGuid();
             // The uppercased GUID is the job key. It names the unzipped file, goes into IDJOB and
             // is returned to the caller.
-            strIDJob = myguid.ToString().ToUpper();
+            strIDJob = guidIDJob.ToString().ToUpper();
 
             oReply = new PayPostTrnToCtrlRep();
             oReply.error = new Erreur();

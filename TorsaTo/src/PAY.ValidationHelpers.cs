@@ -262,10 +262,10 @@ namespace TorsaTo
                       fs.Write(preamble, 0, preamble.Length);
                       //read the source file and write to the destination file.
 
-                      using (System.IO.FileStream fs1 = new System.IO.FileStream(strPath, System.IO.FileMode.Open,
+                      using (System.IO.FileStream fsSource = new System.IO.FileStream(strPath, System.IO.FileMode.Open,
                           System.IO.FileAccess.Read, System.IO.FileShare.Read))
                       {
-                        fs1.CopyTo(fs);
+                        fsSource.CopyTo(fs);
                       }
                     }
                     //now replace the original file with the temporary file

@@ -1493,14 +1493,14 @@ namespace TorsaTo.Service
         /// </summary>
         public static void StmtAsyncTasksI(string p_strWorkGroup)
         {
-            StmtTasks l_oPayTasks = new StmtTasks();
+            StmtTasks l_oStmtTasks = new StmtTasks();
             bool l_bImport = true;
             bool l_bMoreWork = false;
             while (true)
             {
                 if (!l_bImport && !l_bMoreWork)
                     shutdownStmtEventTask1[p_strWorkGroup].WaitOne();
-                l_oPayTasks.ImportStmt(p_strWorkGroup, ref l_bMoreWork);
+                l_oStmtTasks.ImportStmt(p_strWorkGroup, ref l_bMoreWork);
                 if (!l_bImport)
                     { if (shutdownStmtEventTask4.ContainsKey(p_strWorkGroup)) shutdownStmtEventTask4[p_strWorkGroup].Set(); }
                 else
@@ -1519,7 +1519,7 @@ namespace TorsaTo.Service
         /// </summary>
         public static void StmtAsyncTasksII(string p_strWorkGroup)
         {
-            StmtTasks l_oPayTasks = new StmtTasks();
+            StmtTasks l_oStmtTasks = new StmtTasks();
             bool l_bStmtRpt = true;
             bool l_bMoreWork = false;
             while (true)
@@ -1528,7 +1528,7 @@ namespace TorsaTo.Service
                     shutdownStmtEventTask2[p_strWorkGroup].WaitOne();
                 else
                     l_bStmtRpt = false;
-                l_oPayTasks.ExecRptJobStmt(p_strWorkGroup, ref l_bMoreWork);
+                l_oStmtTasks.ExecRptJobStmt(p_strWorkGroup, ref l_bMoreWork);
                 if (l_bMoreWork)
                 {
                     shutdownStmtEventTask2[p_strWorkGroup].Set();
@@ -1542,12 +1542,12 @@ namespace TorsaTo.Service
         /// </summary>
         public static void StmtAsyncTasksIII(string p_strWorkGroup)
         {
-            StmtTasks l_oPayTasks = new StmtTasks();
+            StmtTasks l_oStmtTasks = new StmtTasks();
             bool l_bJobStmt = false;
             while (true)
             {
                 shutdownStmtEventTask3[p_strWorkGroup].WaitOne(waitStmtForJobTaskIII);
-                l_oPayTasks.CreateRptJobStmt(p_strWorkGroup, ref l_bJobStmt);
+                l_oStmtTasks.CreateRptJobStmt(p_strWorkGroup, ref l_bJobStmt);
                 if (l_bJobStmt)
                     if (shutdownStmtEventTask2.ContainsKey(p_strWorkGroup)) shutdownStmtEventTask2[p_strWorkGroup].Set();
             }
@@ -1558,7 +1558,7 @@ namespace TorsaTo.Service
         /// </summary>
         public static void StmtAsyncTasksIV(string p_strWorkGroup)
         {
-            StmtTasks l_oPayTasks = new StmtTasks();
+            StmtTasks l_oStmtTasks = new StmtTasks();
             bool l_bStmtUpload = true;
             bool l_bMoreWork = false;
             while (true)
@@ -1567,7 +1567,7 @@ namespace TorsaTo.Service
                     shutdownStmtEventTask4[p_strWorkGroup].WaitOne();
                 else
                     l_bStmtUpload = false;
-                l_oPayTasks.DematImpReportStmt(p_strWorkGroup, ref l_bMoreWork);
+                l_oStmtTasks.DematImpReportStmt(p_strWorkGroup, ref l_bMoreWork);
                 if (l_bMoreWork)
                 {
                     shutdownStmtEventTask4[p_strWorkGroup].Set();
@@ -1582,10 +1582,10 @@ namespace TorsaTo.Service
         /// </summary>
         public static void StmtIntradayTasks(string p_strWorkGroup)
         {
-            StmtTasks  l_oPayTasks = new StmtTasks();
+            StmtTasks  l_oStmtTasks = new StmtTasks();
             while (true)
             {
-                l_oPayTasks.ImpIntradayStmt(p_strWorkGroup);
+                l_oStmtTasks.ImpIntradayStmt(p_strWorkGroup);
                 // The sleep comes after the import, so the first import happens as soon as the
                 // thread starts.
                 Thread.Sleep(waitStmtForIntraday);
@@ -1599,12 +1599,12 @@ namespace TorsaTo.Service
         /// </summary>
         public static void StmtAsyncTasksV(string p_strWorkGroup)
         {
-            StmtTasks l_oPayTasks = new StmtTasks();
+            StmtTasks l_oStmtTasks = new StmtTasks();
             while (true)
             {
                 // The timed wait makes this run at least once per stmtdeletefrequency seconds.
                 shutdownStmtEventTask5[p_strWorkGroup].WaitOne(waitStmtForJobTaskV);
-                l_oPayTasks.DeleteStmtAndRpt(p_strWorkGroup, m_iStmtDeleteDays, m_iRptDeleteDays, m_iNtfDeleteDays, m_iStsDeleteDays);
+                l_oStmtTasks.DeleteStmtAndRpt(p_strWorkGroup, m_iStmtDeleteDays, m_iRptDeleteDays, m_iNtfDeleteDays, m_iStsDeleteDays);
             }
         }
 

@@ -35,9 +35,9 @@ namespace TorsaTo
         {
             if (Debug)
                 Console.WriteLine("FollowTrnCrtl method has been called");
-            FollowTrnCrtlRep _oXML = new FollowTrnCrtlRep();
-            _oXML.error = new Erreur();
-            _oXML.idjob = p_oDataReq.idjob;
+            FollowTrnCrtlRep _oRep = new FollowTrnCrtlRep();
+            _oRep.error = new Erreur();
+            _oRep.idjob = p_oDataReq.idjob;
             Connection _oConn = new Connection();
             ADODB.Command _oCmd = new ADODB.Command();
             ADODB.Recordset _oRst = new Recordset();
@@ -52,9 +52,9 @@ namespace TorsaTo
                 // connection and no temp file to clean up.
                 if (!m_oLoggedUser.IsAllowedTo((UmapiEnums.UmapiFunctionsEnum)_RIGHT_SEC_FOLLOWJOB_))
                 {
-                    _oXML.error.number = _RIGHT_SEC_FOLLOWJOB_;
-                    _oXML.error.description = _PERMISSION_ERROR_MSG_;
-                    return _oXML;
+                    _oRep.error.number = _RIGHT_SEC_FOLLOWJOB_;
+                    _oRep.error.description = _PERMISSION_ERROR_MSG_;
+                    return _oRep;
                 }
                 _oConn.Open(m_oLoggedUser.ActiveConnection, "", "", (int)ConnectOptionEnum.adConnectUnspecified);
                 // A DBMS name starting with "Microsoft" (case-insensitive) gets the NOLOCK hint on
@@ -92,8 +92,8 @@ namespace TorsaTo
                     // the description.
                     if (_nJobStatus == 3)
                     {
-                        _oXML.error.number = 64;
-                        _oXML.error.description = _sError;
+                        _oRep.error.number = 64;
+                        _oRep.error.description = _sError;
                     }
                     else
                     {
@@ -112,10 +112,10 @@ namespace TorsaTo
                             _oRst = _oCmd.Execute(out _oRecordsAffected, Missing.Value, (int)ADODB.CommandTypeEnum.adCmdUnspecified);
                             _oCmd.Parameters.Delete("IDJOB");
                             if (_oRst["CNT"] == 0)
-                                _oXML.message = "IN PROGRESS";
+                                _oRep.message = "IN PROGRESS";
                             _oRst.Close();
                             _oRst = null;
-                            if (String.Compare(_oXML.message, "IN PROGRESS") != 0)
+                            if (String.Compare(_oRep.message, "IN PROGRESS") != 0)
                             {
                                 bool _bIsPendingTrn = false;
                                 string _sProvider = "";
@@ -138,7 +138,7 @@ namespace TorsaTo
                                     _oRst = _oCmd.Execute(out _oRecordsAffected, Missing.Value, (int)ADODB.CommandTypeEnum.adCmdUnspecified);
                                     _oCmd.Parameters.Delete("VPNAME");
                                     _oCmd.Parameters.Delete("IDJOB");
-                                    bool _bFlag = true;
+                                    bool _bFirstTrn = true;
                                     bool _bFirstId = true;
                                     while (!_oRst.EOF)
                                     {
@@ -160,17 +160,17 @@ namespace TorsaTo
                                                 _sResponseId += "," + ((string)_oRst["RESPONSEID"]).Trim();
                                             _bFirstId = false;
                                         }
-                                        // _bFlag puts a comma before every element except the
+                                        // _bFirstTrn puts a comma before every element except the
                                         // first, so the array stays valid JSON, including when it
                                         // is empty.
-                                        _oTmp.Write((_bFlag ? "" : ",") + "{");
+                                        _oTmp.Write((_bFirstTrn ? "" : ",") + "{");
                                         _oTmp.Write("\"reftrn\":\"{0}\",\"statustrn\":\"{1}\",\"status_datetrn\":\"{2}\",\"status_motiftrn\":\"{3}\"",
                                                         _oRst["ELMNTID"],
                                                         ((string)_oRst["ELMNTSTATUS"]).Trim(),
                                                         _oRst["ELMNTSTATUSDATE"],
                                                         _oRst["ELMNTSTATUSMOTIF"] is DBNull ? "" : HttpUtility.JavaScriptStringEncode(_oRst["ELMNTSTATUSMOTIF"]));
                                         _oTmp.Write("}");
-                                        _bFlag = false;
+                                        _bFirstTrn = false;
                                         _oRst.MoveNext();
                                     }
                                     _oRst.Close();
@@ -179,9 +179,9 @@ namespace TorsaTo
                                 }
                                 // This reads the file after the using block has flushed and closed
                                 // it. Reading it earlier could miss the closing "]}".
-                                _oXML.file = System.Convert.ToBase64String(JsonHelpers.Zip(System.IO.File.ReadAllText(_sTempFile)));
+                                _oRep.file = System.Convert.ToBase64String(JsonHelpers.Zip(System.IO.File.ReadAllText(_sTempFile)));
 
-                                _oXML.message = "";
+                                _oRep.message = "";
                                 // The follow-up runs after file is set. If it throws, the catch
                                 // reports error 62 while file keeps the list already built.
                                 if (_bIsPendingTrn)
@@ -198,7 +198,7 @@ namespace TorsaTo
                                         #region TRUSTPAIR
                                         case "TRUSTPAIR":
                                             {
-                                                string Url = "";
+                                                string Mode = "";
                                                 string BearerToken = "";
 
                                                 // The workgroup-specific key wins over the DEFAULT
@@ -206,18 +206,18 @@ namespace TorsaTo
                                                 // then "X_DEFAULT".
                                                 if (HashTrustpairMode.ContainsKey(p_oDataReq.origin + "_" + m_oLoggedUser.Workgroup))
                                                 {
-                                                    Url = HashTrustpairMode[p_oDataReq.origin + "_" + m_oLoggedUser.Workgroup].ToString();
+                                                    Mode = HashTrustpairMode[p_oDataReq.origin + "_" + m_oLoggedUser.Workgroup].ToString();
                                                 }
                                                 else if (HashTrustpairMode.ContainsKey(p_oDataReq.origin + "_DEFAULT"))
                                                 {
-                                                    Url = HashTrustpairMode[p_oDataReq.origin + "_DEFAULT"].ToString();
+                                                    Mode = HashTrustpairMode[p_oDataReq.origin + "_DEFAULT"].ToString();
                                                 }
                                                 else
                                                 {
                                                     throw new Exception("Mode not found [" + p_oDataReq.origin + "_DEFAULT] or [" + p_oDataReq.origin + "_" + m_oLoggedUser.Workgroup + "]");
                                                 }
 
-                                                // Looked up the same way as the URL, independently
+                                                // Looked up the same way as the mode, independently
                                                 // of it, so the two values may come from different
                                                 // keys.
                                                 if (HashTrustpairBearerToken.ContainsKey(p_oDataReq.origin + "_" + m_oLoggedUser.Workgroup))
@@ -232,7 +232,7 @@ namespace TorsaTo
                                                 {
                                                     throw new Exception("Bearer Token not found [" + p_oDataReq.origin + "_DEFAULT] or [" + p_oDataReq.origin + "_" + m_oLoggedUser.Workgroup + "]");
                                                 }
-                                                _oCtrlPayOnLine.FollowValidPayByTrustpair(Url, BearerToken, _sResponseId, _sIdJob.Trim());
+                                                _oCtrlPayOnLine.FollowValidPayByTrustpair(Mode, BearerToken, _sResponseId, _sIdJob.Trim());
                                             }
                                             break;
                                         #endregion
@@ -256,7 +256,7 @@ namespace TorsaTo
                             // the anomalies stored for the request's file id.
                             if (_nJobStatus == 0 || _nJobStatus == 1)
                             {
-                                _oXML.message = "IN PROGRESS";
+                                _oRep.message = "IN PROGRESS";
                                 if (ShutdownPayEventTask3.ContainsKey(m_oLoggedUser.Workgroup)) ShutdownPayEventTask3[m_oLoggedUser.Workgroup].Set();
                             }
                             else
@@ -273,29 +273,29 @@ namespace TorsaTo
                                     _oCmd.Parameters.Append(_oCmd.CreateParameter("FILE_ID", DataTypeEnum.adVarChar, ParameterDirectionEnum.adParamInput, Math.Max(1, _sFileId.Length), _sFileId));
                                     _oRst = _oCmd.Execute(out _oRecordsAffected, Missing.Value, (int)ADODB.CommandTypeEnum.adCmdUnspecified);
                                     _oCmd.Parameters.Delete("FILE_ID");
-                                    bool _bFlag = true;
+                                    bool _bFirstTrn = true;
                                     while (!_oRst.EOF)
                                     {
                                         // Appended to reftrn so each anomaly can be traced, e.g.
                                         // "REF1 [42,3,7]" for file 42, position 3, HPNUM 7.
                                         string _sMsg = " [" + _oPayPostTrnToCtrlReq.fileid + "," + _oRst["POSITION"] + "," + _oRst["HPNUM"] + "]";
-                                        _oTmp.Write((_bFlag ? "" : ",") + "{");
+                                        _oTmp.Write((_bFirstTrn ? "" : ",") + "{");
                                         // Anomaly entries always carry status "anomaly" and an
                                         // empty date.
                                         _oTmp.Write("\"reftrn\":\"{0}\",\"statustrn\":\"anomaly\",\"status_datetrn\":\"\",\"status_motiftrn\":\"{1}\"",
                                                         (_oRst["CTL_REF_TRANS"] is DBNull ? "" : HttpUtility.JavaScriptStringEncode(_oRst["CTL_REF_TRANS"])) + _sMsg,
                                                         _oRst["AFANODESC"] is DBNull ? "" : HttpUtility.JavaScriptStringEncode(_oRst["AFANODESC"]));
                                         _oTmp.Write("}");
-                                        _bFlag = false;
+                                        _bFirstTrn = false;
                                         _oRst.MoveNext();
                                     }
                                     _oRst.Close();
                                     _oRst = null;
                                     _oTmp.Write("]}");
                                 }
-                                _oXML.file = System.Convert.ToBase64String(JsonHelpers.Zip(System.IO.File.ReadAllText(_sTempFile)));
+                                _oRep.file = System.Convert.ToBase64String(JsonHelpers.Zip(System.IO.File.ReadAllText(_sTempFile)));
 
-                                _oXML.message = "";
+                                _oRep.message = "";
                             }
                         }
                     }
@@ -304,16 +304,16 @@ namespace TorsaTo
                 {
                     // An unknown job id is reported as error 63.
                     _oRst.Close(); _oRst = null;
-                    _oXML.error.number = 63;
-                    _oXML.error.description = "IDJOB IS UNKNOWN.";
+                    _oRep.error.number = 63;
+                    _oRep.error.description = "IDJOB IS UNKNOWN.";
                 }
                 _oCmd = null;
                 _oConn.Close(); _oConn = null;
             }
             catch (Exception _e) //Unknown Error
             {
-                _oXML.error.number = 62;
-                _oXML.error.description = _e.Message;
+                _oRep.error.number = 62;
+                _oRep.error.description = _e.Message;
                 if (Debug)
                     Console.WriteLine("FollowTrnCrtl error : HResult = [" + _e.HResult + "] ,Message = [" + _e.Message + "], StackTrace = ["
                                         + _e.StackTrace + "]");
@@ -329,7 +329,7 @@ namespace TorsaTo
                 if (!Debug && !KeepTmpFile)
                     File.Delete(_sTempFile);
             }
-            return _oXML;
+            return _oRep;
         }
         #endregion
 

@@ -118,11 +118,11 @@ namespace TorsaTo
             if (m_strInstallPath == null)
             {
                 string strInstallPath = "";
-                RegistryKey objRegKey1 = Registry.LocalMachine.OpenSubKey("SOFTWARE\\XRT\\Common");
-                if (objRegKey1 != null)
+                RegistryKey objRegKey = Registry.LocalMachine.OpenSubKey("SOFTWARE\\XRT\\Common");
+                if (objRegKey != null)
                 {
-                    strInstallPath = (string)objRegKey1.GetValue("INSTALLPATH");
-                    objRegKey1.Close();
+                    strInstallPath = (string)objRegKey.GetValue("INSTALLPATH");
+                    objRegKey.Close();
                 }
 
                 // Guarantees a trailing backslash so file names can be appended directly. If the
@@ -227,16 +227,16 @@ namespace TorsaTo
 
 				string subkey = @"SOFTWARE\XRT\BCP\Setting";
 				string strTransportWorkgroup = "";
-				RegistryKey objRegKey2 = Registry.LocalMachine.OpenSubKey(subkey, false);
-				if (objRegKey2 != null)
+				RegistryKey objRegKey = Registry.LocalMachine.OpenSubKey(subkey, false);
+				if (objRegKey != null)
 				{
-					Object oTransportWorkGroup = objRegKey2.GetValue("Workgroup");
+					Object oTransportWorkGroup = objRegKey.GetValue("Workgroup");
 					if (oTransportWorkGroup != null)
 					{
 						strTransportWorkgroup = oTransportWorkGroup.ToString();
 					}
-					objRegKey2.Close();
-					objRegKey2.Dispose();
+					objRegKey.Close();
+					objRegKey.Dispose();
 				}
 
 				Dictionary<string, WidgetInfos> dicoWidgetInfos = new Dictionary<string, WidgetInfos>();
@@ -257,11 +257,11 @@ namespace TorsaTo
 			if (m_objNavXmlWidget == null)
 			{
 				string strInstallPath = "";
-				RegistryKey objRegKey1 = Registry.LocalMachine.OpenSubKey("SOFTWARE\\XRT\\Common");
-				if (objRegKey1 != null)
+				RegistryKey objRegKey = Registry.LocalMachine.OpenSubKey("SOFTWARE\\XRT\\Common");
+				if (objRegKey != null)
 				{
-					strInstallPath = objRegKey1.GetValue("INSTALLPATH").ToString();
-					objRegKey1.Close();
+					strInstallPath = objRegKey.GetValue("INSTALLPATH").ToString();
+					objRegKey.Close();
 				}
 				if (String.Compare(strInstallPath.Substring(strInstallPath.Length - 1, 1), @"\") != 0)
 				{
@@ -377,33 +377,33 @@ namespace TorsaTo
 
 		private void m_GetClintPay(string p_strClintExe, string p_strArgs)
 		{
-			Process process1 = new Process();
-			process1.StartInfo.FileName = p_strClintExe;
-			process1.StartInfo.Arguments = p_strArgs;
-			process1.StartInfo.UseShellExecute = false;
-			process1.StartInfo.RedirectStandardOutput = true;
-			process1.Start();
-			process1.StandardOutput.ReadToEnd();
-			process1.WaitForExit();
-			process1.Close();
+			Process oProcess = new Process();
+			oProcess.StartInfo.FileName = p_strClintExe;
+			oProcess.StartInfo.Arguments = p_strArgs;
+			oProcess.StartInfo.UseShellExecute = false;
+			oProcess.StartInfo.RedirectStandardOutput = true;
+			oProcess.Start();
+			oProcess.StandardOutput.ReadToEnd();
+			oProcess.WaitForExit();
+			oProcess.Close();
 		}
 
 		private string m_GetClintName(string p_strClintExe, string p_strArgs)
 		{
-			Process process1 = new Process();
-			process1.StartInfo.FileName = p_strClintExe;
-			process1.StartInfo.Arguments = p_strArgs;
-			process1.StartInfo.UseShellExecute = false;
-			process1.StartInfo.RedirectStandardOutput = true;
-			process1.Start();
-			string strProcessResult = process1.StandardOutput.ReadToEnd();
+			Process oProcess = new Process();
+			oProcess.StartInfo.FileName = p_strClintExe;
+			oProcess.StartInfo.Arguments = p_strArgs;
+			oProcess.StartInfo.UseShellExecute = false;
+			oProcess.StartInfo.RedirectStandardOutput = true;
+			oProcess.Start();
+			string strProcessResult = oProcess.StandardOutput.ReadToEnd();
 
 			if (!String.IsNullOrEmpty(strProcessResult))
 			{
 				strProcessResult = strProcessResult.Trim();
 			}
-			process1.WaitForExit();
-			process1.Close();
+			oProcess.WaitForExit();
+			oProcess.Close();
 			return strProcessResult;
 		}
 
@@ -538,8 +538,8 @@ namespace TorsaTo
 			PayPostTrnRep oRet = new PayPostTrnRep();
 			oRet.error = new Erreur();
 
-			Connection oConn = (Connection)new Connection();
-			ADODB.Command oCmd = (ADODB.Command)new ADODB.Command();
+			Connection oConn = new Connection();
+			ADODB.Command oCmd = new ADODB.Command();
 			Object oRA = Type.Missing;
 
 			try

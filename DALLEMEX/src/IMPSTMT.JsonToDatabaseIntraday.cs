@@ -81,7 +81,7 @@ namespace DALLEMEX
 
                                 blnReportEndParsing = false;
 
-                                decimal blnSumAmount = 0;
+                                decimal dSumAmount = 0;
 
                                 if (oStreamSql == null) oStreamSql = new StreamWriter(p_strReportFileSql, false);
 
@@ -409,7 +409,7 @@ namespace DALLEMEX
 
                                                 if (Debug) Console.WriteLine("EndObject Entry");
 
-                                                blnSumAmount += (oEntry.Amount * (oEntry.CreditIndicator == true ? 1 : -1));
+                                                dSumAmount += (oEntry.Amount * (oEntry.CreditIndicator == true ? 1 : -1));
 
                                                 oStreamSql.Write(m_GetSqlForEntry(oEntry));
                                                 foreach (EntryDetailsRpt e in lstEntryDetails)
@@ -782,7 +782,7 @@ namespace DALLEMEX
 
                                         //start anew
                                         oStreamSql = new StreamWriter(p_strReportFileSql, false);
-                                        oReport = null; blnSumAmount = 0;
+                                        oReport = null; dSumAmount = 0;
                                         oReport = new Report();
 
                                     }

@@ -118,15 +118,15 @@ namespace DALLEMEX
         private String m_getProfilesList(UMAPIUser p_oLoggedUser)
         {
             String l_strProfilesCodeList = "";
-            int l_oProfilesCount = p_oLoggedUser.Profiles.Count;
-            for (int i = 0; i < l_oProfilesCount; i++)
+            int l_iProfilesCount = p_oLoggedUser.Profiles.Count;
+            for (int i = 0; i < l_iProfilesCount; i++)
             {
                 if (i != 0) l_strProfilesCodeList = l_strProfilesCodeList + ",";
                 l_strProfilesCodeList = l_strProfilesCodeList + "N'" + m_EscapeSqlLiteral(p_oLoggedUser.Profiles[i].Code) + "'";
             }
             // With no profiles the list becomes N'', so "IN (N'')" stays valid SQL, matches no
             // profile and excludes nothing.
-            if (l_oProfilesCount == 0) l_strProfilesCodeList = "N''";
+            if (l_iProfilesCount == 0) l_strProfilesCodeList = "N''";
 
             return l_strProfilesCodeList;
         }

@@ -126,8 +126,8 @@ namespace DALLEMEX
 				Command l_oCmd = new Command();
 				l_oCmd.ActiveConnection = p_oConn;
 				l_oCmd.CommandText = l_strSqlRequest;
-				object l_strOptions = System.Type.Missing;
-				l_oCmd.Execute(out l_objRecords, ref l_strOptions, (int)ExecuteOptionEnum.adExecuteNoRecords);
+				object l_objParameters = System.Type.Missing;
+				l_oCmd.Execute(out l_objRecords, ref l_objParameters, (int)ExecuteOptionEnum.adExecuteNoRecords);
 			}
 		}
 

@@ -49,22 +49,22 @@ namespace DALLEMEX
                             int intCNTMANDATEID = (int)rsscr["CNTMDTE"];
                             // Null columns become empty strings. Text is escaped so quotes and
                             // backslashes cannot end the JSON string it is written into.
-                            string str_0 = DBNull.Value.Equals(rsscr["LOCALACCOUNTID"]) ? "" : HttpUtility.JavaScriptStringEncode((String)(rsscr["LOCALACCOUNTID"]));
+                            string strLocalAccountId = DBNull.Value.Equals(rsscr["LOCALACCOUNTID"]) ? "" : HttpUtility.JavaScriptStringEncode((String)(rsscr["LOCALACCOUNTID"]));
                             // Dates use the invariant culture so the output does not depend on the
                             // server locale.
-                            string str_3 = DBNull.Value.Equals(rsscr["CREATIONDATETIME"]) ? "" : ((DateTime)rsscr["CREATIONDATETIME"]).ToString("yyyy-MM-dd", CultureInfo.InvariantCulture);
-                            string str_4 = DBNull.Value.Equals(rsscr["NOTIFICATIONID"]) ? "" : ((Int64)rsscr["NOTIFICATIONID"]).ToString();
-                            string str_8 = DBNull.Value.Equals(rsscr["MANDATEID"]) ? "" : HttpUtility.JavaScriptStringEncode((String)(rsscr["MANDATEID"]));
-                            string str_9 = DBNull.Value.Equals(rsscr["CREDITORID"]) ? "" : HttpUtility.JavaScriptStringEncode((String)(rsscr["CREDITORID"]));
-                            string str_10 = DBNull.Value.Equals(rsscr["ENDTOENDID"]) ? "" : HttpUtility.JavaScriptStringEncode((String)(rsscr["ENDTOENDID"]));
+                            string strCreationDate = DBNull.Value.Equals(rsscr["CREATIONDATETIME"]) ? "" : ((DateTime)rsscr["CREATIONDATETIME"]).ToString("yyyy-MM-dd", CultureInfo.InvariantCulture);
+                            string strNotificationId = DBNull.Value.Equals(rsscr["NOTIFICATIONID"]) ? "" : ((Int64)rsscr["NOTIFICATIONID"]).ToString();
+                            string strMandateId = DBNull.Value.Equals(rsscr["MANDATEID"]) ? "" : HttpUtility.JavaScriptStringEncode((String)(rsscr["MANDATEID"]));
+                            string strCreditorId = DBNull.Value.Equals(rsscr["CREDITORID"]) ? "" : HttpUtility.JavaScriptStringEncode((String)(rsscr["CREDITORID"]));
+                            string strEndToEndId = DBNull.Value.Equals(rsscr["ENDTOENDID"]) ? "" : HttpUtility.JavaScriptStringEncode((String)(rsscr["ENDTOENDID"]));
                             // Amounts use the invariant culture, giving a dot decimal separator,
                             // and are written as JSON strings, not numbers.
-                            string str_13 = DBNull.Value.Equals(rsscr["AMOUNT"]) ? "" : ((Decimal)rsscr["AMOUNT"]).ToString(CultureInfo.InvariantCulture);
-                            string str_14 = DBNull.Value.Equals(rsscr["INSTRUCTEDAMOUNT"]) ? "" : ((Decimal)rsscr["INSTRUCTEDAMOUNT"]).ToString(CultureInfo.InvariantCulture);
-                            string str_15 = DBNull.Value.Equals(rsscr["CURRENCY"]) ? "" : HttpUtility.JavaScriptStringEncode((String)(rsscr["CURRENCY"]));
-                            string str_16 = DBNull.Value.Equals(rsscr["ENTRYACCOUNTSERVICERREFERENCE"]) ? "" : HttpUtility.JavaScriptStringEncode((String)(rsscr["ENTRYACCOUNTSERVICERREFERENCE"]));
-                            string str_17 = DBNull.Value.Equals(rsscr["ENTRYDETAILSACCOUNTSERVICERREFERENCE"]) ? "" : HttpUtility.JavaScriptStringEncode((String)(rsscr["ENTRYDETAILSACCOUNTSERVICERREFERENCE"]));
-                            string str_20 = DBNull.Value.Equals(rsscr["BOOKINGDATETIME"]) ? "" : ((DateTime)rsscr["BOOKINGDATETIME"]).ToString("yyyy-MM-dd", CultureInfo.InvariantCulture);
+                            string strAmount = DBNull.Value.Equals(rsscr["AMOUNT"]) ? "" : ((Decimal)rsscr["AMOUNT"]).ToString(CultureInfo.InvariantCulture);
+                            string strInstructedAmount = DBNull.Value.Equals(rsscr["INSTRUCTEDAMOUNT"]) ? "" : ((Decimal)rsscr["INSTRUCTEDAMOUNT"]).ToString(CultureInfo.InvariantCulture);
+                            string strCurrency = DBNull.Value.Equals(rsscr["CURRENCY"]) ? "" : HttpUtility.JavaScriptStringEncode((String)(rsscr["CURRENCY"]));
+                            string strEntryReference = DBNull.Value.Equals(rsscr["ENTRYACCOUNTSERVICERREFERENCE"]) ? "" : HttpUtility.JavaScriptStringEncode((String)(rsscr["ENTRYACCOUNTSERVICERREFERENCE"]));
+                            string strDetailReference = DBNull.Value.Equals(rsscr["ENTRYDETAILSACCOUNTSERVICERREFERENCE"]) ? "" : HttpUtility.JavaScriptStringEncode((String)(rsscr["ENTRYDETAILSACCOUNTSERVICERREFERENCE"]));
+                            string strBookingDate = DBNull.Value.Equals(rsscr["BOOKINGDATETIME"]) ? "" : ((DateTime)rsscr["BOOKINGDATETIME"]).ToString("yyyy-MM-dd", CultureInfo.InvariantCulture);
 
                             // Every record after the first is preceded by a comma so the array
                             // stays valid JSON. With no rows the file is {"datalist":[]}.
@@ -75,7 +75,7 @@ namespace DALLEMEX
                             // its own INSTRUCTEDAMOUNT and detail reference, so an entry of 300
                             // split into details of 100, 120 and 80 gives three records of 100,
                             // 120 and 80 rather than 300 three times.
-                            w.Write(@"""localaccountid"":""{0}"",""creationdatetime"":""{1}"",""notificationid"":""{2}"",""mandateid"":""{3}"",""creditorid"":""{4}"",""endtoendid"":""{5}"",""amount"":""{6}"",""currency"":""{7}"",""accountservicerreference"":""{8}"",""cntmdte"":""{9}"",""bookingdatetime"":""{10}""", str_0, str_3, str_4, str_8, str_9, str_10, (intCNT == 1 ? str_13 : str_14), str_15, (intCNT == 1 ? str_16 : str_17), intCNTMANDATEID, str_20);
+                            w.Write(@"""localaccountid"":""{0}"",""creationdatetime"":""{1}"",""notificationid"":""{2}"",""mandateid"":""{3}"",""creditorid"":""{4}"",""endtoendid"":""{5}"",""amount"":""{6}"",""currency"":""{7}"",""accountservicerreference"":""{8}"",""cntmdte"":""{9}"",""bookingdatetime"":""{10}""", strLocalAccountId, strCreationDate, strNotificationId, strMandateId, strCreditorId, strEndToEndId, (intCNT == 1 ? strAmount : strInstructedAmount), strCurrency, (intCNT == 1 ? strEntryReference : strDetailReference), intCNTMANDATEID, strBookingDate);
 
                             w.Write(@"}");
 
@@ -102,22 +102,22 @@ namespace DALLEMEX
                         while (rsscr.EOF == false)
                         {
                             int intCNTMANDATEID = (int)rsscr["NBDETAILS"];
-                            string str_0 = DBNull.Value.Equals(rsscr["LOCALACCOUNTID"]) ? "" : HttpUtility.JavaScriptStringEncode((String)(rsscr["LOCALACCOUNTID"]));
-                            string str_3 = DBNull.Value.Equals(rsscr["CREATIONDATETIME"]) ? "" : ((DateTime)rsscr["CREATIONDATETIME"]).ToString("yyyy-MM-dd", CultureInfo.InvariantCulture);
-                            string str_4 = DBNull.Value.Equals(rsscr["STATEMENTID"]) ? "" : ((Int64)rsscr["STATEMENTID"]).ToString();
-                            string str_8 = DBNull.Value.Equals(rsscr["DEBTORNAME"]) ? "" : HttpUtility.JavaScriptStringEncode((String)(rsscr["DEBTORNAME"]));
-                            string str_10 = DBNull.Value.Equals(rsscr["ENDTOENDID"]) ? "" : HttpUtility.JavaScriptStringEncode((String)(rsscr["ENDTOENDID"]));
-                            string str_13 = DBNull.Value.Equals(rsscr["AMOUNT"]) ? "" : ((Decimal)rsscr["AMOUNT"]).ToString(CultureInfo.InvariantCulture);
-                            string str_14 = DBNull.Value.Equals(rsscr["INSTRUCTEDAMOUNT"]) ? "" : ((Decimal)rsscr["INSTRUCTEDAMOUNT"]).ToString(CultureInfo.InvariantCulture);
-                            string str_15 = DBNull.Value.Equals(rsscr["CURRENCY"]) ? "" : HttpUtility.JavaScriptStringEncode((String)(rsscr["CURRENCY"]));
-                            string str_20 = DBNull.Value.Equals(rsscr["BOOKINGDATETIME"]) ? "" : ((DateTime)rsscr["BOOKINGDATETIME"]).ToString("yyyy-MM-dd", CultureInfo.InvariantCulture);
+                            string strLocalAccountId = DBNull.Value.Equals(rsscr["LOCALACCOUNTID"]) ? "" : HttpUtility.JavaScriptStringEncode((String)(rsscr["LOCALACCOUNTID"]));
+                            string strCreationDate = DBNull.Value.Equals(rsscr["CREATIONDATETIME"]) ? "" : ((DateTime)rsscr["CREATIONDATETIME"]).ToString("yyyy-MM-dd", CultureInfo.InvariantCulture);
+                            string strStatementId = DBNull.Value.Equals(rsscr["STATEMENTID"]) ? "" : ((Int64)rsscr["STATEMENTID"]).ToString();
+                            string strDebtorName = DBNull.Value.Equals(rsscr["DEBTORNAME"]) ? "" : HttpUtility.JavaScriptStringEncode((String)(rsscr["DEBTORNAME"]));
+                            string strEndToEndId = DBNull.Value.Equals(rsscr["ENDTOENDID"]) ? "" : HttpUtility.JavaScriptStringEncode((String)(rsscr["ENDTOENDID"]));
+                            string strAmount = DBNull.Value.Equals(rsscr["AMOUNT"]) ? "" : ((Decimal)rsscr["AMOUNT"]).ToString(CultureInfo.InvariantCulture);
+                            string strInstructedAmount = DBNull.Value.Equals(rsscr["INSTRUCTEDAMOUNT"]) ? "" : ((Decimal)rsscr["INSTRUCTEDAMOUNT"]).ToString(CultureInfo.InvariantCulture);
+                            string strCurrency = DBNull.Value.Equals(rsscr["CURRENCY"]) ? "" : HttpUtility.JavaScriptStringEncode((String)(rsscr["CURRENCY"]));
+                            string strBookingDate = DBNull.Value.Equals(rsscr["BOOKINGDATETIME"]) ? "" : ((DateTime)rsscr["BOOKINGDATETIME"]).ToString("yyyy-MM-dd", CultureInfo.InvariantCulture);
 
                             if (ch == 0) w.Write(@"{"); else w.Write(@",{");
 
                             // As with direct debits, the entry AMOUNT is used only when the entry
                             // has exactly one detail row, and each detail's INSTRUCTEDAMOUNT
                             // otherwise.
-                            w.Write(@"""localaccountid"":""{0}"",""creationdatetime"":""{1}"",""statementid"":""{2}"",""debtorname"":""{3}"",""endtoendid"":""{4}"",""amount"":""{5}"",""currency"":""{6}"",""bookingdatetime"":""{7}""", str_0, str_3, str_4, str_8, str_10, (intCNTMANDATEID == 1 ? str_13 : str_14), str_15, str_20);
+                            w.Write(@"""localaccountid"":""{0}"",""creationdatetime"":""{1}"",""statementid"":""{2}"",""debtorname"":""{3}"",""endtoendid"":""{4}"",""amount"":""{5}"",""currency"":""{6}"",""bookingdatetime"":""{7}""", strLocalAccountId, strCreationDate, strStatementId, strDebtorName, strEndToEndId, (intCNTMANDATEID == 1 ? strAmount : strInstructedAmount), strCurrency, strBookingDate);
 
                             w.Write(@"}");
 

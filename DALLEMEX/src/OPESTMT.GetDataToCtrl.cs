@@ -101,7 +101,7 @@ namespace DALLEMEX
                         int ch = 0;
                         while (rsscr.EOF == false)
                         {
-                            int intCNTMANDATEID = (int)rsscr["NBDETAILS"];
+                            int intCNT = (int)rsscr["NBDETAILS"];
                             string strLocalAccountId = DBNull.Value.Equals(rsscr["LOCALACCOUNTID"]) ? "" : HttpUtility.JavaScriptStringEncode((String)(rsscr["LOCALACCOUNTID"]));
                             string strCreationDate = DBNull.Value.Equals(rsscr["CREATIONDATETIME"]) ? "" : ((DateTime)rsscr["CREATIONDATETIME"]).ToString("yyyy-MM-dd", CultureInfo.InvariantCulture);
                             string strStatementId = DBNull.Value.Equals(rsscr["STATEMENTID"]) ? "" : ((Int64)rsscr["STATEMENTID"]).ToString();
@@ -117,7 +117,7 @@ namespace DALLEMEX
                             // As with direct debits, the entry AMOUNT is used only when the entry
                             // has exactly one detail row, and each detail's INSTRUCTEDAMOUNT
                             // otherwise.
-                            w.Write(@"""localaccountid"":""{0}"",""creationdatetime"":""{1}"",""statementid"":""{2}"",""debtorname"":""{3}"",""endtoendid"":""{4}"",""amount"":""{5}"",""currency"":""{6}"",""bookingdatetime"":""{7}""", strLocalAccountId, strCreationDate, strStatementId, strDebtorName, strEndToEndId, (intCNTMANDATEID == 1 ? strAmount : strInstructedAmount), strCurrency, strBookingDate);
+                            w.Write(@"""localaccountid"":""{0}"",""creationdatetime"":""{1}"",""statementid"":""{2}"",""debtorname"":""{3}"",""endtoendid"":""{4}"",""amount"":""{5}"",""currency"":""{6}"",""bookingdatetime"":""{7}""", strLocalAccountId, strCreationDate, strStatementId, strDebtorName, strEndToEndId, (intCNT == 1 ? strAmount : strInstructedAmount), strCurrency, strBookingDate);
 
                             w.Write(@"}");
 

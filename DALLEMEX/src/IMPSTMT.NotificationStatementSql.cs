@@ -96,12 +96,12 @@ namespace DALLEMEX
                 }
                 else if (oPropInfo.PropertyType == typeof(System.Int64))
                 {
-                    long imlKey = (long)oPropInfo.GetValue(p_oNtf);
+                    long lVal = (long)oPropInfo.GetValue(p_oNtf);
 
                     strStmtCols.Append(columnName);
                     strStmtCols.Append(",");
 
-                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter(columnName, DataTypeEnum.adNumeric, ParameterDirectionEnum.adParamInput, 50, imlKey));
+                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter(columnName, DataTypeEnum.adNumeric, ParameterDirectionEnum.adParamInput, 50, lVal));
                     p_oCmd.Parameters[nParaCount].NumericScale = 0;
                     p_oCmd.Parameters[nParaCount].Precision = 16;
                     nParaCount++;
@@ -110,11 +110,11 @@ namespace DALLEMEX
                 }
                 else if (oPropInfo.PropertyType == typeof(System.DateTime))
                 {
-                    DateTime imlKey = (DateTime)oPropInfo.GetValue(p_oNtf);
+                    DateTime dtVal = (DateTime)oPropInfo.GetValue(p_oNtf);
 
                     // default(DateTime) (0001-01-01 00:00:00) means "not set", so the column is
                     // omitted rather than written.
-                    if (imlKey == default(DateTime))
+                    if (dtVal == default(DateTime))
                     {
                         continue;
                     }
@@ -122,7 +122,7 @@ namespace DALLEMEX
                     strStmtCols.Append(columnName);
                     strStmtCols.Append(",");
 
-                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter(columnName, DataTypeEnum.adDBTimeStamp, ParameterDirectionEnum.adParamInput, 10, imlKey));
+                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter(columnName, DataTypeEnum.adDBTimeStamp, ParameterDirectionEnum.adParamInput, 10, dtVal));
                     nParaCount++;
 
                     strStmtColVals.Append("?,");
@@ -248,12 +248,12 @@ namespace DALLEMEX
                 }
                 else if (oPropInfo.PropertyType == typeof(System.Int64))
                 {
-                    long imlKey = (long)oPropInfo.GetValue(p_oStmt);
+                    long lVal = (long)oPropInfo.GetValue(p_oStmt);
 
                     strStmtCols.Append(columnName);
                     strStmtCols.Append(",");
 
-                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter(columnName, DataTypeEnum.adNumeric, ParameterDirectionEnum.adParamInput, 50, imlKey));
+                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter(columnName, DataTypeEnum.adNumeric, ParameterDirectionEnum.adParamInput, 50, lVal));
                     p_oCmd.Parameters[nParaCount].NumericScale = 0;
                     p_oCmd.Parameters[nParaCount].Precision = 16;
                     nParaCount++;
@@ -262,9 +262,9 @@ namespace DALLEMEX
                 }
                 else if (oPropInfo.PropertyType == typeof(System.DateTime))
                 {
-                    DateTime imlKey = (DateTime)oPropInfo.GetValue(p_oStmt);
+                    DateTime dtVal = (DateTime)oPropInfo.GetValue(p_oStmt);
 
-                    if (imlKey == default(DateTime))
+                    if (dtVal == default(DateTime))
                     {
                         continue;
                     }
@@ -272,7 +272,7 @@ namespace DALLEMEX
                     strStmtCols.Append(columnName);
                     strStmtCols.Append(",");
 
-                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter(columnName, DataTypeEnum.adDBTimeStamp, ParameterDirectionEnum.adParamInput, 10, imlKey));
+                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter(columnName, DataTypeEnum.adDBTimeStamp, ParameterDirectionEnum.adParamInput, 10, dtVal));
                     nParaCount++;
 
                     strStmtColVals.Append("?,");

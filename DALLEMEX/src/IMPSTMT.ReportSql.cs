@@ -48,10 +48,10 @@ namespace DALLEMEX
                 else if (p_oPropInfo.PropertyType == typeof(bool))
                 {
                     Int32 lval = 0;
-                    bool lval2 = (bool)p_oPropInfo.GetValue(p_oRpt);
+                    bool bVal = (bool)p_oPropInfo.GetValue(p_oRpt);
                     sCols.Append(sCol);
                     sCols.Append(",");
-                    if (lval2)
+                    if (bVal)
                         lval = 1;
                     p_oCmd.Parameters.Append(p_oCmd.CreateParameter(sCol, ADODB.DataTypeEnum.adNumeric, ADODB.ParameterDirectionEnum.adParamInput, 50, lval));
                     p_oCmd.Parameters[iNbrParams].NumericScale = 0;

@@ -1107,18 +1107,18 @@ namespace DALLEMEX
                 throw new Exception("group owner required");
             }
 
-            Recordset objRs1 = null;
-            int iCount1 = 0;
+            Recordset objRsUser = null;
+            int iUserCount = 0;
             // The owner must exist as a user code, and it is bound with a length of 50.
             p_oCmd.CommandText = "SELECT COUNT(*) AS USRCOUNT FROM UM_USERS WHERE USER_CODE = ?";
             p_oCmd.Parameters.Append(p_oCmd.CreateParameter("GRPNAME", DataTypeEnum.adVarWChar, ParameterDirectionEnum.adParamInput, 50, l_oGrpImpBatch.owner));
-            objRs1 = p_oCmd.Execute(out l_objRetCount);
-            iCount1 = (int)objRs1["USRCOUNT"];
-            objRs1.Close();
-            objRs1 = null;
+            objRsUser = p_oCmd.Execute(out l_objRetCount);
+            iUserCount = (int)objRsUser["USRCOUNT"];
+            objRsUser.Close();
+            objRsUser = null;
             for (int k = p_oCmd.Parameters.Count - 1; k >= 0; k--) p_oCmd.Parameters.Delete(k);
 
-            if (iCount1 == 0)
+            if (iUserCount == 0)
             {
                 throw new Exception("Unknown group owner");
             }

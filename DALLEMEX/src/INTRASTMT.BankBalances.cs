@@ -79,21 +79,21 @@ namespace DALLEMEX
 
 				string l_strFilter = "";
 				// Quotes are doubled so the value stays inside the N'' literal.
-				if ((dynamic)p_oParams.filter.origin != null) l_strFilter += string.Format(" AND LST.ORIGIN = N'{0}'", p_oParams.filter.origin.Replace("'", "''"));
+				if (p_oParams.filter.origin != null) l_strFilter += string.Format(" AND LST.ORIGIN = N'{0}'", p_oParams.filter.origin.Replace("'", "''"));
 
-				if ((dynamic)p_oParams.filter.bank != null) l_strFilter += string.Format(" AND LST.LIBBANK = N'{0}'", p_oParams.filter.bank.Replace("'", "''"));
+				if (p_oParams.filter.bank != null) l_strFilter += string.Format(" AND LST.LIBBANK = N'{0}'", p_oParams.filter.bank.Replace("'", "''"));
 
-				if ((dynamic)p_oParams.filter.creditindicator != null)
+				if (p_oParams.filter.creditindicator != null)
 				{
 					// "0" selects negative closing balances; any other value selects zero and
 					// positive ones.
-					if ((dynamic)p_oParams.filter.creditindicator == "0") l_strFilter += string.Format(" AND LST.CLOSINGBALANCEAMOUNT < 0");
+					if (p_oParams.filter.creditindicator == "0") l_strFilter += string.Format(" AND LST.CLOSINGBALANCEAMOUNT < 0");
 					else l_strFilter += string.Format(" AND LST.CLOSINGBALANCEAMOUNT >= 0");
 				}
 
-				if ((dynamic)p_oParams.filter.accountcurr != null) l_strFilter += string.Format(" AND LST.ACCOUNTCURRENCY = N'{0}'", p_oParams.filter.accountcurr.Replace("'", "''"));
+				if (p_oParams.filter.accountcurr != null) l_strFilter += string.Format(" AND LST.ACCOUNTCURRENCY = N'{0}'", p_oParams.filter.accountcurr.Replace("'", "''"));
 
-				if ((dynamic)p_oParams.filter.description != null) l_strFilter += string.Format(" AND LST.BANKDESC LIKE N'%{0}%'", ((dynamic)p_oParams.filter.description).Replace("'", "''"));
+				if (p_oParams.filter.description != null) l_strFilter += string.Format(" AND LST.BANKDESC LIKE N'%{0}%'", p_oParams.filter.description.Replace("'", "''"));
 
 				l_oConnection.Open(p_oLoggedUser.ActiveConnection, "", "", -1);
 
@@ -101,10 +101,10 @@ namespace DALLEMEX
 				// The account filter applies before grouping, so NBACCOUNTS and the sums cover
 				// only matching accounts; the other filters act on the grouped rows, and groups
 				// without a bank are dropped.
-				string l_strMainSql = string.Format("(SELECT LIBBANK, ({0} = LIBBANK) AS BANKDESC, ACCOUNTCURRENCY, ORIGIN, COUNT(*) AS NBACCOUNTS, SUM(CLOSINGBALANCEAMOUNT) AS CLOSINGBALANCEAMOUNT, SUM(NEXTCLOSINGBALANCEAMOUNT) AS NEXTCLOSINGBALANCEAMOUNT, SUM(TOTALCREDIT-TOTALDEBIT) AS NEXTVARIATION FROM ({1}) T" + ((dynamic)p_oParams.filter.account == null ? "" : string.Format(" WHERE T.LOCALACCOUNTID LIKE N'%{0}%'", p_oParams.filter.account.Replace("'", "''"))) + " GROUP BY LIBBANK, ACCOUNTCURRENCY, ORIGIN) LST WHERE LIBBANK IS NOT NULL {2}", m_strBankDesc, m_GetBalanceSQL(true), l_strFilter);
+				string l_strMainSql = string.Format("(SELECT LIBBANK, ({0} = LIBBANK) AS BANKDESC, ACCOUNTCURRENCY, ORIGIN, COUNT(*) AS NBACCOUNTS, SUM(CLOSINGBALANCEAMOUNT) AS CLOSINGBALANCEAMOUNT, SUM(NEXTCLOSINGBALANCEAMOUNT) AS NEXTCLOSINGBALANCEAMOUNT, SUM(TOTALCREDIT-TOTALDEBIT) AS NEXTVARIATION FROM ({1}) T" + (p_oParams.filter.account == null ? "" : string.Format(" WHERE T.LOCALACCOUNTID LIKE N'%{0}%'", p_oParams.filter.account.Replace("'", "''"))) + " GROUP BY LIBBANK, ACCOUNTCURRENCY, ORIGIN) LST WHERE LIBBANK IS NOT NULL {2}", m_strBankDesc, m_GetBalanceSQL(true), l_strFilter);
 				// Rows are numbered in the requested order and only one page is kept; page 3 with
 				// size 20 keeps rows 41 to 60.
-				l_oCommand.CommandText = string.Format("SELECT * FROM (SELECT ROW_NUMBER() OVER(ORDER BY {0}) SQLROWNUM, LST.* FROM {1}) TAB WHERE TAB.SQLROWNUM BETWEEN {2} AND {3}", m_GetBankBalanceSortedOrder((dynamic)p_oParams.sortedColumn, (dynamic)p_oParams.sortOrder), l_strMainSql, (((dynamic)p_oParams.currentPage - 1) * (dynamic)p_oParams.pageSize + 1), ((dynamic)p_oParams.currentPage) * ((dynamic)p_oParams.pageSize));
+				l_oCommand.CommandText = string.Format("SELECT * FROM (SELECT ROW_NUMBER() OVER(ORDER BY {0}) SQLROWNUM, LST.* FROM {1}) TAB WHERE TAB.SQLROWNUM BETWEEN {2} AND {3}", m_GetBankBalanceSortedOrder(p_oParams.sortedColumn, p_oParams.sortOrder), l_strMainSql, ((p_oParams.currentPage - 1) * p_oParams.pageSize + 1), p_oParams.currentPage * p_oParams.pageSize);
 
 				l_oRs = l_oCommand.Execute(out _, Type.Missing, -1);
 				while (!l_oRs.EOF)
@@ -118,7 +118,7 @@ namespace DALLEMEX
 				l_oRs.Close();
 				l_oCommand = null;
 
-				if ((dynamic)p_oParams.bGetCount)
+				if (p_oParams.bGetCount)
 				{
 					l_oCommand = new ADODB.Command();
 					l_oCommand.ActiveConnection = l_oConnection;

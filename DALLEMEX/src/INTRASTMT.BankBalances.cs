@@ -65,7 +65,7 @@ namespace DALLEMEX
 		public System.Collections.Generic.List<INTRASTMT.IntradayBankBalance> IntradayBankBalancesList(UMAPIUser p_oLoggedUser, INTRASTMT.sqlparamsbal p_oParams, ref int p_iCount)
 		{
 
-			System.Collections.Generic.List<INTRASTMT.IntradayBankBalance> lstFiles = new System.Collections.Generic.List<INTRASTMT.IntradayBankBalance>();
+			System.Collections.Generic.List<INTRASTMT.IntradayBankBalance> lstBalances = new System.Collections.Generic.List<INTRASTMT.IntradayBankBalance>();
 
 			ADODB.Connection l_oConnection = new ADODB.Connection();
 			ADODB.Command l_oCommand = new ADODB.Command();
@@ -109,9 +109,9 @@ namespace DALLEMEX
 				l_oRs = l_oCommand.Execute(out _, Type.Missing, -1);
 				while (!l_oRs.EOF)
 				{
-					INTRASTMT.IntradayBankBalance fileinfo = new INTRASTMT.IntradayBankBalance();
-					m_FillIntradayBankBalance(fileinfo, l_oRs, p_oLoggedUser.GetUserLanguageCulture(), l_lstCcy);
-					lstFiles.Add(fileinfo);
+					INTRASTMT.IntradayBankBalance oBalance = new INTRASTMT.IntradayBankBalance();
+					m_FillIntradayBankBalance(oBalance, l_oRs, p_oLoggedUser.GetUserLanguageCulture(), l_lstCcy);
+					lstBalances.Add(oBalance);
 
 					l_oRs.MoveNext();
 				}
@@ -142,7 +142,7 @@ namespace DALLEMEX
 							l_oConnection.Close();
 				throw ex;
 			}
-			return lstFiles;
+			return lstBalances;
 		}
 	}
 }

@@ -55,12 +55,12 @@ namespace DALLEMEX
 
         public string m_GetFileSQL()
         {
-            string rs;
+            string sqlString;
 
 
             // BANKDESC, NBREM and NBTRN are computed per row, which is why the filters can only be
             // applied in the outer query that wraps this select.
-            rs = String.Format("SELECT IDMES, VPNAME, MESSAGEBIC, ({0} = MESSAGEBIC) AS BANKDESC, MESSAGEIDENTIFICATION, " +
+            sqlString = String.Format("SELECT IDMES, VPNAME, MESSAGEBIC, ({0} = MESSAGEBIC) AS BANKDESC, MESSAGEIDENTIFICATION, " +
                                "GROUPSTATUS, ORIGINALMESSAGEIDENTIFICATION, CREATIONDATETIME, ORIGINALMESSAGENAMEIDENTIFICAT, " +
                                "ORIGINALNUMBEROFTRANSACTIONS, REASONCODE, ORIGINATORNAME, ORIGINATORID, ADDITIONALINFORMATION, " +
                                "(SELECT COUNT(*) FROM DTSACCTSTATUS_REMITTANCE REM " +
@@ -71,7 +71,7 @@ namespace DALLEMEX
                                m_strOriginRights,
                                m_strBankBicRights);
 
-            return rs;
+            return sqlString;
         }
 
         public List<StatusFile> StatusFilesList(UMAPIUser p_oLoggedUser, sqlparamsfile p_oParams, ref int p_iCount)

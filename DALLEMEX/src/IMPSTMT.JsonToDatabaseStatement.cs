@@ -376,7 +376,7 @@ namespace DALLEMEX
                                                                 bIsBTC = true;
 
                                                             //Storage
-                                                            dTotalTrxperSt += (decimal)oEntry.Amount * (oEntry.CreditIndicator ? 1 : -1);
+                                                            dTotalTrxperSt += oEntry.Amount * (oEntry.CreditIndicator ? 1 : -1);
 
                                                             //Ecriture entries dans le fichier Sql
                                                             ofileSql.Write(m_GetSqlForEntry(oEntry));

@@ -17,7 +17,7 @@ namespace DALLEMEX
             p_oIntradayDetail.currency = p_oRs["CURRENCY"].Equals(System.DBNull.Value) ? null : p_oRs["CURRENCY"];
             if (p_oIntradayDetail.currency != null)
             {
-                short nbDec = m_GetCurrencynbDec(l_lstCcy, (string)p_oIntradayDetail.currency);
+                short nbDec = m_GetCurrencynbDec(l_lstCcy, p_oIntradayDetail.currency);
                 // Decimal places come from the currency list, so 1234.5 with two places under
                 // en-US culture reads "1,234.50".
                 p_oIntradayDetail.amount = !p_oRs["AMOUNT"].Equals(System.DBNull.Value) ? ((decimal)p_oRs["AMOUNT"]).ToString(string.Format("N{0}", nbDec), culture) : null;

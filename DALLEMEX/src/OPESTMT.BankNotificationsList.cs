@@ -23,7 +23,7 @@ namespace DALLEMEX
             try
             {
                 Currency l_oCurrencyBusCom = new Currency();
-                lstCcy = l_oCurrencyBusCom.GetCcyList((int)(p_oLoggedUser.Lang == "0C" ? 1036 : p_oLoggedUser.Lang == "0A" ? 1034 : 1033)); //Code "0C" Français (FR), "0A" Espagnol (ES), sinon Anglais
+                lstCcy = l_oCurrencyBusCom.GetCcyList(p_oLoggedUser.Lang == "0C" ? 1036 : p_oLoggedUser.Lang == "0A" ? 1034 : 1033); //Code "0C" Français (FR), "0A" Espagnol (ES), sinon Anglais
                 string l_strfilter = "";
                 if (p_oParams.filter.origin != null)
                     l_strfilter += String.Format(" AND LST.ORIGIN = N'{0}'", p_oParams.filter.origin.Replace("'", "''"));

@@ -23,14 +23,14 @@ namespace DALLEMEX
                 DTSCOMMONPAY.SERVEROBRLib.Currency oCcyParser = new DTSCOMMONPAY.SERVEROBRLib.Currency();
                 // Currency names are loaded in the user's language: French for 0C, Spanish for 0A,
                 // English otherwise.
-                List<DTSCOMMONPAY.SERVEROBRLib.Ccy> lstCcy = oCcyParser.GetCcyList(((UMAPIUser)p_oLoggedUser).Lang == "0C" ? 1036 : ((UMAPIUser)p_oLoggedUser).Lang == "0A" ? 1034 : 1033);
+                List<DTSCOMMONPAY.SERVEROBRLib.Ccy> lstCcy = oCcyParser.GetCcyList(p_oLoggedUser.Lang == "0C" ? 1036 : p_oLoggedUser.Lang == "0A" ? 1034 : 1033);
 
 
-                m_OpenConnection(oConn, (UMAPIUser)p_oLoggedUser);
+                m_OpenConnection(oConn, p_oLoggedUser);
 
                 oCmd.ActiveConnection = oConn;
 
-                bool bIsOracle = ((UMAPIUser)p_oLoggedUser).IsOracleConnection();
+                bool bIsOracle = p_oLoggedUser.IsOracleConnection();
 
                 string strEntryValueDate = m_CastTimeStampFieldToSQLDate("VALUEDATETIME", bIsOracle);
                 string strEntryBookDate = m_CastTimeStampFieldToSQLDate("BOOKINGDATETIME", bIsOracle);
@@ -84,10 +84,10 @@ namespace DALLEMEX
                 // query.
                 string strOneQueryBal = string.Format("SELECT * FROM ({0}) T WHERE LOCALACCOUNTID IS NOT NULL", p_bOpeDate ? m_GetBalanceHistoSQL(strBalFrom, p_bUseIntradays, bIsOracle) : m_GetBalanceValueHistoSQL(strBalFrom, p_bUseIntradays, bIsOracle));
 
-                if (p_oParams.filter.searchdatefrom != null) strOneQueryBal += string.Format(" AND EVTDATE >= {0}", UMAPILib.Schema.SQLDate(System.DateTime.ParseExact(p_oParams.filter.searchdatefrom, "yyyy-MM-dd", System.Globalization.CultureInfo.InvariantCulture), ((UMAPIUser)p_oLoggedUser).Workgroup));
+                if (p_oParams.filter.searchdatefrom != null) strOneQueryBal += string.Format(" AND EVTDATE >= {0}", UMAPILib.Schema.SQLDate(System.DateTime.ParseExact(p_oParams.filter.searchdatefrom, "yyyy-MM-dd", System.Globalization.CultureInfo.InvariantCulture), p_oLoggedUser.Workgroup));
                 // The upper date bound is exclusive, so a range of 2 to 5 covers dates 2, 3 and 4.
                 // Both bounds must be in yyyy-MM-dd form or ParseExact throws.
-                if (p_oParams.filter.searchdateto != null) strOneQueryBal += string.Format(" AND EVTDATE < {0}", UMAPILib.Schema.SQLDate(System.DateTime.ParseExact(p_oParams.filter.searchdateto, "yyyy-MM-dd", System.Globalization.CultureInfo.InvariantCulture), ((UMAPIUser)p_oLoggedUser).Workgroup));
+                if (p_oParams.filter.searchdateto != null) strOneQueryBal += string.Format(" AND EVTDATE < {0}", UMAPILib.Schema.SQLDate(System.DateTime.ParseExact(p_oParams.filter.searchdateto, "yyyy-MM-dd", System.Globalization.CultureInfo.InvariantCulture), p_oLoggedUser.Workgroup));
 
                 // Balance bounds are inclusive and formatted with the invariant culture so the
                 // decimal point is always a dot in the SQL, whatever the server culture.
@@ -137,7 +137,7 @@ namespace DALLEMEX
 
                     // Each row is mapped using the user's culture and the currency list loaded
                     // above.
-                    m_FillAccountConsolidatedBalanceHisto(oBalance, oRs, ((UMAPIUser)p_oLoggedUser).GetUserLanguageCulture(), lstCcy);
+                    m_FillAccountConsolidatedBalanceHisto(oBalance, oRs, p_oLoggedUser.GetUserLanguageCulture(), lstCcy);
 
                     oRet.Add(oBalance);
 

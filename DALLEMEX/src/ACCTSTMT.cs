@@ -50,7 +50,7 @@ namespace DALLEMEX
 
                 // The profile name is placed directly inside the XPath literal, so a name that
                 // contains an apostrophe breaks the expression.
-                XPathNavigator l_objNavModel = (XPathNavigator)p_objNavXmlWidget.SelectSingleNode("/widgets/widget[@n = 'BKACCOUNT']/model[@m = '" + p_strWidgetProfile + "']");
+                XPathNavigator l_objNavModel = p_objNavXmlWidget.SelectSingleNode("/widgets/widget[@n = 'BKACCOUNT']/model[@m = '" + p_strWidgetProfile + "']");
 				if (l_objNavModel != null)
 				{
 					string l_strTargetType = p_oLoggedUser.IsOracleConnection() ? "ora" : "sql";

@@ -595,7 +595,7 @@ namespace DALLEMEX
       string strRdcPrm = "";
       string strRequest = "";
 
-      long lRowCount;
+      long lRetCode;
       int iConnection;
       int nPrintFileFormat;
       int acc;
@@ -671,11 +671,11 @@ namespace DALLEMEX
         m_UpdateWorkType(ref acc, 1, false);
         m_UpdateWorkType(ref acc, 3, false);
 
-        lRowCount = ((ICFFmtRun)o).FMTWorkExecute("DTS", prmEdt, stationType, strParam, "", false, nPrintFileFormat, acc);
+        lRetCode = ((ICFFmtRun)o).FMTWorkExecute("DTS", prmEdt, stationType, strParam, "", false, nPrintFileFormat, acc);
 
         // A nonzero result means the run failed. The error text is read here, before the trace is
         // read and the engine is disconnected.
-        if (lRowCount != 0)
+        if (lRetCode != 0)
         {
           int iErrorNum;
           o.FMTGetErrorString(out strRdcPrm, out iErrorNum);
@@ -690,7 +690,7 @@ namespace DALLEMEX
 
         // The throw comes only after FMTDisconnect, so a failed run still releases the engine
         // connection. The message carries both the error text and the trace.
-        if (lRowCount != 0)
+        if (lRetCode != 0)
           throw new Exception("PublishingPdf Error[" + strRdcPrm + "] Trace [" + prmTrc + "]");
       }
       finally

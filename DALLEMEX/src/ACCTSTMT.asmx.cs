@@ -598,7 +598,7 @@ namespace DALLEMEX
       long lRetCode;
       int iConnection;
       int nPrintFileFormat;
-      int acc;
+      int iWorkType;
 
       // An empty selection is rejected before any connection is opened or any SQL is built.
       if (p_listElmnt.Length == 0)
@@ -664,14 +664,14 @@ namespace DALLEMEX
         prmEdt = type;
         // 10 selects PDF output from the engine.
         nPrintFileFormat = 10; //PdF
-        acc = 0;
+        iWorkType = 0;
 
-        // acc starts at 0, so clearing bits 1 and 3 leaves it at 0. The value handed to the engine
+        // iWorkType starts at 0, so clearing bits 1 and 3 leaves it at 0. The value handed to the engine
         // is 0 until some call here sets a bit.
-        m_UpdateWorkType(ref acc, 1, false);
-        m_UpdateWorkType(ref acc, 3, false);
+        m_UpdateWorkType(ref iWorkType, 1, false);
+        m_UpdateWorkType(ref iWorkType, 3, false);
 
-        lRetCode = ((ICFFmtRun)o).FMTWorkExecute("DTS", prmEdt, stationType, strParam, "", false, nPrintFileFormat, acc);
+        lRetCode = ((ICFFmtRun)o).FMTWorkExecute("DTS", prmEdt, stationType, strParam, "", false, nPrintFileFormat, iWorkType);
 
         // A nonzero result means the run failed. The error text is read here, before the trace is
         // read and the engine is disconnected.

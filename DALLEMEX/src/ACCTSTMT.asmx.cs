@@ -592,7 +592,7 @@ namespace DALLEMEX
       string strParam;
       string prmEdt;
       string prmTrc;
-      string strRdcPrm = "";
+      string strError = "";
       string strRequest = "";
 
       long lRetCode;
@@ -678,8 +678,8 @@ namespace DALLEMEX
         if (lRetCode != 0)
         {
           int iErrorNum;
-          o.FMTGetErrorString(out strRdcPrm, out iErrorNum);
-          if (Debug) Console.WriteLine("PublishingPdf Error [" + strRdcPrm + "]");
+          o.FMTGetErrorString(out strError, out iErrorNum);
+          if (Debug) Console.WriteLine("PublishingPdf Error [" + strError + "]");
         }
 
         prmTrc = o.FMTReadTraceEx();
@@ -691,7 +691,7 @@ namespace DALLEMEX
         // The throw comes only after FMTDisconnect, so a failed run still releases the engine
         // connection. The message carries both the error text and the trace.
         if (lRetCode != 0)
-          throw new Exception("PublishingPdf Error[" + strRdcPrm + "] Trace [" + prmTrc + "]");
+          throw new Exception("PublishingPdf Error[" + strError + "] Trace [" + prmTrc + "]");
       }
       finally
       {

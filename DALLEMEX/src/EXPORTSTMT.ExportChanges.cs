@@ -327,16 +327,16 @@ namespace DALLEMEX
             Connection oConnDecaissement = new Connection();
             Command oCmd = new Command();
             object ocmd = System.Type.Missing;
-            int intErr = 0;
+            int intTransLevel = 0;
 
             try
             {
                 oConnDecaissement.Open(DsnFi, "", "", -1);
                 oCmd.ActiveConnection = oConnDecaissement;
 
-                // BeginTrans returns the nesting level, so a nonzero intErr means a transaction is
+                // BeginTrans returns the nesting level, so a nonzero intTransLevel means a transaction is
                 // open and may be rolled back.
-                intErr = oConnDecaissement.BeginTrans();
+                intTransLevel = oConnDecaissement.BeginTrans();
                 // All deletions share one transaction: either every listed job is removed or none
                 // is. An empty list commits an empty transaction.
                 for (int i = 0; i < p_listExpGen.Count; i++)
@@ -356,7 +356,7 @@ namespace DALLEMEX
                 oConnDecaissement.CommitTrans();
                 // This is reset after the commit so that a failure in the cleanup below does not
                 // attempt a rollback of a transaction that has already been committed.
-                intErr = 0;
+                intTransLevel = 0;
 
                 oCmd = null;
                 oConnDecaissement.Close();
@@ -369,7 +369,7 @@ namespace DALLEMEX
 
                 if (oConnDecaissement != null && oConnDecaissement.State == (int)ObjectStateEnum.adStateOpen)
                 {
-                    if (intErr != 0)
+                    if (intTransLevel != 0)
                         oConnDecaissement.RollbackTrans();
                     oConnDecaissement.Close();
                 }

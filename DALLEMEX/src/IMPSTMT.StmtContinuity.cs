@@ -35,9 +35,9 @@ namespace DALLEMEX
             p_oCmd.CommandText = SQL.ToString();
             // The same Command is reused for every query. The ? markers bind by position, so
             // parameters must be appended in the order they appear in the SQL.
-            p_oCmd.Parameters.Append(((_Command)p_oCmd).CreateParameter("COMPTE", DataTypeEnum.adWChar, ParameterDirectionEnum.adParamInput, 50,
+            p_oCmd.Parameters.Append(p_oCmd.CreateParameter("COMPTE", DataTypeEnum.adWChar, ParameterDirectionEnum.adParamInput, 50,
                 COMPTE));
-            p_oCmd.Parameters.Append(((_Command)p_oCmd).CreateParameter("DEVISE", DataTypeEnum.adWChar, ParameterDirectionEnum.adParamInput, 3,
+            p_oCmd.Parameters.Append(p_oCmd.CreateParameter("DEVISE", DataTypeEnum.adWChar, ParameterDirectionEnum.adParamInput, 3,
                 DEVISE));
             rs = p_oCmd.Execute(out recs); SQL.Clear();
             // Each query's parameters are removed after it runs, so the next query starts with an
@@ -56,9 +56,9 @@ namespace DALLEMEX
                 // Continuity Check 1 - FINAL Balance Date > OPENING Balance Date
                 SQL.Append("SELECT COUNT(*) AS CNT FROM DTSPAYCPTE WHERE DATE_SOLDE_FINAL <= ? AND COMPTE = ? ");
                 p_oCmd.CommandText = SQL.ToString();
-                p_oCmd.Parameters.Append(((_Command)p_oCmd).CreateParameter("DATE_SOLDE_FINAL", DataTypeEnum.adDate, ParameterDirectionEnum.adParamInput, 0,
+                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("DATE_SOLDE_FINAL", DataTypeEnum.adDate, ParameterDirectionEnum.adParamInput, 0,
                     p_oStmt.OpeningBalanceDateTime));
-                p_oCmd.Parameters.Append(((_Command)p_oCmd).CreateParameter("COMPTE", DataTypeEnum.adWChar, ParameterDirectionEnum.adParamInput, 50,
+                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("COMPTE", DataTypeEnum.adWChar, ParameterDirectionEnum.adParamInput, 50,
                     COMPTE));
                 rs = p_oCmd.Execute(out recs); SQL.Clear();
                 p_oCmd.Parameters.Delete("COMPTE");
@@ -81,9 +81,9 @@ namespace DALLEMEX
                 // Continuity Check 2 - Booking Entries Date < Closing Balance Date
                 SQL.Append("SELECT COUNT(*) AS CNT FROM DTSACCTSTMT_ENTRY WHERE BOOKINGDATETIME >= ? AND IDSTMT in (SELECT IDSTMT FROM DTSACCTSTMT_STATEMENT WHERE IBANACCOUNTID = ?) ");
                 p_oCmd.CommandText = SQL.ToString();
-                p_oCmd.Parameters.Append(((_Command)p_oCmd).CreateParameter("BOOKINGDATETIME", DataTypeEnum.adDate, ParameterDirectionEnum.adParamInput, 0,
+                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("BOOKINGDATETIME", DataTypeEnum.adDate, ParameterDirectionEnum.adParamInput, 0,
                     p_oStmt.ClosingBalanceDateTime));
-                p_oCmd.Parameters.Append(((_Command)p_oCmd).CreateParameter("IBANACCOUNTID", DataTypeEnum.adVarWChar, ParameterDirectionEnum.adParamInput, 34,
+                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("IBANACCOUNTID", DataTypeEnum.adVarWChar, ParameterDirectionEnum.adParamInput, 34,
                     p_oStmt.IBANAccountId));
                 rs = p_oCmd.Execute(out recs); SQL.Clear();
                 p_oCmd.Parameters.Delete("BOOKINGDATETIME");
@@ -104,13 +104,13 @@ namespace DALLEMEX
                 // Continuity Check 3 - CURRENT Balance equals to OPENING Balance Amount
                 SQL.Append("SELECT COUNT(*) AS CNT FROM DTSPAYCPTE WHERE SOLDE_COURANT = ? AND COMPTE = ? ");
                 p_oCmd.CommandText = SQL.ToString();
-                p_oCmd.Parameters.Append(((_Command)p_oCmd).CreateParameter("SOLDE_COURANT", DataTypeEnum.adNumeric, ParameterDirectionEnum.adParamInput, 0,
+                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("SOLDE_COURANT", DataTypeEnum.adNumeric, ParameterDirectionEnum.adParamInput, 0,
                     p_oStmt.OpeningBalanceAmount * (p_oStmt.OpeningBalanceCreditIndicator ? 1 : -1)));
                 // Index 0 is SOLDE_COURANT because the previous query's parameters were all
                 // deleted, so this is the first one appended. It is sent as numeric(19,5).
                 p_oCmd.Parameters[0].NumericScale = 5;
                 p_oCmd.Parameters[0].Precision = 19;
-                p_oCmd.Parameters.Append(((_Command)p_oCmd).CreateParameter("COMPTE", DataTypeEnum.adWChar, ParameterDirectionEnum.adParamInput, 50,
+                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("COMPTE", DataTypeEnum.adWChar, ParameterDirectionEnum.adParamInput, 50,
                     COMPTE));
                 rs = p_oCmd.Execute(out recs); SQL.Clear();
                 p_oCmd.Parameters.Delete("COMPTE");
@@ -135,9 +135,9 @@ namespace DALLEMEX
                 // First Check in the currency table
                 SQL.Append("SELECT COUNT(*) AS CNT FROM DTSPAYCPTE_CURRENCY WHERE COMPTE = ? AND DEVISE = ? AND DATE_SOLDE_FINAL IS NOT NULL AND SOLDE_COURANT IS NOT NULL");
                 p_oCmd.CommandText = SQL.ToString();
-                p_oCmd.Parameters.Append(((_Command)p_oCmd).CreateParameter("COMPTE", DataTypeEnum.adWChar, ParameterDirectionEnum.adParamInput, 50,
+                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("COMPTE", DataTypeEnum.adWChar, ParameterDirectionEnum.adParamInput, 50,
                     COMPTE));
-                p_oCmd.Parameters.Append(((_Command)p_oCmd).CreateParameter("DEVISE", DataTypeEnum.adWChar, ParameterDirectionEnum.adParamInput, 3,
+                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("DEVISE", DataTypeEnum.adWChar, ParameterDirectionEnum.adParamInput, 3,
                     DEVISE));
                 rs = p_oCmd.Execute(out recs); SQL.Clear();
                 p_oCmd.Parameters.Delete("COMPTE");
@@ -155,11 +155,11 @@ namespace DALLEMEX
                     // Continuity Check 4 - FINAL Balance Date equals OPENING Balance Date
                     SQL.Append("SELECT COUNT(*) AS CNT FROM DTSPAYCPTE_CURRENCY WHERE DATE_SOLDE_FINAL = ? AND COMPTE = ? AND DEVISE = ?");
                     p_oCmd.CommandText = SQL.ToString();
-                    p_oCmd.Parameters.Append(((_Command)p_oCmd).CreateParameter("DATE_SOLDE_FINAL", DataTypeEnum.adDate, ParameterDirectionEnum.adParamInput, 0,
+                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("DATE_SOLDE_FINAL", DataTypeEnum.adDate, ParameterDirectionEnum.adParamInput, 0,
                         p_oStmt.OpeningBalanceDateTime));
-                    p_oCmd.Parameters.Append(((_Command)p_oCmd).CreateParameter("COMPTE", DataTypeEnum.adWChar, ParameterDirectionEnum.adParamInput, 50,
+                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("COMPTE", DataTypeEnum.adWChar, ParameterDirectionEnum.adParamInput, 50,
                         COMPTE));
-                    p_oCmd.Parameters.Append(((_Command)p_oCmd).CreateParameter("DEVISE", DataTypeEnum.adWChar, ParameterDirectionEnum.adParamInput, 3,
+                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("DEVISE", DataTypeEnum.adWChar, ParameterDirectionEnum.adParamInput, 3,
                         DEVISE));
                     rs = p_oCmd.Execute(out recs); SQL.Clear();
                     p_oCmd.Parameters.Delete("COMPTE");
@@ -181,9 +181,9 @@ namespace DALLEMEX
                     // Continuity Check 5 - Booking Entries Date < Closing Balance Date
                     SQL.Append("SELECT COUNT(*) AS CNT FROM DTSACCTSTMT_ENTRY WHERE BOOKINGDATETIME >= ? AND IDSTMT in (SELECT IDSTMT FROM DTSACCTSTMT_STATEMENT WHERE IBANACCOUNTID = ?) ");
                     p_oCmd.CommandText = SQL.ToString();
-                    p_oCmd.Parameters.Append(((_Command)p_oCmd).CreateParameter("BOOKINGDATETIME", DataTypeEnum.adDate, ParameterDirectionEnum.adParamInput, 0,
+                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("BOOKINGDATETIME", DataTypeEnum.adDate, ParameterDirectionEnum.adParamInput, 0,
                         p_oStmt.ClosingBalanceDateTime));
-                    p_oCmd.Parameters.Append(((_Command)p_oCmd).CreateParameter("IBANACCOUNTID", DataTypeEnum.adVarWChar, ParameterDirectionEnum.adParamInput, 34,
+                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("IBANACCOUNTID", DataTypeEnum.adVarWChar, ParameterDirectionEnum.adParamInput, 34,
                         p_oStmt.IBANAccountId));
                     rs = p_oCmd.Execute(out recs); SQL.Clear();
                     p_oCmd.Parameters.Delete("BOOKINGDATETIME");
@@ -204,13 +204,13 @@ namespace DALLEMEX
                     // Continuity Check 6 - CURRENT Balance equals to OPENING Balance Amount
                     SQL.Append("SELECT COUNT(*) AS CNT FROM DTSPAYCPTE_CURRENCY WHERE SOLDE_COURANT = ? AND COMPTE = ? AND DEVISE = ?");
                     p_oCmd.CommandText = SQL.ToString();
-                    p_oCmd.Parameters.Append(((_Command)p_oCmd).CreateParameter("SOLDE_COURANT", DataTypeEnum.adNumeric, ParameterDirectionEnum.adParamInput, 0,
+                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("SOLDE_COURANT", DataTypeEnum.adNumeric, ParameterDirectionEnum.adParamInput, 0,
                         p_oStmt.OpeningBalanceAmount * (p_oStmt.OpeningBalanceCreditIndicator ? 1 : -1)));
                     p_oCmd.Parameters[0].NumericScale = 5;
                     p_oCmd.Parameters[0].Precision = 19;
-                    p_oCmd.Parameters.Append(((_Command)p_oCmd).CreateParameter("COMPTE", DataTypeEnum.adWChar, ParameterDirectionEnum.adParamInput, 50,
+                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("COMPTE", DataTypeEnum.adWChar, ParameterDirectionEnum.adParamInput, 50,
                         COMPTE));
-                    p_oCmd.Parameters.Append(((_Command)p_oCmd).CreateParameter("DEVISE", DataTypeEnum.adWChar, ParameterDirectionEnum.adParamInput, 3,
+                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("DEVISE", DataTypeEnum.adWChar, ParameterDirectionEnum.adParamInput, 3,
                         DEVISE));
                     rs = p_oCmd.Execute(out recs); SQL.Clear();
                     p_oCmd.Parameters.Delete("COMPTE");

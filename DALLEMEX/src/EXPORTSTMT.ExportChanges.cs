@@ -25,8 +25,8 @@ namespace DALLEMEX
                 m_CheckOrigin(oConn, p_oOldExport.origin);
                 if (p_oNewExportData.accounts != null)
                     m_CheckAccounts(p_oLoggedUser, p_oNewExportData.accounts);
-                UMAPILib.PasswordPolicyWeb oUMAPI = new UMAPILib.PasswordPolicyWeb(p_oLoggedUser);
-                m_Check4eyes(p_oLoggedUser, p_oOldExport, oUMAPI);
+                UMAPILib.PasswordPolicyWeb oPwdPolicy = new UMAPILib.PasswordPolicyWeb(p_oLoggedUser);
+                m_Check4eyes(p_oLoggedUser, p_oOldExport, oPwdPolicy);
                 oCmd.ActiveConnection = oConn;
                 // After each Append, i is the count of parameters appended so far. So
                 // Parameters[i] in the blocks below is the one just appended. For example, with
@@ -94,7 +94,7 @@ namespace DALLEMEX
 
                 // The approval condition is appended after the WHERE clause. It narrows which rows
                 // the statement may touch, on top of the m_Check4eyes call made earlier.
-                oCmd.CommandText += m_Add4eyesSQL(p_oLoggedUser, oUMAPI);
+                oCmd.CommandText += m_Add4eyesSQL(p_oLoggedUser, oPwdPolicy);
                 // 128 is adExecuteNoRecords, because no rowset is expected from this statement.
                 oCmd.Execute(out ExportId, ref ocmd, (int)ExecuteOptionEnum.adExecuteNoRecords);
                 for (int j = oCmd.Parameters.Count - 1; j >= 0; j--)
@@ -170,14 +170,14 @@ namespace DALLEMEX
             try
             {
                 oConn.Open(p_oLoggedUser.ActiveConnection, "", "", -1);
-                UMAPILib.PasswordPolicyWeb oUMAPI = new UMAPILib.PasswordPolicyWeb(p_oLoggedUser);
-                m_Check4eyes(p_oLoggedUser, p_oExport, oUMAPI);
+                UMAPILib.PasswordPolicyWeb oPwdPolicy = new UMAPILib.PasswordPolicyWeb(p_oLoggedUser);
+                m_Check4eyes(p_oLoggedUser, p_oExport, oPwdPolicy);
                 oCmd.ActiveConnection = oConn;
 
                 // This is a single statement, so no transaction is opened here. The approval
                 // condition is appended to the WHERE clause, as in the update.
                 oCmd.CommandText = $"DELETE FROM DTSREPORT WHERE RPTID = {p_oExport.elmntid}";
-                oCmd.CommandText += m_Add4eyesSQL(p_oLoggedUser, oUMAPI);
+                oCmd.CommandText += m_Add4eyesSQL(p_oLoggedUser, oPwdPolicy);
                 oCmd.Execute(out ExportId, ref ocmd, (int)ExecuteOptionEnum.adExecuteNoRecords);
                 oCmd = null;
                 oConn.Close();
@@ -202,10 +202,10 @@ namespace DALLEMEX
                 // Activation and deactivation both need the same policy right. The right and the
                 // approval check are tested before the connection is opened, so a refused request
                 // never touches the database.
-                UMAPILib.PasswordPolicyWeb oUMAPI = new UMAPILib.PasswordPolicyWeb(p_oLoggedUser);
-                if (!oUMAPI.ActivateBankexport)
+                UMAPILib.PasswordPolicyWeb oPwdPolicy = new UMAPILib.PasswordPolicyWeb(p_oLoggedUser);
+                if (!oPwdPolicy.ActivateBankexport)
                     throw new Exception(_NO_ACTIVATION_MSG_);
-                m_Check4eyes(p_oLoggedUser, p_oExport, oUMAPI);
+                m_Check4eyes(p_oLoggedUser, p_oExport, oPwdPolicy);
                 oConn.Open(p_oLoggedUser.ActiveConnection, "", "", -1);
                 oCmd.ActiveConnection = oConn;
 
@@ -213,7 +213,7 @@ namespace DALLEMEX
                 // user.
                 oCmd.CommandText = $"UPDATE DTSREPORT SET RPTSTATUS = {_STATUS_ACTIF_}, RPTUSERCODE = ? WHERE RPTID = {p_oExport.elmntid}";
                 oCmd.Parameters.Append(oCmd.CreateParameter("RPTUSERCODE", ADODB.DataTypeEnum.adVarWChar, ADODB.ParameterDirectionEnum.adParamInput, 50, p_oLoggedUser.Code));
-                oCmd.CommandText += m_Add4eyesSQL(p_oLoggedUser, oUMAPI);
+                oCmd.CommandText += m_Add4eyesSQL(p_oLoggedUser, oPwdPolicy);
                 oCmd.Execute(out ExportId, ref ocmd, (int)ExecuteOptionEnum.adExecuteNoRecords);
                 oCmd = null;
                 oConn.Close();
@@ -235,17 +235,17 @@ namespace DALLEMEX
 
             try
             {
-                UMAPILib.PasswordPolicyWeb oUMAPI = new UMAPILib.PasswordPolicyWeb(p_oLoggedUser);
-                if (!oUMAPI.ActivateBankexport)
+                UMAPILib.PasswordPolicyWeb oPwdPolicy = new UMAPILib.PasswordPolicyWeb(p_oLoggedUser);
+                if (!oPwdPolicy.ActivateBankexport)
                     throw new Exception(_NO_ACTIVATION_MSG_);
-                m_Check4eyes(p_oLoggedUser, p_oExport, oUMAPI);
+                m_Check4eyes(p_oLoggedUser, p_oExport, oPwdPolicy);
                 oConn.Open(p_oLoggedUser.ActiveConnection, "", "", -1);
                 oCmd.ActiveConnection = oConn;
 
                 // Status 0 here mirrors the 1 written by ExportActivate.
                 oCmd.CommandText = $"UPDATE DTSREPORT SET RPTSTATUS = {_STATUS_INACTIF_}, RPTUSERCODE = ? WHERE RPTID = {p_oExport.elmntid}";
                 oCmd.Parameters.Append(oCmd.CreateParameter("RPTUSERCODE", ADODB.DataTypeEnum.adVarWChar, ADODB.ParameterDirectionEnum.adParamInput, 50, p_oLoggedUser.Code));
-                oCmd.CommandText += m_Add4eyesSQL(p_oLoggedUser, oUMAPI);
+                oCmd.CommandText += m_Add4eyesSQL(p_oLoggedUser, oPwdPolicy);
                 oCmd.Execute(out ExportId, ref ocmd, (int)ExecuteOptionEnum.adExecuteNoRecords);
                 oCmd = null;
                 oConn.Close();

@@ -123,13 +123,13 @@ namespace DALLEMEX
 
 				cmd.ActiveConnection = conn;
 
-                // acc is reused below for the count, so the page and the total use the same
+                // sFrom is reused below for the count, so the page and the total use the same
                 // filters.
-                string acc = string.Format("({0}) T WHERE LOCALACCOUNTID IS NOT NULL {1}", p_bOpeDate ? m_GetBalanceSQL(strYesterday, strToday, false, isOrcl, p_bUseIntradays) : m_GetBalanceValueSQL(strYesterday, strToday, false, isOrcl, p_bUseIntradays), sFilter);
+                string sFrom = string.Format("({0}) T WHERE LOCALACCOUNTID IS NOT NULL {1}", p_bOpeDate ? m_GetBalanceSQL(strYesterday, strToday, false, isOrcl, p_bUseIntradays) : m_GetBalanceValueSQL(strYesterday, strToday, false, isOrcl, p_bUseIntradays), sFilter);
 
 				// Pages are 1-based and both bounds are inclusive. For example, page 3 with a size
 				// of 20 returns rows 41 to 60. A page of 0 or below gives a range with no rows.
-				cmd.CommandText = string.Format("SELECT * FROM (SELECT ROW_NUMBER() OVER(ORDER BY {0}) SQLROWNUM, T.* FROM {1}) TAB WHERE TAB.SQLROWNUM BETWEEN {2} AND {3}",  m_GetBalanceSortedOrder(p_oParams.sortedColumn, p_oParams.sortOrder), acc, (p_oParams.currentPage - 1) * p_oParams.pageSize + 1, p_oParams.currentPage * p_oParams.pageSize);
+				cmd.CommandText = string.Format("SELECT * FROM (SELECT ROW_NUMBER() OVER(ORDER BY {0}) SQLROWNUM, T.* FROM {1}) TAB WHERE TAB.SQLROWNUM BETWEEN {2} AND {3}",  m_GetBalanceSortedOrder(p_oParams.sortedColumn, p_oParams.sortOrder), sFrom, (p_oParams.currentPage - 1) * p_oParams.pageSize + 1, p_oParams.currentPage * p_oParams.pageSize);
                 
                 object objAffecte;
 				
@@ -153,7 +153,7 @@ namespace DALLEMEX
 
 					cmd2.ActiveConnection = conn;
 
-					cmd2.CommandText = string.Format("SELECT COUNT(*) FROM {0}", acc);
+					cmd2.CommandText = string.Format("SELECT COUNT(*) FROM {0}", sFrom);
                     
                     // The count query reuses the main connection, so it has to run before the
                     // connection is closed below.

@@ -159,13 +159,13 @@ namespace DALLEMEX
 				// An empty catalog is stored as "UNDEFINED".
 				oDBCommand.Parameters.Append(oDBCommand.CreateParameter("JOBCATALOG"	,ADODB.DataTypeEnum.adVarWChar,ADODB.ParameterDirectionEnum.adParamInput,128, (string.IsNullOrEmpty(p_hashParams["JOBCATALOG"].ToString()) ? "UNDEFINED" : p_hashParams["JOBCATALOG"].ToString()))); 
 
-				object o_objLookInBudget;
+				object o_objRecordsAffected;
 				object o_objParameters = Type.Missing;
 				
 				// adExecuteNoRecords tells ADO the INSERT returns no rowset.
 				oDBCommand.Execute
 				(
-					out o_objLookInBudget, ref o_objParameters, (int)ADODB.ExecuteOptionEnum.adExecuteNoRecords
+					out o_objRecordsAffected, ref o_objParameters, (int)ADODB.ExecuteOptionEnum.adExecuteNoRecords
 				);
 				
 				oDBCommand = null;

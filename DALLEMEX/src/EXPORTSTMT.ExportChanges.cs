@@ -11,8 +11,8 @@ namespace DALLEMEX
         {
             Connection oConn = new Connection();
             Command oCmd = new Command();
-            object ocmd = System.Type.Missing;
-            System.Object ExportId = ocmd;
+            object oParams = System.Type.Missing;
+            System.Object oRecordsAffected = oParams;
 
             try
             {
@@ -96,7 +96,7 @@ namespace DALLEMEX
                 // the statement may touch, on top of the m_Check4eyes call made earlier.
                 oCmd.CommandText += m_Add4eyesSQL(p_oLoggedUser, oPwdPolicy);
                 // 128 is adExecuteNoRecords, because no rowset is expected from this statement.
-                oCmd.Execute(out ExportId, ref ocmd, (int)ExecuteOptionEnum.adExecuteNoRecords);
+                oCmd.Execute(out oRecordsAffected, ref oParams, (int)ExecuteOptionEnum.adExecuteNoRecords);
                 for (int j = oCmd.Parameters.Count - 1; j >= 0; j--)
                     oCmd.Parameters.Delete(j);
 
@@ -104,42 +104,42 @@ namespace DALLEMEX
                 if (p_oNewExportData.imppertyp != null)
                 {
                     oCmd.CommandText = $"DELETE FROM DTSREPORTDATA WHERE RPTID = {p_oOldExport.elmntid} AND RPTDATANAME IN (N'IMPPERTYP', N'CURIMPPERVAL', N'FIXIMPDATEFROM', N'FIXIMPDATETO', N'CUROPEDATEPERVAL', N'FIXOPEDATEDATEFROM', N'FIXOPEDATEDATETO')";
-                    oCmd.Execute(out ExportId, ref ocmd, (int)ExecuteOptionEnum.adExecuteNoRecords);
+                    oCmd.Execute(out oRecordsAffected, ref oParams, (int)ExecuteOptionEnum.adExecuteNoRecords);
                 }
                 if (p_oNewExportData.allaccounts != null)
                 {
                     oCmd.CommandText = $"DELETE FROM DTSREPORTDATA WHERE RPTID = {p_oOldExport.elmntid} AND RPTDATANAME IN (N'ALLACCOUNTS', N'ACCOUNT')";
-                    oCmd.Execute(out ExportId, ref ocmd, (int)ExecuteOptionEnum.adExecuteNoRecords);
+                    oCmd.Execute(out oRecordsAffected, ref oParams, (int)ExecuteOptionEnum.adExecuteNoRecords);
                 }
                 if (p_oNewExportData.allbanks != null)
                 {
                     oCmd.CommandText = $"DELETE FROM DTSREPORTDATA WHERE RPTID = {p_oOldExport.elmntid} AND RPTDATANAME IN (N'ALLBANKS', N'BANK')";
-                    oCmd.Execute(out ExportId, ref ocmd, (int)ExecuteOptionEnum.adExecuteNoRecords);
+                    oCmd.Execute(out oRecordsAffected, ref oParams, (int)ExecuteOptionEnum.adExecuteNoRecords);
                 }
                 if (p_oNewExportData.fields != null)
                 {
                     oCmd.CommandText = $"DELETE FROM DTSREPORTDATA WHERE RPTID = {p_oOldExport.elmntid} AND RPTDATANAME = N'FIELD'";
-                    oCmd.Execute(out ExportId, ref ocmd, (int)ExecuteOptionEnum.adExecuteNoRecords);
+                    oCmd.Execute(out oRecordsAffected, ref oParams, (int)ExecuteOptionEnum.adExecuteNoRecords);
                 }
                 if (p_oNewExportData.execdatefrom != null)
                 {
                     oCmd.CommandText = $"DELETE FROM DTSREPORTDATA WHERE RPTID = {p_oOldExport.elmntid} AND RPTDATANAME = N'EXECDATEFROM'";
-                    oCmd.Execute(out ExportId, ref ocmd, (int)ExecuteOptionEnum.adExecuteNoRecords);
+                    oCmd.Execute(out oRecordsAffected, ref oParams, (int)ExecuteOptionEnum.adExecuteNoRecords);
                 }
                 if (p_oNewExportData.execdateto != null)
                 {
                     oCmd.CommandText = $"DELETE FROM DTSREPORTDATA WHERE RPTID = {p_oOldExport.elmntid} AND RPTDATANAME IN (N'EXECDATETO', N'EXECDATETODATE', N'EXECDATETONB')";
-                    oCmd.Execute(out ExportId, ref ocmd, (int)ExecuteOptionEnum.adExecuteNoRecords);
+                    oCmd.Execute(out oRecordsAffected, ref oParams, (int)ExecuteOptionEnum.adExecuteNoRecords);
                 }
                 if (p_oNewExportData.exectime != null)
                 {
                     oCmd.CommandText = $"DELETE FROM DTSREPORTDATA WHERE RPTID = {p_oOldExport.elmntid} AND RPTDATANAME = N'EXECTIME'";
-                    oCmd.Execute(out ExportId, ref ocmd, (int)ExecuteOptionEnum.adExecuteNoRecords);
+                    oCmd.Execute(out oRecordsAffected, ref oParams, (int)ExecuteOptionEnum.adExecuteNoRecords);
                 }
                 if (p_oNewExportData.periodtype != null)
                 {
                     oCmd.CommandText = $"DELETE FROM DTSREPORTDATA WHERE RPTID = {p_oOldExport.elmntid} AND RPTDATANAME IN (N'PERIODTYPE', N'PERIODDAY', N'PERIODDAYNB', N'PERIODWEEKNB', N'PERIODWEEKMONDAY', N'PERIODWEEKTUESDAY', N'PERIODWEEKWEDNESDAY', N'PERIODWEEKTHURSDAY', N'PERIODWEEKFRIDAY', N'PERIODWEEKSATURDAY', N'PERIODWEEKSUNDAY', N'PERIODMONTH', N'PERIODMONTHNUMDAY', N'PERIODMONTHNUMNB', N'PERIODMONTHRANKPOS', N'PERIODMONTHRANKDAY', N'PERIODMONTHRANKNB')";
-                    oCmd.Execute(out ExportId, ref ocmd, (int)ExecuteOptionEnum.adExecuteNoRecords);
+                    oCmd.Execute(out oRecordsAffected, ref oParams, (int)ExecuteOptionEnum.adExecuteNoRecords);
                 }
 
                 m_InsertExportData(p_oLoggedUser, oConn, p_oOldExport.elmntid, p_oNewExportData);
@@ -164,8 +164,8 @@ namespace DALLEMEX
         {
             Connection oConn = new Connection();
             Command oCmd = new Command();
-            object ocmd = System.Type.Missing;
-            System.Object ExportId = ocmd;
+            object oParams = System.Type.Missing;
+            System.Object oRecordsAffected = oParams;
 
             try
             {
@@ -178,7 +178,7 @@ namespace DALLEMEX
                 // condition is appended to the WHERE clause, as in the update.
                 oCmd.CommandText = $"DELETE FROM DTSREPORT WHERE RPTID = {p_oExport.elmntid}";
                 oCmd.CommandText += m_Add4eyesSQL(p_oLoggedUser, oPwdPolicy);
-                oCmd.Execute(out ExportId, ref ocmd, (int)ExecuteOptionEnum.adExecuteNoRecords);
+                oCmd.Execute(out oRecordsAffected, ref oParams, (int)ExecuteOptionEnum.adExecuteNoRecords);
                 oCmd = null;
                 oConn.Close();
                 oConn = null;
@@ -194,8 +194,8 @@ namespace DALLEMEX
         {
             Connection oConn = new Connection();
             Command oCmd = new Command();
-            object ocmd = System.Type.Missing;
-            System.Object ExportId = ocmd;
+            object oParams = System.Type.Missing;
+            System.Object oRecordsAffected = oParams;
 
             try
             {
@@ -214,7 +214,7 @@ namespace DALLEMEX
                 oCmd.CommandText = $"UPDATE DTSREPORT SET RPTSTATUS = {_STATUS_ACTIF_}, RPTUSERCODE = ? WHERE RPTID = {p_oExport.elmntid}";
                 oCmd.Parameters.Append(oCmd.CreateParameter("RPTUSERCODE", ADODB.DataTypeEnum.adVarWChar, ADODB.ParameterDirectionEnum.adParamInput, 50, p_oLoggedUser.Code));
                 oCmd.CommandText += m_Add4eyesSQL(p_oLoggedUser, oPwdPolicy);
-                oCmd.Execute(out ExportId, ref ocmd, (int)ExecuteOptionEnum.adExecuteNoRecords);
+                oCmd.Execute(out oRecordsAffected, ref oParams, (int)ExecuteOptionEnum.adExecuteNoRecords);
                 oCmd = null;
                 oConn.Close();
                 oConn = null;
@@ -230,8 +230,8 @@ namespace DALLEMEX
         {
             Connection oConn = new Connection();
             Command oCmd = new Command();
-            object ocmd = System.Type.Missing;
-            System.Object ExportId = ocmd;
+            object oParams = System.Type.Missing;
+            System.Object oRecordsAffected = oParams;
 
             try
             {
@@ -246,7 +246,7 @@ namespace DALLEMEX
                 oCmd.CommandText = $"UPDATE DTSREPORT SET RPTSTATUS = {_STATUS_INACTIF_}, RPTUSERCODE = ? WHERE RPTID = {p_oExport.elmntid}";
                 oCmd.Parameters.Append(oCmd.CreateParameter("RPTUSERCODE", ADODB.DataTypeEnum.adVarWChar, ADODB.ParameterDirectionEnum.adParamInput, 50, p_oLoggedUser.Code));
                 oCmd.CommandText += m_Add4eyesSQL(p_oLoggedUser, oPwdPolicy);
-                oCmd.Execute(out ExportId, ref ocmd, (int)ExecuteOptionEnum.adExecuteNoRecords);
+                oCmd.Execute(out oRecordsAffected, ref oParams, (int)ExecuteOptionEnum.adExecuteNoRecords);
                 oCmd = null;
                 oConn.Close();
                 oConn = null;
@@ -268,7 +268,7 @@ namespace DALLEMEX
             Connection oConnDecaissement = new Connection();
             Command oCmd = new Command();
             Recordset oRec = null;
-            object ocmd = System.Type.Missing;
+            object oRecordsAffected = System.Type.Missing;
             object oParams = System.Type.Missing;
             string export = "";
 
@@ -282,7 +282,7 @@ namespace DALLEMEX
                 oCmd.CommandText = "SELECT RESPONSE FROM DTSSTMTRPTJOB WHERE IDJOB = ? AND RPTID in (SELECT DTSREPORT.RPTID FROM DTSREPORT WHERE DTSREPORT.RPTTYPE in (101,102,103,104)) ";
                 // adChar is fixed-length, so the job id is sent padded to 50 characters.
                 oCmd.Parameters.Append(oCmd.CreateParameter("IDJOB", ADODB.DataTypeEnum.adChar, ADODB.ParameterDirectionEnum.adParamInput, 50, p_strExpJob));
-                oRec = oCmd.Execute(out ocmd, ref oParams, -1);
+                oRec = oCmd.Execute(out oRecordsAffected, ref oParams, -1);
                 // Parameters are removed from the end so the remaining indexes stay valid while
                 // deleting.
                 for (int i = oCmd.Parameters.Count - 1; i >= 0; i--)
@@ -326,7 +326,7 @@ namespace DALLEMEX
             // Connection to db
             Connection oConnDecaissement = new Connection();
             Command oCmd = new Command();
-            object ocmd = System.Type.Missing;
+            object oRecordsAffected = System.Type.Missing;
             int intTransLevel = 0;
 
             try
@@ -346,7 +346,7 @@ namespace DALLEMEX
                     oCmd.CommandText = "DELETE FROM DTSSTMTRPTJOB WHERE IDJOB = ? AND RPTID in (SELECT DTSREPORT.RPTID FROM DTSREPORT WHERE DTSREPORT.RPTTYPE in (101,102,103,104)) ";
                     oCmd.Parameters.Append(oCmd.CreateParameter("IDJOB", ADODB.DataTypeEnum.adChar, ADODB.ParameterDirectionEnum.adParamInput, 50, p_listExpGen[i]));
                     object oParams = System.Type.Missing;
-                    oCmd.Execute(out ocmd, ref oParams, (int)ExecuteOptionEnum.adExecuteNoRecords);
+                    oCmd.Execute(out oRecordsAffected, ref oParams, (int)ExecuteOptionEnum.adExecuteNoRecords);
                     // The parameter collection is cleared after each execution. Without this, the
                     // next iteration would append a second IDJOB and the command would carry more
                     // parameters than placeholders.

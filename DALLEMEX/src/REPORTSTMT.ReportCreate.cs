@@ -130,7 +130,7 @@ namespace DALLEMEX
         private void m_InsertReportData(UMAPIUser p_oLoggedUser, Connection p_oConn, long p_elmntid, REPORTSTMT.ReportData p_oReportData)
         {
             Command oCmd = new Command();
-            object SchemaData = System.Type.Missing;
+            object oRecordsAffected = System.Type.Missing;
 
             oCmd.ActiveConnection = p_oConn;
 
@@ -138,14 +138,14 @@ namespace DALLEMEX
             {
                 oCmd.CommandText = String.Format("INSERT INTO DTSREPORTDATA(RPTID,RPTDATANAME,TSHORT) VALUES ({0}, N'IMPPERTYP', {1})",
                     p_elmntid, m_SqlNumber(p_oReportData.imppertyp));
-                oCmd.Execute(out SchemaData, System.Type.Missing,(int)ExecuteOptionEnum.adExecuteNoRecords);
+                oCmd.Execute(out oRecordsAffected, System.Type.Missing,(int)ExecuteOptionEnum.adExecuteNoRecords);
             }
 
             if (p_oReportData.curimpperval != null)
             {
                 oCmd.CommandText = String.Format("INSERT INTO DTSREPORTDATA(RPTID,RPTDATANAME,TSHORT) VALUES ({0}, N'CURIMPPERVAL', {1})",
                     p_elmntid, m_SqlNumber(p_oReportData.curimpperval));
-                oCmd.Execute(out SchemaData, System.Type.Missing, (int)ExecuteOptionEnum.adExecuteNoRecords);
+                oCmd.Execute(out oRecordsAffected, System.Type.Missing, (int)ExecuteOptionEnum.adExecuteNoRecords);
             }
 
             // Date settings must be text in exactly yyyy-MM-dd form. Any other form makes
@@ -155,7 +155,7 @@ namespace DALLEMEX
                 oCmd.CommandText = String.Format("INSERT INTO DTSREPORTDATA(RPTID,RPTDATANAME,TDATETIME) VALUES ({0}, N'FIXIMPDATEFROM', {1})",
                     p_elmntid, 
                     Schema.SQLDate(DateTime.ParseExact(p_oReportData.fiximpdatefrom, "yyyy-MM-dd", System.Globalization.CultureInfo.InvariantCulture),p_oLoggedUser.Workgroup));
-                oCmd.Execute(out SchemaData, System.Type.Missing,(int)ExecuteOptionEnum.adExecuteNoRecords);
+                oCmd.Execute(out oRecordsAffected, System.Type.Missing,(int)ExecuteOptionEnum.adExecuteNoRecords);
             }
 
             if (p_oReportData.fiximpdateto != null)
@@ -163,7 +163,7 @@ namespace DALLEMEX
                 oCmd.CommandText = String.Format("INSERT INTO DTSREPORTDATA(RPTID,RPTDATANAME,TDATETIME) VALUES ({0}, N'FIXIMPDATETO', {1})",
                 	p_elmntid, 
                 	Schema.SQLDate(DateTime.ParseExact(p_oReportData.fiximpdateto, "yyyy-MM-dd", System.Globalization.CultureInfo.InvariantCulture),p_oLoggedUser.Workgroup));
-                oCmd.Execute(out SchemaData, System.Type.Missing, (int)ExecuteOptionEnum.adExecuteNoRecords);
+                oCmd.Execute(out oRecordsAffected, System.Type.Missing, (int)ExecuteOptionEnum.adExecuteNoRecords);
             }
 
             // ALLACCOUNTS is written independently of the accounts list, so both can be stored for
@@ -172,7 +172,7 @@ namespace DALLEMEX
             {
                 oCmd.CommandText = String.Format("INSERT INTO DTSREPORTDATA(RPTID,RPTDATANAME,TSHORT) VALUES ({0}, N'ALLACCOUNTS', {1})",
                     p_elmntid, m_SqlNumber(p_oReportData.allaccounts));
-                oCmd.Execute(out SchemaData, System.Type.Missing, (int)ExecuteOptionEnum.adExecuteNoRecords);
+                oCmd.Execute(out oRecordsAffected, System.Type.Missing, (int)ExecuteOptionEnum.adExecuteNoRecords);
             }
 
             // Each account gets its own ACCOUNT row. An empty list writes nothing, and duplicate
@@ -183,7 +183,7 @@ namespace DALLEMEX
                 {
                     oCmd.CommandText = String.Format("INSERT INTO DTSREPORTDATA(RPTID,RPTDATANAME,TVARCHAR) VALUES ({0}, N'ACCOUNT', N'{1}')",
                         p_elmntid, m_SqlText(p_oReportData.accounts[i]));
-                    oCmd.Execute(out SchemaData, System.Type.Missing, (int)ExecuteOptionEnum.adExecuteNoRecords);
+                    oCmd.Execute(out oRecordsAffected, System.Type.Missing, (int)ExecuteOptionEnum.adExecuteNoRecords);
                 }
             }
 
@@ -192,7 +192,7 @@ namespace DALLEMEX
             {
                 oCmd.CommandText = String.Format("INSERT INTO DTSREPORTDATA(RPTID,RPTDATANAME,TSHORT) VALUES ({0}, N'ALLBANKS', {1})", 
                     p_elmntid, m_SqlNumber(p_oReportData.allbanks));
-                oCmd.Execute(out SchemaData, System.Type.Missing, (int)ExecuteOptionEnum.adExecuteNoRecords);
+                oCmd.Execute(out oRecordsAffected, System.Type.Missing, (int)ExecuteOptionEnum.adExecuteNoRecords);
             }
 
             // Banks follow the same rule as accounts: one BANK row per entry, none for an empty
@@ -203,7 +203,7 @@ namespace DALLEMEX
                 {
                     oCmd.CommandText = String.Format("INSERT INTO DTSREPORTDATA(RPTID,RPTDATANAME,TVARCHAR) VALUES ({0}, N'BANK', N'{1}')",
                         p_elmntid, m_SqlText(p_oReportData.banks[i]));
-                    oCmd.Execute(out SchemaData, System.Type.Missing, (int)ExecuteOptionEnum.adExecuteNoRecords);
+                    oCmd.Execute(out oRecordsAffected, System.Type.Missing, (int)ExecuteOptionEnum.adExecuteNoRecords);
                 }
             }
 
@@ -211,35 +211,35 @@ namespace DALLEMEX
             {
                 oCmd.CommandText = String.Format("INSERT INTO DTSREPORTDATA(RPTID,RPTDATANAME,TSHORT) VALUES ({0}, N'GROUP', {1})",
                     p_elmntid, m_SqlNumber(p_oReportData.group));
-                oCmd.Execute(out SchemaData, System.Type.Missing, (int)ExecuteOptionEnum.adExecuteNoRecords);
+                oCmd.Execute(out oRecordsAffected, System.Type.Missing, (int)ExecuteOptionEnum.adExecuteNoRecords);
             }
 
             if (p_oReportData.subgroup != null)
             {
                 oCmd.CommandText = String.Format("INSERT INTO DTSREPORTDATA(RPTID,RPTDATANAME,TSHORT) VALUES ({0}, N'SUBGROUP', {1})",
                     p_elmntid, m_SqlNumber(p_oReportData.subgroup));
-                oCmd.Execute(out SchemaData, System.Type.Missing, (int)ExecuteOptionEnum.adExecuteNoRecords);
+                oCmd.Execute(out oRecordsAffected, System.Type.Missing, (int)ExecuteOptionEnum.adExecuteNoRecords);
             }
 
             if (p_oReportData.sort1 != null)
             {
                 oCmd.CommandText = String.Format("INSERT INTO DTSREPORTDATA(RPTID,RPTDATANAME,TSHORT) VALUES ({0}, N'SORT1', {1})",
                     p_elmntid, m_SqlNumber(p_oReportData.sort1));
-                oCmd.Execute(out SchemaData, System.Type.Missing, (int)ExecuteOptionEnum.adExecuteNoRecords);
+                oCmd.Execute(out oRecordsAffected, System.Type.Missing, (int)ExecuteOptionEnum.adExecuteNoRecords);
             }
 
             if (p_oReportData.sort2 != null)
             {
                 oCmd.CommandText = String.Format("INSERT INTO DTSREPORTDATA(RPTID,RPTDATANAME,TSHORT) VALUES ({0}, N'SORT2', {1})",
                     p_elmntid, m_SqlNumber(p_oReportData.sort2));
-                oCmd.Execute(out SchemaData, System.Type.Missing, (int)ExecuteOptionEnum.adExecuteNoRecords);
+                oCmd.Execute(out oRecordsAffected, System.Type.Missing, (int)ExecuteOptionEnum.adExecuteNoRecords);
             }
 
             if (p_oReportData.sort3 != null)
             {
                 oCmd.CommandText = String.Format("INSERT INTO DTSREPORTDATA(RPTID,RPTDATANAME,TSHORT) VALUES ({0}, N'SORT3', {1})",
                     p_elmntid, m_SqlNumber(p_oReportData.sort3));
-                oCmd.Execute(out SchemaData, System.Type.Missing, (int)ExecuteOptionEnum.adExecuteNoRecords);
+                oCmd.Execute(out oRecordsAffected, System.Type.Missing, (int)ExecuteOptionEnum.adExecuteNoRecords);
             }
 
             if (p_oReportData.execdatefrom != null)
@@ -247,7 +247,7 @@ namespace DALLEMEX
                 oCmd.CommandText = String.Format("INSERT INTO DTSREPORTDATA(RPTID,RPTDATANAME,TDATETIME) VALUES ({0}, N'EXECDATEFROM', {1})",
                 	p_elmntid,
                 	Schema.SQLDate(DateTime.ParseExact(p_oReportData.execdatefrom, "yyyy-MM-dd", System.Globalization.CultureInfo.InvariantCulture),p_oLoggedUser.Workgroup));
-                oCmd.Execute(out SchemaData, System.Type.Missing, (int)ExecuteOptionEnum.adExecuteNoRecords);
+                oCmd.Execute(out oRecordsAffected, System.Type.Missing, (int)ExecuteOptionEnum.adExecuteNoRecords);
             }
 
             // EXECDATETO goes through m_SqlNumber into TSHORT, so it must be numeric text, not a
@@ -256,7 +256,7 @@ namespace DALLEMEX
             {
                 oCmd.CommandText = String.Format("INSERT INTO DTSREPORTDATA(RPTID,RPTDATANAME,TSHORT) VALUES ({0}, N'EXECDATETO', {1})",
                     p_elmntid, m_SqlNumber(p_oReportData.execdateto));
-                oCmd.Execute(out SchemaData, System.Type.Missing, (int)ExecuteOptionEnum.adExecuteNoRecords);
+                oCmd.Execute(out oRecordsAffected, System.Type.Missing, (int)ExecuteOptionEnum.adExecuteNoRecords);
             }
 
 
@@ -265,133 +265,133 @@ namespace DALLEMEX
                 oCmd.CommandText = String.Format("INSERT INTO DTSREPORTDATA(RPTID,RPTDATANAME,TDATETIME) VALUES ({0}, N'EXECDATETODATE', {1})",
                     p_elmntid,
                     Schema.SQLDate(DateTime.ParseExact(p_oReportData.execdatetodate, "yyyy-MM-dd", System.Globalization.CultureInfo.InvariantCulture),p_oLoggedUser.Workgroup));
-                oCmd.Execute(out SchemaData, System.Type.Missing, (int)ExecuteOptionEnum.adExecuteNoRecords);
+                oCmd.Execute(out oRecordsAffected, System.Type.Missing, (int)ExecuteOptionEnum.adExecuteNoRecords);
             }
 
             if (p_oReportData.execdatetonb != null)
             {
                 oCmd.CommandText = String.Format("INSERT INTO DTSREPORTDATA(RPTID,RPTDATANAME,TSHORT) VALUES ({0}, N'EXECDATETONB', {1})",
                     p_elmntid, m_SqlNumber(p_oReportData.execdatetonb));
-                oCmd.Execute(out SchemaData, System.Type.Missing, (int)ExecuteOptionEnum.adExecuteNoRecords);
+                oCmd.Execute(out oRecordsAffected, System.Type.Missing, (int)ExecuteOptionEnum.adExecuteNoRecords);
             }
 
             if (p_oReportData.periodtype != null)
             {
                 oCmd.CommandText = String.Format("INSERT INTO DTSREPORTDATA(RPTID,RPTDATANAME,TSHORT) VALUES ({0}, N'PERIODTYPE', {1})", 
                     p_elmntid, m_SqlNumber(p_oReportData.periodtype));
-                oCmd.Execute(out SchemaData, System.Type.Missing, (int)ExecuteOptionEnum.adExecuteNoRecords);
+                oCmd.Execute(out oRecordsAffected, System.Type.Missing, (int)ExecuteOptionEnum.adExecuteNoRecords);
             }
 
             if (p_oReportData.periodday != null)
             {
                 oCmd.CommandText = String.Format("INSERT INTO DTSREPORTDATA(RPTID,RPTDATANAME,TSHORT) VALUES ({0}, N'PERIODDAY', {1})", 
                     p_elmntid, m_SqlNumber(p_oReportData.periodday));
-                oCmd.Execute(out SchemaData, System.Type.Missing, (int)ExecuteOptionEnum.adExecuteNoRecords);
+                oCmd.Execute(out oRecordsAffected, System.Type.Missing, (int)ExecuteOptionEnum.adExecuteNoRecords);
             }
 
             if (p_oReportData.perioddaynb != null)
             {
                 oCmd.CommandText = String.Format("INSERT INTO DTSREPORTDATA(RPTID,RPTDATANAME,TSHORT) VALUES ({0}, N'PERIODDAYNB', {1})", 
                     p_elmntid, m_SqlNumber(p_oReportData.perioddaynb));
-                oCmd.Execute(out SchemaData, System.Type.Missing, (int)ExecuteOptionEnum.adExecuteNoRecords);
+                oCmd.Execute(out oRecordsAffected, System.Type.Missing, (int)ExecuteOptionEnum.adExecuteNoRecords);
             }
 
             if (p_oReportData.periodweeknb != null)
             {
                 oCmd.CommandText = String.Format("INSERT INTO DTSREPORTDATA(RPTID,RPTDATANAME,TSHORT) VALUES ({0}, N'PERIODWEEKNB', {1})",
                     p_elmntid, m_SqlNumber(p_oReportData.periodweeknb));
-                oCmd.Execute(out SchemaData, System.Type.Missing, (int)ExecuteOptionEnum.adExecuteNoRecords);
+                oCmd.Execute(out oRecordsAffected, System.Type.Missing, (int)ExecuteOptionEnum.adExecuteNoRecords);
             }
 
             if (p_oReportData.periodweekmonday != null)
             {
                 oCmd.CommandText = String.Format("INSERT INTO DTSREPORTDATA(RPTID,RPTDATANAME,TSHORT) VALUES ({0}, N'PERIODWEEKMONDAY', {1})", 
                     p_elmntid, m_SqlNumber(p_oReportData.periodweekmonday));
-                oCmd.Execute(out SchemaData, System.Type.Missing, (int)ExecuteOptionEnum.adExecuteNoRecords);
+                oCmd.Execute(out oRecordsAffected, System.Type.Missing, (int)ExecuteOptionEnum.adExecuteNoRecords);
             }
 
             if (p_oReportData.periodweektuesday != null)
             {
                 oCmd.CommandText = String.Format("INSERT INTO DTSREPORTDATA(RPTID,RPTDATANAME,TSHORT) VALUES ({0}, N'PERIODWEEKTUESDAY', {1})", 
                     p_elmntid, m_SqlNumber(p_oReportData.periodweektuesday));
-                oCmd.Execute(out SchemaData, System.Type.Missing, (int)ExecuteOptionEnum.adExecuteNoRecords);
+                oCmd.Execute(out oRecordsAffected, System.Type.Missing, (int)ExecuteOptionEnum.adExecuteNoRecords);
             }
 
             if (p_oReportData.periodweekwednesday != null)
             {
                 oCmd.CommandText = String.Format("INSERT INTO DTSREPORTDATA(RPTID,RPTDATANAME,TSHORT) VALUES ({0}, N'PERIODWEEKWEDNESDAY', {1})", 
                     p_elmntid, m_SqlNumber(p_oReportData.periodweekwednesday));
-                oCmd.Execute(out SchemaData, System.Type.Missing, (int)ExecuteOptionEnum.adExecuteNoRecords);
+                oCmd.Execute(out oRecordsAffected, System.Type.Missing, (int)ExecuteOptionEnum.adExecuteNoRecords);
             }
 
             if (p_oReportData.periodweekthursday != null)
             {
                 oCmd.CommandText = String.Format("INSERT INTO DTSREPORTDATA(RPTID,RPTDATANAME,TSHORT) VALUES ({0}, N'PERIODWEEKTHURSDAY', {1})", 
                     p_elmntid, m_SqlNumber(p_oReportData.periodweekthursday));
-                oCmd.Execute(out SchemaData, System.Type.Missing, (int)ExecuteOptionEnum.adExecuteNoRecords);
+                oCmd.Execute(out oRecordsAffected, System.Type.Missing, (int)ExecuteOptionEnum.adExecuteNoRecords);
             }
 
             if (p_oReportData.periodweekfriday != null)
             {
                 oCmd.CommandText = String.Format("INSERT INTO DTSREPORTDATA(RPTID,RPTDATANAME,TSHORT) VALUES ({0}, N'PERIODWEEKFRIDAY', {1})", 
                     p_elmntid, m_SqlNumber(p_oReportData.periodweekfriday));
-                oCmd.Execute(out SchemaData, System.Type.Missing, (int)ExecuteOptionEnum.adExecuteNoRecords);
+                oCmd.Execute(out oRecordsAffected, System.Type.Missing, (int)ExecuteOptionEnum.adExecuteNoRecords);
             }
 
             if (p_oReportData.periodweeksaturday != null)
             {
                 oCmd.CommandText = String.Format("INSERT INTO DTSREPORTDATA(RPTID,RPTDATANAME,TSHORT) VALUES ({0}, N'PERIODWEEKSATURDAY', {1})", 
                     p_elmntid, m_SqlNumber(p_oReportData.periodweeksaturday));
-                oCmd.Execute(out SchemaData, System.Type.Missing, (int)ExecuteOptionEnum.adExecuteNoRecords);
+                oCmd.Execute(out oRecordsAffected, System.Type.Missing, (int)ExecuteOptionEnum.adExecuteNoRecords);
             }
 
             if (p_oReportData.periodweeksunday != null)
             {
                 oCmd.CommandText = String.Format("INSERT INTO DTSREPORTDATA(RPTID,RPTDATANAME,TSHORT) VALUES ({0}, N'PERIODWEEKSUNDAY', {1})", 
                     p_elmntid, m_SqlNumber(p_oReportData.periodweeksunday));
-                oCmd.Execute(out SchemaData, System.Type.Missing, (int)ExecuteOptionEnum.adExecuteNoRecords);
+                oCmd.Execute(out oRecordsAffected, System.Type.Missing, (int)ExecuteOptionEnum.adExecuteNoRecords);
             }
 
             if (p_oReportData.periodmonth != null)
             {
                 oCmd.CommandText = String.Format("INSERT INTO DTSREPORTDATA(RPTID,RPTDATANAME,TSHORT) VALUES ({0}, N'PERIODMONTH', {1})", 
                     p_elmntid, m_SqlNumber(p_oReportData.periodmonth));
-                oCmd.Execute(out SchemaData, System.Type.Missing, (int)ExecuteOptionEnum.adExecuteNoRecords);
+                oCmd.Execute(out oRecordsAffected, System.Type.Missing, (int)ExecuteOptionEnum.adExecuteNoRecords);
             }
 
             if (p_oReportData.periodmonthnumday != null)
             {
                 oCmd.CommandText = String.Format("INSERT INTO DTSREPORTDATA(RPTID,RPTDATANAME,TSHORT) VALUES ({0}, N'PERIODMONTHNUMDAY', {1})", 
                     p_elmntid, m_SqlNumber(p_oReportData.periodmonthnumday));
-                oCmd.Execute(out SchemaData, System.Type.Missing, (int)ExecuteOptionEnum.adExecuteNoRecords);
+                oCmd.Execute(out oRecordsAffected, System.Type.Missing, (int)ExecuteOptionEnum.adExecuteNoRecords);
             }
 
             if (p_oReportData.periodmonthnumnb != null)
             {
                 oCmd.CommandText = String.Format("INSERT INTO DTSREPORTDATA(RPTID,RPTDATANAME,TSHORT) VALUES ({0}, N'PERIODMONTHNUMNB', {1})", 
                     p_elmntid, m_SqlNumber(p_oReportData.periodmonthnumnb));
-                oCmd.Execute(out SchemaData, System.Type.Missing, (int)ExecuteOptionEnum.adExecuteNoRecords);
+                oCmd.Execute(out oRecordsAffected, System.Type.Missing, (int)ExecuteOptionEnum.adExecuteNoRecords);
             }
 
             if (p_oReportData.periodmonthrankpos != null)
             {
                 oCmd.CommandText = String.Format("INSERT INTO DTSREPORTDATA(RPTID,RPTDATANAME,TSHORT) VALUES ({0}, N'PERIODMONTHRANKPOS', {1})", 
                     p_elmntid, m_SqlNumber(p_oReportData.periodmonthrankpos));
-                oCmd.Execute(out SchemaData, System.Type.Missing, (int)ExecuteOptionEnum.adExecuteNoRecords);
+                oCmd.Execute(out oRecordsAffected, System.Type.Missing, (int)ExecuteOptionEnum.adExecuteNoRecords);
             }
 
             if (p_oReportData.periodmonthrankday != null)
             {
                 oCmd.CommandText = String.Format("INSERT INTO DTSREPORTDATA(RPTID,RPTDATANAME,TSHORT) VALUES ({0}, N'PERIODMONTHRANKDAY', {1})", 
                     p_elmntid, m_SqlNumber(p_oReportData.periodmonthrankday));
-                oCmd.Execute(out SchemaData, System.Type.Missing, (int)ExecuteOptionEnum.adExecuteNoRecords);
+                oCmd.Execute(out oRecordsAffected, System.Type.Missing, (int)ExecuteOptionEnum.adExecuteNoRecords);
             }
 
             if (p_oReportData.periodmonthranknb != null)
             {
                 oCmd.CommandText = String.Format("INSERT INTO DTSREPORTDATA(RPTID,RPTDATANAME,TSHORT) VALUES ({0}, N'PERIODMONTHRANKNB', {1})", 
                     p_elmntid, m_SqlNumber(p_oReportData.periodmonthranknb));
-                oCmd.Execute(out SchemaData, System.Type.Missing, (int)ExecuteOptionEnum.adExecuteNoRecords);
+                oCmd.Execute(out oRecordsAffected, System.Type.Missing, (int)ExecuteOptionEnum.adExecuteNoRecords);
             }
 
         }
@@ -403,7 +403,7 @@ namespace DALLEMEX
         public void ReportCreate(UMAPIUser p_oLoggedUser, ref REPORTSTMT.Report p_oReport, REPORTSTMT.ReportData p_oReportData)
         {
             Connection oConn = new Connection();
-            object SchemaData = System.Type.Missing;
+            object oRecordsAffected = System.Type.Missing;
             try
             {
                 oConn.Open(p_oLoggedUser.ActiveConnection, "", "", -1);
@@ -464,7 +464,7 @@ namespace DALLEMEX
                 oCmd.Parameters[V_INDEX].NumericScale = 0;
                 oCmd.Parameters[V_INDEX].Precision = 1;
                 V_INDEX++;
-                oCmd.Execute(out SchemaData, System.Type.Missing,(int)ExecuteOptionEnum.adExecuteNoRecords);
+                oCmd.Execute(out oRecordsAffected, System.Type.Missing,(int)ExecuteOptionEnum.adExecuteNoRecords);
                 // The new row's RPTID is not returned by the insert. It is read back by name and
                 // origin on the same connection, inside the transaction, so the uncommitted row is
                 // visible. This lookup must come after the insert and before m_InsertReportData,

@@ -119,7 +119,7 @@ namespace DALLEMEX
 			ADODB.Connection oConn = new ADODB.Connection();
 			ADODB.Command oCmd = new ADODB.Command();
 			ADODB.Recordset oRs = new ADODB.Recordset();
-			object oIndex = Type.Missing;
+			object oRecordsAffected = Type.Missing;
 
 			try
 			{
@@ -175,7 +175,7 @@ namespace DALLEMEX
 		private void m_InsertExportData(UMAPILib.UMAPIUser p_oLoggedUser, ADODB.Connection p_oConn, Int64 p_elmntid, ExportData p_oExportData)
 		{
 			ADODB.Command oCmd = new ADODB.Command();
-			object oIndex = Type.Missing;
+			object oRecordsAffected = Type.Missing;
 
 			oCmd.ActiveConnection = p_oConn;
 
@@ -184,63 +184,63 @@ namespace DALLEMEX
 				oCmd.CommandText = String.Format("INSERT INTO DTSREPORTDATA(RPTID,RPTDATANAME,TSHORT) VALUES ({0}, N'IMPPERTYP', {1})"
 					, p_elmntid
 					, m_SqlInteger(p_oExportData.imppertyp));
-				oCmd.Execute(out oIndex, Type.Missing, (int)ADODB.ExecuteOptionEnum.adExecuteNoRecords);
+				oCmd.Execute(out oRecordsAffected, Type.Missing, (int)ADODB.ExecuteOptionEnum.adExecuteNoRecords);
 			}
 			if (p_oExportData.curimpperval != null)
 			{
 				oCmd.CommandText = String.Format("INSERT INTO DTSREPORTDATA(RPTID,RPTDATANAME,TSHORT) VALUES ({0}, N'CURIMPPERVAL', {1})"
 					, p_elmntid
 					, m_SqlInteger(p_oExportData.curimpperval));
-				oCmd.Execute(out oIndex, Type.Missing, (int)ADODB.ExecuteOptionEnum.adExecuteNoRecords);
+				oCmd.Execute(out oRecordsAffected, Type.Missing, (int)ADODB.ExecuteOptionEnum.adExecuteNoRecords);
 			}
 			if (p_oExportData.fiximpdatefrom != null)
 			{
 				oCmd.CommandText = String.Format("INSERT INTO DTSREPORTDATA(RPTID,RPTDATANAME,TDATETIME) VALUES ({0}, N'FIXIMPDATEFROM', {1})"
 					, p_elmntid
 					, UMAPILib.Schema.SQLDate(DateTime.ParseExact(p_oExportData.fiximpdatefrom, "yyyy-MM-dd", System.Globalization.CultureInfo.InvariantCulture), p_oLoggedUser.Workgroup));
-				oCmd.Execute(out oIndex, Type.Missing, (int)ADODB.ExecuteOptionEnum.adExecuteNoRecords);
+				oCmd.Execute(out oRecordsAffected, Type.Missing, (int)ADODB.ExecuteOptionEnum.adExecuteNoRecords);
 			}
 			if (p_oExportData.fiximpdateto != null)
 			{
 				oCmd.CommandText = String.Format("INSERT INTO DTSREPORTDATA(RPTID,RPTDATANAME,TDATETIME) VALUES ({0}, N'FIXIMPDATETO', {1})"
 					, p_elmntid
 					, UMAPILib.Schema.SQLDate(DateTime.ParseExact(p_oExportData.fiximpdateto, "yyyy-MM-dd", System.Globalization.CultureInfo.InvariantCulture), p_oLoggedUser.Workgroup));
-				oCmd.Execute(out oIndex, Type.Missing, (int)ADODB.ExecuteOptionEnum.adExecuteNoRecords);
+				oCmd.Execute(out oRecordsAffected, Type.Missing, (int)ADODB.ExecuteOptionEnum.adExecuteNoRecords);
 			}
 			if (p_oExportData.curopedateperval != null)
 			{
 				oCmd.CommandText = String.Format("INSERT INTO DTSREPORTDATA(RPTID,RPTDATANAME,TSHORT) VALUES ({0}, N'CUROPEDATEPERVAL', {1})"
 					, p_elmntid
 					, m_SqlInteger(p_oExportData.curopedateperval));
-				oCmd.Execute(out oIndex, Type.Missing, (int)ADODB.ExecuteOptionEnum.adExecuteNoRecords);
+				oCmd.Execute(out oRecordsAffected, Type.Missing, (int)ADODB.ExecuteOptionEnum.adExecuteNoRecords);
 			}
 			if (p_oExportData.fixopedatedatefrom != null)
 			{
 				oCmd.CommandText = String.Format("INSERT INTO DTSREPORTDATA(RPTID,RPTDATANAME,TDATETIME) VALUES ({0}, N'FIXOPEDATEDATEFROM', {1})"
 					, p_elmntid
 					, UMAPILib.Schema.SQLDate(DateTime.ParseExact(p_oExportData.fixopedatedatefrom, "yyyy-MM-dd", System.Globalization.CultureInfo.InvariantCulture), p_oLoggedUser.Workgroup));
-				oCmd.Execute(out oIndex, Type.Missing, (int)ADODB.ExecuteOptionEnum.adExecuteNoRecords);
+				oCmd.Execute(out oRecordsAffected, Type.Missing, (int)ADODB.ExecuteOptionEnum.adExecuteNoRecords);
 			}
 			if (p_oExportData.fixopedatedateto != null)
 			{
 				oCmd.CommandText = String.Format("INSERT INTO DTSREPORTDATA(RPTID,RPTDATANAME,TDATETIME) VALUES ({0}, N'FIXOPEDATEDATETO', {1})"
 					, p_elmntid
 					, UMAPILib.Schema.SQLDate(DateTime.ParseExact(p_oExportData.fixopedatedateto, "yyyy-MM-dd", System.Globalization.CultureInfo.InvariantCulture), p_oLoggedUser.Workgroup));
-				oCmd.Execute(out oIndex, Type.Missing, (int)ADODB.ExecuteOptionEnum.adExecuteNoRecords);
+				oCmd.Execute(out oRecordsAffected, Type.Missing, (int)ADODB.ExecuteOptionEnum.adExecuteNoRecords);
 			}
 			if (p_oExportData.onlynotexported != null)
 			{
 				oCmd.CommandText = String.Format("INSERT INTO DTSREPORTDATA(RPTID,RPTDATANAME,TSHORT) VALUES ({0}, N'ONLYNOTEXPORTED', {1})"
 					, p_elmntid
 					, m_SqlInteger(p_oExportData.onlynotexported));
-				oCmd.Execute(out oIndex, Type.Missing, (int)ADODB.ExecuteOptionEnum.adExecuteNoRecords);
+				oCmd.Execute(out oRecordsAffected, Type.Missing, (int)ADODB.ExecuteOptionEnum.adExecuteNoRecords);
 			}
 			if (p_oExportData.allaccounts != null)
 			{
 				oCmd.CommandText = String.Format("INSERT INTO DTSREPORTDATA(RPTID,RPTDATANAME,TSHORT) VALUES ({0}, N'ALLACCOUNTS', {1})"
 					, p_elmntid
 					, m_SqlInteger(p_oExportData.allaccounts));
-				oCmd.Execute(out oIndex, Type.Missing, (int)ADODB.ExecuteOptionEnum.adExecuteNoRecords);
+				oCmd.Execute(out oRecordsAffected, Type.Missing, (int)ADODB.ExecuteOptionEnum.adExecuteNoRecords);
 			}
 			if (p_oExportData.accounts != null)
 			{
@@ -249,7 +249,7 @@ namespace DALLEMEX
 					oCmd.CommandText = String.Format("INSERT INTO DTSREPORTDATA(RPTID,RPTDATANAME,TVARCHAR) VALUES ({0}, N'ACCOUNT', N'{1}')"
 						, p_elmntid
 						, m_EscapeSql(p_oExportData.accounts[i]));
-					oCmd.Execute(out oIndex, Type.Missing, (int)ADODB.ExecuteOptionEnum.adExecuteNoRecords);
+					oCmd.Execute(out oRecordsAffected, Type.Missing, (int)ADODB.ExecuteOptionEnum.adExecuteNoRecords);
 				}
 			}
 
@@ -258,7 +258,7 @@ namespace DALLEMEX
 				oCmd.CommandText = String.Format("INSERT INTO DTSREPORTDATA(RPTID,RPTDATANAME,TSHORT) VALUES ({0}, N'ALLBANKS', {1})"
 					, p_elmntid
 					, m_SqlInteger(p_oExportData.allbanks));
-				oCmd.Execute(out oIndex, Type.Missing, (int)ADODB.ExecuteOptionEnum.adExecuteNoRecords);
+				oCmd.Execute(out oRecordsAffected, Type.Missing, (int)ADODB.ExecuteOptionEnum.adExecuteNoRecords);
 			}
 			if (p_oExportData.banks != null)
 			{
@@ -267,7 +267,7 @@ namespace DALLEMEX
 					oCmd.CommandText = String.Format("INSERT INTO DTSREPORTDATA(RPTID,RPTDATANAME,TVARCHAR) VALUES ({0}, N'BANK', N'{1}')"
 						, p_elmntid
 						, m_EscapeSql(p_oExportData.banks[i]));
-					oCmd.Execute(out oIndex, Type.Missing, (int)ADODB.ExecuteOptionEnum.adExecuteNoRecords);
+					oCmd.Execute(out oRecordsAffected, Type.Missing, (int)ADODB.ExecuteOptionEnum.adExecuteNoRecords);
 				}
 			}
 			if (p_oExportData.fields != null)
@@ -277,7 +277,7 @@ namespace DALLEMEX
 					oCmd.CommandText = String.Format("INSERT INTO DTSREPORTDATA(RPTID,RPTDATANAME,TVARCHAR) VALUES ({0}, N'FIELD', N'{1}')"
 						, p_elmntid
 						, m_EscapeSql(p_oExportData.fields[i]));
-					oCmd.Execute(out oIndex, Type.Missing, (int)ADODB.ExecuteOptionEnum.adExecuteNoRecords);
+					oCmd.Execute(out oRecordsAffected, Type.Missing, (int)ADODB.ExecuteOptionEnum.adExecuteNoRecords);
 				}
 			}
 
@@ -286,7 +286,7 @@ namespace DALLEMEX
 				oCmd.CommandText = String.Format("INSERT INTO DTSREPORTDATA(RPTID,RPTDATANAME,TDATETIME) VALUES ({0}, N'EXECDATEFROM', {1})"
 					, p_elmntid
 					, UMAPILib.Schema.SQLDate(DateTime.ParseExact(p_oExportData.execdatefrom, "yyyy-MM-dd", System.Globalization.CultureInfo.InvariantCulture), p_oLoggedUser.Workgroup));
-				oCmd.Execute(out oIndex, Type.Missing, (int)ADODB.ExecuteOptionEnum.adExecuteNoRecords);
+				oCmd.Execute(out oRecordsAffected, Type.Missing, (int)ADODB.ExecuteOptionEnum.adExecuteNoRecords);
 			}
 
 			if (p_oExportData.execdateto != null)
@@ -296,7 +296,7 @@ namespace DALLEMEX
 				oCmd.CommandText = String.Format("INSERT INTO DTSREPORTDATA(RPTID,RPTDATANAME,TSHORT) VALUES ({0}, N'EXECDATETO', {1})"
 					, p_elmntid
 					, m_SqlInteger(p_oExportData.execdateto));
-				oCmd.Execute(out oIndex, Type.Missing, (int)ADODB.ExecuteOptionEnum.adExecuteNoRecords);
+				oCmd.Execute(out oRecordsAffected, Type.Missing, (int)ADODB.ExecuteOptionEnum.adExecuteNoRecords);
 			}
 
 			if (p_oExportData.execdatetodate != null)
@@ -304,7 +304,7 @@ namespace DALLEMEX
 				oCmd.CommandText = String.Format("INSERT INTO DTSREPORTDATA(RPTID,RPTDATANAME,TDATETIME) VALUES ({0}, N'EXECDATETODATE', {1})"
 					, p_elmntid
 					, UMAPILib.Schema.SQLDate(DateTime.ParseExact(p_oExportData.execdatetodate, "yyyy-MM-dd", System.Globalization.CultureInfo.InvariantCulture), p_oLoggedUser.Workgroup));
-				oCmd.Execute(out oIndex, Type.Missing, (int)ADODB.ExecuteOptionEnum.adExecuteNoRecords);
+				oCmd.Execute(out oRecordsAffected, Type.Missing, (int)ADODB.ExecuteOptionEnum.adExecuteNoRecords);
 			}
 
 			if (p_oExportData.execdatetonb != null)
@@ -312,35 +312,35 @@ namespace DALLEMEX
 				oCmd.CommandText = String.Format("INSERT INTO DTSREPORTDATA(RPTID,RPTDATANAME,TSHORT) VALUES ({0}, N'EXECDATETONB', {1})"
 					, p_elmntid
 					, m_SqlInteger(p_oExportData.execdatetonb));
-				oCmd.Execute(out oIndex, Type.Missing, (int)ADODB.ExecuteOptionEnum.adExecuteNoRecords);
+				oCmd.Execute(out oRecordsAffected, Type.Missing, (int)ADODB.ExecuteOptionEnum.adExecuteNoRecords);
 			}
 			if (p_oExportData.exectime != null)
 			{
 				oCmd.CommandText = String.Format("INSERT INTO DTSREPORTDATA(RPTID,RPTDATANAME,TVARCHAR) VALUES ({0}, N'EXECTIME', N'{1}')"
 					, p_elmntid
 					, m_EscapeSql(p_oExportData.exectime));
-				oCmd.Execute(out oIndex, Type.Missing, (int)ADODB.ExecuteOptionEnum.adExecuteNoRecords);
+				oCmd.Execute(out oRecordsAffected, Type.Missing, (int)ADODB.ExecuteOptionEnum.adExecuteNoRecords);
 			}
 			if (p_oExportData.periodtype != null)
 			{
 				oCmd.CommandText = String.Format("INSERT INTO DTSREPORTDATA(RPTID,RPTDATANAME,TSHORT) VALUES ({0}, N'PERIODTYPE', {1})"
 					, p_elmntid
 					, m_SqlInteger(p_oExportData.periodtype));
-				oCmd.Execute(out oIndex, Type.Missing, (int)ADODB.ExecuteOptionEnum.adExecuteNoRecords);
+				oCmd.Execute(out oRecordsAffected, Type.Missing, (int)ADODB.ExecuteOptionEnum.adExecuteNoRecords);
 			}
 			if (p_oExportData.periodday != null)
 			{
 				oCmd.CommandText = String.Format("INSERT INTO DTSREPORTDATA(RPTID,RPTDATANAME,TSHORT) VALUES ({0}, N'PERIODDAY', {1})"
 					, p_elmntid
 					, m_SqlInteger(p_oExportData.periodday));
-				oCmd.Execute(out oIndex, Type.Missing, (int)ADODB.ExecuteOptionEnum.adExecuteNoRecords);
+				oCmd.Execute(out oRecordsAffected, Type.Missing, (int)ADODB.ExecuteOptionEnum.adExecuteNoRecords);
 			}
 			if (p_oExportData.perioddaynb != null)
 			{
 				oCmd.CommandText = String.Format("INSERT INTO DTSREPORTDATA(RPTID,RPTDATANAME,TSHORT) VALUES ({0}, N'PERIODDAYNB', {1})"
 					, p_elmntid
 					, m_SqlInteger(p_oExportData.perioddaynb));
-				oCmd.Execute(out oIndex, Type.Missing, (int)ADODB.ExecuteOptionEnum.adExecuteNoRecords);
+				oCmd.Execute(out oRecordsAffected, Type.Missing, (int)ADODB.ExecuteOptionEnum.adExecuteNoRecords);
 			}
 
 			if (p_oExportData.periodweeknb != null)
@@ -348,105 +348,105 @@ namespace DALLEMEX
 				oCmd.CommandText = String.Format("INSERT INTO DTSREPORTDATA(RPTID,RPTDATANAME,TSHORT) VALUES ({0}, N'PERIODWEEKNB', {1})"
 					, p_elmntid
 					, m_SqlInteger(p_oExportData.periodweeknb));
-				oCmd.Execute(out oIndex, Type.Missing, (int)ADODB.ExecuteOptionEnum.adExecuteNoRecords);
+				oCmd.Execute(out oRecordsAffected, Type.Missing, (int)ADODB.ExecuteOptionEnum.adExecuteNoRecords);
 			}
 			if (p_oExportData.periodweekmonday != null)
 			{
 				oCmd.CommandText = String.Format("INSERT INTO DTSREPORTDATA(RPTID,RPTDATANAME,TSHORT) VALUES ({0}, N'PERIODWEEKMONDAY', {1})"
 					, p_elmntid
 					, m_SqlInteger(p_oExportData.periodweekmonday));
-				oCmd.Execute(out oIndex, Type.Missing, (int)ADODB.ExecuteOptionEnum.adExecuteNoRecords);
+				oCmd.Execute(out oRecordsAffected, Type.Missing, (int)ADODB.ExecuteOptionEnum.adExecuteNoRecords);
 			}
 			if (p_oExportData.periodweektuesday != null)
 			{
 				oCmd.CommandText = String.Format("INSERT INTO DTSREPORTDATA(RPTID,RPTDATANAME,TSHORT) VALUES ({0}, N'PERIODWEEKTUESDAY', {1})"
 					, p_elmntid
 					, m_SqlInteger(p_oExportData.periodweektuesday));
-				oCmd.Execute(out oIndex, Type.Missing, (int)ADODB.ExecuteOptionEnum.adExecuteNoRecords);
+				oCmd.Execute(out oRecordsAffected, Type.Missing, (int)ADODB.ExecuteOptionEnum.adExecuteNoRecords);
 			}
 			if (p_oExportData.periodweekwednesday != null)
 			{
 				oCmd.CommandText = String.Format("INSERT INTO DTSREPORTDATA(RPTID,RPTDATANAME,TSHORT) VALUES ({0}, N'PERIODWEEKWEDNESDAY', {1})"
 					, p_elmntid
 					, m_SqlInteger(p_oExportData.periodweekwednesday));
-				oCmd.Execute(out oIndex, Type.Missing, (int)ADODB.ExecuteOptionEnum.adExecuteNoRecords);
+				oCmd.Execute(out oRecordsAffected, Type.Missing, (int)ADODB.ExecuteOptionEnum.adExecuteNoRecords);
 			}
 			if (p_oExportData.periodweekthursday != null)
 			{
 				oCmd.CommandText = String.Format("INSERT INTO DTSREPORTDATA(RPTID,RPTDATANAME,TSHORT) VALUES ({0}, N'PERIODWEEKTHURSDAY', {1})"
 					, p_elmntid
 					, m_SqlInteger(p_oExportData.periodweekthursday));
-				oCmd.Execute(out oIndex, Type.Missing, (int)ADODB.ExecuteOptionEnum.adExecuteNoRecords);
+				oCmd.Execute(out oRecordsAffected, Type.Missing, (int)ADODB.ExecuteOptionEnum.adExecuteNoRecords);
 			}
 			if (p_oExportData.periodweekfriday != null)
 			{
 				oCmd.CommandText = String.Format("INSERT INTO DTSREPORTDATA(RPTID,RPTDATANAME,TSHORT) VALUES ({0}, N'PERIODWEEKFRIDAY', {1})"
 					, p_elmntid
 					, m_SqlInteger(p_oExportData.periodweekfriday));
-				oCmd.Execute(out oIndex, Type.Missing, (int)ADODB.ExecuteOptionEnum.adExecuteNoRecords);
+				oCmd.Execute(out oRecordsAffected, Type.Missing, (int)ADODB.ExecuteOptionEnum.adExecuteNoRecords);
 			}
 			if (p_oExportData.periodweeksaturday != null)
 			{
 				oCmd.CommandText = String.Format("INSERT INTO DTSREPORTDATA(RPTID,RPTDATANAME,TSHORT) VALUES ({0}, N'PERIODWEEKSATURDAY', {1})"
 					, p_elmntid
 					, m_SqlInteger(p_oExportData.periodweeksaturday));
-				oCmd.Execute(out oIndex, Type.Missing, (int)ADODB.ExecuteOptionEnum.adExecuteNoRecords);
+				oCmd.Execute(out oRecordsAffected, Type.Missing, (int)ADODB.ExecuteOptionEnum.adExecuteNoRecords);
 			}
 			if (p_oExportData.periodweeksunday != null)
 			{
 				oCmd.CommandText = String.Format("INSERT INTO DTSREPORTDATA(RPTID,RPTDATANAME,TSHORT) VALUES ({0}, N'PERIODWEEKSUNDAY', {1})"
 					, p_elmntid
 					, m_SqlInteger(p_oExportData.periodweeksunday));
-				oCmd.Execute(out oIndex, Type.Missing, (int)ADODB.ExecuteOptionEnum.adExecuteNoRecords);
+				oCmd.Execute(out oRecordsAffected, Type.Missing, (int)ADODB.ExecuteOptionEnum.adExecuteNoRecords);
 			}
 			if (p_oExportData.periodmonth != null)
 			{
 				oCmd.CommandText = String.Format("INSERT INTO DTSREPORTDATA(RPTID,RPTDATANAME,TSHORT) VALUES ({0}, N'PERIODMONTH', {1})"
 					, p_elmntid
 					, m_SqlInteger(p_oExportData.periodmonth));
-				oCmd.Execute(out oIndex, Type.Missing, (int)ADODB.ExecuteOptionEnum.adExecuteNoRecords);
+				oCmd.Execute(out oRecordsAffected, Type.Missing, (int)ADODB.ExecuteOptionEnum.adExecuteNoRecords);
 			}
 			if (p_oExportData.periodmonthnumday != null)
 			{
 				oCmd.CommandText = String.Format("INSERT INTO DTSREPORTDATA(RPTID,RPTDATANAME,TSHORT) VALUES ({0}, N'PERIODMONTHNUMDAY', {1})"
 					, p_elmntid
 					, m_SqlInteger(p_oExportData.periodmonthnumday));
-				oCmd.Execute(out oIndex, Type.Missing, (int)ADODB.ExecuteOptionEnum.adExecuteNoRecords);
+				oCmd.Execute(out oRecordsAffected, Type.Missing, (int)ADODB.ExecuteOptionEnum.adExecuteNoRecords);
 			}
 			if (p_oExportData.periodmonthnumnb != null)
 			{
 				oCmd.CommandText = String.Format("INSERT INTO DTSREPORTDATA(RPTID,RPTDATANAME,TSHORT) VALUES ({0}, N'PERIODMONTHNUMNB', {1})"
 					, p_elmntid
 					, m_SqlInteger(p_oExportData.periodmonthnumnb));
-				oCmd.Execute(out oIndex, Type.Missing, (int)ADODB.ExecuteOptionEnum.adExecuteNoRecords);
+				oCmd.Execute(out oRecordsAffected, Type.Missing, (int)ADODB.ExecuteOptionEnum.adExecuteNoRecords);
 			}
 			if (p_oExportData.periodmonthrankpos != null)
 			{
 				oCmd.CommandText = String.Format("INSERT INTO DTSREPORTDATA(RPTID,RPTDATANAME,TSHORT) VALUES ({0}, N'PERIODMONTHRANKPOS', {1})"
 					, p_elmntid
 					, m_SqlInteger(p_oExportData.periodmonthrankpos));
-				oCmd.Execute(out oIndex, Type.Missing, (int)ADODB.ExecuteOptionEnum.adExecuteNoRecords);
+				oCmd.Execute(out oRecordsAffected, Type.Missing, (int)ADODB.ExecuteOptionEnum.adExecuteNoRecords);
 			}
 			if (p_oExportData.periodmonthrankday != null)
 			{
 				oCmd.CommandText = String.Format("INSERT INTO DTSREPORTDATA(RPTID,RPTDATANAME,TSHORT) VALUES ({0}, N'PERIODMONTHRANKDAY', {1})"
 					, p_elmntid
 					, m_SqlInteger(p_oExportData.periodmonthrankday));
-				oCmd.Execute(out oIndex, Type.Missing, (int)ADODB.ExecuteOptionEnum.adExecuteNoRecords);
+				oCmd.Execute(out oRecordsAffected, Type.Missing, (int)ADODB.ExecuteOptionEnum.adExecuteNoRecords);
 			}
 			if (p_oExportData.periodmonthranknb != null)
 			{
 				oCmd.CommandText = String.Format("INSERT INTO DTSREPORTDATA(RPTID,RPTDATANAME,TSHORT) VALUES ({0}, N'PERIODMONTHRANKNB', {1})"
 					, p_elmntid
 					, m_SqlInteger(p_oExportData.periodmonthranknb));
-				oCmd.Execute(out oIndex, Type.Missing, (int)ADODB.ExecuteOptionEnum.adExecuteNoRecords);
+				oCmd.Execute(out oRecordsAffected, Type.Missing, (int)ADODB.ExecuteOptionEnum.adExecuteNoRecords);
 			}
 
 		}
 		public void ExportCreate(UMAPILib.UMAPIUser p_oLoggedUser, ref Export p_oExport, ExportData p_oExportData)
 		{
 			ADODB.Connection oConn = new ADODB.Connection();
-			object oIndex = Type.Missing;
+			object oRecordsAffected = Type.Missing;
 
 			try
 			{
@@ -521,7 +521,7 @@ namespace DALLEMEX
 				oCmd.Parameters[iParam].Precision = 1;
 				iParam++;
 
-				oCmd.Execute(out oIndex, Type.Missing, (int)ADODB.ExecuteOptionEnum.adExecuteNoRecords);
+				oCmd.Execute(out oRecordsAffected, Type.Missing, (int)ADODB.ExecuteOptionEnum.adExecuteNoRecords);
 				// Re-reads the row just inserted by name and origin so that p_oExport.elmntid
 				// holds the new RPTID before any DTSREPORTDATA row is written. It runs on the same
 				// connection inside the open transaction, so it sees the uncommitted insert. If no

@@ -31,7 +31,7 @@ namespace DALLEMEX
             List<EntryDetailsCharges> lEntryDetailsCharges = new List<EntryDetailsCharges>();
             List<EntryDetailsInterest> lEntryDetailsInterest = new List<EntryDetailsInterest>();
 
-            object No;
+            object oRecordsAffected;
             int iTrans = 0;
             int iCtrlRejected = 0;
             int iCtrlCreated = 0;
@@ -527,14 +527,14 @@ namespace DALLEMEX
                                                         if (DsnFiType == 1)
                                                         {
                                                             oCmdForRdc.CommandText = m_GetSqlForStmt(oStatement, ref oCmdForRdc, p_hashParams["STMTFORMAT"].ToString());
-                                                            oRdsForRdc = oCmdForRdc.Execute(out No, Type.Missing, -1);
+                                                            oRdsForRdc = oCmdForRdc.Execute(out oRecordsAffected, Type.Missing, -1);
                                                             iIdStatement = (int)oRdsForRdc["IDSTMT"];
                                                         }
                                                         else
                                                         {
                                                             oCmdForRdc.CommandText = m_GetSqlForStmt(oStatement, ref oCmdForRdc, p_hashParams["STMTFORMAT"].ToString());
                                                             oCmdForRdc.Parameters.Append(oCmdForRdc.CreateParameter("IDSTMT", DataTypeEnum.adNumeric, ParameterDirectionEnum.adParamOutput, 0));
-                                                            oCmdForRdc.Execute(out No, Type.Missing, (int)ExecuteOptionEnum.adExecuteNoRecords);
+                                                            oCmdForRdc.Execute(out oRecordsAffected, Type.Missing, (int)ExecuteOptionEnum.adExecuteNoRecords);
                                                             iIdStatement = (int)oCmdForRdc.Parameters["IDSTMT"].Value;
                                                         }
                                                         for (int i = oCmdForRdc.Parameters.Count - 1; i >= 0; i--)
@@ -549,7 +549,7 @@ namespace DALLEMEX
 
                                                     oCmdForRdc.CommandText = "SELECT DEVISE,VPNAME,CODEAGENCE FROM DTSPAYCPTE WHERE COMPTE = ?";
                                                     oCmdForRdc.Parameters.Append(oCmdForRdc.CreateParameter("COMPTE", DataTypeEnum.adWChar, ParameterDirectionEnum.adParamInput, 50, oStatement.StatementLocalAccountId));
-                                                    oRdsForRdc = oCmdForRdc.Execute(out No,Type.Missing, -1);
+                                                    oRdsForRdc = oCmdForRdc.Execute(out oRecordsAffected,Type.Missing, -1);
                                                     oCmdForRdc.Parameters.Delete("COMPTE");
 
                                                     if (!oRdsForRdc.EOF)
@@ -573,7 +573,7 @@ namespace DALLEMEX
                                                         oCmdForRdc.Parameters.Append(oCmdForRdc.CreateParameter("CODEAGENCE", DataTypeEnum.adChar, ParameterDirectionEnum.adParamInput, 20, oStatement.StatementBICAccount));
                                                         oCmdForRdc.Parameters.Append(oCmdForRdc.CreateParameter("DEVISE", DataTypeEnum.adWChar, ParameterDirectionEnum.adParamInput, 3, sAccountCurrentD));
                                                         oCmdForRdc.Parameters.Append(oCmdForRdc.CreateParameter("VPNAME", DataTypeEnum.adWChar, ParameterDirectionEnum.adParamInput, 128, oStatement.StatementAccountOwner));
-                                                        oCmdForRdc.Execute(out No, Type.Missing, (int)ExecuteOptionEnum.adExecuteNoRecords);
+                                                        oCmdForRdc.Execute(out oRecordsAffected, Type.Missing, (int)ExecuteOptionEnum.adExecuteNoRecords);
                                                         for (int i = oCmdForRdc.Parameters.Count - 1; i >= 0; i--)
                                                             oCmdForRdc.Parameters.Delete(i);
 
@@ -589,7 +589,7 @@ namespace DALLEMEX
                                                             oCmdForRdc.Parameters.Append(oCmdForRdc.CreateParameter("VPNAME", DataTypeEnum.adWChar, ParameterDirectionEnum.adParamInput, 128, oStatement.StatementAccountOwner));
                                                             oCmdForRdc.Parameters.Append(oCmdForRdc.CreateParameter("CODEAGENCE", DataTypeEnum.adChar, ParameterDirectionEnum.adParamInput, 20, oStatement.StatementBICAccount));
                                                             oCmdForRdc.Parameters.Append(oCmdForRdc.CreateParameter("COMPTE", DataTypeEnum.adWChar, ParameterDirectionEnum.adParamInput, 50, oStatement.StatementLocalAccountId));
-                                                            oCmdForRdc.Execute(out No, Type.Missing, (int)ExecuteOptionEnum.adExecuteNoRecords);
+                                                            oCmdForRdc.Execute(out oRecordsAffected, Type.Missing, (int)ExecuteOptionEnum.adExecuteNoRecords);
                                                             for (int i = oCmdForRdc.Parameters.Count - 1; i >= 0; i--)
                                                                 oCmdForRdc.Parameters.Delete(i);
 
@@ -602,7 +602,7 @@ namespace DALLEMEX
                                                             oCmdForRdc.CommandText = "SELECT COUNT(*) AS CNT FROM DTSPAYCPTE_CURRENCY WHERE COMPTE = ? AND DEVISE = ?";
                                                             oCmdForRdc.Parameters.Append(oCmdForRdc.CreateParameter("COMPTE", DataTypeEnum.adWChar, ParameterDirectionEnum.adParamInput, 50, oStatement.StatementLocalAccountId));
                                                             oCmdForRdc.Parameters.Append(oCmdForRdc.CreateParameter("DEVISE", DataTypeEnum.adWChar, ParameterDirectionEnum.adParamInput, 3, sAccountCurrentD));
-                                                            oRdsForRdc = oCmdForRdc.Execute(out No, Type.Missing, -1);
+                                                            oRdsForRdc = oCmdForRdc.Execute(out oRecordsAffected, Type.Missing, -1);
                                                             oCmdForRdc.Parameters.Delete("COMPTE");
                                                             oCmdForRdc.Parameters.Delete("DEVISE");
                                                             if ((int)oRdsForRdc["CNT"] == 0)
@@ -615,7 +615,7 @@ namespace DALLEMEX
                                                                 oCmdForRdc.CommandText = "INSERT INTO DTSPAYCPTE_CURRENCY(COMPTE, DEVISE) VALUES (?,?)";
                                                                 oCmdForRdc.Parameters.Append(oCmdForRdc.CreateParameter("COMPTE", DataTypeEnum.adWChar, ParameterDirectionEnum.adParamInput, 50, oStatement.StatementLocalAccountId));
                                                                 oCmdForRdc.Parameters.Append(oCmdForRdc.CreateParameter("DEVISE", DataTypeEnum.adWChar, ParameterDirectionEnum.adParamInput, 3, sAccountCurrentD));
-                                                                oCmdForRdc.Execute(out No, Type.Missing, (int)ExecuteOptionEnum.adExecuteNoRecords);
+                                                                oCmdForRdc.Execute(out oRecordsAffected, Type.Missing, (int)ExecuteOptionEnum.adExecuteNoRecords);
                                                                 for (int i = oCmdForRdc.Parameters.Count - 1; i >= 0; i--)
                                                                     oCmdForRdc.Parameters.Delete(i);
                                                             }
@@ -646,19 +646,19 @@ namespace DALLEMEX
                                                                         oCmdForRdc.CommandText = "DECLARE \r\n l_iIdEntryDetails NUMBER(16); \r\n"
                                                                         + "BEGIN\r\n" + sbE.ToString() + "\r\nEND;";
 
-                                                                    oCmdForRdc.Execute(out No, Type.Missing, (int)ExecuteOptionEnum.adExecuteNoRecords);
+                                                                    oCmdForRdc.Execute(out oRecordsAffected, Type.Missing, (int)ExecuteOptionEnum.adExecuteNoRecords);
                                                                     sbE.Clear();
                                                                 }
                                                                 if (sbD.Length > 0)
                                                                 {
                                                                     oCmdForRdc.CommandText = "BEGIN\r\n" + sbD.ToString() + "\r\nEND;";
-                                                                    oCmdForRdc.Execute(out No, Type.Missing, (int)ExecuteOptionEnum.adExecuteNoRecords);
+                                                                    oCmdForRdc.Execute(out oRecordsAffected, Type.Missing, (int)ExecuteOptionEnum.adExecuteNoRecords);
                                                                     sbD.Clear();
                                                                 }
                                                                 if (sbI.Length > 0)
                                                                 {
                                                                     oCmdForRdc.CommandText = "BEGIN\r\n" + sbI.ToString() + "\r\nEND;";
-                                                                    oCmdForRdc.Execute(out No, Type.Missing, (int)ExecuteOptionEnum.adExecuteNoRecords);
+                                                                    oCmdForRdc.Execute(out oRecordsAffected, Type.Missing, (int)ExecuteOptionEnum.adExecuteNoRecords);
                                                                     sbI.Clear();
                                                                 }
 
@@ -666,7 +666,7 @@ namespace DALLEMEX
                                                                 if (DsnFiType == 1)
                                                                 {
                                                                     oCmdForRdc.CommandText = sRowP.Replace("$$IDSTMT$$", iIdStatement.ToString());
-                                                                    oRdsForRdc = oCmdForRdc.Execute(out No,Type.Missing, -1);
+                                                                    oRdsForRdc = oCmdForRdc.Execute(out oRecordsAffected,Type.Missing, -1);
                                                                     iIdE = (int)oRdsForRdc["IDENTRY"];
                                                                     oRdsForRdc.Close();
                                                                     oRdsForRdc = null;
@@ -675,7 +675,7 @@ namespace DALLEMEX
                                                                 {
                                                                     oCmdForRdc.CommandText = sRowP.Replace("$$IDSTMT$$", iIdStatement.ToString());
                                                                     oCmdForRdc.Parameters.Append(oCmdForRdc.CreateParameter("IDENTRY", DataTypeEnum.adNumeric, ParameterDirectionEnum.adParamOutput, 0));
-                                                                    oCmdForRdc.Execute(out No, Type.Missing, (int)ExecuteOptionEnum.adExecuteNoRecords);
+                                                                    oCmdForRdc.Execute(out oRecordsAffected, Type.Missing, (int)ExecuteOptionEnum.adExecuteNoRecords);
                                                                     iIdE = (int)oCmdForRdc.Parameters["IDENTRY"].Value;
                                                                 }
                                                                 for (int i = oCmdForRdc.Parameters.Count - 1; i >= 0; i--)
@@ -710,19 +710,19 @@ namespace DALLEMEX
                                                                             oCmdForRdc.CommandText = "DECLARE \r\n l_iIdEntryDetails NUMBER(16); \r\n"
                                                                             + "BEGIN\r\n" + sbE.ToString() + "\r\nEND;";
 
-                                                                        oCmdForRdc.Execute(out No, Type.Missing, (int)ExecuteOptionEnum.adExecuteNoRecords);
+                                                                        oCmdForRdc.Execute(out oRecordsAffected, Type.Missing, (int)ExecuteOptionEnum.adExecuteNoRecords);
                                                                         sbE.Clear();
                                                                     }
                                                                     if (sbD.Length > 0)
                                                                     {
                                                                         oCmdForRdc.CommandText = "BEGIN\r\n" + sbD.ToString() + "\r\nEND;";
-                                                                        oCmdForRdc.Execute(out No, Type.Missing, (int)ExecuteOptionEnum.adExecuteNoRecords); 
+                                                                        oCmdForRdc.Execute(out oRecordsAffected, Type.Missing, (int)ExecuteOptionEnum.adExecuteNoRecords); 
                                                                         sbD.Clear();
                                                                     }
                                                                     if (sbI.Length > 0)
                                                                     {
                                                                         oCmdForRdc.CommandText = "BEGIN\r\n" + sbI.ToString() + "\r\nEND;";
-                                                                        oCmdForRdc.Execute(out No, Type.Missing, (int)ExecuteOptionEnum.adExecuteNoRecords);
+                                                                        oCmdForRdc.Execute(out oRecordsAffected, Type.Missing, (int)ExecuteOptionEnum.adExecuteNoRecords);
                                                                         sbI.Clear();
                                                                     }
                                                                 }
@@ -744,7 +744,7 @@ namespace DALLEMEX
                                                         oCmdForRdc.Parameters.Append(oCmdForRdc.CreateParameter("COMPTE", DataTypeEnum.adWChar, ParameterDirectionEnum.adParamInput, 50, oStatement.StatementLocalAccountId));
                                                         oCmdForRdc.Parameters.Append(oCmdForRdc.CreateParameter("DEVISE", DataTypeEnum.adWChar, ParameterDirectionEnum.adParamInput, 3, sAccountCurrentD));
                                                         oCmdForRdc.Parameters.Append(oCmdForRdc.CreateParameter("DATE_SOLDE_FINAL", DataTypeEnum.adDate, ParameterDirectionEnum.adParamInput, 0, oStatement.ClosingBalanceDateTime ));
-                                                        oCmdForRdc.Execute(out No, Type.Missing, (int)ExecuteOptionEnum.adExecuteNoRecords);
+                                                        oCmdForRdc.Execute(out oRecordsAffected, Type.Missing, (int)ExecuteOptionEnum.adExecuteNoRecords);
                                                         for (int i = oCmdForRdc.Parameters.Count - 1; i >= 0; i--)
                                                             oCmdForRdc.Parameters.Delete(i);
 
@@ -757,7 +757,7 @@ namespace DALLEMEX
                                                             oCmdForRdc.Parameters.Append(oCmdForRdc.CreateParameter("DATE_SVALEUR", DataTypeEnum.adDate, ParameterDirectionEnum.adParamInput, 0, oStatement.ClosingAvailableBalanceDateTime ));
                                                             oCmdForRdc.Parameters.Append(oCmdForRdc.CreateParameter("COMPTE", DataTypeEnum.adWChar, ParameterDirectionEnum.adParamInput, 50, oStatement.StatementLocalAccountId));
                                                             oCmdForRdc.Parameters.Append(oCmdForRdc.CreateParameter("DEVISE", DataTypeEnum.adWChar, ParameterDirectionEnum.adParamInput, 3, sAccountCurrentD));
-                                                            oCmdForRdc.Execute(out No, Type.Missing, (int)ExecuteOptionEnum.adExecuteNoRecords);
+                                                            oCmdForRdc.Execute(out oRecordsAffected, Type.Missing, (int)ExecuteOptionEnum.adExecuteNoRecords);
                                                             for (int i = oCmdForRdc.Parameters.Count - 1; i >= 0; i--)
                                                                 oCmdForRdc.Parameters.Delete(i);
                                                         }
@@ -772,7 +772,7 @@ namespace DALLEMEX
                                                         oCmdForRdc.Parameters.Append(oCmdForRdc.CreateParameter("DATE_SOLDE_FINAL", DataTypeEnum.adDate, ParameterDirectionEnum.adParamInput, 0, oStatement.ClosingBalanceDateTime));
                                                         oCmdForRdc.Parameters.Append(oCmdForRdc.CreateParameter("COMPTE", DataTypeEnum.adWChar, ParameterDirectionEnum.adParamInput, 50, oStatement.StatementLocalAccountId));
                                                         oCmdForRdc.Parameters.Append(oCmdForRdc.CreateParameter("DATE_SOLDE_FINAL", DataTypeEnum.adDate, ParameterDirectionEnum.adParamInput, 0, oStatement.ClosingBalanceDateTime));
-                                                        oCmdForRdc.Execute(out No, Type.Missing, (int)ExecuteOptionEnum.adExecuteNoRecords);
+                                                        oCmdForRdc.Execute(out oRecordsAffected, Type.Missing, (int)ExecuteOptionEnum.adExecuteNoRecords);
                                                         for (int i = oCmdForRdc.Parameters.Count - 1; i >= 0; i--)
                                                             oCmdForRdc.Parameters.Delete(i);
 
@@ -784,7 +784,7 @@ namespace DALLEMEX
                                                             oCmdForRdc.Parameters[0].Precision = 19;
                                                             oCmdForRdc.Parameters.Append(oCmdForRdc.CreateParameter("DATE_SOLDE_FINAL", DataTypeEnum.adDate, ParameterDirectionEnum.adParamInput, 0, oStatement.ClosingAvailableBalanceDateTime));
                                                             oCmdForRdc.Parameters.Append(oCmdForRdc.CreateParameter("COMPTE", DataTypeEnum.adWChar, ParameterDirectionEnum.adParamInput, 50, oStatement.StatementLocalAccountId));
-                                                            oCmdForRdc.Execute(out No, Type.Missing, (int)ExecuteOptionEnum.adExecuteNoRecords);
+                                                            oCmdForRdc.Execute(out oRecordsAffected, Type.Missing, (int)ExecuteOptionEnum.adExecuteNoRecords);
                                                             for (int i = oCmdForRdc.Parameters.Count - 1; i >= 0; i--)
                                                                 oCmdForRdc.Parameters.Delete(i);
                                                         }

@@ -592,13 +592,13 @@ namespace DALLEMEX
       string strParam;
       string prmEdt;
       string prmTrc;
-      string strRdcPrm = "";
+      string strError = "";
       string strRequest = "";
 
-      long lRowCount;
+      long lRetCode;
       int iConnection;
       int nPrintFileFormat;
-      int acc;
+      int iWorkType;
 
       // An empty selection is rejected before any connection is opened or any SQL is built.
       if (p_listElmnt.Length == 0)
@@ -664,22 +664,22 @@ namespace DALLEMEX
         prmEdt = type;
         // 10 selects PDF output from the engine.
         nPrintFileFormat = 10; //PdF
-        acc = 0;
+        iWorkType = 0;
 
-        // acc starts at 0, so clearing bits 1 and 3 leaves it at 0. The value handed to the engine
+        // iWorkType starts at 0, so clearing bits 1 and 3 leaves it at 0. The value handed to the engine
         // is 0 until some call here sets a bit.
-        m_UpdateWorkType(ref acc, 1, false);
-        m_UpdateWorkType(ref acc, 3, false);
+        m_UpdateWorkType(ref iWorkType, 1, false);
+        m_UpdateWorkType(ref iWorkType, 3, false);
 
-        lRowCount = ((ICFFmtRun)o).FMTWorkExecute("DTS", prmEdt, stationType, strParam, "", false, nPrintFileFormat, acc);
+        lRetCode = ((ICFFmtRun)o).FMTWorkExecute("DTS", prmEdt, stationType, strParam, "", false, nPrintFileFormat, iWorkType);
 
         // A nonzero result means the run failed. The error text is read here, before the trace is
         // read and the engine is disconnected.
-        if (lRowCount != 0)
+        if (lRetCode != 0)
         {
           int iErrorNum;
-          o.FMTGetErrorString(out strRdcPrm, out iErrorNum);
-          if (Debug) Console.WriteLine("PublishingPdf Error [" + strRdcPrm + "]");
+          o.FMTGetErrorString(out strError, out iErrorNum);
+          if (Debug) Console.WriteLine("PublishingPdf Error [" + strError + "]");
         }
 
         prmTrc = o.FMTReadTraceEx();
@@ -690,8 +690,8 @@ namespace DALLEMEX
 
         // The throw comes only after FMTDisconnect, so a failed run still releases the engine
         // connection. The message carries both the error text and the trace.
-        if (lRowCount != 0)
-          throw new Exception("PublishingPdf Error[" + strRdcPrm + "] Trace [" + prmTrc + "]");
+        if (lRetCode != 0)
+          throw new Exception("PublishingPdf Error[" + strError + "] Trace [" + prmTrc + "]");
       }
       finally
       {

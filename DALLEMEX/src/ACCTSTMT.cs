@@ -50,7 +50,7 @@ namespace DALLEMEX
 
                 // The profile name is placed directly inside the XPath literal, so a name that
                 // contains an apostrophe breaks the expression.
-                XPathNavigator l_objNavModel = (XPathNavigator)p_objNavXmlWidget.SelectSingleNode("/widgets/widget[@n = 'BKACCOUNT']/model[@m = '" + p_strWidgetProfile + "']");
+                XPathNavigator l_objNavModel = p_objNavXmlWidget.SelectSingleNode("/widgets/widget[@n = 'BKACCOUNT']/model[@m = '" + p_strWidgetProfile + "']");
 				if (l_objNavModel != null)
 				{
 					string l_strTargetType = p_oLoggedUser.IsOracleConnection() ? "ora" : "sql";
@@ -126,8 +126,8 @@ namespace DALLEMEX
 				Command l_oCmd = new Command();
 				l_oCmd.ActiveConnection = p_oConn;
 				l_oCmd.CommandText = l_strSqlRequest;
-				object l_strOptions = System.Type.Missing;
-				l_oCmd.Execute(out l_objRecords, ref l_strOptions, (int)ExecuteOptionEnum.adExecuteNoRecords);
+				object l_objParameters = System.Type.Missing;
+				l_oCmd.Execute(out l_objRecords, ref l_objParameters, (int)ExecuteOptionEnum.adExecuteNoRecords);
 			}
 		}
 

@@ -11,8 +11,8 @@ namespace DALLEMEX
         {
             Connection oConn = new Connection();
             Command oCmd = new Command();
-            object ocmd = System.Type.Missing;
-            System.Object ExportId = ocmd;
+            object oParams = System.Type.Missing;
+            System.Object oRecordsAffected = oParams;
 
             try
             {
@@ -25,8 +25,8 @@ namespace DALLEMEX
                 m_CheckOrigin(oConn, p_oOldExport.origin);
                 if (p_oNewExportData.accounts != null)
                     m_CheckAccounts(p_oLoggedUser, p_oNewExportData.accounts);
-                UMAPILib.PasswordPolicyWeb oUMAPI = new UMAPILib.PasswordPolicyWeb(p_oLoggedUser);
-                m_Check4eyes(p_oLoggedUser, p_oOldExport, oUMAPI);
+                UMAPILib.PasswordPolicyWeb oPwdPolicy = new UMAPILib.PasswordPolicyWeb(p_oLoggedUser);
+                m_Check4eyes(p_oLoggedUser, p_oOldExport, oPwdPolicy);
                 oCmd.ActiveConnection = oConn;
                 // After each Append, i is the count of parameters appended so far. So
                 // Parameters[i] in the blocks below is the one just appended. For example, with
@@ -94,9 +94,9 @@ namespace DALLEMEX
 
                 // The approval condition is appended after the WHERE clause. It narrows which rows
                 // the statement may touch, on top of the m_Check4eyes call made earlier.
-                oCmd.CommandText += m_Add4eyesSQL(p_oLoggedUser, oUMAPI);
+                oCmd.CommandText += m_Add4eyesSQL(p_oLoggedUser, oPwdPolicy);
                 // 128 is adExecuteNoRecords, because no rowset is expected from this statement.
-                oCmd.Execute(out ExportId, ref ocmd, (int)ExecuteOptionEnum.adExecuteNoRecords);
+                oCmd.Execute(out oRecordsAffected, ref oParams, (int)ExecuteOptionEnum.adExecuteNoRecords);
                 for (int j = oCmd.Parameters.Count - 1; j >= 0; j--)
                     oCmd.Parameters.Delete(j);
 
@@ -104,42 +104,42 @@ namespace DALLEMEX
                 if (p_oNewExportData.imppertyp != null)
                 {
                     oCmd.CommandText = $"DELETE FROM DTSREPORTDATA WHERE RPTID = {p_oOldExport.elmntid} AND RPTDATANAME IN (N'IMPPERTYP', N'CURIMPPERVAL', N'FIXIMPDATEFROM', N'FIXIMPDATETO', N'CUROPEDATEPERVAL', N'FIXOPEDATEDATEFROM', N'FIXOPEDATEDATETO')";
-                    oCmd.Execute(out ExportId, ref ocmd, (int)ExecuteOptionEnum.adExecuteNoRecords);
+                    oCmd.Execute(out oRecordsAffected, ref oParams, (int)ExecuteOptionEnum.adExecuteNoRecords);
                 }
                 if (p_oNewExportData.allaccounts != null)
                 {
                     oCmd.CommandText = $"DELETE FROM DTSREPORTDATA WHERE RPTID = {p_oOldExport.elmntid} AND RPTDATANAME IN (N'ALLACCOUNTS', N'ACCOUNT')";
-                    oCmd.Execute(out ExportId, ref ocmd, (int)ExecuteOptionEnum.adExecuteNoRecords);
+                    oCmd.Execute(out oRecordsAffected, ref oParams, (int)ExecuteOptionEnum.adExecuteNoRecords);
                 }
                 if (p_oNewExportData.allbanks != null)
                 {
                     oCmd.CommandText = $"DELETE FROM DTSREPORTDATA WHERE RPTID = {p_oOldExport.elmntid} AND RPTDATANAME IN (N'ALLBANKS', N'BANK')";
-                    oCmd.Execute(out ExportId, ref ocmd, (int)ExecuteOptionEnum.adExecuteNoRecords);
+                    oCmd.Execute(out oRecordsAffected, ref oParams, (int)ExecuteOptionEnum.adExecuteNoRecords);
                 }
                 if (p_oNewExportData.fields != null)
                 {
                     oCmd.CommandText = $"DELETE FROM DTSREPORTDATA WHERE RPTID = {p_oOldExport.elmntid} AND RPTDATANAME = N'FIELD'";
-                    oCmd.Execute(out ExportId, ref ocmd, (int)ExecuteOptionEnum.adExecuteNoRecords);
+                    oCmd.Execute(out oRecordsAffected, ref oParams, (int)ExecuteOptionEnum.adExecuteNoRecords);
                 }
                 if (p_oNewExportData.execdatefrom != null)
                 {
                     oCmd.CommandText = $"DELETE FROM DTSREPORTDATA WHERE RPTID = {p_oOldExport.elmntid} AND RPTDATANAME = N'EXECDATEFROM'";
-                    oCmd.Execute(out ExportId, ref ocmd, (int)ExecuteOptionEnum.adExecuteNoRecords);
+                    oCmd.Execute(out oRecordsAffected, ref oParams, (int)ExecuteOptionEnum.adExecuteNoRecords);
                 }
                 if (p_oNewExportData.execdateto != null)
                 {
                     oCmd.CommandText = $"DELETE FROM DTSREPORTDATA WHERE RPTID = {p_oOldExport.elmntid} AND RPTDATANAME IN (N'EXECDATETO', N'EXECDATETODATE', N'EXECDATETONB')";
-                    oCmd.Execute(out ExportId, ref ocmd, (int)ExecuteOptionEnum.adExecuteNoRecords);
+                    oCmd.Execute(out oRecordsAffected, ref oParams, (int)ExecuteOptionEnum.adExecuteNoRecords);
                 }
                 if (p_oNewExportData.exectime != null)
                 {
                     oCmd.CommandText = $"DELETE FROM DTSREPORTDATA WHERE RPTID = {p_oOldExport.elmntid} AND RPTDATANAME = N'EXECTIME'";
-                    oCmd.Execute(out ExportId, ref ocmd, (int)ExecuteOptionEnum.adExecuteNoRecords);
+                    oCmd.Execute(out oRecordsAffected, ref oParams, (int)ExecuteOptionEnum.adExecuteNoRecords);
                 }
                 if (p_oNewExportData.periodtype != null)
                 {
                     oCmd.CommandText = $"DELETE FROM DTSREPORTDATA WHERE RPTID = {p_oOldExport.elmntid} AND RPTDATANAME IN (N'PERIODTYPE', N'PERIODDAY', N'PERIODDAYNB', N'PERIODWEEKNB', N'PERIODWEEKMONDAY', N'PERIODWEEKTUESDAY', N'PERIODWEEKWEDNESDAY', N'PERIODWEEKTHURSDAY', N'PERIODWEEKFRIDAY', N'PERIODWEEKSATURDAY', N'PERIODWEEKSUNDAY', N'PERIODMONTH', N'PERIODMONTHNUMDAY', N'PERIODMONTHNUMNB', N'PERIODMONTHRANKPOS', N'PERIODMONTHRANKDAY', N'PERIODMONTHRANKNB')";
-                    oCmd.Execute(out ExportId, ref ocmd, (int)ExecuteOptionEnum.adExecuteNoRecords);
+                    oCmd.Execute(out oRecordsAffected, ref oParams, (int)ExecuteOptionEnum.adExecuteNoRecords);
                 }
 
                 m_InsertExportData(p_oLoggedUser, oConn, p_oOldExport.elmntid, p_oNewExportData);
@@ -164,21 +164,21 @@ namespace DALLEMEX
         {
             Connection oConn = new Connection();
             Command oCmd = new Command();
-            object ocmd = System.Type.Missing;
-            System.Object ExportId = ocmd;
+            object oParams = System.Type.Missing;
+            System.Object oRecordsAffected = oParams;
 
             try
             {
                 oConn.Open(p_oLoggedUser.ActiveConnection, "", "", -1);
-                UMAPILib.PasswordPolicyWeb oUMAPI = new UMAPILib.PasswordPolicyWeb(p_oLoggedUser);
-                m_Check4eyes(p_oLoggedUser, p_oExport, oUMAPI);
+                UMAPILib.PasswordPolicyWeb oPwdPolicy = new UMAPILib.PasswordPolicyWeb(p_oLoggedUser);
+                m_Check4eyes(p_oLoggedUser, p_oExport, oPwdPolicy);
                 oCmd.ActiveConnection = oConn;
 
                 // This is a single statement, so no transaction is opened here. The approval
                 // condition is appended to the WHERE clause, as in the update.
                 oCmd.CommandText = $"DELETE FROM DTSREPORT WHERE RPTID = {p_oExport.elmntid}";
-                oCmd.CommandText += m_Add4eyesSQL(p_oLoggedUser, oUMAPI);
-                oCmd.Execute(out ExportId, ref ocmd, (int)ExecuteOptionEnum.adExecuteNoRecords);
+                oCmd.CommandText += m_Add4eyesSQL(p_oLoggedUser, oPwdPolicy);
+                oCmd.Execute(out oRecordsAffected, ref oParams, (int)ExecuteOptionEnum.adExecuteNoRecords);
                 oCmd = null;
                 oConn.Close();
                 oConn = null;
@@ -194,18 +194,18 @@ namespace DALLEMEX
         {
             Connection oConn = new Connection();
             Command oCmd = new Command();
-            object ocmd = System.Type.Missing;
-            System.Object ExportId = ocmd;
+            object oParams = System.Type.Missing;
+            System.Object oRecordsAffected = oParams;
 
             try
             {
                 // Activation and deactivation both need the same policy right. The right and the
                 // approval check are tested before the connection is opened, so a refused request
                 // never touches the database.
-                UMAPILib.PasswordPolicyWeb oUMAPI = new UMAPILib.PasswordPolicyWeb(p_oLoggedUser);
-                if (!oUMAPI.ActivateBankexport)
+                UMAPILib.PasswordPolicyWeb oPwdPolicy = new UMAPILib.PasswordPolicyWeb(p_oLoggedUser);
+                if (!oPwdPolicy.ActivateBankexport)
                     throw new Exception(_NO_ACTIVATION_MSG_);
-                m_Check4eyes(p_oLoggedUser, p_oExport, oUMAPI);
+                m_Check4eyes(p_oLoggedUser, p_oExport, oPwdPolicy);
                 oConn.Open(p_oLoggedUser.ActiveConnection, "", "", -1);
                 oCmd.ActiveConnection = oConn;
 
@@ -213,8 +213,8 @@ namespace DALLEMEX
                 // user.
                 oCmd.CommandText = $"UPDATE DTSREPORT SET RPTSTATUS = {_STATUS_ACTIF_}, RPTUSERCODE = ? WHERE RPTID = {p_oExport.elmntid}";
                 oCmd.Parameters.Append(oCmd.CreateParameter("RPTUSERCODE", ADODB.DataTypeEnum.adVarWChar, ADODB.ParameterDirectionEnum.adParamInput, 50, p_oLoggedUser.Code));
-                oCmd.CommandText += m_Add4eyesSQL(p_oLoggedUser, oUMAPI);
-                oCmd.Execute(out ExportId, ref ocmd, (int)ExecuteOptionEnum.adExecuteNoRecords);
+                oCmd.CommandText += m_Add4eyesSQL(p_oLoggedUser, oPwdPolicy);
+                oCmd.Execute(out oRecordsAffected, ref oParams, (int)ExecuteOptionEnum.adExecuteNoRecords);
                 oCmd = null;
                 oConn.Close();
                 oConn = null;
@@ -230,23 +230,23 @@ namespace DALLEMEX
         {
             Connection oConn = new Connection();
             Command oCmd = new Command();
-            object ocmd = System.Type.Missing;
-            System.Object ExportId = ocmd;
+            object oParams = System.Type.Missing;
+            System.Object oRecordsAffected = oParams;
 
             try
             {
-                UMAPILib.PasswordPolicyWeb oUMAPI = new UMAPILib.PasswordPolicyWeb(p_oLoggedUser);
-                if (!oUMAPI.ActivateBankexport)
+                UMAPILib.PasswordPolicyWeb oPwdPolicy = new UMAPILib.PasswordPolicyWeb(p_oLoggedUser);
+                if (!oPwdPolicy.ActivateBankexport)
                     throw new Exception(_NO_ACTIVATION_MSG_);
-                m_Check4eyes(p_oLoggedUser, p_oExport, oUMAPI);
+                m_Check4eyes(p_oLoggedUser, p_oExport, oPwdPolicy);
                 oConn.Open(p_oLoggedUser.ActiveConnection, "", "", -1);
                 oCmd.ActiveConnection = oConn;
 
                 // Status 0 here mirrors the 1 written by ExportActivate.
                 oCmd.CommandText = $"UPDATE DTSREPORT SET RPTSTATUS = {_STATUS_INACTIF_}, RPTUSERCODE = ? WHERE RPTID = {p_oExport.elmntid}";
                 oCmd.Parameters.Append(oCmd.CreateParameter("RPTUSERCODE", ADODB.DataTypeEnum.adVarWChar, ADODB.ParameterDirectionEnum.adParamInput, 50, p_oLoggedUser.Code));
-                oCmd.CommandText += m_Add4eyesSQL(p_oLoggedUser, oUMAPI);
-                oCmd.Execute(out ExportId, ref ocmd, (int)ExecuteOptionEnum.adExecuteNoRecords);
+                oCmd.CommandText += m_Add4eyesSQL(p_oLoggedUser, oPwdPolicy);
+                oCmd.Execute(out oRecordsAffected, ref oParams, (int)ExecuteOptionEnum.adExecuteNoRecords);
                 oCmd = null;
                 oConn.Close();
                 oConn = null;
@@ -268,7 +268,7 @@ namespace DALLEMEX
             Connection oConnDecaissement = new Connection();
             Command oCmd = new Command();
             Recordset oRec = null;
-            object ocmd = System.Type.Missing;
+            object oRecordsAffected = System.Type.Missing;
             object oParams = System.Type.Missing;
             string export = "";
 
@@ -282,7 +282,7 @@ namespace DALLEMEX
                 oCmd.CommandText = "SELECT RESPONSE FROM DTSSTMTRPTJOB WHERE IDJOB = ? AND RPTID in (SELECT DTSREPORT.RPTID FROM DTSREPORT WHERE DTSREPORT.RPTTYPE in (101,102,103,104)) ";
                 // adChar is fixed-length, so the job id is sent padded to 50 characters.
                 oCmd.Parameters.Append(oCmd.CreateParameter("IDJOB", ADODB.DataTypeEnum.adChar, ADODB.ParameterDirectionEnum.adParamInput, 50, p_strExpJob));
-                oRec = oCmd.Execute(out ocmd, ref oParams, -1);
+                oRec = oCmd.Execute(out oRecordsAffected, ref oParams, -1);
                 // Parameters are removed from the end so the remaining indexes stay valid while
                 // deleting.
                 for (int i = oCmd.Parameters.Count - 1; i >= 0; i--)
@@ -326,17 +326,17 @@ namespace DALLEMEX
             // Connection to db
             Connection oConnDecaissement = new Connection();
             Command oCmd = new Command();
-            object ocmd = System.Type.Missing;
-            int intErr = 0;
+            object oRecordsAffected = System.Type.Missing;
+            int intTransLevel = 0;
 
             try
             {
                 oConnDecaissement.Open(DsnFi, "", "", -1);
                 oCmd.ActiveConnection = oConnDecaissement;
 
-                // BeginTrans returns the nesting level, so a nonzero intErr means a transaction is
+                // BeginTrans returns the nesting level, so a nonzero intTransLevel means a transaction is
                 // open and may be rolled back.
-                intErr = oConnDecaissement.BeginTrans();
+                intTransLevel = oConnDecaissement.BeginTrans();
                 // All deletions share one transaction: either every listed job is removed or none
                 // is. An empty list commits an empty transaction.
                 for (int i = 0; i < p_listExpGen.Count; i++)
@@ -346,7 +346,7 @@ namespace DALLEMEX
                     oCmd.CommandText = "DELETE FROM DTSSTMTRPTJOB WHERE IDJOB = ? AND RPTID in (SELECT DTSREPORT.RPTID FROM DTSREPORT WHERE DTSREPORT.RPTTYPE in (101,102,103,104)) ";
                     oCmd.Parameters.Append(oCmd.CreateParameter("IDJOB", ADODB.DataTypeEnum.adChar, ADODB.ParameterDirectionEnum.adParamInput, 50, p_listExpGen[i]));
                     object oParams = System.Type.Missing;
-                    oCmd.Execute(out ocmd, ref oParams, (int)ExecuteOptionEnum.adExecuteNoRecords);
+                    oCmd.Execute(out oRecordsAffected, ref oParams, (int)ExecuteOptionEnum.adExecuteNoRecords);
                     // The parameter collection is cleared after each execution. Without this, the
                     // next iteration would append a second IDJOB and the command would carry more
                     // parameters than placeholders.
@@ -356,7 +356,7 @@ namespace DALLEMEX
                 oConnDecaissement.CommitTrans();
                 // This is reset after the commit so that a failure in the cleanup below does not
                 // attempt a rollback of a transaction that has already been committed.
-                intErr = 0;
+                intTransLevel = 0;
 
                 oCmd = null;
                 oConnDecaissement.Close();
@@ -369,7 +369,7 @@ namespace DALLEMEX
 
                 if (oConnDecaissement != null && oConnDecaissement.State == (int)ObjectStateEnum.adStateOpen)
                 {
-                    if (intErr != 0)
+                    if (intTransLevel != 0)
                         oConnDecaissement.RollbackTrans();
                     oConnDecaissement.Close();
                 }

@@ -42,7 +42,7 @@ namespace DALLEMEX
         oCurrentForUserList.CopyWorkgroupInfos(p_oLoggedUser);
         oCurrentForUserList.OpenSingleUser(p_oLoggedUser.Database, p_oLoggedUser, p_ForUser);
         // Only the first user returned by OpenSingleUser is used.
-        oCurrentForUser = oCurrentForUserList[0];
+        oCurrentForUser = (UMAPIUser)oCurrentForUserList[0];
         oCurrentForUser.CopyWorkgroupInfos(oCurrentForUserList);
 
         iCount = oCurrentForUser.Profiles.Count;

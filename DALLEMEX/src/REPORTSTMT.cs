@@ -37,14 +37,14 @@ namespace DALLEMEX
 
 			if (p_ForUser == null)
 			{
-				profilesCount = p_oLoggedUser.Profiles.Count;
+				profilesCount = ((UMAPILib.UMAPIProfiles)p_oLoggedUser.Profiles).Count;
 				for (int i = 0; i < profilesCount; i++)
 				{
 					// Here the first index places the separator; the foruser branch tests for an
 					// empty list instead. Both give "N'A',N'B'" for codes A and B.
 					if (i != 0)
 						lstProfile += ",";
-					lstProfile += "N'" + m_SqlQuote(p_oLoggedUser.Profiles[i].Code) + "'";
+					lstProfile += "N'" + m_SqlQuote(((UMAPILib.UMAPIProfile)((UMAPILib.UMAPIProfiles)p_oLoggedUser.Profiles)[i]).Code) + "'";
 				}
 			}
 			else
@@ -54,14 +54,14 @@ namespace DALLEMEX
 				users.CopyWorkgroupInfos(p_oLoggedUser);
 				users.OpenSingleUser(p_oLoggedUser.Database, p_oLoggedUser, p_ForUser);
 				// Assumes OpenSingleUser loaded at least one user; indexing [0] otherwise fails.
-				effectiveUmUser = users[0];
+				effectiveUmUser = (UMAPILib.UMAPIUser)users[0];
 				effectiveUmUser.CopyWorkgroupInfos(users);
-				profilesCount = effectiveUmUser.Profiles.Count;
+				profilesCount = ((UMAPILib.UMAPIProfiles)effectiveUmUser.Profiles).Count;
 				for (int i = 0; i < profilesCount; i++)
 				{
 					if (lstProfile != "")
 						lstProfile += ",";
-					lstProfile += "N'" + m_SqlQuote(effectiveUmUser.Profiles[i].Code) + "'";
+					lstProfile += "N'" + m_SqlQuote(((UMAPILib.UMAPIProfile)((UMAPILib.UMAPIProfiles)effectiveUmUser.Profiles)[i]).Code) + "'";
 				}
 			}
 			// With no profiles, N'' keeps the IN (...) clause syntactically valid; it matches no

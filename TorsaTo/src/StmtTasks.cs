@@ -809,12 +809,12 @@ namespace TorsaTo
                 }
                 //- BUG 44433
 
-                if (l_objStmtConn != null && l_objStmtConn.State == (int)ADODB.ObjectStateEnum.adStateOpen) // ADODB.ObjectStateEnum.adStateOpen
+                if (l_objStmtConn != null && l_objStmtConn.State == (int)ADODB.ObjectStateEnum.adStateOpen)
                     l_objStmtConn.Close();
             }
             finally
             {
-                if (l_objStmtConn != null && l_objStmtConn.State == (int)ADODB.ObjectStateEnum.adStateOpen) // ADODB.ObjectStateEnum.adStateOpen
+                if (l_objStmtConn != null && l_objStmtConn.State == (int)ADODB.ObjectStateEnum.adStateOpen)
                 {
                     l_objStmtConn.Close();
                 }
@@ -934,7 +934,7 @@ namespace TorsaTo
                     Console.WriteLine(l_strErrorMessage);
                 }
 
-                if (l_objStmtConn != null && l_objStmtConn.State == (int)ADODB.ObjectStateEnum.adStateOpen) // ADODB.ObjectStateEnum.adStateOpen
+                if (l_objStmtConn != null && l_objStmtConn.State == (int)ADODB.ObjectStateEnum.adStateOpen)
                 {
                     // Rolls back all four deletes together, so a purge is never half done.
                     if (l_iTransacitonCount != 0)
@@ -946,7 +946,7 @@ namespace TorsaTo
             }
             finally
             {
-                if (l_objStmtConn != null && l_objStmtConn.State == (int)ADODB.ObjectStateEnum.adStateOpen) // ADODB.ObjectStateEnum.adStateOpen
+                if (l_objStmtConn != null && l_objStmtConn.State == (int)ADODB.ObjectStateEnum.adStateOpen)
                 {
                     l_objStmtConn.Close();
                 }
@@ -1105,7 +1105,7 @@ namespace TorsaTo
             }
             finally
             {
-                if (l_objStmtConn != null && l_objStmtConn.State == (int)ADODB.ObjectStateEnum.adStateOpen) // ADODB.ObjectStateEnum.adStateOpen
+                if (l_objStmtConn != null && l_objStmtConn.State == (int)ADODB.ObjectStateEnum.adStateOpen)
                 {
                     l_objStmtConn.Close();
                 }
@@ -1211,7 +1211,7 @@ namespace TorsaTo
             }
             finally
             {
-                if (l_objStmtConn != null && l_objStmtConn.State == (int)ADODB.ObjectStateEnum.adStateOpen) // ADODB.ObjectStateEnum.adStateOpen
+                if (l_objStmtConn != null && l_objStmtConn.State == (int)ADODB.ObjectStateEnum.adStateOpen)
                 {
                     l_objStmtConn.Close();
                 }
@@ -1484,7 +1484,7 @@ namespace TorsaTo
             }
             finally
             {
-                if (l_objStmtConn != null && l_objStmtConn.State == (int)ADODB.ObjectStateEnum.adStateOpen) // ADODB.ObjectStateEnum.adStateOpen
+                if (l_objStmtConn != null && l_objStmtConn.State == (int)ADODB.ObjectStateEnum.adStateOpen)
                 {
                     l_objStmtConn.Close();
                 }

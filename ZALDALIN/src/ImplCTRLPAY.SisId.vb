@@ -220,7 +220,7 @@ Partial Public Class ImplCTRLPAY
                 s_objCmd.Parameters.Append(s_objCmd.CreateParameter("ELMNTDATA", ADODB.DataTypeEnum.adLongVarChar, ADODB.ParameterDirectionEnum.adParamInput, Integer.MaxValue, ConvertObjectToJson("SISID_PAYMENT_CHECKS_CREA_REQ", item)))
                 s_objCmd.Parameters.Append(s_objCmd.CreateParameter("ELMNTSTATUS", ADODB.DataTypeEnum.adChar, ADODB.ParameterDirectionEnum.adParamInput, 50, strStatus))
                 s_objCmd.Parameters.Append(s_objCmd.CreateParameter("ELMNTSTATUSMOTIF", ADODB.DataTypeEnum.adVarWChar, ADODB.ParameterDirectionEnum.adParamInput, 2000, strMotif))
-                s_objCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords) 'ADODB.ExecuteOptionEnum.adExecuteNoRecords
+                s_objCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                 ' The builder is emptied after each statement; otherwise the next Append would
                 ' concatenate two INSERTs into one command text.
                 s_strSql.Remove(0, s_strSql.Length)

@@ -591,6 +591,7 @@ namespace DTS.Tests
 
             Assert.Equal("12", m_oHost.WaitFor("12", "SELECT STATUS FROM DTSAFBANKFILE WHERE FILE_ID = ?", l_strFileId));
             string l_strLinkId = Convert.ToString(m_oHost.Sql("SELECT FILE_ID FROM DTSAFBANKFILE WHERE FILE_ID_CHILDOF = ?", l_strFileId)).Trim();
+            Assert.Equal("104", m_oHost.WaitFor("104", "SELECT STATUS FROM DTSAFBANKFILE WHERE FILE_ID = ?", l_strLinkId));
             string[] l_arrLink = File.ReadAllLines(Path.Combine(m_oHost.Run, "afbkfiles", "WG1", "AFCLEAN", "VIR_160", "OUT", l_strLinkId + "_banklinkfile.out"));
             Assert.Equal(new[] { "03", "06REF2", "06REF3", "08" }, l_arrLink.Select(l => l.Substring(0, 2) + (l.StartsWith("06") ? l.Substring(18, 12).Trim() : "")).ToArray());
             Assert.EndsWith("0000000000033225" + new string(' ', 42), l_arrLink[3]);

@@ -2412,13 +2412,14 @@ Public Class ImplAPTASK
                     strSQL.Append(p_arrValues.Item("IDAP").ToString())
 
                     If strMassCmd.Length <> 0 Then
-                        strSQL.Append(" and AP_TASK.IDAP not in (")
+                        strSQL.Append(" and AP_TASK.IDTASK not in (")
                         strSQL.Append(strMassCmd.ToString())
                         strSQL.Append(")")
                     End If
 
 
                     cmCmd.CommandText = strSQL.ToString()
+                    strSQL.Remove(0, strSQL.Length)
                     cmCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                 End If
             Else

@@ -25,4 +25,21 @@ Public Class ApTaskTests
         Assert.Equal("2025-06-20 23:15:00 0 P0_DAYS=1", TestEnv.Scalar("SELECT CONCAT_WS(' ', C.STARTDAYHOUR, C.CALTYPE, GROUP_CONCAT(CONCAT(D.DATANAME, '=', D.TSHORT))) FROM AP_TASK_CAL C, AP_TASK_CAL_DATA D WHERE D.IDCAL = C.IDCAL AND C.IDTASK = ? GROUP BY C.IDCAL", l_iPlanned))
     End Sub
 
+    <Fact>
+    Public Sub DelTaskOfAllButOne_KeepsTheUntickedTaskFirst()
+        TestEnv.Sql("INSERT INTO AP (APTYPE, STATUS, VPNAME, LABEL, DATATYPE, APLEVEL) VALUES (0, 1, 'ZTTASKDEL', 'series', 1, 0)")
+        Dim l_strIdAp As String = TestEnv.Scalar("SELECT IDAP FROM AP WHERE VPNAME = 'ZTTASKDEL'").ToString()
+        Dim l_oTask As Object = Facades.Facade("ZALDALIN.APTASK", "ZTTASKDEL")
+        Dim l_iKept As Integer = 0
+        For l_iRank As Integer = 1 To 3
+            Dim l_iTask As Integer = l_oTask.CreateTask(Facades.Values("IDAP", l_strIdAp, "TASKRANK", l_iRank.ToString(), "TASKLABEL", "Task " & l_iRank, "TASKTYPE", "1", "RUNTASK", "2", "ACTIONMANU", "1"))
+            If l_iRank = 2 Then l_iKept = l_iTask
+        Next
+
+        Dim l_blnError As Boolean = l_oTask.DelTask(Facades.Values("IDAP", l_strIdAp, "NB_REF_ALL", "ALL", "NB_REF_RQ", "SELECT IDTASK FROM AP_TASK WHERE IDAP = " & l_strIdAp, "NB_REF_RMV", "&id=" & l_iKept))
+
+        Assert.False(l_blnError)
+        Assert.Equal(l_iKept & " 1", TestEnv.Scalar("SELECT GROUP_CONCAT(CONCAT(IDTASK, ' ', TASKPOS)) FROM AP_TASK WHERE IDAP = ?", CLng(l_strIdAp)))
+    End Sub
+
 End Class

@@ -2408,8 +2408,8 @@ Public Class ImplAPTASK
                 If Not String.IsNullOrEmpty(strAccessRqFile) Then
                     strSQL.Append("delete from AP_TASK WHERE AP_TASK.IDTASK in (")
                     strSQL.Append(strAccessRqFile)
-                    strSQL.Append(") AND AP_TASK.IDAP = ")
-                    strSQL.Append(p_arrValues.Item("IDAP").ToString())
+                    strSQL.Append(") AND AP_TASK.IDAP = ?")
+                    cmCmd.Parameters.Append(cmCmd.CreateParameter("IDAP", ADODB.DataTypeEnum.adInteger, ADODB.ParameterDirectionEnum.adParamInput, 4, CLng(p_arrValues.Item("IDAP").ToString)))
 
                     If strMassCmd.Length <> 0 Then
                         strSQL.Append(" and AP_TASK.IDTASK not in (")
@@ -2421,6 +2421,7 @@ Public Class ImplAPTASK
                     cmCmd.CommandText = strSQL.ToString()
                     strSQL.Remove(0, strSQL.Length)
                     cmCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
+                    cmCmd.Parameters.Delete("IDAP")
                 End If
             Else
                 'delete selected tasks
@@ -2436,13 +2437,14 @@ Public Class ImplAPTASK
                     If (strMassCmd.Length > 2500) Or (intColInd = arrIdTask.GetLength(0) - 1) Then
                         strSQL.Append("delete from AP_TASK WHERE AP_TASK.IDTASK in (")
                         strSQL.Append(strMassCmd.ToString())
-                        strSQL.Append(") AND AP_TASK.IDAP = ")
-                        strSQL.Append(p_arrValues.Item("IDAP").ToString())
+                        strSQL.Append(") AND AP_TASK.IDAP = ?")
+                        cmCmd.Parameters.Append(cmCmd.CreateParameter("IDAP", ADODB.DataTypeEnum.adInteger, ADODB.ParameterDirectionEnum.adParamInput, 4, CLng(p_arrValues.Item("IDAP").ToString)))
 
                         cmCmd.CommandText = strSQL.ToString()
                         strSQL.Remove(0, strSQL.Length)
 
                         cmCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
+                        cmCmd.Parameters.Delete("IDAP")
 
                         strMassCmd.Remove(0, strMassCmd.Length)
                     End If
@@ -2452,9 +2454,9 @@ Public Class ImplAPTASK
 
             If Not p_arrValues.Item("IDAP") Is Nothing Then
                 'select all tasks
-                strSQL.Append("SELECT IDTASK FROM AP_TASK WHERE AP_TASK.IDAP =")
-                strSQL.Append(p_arrValues.Item("IDAP").ToString())
+                strSQL.Append("SELECT IDTASK FROM AP_TASK WHERE AP_TASK.IDAP =?")
                 strSQL.Append(" ORDER BY TASKPOS ASC")
+                cmCmd.Parameters.Append(cmCmd.CreateParameter("IDAP", ADODB.DataTypeEnum.adInteger, ADODB.ParameterDirectionEnum.adParamInput, 4, CLng(p_arrValues.Item("IDAP").ToString)))
 
                 cmCmd.CommandText = strSQL.ToString()
                 strSQL.Remove(0, strSQL.Length)
@@ -2468,12 +2470,11 @@ Public Class ImplAPTASK
                     rcSet.Close()
                     rcSet = Nothing
 
-                    'update new position for all remaining tasks
+                    'update new position for all remaining tasks (IDAP: the parameter of the select)
                     For intRowInd = 0 To arrTaskPos.GetLength(1) - 1
                         strSQL.Append(" UPDATE AP_TASK SET TASKPOS =")
                         strSQL.Append((intRowInd + 1).ToString())
-                        strSQL.Append(" WHERE IDAP =")
-                        strSQL.Append(p_arrValues.Item("IDAP").ToString())
+                        strSQL.Append(" WHERE IDAP =?")
                         strSQL.Append(" AND IDTASK =")
                         strSQL.Append(arrTaskPos.GetValue(0, intRowInd).ToString())
 

@@ -3033,7 +3033,7 @@ Public Class ImplMANDATS
             p_strNbRef = p_objValues.Item("NB_REF").ToString()
             p_strNbRefRmv = p_objValues.Item("NB_REF_RMV").ToString()
             p_strNbRefAll = p_objValues.Item("NB_REF_ALL").ToString().Trim()
-            p_strNbRefRq = p_objValues.Item("NB_REF_RQ").ToString()
+            p_strNbRefRq = Base64ToTxt(p_objValues.Item("NB_REF_RQ").ToString())
 
             Call InitCommand(p_objCmd, False)
 

@@ -37,4 +37,23 @@ Public Class MandatsTests
         Assert.Equal(1L, CLng(TestEnv.Scalar("SELECT COUNT(*) FROM MANDAT WHERE VPNAME = 'ZTMDT'")))
     End Sub
 
+    <Fact>
+    Public Sub MdfMasse_AllTheListedMandatesTakeTheNewDebtor()
+        TestEnv.Sql("INSERT INTO ENTITE (VPNAME, NOM) VALUES ('ZTMDM', 'Mass entity')")
+        TestEnv.Sql("INSERT INTO ENTITEMODULE (VPNAME, MODULE) VALUES ('ZTMDM', 'PAYMDTE')")
+        TestEnv.Sql("INSERT INTO SIGN_ENT (VPNAME, VILLE, CODEPAYS) VALUES ('ZTMDM', 'Paris', 'FR')")
+        TestEnv.Sql("INSERT INTO BENEF (BENEF_NAME, VPNAME, BENEF_LABEL) VALUES ('DEBTOR1', 'ZTMDM', 'Debtor one'), ('DEBTOR2', 'ZTMDM', 'Debtor two')")
+        Dim l_oMdt As Object = ComClient.Payment("ZTMDM").MANDAT()
+        For Each l_strRef As String In New String() {"RUM-M1", "RUM-M2"}
+            l_oMdt.CreateMandat(ComClient.Values("REF", l_strRef, "PAYE", "ZTMDM", "COUNTRY", "FR", "KEY", "12", "CODE", "ZZZ", "ID", "123456", "PAYEUR", "DEBTOR1", "TYPERECUR", "1", "INCOMP", "OK"))
+        Next
+
+        ' All selected: the selection is the query that the list hands out.
+        Dim l_strRq As String = Text.RegularExpressions.Regex.Match(l_oMdt.LstMandats("1", "10"), "<nb_ref_rq><!\[CDATA\[([^]]*)\]\]>").Groups(1).Value
+        Dim l_lngNb As Long
+        l_oMdt.MdfMasse(ComClient.Values("NB_REF", "", "NB_REF_RMV", "", "NB_REF_ALL", "ALL", "NB_REF_RQ", l_strRq, "INIT_PAYEUR", "DEBTOR1", "NEW_PAYEUR", "DEBTOR2"), False, l_lngNb, False)
+        Assert.Equal(2L, l_lngNb)
+        Assert.Equal(2L, CLng(TestEnv.Scalar("SELECT COUNT(*) FROM MANDAT WHERE VPNAME = 'ZTMDM' AND PAYEUR = 'DEBTOR2'")))
+    End Sub
+
 End Class

@@ -787,7 +787,7 @@ Public Class ImplCHANGE
             l_strbankemet = p_objValues.Item("bankemet").ToString().Trim()
 
             If String.Compare(l_strModDateOpOld, "1") = 0 Then
-                l_strFilterModifSplit = l_strModDateOd1.Split("/"c)
+                l_strFilterModifSplit = Array.ConvertAll(Of String, String)(l_strModDateOd1.Split("/"c), Function(s As String) CInt(s).ToString())
                 l_strFieldsSet.Append("{ts '")
                 l_strFieldsSet.Append(l_strFilterModifSplit(2))
                 l_strFieldsSet.Append("-")
@@ -836,22 +836,22 @@ Public Class ImplCHANGE
                 If Not String.IsNullOrEmpty(l_strModDateOd2) And Not String.IsNullOrEmpty(l_strModDateOd3) Then
                     If Dsn_FiType = 2 Then
                         l_strFilterModif.Append("AND OP_DATE <= SYSDATE + ")
-                        l_strFilterModif.Append(l_strModDateOd3)
+                        l_strFilterModif.Append(CLng(l_strModDateOd3))
                         l_strFilterModif.Append(" AND OP_DATE >= SYSDATE - ")
-                        l_strFilterModif.Append(l_strModDateOd2)
+                        l_strFilterModif.Append(CLng(l_strModDateOd2))
                     ElseIf Dsn_FiType = 3 Then
                         l_strFilterModif.Append(" AND OP_DATE <= TIMESTAMPADD(day, ")
-                        l_strFilterModif.Append(l_strModDateOd3)
+                        l_strFilterModif.Append(CLng(l_strModDateOd3))
                         l_strFilterModif.Append(", CURRENT_DATE)")
                         l_strFilterModif.Append(" AND OP_DATE >= TIMESTAMPADD(day, -")
-                        l_strFilterModif.Append(l_strModDateOd2)
+                        l_strFilterModif.Append(CLng(l_strModDateOd2))
                         l_strFilterModif.Append(", CURRENT_DATE)")
                     Else
                         l_strFilterModif.Append(" AND OP_DATE <= DATEADD(day, ")
-                        l_strFilterModif.Append(l_strModDateOd3)
+                        l_strFilterModif.Append(CLng(l_strModDateOd3))
                         l_strFilterModif.Append(", convert(datetime,{fn concat({fn CURDATE()},' 00:00:00')},121))")
                         l_strFilterModif.Append(" AND OP_DATE >= DATEADD(day, -")
-                        l_strFilterModif.Append(l_strModDateOd2)
+                        l_strFilterModif.Append(CLng(l_strModDateOd2))
                         l_strFilterModif.Append(", convert(datetime,{fn concat({fn CURDATE()},' 00:00:00')},121))")
                     End If
 
@@ -860,7 +860,7 @@ Public Class ImplCHANGE
 
             If Not String.IsNullOrEmpty(l_strModDateNd1) Or Not String.IsNullOrEmpty(l_strModDateNd2) Then
                 If String.Compare(l_strModDateOpNew, "1") = 0 Then
-                    l_strFilterModifSplit = l_strModDateNd1.Split("/"c)
+                    l_strFilterModifSplit = Array.ConvertAll(Of String, String)(l_strModDateNd1.Split("/"c), Function(s As String) CInt(s).ToString())
                     l_strFieldsSet.Append("{ts '")
                     l_strFieldsSet.Append(l_strFilterModifSplit(2))
                     l_strFieldsSet.Append("-")
@@ -893,14 +893,14 @@ Public Class ImplCHANGE
                 ElseIf l_strModDateOpNew = "2" Then
                     If Dsn_FiType = 2 Then
                         l_strFieldsSetBase.Append(" OP_DATE = OP_DATE + ")
-                        l_strFieldsSetBase.Append(l_strModDateNd2)
+                        l_strFieldsSetBase.Append(CLng(l_strModDateNd2))
                     ElseIf Dsn_FiType = 3 Then
                         l_strFieldsSetBase.Append(" OP_DATE = TIMESTAMPADD(day, ")
-                        l_strFieldsSetBase.Append(l_strModDateNd2)
+                        l_strFieldsSetBase.Append(CLng(l_strModDateNd2))
                         l_strFieldsSetBase.Append(", OP_DATE)")
                     Else
                         l_strFieldsSetBase.Append(" OP_DATE = DATEADD(day, ")
-                        l_strFieldsSetBase.Append(l_strModDateNd2)
+                        l_strFieldsSetBase.Append(CLng(l_strModDateNd2))
                         l_strFieldsSetBase.Append(", OP_DATE)")
                     End If
 
@@ -1415,7 +1415,7 @@ Public Class ImplCHANGE
             l_strMotifNew = p_objValues.Item("newmotifrm").ToString().Trim
 
             If String.Compare(l_strModDateOpOld, "1") = 0 Then
-                l_strFilterModifSplit = l_strModDateOd1.Split("/"c)
+                l_strFilterModifSplit = Array.ConvertAll(Of String, String)(l_strModDateOd1.Split("/"c), Function(s As String) CInt(s).ToString())
                 l_strFieldsSet.Append("{ts '")
                 l_strFieldsSet.Append(l_strFilterModifSplit(2))
                 l_strFieldsSet.Append("-")
@@ -1464,22 +1464,22 @@ Public Class ImplCHANGE
                 If Not String.IsNullOrEmpty(l_strModDateOd2) And Not String.IsNullOrEmpty(l_strModDateOd3) Then
                     If Dsn_FiType = 2 Then
                         l_strFilterModif.Append("AND OP_DATE <= SYSDATE + ")
-                        l_strFilterModif.Append(l_strModDateOd3)
+                        l_strFilterModif.Append(CLng(l_strModDateOd3))
                         l_strFilterModif.Append(" AND OP_DATE >= SYSDATE - ")
-                        l_strFilterModif.Append(l_strModDateOd2)
+                        l_strFilterModif.Append(CLng(l_strModDateOd2))
                     ElseIf Dsn_FiType = 3 Then
                         l_strFilterModif.Append(" AND OP_DATE <= TIMESTAMPADD(day, ")
-                        l_strFilterModif.Append(l_strModDateOd3)
+                        l_strFilterModif.Append(CLng(l_strModDateOd3))
                         l_strFilterModif.Append(", CURRENT_DATE)")
                         l_strFilterModif.Append(" AND OP_DATE >= TIMESTAMPADD(day, -")
-                        l_strFilterModif.Append(l_strModDateOd2)
+                        l_strFilterModif.Append(CLng(l_strModDateOd2))
                         l_strFilterModif.Append(", CURRENT_DATE)")
                     Else
                         l_strFilterModif.Append(" AND OP_DATE <= DATEADD(day, ")
-                        l_strFilterModif.Append(l_strModDateOd3)
+                        l_strFilterModif.Append(CLng(l_strModDateOd3))
                         l_strFilterModif.Append(", convert(datetime,{fn concat({fn CURDATE()},' 00:00:00')},121))")
                         l_strFilterModif.Append(" AND OP_DATE >= DATEADD(day, -")
-                        l_strFilterModif.Append(l_strModDateOd2)
+                        l_strFilterModif.Append(CLng(l_strModDateOd2))
                         l_strFilterModif.Append(", convert(datetime,{fn concat({fn CURDATE()},' 00:00:00')},121))")
                     End If
 
@@ -1488,7 +1488,7 @@ Public Class ImplCHANGE
 
             If Not String.IsNullOrEmpty(l_strModDateNd1) Or Not String.IsNullOrEmpty(l_strModDateNd2) Then
                 If String.Compare(l_strModDateOpNew, "1") = 0 Then
-                    l_strFilterModifSplit = l_strModDateNd1.Split("/"c)
+                    l_strFilterModifSplit = Array.ConvertAll(Of String, String)(l_strModDateNd1.Split("/"c), Function(s As String) CInt(s).ToString())
                     l_strFieldsSet.Append("{ts '")
                     l_strFieldsSet.Append(l_strFilterModifSplit(2))
                     l_strFieldsSet.Append("-")
@@ -1522,10 +1522,10 @@ Public Class ImplCHANGE
                 ElseIf l_strModDateOpNew = "2" Then
                     If Dsn_FiType = 2 Then
                         l_strFieldsSetBase.Append(" OP_DATE = OP_DATE + ")
-                        l_strFieldsSetBase.Append(l_strModDateNd2)
+                        l_strFieldsSetBase.Append(CLng(l_strModDateNd2))
                     Else
                         l_strFieldsSetBase.Append(" OP_DATE = DATEADD(day, ")
-                        l_strFieldsSetBase.Append(l_strModDateNd2)
+                        l_strFieldsSetBase.Append(CLng(l_strModDateNd2))
                         l_strFieldsSetBase.Append(", OP_DATE)")
                     End If
 

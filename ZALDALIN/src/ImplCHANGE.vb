@@ -680,6 +680,8 @@ Public Class ImplCHANGE
             Dim l_strModCompteOld As String
             Dim l_strModCompteOc1 As String = ""
             Dim l_strModCompteOc2 As String = ""
+            Dim l_arrModCompteOc2() As String = Nothing
+            Dim l_iIdx As Integer
 
             If String.Compare(p_strTypeTrans, "7") = 0 Then
                 If Dsn_FiType = 2 Then
@@ -913,8 +915,10 @@ Public Class ImplCHANGE
                 l_strFieldsSetBaseBACup.Append(l_strModCompteOc1.Replace("'", "''"))
                 l_strFieldsSetBaseBACup.Append("'")
             ElseIf String.Compare(l_strModCompteOld, "2") = 0 Then
+                ' oc2 lists the accounts comma separated, each between the quotes the IN list needed: each goes as a parameter
+                l_arrModCompteOc2 = Array.ConvertAll(Of String, String)(l_strModCompteOc2.Split(","c), Function(s As String) s.Trim().Trim("'"c).Replace("''", "'"))
                 l_strFieldsSetBaseBACup.Append(" AND ACCT_FROM in (")
-                l_strFieldsSetBaseBACup.Append(l_strModCompteOc2)
+                l_strFieldsSetBaseBACup.Append(String.Join(",", Array.ConvertAll(Of String, String)(l_arrModCompteOc2, Function(s As String) "?")))
                 l_strFieldsSetBaseBACup.Append(")")
             End If
 
@@ -1102,8 +1106,16 @@ Public Class ImplCHANGE
                                 l_strSQL.Append(")")
                             End If
 
+                            If l_arrModCompteOc2 IsNot Nothing Then
+                                For l_iIdx = 0 To UBound(l_arrModCompteOc2)
+                                    l_oCmd.Parameters.Append(l_oCmd.CreateParameter("ACCT_FROM" & l_iIdx, DataTypeEnum.adVarWChar, ParameterDirectionEnum.adParamInput, 50, l_arrModCompteOc2(l_iIdx)))
+                                Next
+                            End If
                             l_oCmd.CommandText = l_strSQL.ToString
                             l_oCmd.Execute(l_objCnt, , ExecuteOptionEnum.adExecuteNoRecords)
+                            For l_iIdx = l_oCmd.Parameters.Count - 1 To 0 Step -1
+                                l_oCmd.Parameters.Delete(l_iIdx)
+                            Next
                             l_strSQL.Remove(0, l_strSQL.Length)
                             l_lngNbTrnMdfCpte = CLng(l_objCnt)
                         End If
@@ -1232,8 +1244,16 @@ Public Class ImplCHANGE
                                 l_strSQL.Append(l_strFilter)
                                 l_strSQL.Append(l_strFilterRepart)
                                 l_strSQL.Append(l_strFilterAdd)
+                                If l_arrModCompteOc2 IsNot Nothing Then
+                                    For l_iIdx = 0 To UBound(l_arrModCompteOc2)
+                                        l_oCmd.Parameters.Append(l_oCmd.CreateParameter("ACCT_FROM" & l_iIdx, DataTypeEnum.adVarWChar, ParameterDirectionEnum.adParamInput, 50, l_arrModCompteOc2(l_iIdx)))
+                                    Next
+                                End If
                                 l_oCmd.CommandText = l_strSQL.ToString
                                 l_oCmd.Execute(l_objCnt, , ExecuteOptionEnum.adExecuteNoRecords)
+                                For l_iIdx = l_oCmd.Parameters.Count - 1 To 0 Step -1
+                                    l_oCmd.Parameters.Delete(l_iIdx)
+                                Next
                                 l_strSQL.Remove(0, l_strSQL.Length)
                                 l_lngNbTrnMdfCpte = l_lngNbTrnMdfCpte + CLng(l_objCnt)
                             End If

@@ -680,6 +680,8 @@ Public Class ImplCHANGE
             Dim l_strModCompteOld As String
             Dim l_strModCompteOc1 As String = ""
             Dim l_strModCompteOc2 As String = ""
+            Dim l_arrModCompteOc2() As String = Nothing
+            Dim l_iIdx As Integer
 
             If String.Compare(p_strTypeTrans, "7") = 0 Then
                 If Dsn_FiType = 2 Then
@@ -787,7 +789,7 @@ Public Class ImplCHANGE
             l_strbankemet = p_objValues.Item("bankemet").ToString().Trim()
 
             If String.Compare(l_strModDateOpOld, "1") = 0 Then
-                l_strFilterModifSplit = l_strModDateOd1.Split("/"c)
+                l_strFilterModifSplit = Array.ConvertAll(Of String, String)(l_strModDateOd1.Split("/"c), Function(s As String) CInt(s).ToString())
                 l_strFieldsSet.Append("{ts '")
                 l_strFieldsSet.Append(l_strFilterModifSplit(2))
                 l_strFieldsSet.Append("-")
@@ -836,22 +838,22 @@ Public Class ImplCHANGE
                 If Not String.IsNullOrEmpty(l_strModDateOd2) And Not String.IsNullOrEmpty(l_strModDateOd3) Then
                     If Dsn_FiType = 2 Then
                         l_strFilterModif.Append("AND OP_DATE <= SYSDATE + ")
-                        l_strFilterModif.Append(l_strModDateOd3)
+                        l_strFilterModif.Append(CLng(l_strModDateOd3))
                         l_strFilterModif.Append(" AND OP_DATE >= SYSDATE - ")
-                        l_strFilterModif.Append(l_strModDateOd2)
+                        l_strFilterModif.Append(CLng(l_strModDateOd2))
                     ElseIf Dsn_FiType = 3 Then
                         l_strFilterModif.Append(" AND OP_DATE <= TIMESTAMPADD(day, ")
-                        l_strFilterModif.Append(l_strModDateOd3)
+                        l_strFilterModif.Append(CLng(l_strModDateOd3))
                         l_strFilterModif.Append(", CURRENT_DATE)")
                         l_strFilterModif.Append(" AND OP_DATE >= TIMESTAMPADD(day, -")
-                        l_strFilterModif.Append(l_strModDateOd2)
+                        l_strFilterModif.Append(CLng(l_strModDateOd2))
                         l_strFilterModif.Append(", CURRENT_DATE)")
                     Else
                         l_strFilterModif.Append(" AND OP_DATE <= DATEADD(day, ")
-                        l_strFilterModif.Append(l_strModDateOd3)
+                        l_strFilterModif.Append(CLng(l_strModDateOd3))
                         l_strFilterModif.Append(", convert(datetime,{fn concat({fn CURDATE()},' 00:00:00')},121))")
                         l_strFilterModif.Append(" AND OP_DATE >= DATEADD(day, -")
-                        l_strFilterModif.Append(l_strModDateOd2)
+                        l_strFilterModif.Append(CLng(l_strModDateOd2))
                         l_strFilterModif.Append(", convert(datetime,{fn concat({fn CURDATE()},' 00:00:00')},121))")
                     End If
 
@@ -860,7 +862,7 @@ Public Class ImplCHANGE
 
             If Not String.IsNullOrEmpty(l_strModDateNd1) Or Not String.IsNullOrEmpty(l_strModDateNd2) Then
                 If String.Compare(l_strModDateOpNew, "1") = 0 Then
-                    l_strFilterModifSplit = l_strModDateNd1.Split("/"c)
+                    l_strFilterModifSplit = Array.ConvertAll(Of String, String)(l_strModDateNd1.Split("/"c), Function(s As String) CInt(s).ToString())
                     l_strFieldsSet.Append("{ts '")
                     l_strFieldsSet.Append(l_strFilterModifSplit(2))
                     l_strFieldsSet.Append("-")
@@ -893,14 +895,14 @@ Public Class ImplCHANGE
                 ElseIf l_strModDateOpNew = "2" Then
                     If Dsn_FiType = 2 Then
                         l_strFieldsSetBase.Append(" OP_DATE = OP_DATE + ")
-                        l_strFieldsSetBase.Append(l_strModDateNd2)
+                        l_strFieldsSetBase.Append(CLng(l_strModDateNd2))
                     ElseIf Dsn_FiType = 3 Then
                         l_strFieldsSetBase.Append(" OP_DATE = TIMESTAMPADD(day, ")
-                        l_strFieldsSetBase.Append(l_strModDateNd2)
+                        l_strFieldsSetBase.Append(CLng(l_strModDateNd2))
                         l_strFieldsSetBase.Append(", OP_DATE)")
                     Else
                         l_strFieldsSetBase.Append(" OP_DATE = DATEADD(day, ")
-                        l_strFieldsSetBase.Append(l_strModDateNd2)
+                        l_strFieldsSetBase.Append(CLng(l_strModDateNd2))
                         l_strFieldsSetBase.Append(", OP_DATE)")
                     End If
 
@@ -913,8 +915,10 @@ Public Class ImplCHANGE
                 l_strFieldsSetBaseBACup.Append(l_strModCompteOc1.Replace("'", "''"))
                 l_strFieldsSetBaseBACup.Append("'")
             ElseIf String.Compare(l_strModCompteOld, "2") = 0 Then
+                ' oc2 lists the accounts comma separated, each between the quotes the IN list needed: each goes as a parameter
+                l_arrModCompteOc2 = Array.ConvertAll(Of String, String)(l_strModCompteOc2.Split(","c), Function(s As String) s.Trim().Trim("'"c).Replace("''", "'"))
                 l_strFieldsSetBaseBACup.Append(" AND ACCT_FROM in (")
-                l_strFieldsSetBaseBACup.Append(l_strModCompteOc2)
+                l_strFieldsSetBaseBACup.Append(String.Join(",", Array.ConvertAll(Of String, String)(l_arrModCompteOc2, Function(s As String) "?")))
                 l_strFieldsSetBaseBACup.Append(")")
             End If
 
@@ -1102,8 +1106,16 @@ Public Class ImplCHANGE
                                 l_strSQL.Append(")")
                             End If
 
+                            If l_arrModCompteOc2 IsNot Nothing Then
+                                For l_iIdx = 0 To UBound(l_arrModCompteOc2)
+                                    l_oCmd.Parameters.Append(l_oCmd.CreateParameter("ACCT_FROM" & l_iIdx, DataTypeEnum.adVarWChar, ParameterDirectionEnum.adParamInput, 50, l_arrModCompteOc2(l_iIdx)))
+                                Next
+                            End If
                             l_oCmd.CommandText = l_strSQL.ToString
                             l_oCmd.Execute(l_objCnt, , ExecuteOptionEnum.adExecuteNoRecords)
+                            For l_iIdx = l_oCmd.Parameters.Count - 1 To 0 Step -1
+                                l_oCmd.Parameters.Delete(l_iIdx)
+                            Next
                             l_strSQL.Remove(0, l_strSQL.Length)
                             l_lngNbTrnMdfCpte = CLng(l_objCnt)
                         End If
@@ -1232,8 +1244,16 @@ Public Class ImplCHANGE
                                 l_strSQL.Append(l_strFilter)
                                 l_strSQL.Append(l_strFilterRepart)
                                 l_strSQL.Append(l_strFilterAdd)
+                                If l_arrModCompteOc2 IsNot Nothing Then
+                                    For l_iIdx = 0 To UBound(l_arrModCompteOc2)
+                                        l_oCmd.Parameters.Append(l_oCmd.CreateParameter("ACCT_FROM" & l_iIdx, DataTypeEnum.adVarWChar, ParameterDirectionEnum.adParamInput, 50, l_arrModCompteOc2(l_iIdx)))
+                                    Next
+                                End If
                                 l_oCmd.CommandText = l_strSQL.ToString
                                 l_oCmd.Execute(l_objCnt, , ExecuteOptionEnum.adExecuteNoRecords)
+                                For l_iIdx = l_oCmd.Parameters.Count - 1 To 0 Step -1
+                                    l_oCmd.Parameters.Delete(l_iIdx)
+                                Next
                                 l_strSQL.Remove(0, l_strSQL.Length)
                                 l_lngNbTrnMdfCpte = l_lngNbTrnMdfCpte + CLng(l_objCnt)
                             End If
@@ -1415,7 +1435,7 @@ Public Class ImplCHANGE
             l_strMotifNew = p_objValues.Item("newmotifrm").ToString().Trim
 
             If String.Compare(l_strModDateOpOld, "1") = 0 Then
-                l_strFilterModifSplit = l_strModDateOd1.Split("/"c)
+                l_strFilterModifSplit = Array.ConvertAll(Of String, String)(l_strModDateOd1.Split("/"c), Function(s As String) CInt(s).ToString())
                 l_strFieldsSet.Append("{ts '")
                 l_strFieldsSet.Append(l_strFilterModifSplit(2))
                 l_strFieldsSet.Append("-")
@@ -1464,22 +1484,22 @@ Public Class ImplCHANGE
                 If Not String.IsNullOrEmpty(l_strModDateOd2) And Not String.IsNullOrEmpty(l_strModDateOd3) Then
                     If Dsn_FiType = 2 Then
                         l_strFilterModif.Append("AND OP_DATE <= SYSDATE + ")
-                        l_strFilterModif.Append(l_strModDateOd3)
+                        l_strFilterModif.Append(CLng(l_strModDateOd3))
                         l_strFilterModif.Append(" AND OP_DATE >= SYSDATE - ")
-                        l_strFilterModif.Append(l_strModDateOd2)
+                        l_strFilterModif.Append(CLng(l_strModDateOd2))
                     ElseIf Dsn_FiType = 3 Then
                         l_strFilterModif.Append(" AND OP_DATE <= TIMESTAMPADD(day, ")
-                        l_strFilterModif.Append(l_strModDateOd3)
+                        l_strFilterModif.Append(CLng(l_strModDateOd3))
                         l_strFilterModif.Append(", CURRENT_DATE)")
                         l_strFilterModif.Append(" AND OP_DATE >= TIMESTAMPADD(day, -")
-                        l_strFilterModif.Append(l_strModDateOd2)
+                        l_strFilterModif.Append(CLng(l_strModDateOd2))
                         l_strFilterModif.Append(", CURRENT_DATE)")
                     Else
                         l_strFilterModif.Append(" AND OP_DATE <= DATEADD(day, ")
-                        l_strFilterModif.Append(l_strModDateOd3)
+                        l_strFilterModif.Append(CLng(l_strModDateOd3))
                         l_strFilterModif.Append(", convert(datetime,{fn concat({fn CURDATE()},' 00:00:00')},121))")
                         l_strFilterModif.Append(" AND OP_DATE >= DATEADD(day, -")
-                        l_strFilterModif.Append(l_strModDateOd2)
+                        l_strFilterModif.Append(CLng(l_strModDateOd2))
                         l_strFilterModif.Append(", convert(datetime,{fn concat({fn CURDATE()},' 00:00:00')},121))")
                     End If
 
@@ -1488,7 +1508,7 @@ Public Class ImplCHANGE
 
             If Not String.IsNullOrEmpty(l_strModDateNd1) Or Not String.IsNullOrEmpty(l_strModDateNd2) Then
                 If String.Compare(l_strModDateOpNew, "1") = 0 Then
-                    l_strFilterModifSplit = l_strModDateNd1.Split("/"c)
+                    l_strFilterModifSplit = Array.ConvertAll(Of String, String)(l_strModDateNd1.Split("/"c), Function(s As String) CInt(s).ToString())
                     l_strFieldsSet.Append("{ts '")
                     l_strFieldsSet.Append(l_strFilterModifSplit(2))
                     l_strFieldsSet.Append("-")
@@ -1522,10 +1542,10 @@ Public Class ImplCHANGE
                 ElseIf l_strModDateOpNew = "2" Then
                     If Dsn_FiType = 2 Then
                         l_strFieldsSetBase.Append(" OP_DATE = OP_DATE + ")
-                        l_strFieldsSetBase.Append(l_strModDateNd2)
+                        l_strFieldsSetBase.Append(CLng(l_strModDateNd2))
                     Else
                         l_strFieldsSetBase.Append(" OP_DATE = DATEADD(day, ")
-                        l_strFieldsSetBase.Append(l_strModDateNd2)
+                        l_strFieldsSetBase.Append(CLng(l_strModDateNd2))
                         l_strFieldsSetBase.Append(", OP_DATE)")
                     End If
 

@@ -397,9 +397,9 @@ namespace TorsaTo
 			oRep.error = new Erreur();
 
 			try {
-				// Either the delete-create right or the report-setup-update right is enough. A
+				// Either the delete-create right or the delete-update right is enough. A
 				// refusal reports the delete-create right number.
-				if((! m_oLoggedUser.IsAllowedTo((UmapiEnums.UmapiFunctionsEnum)_RIGHT_DELETE_SETUP_CREATE_))&&(! m_oLoggedUser.IsAllowedTo((UmapiEnums.UmapiFunctionsEnum)_RIGHT_REPORT_SETUP_UPDATE_))) { oRep.error.number=_RIGHT_DELETE_SETUP_CREATE_; oRep.error.description=_PERMISSION_ERROR_MSG_; return oRep; }
+				if((! m_oLoggedUser.IsAllowedTo((UmapiEnums.UmapiFunctionsEnum)_RIGHT_DELETE_SETUP_CREATE_))&&(! m_oLoggedUser.IsAllowedTo((UmapiEnums.UmapiFunctionsEnum)_RIGHT_DELETE_SETUP_UPDATE_))) { oRep.error.number=_RIGHT_DELETE_SETUP_CREATE_; oRep.error.description=_PERMISSION_ERROR_MSG_; return oRep; }
 
 				string strProfile = m_dicWidgetInfo[m_strWebWorkgroup].DicoWidgetInfos["BKDELETE"].Profile ;
 				DELETESTMT oDelete = new DELETESTMT(m_objNavXmlWidget,strProfile,m_dicWidgetInfo[m_strWebWorkgroup].DicoWidgetInfos["BKDELETE"].InitCatalog,m_oLoggedUser,p_oReq.foruser);

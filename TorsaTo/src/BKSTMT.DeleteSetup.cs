@@ -461,15 +461,15 @@ namespace TorsaTo
 						oRep.originlist.Add(strProfile);
 					}
 				}
-				// Origin and account lists are filled before the type and rights checks, so they
-				// are still returned when those checks fail.
+				// Origin and account lists are filled before the type and rights checks, so those
+				// checks clear them when they fail.
 				oRep.accountlist = oDelete.AccountList(m_oLoggedUser);
 
 				DELETESTMT.Delete oDel = new DELETESTMT.Delete();
 				oDelete.GetDeleteFromElmntid(m_oLoggedUser,Int64.Parse(p_oReq.elmntid),ref oDel) ;
-				if((oDel.type != "201")&&(oDel.type != "202")&&(oDel.type != "203")&&(oDel.type != "204")) { oRep.error.number=1; oRep.error.description="Bad type [" + oDel.type + "]"; return oRep; }
+				if((oDel.type != "201")&&(oDel.type != "202")&&(oDel.type != "203")&&(oDel.type != "204")) { oRep.originlist=null; oRep.accountlist=null; oRep.error.number=1; oRep.error.description="Bad type [" + oDel.type + "]"; return oRep; }
 				// Here the type check runs before the rights check, the reverse of DeleteUpdate.
-				if(! m_oLoggedUser.IsAllowedTo((UmapiEnums.UmapiFunctionsEnum)_RIGHT_DELETE_SETUP_EDIT_)) { oRep.error.number=_RIGHT_DELETE_SETUP_EDIT_; oRep.error.description=_PERMISSION_ERROR_MSG_; return oRep; }
+				if(! m_oLoggedUser.IsAllowedTo((UmapiEnums.UmapiFunctionsEnum)_RIGHT_DELETE_SETUP_EDIT_)) { oRep.originlist=null; oRep.accountlist=null; oRep.error.number=_RIGHT_DELETE_SETUP_EDIT_; oRep.error.description=_PERMISSION_ERROR_MSG_; return oRep; }
 
 				oDelete.DeleteGetData(m_oLoggedUser,oDel,ref oRep.data);
 			}

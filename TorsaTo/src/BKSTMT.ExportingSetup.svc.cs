@@ -127,6 +127,9 @@ namespace TorsaTo
 
                 if (!m_oLoggedUser.IsAllowedTo((UmapiEnums.UmapiFunctionsEnum)_RIGHT_EXPORT_SETUP_EDIT_))
                 {
+                    oReturn.originlist = null;
+                    oReturn.accountlist = null;
+                    oReturn.banklist = null;
                     oReturn.error.number = _RIGHT_EXPORT_SETUP_EDIT_;
                     oReturn.error.description = _PERMISSION_ERROR_MSG_;
                     return oReturn;

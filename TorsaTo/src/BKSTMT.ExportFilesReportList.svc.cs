@@ -521,6 +521,9 @@ namespace TorsaTo
 
                 if (!m_oLoggedUser.IsAllowedTo((UmapiFunctionsEnum)_RIGHT_REPORT_SETUP_EDIT_))
                 {
+                    oRep.originlist = null;
+                    oRep.accountlist = null;
+                    oRep.banklist = null;
                     oRep.error.number = _RIGHT_REPORT_SETUP_EDIT_;
                     oRep.error.description = _PERMISSION_ERROR_MSG_;
                     return oRep;

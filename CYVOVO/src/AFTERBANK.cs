@@ -1064,7 +1064,7 @@ namespace CYVOVO
                 t_oConnection.Open(DsnFi, "", "", -1);
                 t_oCommand.ActiveConnection = t_oConnection;
 
-                t_strQuery = "SELECT CYVOVOCONFIGELMNTDATA.CONFIGDATANAME, CYVOVOCONFIGELMNTDATA.TVARCHAR FROM CYVOVOCONFIGELMNT,CYVOVOCONFIGELMNTDATA WHERE CYVOVOCONFIGELMNT.CONFIGELMNTID = CYVOVOCONFIGELMNTDATA.CONFIGELMNTID AND CYVOVOCONFIGELMNT.ELTPOS = 2";
+                t_strQuery = "SELECT CYVOVOCONFIGELMNTDATA.CONFIGDATANAME, CYVOVOCONFIGELMNTDATA.TVARCHAR FROM CYVOVOCONFIGELMNT,CYVOVOCONFIGELMNTDATA WHERE CYVOVOCONFIGELMNT.PROVIDER = 'AFTERBANKS' AND CYVOVOCONFIGELMNT.CONFIGELMNTID = CYVOVOCONFIGELMNTDATA.CONFIGELMNTID AND CYVOVOCONFIGELMNT.ELTPOS = 2";
                 // t_strWhere is always empty here, so the count covers every subscription.
                 t_oCommand.CommandText = "SELECT COUNT(*) AS NB FROM (" + String.Format(t_strQuery, t_strWhere) + ") T " + (t_strWhere == "" ? "" : " WHERE " + t_strWhere);
                 t_Records = t_oCommand.Execute(out t_oMissing, Type.Missing, (int)ADODB.CommandTypeEnum.adCmdUnspecified);

@@ -870,7 +870,7 @@ namespace CYVOVO
 
                 //------------------------ SEARCH CONFIG INFORMATION IN DATABASE ---------------------------
                 //------------------------- CONFIGURATION BASED ON PROVIDER TABLE --------------------------
-                t_oCommand.CommandText = "SELECT TVARCHAR FROM CYVOVOCONFIGELMNTDATA WHERE CONFIGDATANAME = ?";
+                t_oCommand.CommandText = "SELECT TVARCHAR FROM CYVOVOCONFIGELMNTDATA WHERE CONFIGELMNTID IN (SELECT CONFIGELMNTID FROM CYVOVOCONFIGELMNT WHERE PROVIDER = 'AFTERBANKS' AND ELTPOS = 2) AND CONFIGDATANAME = ?";
                 t_oCommand.Parameters.Append(t_oCommand.CreateParameter("CONFIGDATANAME", ADODB.DataTypeEnum.adVarChar, ADODB.ParameterDirectionEnum.adParamInput, 50, p_strSrvcName));
                 t_Records = t_oCommand.Execute(out t_oMissing, Type.Missing, (int)ADODB.CommandTypeEnum.adCmdUnspecified);
                 for (int i = t_oCommand.Parameters.Count - 1; i >= 0; i--)

@@ -66,6 +66,30 @@ public class AfterbankTests
         Assert.Equal(1, l_iTotal);
     }
 
+    /// <summary>
+    /// The position-2 data rows of another provider in the same tables, one under the name of an Afterbanks
+    /// subscription, are neither listed nor pulled as subscriptions of Afterbanks.
+    /// </summary>
+    [Fact]
+    public void SubscriptionsOfAnotherProviderAreNeitherListedNorPulled()
+    {
+        Configure();
+        TestEnv.Sql("INSERT INTO CYVOVOCONFIGELMNT (PROVIDER, ELTPOS) VALUES ('OTHER', 2);\n" +
+                    "INSERT INTO CYVOVOCONFIGELMNTDATA (CONFIGELMNTID, CONFIGDATANAME, TVARCHAR) SELECT CONFIGELMNTID, 'bbva', 'X1' FROM CYVOVOCONFIGELMNT WHERE PROVIDER = 'OTHER';\n" +
+                    "INSERT INTO CYVOVOCONFIGELMNTDATA (CONFIGELMNTID, CONFIGDATANAME, TVARCHAR) SELECT CONFIGELMNTID, 'other', 'X2' FROM CYVOVOCONFIGELMNT WHERE PROVIDER = 'OTHER';");
+        Subscribe("bbva", "P1");
+
+        int l_iTotal = 0;
+        var l_oPage = m_oAB.SrvcList(new AFTERBANK.SrvcParams { pageSize = 10, currentPage = 1 }, ref l_iTotal);
+        Assert.Equal(1, l_iTotal);
+        Assert.Equal(new[] { "P1" }, l_oPage.srvcs.Single(s => s.srvcname == "bbva").products);
+
+        var l_oFile = Assert.Single(m_oAB.GetFileToIntrdayImp("01-12-2026"));
+        JObject l_oJson = JObject.Parse(File.ReadAllText(l_oFile.Item1));
+        File.Delete(l_oFile.Item1);
+        Assert.Equal("P1", (string)l_oJson["Report"].Single()["AccountId"]);
+    }
+
     [Fact]
     public void SupportedBanksAreAskedWithTheServiceKey()
     {

@@ -397,9 +397,9 @@ namespace TorsaTo
 			oRep.error = new Erreur();
 
 			try {
-				// Either the delete-create right or the report-setup-update right is enough. A
+				// Either the delete-create right or the delete-update right is enough. A
 				// refusal reports the delete-create right number.
-				if((! m_oLoggedUser.IsAllowedTo((UmapiEnums.UmapiFunctionsEnum)_RIGHT_DELETE_SETUP_CREATE_))&&(! m_oLoggedUser.IsAllowedTo((UmapiEnums.UmapiFunctionsEnum)_RIGHT_REPORT_SETUP_UPDATE_))) { oRep.error.number=_RIGHT_DELETE_SETUP_CREATE_; oRep.error.description=_PERMISSION_ERROR_MSG_; return oRep; }
+				if((! m_oLoggedUser.IsAllowedTo((UmapiEnums.UmapiFunctionsEnum)_RIGHT_DELETE_SETUP_CREATE_))&&(! m_oLoggedUser.IsAllowedTo((UmapiEnums.UmapiFunctionsEnum)_RIGHT_DELETE_SETUP_UPDATE_))) { oRep.error.number=_RIGHT_DELETE_SETUP_CREATE_; oRep.error.description=_PERMISSION_ERROR_MSG_; return oRep; }
 
 				string strProfile = m_dicWidgetInfo[m_strWebWorkgroup].DicoWidgetInfos["BKDELETE"].Profile ;
 				DELETESTMT oDelete = new DELETESTMT(m_objNavXmlWidget,strProfile,m_dicWidgetInfo[m_strWebWorkgroup].DicoWidgetInfos["BKDELETE"].InitCatalog,m_oLoggedUser,p_oReq.foruser);
@@ -461,15 +461,15 @@ namespace TorsaTo
 						oRep.originlist.Add(strProfile);
 					}
 				}
-				// Origin and account lists are filled before the type and rights checks, so they
-				// are still returned when those checks fail.
+				// Origin and account lists are filled before the type and rights checks, so those
+				// checks clear them when they fail.
 				oRep.accountlist = oDelete.AccountList(m_oLoggedUser);
 
 				DELETESTMT.Delete oDel = new DELETESTMT.Delete();
 				oDelete.GetDeleteFromElmntid(m_oLoggedUser,Int64.Parse(p_oReq.elmntid),ref oDel) ;
-				if((oDel.type != "201")&&(oDel.type != "202")&&(oDel.type != "203")&&(oDel.type != "204")) { oRep.error.number=1; oRep.error.description="Bad type [" + oDel.type + "]"; return oRep; }
+				if((oDel.type != "201")&&(oDel.type != "202")&&(oDel.type != "203")&&(oDel.type != "204")) { oRep.originlist=null; oRep.accountlist=null; oRep.error.number=1; oRep.error.description="Bad type [" + oDel.type + "]"; return oRep; }
 				// Here the type check runs before the rights check, the reverse of DeleteUpdate.
-				if(! m_oLoggedUser.IsAllowedTo((UmapiEnums.UmapiFunctionsEnum)_RIGHT_DELETE_SETUP_EDIT_)) { oRep.error.number=_RIGHT_DELETE_SETUP_EDIT_; oRep.error.description=_PERMISSION_ERROR_MSG_; return oRep; }
+				if(! m_oLoggedUser.IsAllowedTo((UmapiEnums.UmapiFunctionsEnum)_RIGHT_DELETE_SETUP_EDIT_)) { oRep.originlist=null; oRep.accountlist=null; oRep.error.number=_RIGHT_DELETE_SETUP_EDIT_; oRep.error.description=_PERMISSION_ERROR_MSG_; return oRep; }
 
 				oDelete.DeleteGetData(m_oLoggedUser,oDel,ref oRep.data);
 			}

@@ -70,4 +70,19 @@ Public Class ConstituteTests
         Assert.Equal(1, m_CreateRemise("ZTVINTM", "vint"))
     End Sub
 
+    <Fact>
+    Public Sub CreateRemise_VtsAndVint_SplitByFeesImputationWhenTheProfileGroupsByIt()
+        For Each l_arrCase As String() In New String()() {New String() {"ZTVTSF", "1", "Vtsamefeesimputation", "vts"}, New String() {"ZTVINTF", "3", "Visamefeesimputation", "vint"}}
+            Dim l_strVpName As String = l_arrCase(0)
+            Dim l_strProfil As String = m_Profile(l_strVpName, l_strVpName, l_arrCase(2))
+            TestEnv.Sql("INSERT INTO DTSPAYCPTE (COMPTE, VPNAME, COMPTE_ACTIF) VALUES (?, ?, 1)", l_strVpName & "01", l_strVpName)
+            TestEnv.Sql("INSERT INTO DTSPAYVIR (IDPROFIL, VIR_TYPE, BANKEMET, VPNAME, REFERENCE, STATUS, ACCT_FROM, CURRENCY_AMOUNT, EXECPRIORIT, IMP_FRAIS) VALUES " &
+                        "(?, ?, 'BANK1', ?, ?, 1, ?, 'EUR', 0, 1), (?, ?, 'BANK1', ?, ?, 1, ?, 'EUR', 0, 2)",
+                        l_strProfil, l_arrCase(1), l_strVpName, l_strVpName & "-1", l_strVpName & "01", l_strProfil, l_arrCase(1), l_strVpName, l_strVpName & "-2", l_strVpName & "01")
+
+            ' two transfers that differ only in fee imputation, under a profile grouping by it
+            Assert.Equal(2, m_CreateRemise(l_strVpName, l_arrCase(3)))
+        Next
+    End Sub
+
 End Class

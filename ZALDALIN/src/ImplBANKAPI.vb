@@ -415,7 +415,7 @@ Public Class ImplBANKAPI
                 End Using
 
                 Dim _signaturebase64 As Byte()
-                Using rsa As RSACryptoServiceProvider = m_certNatixisSign.PrivateKey
+                Dim rsa As RSACryptoServiceProvider = m_certNatixisSign.PrivateKey
                     ' Provider type 24 is the RSA-and-AES CryptoAPI provider, which can sign
                     ' SHA-256 hashes. A key held by another provider type is re-imported from the
                     ' cached XML into a type-24 default container before signing.
@@ -431,7 +431,6 @@ Public Class ImplBANKAPI
                     Else
                         _signaturebase64 = rsa.SignHash(_signaturehasheddatabytes, CryptoConfig.MapNameToOID("SHA256"))
                     End If
-                End Using
                 ' keyId is the configured SHA-256 thumbprint. When that is blank, it falls back to
                 ' X509Certificate2.Thumbprint, which is the SHA-1 hex form.
                 _request.Headers.Add("Signature",
@@ -705,7 +704,7 @@ Public Class ImplBANKAPI
                 End Using
 
                 Dim _signaturebase64 As Byte()
-                Using rsa As RSACryptoServiceProvider = m_certNatixisSign.PrivateKey
+                Dim rsa As RSACryptoServiceProvider = m_certNatixisSign.PrivateKey
                     If (rsa.CspKeyContainerInfo.ProviderType <> 24) Then
                         Dim cspParams As CspParameters
                         cspParams = New CspParameters(24, "Microsoft Enhanced RSA and AES Cryptographic Provider")
@@ -717,7 +716,6 @@ Public Class ImplBANKAPI
                     Else
                         _signaturebase64 = rsa.SignHash(_signaturehasheddatabytes, CryptoConfig.MapNameToOID("SHA256"))
                     End If
-                End Using
                 _request.Headers.Add("Signature",
                                      "Signature keyId=""" & If(String.IsNullOrWhiteSpace(strSignCertThumbprint), m_certNatixisSign.Thumbprint, strSignCertThumbprint) & """," &
                                      "algorithm=""rsa-sha256""," &

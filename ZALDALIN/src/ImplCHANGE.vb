@@ -918,7 +918,7 @@ Public Class ImplCHANGE
                 ' oc2 lists the accounts comma separated, each between the quotes the IN list needed: each goes as a parameter
                 l_arrModCompteOc2 = Array.ConvertAll(Of String, String)(l_strModCompteOc2.Split(","c), Function(s As String) s.Trim().Trim("'"c).Replace("''", "'"))
                 l_strFieldsSetBaseBACup.Append(" AND ACCT_FROM in (")
-                l_strFieldsSetBaseBACup.Append(String.Join(",", Array.ConvertAll(Of String, String)(l_arrModCompteOc2, Function(s As String) "?")))
+                l_strFieldsSetBaseBACup.Append(String.Join(",", Enumerable.Repeat("?", l_arrModCompteOc2.Length)))
                 l_strFieldsSetBaseBACup.Append(")")
             End If
 

@@ -152,6 +152,7 @@ Public Class ImplAPRUN
 
             ' Commits only after every drop on both sides has succeeded.
             oConn.CommitTrans()
+            FreeDbContext(xrs, oCmd, oConn)
 
         Catch ex As Exception
             ' nTransNum is still 0 if the failure came before BeginTrans.
@@ -265,6 +266,7 @@ Public Class ImplAPRUN
             End If
 
             oConn.CommitTrans()
+            FreeDbContext(xrs, oCmd, oConn)
 
         Catch ex As Exception
             FreeDbContext(xrs, oCmd, oConn, nTransNum)
@@ -372,6 +374,7 @@ Public Class ImplAPRUN
             End If
 
             oConn.CommitTrans()
+            FreeDbContext(xrs, oCmd, oConn)
 
         Catch ex As Exception
             ' nTransNum is still 0 if the failure came before BeginTrans.

@@ -237,6 +237,19 @@ Public Class ApRunTests
         Next
     End Sub
 
+    <Fact>
+    Public Sub RunCleanSyncMigrUpgrade_CloseTheirConnectionOnceDone()
+        Dim l_strConnections As String = "SELECT COUNT(*) FROM information_schema.PROCESSLIST WHERE USER = 'fcs'"
+        Dim l_oRun As Object = Facades.Facade("ZALDALIN.APRUN", "ZTCCONN")
+        Dim l_lngBefore As Long = CLng(TestEnv.Scalar(l_strConnections))
+
+        l_oRun.RunCleanSync("ZTCCONN", "fcs.dbo", "fcs.dbo")
+        l_oRun.RunCleanMigr("ZTCCONN", "fcs.dbo", "fcs.dbo")
+        l_oRun.RunCleanUpgrade("ZTCCONN", "fcs.dbo", "fcs.dbo")
+
+        Assert.Equal(l_lngBefore, CLng(TestEnv.Scalar(l_strConnections)))
+    End Sub
+
     ''' <summary>
     ''' The catalogue rows of the product p_strProduct (ids from p_iId): its system tables ZT_SYS_&lt;name&gt; of p_arrSys
     ''' (made here, alias ZT&lt;name&gt;, columns &lt;name&gt;_ID and &lt;name&gt;_NAME) mapped to the columns &lt;p_strUni&gt;_ID

@@ -1571,11 +1571,7 @@ Partial Public Class ImplIMP
 				sqlQuery.Append("','")
 				sqlQuery.Append(oRs.Fields.Item("VPNAME").Value.ToString().Replace("'", "''"))
 				sqlQuery.Append("',")
-				If String.IsNullOrEmpty(oRs.Fields.Item("SIGNE").Value.ToString().Trim()) Then
-					sqlQuery.Append("null")
-				Else
-					sqlQuery.Append(Long.Parse(oRs.Fields.Item("SIGNE").Value.ToString(), NumberStyles.Integer, CultureInfo.InvariantCulture).ToString(CultureInfo.InvariantCulture))
-				End If
+				sqlQuery.Append(If(String.IsNullOrEmpty(strSign), "null", strSign))
 				sqlQuery.Append(",")
 				sqlQuery.Append(CStr(i + 1))
 				sqlQuery.Append(",")

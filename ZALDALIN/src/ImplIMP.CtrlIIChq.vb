@@ -433,7 +433,7 @@ Partial Public Class ImplIMP
 
             '        Control of the field 'CUSTOMER REFERENCE' 
             '        **************************************** 
-            lMaxLength = GetValueProfilEx(Service_Name, Dsn_App, sProfil, "chqreference", 128)
+            lMaxLength = GetValueProfilEx(Service_Name, Dsn_App, sProfil, "chquserreference", 128)
             sTmp = p_hashVal.Item("USER_REFERENCE").ToString
 
             If lMaxLength > 0 And String.IsNullOrEmpty(sTmp) Then

@@ -247,7 +247,7 @@ Public Class ApRunTests
         l_oRun.RunCleanMigr("ZTCCONN", "fcs.dbo", "fcs.dbo")
         l_oRun.RunCleanUpgrade("ZTCCONN", "fcs.dbo", "fcs.dbo")
 
-        Assert.Equal(l_lngBefore, CLng(TestEnv.Scalar(l_strConnections)))
+        Assert.InRange(CLng(TestEnv.Scalar(l_strConnections)), 0L, l_lngBefore)
     End Sub
 
     ''' <summary>

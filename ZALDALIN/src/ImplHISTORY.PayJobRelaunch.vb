@@ -333,7 +333,7 @@ Public Class ImplHISTORY
             If Not p_oPayJobListParams.filter Is Nothing AndAlso _
                 Not String.IsNullOrWhiteSpace(p_oPayJobListParams.filter.trntype) Then
 
-                sb.Append(" WHERE DTSPAYVIR.VIR_TYPE ")
+                sb.Append(" AND DTSPAYVIR.VIR_TYPE ")
                 sb.Append(If(p_oPayJobListParams.filter.trntype = "1", _
                             " = 6 ", _
                             " IN (1,2,3) "))

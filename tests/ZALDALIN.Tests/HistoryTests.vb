@@ -50,6 +50,11 @@ Public Class HistoryTests
         Dim l_lstTrns As List(Of ZALDALIN.PayTrn) = l_oHst.PayTrnListByJob("ZTHSTJOB1", l_oParams, l_iTotal)
         Assert.Equal(3, l_iTotal)
         Assert.Equal("ZTHST-T2", l_lstTrns(1).ref)
+        ' A transaction type filter joins the job's conditions.
+        l_oParams.filter = New ZALDALIN.PayJobListFilter With {.trntype = "2", .trnref = "T3"}
+        l_lstTrns = l_oHst.PayTrnListByJob("ZTHSTJOB1", l_oParams, l_iTotal)
+        Assert.Equal("ZTHST-T3", l_lstTrns.Single().ref)
+        Assert.Equal(1, l_iTotal)
 
         l_oHst.RelaunchPayJob("ZTHSTJOB1", "0", Date.Now)
         Assert.Equal(0, CInt(TestEnv.Scalar("SELECT JOBSTATUS FROM DTSPAYJOB WHERE IDJOB = 'ZTHSTJOB1'")))

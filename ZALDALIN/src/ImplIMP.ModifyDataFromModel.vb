@@ -134,11 +134,11 @@ Partial Public Class ImplIMP
                 Exit Sub
             End If
 
-            ' The category is taken from the template only when p_blnForceCat is set and the
-            ' transfer has none. An existing IDCAT is never replaced.
-            If p_blnForceCat AndAlso String.IsNullOrEmpty(p_objOldValRs.Fields("IDCAT").Value.ToString) Then
+            ' The category is taken from the template only when p_blnForceCat is set, the
+            ' transfer has none and the template has one. An existing IDCAT is never replaced.
+            If p_blnForceCat AndAlso String.IsNullOrEmpty(p_objOldValRs.Fields("IDCAT").Value.ToString) AndAlso Not String.IsNullOrEmpty(objNewValRs.Fields("IDCAT").Value.ToString) Then
                 If Gen_Rpt Then
-                    p_hwdFieldModFile.WriteLine("<item><label i=""IDS_PAY_CATEGORIE""/><old><![CDATA[{0}]]></old><new><![CDATA[{1}]]></new></item>", p_objOldValRs.Fields("LIBELLE").Value.ToString, objNewValRs.Fields("LIBELLE").Value.ToString)
+                    p_hwdFieldModFile.WriteLine("<item><label i=""IDS_PAY_CATEGORIE""/><old><![CDATA[{0}]]></old><new><![CDATA[{1}]]></new></item>", String.Empty, objNewValRs.Fields("LIBELLE").Value.ToString)
                 End If
 
                 strSQLCmd.Append("IDCAT = ")

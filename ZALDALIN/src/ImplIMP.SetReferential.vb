@@ -69,7 +69,7 @@ Partial Public Class ImplIMP
                         ' Quotes are doubled because the key is written into the SQL as an N''
                         ' Unicode literal rather than bound as a parameter.
                         ostrsql.Append(p_oHashValue("VPNAME").ToString().Replace("'", "''"))
-                        ostrsql.Append("'")
+                        ostrsql.Append("' AND TYPE_PARTENAIRE = 1")
 
                         p_oCmd.CommandText = ostrsql.ToString()
 

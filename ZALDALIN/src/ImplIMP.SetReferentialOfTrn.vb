@@ -53,7 +53,7 @@ Partial Public Class ImplIMP
                         l_oStrSQL.Append(l_strSQLKeys.ToString)
                         l_oStrSQL.Append(" WHERE VPNAME = N'")
                         l_oStrSQL.Append(p_oHashValue(UCase("VPNAME")).ToString.Replace("'", "''"))
-                        l_oStrSQL.Append("'")
+                        l_oStrSQL.Append("' AND TYPE_PARTENAIRE = 1")
                         p_oCmd.CommandText = l_oStrSQL.ToString
                         p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                     End If
@@ -197,7 +197,7 @@ Partial Public Class ImplIMP
                         l_oStrSQL.Append(l_strSQLKeys.ToString)
                         l_oStrSQL.Append(" WHERE VPNAME = N'")
                         l_oStrSQL.Append(p_oHashValue(UCase("VPNAME")).ToString.Replace("'", "''"))
-                        l_oStrSQL.Append("'")
+                        l_oStrSQL.Append("' AND TYPE_PARTENAIRE = 2")
                         p_oCmd.CommandText = l_oStrSQL.ToString
                         p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                     End If

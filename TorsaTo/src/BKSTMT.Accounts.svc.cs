@@ -178,16 +178,16 @@ namespace TorsaTo
             // A balance type of "0" selects the balance-correction label. Any other value selects
             // the available-balance label, matching the right chosen below.
             var updatelabel = UMAPILib.UMAPIException.resourceManager.GetString(p_oReq.balancetype == "0" ? "Audit.Bkstmt.Stmtacc.BalanceCorrect" : "Audit.Bkstmt.Stmtacc.AvailableBalanceCorrect", m_oAuditLang);
-            // The audit message is built before the try block, so the permission-denied entries
+            // The audit message is built first in the try block, so the permission-denied entries
             // and the success entry all carry the same text. The date must be in "yyyy-MM-dd"
             // form, and the amount is formatted with the currency's number of decimals. For
             // example, with NbDec 3 the format is "N3" and 1234.5 is shown as 1,234.500. If the
             // currency is not found, 2 decimals are used.
-            string strOpeMsg = string.Format(updatelabel, System.DateTime.ParseExact(p_oReq.trndate, "yyyy-MM-dd", System.Globalization.CultureInfo.InvariantCulture).ToString("d", m_oAuditLang),
-                p_oReq.trnamount.ToString(string.Format("N{0}", ccy != null ? ccy.NbDec : 2), m_oAuditLang), p_oReq.accountcurr);
-
             try
             {
+                string strOpeMsg = string.Format(updatelabel, System.DateTime.ParseExact(p_oReq.trndate, "yyyy-MM-dd", System.Globalization.CultureInfo.InvariantCulture).ToString("d", m_oAuditLang),
+                    p_oReq.trnamount.ToString(string.Format("N{0}", ccy != null ? ccy.NbDec : 2), m_oAuditLang), p_oReq.accountcurr);
+
                 //SOFT-5299 la fonction dépend du type de poste choisi 
                 if (!m_oLoggedUser.IsAllowedTo((UmapiEnums.UmapiFunctionsEnum)(p_oReq.balancetype == "0" ? _RIGHT_ACCOUNT_BALANCE_CORRECT_ : _RIGHT_ACCOUNT_BALANCE_CORRECT_VAL_)))
                 {

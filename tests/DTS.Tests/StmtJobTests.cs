@@ -432,6 +432,16 @@ namespace DTS.Tests
             m_oHost.Post("DTSBKSTMT/accountbalancescorrect", new { balancetype = "0", origin = "ORIG1", account = _ACCOUNT_, accountcurr = "EUR", trndate = "2024-03-05", trnamount = -10.5, description = "Balance correction" });
         }
 
+        /// <summary>A balance correction dated in another form than yyyy-MM-dd is refused in the reply and audited.</summary>
+        [Fact]
+        public void AccountBalancesCorrect_RefusesADateInAnotherForm()
+        {
+            TestHttp.Reply l_oReply = TestHttp.Send("POST", m_oHost.Url + "/DTSBKSTMT/accountbalancescorrect", new JavaScriptSerializer().Serialize(new { balancetype = "0", origin = "ORIG1", account = _ACCOUNT_, accountcurr = "EUR", trndate = "05/03/2024", trnamount = 10.5, description = "Balance correction" }), "application/json", m_oHost.Session);
+            Assert.Equal(200, l_oReply.Status);
+            Assert.NotEqual(0, TestHttp.Error(l_oReply.Json));
+            Assert.Equal("1", Convert.ToString(m_oHost.Scalar("SELECT COUNT(*) FROM UM_AUDIT WHERE CATEGORY = 'STMTACC' AND SEVERITY = 'ERROR' AND MESSAGE = ?", ((Dictionary<string, object>)l_oReply.Json["error"])["description"])));
+        }
+
         [Fact]
         public void Groups_AreCreatedUpdatedReadListedImportedAndDeleted()
         {

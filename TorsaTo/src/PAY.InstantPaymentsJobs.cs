@@ -266,7 +266,7 @@ namespace TorsaTo
                         WebOperationContext.Current.OutgoingResponse.Headers.Add("Location", m_strWebsitehost + "/WIDGETS/PAYINSTANT" + ((string.Compare(strShowHome, "YES") != 0) ? "" : "/#/?data=eyJ1cmxnb2JhY2siOiIvU0NEVFMvaW5kZXguaHRtbCNwYXltZW50In0%3D"));
                     }
                 }
-                else if (string.Compare(bank, "natixis") != 0)
+                else if (string.Compare(bank, "natixis") == 0)
                 {
                     WebOperationContext.Current.OutgoingResponse.StatusCode = HttpStatusCode.Found;
                     WebOperationContext.Current.OutgoingResponse.Headers.Add("Location", m_strWebsitehost + "/WIDGETS/PAYINSTANT" + ((string.Compare(strShowHome, "YES") != 0) ? "" : "/#/?data=eyJ1cmxnb2JhY2siOiIvU0NEVFMvaW5kZXguaHRtbCNwYXltZW50In0%3D"));

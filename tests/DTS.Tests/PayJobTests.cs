@@ -729,6 +729,15 @@ namespace DTS.Tests
             Assert.Equal("Transfer created", l_dicResult["desc"]);
         }
 
+        /// <summary>A Natixis callback of ManageBankApiOtp sends the user back to the payment widget (302).</summary>
+        [Fact]
+        public void ManageBankApiOtp_NatixisGoesBackToTheWidget()
+        {
+            TestHttp.Reply l_oReply = TestHttp.Send("GET", m_oHost.Url + "/DTSPAY/managebankapiotp/natixis", null, null);
+            Assert.Equal(302, l_oReply.Status);
+            Assert.Equal(m_oHost.Url + "/WIDGETS/PAYINSTANT", l_oReply.Headers["Location"]);
+        }
+
         /// <summary>
         /// Instant payments through the Natixis API: InitBankApiToken takes a token of the bank and sends it to the
         /// payment widget (302); PayPostUnitInst posts the signed pain.001 and PayValidUnitInst reads its status,

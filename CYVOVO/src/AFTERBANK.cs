@@ -881,8 +881,8 @@ namespace CYVOVO
                 if (!t_Records.EOF)
                 {
                     // Every entry must contain a '$'. An entry without one makes index 1 out of
-                    // range, and the whole call fails.
-                    String[] t_arrProductList = ((string)t_Records["TVARCHAR"]).Split(new string[] { ";" }, StringSplitOptions.None);
+                    // range, and the whole call fails. An empty list gives no product.
+                    String[] t_arrProductList = ((string)t_Records["TVARCHAR"]).Split(new string[] { ";" }, StringSplitOptions.RemoveEmptyEntries);
                     for (int i = 0; i < t_arrProductList.Length; i++)
                     {
                         AFTERBANKSPRODUCTS t_oProducts = new AFTERBANKSPRODUCTS();

@@ -110,6 +110,18 @@ public class AfterbankTests
         Assert.Equal("Afterbanks settings incomplete. Please check your configuration.", Assert.Throws<Exception>(() => m_oAB.ProductsList("santander")).Message);
     }
 
+    /// <summary>A subscription saved without products is pulled as a file without reports.</summary>
+    [Fact]
+    public void IntradayPullOfASubscriptionWithoutProductsWritesAFileWithoutReports()
+    {
+        Configure();
+        Subscribe("bbva");
+        var l_oFile = Assert.Single(m_oAB.GetFileToIntrdayImp("01-12-2026"));
+        JObject l_oJson = JObject.Parse(File.ReadAllText(l_oFile.Item1));
+        File.Delete(l_oFile.Item1);
+        Assert.Equal(0, (int)l_oJson["NbofReports"]);
+    }
+
     [Fact]
     public void IntradayPullWritesTheFileOfTheStoredProductsSinceTheStartDate()
     {

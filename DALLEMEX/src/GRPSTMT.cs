@@ -952,7 +952,7 @@ namespace DALLEMEX
 
                                 // When the failure came before the group's end, the rest of its
                                 // properties are still read, so the rejected report can show the
-                                // name and owner. The reader is then moved past the group's end.
+                                // name and owner. The reader is then left on the group's end.
                                 if (!blSaveObject)
                                 {    
                                     String strPropertyName = "";
@@ -977,7 +977,6 @@ namespace DALLEMEX
                                             strPropertyName = reader.Value.ToString();
                                         if (reader.TokenType.ToString() == "EndObject")
                                         {
-                                            reader.Read();
                                             break;
                                         }
                                     }

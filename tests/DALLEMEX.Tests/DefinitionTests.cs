@@ -120,6 +120,19 @@ public class DefinitionTests : StmtTestBase
     }
 
     [Fact]
+    public void GroupsAfterAGroupRejectedOnAPropertyAreImported()
+    {
+        GRPSTMT l_oGroups = new GRPSTMT(Widgets(), "SELFWORKING", "", User()) { DsnFi = User().ActiveConnection };
+        string l_strFile = Path.Combine(Path.GetTempPath(), Guid.NewGuid() + "_grp.json");
+        File.WriteAllText(l_strFile, "{\"group\":[\n {\"name\":\"GRP-TYPE\",\"type\":\"x\",\"owner\":\"ALICE\",\"element\":[\"A1\"]},\n"
+            + " {\"name\":\"GRP-NEXT\",\"type\":0,\"subtype\":2,\"description\":\"Next\",\"public\":1,\"owner\":\"ALICE\",\"element\":[\"" + _ACCOUNT_ + "\"]}\n]}");
+        string l_strReport = Path.Combine(Path.GetTempPath(), Guid.NewGuid() + "_grp.rpt");
+        l_oGroups.GroupImportBatch(l_strFile, l_strReport);
+        Assert.Equal(1L, Convert.ToInt64(TestEnv.Scalar("SELECT COUNT(*) FROM DTSGROUP WHERE GRPNAME = 'GRP-NEXT'")));
+        Assert.Contains("\"nbrstmtcreated\": \"1\", \"nbrstmtrejected\": \"1\"", File.ReadAllText(l_strReport));
+    }
+
+    [Fact]
     public void ImportJobIsFollowedAndItsReportLoaded()
     {
         string l_strReport = Import("statement.json", 1, "JSON");

@@ -396,6 +396,10 @@ namespace Sage.SCPSServer
                         {
                             profiles2Remove.Add(l_profile.Code);
                         }
+                        else if (users == null)  // The group could not be read: the profile keeps its users
+                        {
+                            continue;
+                        }
 
                     }
                     else // federated profile

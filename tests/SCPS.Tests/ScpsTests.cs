@@ -192,6 +192,24 @@ namespace SCPS.Tests
         }
 
         [Fact]
+        public void SyncWorker_KeepsTheUsersOfAProfileWhoseGroupCannotBeRead()
+        {
+            Dictionary<string, List<string>> l_dicProfiles = null;
+            for (int i = 0; i < 40; i++)
+            {
+                l_dicProfiles = ScpsHost.List(m_oHost.Post("Rights/userlist", new { bGetProfileList = true }, m_aXrt), "users")
+                    .ToDictionary(u => (string)u["code"], u => ((System.Collections.ArrayList)u["profiles"]).Cast<string>().ToList());
+                if (!l_dicProfiles.ContainsKey("GONE"))
+                {
+                    break;
+                }
+                Thread.Sleep(500);
+            }
+            Assert.False(l_dicProfiles.ContainsKey("GONE"));
+            Assert.Contains("GENERIC2", l_dicProfiles["FRANK"]);
+        }
+
+        [Fact]
         public void XdloWorker_ClosesUnusedClientSessions()
         {
             Assert.Equal("Ok", TestHttp.Send("POST", m_oHost.ScpsUrl + "/XDLO/areyouready", "{}", "application/json").Body);

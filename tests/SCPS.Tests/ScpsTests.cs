@@ -178,7 +178,7 @@ namespace SCPS.Tests
             {
                 l_dicProfiles = ScpsHost.List(m_oHost.Post("Rights/userlist", new { bGetProfileList = true }, m_aXrt), "users")
                     .ToDictionary(u => (string)u["code"], u => ((System.Collections.ArrayList)u["profiles"]).Cast<string>().ToList());
-                if (l_dicProfiles.ContainsKey("WG2_CAROL") && l_dicProfiles.ContainsKey("ERIN"))
+                if (l_dicProfiles.ContainsKey("WG2_CAROL") && l_dicProfiles.ContainsKey("ERIN") && !l_dicProfiles.ContainsKey("GONE"))
                 {
                     break;
                 }
@@ -187,26 +187,9 @@ namespace SCPS.Tests
             Assert.Contains("GENERIC1", l_dicProfiles["DAVE"]);
             Assert.Contains("GENERIC1", l_dicProfiles["ERIN"]);
             Assert.False(l_dicProfiles.ContainsKey("GONE"));
+            Assert.Contains("GENERIC2", l_dicProfiles["FRANK"]);
             Assert.Contains("FEDER1", l_dicProfiles["WG2_BOB"]);
             Assert.Contains("FEDER1", l_dicProfiles["WG2_CAROL"]);
-        }
-
-        [Fact]
-        public void SyncWorker_KeepsTheUsersOfAProfileWhoseGroupCannotBeRead()
-        {
-            Dictionary<string, List<string>> l_dicProfiles = null;
-            for (int i = 0; i < 40; i++)
-            {
-                l_dicProfiles = ScpsHost.List(m_oHost.Post("Rights/userlist", new { bGetProfileList = true }, m_aXrt), "users")
-                    .ToDictionary(u => (string)u["code"], u => ((System.Collections.ArrayList)u["profiles"]).Cast<string>().ToList());
-                if (!l_dicProfiles.ContainsKey("GONE"))
-                {
-                    break;
-                }
-                Thread.Sleep(500);
-            }
-            Assert.False(l_dicProfiles.ContainsKey("GONE"));
-            Assert.Contains("GENERIC2", l_dicProfiles["FRANK"]);
         }
 
         [Fact]

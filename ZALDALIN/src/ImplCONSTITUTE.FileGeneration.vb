@@ -136,11 +136,12 @@ Partial Public Class ImplCONSTITUTE
             apiStr = apiStr & " """ & "-outputfile:" & FinalFileName & """"
             apiStr = apiStr & " """ & "-linkfile:" & LinkFileName & """"
             apiStr = apiStr & " """ & "-cset:" & p_strCSet & """"
-            apiStr = apiStr & " -transcoconnection:" & """" & Dsn_Fi & """"
+            apiStr = apiStr & " -transcoconnection:" & """" & Dsn_Fi.Replace("""", "\""") & """"
 
             If Debug Then
-                ' Masks Password="..." values before the parameters reach the console.
-                Console.WriteLine("ApiFmt Parameters :" + System.Text.RegularExpressions.Regex.Replace(apiStr, "(Password\s*=""[^"";]+"")", "Password=***", System.Text.RegularExpressions.RegexOptions.IgnoreCase))
+                ' Quotes inside the DSN are escaped as \" to keep it one argument; masks the
+                ' Password=\"...\" values before the parameters reach the console.
+                Console.WriteLine("ApiFmt Parameters :" + System.Text.RegularExpressions.Regex.Replace(apiStr, "(Password\s*=\\""[^"";]+\\"")", "Password=***", System.Text.RegularExpressions.RegexOptions.IgnoreCase))
             End If
 
             '--- Run API format.

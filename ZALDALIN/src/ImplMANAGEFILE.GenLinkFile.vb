@@ -180,7 +180,7 @@ Partial Public Class ImplMANAGEFILE
                             oADODBCommandLCL.Parameters(3).Precision = 16
                         Else
                             oADODBCommandLCL.Parameters("FILE_ID").Value = parentId
-                            oADODBCommandLCL.Parameters("REJ_FILE_ID").Value = MessageId.ToString
+                            oADODBCommandLCL.Parameters("REJ_FILE_ID").Value = GenLinkFile
                             oADODBCommandLCL.Parameters("HPNUM").Value = p_oListParentFileDataId(i).hpnum
                             oADODBCommandLCL.Parameters("POSITION").Value = CLng(p_oListParentFileDataId(i).position)
                         End If

@@ -363,8 +363,7 @@ Public Class ImplBANKAPI
 
                 Dim strTrnData As String = m_ConvertFcsTrnToBankTrn(p_strBank, p_strTrnData)
                 Dim utf8EncodingObj As UTF8Encoding = New UTF8Encoding()
-                ' The Digest header covers these UTF-8 bytes, but the body written below is
-                ' ASCII-encoded. The two agree only while every character of the XML is ASCII.
+                ' The Digest header covers these UTF-8 bytes, which are the body written below.
                 Dim encodedDataBytes As Byte() = utf8EncodingObj.GetBytes(strTrnData)
                 Dim hashedDataBytes As Byte()
                 Using hash As SHA256 = SHA256.Create()
@@ -441,9 +440,8 @@ Public Class ImplBANKAPI
 
                 _request.ContentType = "application/xml"
                 _request.Method = strPaymentCreation_Method
-                ' ASCII bytes match the UTF-8 bytes hashed for the Digest header only when the
-                ' text has no non-ASCII characters.
-                Dim _postbytes As Byte() = New ASCIIEncoding().GetBytes(strTrnData)
+                ' The body is sent in the UTF-8 bytes hashed for the Digest header.
+                Dim _postbytes As Byte() = utf8EncodingObj.GetBytes(strTrnData)
                 _request.ContentLength = _postbytes.Length
 
                 Dim _requeststream As Stream = _request.GetRequestStream()

@@ -389,7 +389,7 @@ Public Class ImplAPRUN
             Dim idCon As Integer = oFmt.FMTConnect("RALMEDEX")
             Dim cmd As String
             ' Parameters to DT Execute:
-            cmd = """" & p_strJsonFile & """ """ & p_strXmlFile & """ " & "-transcoconnection:" & """" & Dsn_Fi & """"
+            cmd = """" & p_strJsonFile & """ """ & p_strXmlFile & """ " & "-transcoconnection:" & """" & Dsn_Fi.Replace("""", "\""") & """"
 
             Dim iThr As Integer = 10
             Dim iFlags As Integer = 0

@@ -61,7 +61,7 @@ Partial Public Class ImplMANAGEFILE
             m_strParam &= " " & p_strSep & " "
             m_strParam &= " PASDEVISU"
             m_strParam &= " /AFMODIF:""" & p_lstModFile(I) & """"
-            m_strParam &= " -transcoconnection:""" & Dsn_Fi & """"
+            m_strParam &= " -transcoconnection:""" & Dsn_Fi.Replace("""", "\""") & """"
 
             ' m_iWorkType is declared outside the loop, so its value carries into every
             ' iteration.

@@ -416,7 +416,7 @@ Partial Public Class ImplMANAGEFILE
                     strCmd = strCmd & " " & fieldSep & " "
                     strCmd = strCmd & " PASDEVISU"
                     strCmd = strCmd & " /AFMODIF:""" & ModFileName & """"
-                    strCmd = strCmd & " -transcoconnection:""" & Dsn_Fi & """"
+                    strCmd = strCmd & " -transcoconnection:""" & Dsn_Fi.Replace("""", "\""") & """"
 
                     Dim oCFFmtRun As CFFMTMODLib.CFFmtRun = New CFFMTMODLib.CFFmtRun
                     ' The formatter runs on its own connection rather than the transactional one.

@@ -105,6 +105,7 @@ Public Class ImplCHANGE
         Dim l_oCmd As ADODB.Command = New ADODB.Command
         Dim i As Integer
         Dim l_strOrderPayData As String
+        Dim l_lngCnt As Integer = 0
         ImplAnnulTrn = ""
         Try
             p_blnGoAsyncMode = False
@@ -143,7 +144,7 @@ Public Class ImplCHANGE
             If p_blnGoAsyncMode = False Then
                 p_lngNbTrnAnnu = 0
 
-                l_oCnx.BeginTrans()
+                l_lngCnt = l_oCnx.BeginTrans()
 
                 If String.Compare(l_strAnnul, "OK") = 0 Then
                     l_strUpdateStatusRq.Append("UPDATE ")
@@ -333,12 +334,7 @@ Public Class ImplCHANGE
             l_strUpdateStatusRq = Nothing
             l_strReq = Nothing
             l_strXml = Nothing
-            If Not l_oCmd Is Nothing Then
-                l_oCmd = Nothing
-            End If
-            If Not l_oCnx Is Nothing Then
-                l_oCnx = Nothing
-            End If
+            FreeDbContext(Nothing, l_oCmd, l_oCnx, l_lngCnt)
             If WriteStackTrace = False Then
                 WriteStackTrace = True
                 RaiseComException("[15001]" & Ex.Message & "<!--" & Ex.StackTrace & "-->")

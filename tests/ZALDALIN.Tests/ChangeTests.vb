@@ -64,4 +64,22 @@ Public Class ChangeTests
         Assert.Equal("CHG-T1-NEW invoice CHG-T1 2,CHG-T2-NEW invoice CHG-T2 2", TestEnv.Scalar("SELECT GROUP_CONCAT(CONCAT_WS(' ', V.REFERENCE, V.MOTIF, S.IDCAUSE) ORDER BY V.REFERENCE) FROM VIR V, STATUS_VIR S WHERE S.IDTRSVIR = V.IDTRSVIR AND V.VPNAME = 'ZTCHGV'"))
     End Sub
 
+    <Fact>
+    Public Sub AnnulValAutTrn_CloseTheirConnectionWhenTheDatabaseRefusesAWrite()
+        ' The database refuses the status history rows of the user ZTREFUSED.
+        TestEnv.Sql("ALTER TABLE ORDERPAYSTATUS ADD CONSTRAINT ZT_CHG_REFUSED CHECK (STATUS_VUNAME <> 'ZTREFUSED')")
+        For Each l_iStatus As Integer In New Integer() {1, 2}
+            TestEnv.Sql("INSERT INTO ORDERPAYDATA (VIR_TYPE, STATUS, VPNAME, REFERENCE, ACCT_FROM, AMOUNT, CURRENCY_AMOUNT, OP_DATE) VALUES (7, ?, 'ZTCHGR', 'CHG-R', 'ZTCHG-ACC1', 10, 'EUR', {ts '2026-12-15 00:00:00'})", l_iStatus)
+        Next
+        Dim l_strNew As String = TestEnv.Scalar("SELECT IDTRSVIR FROM ORDERPAYDATA WHERE VPNAME = 'ZTCHGR' AND STATUS = 1").ToString()
+        Dim l_strConnections As String = "SELECT COUNT(*) FROM information_schema.PROCESSLIST WHERE USER = 'fcs'"
+        Dim l_lngBefore As Long = CLng(TestEnv.Scalar(l_strConnections))
+        Dim l_oChange As Object = ComClient.Facade("ZALDALIN.CHANGE", "ZTCHGR")
+        l_oChange.UserName = "ZTREFUSED"
+        Dim l_lngNb As Long
+
+        Assert.Throws(Of ApplicationException)(Sub() l_oChange.AnnulTrn(m_Selection(l_strNew), "7", False, l_lngNb, False))
+        Assert.InRange(CLng(TestEnv.Scalar(l_strConnections)), 0L, l_lngBefore)
+    End Sub
+
 End Class

@@ -2294,6 +2294,7 @@ Public Class ImplCHANGE
         Dim l_strOrderPayData As String
         Dim l_oCnx As ADODB.Connection = New ADODB.Connection
         Dim l_oCmd As ADODB.Command = New ADODB.Command
+        Dim l_lngCnt As Integer = 0
 
         ImplValTrn = ""
         Try
@@ -2344,7 +2345,7 @@ Public Class ImplCHANGE
 
             If p_blnGoAsyncMode = False Then
                 p_lngNbTrn = 0
-                l_oCnx.BeginTrans()
+                l_lngCnt = l_oCnx.BeginTrans()
                 Dim l_strFilterIdBatch As String
                 If String.Compare(l_strIDBATCH, "0") = 0 Then
                     l_strFilterIdBatch = " AND VIR.IDBATCH is null "
@@ -2584,15 +2585,7 @@ Public Class ImplCHANGE
 
             l_strUpdateStatusRq = Nothing
             l_strReq = Nothing
-            If Not l_oValRs Is Nothing Then
-                l_oValRs = Nothing
-            End If
-            If Not l_oCmd Is Nothing Then
-                l_oCmd = Nothing
-            End If
-            If Not l_oCnx Is Nothing Then
-                l_oCnx = Nothing
-            End If
+            FreeDbContext(l_oValRs, l_oCmd, l_oCnx, l_lngCnt)
             If WriteStackTrace = False Then
                 WriteStackTrace = True
                 RaiseComException("[15012]" & Ex.Message & "<!--" & Ex.StackTrace & "-->")

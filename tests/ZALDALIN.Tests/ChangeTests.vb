@@ -79,6 +79,7 @@ Public Class ChangeTests
         Dim l_lngNb As Long
 
         Assert.Throws(Of ApplicationException)(Sub() l_oChange.AnnulTrn(m_Selection(l_strNew), "7", False, l_lngNb, False))
+        Assert.Throws(Of ApplicationException)(Sub() l_oChange.ValTrn(ComClient.Values("ACTION", "VALID", "NB_REF", "&id=" & l_strNew, "NB_REF_RMV", "", "NB_REF_ALL", "", "NB_REF_RQ", "", "IDBATCH", "0"), "7", False, l_lngNb, False))
         Assert.InRange(CLng(TestEnv.Scalar(l_strConnections)), 0L, l_lngBefore)
     End Sub
 

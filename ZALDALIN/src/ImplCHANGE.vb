@@ -2835,6 +2835,7 @@ Public Class ImplCHANGE
         Dim l_strOrderPayData As String
         Dim l_oCnx As ADODB.Connection = New ADODB.Connection
         Dim l_oCmd As ADODB.Command = New ADODB.Command
+        Dim l_lngCnt As Integer = 0
 
         ImplAutTrn = ""
         Try
@@ -2884,7 +2885,7 @@ Public Class ImplCHANGE
 
             If p_blnGoAsyncMode = False Then
                 p_lngNbTrn = 0
-                l_oCnx.BeginTrans()
+                l_lngCnt = l_oCnx.BeginTrans()
                 Dim l_strFilterIdBatch As String
                 If String.Compare(l_strIDBATCH, "0") = 0 Then
                     l_strFilterIdBatch = " AND VIR.IDBATCH is null "
@@ -3125,15 +3126,7 @@ Public Class ImplCHANGE
 
             l_strUpdateStatusRq = Nothing
             l_strReq = Nothing
-            If Not l_oAutRs Is Nothing Then
-                l_oAutRs = Nothing
-            End If
-            If Not l_oCmd Is Nothing Then
-                l_oCmd = Nothing
-            End If
-            If Not l_oCnx Is Nothing Then
-                l_oCnx = Nothing
-            End If
+            FreeDbContext(l_oAutRs, l_oCmd, l_oCnx, l_lngCnt)
             If WriteStackTrace = False Then
                 WriteStackTrace = True
                 RaiseComException("[15013]" & Ex.Message & "<!--" & Ex.StackTrace & "-->")

@@ -72,6 +72,7 @@ Public Class ChangeTests
             TestEnv.Sql("INSERT INTO ORDERPAYDATA (VIR_TYPE, STATUS, VPNAME, REFERENCE, ACCT_FROM, AMOUNT, CURRENCY_AMOUNT, OP_DATE) VALUES (7, ?, 'ZTCHGR', 'CHG-R', 'ZTCHG-ACC1', 10, 'EUR', {ts '2026-12-15 00:00:00'})", l_iStatus)
         Next
         Dim l_strNew As String = TestEnv.Scalar("SELECT IDTRSVIR FROM ORDERPAYDATA WHERE VPNAME = 'ZTCHGR' AND STATUS = 1").ToString()
+        Dim l_strValidated As String = TestEnv.Scalar("SELECT IDTRSVIR FROM ORDERPAYDATA WHERE VPNAME = 'ZTCHGR' AND STATUS = 2").ToString()
         Dim l_strConnections As String = "SELECT COUNT(*) FROM information_schema.PROCESSLIST WHERE USER = 'fcs'"
         Dim l_lngBefore As Long = CLng(TestEnv.Scalar(l_strConnections))
         Dim l_oChange As Object = ComClient.Facade("ZALDALIN.CHANGE", "ZTCHGR")
@@ -80,6 +81,7 @@ Public Class ChangeTests
 
         Assert.Throws(Of ApplicationException)(Sub() l_oChange.AnnulTrn(m_Selection(l_strNew), "7", False, l_lngNb, False))
         Assert.Throws(Of ApplicationException)(Sub() l_oChange.ValTrn(ComClient.Values("ACTION", "VALID", "NB_REF", "&id=" & l_strNew, "NB_REF_RMV", "", "NB_REF_ALL", "", "NB_REF_RQ", "", "IDBATCH", "0"), "7", False, l_lngNb, False))
+        Assert.Throws(Of ApplicationException)(Sub() l_oChange.AutTrn(ComClient.Values("ACTION", "AUTORIS", "NB_REF", "&id=" & l_strValidated, "NB_REF_RMV", "", "NB_REF_ALL", "", "NB_REF_RQ", "", "IDBATCH", "0"), "7", False, l_lngNb, False))
         Assert.InRange(CLng(TestEnv.Scalar(l_strConnections)), 0L, l_lngBefore)
     End Sub
 

@@ -1199,6 +1199,11 @@ Public Class ImplCHANGE
                                 End If
                                 l_strSQL.Append(" WHERE ")
                                 l_strSQL.Append(l_strCutOffTimeWhere)
+                                If String.Compare(p_strTypeTrans, "7") <> 0 Then
+                                    ' les virements modifiés sont lus avant que la mise à jour ne change la date et l'état qui les choisissent
+                                    l_oCmd.CommandText = "SELECT VIR.IDTRSVIR FROM VIR WHERE " & l_strCutOffTimeWhere.ToString
+                                    l_oRsCollect = l_oCmd.Execute
+                                End If
                                 l_oCmd.CommandText = l_strSQL.ToString
                                 l_oCmd.Execute(l_objCnt, , ExecuteOptionEnum.adExecuteNoRecords)
                                 l_strSQL.Remove(0, l_strSQL.Length)
@@ -1208,7 +1213,10 @@ Public Class ImplCHANGE
                                     ' ne pas recalculer le pdate estimé avec les changement des proformes auto pour les type paiment = 7
                                     If String.Compare(p_strTypeTrans, "7") <> 0 Then
 
-                                        l_oCutOffTime._CalculDateExecutionEtValeurVirByWhere(l_oCnx, l_strCutOffTimeWhere.ToString, l_blnModifDateOp)
+                                        Do While Not l_oRsCollect.EOF
+                                            l_oCutOffTime._CalculDateExecutionEtValeurVirByWhere(l_oCnx, " VIR.IDTRSVIR = " & l_oRsCollect.Fields("IDTRSVIR").Value.ToString, l_blnModifDateOp)
+                                            l_oRsCollect.MoveNext()
+                                        Loop
 
                                         m_ReactiveRm(l_oCmd, " VIR.IDTRSVIR in (" & l_ListPayToBeSup.ToString & ")")
                                     End If

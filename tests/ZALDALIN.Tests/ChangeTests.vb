@@ -85,4 +85,15 @@ Public Class ChangeTests
         Assert.InRange(CLng(TestEnv.Scalar(l_strConnections)), 0L, l_lngBefore)
     End Sub
 
+    <Fact>
+    Public Sub MdfMasse_OfASelectedTransferOfTheOldDate_RecalculatesItsValueDate()
+        TestEnv.Sql("INSERT INTO VIR (VIR_TYPE, IDCAT, BANKEMET, STATUS, VPNAME, REFERENCE, ACCT_FROM, AMOUNT, CURRENCY_AMOUNT, OP_DATE, VAL_DATE) VALUES (1, 1, 'ZTCHGBANK', 1, 'ZTCHGM', 'CHG-M', 'ZTCHG-ACC1', 10, 'EUR', {ts '2026-12-15 00:00:00'}, {ts '2026-12-15 00:00:00'})")
+        Dim l_strId As String = TestEnv.Scalar("SELECT IDTRSVIR FROM VIR WHERE REFERENCE = 'CHG-M'").ToString()
+        Dim l_lngNb As Long
+
+        ComClient.Facade("ZALDALIN.CHANGE", "ZTCHGM").MdfMasse(ComClient.Values("NB_REF", "&id=" & l_strId, "NB_REF_RMV", "", "NB_REF_ALL", "", "NB_REF_RQ", "", "IDBATCH", "0",
+            "olddate", "1", "od1", "15/12/2026", "newdate", "1", "nd1", "22/12/2026", "oldcpte", "", "OBX_ACCOUNT", "", "bankemet", ""), "1", False, l_lngNb, False)
+        Assert.Equal(New Date(2026, 12, 22), CDate(TestEnv.Scalar("SELECT VAL_DATE FROM VIR WHERE REFERENCE = 'CHG-M'")))
+    End Sub
+
 End Class

@@ -1613,6 +1613,9 @@ Public Class ImplCHANGE
 
                 l_strSQL.Append(" WHERE ")
                 l_strSQL.Append(l_strCutOffTimeWhere)
+                ' les virements modifiés sont lus avant que la mise à jour ne change la date qui les choisit
+                l_oCmd.CommandText = "SELECT VIR.IDTRSVIR FROM VIR WHERE " & l_strCutOffTimeWhere.ToString
+                l_oRsCollect = l_oCmd.Execute
                 l_oCmd.CommandText = l_strSQL.ToString
                 l_oCmd.Execute(l_objCnt, , ExecuteOptionEnum.adExecuteNoRecords)
                 l_strSQL.Remove(0, l_strSQL.Length)
@@ -1620,7 +1623,10 @@ Public Class ImplCHANGE
                 l_lngNbTrnMdfDate = CLng(l_objCnt)
 
                 If l_lngNbTrnMdfDate <> 0 Then
-                    l_oCutOffTime._CalculDateExecutionEtValeurVirByWhere(l_oCnx, l_strCutOffTimeWhere.ToString, l_blnModifDateOp)
+                    Do While Not l_oRsCollect.EOF
+                        l_oCutOffTime._CalculDateExecutionEtValeurVirByWhere(l_oCnx, " VIR.IDTRSVIR = " & l_oRsCollect.Fields("IDTRSVIR").Value.ToString, l_blnModifDateOp)
+                        l_oRsCollect.MoveNext()
+                    Loop
                 End If
                 l_strCutOffTimeWhere.Remove(0, l_strCutOffTimeWhere.Length)
             End If

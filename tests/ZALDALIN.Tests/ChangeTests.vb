@@ -96,4 +96,13 @@ Public Class ChangeTests
         Assert.Equal(New Date(2026, 12, 22), CDate(TestEnv.Scalar("SELECT VAL_DATE FROM VIR WHERE REFERENCE = 'CHG-M'")))
     End Sub
 
+    <Fact>
+    Public Sub MdfMasseRm_OfTheOldDate_RecalculatesTheValueDate()
+        TestEnv.Sql("INSERT INTO VIR (IDBATCH, VIR_TYPE, IDCAT, BANKEMET, STATUS, VPNAME, REFERENCE, ACCT_FROM, AMOUNT, CURRENCY_AMOUNT, OP_DATE, VAL_DATE) VALUES (7750, 1, 1, 'ZTCHGBANK', 6, 'ZTCHGRM', 'CHG-RM', 'ZTCHG-ACC1', 10, 'EUR', {ts '2026-12-15 00:00:00'}, {ts '2026-12-15 00:00:00'})")
+        Dim l_lngNb As Long
+
+        ComClient.Facade("ZALDALIN.CHANGE", "ZTCHGRM").MdfMasseRm(ComClient.Values("olddaterm", "1", "od1rm", "15/12/2026", "newdaterm", "1", "nd1rm", "22/12/2026", "activemotifrm", "0", "newmotifrm", ""), 7750, l_lngNb)
+        Assert.Equal(New Date(2026, 12, 22), CDate(TestEnv.Scalar("SELECT VAL_DATE FROM VIR WHERE REFERENCE = 'CHG-RM'")))
+    End Sub
+
 End Class

@@ -105,6 +105,7 @@ Public Class ImplCHANGE
         Dim l_oCmd As ADODB.Command = New ADODB.Command
         Dim i As Integer
         Dim l_strOrderPayData As String
+        Dim l_lngCnt As Integer = 0
         ImplAnnulTrn = ""
         Try
             p_blnGoAsyncMode = False
@@ -143,7 +144,7 @@ Public Class ImplCHANGE
             If p_blnGoAsyncMode = False Then
                 p_lngNbTrnAnnu = 0
 
-                l_oCnx.BeginTrans()
+                l_lngCnt = l_oCnx.BeginTrans()
 
                 If String.Compare(l_strAnnul, "OK") = 0 Then
                     l_strUpdateStatusRq.Append("UPDATE ")
@@ -333,12 +334,7 @@ Public Class ImplCHANGE
             l_strUpdateStatusRq = Nothing
             l_strReq = Nothing
             l_strXml = Nothing
-            If Not l_oCmd Is Nothing Then
-                l_oCmd = Nothing
-            End If
-            If Not l_oCnx Is Nothing Then
-                l_oCnx = Nothing
-            End If
+            FreeDbContext(Nothing, l_oCmd, l_oCnx, l_lngCnt)
             If WriteStackTrace = False Then
                 WriteStackTrace = True
                 RaiseComException("[15001]" & Ex.Message & "<!--" & Ex.StackTrace & "-->")
@@ -1203,6 +1199,11 @@ Public Class ImplCHANGE
                                 End If
                                 l_strSQL.Append(" WHERE ")
                                 l_strSQL.Append(l_strCutOffTimeWhere)
+                                If String.Compare(p_strTypeTrans, "7") <> 0 Then
+                                    ' les virements modifiés sont lus avant que la mise à jour ne change la date et l'état qui les choisissent
+                                    l_oCmd.CommandText = "SELECT VIR.IDTRSVIR FROM VIR WHERE " & l_strCutOffTimeWhere.ToString
+                                    l_oRsCollect = l_oCmd.Execute
+                                End If
                                 l_oCmd.CommandText = l_strSQL.ToString
                                 l_oCmd.Execute(l_objCnt, , ExecuteOptionEnum.adExecuteNoRecords)
                                 l_strSQL.Remove(0, l_strSQL.Length)
@@ -1212,7 +1213,10 @@ Public Class ImplCHANGE
                                     ' ne pas recalculer le pdate estimé avec les changement des proformes auto pour les type paiment = 7
                                     If String.Compare(p_strTypeTrans, "7") <> 0 Then
 
-                                        l_oCutOffTime._CalculDateExecutionEtValeurVirByWhere(l_oCnx, l_strCutOffTimeWhere.ToString, l_blnModifDateOp)
+                                        Do While Not l_oRsCollect.EOF
+                                            l_oCutOffTime._CalculDateExecutionEtValeurVirByWhere(l_oCnx, " VIR.IDTRSVIR = " & l_oRsCollect.Fields("IDTRSVIR").Value.ToString, l_blnModifDateOp)
+                                            l_oRsCollect.MoveNext()
+                                        Loop
 
                                         m_ReactiveRm(l_oCmd, " VIR.IDTRSVIR in (" & l_ListPayToBeSup.ToString & ")")
                                     End If
@@ -1609,6 +1613,9 @@ Public Class ImplCHANGE
 
                 l_strSQL.Append(" WHERE ")
                 l_strSQL.Append(l_strCutOffTimeWhere)
+                ' les virements modifiés sont lus avant que la mise à jour ne change la date qui les choisit
+                l_oCmd.CommandText = "SELECT VIR.IDTRSVIR FROM VIR WHERE " & l_strCutOffTimeWhere.ToString
+                l_oRsCollect = l_oCmd.Execute
                 l_oCmd.CommandText = l_strSQL.ToString
                 l_oCmd.Execute(l_objCnt, , ExecuteOptionEnum.adExecuteNoRecords)
                 l_strSQL.Remove(0, l_strSQL.Length)
@@ -1616,7 +1623,10 @@ Public Class ImplCHANGE
                 l_lngNbTrnMdfDate = CLng(l_objCnt)
 
                 If l_lngNbTrnMdfDate <> 0 Then
-                    l_oCutOffTime._CalculDateExecutionEtValeurVirByWhere(l_oCnx, l_strCutOffTimeWhere.ToString, l_blnModifDateOp)
+                    Do While Not l_oRsCollect.EOF
+                        l_oCutOffTime._CalculDateExecutionEtValeurVirByWhere(l_oCnx, " VIR.IDTRSVIR = " & l_oRsCollect.Fields("IDTRSVIR").Value.ToString, l_blnModifDateOp)
+                        l_oRsCollect.MoveNext()
+                    Loop
                 End If
                 l_strCutOffTimeWhere.Remove(0, l_strCutOffTimeWhere.Length)
             End If
@@ -2298,6 +2308,7 @@ Public Class ImplCHANGE
         Dim l_strOrderPayData As String
         Dim l_oCnx As ADODB.Connection = New ADODB.Connection
         Dim l_oCmd As ADODB.Command = New ADODB.Command
+        Dim l_lngCnt As Integer = 0
 
         ImplValTrn = ""
         Try
@@ -2348,7 +2359,7 @@ Public Class ImplCHANGE
 
             If p_blnGoAsyncMode = False Then
                 p_lngNbTrn = 0
-                l_oCnx.BeginTrans()
+                l_lngCnt = l_oCnx.BeginTrans()
                 Dim l_strFilterIdBatch As String
                 If String.Compare(l_strIDBATCH, "0") = 0 Then
                     l_strFilterIdBatch = " AND VIR.IDBATCH is null "
@@ -2588,15 +2599,7 @@ Public Class ImplCHANGE
 
             l_strUpdateStatusRq = Nothing
             l_strReq = Nothing
-            If Not l_oValRs Is Nothing Then
-                l_oValRs = Nothing
-            End If
-            If Not l_oCmd Is Nothing Then
-                l_oCmd = Nothing
-            End If
-            If Not l_oCnx Is Nothing Then
-                l_oCnx = Nothing
-            End If
+            FreeDbContext(l_oValRs, l_oCmd, l_oCnx, l_lngCnt)
             If WriteStackTrace = False Then
                 WriteStackTrace = True
                 RaiseComException("[15012]" & Ex.Message & "<!--" & Ex.StackTrace & "-->")
@@ -2846,6 +2849,7 @@ Public Class ImplCHANGE
         Dim l_strOrderPayData As String
         Dim l_oCnx As ADODB.Connection = New ADODB.Connection
         Dim l_oCmd As ADODB.Command = New ADODB.Command
+        Dim l_lngCnt As Integer = 0
 
         ImplAutTrn = ""
         Try
@@ -2895,7 +2899,7 @@ Public Class ImplCHANGE
 
             If p_blnGoAsyncMode = False Then
                 p_lngNbTrn = 0
-                l_oCnx.BeginTrans()
+                l_lngCnt = l_oCnx.BeginTrans()
                 Dim l_strFilterIdBatch As String
                 If String.Compare(l_strIDBATCH, "0") = 0 Then
                     l_strFilterIdBatch = " AND VIR.IDBATCH is null "
@@ -3136,15 +3140,7 @@ Public Class ImplCHANGE
 
             l_strUpdateStatusRq = Nothing
             l_strReq = Nothing
-            If Not l_oAutRs Is Nothing Then
-                l_oAutRs = Nothing
-            End If
-            If Not l_oCmd Is Nothing Then
-                l_oCmd = Nothing
-            End If
-            If Not l_oCnx Is Nothing Then
-                l_oCnx = Nothing
-            End If
+            FreeDbContext(l_oAutRs, l_oCmd, l_oCnx, l_lngCnt)
             If WriteStackTrace = False Then
                 WriteStackTrace = True
                 RaiseComException("[15013]" & Ex.Message & "<!--" & Ex.StackTrace & "-->")

@@ -64,4 +64,45 @@ Public Class ChangeTests
         Assert.Equal("CHG-T1-NEW invoice CHG-T1 2,CHG-T2-NEW invoice CHG-T2 2", TestEnv.Scalar("SELECT GROUP_CONCAT(CONCAT_WS(' ', V.REFERENCE, V.MOTIF, S.IDCAUSE) ORDER BY V.REFERENCE) FROM VIR V, STATUS_VIR S WHERE S.IDTRSVIR = V.IDTRSVIR AND V.VPNAME = 'ZTCHGV'"))
     End Sub
 
+    <Fact>
+    Public Sub AnnulValAutTrn_CloseTheirConnectionWhenTheDatabaseRefusesAWrite()
+        ' The database refuses the status history rows of the user ZTREFUSED.
+        TestEnv.Sql("ALTER TABLE ORDERPAYSTATUS ADD CONSTRAINT ZT_CHG_REFUSED CHECK (STATUS_VUNAME <> 'ZTREFUSED')")
+        For Each l_iStatus As Integer In New Integer() {1, 2}
+            TestEnv.Sql("INSERT INTO ORDERPAYDATA (VIR_TYPE, STATUS, VPNAME, REFERENCE, ACCT_FROM, AMOUNT, CURRENCY_AMOUNT, OP_DATE) VALUES (7, ?, 'ZTCHGR', 'CHG-R', 'ZTCHG-ACC1', 10, 'EUR', {ts '2026-12-15 00:00:00'})", l_iStatus)
+        Next
+        Dim l_strNew As String = TestEnv.Scalar("SELECT IDTRSVIR FROM ORDERPAYDATA WHERE VPNAME = 'ZTCHGR' AND STATUS = 1").ToString()
+        Dim l_strValidated As String = TestEnv.Scalar("SELECT IDTRSVIR FROM ORDERPAYDATA WHERE VPNAME = 'ZTCHGR' AND STATUS = 2").ToString()
+        Dim l_strConnections As String = "SELECT COUNT(*) FROM information_schema.PROCESSLIST WHERE USER = 'fcs'"
+        Dim l_lngBefore As Long = CLng(TestEnv.Scalar(l_strConnections))
+        Dim l_oChange As Object = ComClient.Facade("ZALDALIN.CHANGE", "ZTCHGR")
+        l_oChange.UserName = "ZTREFUSED"
+        Dim l_lngNb As Long
+
+        Assert.Throws(Of ApplicationException)(Sub() l_oChange.AnnulTrn(m_Selection(l_strNew), "7", False, l_lngNb, False))
+        Assert.Throws(Of ApplicationException)(Sub() l_oChange.ValTrn(ComClient.Values("ACTION", "VALID", "NB_REF", "&id=" & l_strNew, "NB_REF_RMV", "", "NB_REF_ALL", "", "NB_REF_RQ", "", "IDBATCH", "0"), "7", False, l_lngNb, False))
+        Assert.Throws(Of ApplicationException)(Sub() l_oChange.AutTrn(ComClient.Values("ACTION", "AUTORIS", "NB_REF", "&id=" & l_strValidated, "NB_REF_RMV", "", "NB_REF_ALL", "", "NB_REF_RQ", "", "IDBATCH", "0"), "7", False, l_lngNb, False))
+        Assert.InRange(CLng(TestEnv.Scalar(l_strConnections)), 0L, l_lngBefore)
+    End Sub
+
+    <Fact>
+    Public Sub MdfMasse_OfASelectedTransferOfTheOldDate_RecalculatesItsValueDate()
+        TestEnv.Sql("INSERT INTO VIR (VIR_TYPE, IDCAT, BANKEMET, STATUS, VPNAME, REFERENCE, ACCT_FROM, AMOUNT, CURRENCY_AMOUNT, OP_DATE, VAL_DATE) VALUES (1, 1, 'ZTCHGBANK', 1, 'ZTCHGM', 'CHG-M', 'ZTCHG-ACC1', 10, 'EUR', {ts '2026-12-15 00:00:00'}, {ts '2026-12-15 00:00:00'})")
+        Dim l_strId As String = TestEnv.Scalar("SELECT IDTRSVIR FROM VIR WHERE REFERENCE = 'CHG-M'").ToString()
+        Dim l_lngNb As Long
+
+        ComClient.Facade("ZALDALIN.CHANGE", "ZTCHGM").MdfMasse(ComClient.Values("NB_REF", "&id=" & l_strId, "NB_REF_RMV", "", "NB_REF_ALL", "", "NB_REF_RQ", "", "IDBATCH", "0",
+            "olddate", "1", "od1", "15/12/2026", "newdate", "1", "nd1", "22/12/2026", "oldcpte", "", "OBX_ACCOUNT", "", "bankemet", ""), "1", False, l_lngNb, False)
+        Assert.Equal(New Date(2026, 12, 22), CDate(TestEnv.Scalar("SELECT VAL_DATE FROM VIR WHERE REFERENCE = 'CHG-M'")))
+    End Sub
+
+    <Fact>
+    Public Sub MdfMasseRm_OfTheOldDate_RecalculatesTheValueDate()
+        TestEnv.Sql("INSERT INTO VIR (IDBATCH, VIR_TYPE, IDCAT, BANKEMET, STATUS, VPNAME, REFERENCE, ACCT_FROM, AMOUNT, CURRENCY_AMOUNT, OP_DATE, VAL_DATE) VALUES (7750, 1, 1, 'ZTCHGBANK', 6, 'ZTCHGRM', 'CHG-RM', 'ZTCHG-ACC1', 10, 'EUR', {ts '2026-12-15 00:00:00'}, {ts '2026-12-15 00:00:00'})")
+        Dim l_lngNb As Long
+
+        ComClient.Facade("ZALDALIN.CHANGE", "ZTCHGRM").MdfMasseRm(ComClient.Values("olddaterm", "1", "od1rm", "15/12/2026", "newdaterm", "1", "nd1rm", "22/12/2026", "activemotifrm", "0", "newmotifrm", ""), 7750, l_lngNb)
+        Assert.Equal(New Date(2026, 12, 22), CDate(TestEnv.Scalar("SELECT VAL_DATE FROM VIR WHERE REFERENCE = 'CHG-RM'")))
+    End Sub
+
 End Class

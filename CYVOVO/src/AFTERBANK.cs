@@ -354,10 +354,9 @@ namespace CYVOVO
                     throw new Exception("Afterbanks settings incomplete. Please check your configuration.");
                 }
 
-                // The stored password is Base64-decoded just before use. All values are joined
-                // into the form body as they stand, without URL encoding, so a value containing
-                // '&' or '=' changes the fields sent.
-                t_strData = "servicekey=" + t_strKey + "&service=" + p_strSrvcName + "&user=" + t_oListId.Find(p => p.srvc == p_strSrvcName).usr + "&pass=" + Encoding.UTF8.GetString(Convert.FromBase64String((t_oListId.Find(p => p.srvc == p_strSrvcName).pwd))) + "&products=" + t_strProductsList + "&startdate=" + p_strStartDate;
+                // The stored password is Base64-decoded just before use. Each value is URL-encoded
+                // into the form body, so a value containing '+', '&' or '=' is sent as it stands.
+                t_strData = "servicekey=" + Uri.EscapeDataString(t_strKey) + "&service=" + Uri.EscapeDataString(p_strSrvcName) + "&user=" + Uri.EscapeDataString(t_oListId.Find(p => p.srvc == p_strSrvcName).usr) + "&pass=" + Uri.EscapeDataString(Encoding.UTF8.GetString(Convert.FromBase64String((t_oListId.Find(p => p.srvc == p_strSrvcName).pwd)))) + "&products=" + Uri.EscapeDataString(t_strProductsList) + "&startdate=" + Uri.EscapeDataString(p_strStartDate);
 
                 using (WebClientEx t_oWebClient = new WebClientEx())
                 {
@@ -643,8 +642,8 @@ namespace CYVOVO
                 {
                     throw new Exception("Afterbanks settings incomplete. Please check your configuration.");
                 }
-                // Same login rules and unencoded form body as in AfterbanksV3Request.
-                t_strData = "servicekey=" + t_strKey + "&service=" + p_strSrvcName + "&user=" + t_oListId.Find(p => p.srvc == p_strSrvcName).usr + "&pass=" + Encoding.UTF8.GetString(Convert.FromBase64String((t_oListId.Find(p => p.srvc == p_strSrvcName).pwd))) + "&products=GLOBAL&get_iban=1";
+                // Same login rules and URL-encoded form body as in AfterbanksV3Request.
+                t_strData = "servicekey=" + Uri.EscapeDataString(t_strKey) + "&service=" + Uri.EscapeDataString(p_strSrvcName) + "&user=" + Uri.EscapeDataString(t_oListId.Find(p => p.srvc == p_strSrvcName).usr) + "&pass=" + Uri.EscapeDataString(Encoding.UTF8.GetString(Convert.FromBase64String((t_oListId.Find(p => p.srvc == p_strSrvcName).pwd)))) + "&products=GLOBAL&get_iban=1";
 
                 using (WebClientEx t_oWebClient = new WebClientEx())
                 {
@@ -720,7 +719,7 @@ namespace CYVOVO
                     throw new Exception("Afterbanks settings incomplete. Please check your configuration.");
                 }
 
-                t_strData = "servicekey=" + t_strKey;
+                t_strData = "servicekey=" + Uri.EscapeDataString(t_strKey);
 
                 using (WebClientEx t_oWebClient = new WebClientEx())
                 {

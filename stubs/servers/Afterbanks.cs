@@ -25,7 +25,7 @@ namespace Servers
         {
             if (p_strMethod != "POST" || (p_strPath != "/V3/" && p_strPath != "/V3/forms/")) return null;
             JObject l_oData = File.Exists(m_strFile) ? JObject.Parse(File.ReadAllText(m_strFile)) : new JObject();
-            Dictionary<string, string> l_oForm = Program.Form(p_strBody);
+            Dictionary<string, string> l_oForm = Program.Form(p_strBody).ToDictionary(f => WebUtility.UrlDecode(f.Key), f => WebUtility.UrlDecode(f.Value));
             l_oForm.TryGetValue("servicekey", out string l_strKey);
             if (l_strKey == null || l_strKey != (string)l_oData["servicekey"])
                 return new Reply(403, "text/plain", "Invalid servicekey");

@@ -53,7 +53,7 @@ namespace Servers
             p_oCtx.Response.Close();
         }
 
-        /// <summary>Form fields of a body sent as application/x-www-form-urlencoded (callers do not encode values).</summary>
+        /// <summary>Form fields of a body sent as application/x-www-form-urlencoded (values as sent, not decoded).</summary>
         public static Dictionary<string, string> Form(string p_strBody)
         {
             var l_oFields = new Dictionary<string, string>();

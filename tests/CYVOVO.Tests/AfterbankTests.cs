@@ -24,7 +24,7 @@ public class AfterbankTests
     {
         m_oAB.SetConfig(s_strBaseUrl, p_strKey, new List<AFTERBANK.AfterBankId>
         {
-            new AFTERBANK.AfterBankId { srvc = "bbva", usr = "acme", pwd = Convert.ToBase64String(Encoding.UTF8.GetBytes("s3cret")) }
+            new AFTERBANK.AfterBankId { srvc = "bbva", usr = "acme", pwd = Convert.ToBase64String(Encoding.UTF8.GetBytes("s3c+r&t=1")) }
         }, "ORIG1");
     }
 

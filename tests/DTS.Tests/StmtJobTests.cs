@@ -615,7 +615,7 @@ namespace DTS.Tests
             File.WriteAllText(Path.Combine(l_strData, "afterbanks.json"),
                               File.ReadAllText(Path.Combine(TestEnv.Root, "tests", "CYVOVO.Tests", "data", "afterbanks.json")).Replace("SK-TEST", "SKTEST1"));
             m_oHost.Post("CYVOVO/afterbanksetconfig", new { servicekey = "SKTEST1", baseurl = TestEnv.StartServers(l_strData), origin = "ORIG1",
-                                                            listid = new[] { new { srvc = "bbva", usr = "acme", pwd = Convert.ToBase64String(Encoding.UTF8.GetBytes("s3cret")) } } });
+                                                            listid = new[] { new { srvc = "bbva", usr = "acme", pwd = Convert.ToBase64String(Encoding.UTF8.GetBytes("s3c+r&t=1")) } } });
             m_oHost.Post("CYVOVO/afterbankmanagesrvcinfo", new { srvcname = "bbva", productslist = new[] { new { product = "P1", iban = "ES9121000418450200051332" } } });
             m_oHost.Sql("INSERT INTO XC_TRANSCO (ID_TABLE, INPUT, OUTPUT) SELECT ID_TABLE, '21000418450200051332|EUR', 'BBVAESMMXXX|ACME' FROM XC_TABLES WHERE NOM = 'RIB_BIC_OWNER_AVBAL';");
 

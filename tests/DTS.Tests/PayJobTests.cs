@@ -767,7 +767,7 @@ namespace DTS.Tests
             }
         }
 
-        /// <summary>An instant transfer of 125.50 EUR between two accounts, as the payment widget sends it (base64 JSON).</summary>
+        /// <summary>An instant transfer of 125.50 EUR between two accounts, to a payee of an accented name, as the payment widget sends it (base64 JSON).</summary>
         private static string m_Trn(string p_strDebtorAcct, string p_strCreditorAcct)
         {
             return Convert.ToBase64String(Encoding.UTF8.GetBytes(new JavaScriptSerializer().Serialize(new
@@ -775,7 +775,7 @@ namespace DTS.Tests
                 transaction = new
                 {
                     DebtorName = "Debtor SA", DebtorAddressLine1 = "1 rue A", DebtorAddressLine2 = "Paris", DebtorCountryCode = "FR", DebtorAcctId = p_strDebtorAcct, DebtorAgentBIC = "BANKFRPPXXX",
-                    CreditorName = "Supplier SARL", CreditorAddressLine1 = "2 rue B", CreditorAddressLine2 = "Lyon", CreditorCountryCode = "FR", CreditorAcctId = p_strCreditorAcct,
+                    CreditorName = "Société Hélène", CreditorAddressLine1 = "2 rue B", CreditorAddressLine2 = "Lyon", CreditorCountryCode = "FR", CreditorAcctId = p_strCreditorAcct,
                     CreditorAgtBIC = "AGRIFRPPXXX", TransactionReference = "INST1", TransactionAmount = 125.50m, TransactionTransfertCurrency = "EUR", TransactionReason = "Invoice 1"
                 }
             })));

@@ -10,7 +10,7 @@ Imports Microsoft.Win32
 
 ''' <summary>
 ''' Shared by the ZALDALIN tests: the test database that tests/run starts (FCS_ODBC), the INSTALLPATH
-''' of the Mono file registry, and a loopback HTTP answer or stand-in (stubs/servers) for the outside services.
+''' of the Mono file registry, and a loopback HTTP answer for the outside services.
 ''' </summary>
 Public Module TestEnv
 
@@ -94,41 +94,6 @@ Public Module TestEnv
         l_oThread.IsBackground = True
         l_oThread.Start()
         Return l_strUrl
-    End Function
-
-    ''' <summary>Root of the repository (the folder of Suite.slnx above the test assembly).</summary>
-    Public ReadOnly Property Root As String
-        Get
-            Dim l_strDir As String = Path.GetDirectoryName(GetType(TestEnv).Assembly.Location)
-            While Not File.Exists(Path.Combine(l_strDir, "Suite.slnx"))
-                l_strDir = Path.GetDirectoryName(l_strDir)
-            End While
-            Return l_strDir
-        End Get
-    End Property
-
-    ''' <summary>Runs a program with its arguments to its end; returns its output.</summary>
-    Public Function Exec(ByVal p_strFile As String, ByVal p_strArgs As String) As String
-        Using l_oProcess As Process = Process.Start(New ProcessStartInfo(p_strFile, p_strArgs) With {.UseShellExecute = False, .RedirectStandardOutput = True})
-            Return l_oProcess.StandardOutput.ReadToEnd()
-        End Using
-    End Function
-
-    ''' <summary>
-    ''' Starts the outside-API stand-in (stubs/servers) on a free loopback port with the data files of
-    ''' p_strDataDir, until the test run ends; returns its base URL ("http://127.0.0.1:port").
-    ''' </summary>
-    Public Function StartServers(ByVal p_strDataDir As String) As String
-        Dim l_oProbe As New TcpListener(IPAddress.Loopback, 0)
-        l_oProbe.Start()
-        Dim l_iPort As Integer = CType(l_oProbe.LocalEndpoint, IPEndPoint).Port
-        l_oProbe.Stop()
-        Dim l_oProcess As Process = Process.Start(New ProcessStartInfo("mono", """" & Path.Combine(Root, "stubs/servers/bin/Debug/servers.exe") & """ " & l_iPort.ToString() & " """ & p_strDataDir & """") With {.UseShellExecute = False, .RedirectStandardOutput = True})
-        l_oProcess.StandardOutput.ReadLine()
-        AddHandler AppDomain.CurrentDomain.ProcessExit, Sub()
-                                                            If Not l_oProcess.HasExited Then l_oProcess.Kill()
-                                                        End Sub
-        Return "http://127.0.0.1:" & l_iPort.ToString()
     End Function
 
 End Module

@@ -1547,6 +1547,10 @@ Public Class ImplCHANGE
                     If Dsn_FiType = 2 Then
                         l_strFieldsSetBase.Append(" OP_DATE = OP_DATE + ")
                         l_strFieldsSetBase.Append(CLng(l_strModDateNd2))
+                    ElseIf Dsn_FiType = 3 Then
+                        l_strFieldsSetBase.Append(" OP_DATE = TIMESTAMPADD(day, ")
+                        l_strFieldsSetBase.Append(CLng(l_strModDateNd2))
+                        l_strFieldsSetBase.Append(", OP_DATE)")
                     Else
                         l_strFieldsSetBase.Append(" OP_DATE = DATEADD(day, ")
                         l_strFieldsSetBase.Append(CLng(l_strModDateNd2))

@@ -103,6 +103,13 @@ Public Class ChangeTests
 
         ComClient.Facade("ZALDALIN.CHANGE", "ZTCHGRM").MdfMasseRm(ComClient.Values("olddaterm", "1", "od1rm", "15/12/2026", "newdaterm", "1", "nd1rm", "22/12/2026", "activemotifrm", "0", "newmotifrm", ""), 7750, l_lngNb)
         Assert.Equal(New Date(2026, 12, 22), CDate(TestEnv.Scalar("SELECT VAL_DATE FROM VIR WHERE REFERENCE = 'CHG-RM'")))
+
+        ' A shift of the date by a number of days, on MySQL (DsnFiType 3).
+        TestEnv.Sql("INSERT INTO VIR (IDBATCH, VIR_TYPE, IDCAT, BANKEMET, STATUS, VPNAME, REFERENCE, ACCT_FROM, AMOUNT, CURRENCY_AMOUNT, OP_DATE, VAL_DATE) VALUES (7751, 1, 1, 'ZTCHGBANK', 6, 'ZTCHGRM', 'CHG-RM3', 'ZTCHG-ACC1', 10, 'EUR', {ts '2026-12-15 00:00:00'}, {ts '2026-12-15 00:00:00'})")
+        Dim l_oChange As Object = ComClient.Facade("ZALDALIN.CHANGE", "ZTCHGRM")
+        l_oChange.DsnFiType = 3
+        l_oChange.MdfMasseRm(ComClient.Values("olddaterm", "1", "od1rm", "15/12/2026", "newdaterm", "2", "nd2rm", "7", "activemotifrm", "0", "newmotifrm", ""), 7751, l_lngNb)
+        Assert.Equal(New Date(2026, 12, 22), CDate(TestEnv.Scalar("SELECT OP_DATE FROM VIR WHERE REFERENCE = 'CHG-RM3'")))
     End Sub
 
 End Class

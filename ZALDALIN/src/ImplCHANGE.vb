@@ -617,6 +617,12 @@ Public Class ImplCHANGE
             Dim l_oCmdF As ADODB.Command = Nothing
             Dim l_oCnxF As ADODB.Connection = Nothing
             FreeDbContext(l_oRs, l_oCmdF, l_oCnxF, 0)
+            If WriteStackTrace = False Then
+                WriteStackTrace = True
+                RaiseComException("[15002]" & Ex.Message & "<!--" & Ex.StackTrace & "-->")
+            Else
+                RaiseComException("[15002]" & Ex.Message)
+            End If
         Finally
             l_strSQL = Nothing
         End Try

@@ -112,4 +112,22 @@ Public Class ChangeTests
         Assert.Equal(New Date(2026, 12, 22), CDate(TestEnv.Scalar("SELECT OP_DATE FROM VIR WHERE REFERENCE = 'CHG-RM3'")))
     End Sub
 
+    <Fact>
+    Public Sub MdfMasse_OfATransferWhoseRemittanceStatusIsRefused_ChangesNothing()
+        ' The database refuses the remittance status rows of the user ZTREFUSED.
+        TestEnv.Sql("ALTER TABLE DTSPAYSTATUS_REMISE ADD CONSTRAINT ZT_CHG_RM_REFUSED CHECK (STATUS_VUNAME <> 'ZTREFUSED')")
+        TestEnv.Sql("INSERT INTO REMISE (STATUS, VPNAME, VIR_TYPE) VALUES (2, 'ZTCHGMR', 1)")
+        Dim l_strRm As String = TestEnv.Scalar("SELECT IDREMISE FROM REMISE WHERE VPNAME = 'ZTCHGMR'").ToString()
+        TestEnv.Sql("INSERT INTO STATUS_REMISE (IDREMISE, STATUS, STATUS_DATE) VALUES (?, 2, {ts '2026-12-14 00:00:00'})", l_strRm)
+        TestEnv.Sql("INSERT INTO VIR (IDREMISE, VIR_TYPE, IDCAT, BANKEMET, STATUS, VPNAME, REFERENCE, ACCT_FROM, AMOUNT, CURRENCY_AMOUNT, OP_DATE, VAL_DATE) VALUES (?, 1, 1, 'ZTCHGBANK', 1, 'ZTCHGMR', 'CHG-MR', 'ZTCHG-ACC1', 10, 'EUR', {ts '2026-12-15 00:00:00'}, {ts '2026-12-15 00:00:00'})", l_strRm)
+        Dim l_strId As String = TestEnv.Scalar("SELECT IDTRSVIR FROM VIR WHERE REFERENCE = 'CHG-MR'").ToString()
+        Dim l_oChange As Object = ComClient.Facade("ZALDALIN.CHANGE", "ZTCHGMR")
+        l_oChange.UserName = "ZTREFUSED"
+        Dim l_lngNb As Long
+
+        Assert.Throws(Of ApplicationException)(Sub() l_oChange.MdfMasse(ComClient.Values("NB_REF", "&id=" & l_strId, "NB_REF_RMV", "", "NB_REF_ALL", "", "NB_REF_RQ", "", "IDBATCH", "0",
+            "olddate", "1", "od1", "15/12/2026", "newdate", "1", "nd1", "22/12/2026", "oldcpte", "", "OBX_ACCOUNT", "", "bankemet", ""), "1", False, l_lngNb, False))
+        Assert.Equal(New Date(2026, 12, 15), CDate(TestEnv.Scalar("SELECT OP_DATE FROM VIR WHERE REFERENCE = 'CHG-MR'")))
+    End Sub
+
 End Class
